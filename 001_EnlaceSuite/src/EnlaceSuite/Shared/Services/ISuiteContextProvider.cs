@@ -1,0 +1,18 @@
+/*
+ * Declares getter-only members, so consumers can read the current context through this interface
+ * but cannot set it.
+ */
+using System.Collections.Generic;
+
+namespace EnlaceSuite.Shared.Services;
+
+/// <summary>
+/// Contexto de la suite proveido por el host.
+/// </summary>
+public interface ISuiteContextProvider
+{
+    string AppActual { get; }
+    string UrlActual { get; }
+    IReadOnlyCollection<string> Roles { get; }
+    IReadOnlyCollection<string> Permisos { get; }
+}

@@ -1,0 +1,24 @@
+''' <summary>
+''' Type 19 with recipient 3; VB ignores case, so AjusteInventario also names this class.
+''' </summary>
+Public Class Ajusteinventario
+    Inherits Document
+
+
+    Public Overloads Property DocumentTypeID As Long
+        Get
+            Return 19
+        End Get
+        Set(value As Long)
+        End Set
+    End Property
+
+    Public Overloads Property DocRecipientID As Integer
+        Get
+            Return 3
+        End Get
+        Set(value As Integer)
+        End Set
+    End Property
+
+End Class

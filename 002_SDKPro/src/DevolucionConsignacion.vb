@@ -1,0 +1,24 @@
+Public Class DevolucionConsignacion
+    Inherits Document
+
+
+    ''' <summary>
+    ''' Type 23 with recipient 1; both values are constant and assignments are ignored.
+    ''' </summary>
+    Public Overloads Property DocumentTypeID As Long
+        Get
+            Return 23
+        End Get
+        Set(value As Long)
+        End Set
+    End Property
+
+    Public Overloads Property DocRecipientID As Integer
+        Get
+            Return 1
+        End Get
+        Set(value As Integer)
+        End Set
+    End Property
+
+End Class

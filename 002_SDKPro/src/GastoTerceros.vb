@@ -1,0 +1,25 @@
+''' <summary>
+''' Type 39 and recipient 2 are fixed; assignments to either are silently ignored.
+''' </summary>
+Public Class GastoTerceros
+    Inherits Document
+
+    Public Overrides Property DocumentTypeID As Long
+        Get
+            Return 39
+        End Get
+        Set(value As Long)
+            'Deliberately do nothing.
+        End Set
+    End Property
+
+    Public Overrides Property DocRecipientID As Integer
+        Get
+            Return 2
+        End Get
+        Set(value As Integer)
+            'Deliberately do nothing.
+        End Set
+    End Property
+
+End Class

@@ -1,0 +1,23 @@
+Public Class NotaCargoProveedor
+    Inherits Document
+
+
+    ''' <summary>
+    ''' Shares type 7 with NotaCargoCliente; recipient 2 here versus 1 there.
+    ''' </summary>
+    Public Overloads Property DocumentTypeID As Long
+        Get
+            Return 7
+        End Get
+        Set(value As Long)
+        End Set
+    End Property
+
+    Public Overloads Property DocRecipientID As Integer
+        Get
+            Return 2
+        End Get
+        Set(value As Integer)
+        End Set
+    End Property
+End Class

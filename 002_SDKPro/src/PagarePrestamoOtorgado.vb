@@ -1,0 +1,25 @@
+''' <summary>
+''' Type 33 and recipient 10 are fixed; assignments to either are silently ignored.
+''' </summary>
+Public Class PagarePrestamoOtorgado
+    Inherits Document
+
+    Public Overrides Property DocumentTypeID As Long
+        Get
+            Return 33
+        End Get
+        Set(value As Long)
+            'Deliberately do nothing.
+        End Set
+    End Property
+
+    Public Overrides Property DocRecipientID As Integer
+        Get
+            Return 10
+        End Get
+        Set(value As Integer)
+            'Deliberately do nothing.
+        End Set
+    End Property
+
+End Class

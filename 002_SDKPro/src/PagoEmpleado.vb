@@ -1,0 +1,25 @@
+''' <summary>
+''' Type 42 and recipient 7 are fixed; assignments to either are silently ignored.
+''' </summary>
+Public Class PagoEmpleado
+    Inherits Document
+
+    Public Overrides Property DocumentTypeID As Long
+        Get
+            Return 42
+        End Get
+        Set(value As Long)
+            'Deliberately do nothing.
+        End Set
+    End Property
+
+    Public Overrides Property DocRecipientID As Integer
+        Get
+            Return 7
+        End Get
+        Set(value As Integer)
+            'Deliberately do nothing.
+        End Set
+    End Property
+
+End Class

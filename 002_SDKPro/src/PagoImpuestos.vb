@@ -1,0 +1,25 @@
+''' <summary>
+''' Type 45 and recipient 9 are fixed; assignments to either are silently ignored.
+''' </summary>
+Public Class PagoImpuestos
+    Inherits Document
+
+    Public Overrides Property DocumentTypeID As Long
+        Get
+            Return 45
+        End Get
+        Set(value As Long)
+            'Deliberately do nothing.
+        End Set
+    End Property
+
+    Public Overrides Property DocRecipientID As Integer
+        Get
+            Return 9
+        End Get
+        Set(value As Integer)
+            'Deliberately do nothing.
+        End Set
+    End Property
+
+End Class

@@ -1,0 +1,23 @@
+Public Class PedidoConsignacion
+    Inherits Document
+
+
+    ''' <summary>
+    ''' Type 21 with recipient 1; the setters drop assigned values.
+    ''' </summary>
+    Public Overloads Property DocumentTypeID As Long
+        Get
+            Return 21
+        End Get
+        Set(value As Long)
+        End Set
+    End Property
+
+    Public Overloads Property DocRecipientID As Integer
+        Get
+            Return 1
+        End Get
+        Set(value As Integer)
+        End Set
+    End Property
+End Class

@@ -1,0 +1,23 @@
+Public Class PrevisionVenta
+    Inherits Document
+
+
+    ''' <summary>
+    ''' Fixed type 34 with recipient 1; the empty setters silently drop assigned values.
+    ''' </summary>
+    Public Overloads Property DocumentTypeID As Long
+        Get
+            Return 34
+        End Get
+        Set(value As Long)
+        End Set
+    End Property
+
+    Public Overloads Property DocRecipientID As Integer
+        Get
+            Return 1
+        End Get
+        Set(value As Integer)
+        End Set
+    End Property
+End Class

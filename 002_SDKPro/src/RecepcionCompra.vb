@@ -1,0 +1,32 @@
+Public Class RecepcionCompra
+    Inherits Document
+
+
+    ''' <summary>
+    ''' Shares type 3 with Entrega; recipient 2 here versus 1 there is the only difference.
+    ''' </summary>
+    Public Overloads Property DocumentTypeID As Long
+        Get
+            Return 3
+        End Get
+        Set(value As Long)
+        End Set
+    End Property
+
+
+    Public Overloads Property DocRecipientID As Integer
+        Get
+            Return 2
+        End Get
+        Set(value As Integer)
+        End Set
+    End Property
+
+
+    Private Function ValidData() As Boolean
+
+        Return True
+
+    End Function
+
+End Class

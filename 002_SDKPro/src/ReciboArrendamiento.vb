@@ -1,0 +1,23 @@
+Public Class ReciboArrendamiento
+    Inherits Document
+
+
+    ''' <summary>
+    ''' Type 13 with recipient 1; both are constant and writes are discarded.
+    ''' </summary>
+    Public Overloads Property DocumentTypeID As Long
+        Get
+            Return 13
+        End Get
+        Set(value As Long)
+        End Set
+    End Property
+
+    Public Overloads Property DocRecipientID As Integer
+        Get
+            Return 1
+        End Get
+        Set(value As Integer)
+        End Set
+    End Property
+End Class

@@ -1,0 +1,23 @@
+Public Class ReciboHonorariosProveedor
+    Inherits Document
+
+
+    ''' <summary>
+    ''' Shares type 8 with RecibosHonorarios; recipient 2 here versus 1 there.
+    ''' </summary>
+    Public Overloads Property DocumentTypeID As Long
+        Get
+            Return 8
+        End Get
+        Set(value As Long)
+        End Set
+    End Property
+
+    Public Overloads Property DocRecipientID As Integer
+        Get
+            Return 2
+        End Get
+        Set(value As Integer)
+        End Set
+    End Property
+End Class

@@ -1,0 +1,111 @@
+/*
+ * Declares the JSON request bodies for the recetario API under api/recetario, nested in a partial
+ * controller whose every action requires the Interno policy and the ComprasFlujo.Recetario
+ * permission. The shapes cover ingredients with purchase units, unit equivalences, supplier
+ * quotes, plant managers, menus by day and meal time, menu duplication, shopping-list generation,
+ * recipes with ingredient lines, and activation toggles. Nullable properties bind as null when a
+ * body omits them, while plain numbers and bools fall back to zero or false.
+ */
+using System.Security.Claims;
+using EnlaceComercialPro.Modulos.Compras.Modelos;
+using EnlaceComercialPro.Modulos.Compras.Servicios.Recetario;
+using Dapper;
+using EnlaceComercialPro.Modulos.Productos.Helpers;
+using EnlaceComercialPro.Options;
+using EnlaceComercialPro.Models;
+using EnlaceComercialPro.Services.Productos;
+using EnlaceComercialPro.Services.Unidades;
+using Microsoft.AspNetCore.Authorization;
+using Microsoft.AspNetCore.Mvc;
+using Microsoft.Data.SqlClient;
+using Microsoft.Extensions.Options;
+
+namespace EnlaceComercialPro.Modulos.Compras.Controllers;
+
+/// <summary>Recetario: recetas base por planta (categoría + sub-receta + insumos), plantilla y escandallo.</summary>
+[Route("api/recetario")]
+[ApiController]
+[Authorize(Policy = "Interno")]
+[EnlaceComercialPro.Filters.RequiresPermission("ComprasFlujo.Recetario")]
+public partial class RecetarioController : ControllerBase
+{
+    /// <summary>
+    /// The three meal-time names, breakfast, lunch and dinner, in that order; MenuDetReq.Tiempo is
+    /// a plain string, so this type does not tie it to the list.
+    /// </summary>
+    static readonly string[] Tiempos = { "Desayuno", "Comida", "Cena" };
+    #region DTOs
+    public sealed class InsumoReq
+    {
+        public int? InsumoId { get; set; }
+        public string? Nombre { get; set; }
+        public string? UnidadPrecio { get; set; }
+        public int? ProductoId { get; set; }
+        public decimal? FactorCompra { get; set; }
+        public bool CompraMenor { get; set; }
+    }
+    public sealed class EquivReq
+    {
+        public string? Unidad { get; set; }
+        public decimal Factor { get; set; }
+        /// <summary>
+        /// A body sent with Quitar true marks the named unit for removal rather than for saving a
+        /// factor.
+        /// </summary>
+        public bool Quitar { get; set; }
+    }
+    public sealed class CotReq
+    {
+        public string? Proveedor { get; set; }
+        public decimal Precio { get; set; }
+        public bool Preferida { get; set; }
+        /// <summary>
+        /// A quote body can carry the id of a quote to remove alongside the supplier and price
+        /// fields.
+        /// </summary>
+        public int? QuitarId { get; set; }
+    }
+    public sealed class SugerirReq { public List<int>? Ids { get; set; } }
+    public sealed class EncargadosReq { public int IdPlanta { get; set; } public List<string>? Usuarios { get; set; } }
+    /// <summary>
+    /// Dia, RecetaId and Porciones are not nullable, so an omitted field binds as 0.
+    /// </summary>
+    public sealed class MenuDetReq { public int Dia { get; set; } public string? Tiempo { get; set; } public int RecetaId { get; set; } public int Porciones { get; set; } }
+    public sealed class MenuReq
+    {
+        public int? MenuId { get; set; }
+        public string? Nombre { get; set; }
+        public int IdPlanta { get; set; }
+        public DateTime? FechaInicio { get; set; }
+        /// <summary>
+        /// Seven days applies only when the field is absent; an explicit 0 stays 0.
+        /// </summary>
+        public int Dias { get; set; } = 7;
+        public int Comensales { get; set; }
+        public decimal? PrecioVenta { get; set; }
+        public string? Notas { get; set; }
+        public List<MenuDetReq>? Detalle { get; set; }
+    }
+    public sealed class DuplicarReq { public DateTime? FechaInicio { get; set; } public string? Nombre { get; set; } }
+    /// <summary>
+    /// Stock deduction is on by default, so a body of {} generates with deduction and a null
+    /// DepotId.
+    /// </summary>
+    public sealed class GenerarReq { public int? DepotId { get; set; } public bool DescontarExistencia { get; set; } = true; }
+    public sealed class LineaReq { public int InsumoId { get; set; } public decimal Cantidad { get; set; } public string? Unidad { get; set; } }
+    public sealed class RecetaReq
+    {
+        public int? RecetaId { get; set; }
+        public string? Nombre { get; set; }
+        public string? Categoria { get; set; }
+        public string? Subcategoria { get; set; }
+        /// <summary>
+        /// Rendimiento binds as 0 when omitted.
+        /// </summary>
+        public int Rendimiento { get; set; }
+        public string? Notas { get; set; }
+        public List<LineaReq>? Lineas { get; set; }
+    }
+    public sealed class ActivoReq { public bool Activo { get; set; } }
+    #endregion
+}

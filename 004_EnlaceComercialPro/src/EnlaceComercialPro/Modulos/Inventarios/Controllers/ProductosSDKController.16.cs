@@ -1,0 +1,203 @@
+/*
+ * Serves a product's document listing, applies bulk feature changes and validates tax catalogue
+ * keys, and returns the two tool pages. The document endpoint clamps the limit, resolves the
+ * caller's depot scope, then queries items and per-state counts and sums them into a total. Bulk
+ * changes are filtered, their tax keys checked inside the caller's transaction, and the remaining
+ * known fields applied, with skipped rows turned into one message. Key validation checks format
+ * before existence, taking the existence checks as delegates.
+ */
+using System.Data;
+using System.Text.RegularExpressions;
+using Dapper;
+using EnlaceComercialPro.Filters;
+using EnlaceComercialPro.Modulos.SDK;
+using EnlaceComercialPro.Support;
+using Microsoft.AspNetCore.Authorization;
+using Microsoft.AspNetCore.Mvc;
+using Microsoft.Data.SqlClient;
+using Microsoft.Extensions.Logging;
+
+namespace EnlaceComercialPro.Modulos.Inventarios.Controllers;
+
+/// <summary>
+/// API para gestión de productos en Aspel SAE (embebido).
+/// Agregar productos, stock y precios individualmente o en carga masiva.
+/// </summary>
+public partial class ProductosSDKController : ControllerBase
+{
+    /// <summary>
+    /// Documentos en los que aparece un producto, con conteo de vivos, cancelados y borrados.
+    /// </summary>
+    [HttpGet("{id:long}/documentos")]
+    public async Task<IActionResult> GetDocumentosProducto(long id, int limit)
+    {
+        // A limit of 0 or below becomes 1 and 1000 becomes 500, so the query never asks for zero
+        // or unbounded rows.
+        limit = Math.Clamp(limit, 1, 500);
+        try
+        {
+            // The depot scope goes straight into the query, so the listing and the counts both
+            // follow it.
+            var (almacen, almacenes) = await ScopeDepotsAsync();
+            var (items, conteos) = await ConsultarDocumentosProductoAsync(_connectionString, id, limit, almacen, almacenes);
+
+            // A missing state key reads as 0, so with 5 live, 2 cancelled and no deleted entry the
+            // total is 7, while mostrados can be lower because it is capped by limit.
+            var vivos = conteos.GetValueOrDefault("vivos");
+            var cancelados = conteos.GetValueOrDefault("cancelados");
+            var borrados = conteos.GetValueOrDefault("borrados");
+
+            return Ok(new
+            {
+                ok = true,
+                productId = id,
+                total = vivos + cancelados + borrados,
+                mostrados = items.Count,
+                vivos,
+                cancelados,
+                borrados,
+                items
+            });
+        }
+        catch (Exception ex)
+        {
+            // The full exception is only logged; the client always gets the same generic message.
+            _logger.LogError(ex, "Error consultando documentos del producto {ProductId}", id);
+            return StatusCode(500, new { ok = false, error = "Error interno al consultar los documentos del producto." });
+        }
+    }
+
+    /// <summary>
+    /// Aplica cambios masivos de características. Devuelve un mensaje de error o null si todo fue bien.
+    /// </summary>
+    private static async Task<string> AplicarCambiosCaractAsync(MasivoCaractReq req, SqlConnection db, SqlTransaction tx, string where, object whereArgs)
+    {
+        // A null list counts as empty, and entries with a blank field name are dropped before any
+        // other check.
+        var cambios = (req.Cambios ?? new List<CaractCambio>())
+            .Where(c => !string.IsNullOrWhiteSpace(c.Campo))
+            .ToList();
+
+        // Only the first entry for each key is considered.
+        var prodServ = cambios.FirstOrDefault(c => c.Campo == "CVE_PRODSERV");
+        var unidad = cambios.FirstOrDefault(c => c.Campo == "CVE_UNIDAD");
+
+        // An empty tax key in the list is rejected, whereas leaving the field out of the list
+        // leaves the key unchanged.
+        if (prodServ != null && string.IsNullOrWhiteSpace(prodServ.ValorTexto))
+            return "La clave de producto/servicio SAT no puede quedar vacía.";
+        if (unidad != null && string.IsNullOrWhiteSpace(unidad.ValorTexto))
+            return "La clave de unidad SAT no puede quedar vacía.";
+
+        // The catalogue is queried only when a tax key is in the batch, and the lookup runs inside
+        // the same transaction.
+        if (prodServ != null || unidad != null)
+        {
+            var errorSat = await ValidarClavesSatAsync(db, prodServ?.ValorTexto, unidad?.ValorTexto, tx);
+            if (errorSat != null)
+                return errorSat;
+        }
+
+        // These fields are never written as plain values; a costing change only sets the
+        // adjustment flag below.
+        var sensibles = new[] { "TIPO_COSTEO", "CON_SERIE", "CON_LOTE" };
+        // Fields missing from CamposCaract are ignored without an error, and each value is parsed
+        // using the type mapped to its field.
+        var campos = cambios
+            .Where(c => CamposCaract.ContainsKey(c.Campo) && !sensibles.Contains(c.Campo))
+            .Select(c => (c.Campo, ParseValor(c.ValorTexto, CamposCaract[c.Campo])))
+            .ToList();
+
+        // A batch that holds only sensitive or unknown fields returns here and changes nothing.
+        if (campos.Count == 0)
+            return null;
+
+        var costeo = cambios.FirstOrDefault(c => c.Campo == "TIPO_COSTEO");
+        // The flag is set only when a costing entry is present and parses to something other than
+        // 3, so "1" sets it and "3" does not.
+        var ajustarCosteo = costeo != null && !(Convert.ToInt64(ParseValor(costeo.ValorTexto, "int")) == 3L);
+
+        var (conExistencia, omitidos) = await EjecutarCambiosCaractAsync(db, tx, where, whereArgs, campos, ajustarCosteo);
+
+        // Only one message is returned, so when some products have stock, the count of omitted
+        // ones is not reported.
+        if (conExistencia > 0)
+            return $"{conExistencia} producto(s) no se pudieron actualizar porque tienen existencias.";
+        if (omitidos > 0)
+            return $"{omitidos} producto(s) fueron omitidos al aplicar los cambios.";
+
+        return null;
+    }
+
+    /// <summary>
+    /// Valida formato y existencia en catálogo de las claves SAT. Devuelve un mensaje de error o null.
+    /// </summary>
+    private static async Task<string> ValidarClavesSatCoreAsync(
+        string claveProdServ,
+        Func<string, Task<bool>> existeProdServ,
+        string claveUnidad,
+        Func<string, Task<bool>> existeUnidad)
+    {
+        // A null or blank key skips validation for that key.
+        var prodServ = (claveProdServ ?? "").Trim();
+        if (prodServ.Length > 0)
+        {
+            // The format check runs before the catalogue lookup: "0101" fails here, while
+            // "01010101" goes on to the existence check.
+            if (!Regex.IsMatch(prodServ, @"^\d{8}$"))
+                return "La clave de producto/servicio SAT debe tener 8 dígitos.";
+            if (!await existeProdServ(prodServ))
+                return "La clave de producto/servicio SAT '" + prodServ + "' no existe en el catálogo.";
+        }
+
+        var unidad = (claveUnidad ?? "").Trim();
+        if (unidad.Length > 0)
+        {
+            // There is no case conversion, so a lowercase key fails this pattern.
+            if (!Regex.IsMatch(unidad, @"^[A-Z0-9]{2,3}$"))
+                return "La clave de unidad SAT no tiene un formato válido.";
+            if (!await existeUnidad(unidad))
+                return "La clave de unidad SAT '" + unidad + "' no existe en el catálogo.";
+        }
+
+        return null;
+    }
+}
+
+/// <summary>
+/// Vista para gestión de productos de Aspel SAE.
+/// </summary>
+[Route("api/EnlaceComercialPro/productos-sdk")]
+[ApiController]
+[Authorize(Policy = "Interno")]
+[RequiresPermission("ProductosSDK")]
+public class ProductosSDKViewController : Controller
+{
+    /// <summary>
+    /// The empty template serves the page at the controller's base route.
+    /// </summary>
+    [HttpGet("")]
+    public IActionResult Index()
+    {
+        return View("~/Modulos/Inventarios/Views/ProductosSDK/Index.cshtml");
+    }
+}
+
+/// <summary>
+/// Controlador para las vistas de herramientas masivas
+/// </summary>
+[Route("api/EnlaceComercialPro/herramientas-masivas")]
+[ApiController]
+[Authorize(Policy = "Interno")]
+[RequiresPermission("ProductosSDK")]
+public class HerramientasMasivasViewController : Controller
+{
+    /// <summary>
+    /// The empty template serves the page at the controller's base route.
+    /// </summary>
+    [HttpGet("")]
+    public IActionResult Index()
+    {
+        return View("~/Modulos/Inventarios/Views/HerramientasMasivas/Index.cshtml");
+    }
+}

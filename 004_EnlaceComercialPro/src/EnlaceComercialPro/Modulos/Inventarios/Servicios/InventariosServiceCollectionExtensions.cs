@@ -1,0 +1,23 @@
+/*
+ * Registers the inventory module's services and repositories with scoped lifetime, so each request
+ * scope gets one instance shared by its consumers. It returns the same collection so calls can be
+ * chained.
+ */
+using EnlaceComercialPro.Modulos.Inventarios.Datos;
+using EnlaceComercialPro.Repositories;
+
+namespace EnlaceComercialPro.Modulos.Inventarios.Servicios;
+
+public static class InventariosServiceCollectionExtensions
+{
+    public static IServiceCollection AddInventariosModule(this IServiceCollection services)
+    {
+        services.AddScoped<ProductosAyudasServicio>();
+        services.AddScoped<CatalogoProductosServicio>();
+        services.AddScoped<KardexReportesServicio>();
+        services.AddScoped<IInventoryRepository, InventoryRepository>();
+        services.AddScoped<ICatalogRepository, CatalogRepository>();
+        services.AddScoped<IInventoryService, InventoryService>();
+        return services;
+    }
+}

@@ -1,0 +1,6 @@
+/*
+ * Holds the message for a credentials error, plus a flag that defaults to false.
+ */
+namespace EnlaceComercialPro.Modulos.Plataforma.Modelos;
+
+public sealed record ErrorCredenciales(string Mensaje, bool FormatoOkMessage = false);

@@ -1,0 +1,10 @@
+namespace EnlaceComercialPro.Services.Crm.HelpDesk.Sla;
+
+/// <summary>
+/// Resultado del cálculo de SLA. Tiempos en **minutos** (ADR-096 v2 — granular) +
+/// rastro de qué regla disparó.
+/// </summary>
+/// <param name="MinutosRespuesta">Tiempo máximo (en minutos) entre creación del ticket y primera respuesta humana del agente.</param>
+/// <param name="MinutosResolucion">Tiempo máximo (en minutos) entre creación del ticket y resolución completa.</param>
+/// <param name="FuenteRegla">Procedencia del cálculo (ej. <c>"tier:Pro"</c>, <c>"tenant-override"</c>, <c>"global-default"</c>).</param>
+public record SlaCalculado(int MinutosRespuesta, int MinutosResolucion, string FuenteRegla);

@@ -1,0 +1,17 @@
+using DbUp;
+using DbUp.Engine;
+using Microsoft.Data.SqlClient;
+
+
+namespace EnlaceComercialPro.Services.Crm;
+
+/// <summary>Abstracción de la conexión a la BD del CRM.</summary>
+public interface ICrmDbContext
+{
+    string ConnectionString { get; }
+    string DatabaseName { get; }
+    /// <summary>
+    /// Returns an IDbConnection, which is IDisposable, so wrap each call in a using block.
+    /// </summary>
+    System.Data.IDbConnection OpenConnection();
+}

@@ -1,0 +1,16 @@
+/*
+ * Logo assets: logo strings and a URL, per-company logo data as a nullable tuple of bytes and two
+ * strings, cache invalidation, and footer injection into HTML.
+ */
+namespace EnlaceComercialPro.Services
+{
+    public interface ILogoAssetService
+    {
+        string EnlaceLogo();
+        string EmpresaLogo();
+        string EmpresaLogoUrl();
+        (byte[], string, string)? LogoDeEmpresa(string empresa, string connectionString);
+        void Invalidar();
+        string InyectarPieGeneradoPor(string html);
+    }
+}

@@ -1,0 +1,10 @@
+/*
+ * Contract for capturing a lead: one call takes a LeadIntakeDatos and returns a
+ * LeadIntakeResultado.
+ */
+namespace SynoBex.Modulos.Crm.Servicios.Pipeline;
+
+public interface ILeadIntakeService
+{
+    Task<LeadIntakeResultado> CapturarAsync(LeadIntakeDatos datos);
+}

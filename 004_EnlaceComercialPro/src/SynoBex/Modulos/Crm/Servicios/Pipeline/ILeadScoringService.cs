@@ -1,0 +1,15 @@
+/*
+ * Contract for lead scoring: compute and store one prospect's score, recalculate all leads or only
+ * open ones in bulk, and drop the cached rules.
+ */
+using SynoBex.Modulos.Crm.Modelos;
+
+namespace SynoBex.Modulos.Crm.Servicios.Pipeline;
+
+public interface ILeadScoringService
+{
+    Task<LeadScoreDto> CalcularYGuardarAsync(int idProspecto);
+    Task<int> RecalcularTodosAsync();
+    Task<int> RecalcularAbiertosAsync(CancellationToken ct = default);
+    void InvalidarCacheReglas();
+}

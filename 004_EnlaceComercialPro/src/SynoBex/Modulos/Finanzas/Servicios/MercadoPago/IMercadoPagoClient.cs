@@ -1,0 +1,13 @@
+/*
+ * Contract for the Mercado Pago client: a Configurado flag, creating a checkout preference,
+ * fetching a payment by id, and searching payments by external reference.
+ */
+namespace SynoBex.Modulos.Finanzas.Servicios.MercadoPago;
+
+public interface IMercadoPagoClient
+{
+    bool Configurado { get; }
+    Task<MpPreferencia?> CrearPreferenciaAsync(string titulo, decimal monto, string moneda, string externalReference, string? notificationUrl, string? backUrl);
+    Task<MpPago?> ObtenerPagoAsync(long paymentId);
+    Task<List<MpPago>> BuscarPagosPorReferenciaAsync(string externalReference);
+}

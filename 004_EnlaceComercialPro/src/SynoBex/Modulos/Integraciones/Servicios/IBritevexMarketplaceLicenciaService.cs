@@ -1,0 +1,12 @@
+/*
+ * Contract that queries a license's state by serial, optionally for a product id, and supports
+ * cancellation.
+ */
+using SynoBex.Modulos.Integraciones.Modelos;
+
+namespace SynoBex.Modulos.Integraciones.Servicios;
+
+public interface IBritevexMarketplaceLicenciaService
+{
+    Task<EstadoLicenciaBritevex> ConsultarAsync(string serie, int? productoId = null, CancellationToken ct = default);
+}

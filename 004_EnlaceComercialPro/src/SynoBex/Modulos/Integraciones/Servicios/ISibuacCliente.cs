@@ -1,0 +1,14 @@
+/*
+ * Contract for route quoting: a route query, the cities of a state as id-name pairs, and a city
+ * search capped at 20 results by default.
+ */
+using SynoBex.Modulos.Integraciones.Modelos;
+
+namespace SynoBex.Modulos.Integraciones.Servicios;
+
+public interface ISibuacCliente
+{
+    Task<ConsultaRutaSibuac> RutaAsync(SolicitudRutaSibuac req);
+    Task<List<KeyValuePair<int, string>>> CiudadesDeEstadoAsync(string estado);
+    Task<List<CiudadNac>> BuscarCiudadAsync(string q, int max = 20);
+}

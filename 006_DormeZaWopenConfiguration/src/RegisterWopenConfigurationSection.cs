@@ -1,0 +1,23 @@
+using System.Configuration;
+
+namespace DormeZa.WopenConfiguration
+{
+    public class RegisterWopenConfigurationSection : ConfigurationSection
+    {
+        public static RegisterWopenConfigurationSection GetConfig()
+        {
+            return (RegisterWopenConfigurationSection)ConfigurationManager.GetSection("wopenConfigurations") ?? new RegisterWopenConfigurationSection();
+        }
+
+        [ConfigurationProperty("databases")]
+        [ConfigurationCollection(typeof(Databases), AddItemName = "database")]
+        public Databases Databases
+        {
+            get
+            {
+                object o = this["databases"];
+                return o as Databases;
+            }
+        }
+    }
+}
