@@ -39,13 +39,13 @@ public sealed class MotorNomina
         // and a period date exists. The with expression builds a new value, so c.TasasImss itself
         // is left unchanged.
         if (tasas.CesantiaTabla is null && c.FechaPeriodo is { } fp)
-            tasas = tasas with { CesantiaTabla = TablasImss.CesantiaPara(fp, c.ZonaFrontera) };
+            tasas = tasas with { CesantiaTabla = CesantiaPatronal.Vigente(fp, c.ZonaFrontera) };
 
         // A single IMSS call yields both the worker amounts deducted below and the employer
         // amounts recorded further down.
         var imss = _imss.Calcular(
-            sbc: c.Sbc, dias: c.DiasCotizadas, ausencia: c.DiasAusencia, incapacidad: c.DiasIncapacidad,
-            uma: c.Uma, primaRiesgo: c.PrimaRiesgo, tasas: tasas);
+            c.Sbc, c.DiasCotizadas, c.DiasAusencia, c.DiasIncapacidad,
+            c.Uma, c.PrimaRiesgo, tasas);
 
         // ── Deducciones obrero IMSS ──
         recibo.Deduccion(5, Conceptos.D5_InvVidaObr, imss.D5_InvVidaObr, tipoSat: true);

@@ -128,9 +128,9 @@ public sealed class EcpFiscalLoader
         while (r.Read())
         {
             rs.Add(new RenglonIsr(
-                LimInf: Convert.ToDecimal(r.GetValue(0)),
-                LimCuota: Convert.ToDecimal(r.GetValue(1)),
-                Tasa: Convert.ToDecimal(r.GetValue(2))));
+                Convert.ToDecimal(r.GetValue(0)),
+                Convert.ToDecimal(r.GetValue(1)),
+                Convert.ToDecimal(r.GetValue(2))));
         }
         return rs;
     }

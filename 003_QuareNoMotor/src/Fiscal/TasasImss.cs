@@ -20,7 +20,7 @@ public sealed record TasasImss(
     decimal InfonavitPat)         // 5%      INFONAVIT
 {
     /// <summary>Tabla de cesantía patronal vigente para este periodo.</summary>
-    public CesantiaPatronal.Vigencia CesantiaTabla { get; init; }
+    public CesantiaPatronal.Vigencia? CesantiaTabla { get; init; }
 
     /// <summary>
     /// Tasas de la LSS vigentes en 2020.
@@ -46,5 +46,5 @@ public sealed record TasasImss(
     /// de la vigencia que aplica a la fecha del periodo.
     /// </summary>
     public static TasasImss LssReforma(DateOnly fechaPeriodo, bool zonaFrontera = false) =>
-        Lss2020() with { CesantiaTabla = CesantiaPatronal.VigenciaParaPeriodo(fechaPeriodo, zonaFrontera) };
+        Lss2020() with { CesantiaTabla = CesantiaPatronal.Vigente(fechaPeriodo, zonaFrontera) };
 }

@@ -18,8 +18,8 @@ public sealed class Recibo
     /// <summary>
     /// Only deductions may opt out of net; earnings always count, employer lines never.
     /// </summary>
-    public void Deduccion(int num, string desc, decimal importe, bool afectaNeto = true)
-        => Conceptos.Add(new ConceptoCalculado("D", num, desc, importe, afectaNeto));
+    public void Deduccion(int num, string desc, decimal importe, bool tipoSat = false)
+        => Conceptos.Add(new ConceptoCalculado("D", num, desc, importe, tipoSat));
 
     public void Patronal(int num, string desc, decimal importe)
         => Conceptos.Add(new ConceptoCalculado("T", num, desc, importe, false));

@@ -8,6 +8,7 @@ namespace EnlaceSuite.Shared.Services;
 
 /// <summary>
 /// Contexto de la suite proveido por el host.
+/// Per-request data that drives menu visibility, stub marking and highlighting.
 /// </summary>
 public interface ISuiteContextProvider
 {
