@@ -1,9 +1,5 @@
 namespace DraroTix.XEngineNETWrapperV2
 {
-    using Google.Apis.Auth.OAuth2;
-    using Google.Apis.Gmail.v1;
-    using Google.Apis.Gmail.v1.Data;
-    using Google.Apis.Services;
     using MimeKit;
     using Newtonsoft.Json;
     using System;
@@ -15,7 +11,6 @@ namespace DraroTix.XEngineNETWrapperV2
     using System.Text;
     using System.Threading;
     using PlatformClientOAuth2;
-    using Google.Apis.Requests;
     using System.Runtime.InteropServices;
     using DataContracts;
 
@@ -397,24 +392,20 @@ namespace DraroTix.XEngineNETWrapperV2
                 Thread.CurrentThread.CurrentCulture = CultureInfo.CreateSpecificCulture("es-MX");
                 Thread.CurrentThread.CurrentUICulture = new CultureInfo("es-MX");
 
-                // Only the access token is used. An expired token fails at Execute, and the caller
+                // Only the access token is used. An expired token fails at the send, and the caller
                 // must refresh it first.
-                GoogleCredential googleCredential = GoogleCredential.FromAccessToken(model.accessToken.ToString());
-
-                // Create Gmail API service.
-                var service = new GmailService(new BaseClientService.Initializer()
-                {
-                    HttpClientInitializer = googleCredential
-                });
-
-                // Send message.
-                Message message2 = new Message();
-                // The Gmail API expects the whole RFC 822 message in Raw as base64url.
-                message2.Raw = Base64UrlEncode(mimeMessage.ToString());
-
                 // Passing the sender as the user id means the token must belong to that mailbox or
                 // be allowed to send for it.
-                service.Users.Messages.Send(message2, from).Execute();
+                var request = WebRequest.Create("https://gmail.googleapis.com/gmail/v1/users/" + Uri.EscapeDataString(from) + "/messages/send");
+                request.Method = "POST";
+                request.ContentType = "application/json";
+                request.Headers[HttpRequestHeader.Authorization] = "Bearer " + model.accessToken.ToString();
+
+                // The Gmail API expects the whole RFC 822 message in raw as base64url.
+                byte[] message2 = Encoding.UTF8.GetBytes(JsonConvert.SerializeObject(new { raw = Base64UrlEncode(mimeMessage.ToString()) }));
+                using (var stream = request.GetRequestStream())
+                    stream.Write(message2, 0, message2.Length);
+                using (request.GetResponse()) { }
 
                 result = true;
             }
