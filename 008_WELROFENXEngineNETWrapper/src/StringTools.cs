@@ -4,18 +4,10 @@ using System.IO;
 using System.Runtime.InteropServices;
 using System.Text;
 using System.Xml;
-using Gma.QrCodeNet.Encoding;
-using Gma.QrCodeNet.Encoding.Windows.Render;
+using QRCoder;
 
 namespace WELROFEN.XEngineNETWrapper
 {
-    [ComVisible(true)]
-    public interface IStringTools
-    {
-        string ConvertStringtoQrCode(string stringToConvert);
-        string FormatXml(string unformattedXml);
-        string GetDateTimeInUTCFormat(DateTime datetime);
-    }
 
     [ComVisible(true)]
     [ClassInterface(ClassInterfaceType.None)]
@@ -33,14 +25,8 @@ namespace WELROFEN.XEngineNETWrapper
 
             var stringdata = Encoding.Default.GetString(Convert.FromBase64String(stringToConvert));
 
-            var qrEncoder = new QrEncoder(ErrorCorrectionLevel.M);
-            var qrCode = qrEncoder.Encode(stringdata);
-            var graphRenderer = new GraphicsRenderer(new FixedModuleSize(5, QuietZoneModules.Two), Brushes.Black, Brushes.White);
-            using (var ms = new MemoryStream())
-            {
-                graphRenderer.WriteToStream(qrCode.Matrix, System.Drawing.Imaging.ImageFormat.Png, ms);
-                sQrCode = Convert.ToBase64String(ms.ToArray());
-            }
+            var qrCode = new QRCodeGenerator().CreateQrCode(stringdata, QRCodeGenerator.ECCLevel.M);
+            sQrCode = Convert.ToBase64String(new PngByteQRCode(qrCode).GetGraphic(5));
 
             return sQrCode;
         }

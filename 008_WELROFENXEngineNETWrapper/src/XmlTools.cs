@@ -17,14 +17,6 @@ using WELROFEN.XEngineNETWrapper.DataContracts;
 
 namespace WELROFEN.XEngineNETWrapper
 {
-	[ComVisible(true)]
-	public interface IXmlTools
-	{
-		SealDocumentResponse ApplySealToDocument(string xmlToSeal, string xsltTransformFile, string pathKeyFile, string pathCerFile, string keyFilePassword, int documentType = 0, string xmlCfdiVersion = "3.2");
-		string ValidateXmlVsXsd(string xmlString, string schemas);
-		string GetTfdOriginalString(string xmlToParse, string xsltTransformFile);
-        string ApplySignToDocument(string xmlToSign, string pathCerFile, string pathKeyFile, string keyFilePassword, out string errorMessage);
-    }
 
 	[ComVisible(true)]
 	[ClassInterface(ClassInterfaceType.None)]

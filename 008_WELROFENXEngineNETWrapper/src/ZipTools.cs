@@ -4,14 +4,6 @@ using System.Runtime.InteropServices;
 
 namespace WELROFEN.XEngineNETWrapper
 {
-    [ComVisible(true)]
-    public interface IZipTools
-    {
-        void CompressFiles(string zipFilePath, string folderContentsToCompress);
-        int GetNumberOfFiles(string zipFilePath);
-        bool HasValidFileCompressed(string zipFilePath, string extensionFileToCheck);
-        void CompressFile(string fileToCompress, string zipFilePath);
-    }
 
     [ComVisible(true)]
     [ClassInterface(ClassInterfaceType.None)]
