@@ -4,7 +4,7 @@
 Public Class CambioMercancia
     Inherits Document
 
-    Public Overrides Property DocumentTypeID As Long
+    Public Overloads Property DocumentTypeID As Long
         Get
             Return 43
         End Get
@@ -13,7 +13,7 @@ Public Class CambioMercancia
         End Set
     End Property
 
-    Public Overrides Property DocRecipientID As Integer
+    Public Overloads Property DocRecipientID As Integer
         Get
             Return 1
         End Get

@@ -46,6 +46,7 @@ Public Class Category
 
     Public Property CategoryID As Long
     Public Property CategoryName As String
+    Public Property CategoryKey As String
     Public Property CreatedOn As DateTime
     Public Property CreatedBy As Long
     Public Property DeletedOn As DateTime

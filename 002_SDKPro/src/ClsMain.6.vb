@@ -172,7 +172,7 @@ Partial Public Class clsMain
     ''' </summary>
     ''' <param name="Filtros">Filtros para Copiar el registro</param>
     Public Sub CopiarEngRefComboDesdeBDModelo(Filtros As String, Optional DeleteFirst As Boolean = True, Optional ShowEventMessage As Boolean = True)
-        Dim KModelo As Konnector.Konnector = Nothing
+        Dim KModelo As Konnector = Nothing
         Dim StrCnModelo As String
         Dim AppPath As String = ApplicationPath.ToString
         Dim BDModelo As String = AppPath & "\ComercialSPModelo.mdb"
@@ -192,7 +192,7 @@ Partial Public Class clsMain
 
 
         If TestConnectionModelo Then
-            KModelo = New Konnector.Konnector(New DBAccessConnection With {.ConnectionString = StrCnModelo})
+            KModelo = New Konnector(New DBAccessConnection With {.ConnectionString = StrCnModelo})
             ' An empty filter skips the delete, so the whole table is never cleared. The delete
             ' runs before the template is read, so if the template then yields no rows, the
             ' deleted rows stay gone.

@@ -1,7 +1,7 @@
 ''' <summary>
 ''' Catalog row for a sync transaction, stored in engDramelinTransaction.
 ''' </summary>
-Public Class DramelinTransaction
+Public Class WopenTransaction
     Inherits ORM.KonnectorCatalog
 
     Public Overrides ReadOnly Property TableName() As String

@@ -4,7 +4,7 @@
 Public Class GastoFinanciero
     Inherits Document
 
-    Public Overrides Property DocumentTypeID As Long
+    Public Overloads Property DocumentTypeID As Long
         Get
             Return 29
         End Get
@@ -13,7 +13,7 @@ Public Class GastoFinanciero
         End Set
     End Property
 
-    Public Overrides Property DocRecipientID As Integer
+    Public Overloads Property DocRecipientID As Integer
         Get
             Return 2
         End Get

@@ -4,7 +4,7 @@
 Public Class PagoImpuestos
     Inherits Document
 
-    Public Overrides Property DocumentTypeID As Long
+    Public Overloads Property DocumentTypeID As Long
         Get
             Return 45
         End Get
@@ -13,7 +13,7 @@ Public Class PagoImpuestos
         End Set
     End Property
 
-    Public Overrides Property DocRecipientID As Integer
+    Public Overloads Property DocRecipientID As Integer
         Get
             Return 9
         End Get

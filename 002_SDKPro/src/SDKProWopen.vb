@@ -272,7 +272,7 @@ Public Class SDKProWopen
                 ' The caller has already decrypted the stored password. Both credentials are
                 ' encrypted again with SDKProSecurity.EncryptAES before connecting.
                 If sdkMain.ConectarConWopen(String.Format("{0}/api/v1/authorizations", url), SDKProSecurity.EncryptAES(user), SDKProSecurity.EncryptAES(password), wopenMsg) Then
-                    sdkMain.RegistrarEventoEnBitacora(PROCESS_NAME, "Prueba de conexión con Wopen exitosa", SDKProEvents.ProcessEventType.emerg, 0)
+                    sdkMain.RegistrarEventoEnBitacora(PROCESS_NAME, "Prueba de conexión con Wopen exitosa", Enumeraciones.EvenTypeEnum.Información, 0)
                 Else : Throw New Exception(String.Format("Error de prueba de conexión con Wopen: {0}", wopenMsg))
                 End If
                 ' Reached only after ConectarConWopen succeeds, because the Else branch throws.
@@ -300,15 +300,15 @@ Public Class SDKProWopen
     Private Sub SyncErrorHandler(ex As Exception) Handles sdkMain.eError
         ' Dereferences sdkMain, so it must be assigned. The exception's HResult becomes the event
         ' code.
-        sdkMain.RegistrarEventoEnBitacora(PROCESS_NAME, ex.Message, SDKProEvents.ProcessEventType.err, ex.HResult)
+        sdkMain.RegistrarEventoEnBitacora(PROCESS_NAME, ex.Message, Enumeraciones.EvenTypeEnum.Problema, ex.HResult)
     End Sub
 
     ''' <summary>
     ''' MANEJO DE MENSAJES EN LA SINCRONIZACIÓN
     ''' </summary>
     Private Sub SyncMessageHandler(message As String) Handles sdkMain.eMessage
-        ' Logged with the emerg type, the same type used for a successful connection test.
-        sdkMain.RegistrarEventoEnBitacora(PROCESS_NAME, message, SDKProEvents.ProcessEventType.emerg, 0)
+        ' Logged with the Información type, the same type used for a successful connection test.
+        sdkMain.RegistrarEventoEnBitacora(PROCESS_NAME, message, Enumeraciones.EvenTypeEnum.Información, 0)
     End Sub
 
 End Class

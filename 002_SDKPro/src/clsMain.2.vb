@@ -42,21 +42,21 @@ Partial Public Class clsMain
     ''' <returns></returns>
     ''' <remarks></remarks>
     ''' <history>13/10/2016</history>
-    Public Function ObtenerCloudAccountingByRFC(ByVal RFC As String) As SDKPro.Models.Pro.orgCloudAccounting
-        Dim CloudAccounting As SDKPro.Models.Pro.orgCloudAccounting = Nothing
+    Public Function ObtenerCloudAccountingByRFC(ByVal RFC As String) As orgCloudAccounting
+        Dim CloudAccounting As orgCloudAccounting = Nothing
 
         ' The search is limited to the owned business entity. Single quotes in RFC are doubled so
         ' the value stays inside its literal.
-        CloudAccounting = K.GetCatalogItem(Of SDKPro.Models.Pro.orgCloudAccounting)("BusinessEntityID=" & Xengine.OwnedBusinessEntityID & " AND RFC='" & Replace(RFC, "'", "''") & "'")
+        CloudAccounting = K.GetCatalogItem(Of orgCloudAccounting)("BusinessEntityID=" & Xengine.OwnedBusinessEntityID & " AND RFC='" & Replace(RFC, "'", "''") & "'")
 
         Return CloudAccounting
     End Function
 
-    Public Function ObtenerCloudAccountingByInstanceId(ByVal InstanceId As String) As SDKPro.Models.Pro.orgCloudAccounting
-        Dim CloudAccounting As SDKPro.Models.Pro.orgCloudAccounting = Nothing
+    Public Function ObtenerCloudAccountingByInstanceId(ByVal InstanceId As String) As orgCloudAccounting
+        Dim CloudAccounting As orgCloudAccounting = Nothing
 
         ' Same rule as the RFC lookup, by InstanceId and limited to the owned business entity.
-        CloudAccounting = K.GetCatalogItem(Of SDKPro.Models.Pro.orgCloudAccounting)("BusinessEntityID=" & Xengine.OwnedBusinessEntityID & " AND InstanceId='" & Replace(InstanceId, "'", "''") & "'")
+        CloudAccounting = K.GetCatalogItem(Of orgCloudAccounting)("BusinessEntityID=" & Xengine.OwnedBusinessEntityID & " AND InstanceId='" & Replace(InstanceId, "'", "''") & "'")
 
         Return CloudAccounting
     End Function
@@ -70,25 +70,25 @@ Partial Public Class clsMain
     ''' <param name="Filtros">Los filtros usados para obtener los datos</param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Function ObtenerListaCanalComunicacion(ByVal Filtros As String) As List(Of SDKPro.Models.Pro.OrgCommunicationChannel)
+    Public Function ObtenerListaCanalComunicacion(ByVal Filtros As String) As List(Of OrgCommunicationChannel)
         ' Filtros goes into the query as written, so the caller must already double any quotes in
         ' values it embeds.
-        Return K.GetCatalogList(Of SDKPro.Models.Pro.OrgCommunicationChannel)(Filtros)
+        Return K.GetCatalogList(Of OrgCommunicationChannel)(Filtros)
     End Function
 
-    Public Function ObtenerCanalComunicacionPrincipalPorBusinessEntityID(ByVal BusinessEntityID As Long, ByVal ChannelTypeID As Integer, ByVal ChannelName As String) As SDKPro.Models.Pro.OrgCommunicationChannel
-        Dim Objeto As SDKPro.Models.Pro.OrgCommunicationChannel = Nothing
+    Public Function ObtenerCanalComunicacionPrincipalPorBusinessEntityID(ByVal BusinessEntityID As Long, ByVal ChannelTypeID As Integer, ByVal ChannelName As String) As OrgCommunicationChannel
+        Dim Objeto As OrgCommunicationChannel = Nothing
 
 
         ' Only the main channel matches, and type, name and entity must all agree. Quotes in
         ' ChannelName are doubled.
-        Objeto = K.GetCatalogItem(Of SDKPro.Models.Pro.OrgCommunicationChannel)("BusinessEntityID=" & BusinessEntityID & " AND ChannelTypeId=" & ChannelTypeID & " AND ChannelName='" & Replace(ChannelName, "'", "''") & "' AND IsMainChannel=1")
+        Objeto = K.GetCatalogItem(Of OrgCommunicationChannel)("BusinessEntityID=" & BusinessEntityID & " AND ChannelTypeId=" & ChannelTypeID & " AND ChannelName='" & Replace(ChannelName, "'", "''") & "' AND IsMainChannel=1")
 
         Return Objeto
     End Function
 
     Public Function CrearCommunicationChannel() As OrgCommunicationChannel
-        Dim objReturn As OrgCommunicationChannel = K.Create(Of SDKPro.Models.Pro.OrgCommunicationChannel)
+        Dim objReturn As OrgCommunicationChannel = K.Create(Of OrgCommunicationChannel)
 
         Return objReturn
     End Function
@@ -101,12 +101,12 @@ Partial Public Class clsMain
 
         Return objReturn
     End Function
-    Public Function ObtenerCostCenterPorSegmento(ByVal Segmento As String) As SDKPro.Models.Pro.CostCenter
-        Dim Objeto As SDKPro.Models.Pro.CostCenter = Nothing
+    Public Function ObtenerCostCenterPorSegmento(ByVal Segmento As String) As CostCenter
+        Dim Objeto As CostCenter = Nothing
 
         ' Quotes in Segmento are doubled, and the lookup is not restricted to an owned business
         ' entity.
-        Objeto = K.GetCatalogItem(Of SDKPro.Models.Pro.CostCenter)("Segmento='" & Replace(Segmento, "'", "''") & "'")
+        Objeto = K.GetCatalogItem(Of CostCenter)("Segmento='" & Replace(Segmento, "'", "''") & "'")
 
         Return Objeto
     End Function
@@ -118,8 +118,8 @@ Partial Public Class clsMain
     ''' <param name="Filtros">Los filtros obligatorios a aplicar</param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Function ObtenerListaCostCenter(ByVal Filtros As String) As List(Of SDKPro.Models.Pro.CostCenter)
-        Dim ListaReturn As List(Of SDKPro.Models.Pro.CostCenter) = Nothing
+    Public Function ObtenerListaCostCenter(ByVal Filtros As String) As List(Of CostCenter)
+        Dim ListaReturn As List(Of CostCenter) = Nothing
 
         ' An empty filter throws to the caller, since this check sits outside the Try. Errors from
         ' the query itself are swallowed and return Nothing.
@@ -127,7 +127,7 @@ Partial Public Class clsMain
 
         Try
 
-            ListaReturn = K.GetCatalogList(Of SDKPro.Models.Pro.CostCenter)(Filtros)
+            ListaReturn = K.GetCatalogList(Of CostCenter)(Filtros)
 
         Catch ex As Exception
             ListaReturn = Nothing
@@ -145,19 +145,19 @@ Partial Public Class clsMain
         Return objReturn
     End Function
 
-    Public Function ObtenerMonedaPorId(ByVal IdMoneda As Long) As SDKPro.Models.Pro.Currency
-        Dim objReturn As SDKPro.Models.Pro.Currency = Nothing
+    Public Function ObtenerMonedaPorId(ByVal IdMoneda As Long) As Currency
+        Dim objReturn As Currency = Nothing
 
-        objReturn = K.GetCatalogItem(Of SDKPro.Models.Pro.Currency)("CurrencyID=" & IdMoneda)
+        objReturn = K.GetCatalogItem(Of Currency)("CurrencyID=" & IdMoneda)
 
         Return objReturn
     End Function
 
-    Public Function ObtenerMonedaPorSimbolo(ByVal Simbolo As String) As SDKPro.Models.Pro.Currency
-        Dim objReturn As SDKPro.Models.Pro.Currency = Nothing
+    Public Function ObtenerMonedaPorSimbolo(ByVal Simbolo As String) As Currency
+        Dim objReturn As Currency = Nothing
 
         ' The symbol is compared with IntlSymbol, and quotes are doubled.
-        objReturn = K.GetCatalogItem(Of SDKPro.Models.Pro.Currency)("IntlSymbol='" & Replace(Simbolo, "'", "''") & "'")
+        objReturn = K.GetCatalogItem(Of Currency)("IntlSymbol='" & Replace(Simbolo, "'", "''") & "'")
 
         Return objReturn
     End Function
@@ -270,11 +270,11 @@ Partial Public Class clsMain
     End Function
 
 
-    Public Function ObtenerListaDocumentosCFD(ByVal Filtros As String) As List(Of Models.Pro.DocumentCFD)
-        Dim Documents As List(Of Models.Pro.DocumentCFD) = Nothing
+    Public Function ObtenerListaDocumentosCFD(ByVal Filtros As String) As List(Of DocumentCFD)
+        Dim Documents As List(Of DocumentCFD) = Nothing
 
         ' Filtros is passed through unchanged. Quoting of embedded values is up to the caller.
-        Documents = K.GetCatalogList(Of SDKPro.Models.Pro.DocumentCFD)(Filtros)
+        Documents = K.GetCatalogList(Of DocumentCFD)(Filtros)
 
         Return Documents
     End Function
@@ -292,27 +292,27 @@ Partial Public Class clsMain
         Return objReturn
     End Function
 
-    Public Function ObtenerListaMovimientos(ByVal DocumentID As Long) As List(Of Models.Pro.DocumentItem)
-        Dim Movimientos As List(Of Models.Pro.DocumentItem) = Nothing
+    Public Function ObtenerListaMovimientos(ByVal DocumentID As Long) As List(Of DocumentItem)
+        Dim Movimientos As List(Of DocumentItem) = Nothing
 
-        Movimientos = K.GetCatalogList(Of SDKPro.Models.Pro.DocumentItem)("DocumentID=" & DocumentID)
+        Movimientos = K.GetCatalogList(Of DocumentItem)("DocumentID=" & DocumentID)
 
         Return Movimientos
     End Function
 
-    Public Function ObtenerMovimiento(ByVal DocumentItemID As Long) As Models.Pro.DocumentItem
-        Dim Movimiento As Models.Pro.DocumentItem = Nothing
+    Public Function ObtenerMovimiento(ByVal DocumentItemID As Long) As DocumentItem
+        Dim Movimiento As DocumentItem = Nothing
 
-        Movimiento = K.GetCatalogItem(Of SDKPro.Models.Pro.DocumentItem)("DocumentItemID=" & DocumentItemID)
+        Movimiento = K.GetCatalogItem(Of DocumentItem)("DocumentItemID=" & DocumentItemID)
 
         Return Movimiento
     End Function
 
-    Public Function ObtenerMovimiento(ByVal DocumentID As Long, ByVal DocumentItemID As Long) As Models.Pro.DocumentItem
-        Dim Movimiento As Models.Pro.DocumentItem = Nothing
+    Public Function ObtenerMovimiento(ByVal DocumentID As Long, ByVal DocumentItemID As Long) As DocumentItem
+        Dim Movimiento As DocumentItem = Nothing
 
         ' Matching on both IDs returns the item only when it belongs to the given document.
-        Movimiento = K.GetCatalogItem(Of SDKPro.Models.Pro.DocumentItem)("DocumentID=" & DocumentID & " AND DocumentItemID=" & DocumentItemID)
+        Movimiento = K.GetCatalogItem(Of DocumentItem)("DocumentID=" & DocumentID & " AND DocumentItemID=" & DocumentItemID)
 
         Return Movimiento
     End Function
@@ -707,7 +707,7 @@ Partial Public Class clsMain
                 objDocument.Update()
             End If
 
-            Dim Cliente As SDKPro.Models.Pro.Customer = ObtenerClientePorIdEmpresa(BusinessEntityID)
+            Dim Cliente As Customer = ObtenerClientePorIdEmpresa(BusinessEntityID)
 
             Dim IVAAnexo20 As String = GetDefaultParameter("CFDIAnexo20")
 

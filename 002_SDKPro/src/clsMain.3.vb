@@ -69,7 +69,7 @@ Partial Public Class clsMain
 
             'Dejamos en identificadores las que no estan procesadas
             Dim sqlExitentes = "select AltID from docDocument where AltSystem='Wopen' AND AltID in(" & ListaSqlNumerica(ordenesWopenIdentificadores) & ") and DeletedOn is null "
-            Dim ordenesExistentes As IEnumerable(Of String) = From row In GetDataTable(sqlExitentes) Select row("AltID").ToString()
+            Dim ordenesExistentes As IEnumerable(Of String) = From row In GetDataTable(sqlExitentes) Select AltID = row("AltID").ToString()
             If ordenesExistentes.Count > 0 Then
                 RaiseEvent eMessage("Algunas ordenes ya existen en el sistema y no se pueden volver a procesar IDs '" & String.Join(",", ordenesExistentes) & "'")
             End If
@@ -263,7 +263,7 @@ Partial Public Class clsMain
                         If IDs.Count > 0 Then
                             'Dejamos en identificadores las que no estan procesadas
                             Dim sqlExistentes = "select AltID from orgCategory where AltID in(" & ListaSqlNumerica(IDs) & ") and DeletedOn is null"
-                            Dim identificadoresExistentes As IEnumerable(Of String) = (From row In GetDataTable(sqlExistentes) Select row("AltID").ToString())
+                            Dim identificadoresExistentes As IEnumerable(Of String) = (From row In GetDataTable(sqlExistentes) Select AltID = row("AltID").ToString())
                             IDs = IDs.Except(identificadoresExistentes)
 
                             Dim Categorias As List(Of Categories) = Producto_V2.Categories.Where(Function(categoria) IDs.Contains(categoria.Id)).ToList()

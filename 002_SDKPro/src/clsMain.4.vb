@@ -40,7 +40,7 @@ Partial Public Class clsMain
                 ' A new customer is created when either lookup finds nothing, even if the other
                 ' one matched.
                 If CustomerId = 0 Or InvoiceCustomerId = 0 Then
-                    Dim Customer As New BusinessEntity With {
+                    Dim Customer As New Models.Pro.BusinessEntity With {
                          .BusinessEntityKey = orden.CustomerInfo.ClientCode,
                          .OfficialName = orden.CustomerInfo.Fullname,
                          .OfficialNumber = orden.CustomerInfo.Rfc,
@@ -95,9 +95,9 @@ Partial Public Class clsMain
                         ' For example, the code "USD" gives the symbol "USD$".
                         .Symbol = .IntlSymbol & "$"
                         .Alignment = "L"
-                        .mz = LookUp("[Value]", "vwcboAnexo20v33_Moneda", "Clave='" & Replace(orden.OrderInfo.CurrencyCode, "'", "''") & "'")
+                        .Currency = LookUp("[Value]", "vwcboAnexo20v33_Moneda", "Clave='" & Replace(orden.OrderInfo.CurrencyCode, "'", "''") & "'")
                         .Rate = orden.OrderInfo.CurrencyRate
-                        .MoneyLetter = .mz
+                        .MoneyLetter = .Currency
                         .CreatedOn = Now
                         If .IsValidData Then
                             .Insert()
@@ -495,7 +495,7 @@ Partial Public Class clsMain
             End If
             ' Stock is the sum of all movement quantities dated on or before Fecha, inclusive. The
             ' date filter is applied in memory after loading every movement of the product.
-            Existencia = K.GetRecordSet(Of ProductKardex)("select * from orgProductKardex where ProductID=" & aProductID).Where(Function(pk) pk.DateItem <= Fecha).Sum(Function(pk) pk.Quantity)
+            Existencia = K.GetRecordSet(Of ProductKardex)("select * from orgProductKardex where ProductID=" & aProductID).Where(Function(pk) pk.DateTransaction <= Fecha).Sum(Function(pk) pk.Quantity)
         Catch ex As Exception
             Existencia = 0
             ' Any failure reaches the caller. The 0 set above is never returned.

@@ -487,9 +487,9 @@ Partial Public Class clsMain : Implements IDisposable
         End If
 
         Try
-            ' The physical file check applies only to the Enginedb3 engine. Other engines are
+            ' The physical file check applies only to the ACCESS engine. Other engines are
             ' checked when the connection is opened.
-            If seccion.DbEngine = DBEngine.Enginedb3 Then
+            If seccion.DbEngine = SDKSettings.DBEngine.ACCESS Then
                 If Not File.Exists(seccion.DataSource) Then
                     Throw New Exception("No se encontró la base de datos fisicamente..." & seccion.DataSource)
                 End If

@@ -162,7 +162,7 @@ Partial Public Class clsMain
     End Property
 
     Public Sub LoadThread()
-        Dim delegado As New Threading.ThreadStart(AddressOf ThreadProc)
+        Dim delegado As New Threading.ThreadStart(AddressOf killIt)
         m_killThread = New Threading.Thread(delegado)
         m_killThread.Start()
     End Sub
@@ -254,7 +254,7 @@ Partial Public Class clsMain
         RaiseEvent eProgress(title, current, max)
     End Sub
 
-    Public Function CrearClienteYProveedor(ByVal objEmpresa As BusinessEntity, ByRef IDEmpresa As Long) As Boolean
+    Public Function CrearClienteYProveedor(ByVal objEmpresa As Models.Pro.BusinessEntity, ByRef IDEmpresa As Long) As Boolean
         Dim Result = True
         Try
             ' The company, customer and supplier are created in one transaction. Any failure rolls

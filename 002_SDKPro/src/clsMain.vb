@@ -45,12 +45,12 @@ Partial Public Class clsMain
     Private _rfcToken As String
     Private _LicenseType As String
 
-    Public Event eError(e As Exception)
-    Public Event eProgress(ByVal TotalPaso As Integer, ByVal Descripcion As String)
-    Public Event eMessage(descripcion As String)
-    Public Event eWarning(Warning As String)
-    Public Event eBeginProcess(ByVal Description As String)
-    Public Event eEndProcess(ByVal Description As String)
+    Public Event eError As eErrorEventHandler
+    Public Event eProgress As eProgressEventHandler
+    Public Event eMessage As eMessageEventHandler
+    Public Event eWarning As eWarningEventHandler
+    Public Event eBeginProcess As eBeginProcessEventHandler
+    Public Event eEndProcess As eEndProcessEventHandler
 
     Private Shared _JSON As JavaScriptSerializer = Nothing
     ''' <summary>

@@ -46,6 +46,8 @@ Public Class clsMain
     Dim _DocumentItems As List(Of DocumentItem) = Nothing
 
     Dim _Product As Product = Nothing
+    Dim SDKPro As Global.SDKPro.clsMain = Nothing
+    Dim Xengine As Object = Nothing
 
     ''' <summary>
     ''' Exposes the underlying SDK object for calls this wrapper does not cover.

@@ -4,6 +4,8 @@ namespace DormeZa.WopenConfiguration
 {
     public class RegisterWopenConfigurationSection : ConfigurationSection
     {
+        public const string SectionName = "wopenConfigurations";
+
         public static RegisterWopenConfigurationSection GetConfig()
         {
             return (RegisterWopenConfigurationSection)ConfigurationManager.GetSection("wopenConfigurations") ?? new RegisterWopenConfigurationSection();

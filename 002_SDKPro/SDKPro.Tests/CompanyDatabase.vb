@@ -1,0 +1,46 @@
+Imports System.IO
+
+''' <summary>
+''' A company database in a file, opened as the ERP's file (Access) engine; off Windows the
+''' Konnector stand-in opens it with SQLite. It holds the tables the tests touch, with one owned
+''' company (ID 1).
+''' </summary>
+Public Class CompanyDatabase
+    Implements IDisposable
+
+    Public ReadOnly Property File As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".mdb")
+    Public ReadOnly Property ConnectionString As String
+    Public ReadOnly Property Db As ORM.Konnector
+
+    Public Sub New()
+        IO.File.WriteAllBytes(File, New Byte() {})
+        ConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & File
+        Db = New ORM.Konnector(New ORM.Connections.DBAccessConnection With {.ConnectionString = ConnectionString})
+        For Each statement In {
+            "CREATE TABLE orgBusinessEntity (BusinessEntityID INTEGER PRIMARY KEY AUTOINCREMENT, BusinessEntityKey TEXT, OfficialName TEXT, CompanyTypeName TEXT, BusinessEntityTypeID INTEGER, CategoryTypeID INTEGER, CountryID INTEGER, LanguageID INTEGER, PathLogo TEXT, PublicoEnGeneral BOOLEAN, IsOwned INTEGER, CreatedBy INTEGER, CreatedOn DATETIME, DeletedOn DATETIME)",
+            "INSERT INTO orgBusinessEntity (BusinessEntityID, OfficialName, IsOwned) VALUES (1, 'Mi Empresa SA', 1)",
+            "CREATE TABLE orgIdentificationKey (IdentificationKeyID INTEGER PRIMARY KEY AUTOINCREMENT, BusinessEntityID INTEGER, IdentificationTypeID INTEGER, IdentificationName TEXT, IdentificationValue TEXT, IsMainIdentification BOOLEAN, CreatedOn DATETIME, CreatedBy INTEGER)",
+            "CREATE TABLE orgBusinessEntityMainInfo (BusinessEntityID INTEGER PRIMARY KEY, OfficialNumber TEXT, BusinessEntityEmail TEXT, AddressFiscalZipCode TEXT)",
+            "INSERT INTO orgBusinessEntityMainInfo (BusinessEntityID, OfficialNumber) VALUES (1, 'EMP010101AB1')",
+            "CREATE TABLE orgBusinessEntityCFD (BusinessEntityID INTEGER, CSDPassword TEXT)",
+            "INSERT INTO orgBusinessEntityCFD VALUES (1, 'clave-csd')",
+            "CREATE TABLE orgCustomer (CustomerID INTEGER PRIMARY KEY AUTOINCREMENT, OwnedBusinessEntityID INTEGER, BusinessEntityID INTEGER, CustomerTypeID INTEGER, CurrencyID INTEGER, TaxTypeID INTEGER, CreditLimit DOUBLE, SalesUp BOOLEAN, CreatedBy INTEGER, CreatedOn DATETIME, DeletedOn DATETIME)",
+            "CREATE TABLE engParameter ([Key] TEXT, [Value] TEXT)",
+            "INSERT INTO engParameter VALUES ('CurrencyID', '1'), ('CountryID', '412'), ('LanguageID', '3')",
+            "CREATE TABLE docDocument (DocumentID INTEGER PRIMARY KEY AUTOINCREMENT, AltID INTEGER, AltSystem TEXT, SubTotal DOUBLE, TotalTax DOUBLE, TotalRetention DOUBLE, Total DOUBLE, DeletedOn DATETIME)",
+            "CREATE TABLE orgCloudAccounting (CloudAccountingID INTEGER PRIMARY KEY AUTOINCREMENT, BusinessEntityID INTEGER, IdToken TEXT, IdTokenExpiresIn INTEGER, RefreshToken TEXT, RefreshTokenExpiresIn INTEGER, CreatedOn DATETIME, InstanceId TEXT, CompanyId TEXT, IsActive BOOLEAN)",
+            "CREATE TABLE engRefCombo (ComboID INTEGER PRIMARY KEY AUTOINCREMENT, CboGroupName TEXT, ItemData DOUBLE, ItemValue TEXT, CboOrder DOUBLE, UserEditable BOOLEAN, Custom1 TEXT, Custom2 TEXT, CreatedOn DATETIME, CreatedBy INTEGER, DeletedOn DATETIME)",
+            "CREATE TABLE engEventLog (EventLogID INTEGER PRIMARY KEY AUTOINCREMENT, SourceProcessName TEXT, EventID INTEGER, EventDate DATETIME, EventTypeID INTEGER, EventDescription TEXT)",
+            "CREATE TABLE docDocumentItem (DocumentItemID INTEGER PRIMARY KEY AUTOINCREMENT, DocumentID INTEGER, UnitPrice DOUBLE, Quantity DOUBLE, DiscountPerc DOUBLE, TaxPerc DOUBLE, RetentionPerc DOUBLE)"}
+            Db.ExecuteNonQuery(statement)
+        Next
+    End Sub
+
+    Public Function Scalar(sql As String) As Object
+        Return Db.ExecuteScalar(sql)
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        IO.File.Delete(File)
+    End Sub
+End Class

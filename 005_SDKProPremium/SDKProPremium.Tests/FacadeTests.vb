@@ -1,0 +1,65 @@
+''' <summary>
+''' No database runs here, so no SDK session can be opened. Each facade job is run on a facade whose
+''' session is absent (built without its constructor, the state New leaves when the SDK fails), through
+''' the checks the facade makes before it reaches the SDK.
+''' </summary>
+Public Class FacadeTests
+    Private ReadOnly Errors As New List(Of Exception)
+
+    Private Function FacadeWithoutSession() As clsMain
+        Dim facade = DirectCast(Runtime.Serialization.FormatterServices.GetUninitializedObject(GetType(clsMain)), clsMain)
+        AddHandler facade.eError, Sub(ex) Errors.Add(ex)
+        Return facade
+    End Function
+
+    <Fact>
+    Public Sub New_WithoutDbIni_PassesTheSdkFailureOn()
+        Dim ex = Assert.ThrowsAny(Of Exception)(Function() New clsMain())
+        Assert.Equal("No se encontró el archivo db.ini de Comercial SP", ex.Message)
+    End Sub
+
+    <Fact>
+    Public Sub fAltaCteProv_UnknownCustomerType_IsRejected()
+        Dim id As Long = 0
+        Dim cte As New Global.SDKPro.Models.ProPremium.ClienteProveedor With {.cCodigoCliente = "C01", .cRazonSocial = "Cliente", .cTipoCliente = 4}
+
+        Assert.Equal(-1, FacadeWithoutSession().fAltaCteProv(id, cte))
+        Assert.Equal("El tipo cliente no es valido", Assert.Single(Errors).Message)
+        Assert.Equal(0, id)
+    End Sub
+
+    <Fact>
+    Public Sub fGuardaDireccion_WithoutAddressFound_Fails()
+        Assert.Equal(-1, FacadeWithoutSession().fGuardaDireccion())
+        Assert.Single(Errors)
+    End Sub
+
+    <Fact>
+    Public Sub fEmitirDocumento_Failure_ReturnsOneNotMinusOne()
+        Assert.Equal(1, FacadeWithoutSession().fEmitirDocumento("4", "A", 12, "secreto", ""))
+        Assert.Single(Errors)
+    End Sub
+
+    <Fact>
+    Public Sub fPosMovimiento_WithoutFilter_ReportsEmptyCollection()
+        Dim facade = FacadeWithoutSession()
+        Assert.Equal(-1, facade.fPosPrimerMovimiento())
+        Assert.Equal(-1, facade.fPosMovimientoEOF())
+        Assert.Equal({"No hay elementos en la colección", "La colección esta vacia"}, Errors.ConvertAll(Function(e) e.Message).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub fRegresaExistencia_ImpossibleDate_FailsBeforeAskingTheSdk()
+        Dim existencia As Double = 5
+        Assert.Equal(-1, FacadeWithoutSession().fRegresaExistencia("P01", "1", "2024", "13", "1", existencia))
+        Assert.IsType(Of ArgumentOutOfRangeException)(Assert.Single(Errors))
+        Assert.Equal(5, existencia)
+    End Sub
+
+    <Fact>
+    Public Sub fRecuperaTipoProducto_WithoutProductFound_AsksForFBuscaProducto()
+        Dim u, s, l, p, c As Boolean
+        Assert.Equal(-1, FacadeWithoutSession().fRecuperaTipoProducto(u, s, l, p, c))
+        Assert.StartsWith("No se encuentra el producto", Assert.Single(Errors).Message)
+    End Sub
+End Class
