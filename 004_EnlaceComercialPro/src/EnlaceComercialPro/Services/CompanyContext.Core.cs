@@ -179,7 +179,7 @@ public class CompanyContext : ICompanyContext
                     try
                     {
                         _logger?.LogDebug("[CompanyContext] Ensuring Enlace schema for {EmpresaId}", empresaId);
-                        var initResult = EcpSchemaInstaller.Install(cs);
+                        var initResult = EcpSchemaInstaller.TryInstall(cs);
                         if (initResult.Ok)
                             _logger?.LogDebug("[CompanyContext] EcpSchema OK for {EmpresaId}: {Scripts} scripts applied.", empresaId, initResult.ScriptsApplied);
                         else
@@ -438,7 +438,7 @@ public static class ConfigurationExtensions
         // Reads the ConnectionStrings section entry by name and passes it, or an empty string when
         // it is absent, to EncryptionHelper.ReadConnectionString.
         var encrypted = configuration.GetConnectionString(name);
-        return EncryptionHelper.ReadConnectionString(encrypted ?? string.Empty);
+        return SecureConfigService.Decrypt(encrypted ?? string.Empty);
     }
 
     /// <summary>
@@ -449,6 +449,6 @@ public static class ConfigurationExtensions
         // Same as above for a top-level key such as ConnectionString, the base value that
         // CompanyContext builds tenant strings from.
         var value = configuration[key];
-        return EncryptionHelper.ReadConnectionString(value ?? string.Empty);
+        return SecureConfigService.Decrypt(value ?? string.Empty);
     }
 }

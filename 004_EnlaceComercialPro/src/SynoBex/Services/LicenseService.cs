@@ -23,8 +23,8 @@ using Microsoft.AspNetCore.DataProtection;
 namespace SynoBex.Services;
 
 using Microsoft.Data.SqlClient;
-using SynoBex.Models;
-using SynoBex.Helpers;
+using EnlaceComercialPro.Models;
+using EnlaceComercialPro.Services;
 
 internal partial class LicenseService : ILicenseService
 {

@@ -5,7 +5,7 @@ using System.Security.Principal;
 using System.Text;
 using System.Text.Json.Nodes;
 
-namespace SynoBex.Services
+namespace EnlaceComercialPro.Services
 {
     /// <summary>
     /// Static helpers that keep the secret settings as "ENC:"+Base64 strings. New values use DPAPI

@@ -8,7 +8,6 @@
  */
 using System.Security.Claims;
 using EnlaceComercialPro.Modulos.Plataforma.Servicios;
-using EnlaceComercialPro.Repositories;
 using EnlaceComercialPro.Services;
 using EnlaceSuite.Shared;
 using Microsoft.AspNetCore.Builder;
@@ -46,8 +45,8 @@ public static class SetupEndpoints
             if (data == null) return Results.BadRequest();
             try
             {
-                List<object> resultado = await SetupInstalacionServicio.ProbarConexionAsync(
-                    data.GetValueOrDefault("ConnectionString"));
+                List<object> resultado = (await EnlaceComercialPro.Modulos.Plataforma.Datos.SetupDatos.EmpresasBritevexAsync(
+                    data.GetValueOrDefault("ConnectionString") ?? "")).Cast<object>().ToList();
                 return Results.Ok(new { success = true, databases = resultado });
             }
             catch (Exception ex)

@@ -9,7 +9,6 @@
 using System.Security.Claims;
 using System.Text.Encodings.Web;
 using Dapper;
-using EnlaceSuite.Shared.Services.Pool;
 using Microsoft.AspNetCore.Authentication;
 using Microsoft.Data.SqlClient;
 using Microsoft.Extensions.Options;
@@ -49,13 +48,13 @@ public sealed class MovilTokenAuthHandler : AuthenticationHandler<Authentication
 
         // The raw token is never used again; from here on only its hash serves as the key for both
         // the cache and the lookup.
-        string tokenHash = MovilTokenHash.Hash(token);
+        string tokenHash = MovilAuthDefaults.Hash(token);
 
         // Cache de éxito del handler (dato en vuelo)
-        if (MovilAuthCache.TryGetSuccess(tokenHash, out var cached))
+        if (MovilAuthCache.TryGet(tokenHash, out var cached))
             return Success(cached);
 
-        string? connStr = MovilCentralConn.Resolve(_cfg);
+        string? connStr = MovilAuthDefaults.ConexionCentral(_cfg);
         // A missing or blank connection string fails before a connection is opened.
         if (string.IsNullOrWhiteSpace(connStr)) return AuthenticateResult.Fail("BD no configurada");
 
@@ -76,7 +75,7 @@ public sealed class MovilTokenAuthHandler : AuthenticationHandler<Authentication
             if (Convert.ToInt32(row.disabled) == 1 || Convert.ToInt32(row.expired) == 1)
             {
                 bool revocado = Convert.ToInt32(row.disabled) == 1;
-                Context.Items["MovilAuthFailReason"] = MovilAuthMotivos.Codigo(revocado ? (string)row.disabled_reason : null, !revocado);
+                Context.Items["MovilAuthFailReason"] = MovilAuthDefaults.MensajeSesion(revocado ? (string)row.disabled_reason : null, !revocado);
                 return AuthenticateResult.Fail("Token revocado");
             }
 
@@ -84,7 +83,7 @@ public sealed class MovilTokenAuthHandler : AuthenticationHandler<Authentication
             int userId = Convert.ToInt32(row.issuer_user_id);
 
             // Carga usuario + ACLs y arma cache/sesión
-            var info = await MovilUsuarioLoader.CargaUsuarioAsync(cn, userId, _registry, _cfg);
+            var info = await MovilUsuarios.CargarAsync(cn, userId, _registry, _cfg);
             // Fails when the user cannot be loaded or is not allowed to use the app.
             if (info == null || !info.PuedeUsarApp) return AuthenticateResult.Fail("Usuario no permitido");
 
@@ -94,17 +93,17 @@ public sealed class MovilTokenAuthHandler : AuthenticationHandler<Authentication
                 // Marks the token disabled so that later database lookups fail at the disabled
                 // check above.
                 await cn.ExecuteAsync("UPDATE dbo.eb__movil_api_tokens SET disabled = 1 WHERE id = @p0", new { id = tokenId });
-                Context.Items["MovilAuthFailReason"] = MovilAuthMotivos.Codigo("version_token_revocado", false);
+                Context.Items["MovilAuthFailReason"] = MovilAuthDefaults.MensajeSesion("version_token_revocado", false);
                 return AuthenticateResult.Fail("Token revocado");
             }
 
             // Registra uso del token
-            if (MovilAuthCache.DebeRegistrarUso(tokenId))
-                await cn.ExecuteAsync("UPDATE dbo.eb__movil_api_tokens SET last_used = GETDATE() WHERE id = @p0", new { id = tokenId, ip = MovilHttp.ClientIp(Context) });
+            if (MovilAuthCache.ShouldUpdateLastUse(tokenId))
+                await cn.ExecuteAsync("UPDATE dbo.eb__movil_api_tokens SET last_used = GETDATE() WHERE id = @p0", new { id = tokenId, ip = ClientIp.Resolve(Context) });
 
             // Caching these claims under the hash lets the next request with the same token return
             // at the cache check without touching the database.
-            var claims = MovilUsuarioLoader.BuildSessionClaims(info, tokenId);
+            var claims = MovilUsuarios.Claims(info, tokenId);
             MovilAuthCache.Set(tokenHash, tokenId, userId, claims);
             return Success(claims);
         }

@@ -33,7 +33,7 @@ public static class LicenciaEndpoints
         app.MapPost("/Empresa/Trial/Signup", async (EnlaceComercialPro.Services.TrialRegistration reg, EnlaceComercialPro.Services.ILicenseService licService, HttpContext ctx) =>
         {
             // Rejects with 403 before the registration is looked at.
-            if (!LicenciaAcceso.PuedeGestionarLicencia(ctx, appState)) return Results.StatusCode(403);
+            if (!LicenciaAcceso.PuedeGestionar(ctx, appState)) return Results.StatusCode(403);
 
             await Task.CompletedTask;
 
@@ -44,7 +44,7 @@ public static class LicenciaEndpoints
         // Endpoint de Activación de Licencia
         app.MapPost("/Empresa/Licencia/Activar", async (Dictionary<string, string> data, EnlaceComercialPro.Services.ILicenseService licService, HttpContext ctx) =>
         {
-            if (!LicenciaAcceso.PuedeGestionarLicencia(ctx, appState)) return Results.StatusCode(403);
+            if (!LicenciaAcceso.PuedeGestionar(ctx, appState)) return Results.StatusCode(403);
 
             // Only a missing key gives 400; an empty key value still reaches the service.
             if (data == null || !data.ContainsKey("key")) return Results.BadRequest(new { success = false, message = "Clave no proporcionada." });

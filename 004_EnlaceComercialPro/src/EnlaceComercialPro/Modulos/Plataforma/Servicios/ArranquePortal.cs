@@ -8,7 +8,6 @@
  * succeeds, setup mode is left elsewhere, or the retry window ends. Because the public entry point
  * never throws, AppStateService carries every result out of these methods.
  */
-using EnlaceComercialPro.Database;
 using EnlaceComercialPro.Models;
 using EnlaceComercialPro.Services;
 using EnlaceComercialPro.Services.Maestra;
@@ -151,7 +150,7 @@ public static class ArranquePortal
             // The loop condition receives setup mode, elapsed minutes and the limit. The delay
             // comes first in each pass, so the first retry runs one interval after the original
             // failure.
-            while (ReglasArranque.ReintentarReconexion(appState.IsSetupMode, sw.Elapsed.TotalMinutes, reMaxMin))
+            while (ReglasArranque.SigueReconectando(appState.IsSetupMode, sw.Elapsed.TotalMinutes, reMaxMin))
             {
                 await Task.Delay(TimeSpan.FromSeconds(reIntervaloSeg));
                 // Checked again after the pause because setup mode may have been left while this
@@ -268,11 +267,11 @@ public static class ArranquePortal
             cn.Open();
             // Version and compatibility level are read together and passed to EvaluarSql, which
             // picks exactly one of the three cases below.
-            var (version, compatibilidad) = DiagnosticoSql.LeerVersion(cn);
+            var (version, compatibilidad) = EnlaceComercialPro.Modulos.Plataforma.Datos.ArranqueDatos.VersionYCompatibilidad(cn);
 
             // Each case only writes to the console and log; none of them throws out of this
             // method.
-            switch (ReglasArranque.EvaluarSql(version, compatibilidad))
+            switch (ReglasArranque.EvaluarSqlServer(version, compatibilidad))
             {
                 case ReglasArranque.EstadoSql.NoSoportada:
                     Console.ForegroundColor = ConsoleColor.Red;
@@ -291,7 +290,7 @@ public static class ArranquePortal
                     {
                         // Runs on the same open connection. A permissions error is caught here, so
                         // the outer catch sees only failures to connect or read the version.
-                        DiagnosticoSql.SubirCompatibilidad(cn);
+                        EnlaceComercialPro.Modulos.Plataforma.Datos.ArranqueDatos.SubirCompatibilidad130(cn);
                         Console.WriteLine($"[SQL] Nivel de compatibilidad {compatibilidad} actualizado.");
                         app.Logger.LogInformation("[SQL] Nivel de compatibilidad {Nivel} actualizado", compatibilidad);
                     }
@@ -385,8 +384,8 @@ public static class ArranquePortal
                 .Select(x =>
                 {
                     var cfgInfo = catalogoEmpresas.Cached.FirstOrDefault(n =>
-                        n.Db.Equals(x.empresaId, StringComparison.OrdinalIgnoreCase));
-                    return (EmpresaId: x.empresaId,
+                        n.Db.Equals(x.Db, StringComparison.OrdinalIgnoreCase));
+                    return (EmpresaId: x.Db,
                             Display: cfgInfo?.Nombre,
                             Rfc: cfgInfo?.Rfc);
                 })
@@ -416,7 +415,7 @@ public static class ArranquePortal
         using var cn = new SqlConnection(conexionSql);
         await cn.OpenAsync();
 
-        var esMaestra = await BaseMaestra.EsMaestraAsync(cn);
+        var esMaestra = await EnlaceComercialPro.Modulos.Plataforma.Datos.ArranqueDatos.SinComercialAsync(cn);
         if (esMaestra)
             Console.WriteLine("[MAESTRA] La BD conectada es la propia maestra.");
 
@@ -424,7 +423,7 @@ public static class ArranquePortal
         // is shown as "local"; otherwise a null name means the id was not found.
         var nombre = esMaestra
             ? "local"
-            : await BaseMaestra.ResolverNombreAsync(cn, idMaestra);
+            : await EnlaceComercialPro.Modulos.Plataforma.Datos.ArranqueDatos.NombreEmpresaAsync(cn, idMaestra);
 
         if (nombre == null)
         {
@@ -434,7 +433,7 @@ public static class ArranquePortal
             Console.ResetColor();
             // This throw leaves IsSetupMode true and, through ArrancarAsync or the retry loop,
             // keeps the setup wizard active.
-            throw new InvalidOperationException(ReglasArranque.MensajeMaestraNoEncontrada(idMaestra));
+            throw new InvalidOperationException(ReglasArranque.EmpresaContableInexistente(idMaestra));
         }
 
         Console.ForegroundColor = ConsoleColor.Cyan;
@@ -479,7 +478,7 @@ public static class ArranquePortal
         // whether the licence is valid are tracked separately.
         appState.IsLicenseInvalid = estado.BloqueaPortal;
 
-        var mensajeLicencia = ReglasArranque.EvaluarMensajeLicencia(estado.IsValid, estado.NecesitaRegistro, estado.Message);
+        var mensajeLicencia = ReglasArranque.MensajeLicencia(estado.IsValid, estado.NecesitaRegistro, estado.Message);
         // A null message leaves any earlier LicenseMessage in place instead of clearing it.
         if (mensajeLicencia != null)
             appState.LicenseMessage = mensajeLicencia;

@@ -55,7 +55,7 @@ public static class HostPortal
         // CloudFlare Tunnel lo monta UNA sola vez sobre el puerto elegido.
         // Portal + App comparten el mismo puerto. Si esta ocupado por otra
         // instancia, el host lo detecta en el arranque, alerta y termina.
-        string kestrelUrl = builder.Configuration["PuertoEscucha:Url"] ?? PuertoPortal.UrlPorOmision;
+        string kestrelUrl = builder.Configuration["PuertoEscucha:Url"] ?? ReglasHostPortal.UrlHttpPorDefecto;
         // Returns the URL unchanged when the port is free; when a local TCP listener already holds
         // it, the process exits inside this call and nothing after it runs.
         kestrelUrl = HostPortal.VerificarPuerto(kestrelUrl);
@@ -79,7 +79,7 @@ public static class HostPortal
             options.ForwardLimit = 2;
 
             // Dominios autorizados: lista de AllowedHosts.
-            List<string> hosts = ReglasHostPortal.ListaHosts(builder.Configuration["AllowedHosts"]);
+            List<string> hosts = ReglasHostPortal.HostsReenviados(builder.Configuration["AllowedHosts"]);
             // With an empty list the options' AllowedHosts stays empty, and then any
             // X-Forwarded-Host value is accepted.
             if (hosts.Count > 0)
@@ -107,10 +107,10 @@ public static class HostPortal
         // machine-scope DPAPI, so any account on this machine can read them but another machine
         // cannot. The fixed application name keeps protected payloads independent of the install
         // path.
-        builder.Services.AddDataProtection()
+        var proteccion = builder.Services.AddDataProtection()
             .PersistKeysToFileSystem(new DirectoryInfo(raizWeb))
-            .SetApplicationName("EnlaceComercialPro")
-            .ProtectKeysWithDpapi(protectToLocalMachine: true);
+            .SetApplicationName("EnlaceComercialPro");
+        if (OperatingSystem.IsWindows()) proteccion.ProtectKeysWithDpapi(protectToLocalMachine: true);
 
         // Subida de logos hasta 100 MB
         builder.Services.Configure<FormOptions>(options =>
@@ -120,17 +120,19 @@ public static class HostPortal
             options.MultipartBodyLengthLimit = 100 * 1024 * 1024;
         });
 
-        int httpsPort = System.Uri.TryCreate(kestrelUrl, UriKind.Absolute, out var uri) ? uri.Port : PuertoPortal.Predeterminado;
+        int httpsPort = System.Uri.TryCreate(kestrelUrl, UriKind.Absolute, out var uri) ? uri.Port : ReglasHostPortal.PuertoHttpsPorDefecto;
         builder.WebHost.ConfigureKestrel(serverOptions =>
         {
             // Omits the Server header from every response.
             serverOptions.AddServerHeader = false;
             serverOptions.Limits.MaxRequestBodySize = 100 * 1024 * 1024;
+            // The portal certificate's key is protected with DPAPI: off Windows the host serves the plain HTTP URL.
+            if (!OperatingSystem.IsWindows()) return;
             try
             {
                 // If getting the certificate or adding the endpoint throws, the catch only logs
                 // it, no HTTPS endpoint is added, and the method still returns the port.
-                var cert = CertificadoPortal.ObtenerOCrear();
+                var cert = EnlaceComercialPro.Services.Security.HttpsCertManager.GetOrCreateServerCert();
                 serverOptions.ListenAnyIP(httpsPort, listenOptions =>
                 {
                     listenOptions.UseHttps(cert, httpsOptions =>
@@ -199,7 +201,7 @@ public static class HostPortal
         try
         {
             // ── Origenes CORS: front-end separado ──
-            string[] cfOrigenes = ReglasHostPortal.ListaOrigenes(Environment.GetEnvironmentVariable(EnlaceVarEntorno.OrigenesFrontend));
+            string[] cfOrigenes = ReglasHostPortal.HostnamesDeEntorno(Environment.GetEnvironmentVariable(EnlaceVarEntorno.OrigenesFrontend));
             // When the variable yields no origins, the configuration is left untouched.
             if (cfOrigenes.Length > 0)
             {
@@ -237,7 +239,7 @@ public static class HostPortal
         // Any failure in detection or merging is logged, and startup continues.
         try
         {
-            var tunnelInfo = CloudflareTunnelDetector.Detectar(builder.Configuration);
+            var tunnelInfo = CloudflareTunnelDetector.Detect(builder.Configuration);
             var allowedHosts = builder.Configuration["AllowedHosts"];
             var detectados = tunnelInfo.AllHostnames();
 
@@ -245,7 +247,7 @@ public static class HostPortal
             // only to a list that already exists.
             if (!string.IsNullOrWhiteSpace(allowedHosts))
             {
-                var merged = CloudflareTunnelDetector.Fusionar(allowedHosts, detectados);
+                var merged = CloudflareTunnelDetector.MergeIntoAllowedHosts(allowedHosts, detectados);
                 // The value is written only when the merge changed the string, compared ordinally,
                 // so an unchanged value adds no extra source.
                 if (!string.Equals(merged, allowedHosts, StringComparison.Ordinal))

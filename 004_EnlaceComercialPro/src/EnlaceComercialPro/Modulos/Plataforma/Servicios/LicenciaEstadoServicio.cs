@@ -6,6 +6,7 @@
  */
 using EnlaceComercialPro.Models;
 using EnlaceComercialPro.Services;
+using EnlaceComercialPro.Modulos.Licencia.Servicios;
 
 namespace EnlaceComercialPro.Modulos.Plataforma.Servicios;
 
@@ -41,7 +42,7 @@ public sealed class LicenciaEstadoServicio
             info = await _lic.ValidateLicenseAsync();
             // This code only ever sets ForceUpdateRequired to true and never clears it once the
             // installed version is judged unsafe.
-            if (LicenciaReglas.LaVersionActualEsInsegura(info.ForceUpdate, VersionInstalada,
+            if (ReglasLicenciaEstado.DebeForzarActualizacion(info.ForceUpdate, VersionInstalada,
                 info.MinRequiredVersion))
                 _estado.ForceUpdateRequired = true;
         }
@@ -52,7 +53,7 @@ public sealed class LicenciaEstadoServicio
         var institucion = info.ClientName ?? "";
         // When the rules treat the license name as replaceable, the institution name is read from
         // the master database. Any failure there is swallowed, and the license name is kept.
-        if (ReglasLicenciaEstado.TieneNombreReemplazable(institucion))
+        if (ReglasLicenciaEstado.PareceNombreDeEquipo(institucion))
         {
             try
             {
@@ -68,10 +69,10 @@ public sealed class LicenciaEstadoServicio
 
         // Visibility is worked out from authentication, the admin and super-admin roles, setup
         // mode and license validity, and its flags gate the fields below.
-        var svis = ReglasLicenciaEstado.VisibilidadParaUsuario(
+        var svis = ReglasLicenciaEstado.Ver(
             http.User?.Identity?.IsAuthenticated == true,
-            http.User != null && ReglasLicenciaEstado.EsAdministrador(http.User.IsInRole),
-            http.User != null && ReglasLicenciaEstado.EsSuperAdmin(http.User.IsInRole),
+            http.User != null && ReglasLicenciaEstado.EsAdminLicencia(http.User.IsInRole),
+            http.User != null && ReglasLicenciaEstado.VeIdentidadLicencia(http.User.IsInRole),
             _estado.IsSetupMode,
             info.IsValid);
 
@@ -102,7 +103,7 @@ public sealed class LicenciaEstadoServicio
             distributor = svis.Identidad ? info.Distributor : null,
             distributorEmail = svis.Identidad ? info.DistributorEmail : null,
             distributorPhone = svis.Identidad ? info.DistributorPhone : null,
-            message = ReglasLicenciaEstado.MensajeDeServidorSiHayValida(svis, info.IsValid) ? info.Message : null,
+            message = ReglasLicenciaEstado.MostrarMensaje(svis, info.IsValid) ? info.Message : null,
             globalMessage = info.GlobalMessage,
             forceUpdateRequired = _estado.ForceUpdateRequired
         };
@@ -118,8 +119,8 @@ public sealed class LicenciaEstadoServicio
         var hayRespaldo = !string.IsNullOrWhiteSpace(_config.GetConnectionString("DemoMode") ?? _config["DemoMode"]);
         var modules = new Dictionary<string, object>();
         foreach (var m in modSt)
-            modules[m.Key] = new { available = m.Value, hasFallback = ClienteAlertasMatriz.TieneRespaldo(m.Key, hayRespaldo),
-                impactedFeatures = ClienteAlertasMatriz.Problems(m.Key) };
+            modules[m.Key] = new { available = m.Value, hasFallback = ReglasLicenciaEstado.TieneRespaldo(m.Key, hayRespaldo),
+                impactedFeatures = ReglasLicenciaEstado.FuncionesAfectadas(m.Key) };
         // A null cached license gives plan Standard and an invalid license instead of an error.
         return new { plan = info?.Plan ?? "Standard", licenseValid = info?.IsValid ?? false, modules };
     }

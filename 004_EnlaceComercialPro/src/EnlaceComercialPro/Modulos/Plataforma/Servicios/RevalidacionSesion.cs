@@ -44,7 +44,7 @@ public static class RevalidacionSesion
             {
                 using var cn = new SqlConnection(conn);
                 await cn.OpenAsync();
-                var u = await AutenticacionDatos.ObtenerEstadoSesionAsync(cn, idUsuario);
+                var u = await AutenticacionDatos.UsuarioSesionAsync(cn, idUsuario);
                 if (u is not null)
                 {
                     encontrado = true;
@@ -52,7 +52,7 @@ public static class RevalidacionSesion
                     // compare the same against the claims.
                     permisos = u.Permisos ?? "";
                     rol = u.Rol ?? "";
-                    activo = u.Activo;
+                    activo = Convert.ToBoolean(u.Activo);
                     stamp = u.SecurityStamp ?? "";
                     EstadoSesionUsuariosCache.Guardar(idUsuario, permisos, rol, activo, stamp);
                 }

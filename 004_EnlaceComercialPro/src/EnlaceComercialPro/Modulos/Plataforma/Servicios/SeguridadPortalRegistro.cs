@@ -30,6 +30,7 @@ public static class SeguridadPortalRegistro
                 p => p.RequireAssertion(ctx =>
                     ctx.User.HasClaim(c => c.Type is EnlaceComercialPro.Services.Permisos.InicioController.PermisoMovil or EnlaceComercialPro.Services.Permisos.InicioController.PermisoMovilDirecto)
                     || ctx.User.IsInRole(RolController.RolMaestro)));
+            options.AddPolicy("Interno", p => p.RequireAssertion(ctx => ReglasSeguridadPortal.EsInterno(ctx.User)));
         });
     }
 
@@ -41,7 +42,7 @@ public static class SeguridadPortalRegistro
             {
                 // Requests accepted by EsGetNoDatos all share one unlimited partition, "ver", so
                 // they never count against any address's global window.
-                if (ReglasSeguridadPortal.EsGetNoDatos(httpContext.Request.Method, httpContext.Request.Path.Value ?? ""))
+                if (ReglasSeguridadPortal.EsGuiaAsistencia(httpContext.Request.Method, httpContext.Request.Path.Value ?? ""))
                     return System.Threading.RateLimiting.RateLimitPartition.GetNoLimiter("ver");
 
                 // All other requests are counted per client address under the Global limit.
@@ -56,6 +57,8 @@ public static class SeguridadPortalRegistro
             {
                 options.AddPolicy(nombre, httpContext => ParticionPorIp(httpContext, limite));
             }
+            foreach (var (nombre, regla) in ReglasSeguridadPortal.PoliticasControladores)
+                options.AddPolicy(nombre, httpContext => ParticionPorIp(httpContext, ReglasSeguridadPortal.Politicas[regla]));
         });
     }
 
@@ -95,18 +98,18 @@ public static class SeguridadPortalRegistro
         // The logged policy is the name from the endpoint's EnableRateLimiting attribute when one
         // exists, and "global" otherwise.
         var politica = httpContext.GetEndpoint()?.Metadata.GetMetadata<Microsoft.AspNetCore.RateLimiting.EnableRateLimitingAttribute>()?.PolicyName ?? "global";
-        Console.WriteLine(ReglasSeguridadPortal.MensajeError(
+        Console.WriteLine(ReglasSeguridadPortal.Telemetria429(
             httpContext.GetClientIpAddress(), httpContext.Request.Method, httpContext.Request.Path.Value ?? "",
             politica, httpContext.Response.Headers["Retry-After"].ToString()));
 
         var request = httpContext.Request;
         // Decides the response format from the method, the mobile client and token headers, and
         // Sec-Fetch-Mode.
-        var esConsumidorExterno = ReglasSeguridadPortal.EsConsumidorExterno(
+        var esConsumidorExterno = !ReglasSeguridadPortal.Es429Navegacion(
             request.Method,
-            request.Headers[SolicitudMovilService.ClienteHeader].ToString(),
-            request.Headers[SolicitudMovilService.TokenHeader].ToString(),
-            request.Headers["Sec-Fetch-Mode"].ToString());
+            request.Headers["Sec-Fetch-Dest"].ToString(),
+            request.Headers.Accept.ToString(),
+            request.Headers["X-Requested-With"].ToString());
         // Reads back the header written just above, which always holds an integer string, so the
         // parse cannot fail here.
         var segundos = int.Parse(httpContext.Response.Headers["Retry-After"].ToString());
@@ -119,14 +122,14 @@ public static class SeguridadPortalRegistro
         {
             httpContext.Response.ContentType = "text/plain; charset=utf-8";
             await httpContext.Response.WriteAsync(
-                ReglasSeguridadPortal.CuerpoLimiteTexto(segundos),
+                ReglasSeguridadPortal.Json429(segundos),
                 cancellationToken: token);
             return;
         }
 
         httpContext.Response.ContentType = "text/html; charset=utf-8";
         await httpContext.Response.WriteAsync(
-            ReglasSeguridadPortal.CuerpoLimiteHtml(segundos),
+            ReglasSeguridadPortal.Html429(segundos),
             cancellationToken: token);
     }
 
@@ -214,6 +217,6 @@ public static class SeguridadPortalRegistro
         // lo pide.
         services.AddAuthentication()
             .AddScheme<Microsoft.AspNetCore.Authentication.AuthenticationSchemeOptions, MovilTokenAuthHandler>(
-                MovilTokenAuthHandler.SchemeNombre, null);
+                MovilAuthDefaults.Scheme, null);
     }
 }

@@ -8,7 +8,6 @@
  * set by then.
  */
 using System.Text.Json.Nodes;
-using EnlaceComercialPro.Data;
 using EnlaceComercialPro.Services;
 
 namespace EnlaceComercialPro.Modulos.Plataforma.Servicios;

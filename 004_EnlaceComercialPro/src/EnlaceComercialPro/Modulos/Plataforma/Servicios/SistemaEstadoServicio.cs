@@ -83,14 +83,14 @@ public sealed class SistemaEstadoServicio
         catch { }
 
         if (string.IsNullOrEmpty(cs))
-            return new { conectado = false, bridgeStatus = bridgeActivo, sdkIp = ReglasSistemaEstado.SdkIpVisible(autenticado, sdkIp) };
+            return new { conectado = false, bridgeStatus = bridgeActivo, sdkIp = ReglasSistemaEstado.IpVisible(autenticado, sdkIp) };
 
         if (!puedeVerBase)
-            return new { conectado = true, bridgeStatus = bridgeActivo, sdkIp = ReglasSistemaEstado.SdkIpVisible(autenticado, sdkIp) };
+            return new { conectado = true, bridgeStatus = bridgeActivo, sdkIp = ReglasSistemaEstado.IpVisible(autenticado, sdkIp) };
 
         try
         {
-            var estado = await SistemaEstadoDatos.ObtenerEstadoBaseAsync(cs, ReglasSistemaEstado.TablasRequeridas);
+            var estado = await SistemaEstadoDatos.LeerAsync(cs, ReglasSistemaEstado.TablasRequeridas);
             // companyName falls back to the database name when no company is stored, and tablas
             // pairs each required table name with whether it exists.
             return new
@@ -99,7 +99,7 @@ public sealed class SistemaEstadoServicio
                 serverName = estado.Servidor,
                 dbName = estado.Base,
                 companyName = estado.Empresa ?? estado.Base,
-                tablas = estado.TablasExistentes.Select(t => new { nombre = t.Item1, existe = t.Item2 }).ToList(),
+                tablas = ReglasSistemaEstado.EstadoTablas(estado.TablasExistentes).Select(t => new { nombre = t.Item1, existe = t.Item2 }).ToList(),
                 bridgeStatus = bridgeActivo,
                 sdkIp,
             };
@@ -108,7 +108,7 @@ public sealed class SistemaEstadoServicio
         {
             // A failing query lands here and reports conectado false even though a connection
             // string exists.
-            return new { conectado = false, bridgeStatus = bridgeActivo, sdkIp = ReglasSistemaEstado.SdkIpVisible(autenticado, sdkIp) };
+            return new { conectado = false, bridgeStatus = bridgeActivo, sdkIp = ReglasSistemaEstado.IpVisible(autenticado, sdkIp) };
         }
     }
 
@@ -121,7 +121,7 @@ public sealed class SistemaEstadoServicio
     {
         // A non-null reason means the request is refused with 403; the rule receives whether the
         // request is local, whether the user is Admin, and the user name.
-        string? rechazo = ReglasSistemaEstado.RechazoDesconexion(
+        string? rechazo = ReglasSistemaEstado.MotivoNoDesconectar(
             OrigenPeticion.EsLocal(http),
             http.User.IsInRole(RolesSistema.Admin),
             http.User.Identity?.Name);
@@ -140,7 +140,7 @@ public sealed class SistemaEstadoServicio
             {
                 // The audit row is written first, while the connection string still works; a
                 // logging failure does not stop the disconnection.
-                await BdConfiguracion.RegistrarAuditoriaAsync(cs, http.User.Identity?.Name ?? "", "desconectar");
+                await SistemaEstadoDatos.RegistrarDesconexionAsync(cs, http.User.Identity?.Name ?? "", "desconectar");
             }
             catch { }
 

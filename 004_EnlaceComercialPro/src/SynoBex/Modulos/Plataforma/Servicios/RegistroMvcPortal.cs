@@ -2,10 +2,9 @@
  * Registers the MVC layer. Every controller action runs under the scoped GlobalExceptionFilter,
  * and requests from the named ApiMaestra client pass through FechaHoraHandler.
  */
-using SynoBex.Filters;
-using EnlaceSuite.Shared.Security;
+using EnlaceComercialPro.Filters;
 
-namespace SynoBex.Modulos.Plataforma.Servicios;
+namespace EnlaceComercialPro.Modulos.Plataforma.Servicios;
 
 /// <summary>Registro del portal MVC y de sus dependencias.</summary>
 public static class RegistroMvcPortal

@@ -12,7 +12,7 @@ using System.Runtime.CompilerServices;
 using System.Security.Claims;
 using Microsoft.AspNetCore.Http;
 
-namespace SynoBex.Modulos.Plataforma.Servicios;
+namespace EnlaceComercialPro.Modulos.Plataforma.Servicios;
 
 /// <summary>
 /// Reglas puras de la seguridad del portal (decisiones sin IO, probables sin servidor ni red):
@@ -177,5 +177,22 @@ public static class ReglasSeguridadPortal
     };
 
     /// <summary>Permisos por ventana de tiempo y, opcionalmente, prefijo de ruta al que aplica.</summary>
+    /// <summary>Nombre de politica que usan los controladores y la regla de Politicas que aplica.</summary>
+    public static readonly IReadOnlyDictionary<string, string> PoliticasControladores = new Dictionary<string, string>
+    {
+        ["LoginPolicy"] = "login",
+        ["HeavyOpPolicy"] = "exportacion",
+        ["HeavyDownloadPolicy"] = "exportacion",
+        ["UploadPolicy"] = "archivos",
+        ["PublicFormPolicy"] = "contacto",
+        ["PublicDocPolicy"] = "registro",
+        ["KioscoPolicy"] = "api",
+        ["AsistGuiaPolicy"] = "api",
+        ["RpaPolicy"] = "agente",
+    };
+
+    public const string CabeceraRechazo = "X-Limite-Peticiones";
+    public const string ValorCabeceraRechazo = "1";
+
     public sealed record Limite(int Permisos, TimeSpan Ventana, string Prefijo = "");
 }

@@ -12,7 +12,7 @@ using System.Collections.Generic;
 using System.Linq;
 using Microsoft.Data.SqlClient;
 
-namespace SynoBex.Modulos.Plataforma.Servicios;
+namespace EnlaceComercialPro.Modulos.Plataforma.Servicios;
 
 /// <summary>
 /// Reglas puras del wizard de setup: cadenas de conexión, detección de fallo,

@@ -9,13 +9,13 @@
 using System.Collections.Generic;
 using System.Linq;
 
-namespace SynoBex.Modulos.Plataforma.Servicios;
+namespace EnlaceComercialPro.Modulos.Plataforma.Servicios;
 
 /// <summary>
 /// Reglas puras del panel Sistema → Estado (y de la desconexión del SQL desde
 /// consola). Sin I/O: todo es decidible y testeable.
 /// </summary>
-public static class ReglasSistemaEstado
+public static partial class ReglasSistemaEstado
 {
     /// <summary>Dirección por defecto del EnlaceBridge cuando no hay api-config.json.</summary>
     public const string BridgePorOmision = "http://localhost:5001";

@@ -1,0 +1,194 @@
+/*
+ * The start sequence Program.cs calls, step by step. Each step joins the code that already does
+ * it: HostPortal (web root, Kestrel, host), SeguridadPortalRegistro (authentication, authorization,
+ * rate limits), RegistroMvcPortal (MVC), ArranquePortal (database probe or setup mode), the
+ * Map*Endpoints extensions and the pipeline middleware with the ReglasCanalizacion rules.
+ */
+using EnlaceComercialPro.Modulos.Plataforma;
+using EnlaceComercialPro.Modulos.Plataforma.Controllers;
+using EnlaceComercialPro.Modulos.Plataforma.Servicios;
+using EnlaceComercialPro.Services.Movil;
+using Microsoft.AspNetCore.DataProtection;
+using Microsoft.AspNetCore.HttpOverrides;
+using Microsoft.AspNetCore.Mvc.Controllers;
+using Microsoft.AspNetCore.StaticFiles;
+
+namespace EnlaceComercialPro.Services;
+
+public static class Arranque
+{
+    private static Func<string, Task>? _alCambiarConexion;
+    private static Func<string, string?>? _resolverConexion;
+
+    /// <summary>Carpeta del ejecutable (lo que devuelve ArranquePrevio.Preparar).</summary>
+    public static string ResolverRaizContenido(string[] args) => AppContext.BaseDirectory;
+
+    public static string PrepararDirectorioDatos(WebApplicationBuilder builder, string raiz)
+    {
+        HostPortal.PrepararRaizWeb(builder);
+        return raiz;
+    }
+
+    /// <summary>El registro a archivo (FileLoggerProvider) lo agrega HostPortal.ConfigurarServidorWeb.</summary>
+    public static void AgregarRegistro(IServiceCollection services) { }
+
+    public static void AgregarConfiguracion(IServiceCollection services, IConfiguration cfg)
+        => Dapper.SqlMapper.Settings.CommandTimeout = ReglasArranquePrevio.SegundosConsultaSql;
+
+    /// <summary>Kestrel, limite de subida y llaves: HostPortal.ConfigurarServidorWeb; devuelve el puerto.</summary>
+    public static int ConfigurarPuerto(WebApplicationBuilder builder, string directorioDatos)
+        => HostPortal.ConfigurarServidorWeb(builder, builder.Configuration["PuertoEscucha:Url"] ?? ReglasHostPortal.UrlHttpPorDefecto);
+
+    /// <summary>FormOptions ya quedan en ConfigurarServidorWeb; aqui los encabezados reenviados los fija ConfigurarHost.</summary>
+    public static void AgregarOpciones(IServiceCollection services) { }
+
+    /// <summary>Las llaves de Data Protection las persiste HostPortal.ConfigurarServidorWeb en esta ruta.</summary>
+    public static void AgregarProteccionDatos(IServiceCollection services, string rutaClaves) { }
+
+    public static string RutaClaves(IWebHostEnvironment env)
+        => Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData),
+            EnlaceConstantes.CarpetaRaiz, EnlaceConstantes.CarpetaWeb);
+
+    public static void AgregarServiciosWeb(IServiceCollection services)
+    {
+        RegistroMvcPortal.AgregarMvc(services, null!);
+        services.AddRazorPages();
+        SeguridadPortalRegistro.AgregarLimitesPeticiones(services);
+    }
+
+    public static void AgregarAutenticacion(IServiceCollection services)
+        => SeguridadPortalRegistro.AgregarAutenticacion(services,
+            string.Equals(Environment.GetEnvironmentVariable("ASPNETCORE_ENVIRONMENT"), "Development", StringComparison.OrdinalIgnoreCase));
+
+    public static void AgregarAutorizacion(IServiceCollection services)
+        => SeguridadPortalRegistro.AgregarAutorizacion(services);
+
+    /// <summary>El antiforgery lo registra SeguridadPortalRegistro.AgregarAutenticacion.</summary>
+    public static void AgregarAntiforgery(IServiceCollection services) { }
+
+    public static void AgregarClientesHttp(IServiceCollection services) => services.AddHttpClient();
+
+    public static void AgregarCache(IServiceCollection services) => services.AddMemoryCache();
+
+    public static void AgregarPersistencia(IServiceCollection services) { }
+    public static void AgregarCorreo(IServiceCollection services) { }
+    public static void AgregarCalendario(IServiceCollection services) { }
+    public static void AgregarDocumentos(IServiceCollection services) { }
+    public static void AgregarPlantillas(IServiceCollection services) { }
+    public static void AgregarAutomatizacion(IServiceCollection services) { }
+    public static void AgregarSanitizacion(IServiceCollection services) { }
+
+    /// <summary>Lo que el arranque usa del nucleo de Plataforma (mismas lineas que AddPlataformaNucleo).</summary>
+    public static void AgregarModulosPlataforma(IServiceCollection services)
+    {
+        services.AddSingleton<AppStateService>();
+        services.AddSingleton<ILicenseService, SynoBex.Services.LicenseService>();
+        services.AddScoped<LicenciaEstadoServicio>();
+        services.AddScoped<SistemaEstadoServicio>();
+    }
+
+    public static void AgregarModulosComerciales(IServiceCollection services) { }
+
+    public static void AgregarTareasSegundoPlano(IServiceCollection services)
+    {
+        services.AddHostedService<LicenseBackgroundService>();
+    }
+
+    public static void AgregarMigraciones(IServiceCollection services) { }
+    public static void AgregarDiagnostico(IServiceCollection services) { }
+
+    public static void ConfigurarHost(WebApplicationBuilder builder)
+        => HostPortal.ConfigurarHost(builder, builder.Environment.ContentRootPath);
+
+    /// <summary>Guarda el resolvedor de conexiones comerciales por cadena.</summary>
+    public static void UsarResolverConexion(Func<string, string?> resolver) => _resolverConexion = resolver;
+
+    /// <summary>Resuelve ahora los servicios del arranque, para fallar antes de escuchar.</summary>
+    public static void ValidarServicios(IServiceProvider sp)
+    {
+        using var scope = sp.CreateScope();
+        scope.ServiceProvider.GetRequiredService<ILicenseService>();
+        scope.ServiceProvider.GetRequiredService<SistemaEstadoServicio>();
+    }
+
+    public static Task InicializarAsync(WebApplication app, AppStateService appState)
+        => ArranquePortal.ArrancarAsync(app, appState);
+
+    public static void ConfigurarPipeline(WebApplication app, int puerto, AppStateService appState)
+    {
+        app.UseMiddleware<GlobalExceptionLoggingMiddleware>();
+        app.UseForwardedHeaders();
+        app.Use(async (context, next) =>
+        {
+            var ip = context.Connection.RemoteIpAddress;
+            if (ip != null && !ReglasCanalizacion.EsRedPrivadaOLoopback(ip))
+            {
+                context.Response.StatusCode = StatusCodes.Status403Forbidden;
+                await context.Response.WriteAsync(ReglasCanalizacion.MensajeRedPublica);
+                return;
+            }
+            var nonce = Convert.ToBase64String(System.Security.Cryptography.RandomNumberGenerator.GetBytes(16));
+            context.Items["CspNonce"] = nonce;
+            var ruta = context.Request.Path.Value ?? "";
+            var h = context.Response.Headers;
+            // The enforced policy upgrades requests to HTTPS: over plain HTTP it is only reported.
+            if (context.Request.IsHttps) h["Content-Security-Policy"] = ReglasCanalizacion.Csp(nonce, ReglasCanalizacion.EsHtmlEstatica(ruta));
+            else h["Content-Security-Policy-Report-Only"] = ReglasCanalizacion.CspReportOnly(nonce, ReglasCanalizacion.EsHtmlEstatica(ruta));
+            h["Permissions-Policy"] = ReglasCanalizacion.PermissionsPolicy(ruta);
+            h["Reporting-Endpoints"] = ReglasCanalizacion.ReportingEndpoints;
+            if (context.Request.IsHttps) h["Strict-Transport-Security"] = ReglasCanalizacion.Hsts;
+
+            var destino = ReglasCanalizacion.RedireccionInterceptor(ruta, appState.IsSetupMode, appState.IsLicenseInvalid);
+            if (destino != null)
+            {
+                context.Response.Redirect(destino);
+                return;
+            }
+            await next();
+        });
+        app.UseDefaultFiles();
+        app.UseStaticFiles(new StaticFileOptions
+        {
+            OnPrepareResponse = ctx =>
+            {
+                var cache = ReglasCanalizacion.CacheControlEstatico(ctx.Context.Request.Query.ContainsKey("v"), ctx.File.Name);
+                if (cache != null) ctx.Context.Response.Headers.Append("Cache-Control", cache);
+            }
+        });
+        app.UseWebSockets();
+        app.UseRouting();
+        app.UseRateLimiter();
+        app.UseAuthentication();
+        app.UseAuthorization();
+    }
+
+    public static void UsarAlCambiarConexion(WebApplication app, Func<string, Task> alCambiar) => _alCambiarConexion = alCambiar;
+
+    public static Task ReiniciarConexionAsync(WebApplication app, AppStateService appState, string cadena)
+        => ArranquePortal.InicializarConBaseDatosAsync(app, appState, cadena);
+
+    public static void MapearPaginas(WebApplication app)
+    {
+        app.MapControllers();
+        app.MapRazorPages();
+    }
+
+    public static void MapearApi(WebApplication app)
+    {
+        var appState = app.Services.GetRequiredService<AppStateService>();
+        app.MapSistemaEndpoints();
+        app.MapLicenciaEndpoints();
+        app.MapSetupEndpoints(cs => _alCambiarConexion != null ? _alCambiarConexion(cs) : ArranquePortal.InicializarConBaseDatosAsync(app, appState, cs));
+    }
+
+    public static void MapearHubs(WebApplication app) { }
+
+    public static void MapearArchivos(WebApplication app) { }
+
+    public static void AnunciarInicio()
+    {
+        Console.ForegroundColor = ConsoleColor.Green;
+        Console.WriteLine("[ARRANQUE] Portal escuchando.");
+        Console.ResetColor();
+    }
+}
