@@ -298,9 +298,9 @@ Public Class SDKProWopen
     ''' MANEJO DE ERRORES EN LA SINCRONIZACIÓN
     ''' </summary>
     Private Sub SyncErrorHandler(ex As Exception) Handles sdkMain.eError
-        ' Dereferences sdkMain, so it must be assigned. The exception's HResult becomes the event
+        ' Logged only when a session is open. The exception's HResult becomes the event
         ' code.
-        sdkMain.RegistrarEventoEnBitacora(PROCESS_NAME, ex.Message, Enumeraciones.EvenTypeEnum.Problema, ex.HResult)
+        If sdkMain IsNot Nothing Then sdkMain.RegistrarEventoEnBitacora(PROCESS_NAME, ex.Message, Enumeraciones.EvenTypeEnum.Problema, ex.HResult)
     End Sub
 
     ''' <summary>
