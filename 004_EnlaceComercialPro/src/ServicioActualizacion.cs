@@ -15,8 +15,8 @@ using System.Security.Cryptography;
 using System.Security.Cryptography.X509Certificates;
 using System.Text;
 using System.Text.Json;
-using SynoBex.Modulos.Plataforma.Servicios;
-using SynoBex.Services;
+using EnlaceComercialPro.Modulos.Plataforma.Servicios;
+using EnlaceComercialPro.Services;
 
 internal class ServicioActualizacion : BackgroundService
 {
@@ -192,7 +192,7 @@ internal class ServicioActualizacion : BackgroundService
         var computedHash = info.Sha256.ToLowerInvariant();
         // The signature check covers version, URL, hash and Firma. Only Invalida stops here, and
         // any result other than Valida leads to the Authenticode check after download.
-        var manifiesto = ManifiestoActualizacion.Verificar(info.Version, info.Url, info.Sha256, info.Firma, UpdateCrypto.VerificaFirmaManifiesto);
+        var manifiesto = ManifiestoActualizacion.Verificar(info.Version, info.Url, info.Sha256, info.Firma, SynoBex.Services.LicenseService.VerifyServerSignature);
         if (manifiesto == ManifiestoActualizacion.Resultado.Invalida)
         {
             _logger.LogWarning("Manifiesto {Ver} con firma digital INVÁLIDA: no se descargará", info.Version);
@@ -216,7 +216,7 @@ internal class ServicioActualizacion : BackgroundService
         // An earlier download is reused only if its recorded hash equals the declared one and the
         // file still exists; InstalarActualizacion checks the hash again before running it.
         if (pendiente != null && pendiente.Value.Sha256 == computedHash
-            && File.Exists(pendiente.Value.Path)) installerPath = pendiente.Value.Path;   // instalador ya descargado con el mismo hash
+            && File.Exists(pendiente.Value.Ruta)) installerPath = pendiente.Value.Ruta;   // instalador ya descargado con el mismo hash
         else
             installerPath = await DescargarInstalador(httpClient, info.Url, info.Version, newVersion, computedHash, manifiesto, claveVersion, stoppingToken);
 
@@ -239,7 +239,7 @@ internal class ServicioActualizacion : BackgroundService
         // Returns the recorded version, path and hash, or null when no download is ready.
         var listo = _estado.ParaInstalar();
         if (listo == null) { _estado.Fallo("No hay ninguna actualización descargada"); return; }
-        await InstalarActualizacion(listo.Value.Version, listo.Value.Path, listo.Value.Sha256, stoppingToken);
+        await InstalarActualizacion(listo.Value.Version, listo.Value.Ruta, listo.Value.Sha256, stoppingToken);
     }
 
     // Devuelve la ruta del instalador listo, o null si la descarga/verificación falló (en cuyo caso ya se registró el error en _estado y se borró la descarga).

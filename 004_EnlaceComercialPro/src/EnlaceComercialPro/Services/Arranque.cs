@@ -4,6 +4,7 @@
  * rate limits), RegistroMvcPortal (MVC), ArranquePortal (database probe or setup mode), the
  * Map*Endpoints extensions and the pipeline middleware with the ReglasCanalizacion rules.
  */
+using EnlaceComercialPro.Middleware;
 using EnlaceComercialPro.Modulos.Plataforma;
 using EnlaceComercialPro.Modulos.Plataforma.Controllers;
 using EnlaceComercialPro.Modulos.Plataforma.Servicios;
@@ -33,7 +34,10 @@ public static class Arranque
     public static void AgregarRegistro(IServiceCollection services) { }
 
     public static void AgregarConfiguracion(IServiceCollection services, IConfiguration cfg)
-        => Dapper.SqlMapper.Settings.CommandTimeout = ReglasArranquePrevio.SegundosConsultaSql;
+    {
+        EnlaceComercialPro.Services.Maestra.BaseMaestra.Config = cfg;
+        Dapper.SqlMapper.Settings.CommandTimeout = ReglasArranquePrevio.SegundosConsultaSql;
+    }
 
     /// <summary>Kestrel, limite de subida y llaves: HostPortal.ConfigurarServidorWeb; devuelve el puerto.</summary>
     public static int ConfigurarPuerto(WebApplicationBuilder builder, string directorioDatos)
@@ -70,6 +74,9 @@ public static class Arranque
 
     public static void AgregarCache(IServiceCollection services) => services.AddMemoryCache();
 
+    // The next steps are registrations of AddPlataformaNucleo / AddPlataformaModule and the modules'
+    // Add*Module (database, mail, calendar, PDF, templates, automation, sanitizing filters): each is
+    // joined here when its code enters the build.
     public static void AgregarPersistencia(IServiceCollection services) { }
     public static void AgregarCorreo(IServiceCollection services) { }
     public static void AgregarCalendario(IServiceCollection services) { }
@@ -81,20 +88,40 @@ public static class Arranque
     /// <summary>Lo que el arranque usa del nucleo de Plataforma (mismas lineas que AddPlataformaNucleo).</summary>
     public static void AgregarModulosPlataforma(IServiceCollection services)
     {
-        services.AddSingleton<AppStateService>();
+        services.AddHttpContextAccessor();
+        services.AddScoped<ICompanyContext, CompanyContext>();
+        services.AddSingleton<EnlaceComercialPro.Services.Maestra.CentroEmpresas>();
         services.AddSingleton<ILicenseService, SynoBex.Services.LicenseService>();
+        services.AddSingleton<AppStateService>();
+        services.AddSingleton<BridgePoolRegistry>();
+        services.AddSingleton<NominaConnection>();
+        services.AddSingleton<INominaEmpresaCatalog, NominaEmpresaCatalog>();
+        services.AddSingleton<PersonalBases>();
         services.AddScoped<LicenciaEstadoServicio>();
         services.AddScoped<SistemaEstadoServicio>();
     }
 
+    /// <summary>AddCrmModule, AddVentasModule, ... : one line per module as it enters the build.</summary>
     public static void AgregarModulosComerciales(IServiceCollection services) { }
 
     public static void AgregarTareasSegundoPlano(IServiceCollection services)
     {
+        services.AddSingleton<ActualizacionesEstado>();
         services.AddHostedService<LicenseBackgroundService>();
+        services.AddHostedService<ScheduledBackupService>();
+        // Bridge, SDK service and installer checks drive Windows services and Windows installers.
+        if (OperatingSystem.IsWindows())
+        {
+            services.AddHostedService<BridgeHealthMonitor>();
+            services.AddHostedService<SurveyStartupEnsureService>();
+            services.AddHostedService<ServicioActualizacion>();
+        }
     }
 
+    /// <summary>The migrators are static (EcpSchemaInstaller, MigradorEmpresas): ArranquePortal runs them.</summary>
     public static void AgregarMigraciones(IServiceCollection services) { }
+
+    /// <summary>GlobalExceptionFilter comes with RegistroMvcPortal; GlobalExceptionLoggingMiddleware with the pipeline.</summary>
     public static void AgregarDiagnostico(IServiceCollection services) { }
 
     public static void ConfigurarHost(WebApplicationBuilder builder)
@@ -146,6 +173,7 @@ public static class Arranque
             }
             await next();
         });
+        app.UseMiddleware<MismoOrigenMiddleware>();
         app.UseDefaultFiles();
         app.UseStaticFiles(new StaticFileOptions
         {
@@ -156,10 +184,14 @@ public static class Arranque
             }
         });
         app.UseWebSockets();
+        app.UseEmpresaCookie();
         app.UseRouting();
         app.UseRateLimiter();
         app.UseAuthentication();
+        app.UseMovilToken();
+        app.Use(ConfinamientoEmpresa.Aplicar);
         app.UseAuthorization();
+        app.UseNominaMantenimiento();
     }
 
     public static void UsarAlCambiarConexion(WebApplication app, Func<string, Task> alCambiar) => _alCambiarConexion = alCambiar;
@@ -181,8 +213,10 @@ public static class Arranque
         app.MapSetupEndpoints(cs => _alCambiarConexion != null ? _alCambiarConexion(cs) : ArranquePortal.InicializarConBaseDatosAsync(app, appState, cs));
     }
 
+    /// <summary>No SignalR hub exists in the code.</summary>
     public static void MapearHubs(WebApplication app) { }
 
+    /// <summary>wwwroot (with Mantenimiento's brand files) is served by the pipeline's static files; /ca-install.cer by CertController.</summary>
     public static void MapearArchivos(WebApplication app) { }
 
     public static void AnunciarInicio()

@@ -65,6 +65,14 @@ namespace EnlaceComercialPro.Services
 
         private const int MaxTextLength = 200;
 
+        public BridgePoolRegistry(ILogger<BridgePoolRegistry> logger, IConfiguration config)
+        {
+            _logger = logger;
+            _config = config;
+            _pool = new ConcurrentDictionary<string, BridgeEndpoint>(StringComparer.OrdinalIgnoreCase);
+            if (!LoadFromConfig()) SeedDefaultFromLegacyConfig();
+        }
+
         // ───────────────────────────────────────────────────────────────────
         // CARGA DE CONFIG
         // ───────────────────────────────────────────────────────────────────

@@ -23,7 +23,7 @@ public static class MovilTokenMiddleware
             if (ctx.Request.Path.StartsWithSegments("/api/movil") &&
                 ctx.Request.Headers.Authorization.ToString().StartsWith("Bearer ", StringComparison.OrdinalIgnoreCase))
             {
-                var auth = await ctx.AuthenticateAsync(MovilTokenService.Scheme);
+                var auth = await ctx.AuthenticateAsync(MovilAuthDefaults.Scheme);
                 // A failed authentication yields an identity with no authentication type, so the
                 // caller counts as unauthenticated rather than keeping whatever principal was set
                 // before.

@@ -44,7 +44,7 @@ public class CspReportController : ControllerBase
             if (string.IsNullOrWhiteSpace(body)) return NoContent();
 
             using var doc = JsonDocument.Parse(body);
-            var violaciones = ViolacionCsp.Parsear(doc.RootElement);
+            var violaciones = ReglasReporteCsp.ViolacionesDeScript(doc.RootElement);
             foreach (var v in violaciones)
             {
                 // Once 200 keys are stored, this and any later violations are dropped without
@@ -53,7 +53,7 @@ public class CspReportController : ControllerBase
                 // TryAdd fails for a key already present, so each key is logged once.
                 if (!_seen.TryAdd(v.Clave, 0)) continue;
 
-                var (docTrunc, blocked) = ViolacionCsp.Sanitizar(v);
+                var (blocked, docTrunc) = ReglasReporteCsp.ParaLog(v);
                 _logger.LogWarning(
                     "[CSP] {Directive} doc={Doc} archivo={File}:{Line}:{Col} blocked={Blocked}",
                     v.Directiva, docTrunc, v.Archivo, v.Linea, v.Columna, blocked);

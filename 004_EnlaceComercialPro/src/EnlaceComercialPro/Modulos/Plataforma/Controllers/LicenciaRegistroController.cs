@@ -7,6 +7,7 @@
  * the shared AppStateService and starts any pending welcome task.
  */
 using EnlaceComercialPro.Modulos.Plataforma.Datos;
+using EnlaceComercialPro.Modulos.Plataforma.Servicios;
 using EnlaceComercialPro.Services;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Http;
@@ -40,10 +41,10 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
         [HttpGet("datos")]
         public async Task<IActionResult> Datos()
         {
-            if (!EsCliente(HttpContext, _st)) return StatusCode(403);
+            if (!LicenciaAcceso.PuedeGestionar(HttpContext, _st)) return StatusCode(403);
             // El nombre/correo/celular SOLO se entregan al titular, no al cliente generico.
-            var s = await LicenciaRegistroDatos.LeerSugerenciasAsync(_cfg);
-            var titular = EsTitular(HttpContext);
+            var s = await LicenciaRegistroDatos.LeerAsync(_cfg);
+            var titular = LicenciaAcceso.PuedeVerSugerencias(HttpContext);
             // Non-holders get empty strings rather than missing fields, so the reply keeps one
             // shape for both kinds of caller.
             return Ok(new { rfc = s.Rfc, razonSocial = s.RazonSocial, nombre = titular ? s.Nombre : "", correo = titular ? s.Correo : "", celular = titular ? s.Celular : "" });
@@ -57,7 +58,7 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
         [Microsoft.AspNetCore.RateLimiting.EnableRateLimiting("PublicFormPolicy")]
         public async Task<IActionResult> Registrar([FromBody] RegistroDto d)
         {
-            if (!EsCliente(HttpContext, _st)) return StatusCode(403);
+            if (!LicenciaAcceso.PuedeGestionar(HttpContext, _st)) return StatusCode(403);
             // A null body is answered here, before any field is read.
             if (d == null) return BadRequest(new { valida = false, mensaje = "Datos incompletos" });
             var r = await _lic.RegistrarAsync(new RegistroLicenciaEntrada(
@@ -75,7 +76,7 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
         [Microsoft.AspNetCore.RateLimiting.EnableRateLimiting("PublicFormPolicy")]
         public async Task<IActionResult> Verificar([FromBody] CodigoDto d)
         {
-            if (!EsCliente(HttpContext, _st)) return StatusCode(403);
+            if (!LicenciaAcceso.PuedeGestionar(HttpContext, _st)) return StatusCode(403);
             var codigo = new string((d?.Codigo ?? "").Where(char.IsDigit).ToArray());
             // A null body leaves codigo empty, so it also stops here, which is why d can be
             // dereferenced below; "123 456" passes as "123456".

@@ -68,9 +68,9 @@ public static class RolKeys
 /// <summary>Reglas de acceso y version de la licencia.</summary>
 public static class LicenciaReglas
 {
-    /// <summary>Acceso abierto a la licencia solo desde el propio equipo.</summary>
-    public static bool AccesoAbierto(HttpContext ctx) => OrigenPeticion.EsLocal(ctx);
-
+    /// <summary>Acceso abierto a la licencia cuando la configuracion lo pide (Licencia:AccesoAbierto, falso por omision).</summary>
+    public static bool AccesoAbierto(HttpContext ctx) =>
+        ctx.RequestServices.GetService<IConfiguration>()?.GetValue<bool>("Licencia:AccesoAbierto") == true;
 }
 
 /// <summary>Valores del claim eca_interno.</summary>
@@ -148,4 +148,17 @@ public static class DiaEspecialCache
     private static readonly ConcurrentDictionary<string, object> Dias = new(StringComparer.OrdinalIgnoreCase);
 
     public static void Limpiar() => Dias.Clear();
+}
+
+/// <summary>Cookie de la empresa activa del usuario.</summary>
+public static class UsuarioEmpresasStore
+{
+    public const string CookieEmpresaActiva = "ECP_EmpresaActiva";
+}
+
+/// <summary>Opciones de las actualizaciones del portal.</summary>
+public static class ActualizacionOpciones
+{
+    /// <summary>Version que se supone instalada cuando el ensamblado no trae la suya.</summary>
+    public const string DefaultInstalada = "1.0.0";
 }
