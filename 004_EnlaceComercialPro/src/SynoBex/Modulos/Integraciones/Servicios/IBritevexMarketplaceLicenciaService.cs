@@ -2,9 +2,9 @@
  * Contract that queries a license's state by serial, optionally for a product id, and supports
  * cancellation.
  */
-using SynoBex.Modulos.Integraciones.Modelos;
+using EnlaceComercialPro.Modulos.Integraciones.Modelos;
 
-namespace SynoBex.Modulos.Integraciones.Servicios;
+namespace EnlaceComercialPro.Modulos.Integraciones.Servicios;
 
 public interface IBritevexMarketplaceLicenciaService
 {

@@ -2,7 +2,7 @@
  * Holds a cookie string for the quoting client, with its origin, its last update time in UTC, and
  * whether it is held in memory.
  */
-namespace SynoBex.Modulos.Integraciones.Servicios;
+namespace EnlaceComercialPro.Modulos.Integraciones.Servicios;
 
 public interface ICotizadorCookieStore
 {
