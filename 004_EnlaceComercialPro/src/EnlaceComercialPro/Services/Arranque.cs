@@ -5,6 +5,7 @@
  * Map*Endpoints extensions and the pipeline middleware with the ReglasCanalizacion rules.
  */
 using EnlaceComercialPro.Middleware;
+using EnlaceComercialPro.Modulos.Integraciones.Servicios;
 using EnlaceComercialPro.Modulos.Plataforma;
 using EnlaceComercialPro.Modulos.Plataforma.Controllers;
 using EnlaceComercialPro.Modulos.Plataforma.Servicios;
@@ -102,7 +103,10 @@ public static class Arranque
     }
 
     /// <summary>AddCrmModule, AddVentasModule, ... : one line per module as it enters the build.</summary>
-    public static void AgregarModulosComerciales(IServiceCollection services) { }
+    public static void AgregarModulosComerciales(IServiceCollection services)
+    {
+        services.AddIntegracionesModule();
+    }
 
     public static void AgregarTareasSegundoPlano(IServiceCollection services)
     {
