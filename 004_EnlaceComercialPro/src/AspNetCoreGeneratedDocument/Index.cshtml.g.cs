@@ -1,4 +1,5 @@
 #pragma warning disable 1591
+[assembly: global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemAttribute(typeof(AspNetCoreGeneratedDocument.Modulos_Marketing_Views_Landings_Index), @"mvc.1.0.view", @"/Modulos/Marketing/Views/Landings/Index.cshtml")]
 
 namespace AspNetCoreGeneratedDocument
 {
@@ -18,68 +19,52 @@ using EnlaceComercialPro
     ;
     #nullable restore
     #line 2 "/home/runner/work/pelvetor/pelvetor/EnlaceComercialPro/Modulos/Marketing/Views/_ViewImports.cshtml"
-using EnlaceComercialPro.Marketing
 
 #line default
 #line hidden
 #nullable disable
-    ;
     #nullable restore
     #line 3 "/home/runner/work/pelvetor/pelvetor/EnlaceComercialPro/Modulos/Marketing/Views/_ViewImports.cshtml"
-using EnlaceComercialPro.Marketing.Services
 
 #line default
 #line hidden
 #nullable disable
-    ;
     #nullable restore
     #line 4 "/home/runner/work/pelvetor/pelvetor/EnlaceComercialPro/Modulos/Marketing/Views/_ViewImports.cshtml"
-using EnlaceComercialPro.Marketing.Services.Config
 
 #line default
 #line hidden
 #nullable disable
-    ;
     #nullable restore
     #line 5 "/home/runner/work/pelvetor/pelvetor/EnlaceComercialPro/Modulos/Marketing/Views/_ViewImports.cshtml"
-using EnlaceComercialPro.Marketing.Services.Data
 
 #line default
 #line hidden
 #nullable disable
-    ;
     #nullable restore
     #line 6 "/home/runner/work/pelvetor/pelvetor/EnlaceComercialPro/Modulos/Marketing/Views/_ViewImports.cshtml"
-using EnlaceComercialPro.Marketing.Services.Models
 
 #line default
 #line hidden
 #nullable disable
-    ;
     #nullable restore
     #line 7 "/home/runner/work/pelvetor/pelvetor/EnlaceComercialPro/Modulos/Marketing/Views/_ViewImports.cshtml"
-using EnlaceComercialPro.Marketing.Services.Security
 
 #line default
 #line hidden
 #nullable disable
-    ;
     #nullable restore
     #line 8 "/home/runner/work/pelvetor/pelvetor/EnlaceComercialPro/Modulos/Marketing/Views/_ViewImports.cshtml"
-using EnlaceComercialPro.Marketing.ViewModels
 
 #line default
 #line hidden
 #nullable disable
-    ;
     #nullable restore
     #line 9 "/home/runner/work/pelvetor/pelvetor/EnlaceComercialPro/Modulos/Marketing/Views/_ViewImports.cshtml"
-using EnlaceComercialPro.Marketing.ViewComponents
 
 #line default
 #line hidden
 #nullable disable
-    ;
     #nullable restore
     #line 10 "/home/runner/work/pelvetor/pelvetor/EnlaceComercialPro/Modulos/Marketing/Views/_ViewImports.cshtml"
 using EnlaceComercialPro.TagHelpers

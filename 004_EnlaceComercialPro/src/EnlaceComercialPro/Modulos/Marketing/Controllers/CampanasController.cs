@@ -37,7 +37,7 @@ namespace EnlaceComercialPro.Modulos.Marketing.Controllers
         private string Usuario() => User.Identity?.Name ?? "sistema";
 
         [HttpGet("")]
-        public IActionResult Index() => View();
+        public IActionResult Index() => View("~/Modulos/Marketing/Views/Campanas/Index.cshtml");
 
         [HttpGet("api/list")]
         public async Task<IActionResult> Listar()

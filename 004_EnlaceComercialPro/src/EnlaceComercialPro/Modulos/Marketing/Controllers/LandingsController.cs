@@ -35,10 +35,10 @@ public class LandingsController : Controller
     private string? Emp() { try { return HttpContext?.NivelActual(); } catch { return null; } }
 
     [HttpGet("")]
-    public IActionResult Index() => View();
+    public IActionResult Index() => View("~/Modulos/Marketing/Views/Landings/Index.cshtml");
 
     [HttpGet("editor")]
-    public IActionResult Editor() => View();
+    public IActionResult Editor() => View("~/Modulos/Marketing/Views/Landings/Editor.cshtml");
 
     [HttpGet("api/list")]
     public async Task<IActionResult> Listar()

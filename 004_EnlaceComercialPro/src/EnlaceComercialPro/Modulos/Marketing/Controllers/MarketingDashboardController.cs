@@ -19,7 +19,7 @@ public class MarketingDashboardController : Controller
     public MarketingDashboardController(IMarketingDashboardService svc) { _svc = svc; }
 
     [HttpGet("")]
-    public IActionResult Index() => View();
+    public IActionResult Index() => View("~/Modulos/Marketing/Views/Marketing/Index.cshtml");
 
     [HttpGet("api/embudo")]
     public async Task<IActionResult> Embudo(int dias = 90)

@@ -137,7 +137,7 @@ namespace EnlaceComercialPro.Modulos.Marketing.Servicios
         }
 
         /// <summary>Crear (IdLanding==0) o actualizar. Unicidad de slug; valida y normaliza campos.</summary>
-        public async Task<(bool Ok, string Error, int Id)> GuardarAsync(LandingPage lp, string empresa, string usuario)
+        public async Task<(bool ok, string error, int id)> GuardarAsync(LandingPage lp, string empresa, string usuario)
         {
             // A blank slug falls back to the name, and the result always goes through Slugify, so
             // a typed 'Mi URL' is stored as 'mi-url'.

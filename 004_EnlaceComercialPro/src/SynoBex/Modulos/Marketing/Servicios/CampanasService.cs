@@ -1,12 +1,13 @@
 using Dapper;
-using SynoBex.Modulos.Crm.Servicios.Outbox;
-using SynoBex.Modulos.Plataforma.Datos;
-using SynoBex.Modulos.Soporte.Servicios;
-using SynoBex.Services;
+using EnlaceComercialPro.Modulos.Crm.Servicios.Outbox;
+using EnlaceComercialPro.Modulos.Plataforma.Datos;
+using EnlaceComercialPro.Modulos.Soporte.Servicios;
+using EnlaceComercialPro.Modulos.Plataforma.Servicios;
+using EnlaceComercialPro.Services;
 using System.Globalization;
 using System.Text.Json;
 
-namespace SynoBex.Modulos.Marketing.Servicios;
+namespace EnlaceComercialPro.Modulos.Marketing.Servicios;
 
 /// <summary>Implementación de gestión de campañas y segmentación.</summary>
 public class CampanasService : ICampanasService
@@ -468,7 +469,7 @@ public class CampanasService : ICampanasService
                 CuerpoTexto = SustituirVariables(camp.CuerpoTexto, ctx),
                 IdProspecto = idProspecto,
                 PermiteBaja = true
-            }, origen: $"Campaña:{idCampana}");
+            }, creadoPor: $"Campaña:{idCampana}");
             // The outbox id comes first so it can be stored. Each pending row is written on its
             // own new connection.
             using var ec = _db.AbrirMaestra();

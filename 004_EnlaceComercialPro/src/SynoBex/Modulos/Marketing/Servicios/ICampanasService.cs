@@ -2,7 +2,9 @@
  * Email campaign contract: list, get, create and update campaigns, preview a segment, send now or
  * process a queued campaign, report results, and refresh or read the cached fiscal data.
  */
-namespace SynoBex.Modulos.Marketing.Servicios;
+using EnlaceComercialPro.Modulos.Plataforma.Servicios;
+
+namespace EnlaceComercialPro.Modulos.Marketing.Servicios;
 
 /// <summary>Campañas de email marketing.</summary>
 public interface ICampanasService

@@ -3,7 +3,7 @@
  * deleting and publishing pages, saving a design as HTML and CSS, view and lead counters, and slug
  * generation. GetBySlugPublicoAsync takes no company, and GuardarDisenoAsync needs a non-null one.
  */
-namespace SynoBex.Modulos.Marketing.Servicios;
+namespace EnlaceComercialPro.Modulos.Marketing.Servicios;
 
 /// <summary>Landing pages y formularios embebibles.</summary>
 public interface ILandingPageService

@@ -1,7 +1,7 @@
 /*
  * Contract for the marketing funnel over a day window, optionally for one company.
  */
-namespace SynoBex.Modulos.Marketing.Servicios;
+namespace EnlaceComercialPro.Modulos.Marketing.Servicios;
 
 /// <summary>Dashboard ejecutivo de marketing (embudo).</summary>
 public interface IMarketingDashboardService

@@ -3,7 +3,7 @@
  * with EnviarAsync, process one batch per call with ProcesarTandaAsync, and report. Segments use
  * the same FiltroSegmento as email campaigns.
  */
-namespace SynoBex.Modulos.Marketing.Servicios;
+namespace EnlaceComercialPro.Modulos.Marketing.Servicios;
 
 /// <summary>Campañas masivas por WhatsApp: segmento → cola → envío por tandas → reporte.</summary>
 public interface IWhatsAppCampanasService

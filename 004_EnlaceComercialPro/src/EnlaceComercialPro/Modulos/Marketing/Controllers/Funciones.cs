@@ -1,0 +1,33 @@
+/*
+ * What the landing-page controller asks of the signed-in user and the request, written from its
+ * callers: the function that guards the writes (the permission the controller's filter names), the
+ * same role-or-permission rule RequiresPermissionAttribute applies, and the active company.
+ */
+using System.Security.Claims;
+using EnlaceComercialPro.Services;
+using Microsoft.AspNetCore.Http;
+using Microsoft.Extensions.DependencyInjection;
+
+namespace EnlaceComercialPro.Modulos.Marketing.Controllers;
+
+public static class Funciones
+{
+    public const string CRM_CONFIG_LANDINGS = "CrmConfiguracion.Landings";
+}
+
+public static class FuncionesUsuario
+{
+    private static readonly string[] RolesConTodo = { "Administrador", "Super Administrador", "Supervisor" };
+
+    public static bool TieneFuncion(this ClaimsPrincipal user, string funcion)
+    {
+        if (user?.Identity?.IsAuthenticated != true) return false;
+        var rol = user.FindFirst(EnlaceComercialPro.Services.ClaimTypes.Role)?.Value ?? "";
+        if (RolesConTodo.Contains(rol, StringComparer.OrdinalIgnoreCase)) return true;
+        var permisos = user.FindFirst(EnlaceComercialPro.Services.ClaimTypes.Permissions)?.Value ?? "";
+        return permisos.Split(',').Select(p => p.Trim()).Contains(funcion);
+    }
+
+    public static string? NivelActual(this HttpContext ctx)
+        => ctx.RequestServices.GetService<ICompanyContext>()?.EmpresaActual;
+}
