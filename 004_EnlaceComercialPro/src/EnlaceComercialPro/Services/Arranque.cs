@@ -100,6 +100,7 @@ public static class Arranque
         services.AddSingleton<PersonalBases>();
         services.AddScoped<LicenciaEstadoServicio>();
         services.AddScoped<SistemaEstadoServicio>();
+        services.AddScoped<EnlaceSuite.Shared.Services.ISuiteContextProvider, EcpSuiteContextProvider>();
     }
 
     /// <summary>AddCrmModule, AddVentasModule, ... : one line per module as it enters the build.</summary>
