@@ -8,6 +8,7 @@
  * helpers, set attributes, run them, write the output and end the scope.
  */
 #pragma warning disable 1591
+[assembly: global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemAttribute(typeof(AspNetCoreGeneratedDocument.Modulos_Nomina_Views_NominasSDK_Index), @"mvc.1.0.view", @"/Modulos/Nomina/Views/NominasSDK/Index.cshtml")]
 
 namespace AspNetCoreGeneratedDocument
 {
@@ -18,17 +19,17 @@ namespace AspNetCoreGeneratedDocument
     using Microsoft.AspNetCore.Mvc.ViewFeatures;
     #nullable restore
 #line 1 "C:\Users\zalvonor\Documents\ProyectosDotnet\EnlaceSuite\Modulos\Nomina\Views\_ViewImports.cshtml"
-using QuareNo.Data
+using QuareNo.Motor.Datos
 #nullable disable
     ;
 #nullable restore
 #line 2 "C:\Users\zalvonor\Documents\ProyectosDotnet\EnlaceSuite\Modulos\Nomina\Views\_ViewImports.cshtml"
-using QuareNo.ViewModels
+using QuareNo.Motor.Modelo
 #nullable disable
     ;
 #nullable restore
 #line 1 "C:\Users\zalvonor\Documents\ProyectosDotnet\EnlaceSuite\Modulos\Nomina\Views\NominasSDK\Index.cshtml"
-using EnlaceComercialPro.Middleware
+using EnlaceComercialPro.Services
 
 #nullable disable
     ;

@@ -8,6 +8,7 @@
  * NominaDashboard object was supplied.
  */
 #pragma warning disable 1591
+[assembly: global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemAttribute(typeof(AspNetCoreGeneratedDocument.Modulos_Nomina_Views_Nomina_Index), @"mvc.1.0.view", @"/Modulos/Nomina/Views/Nomina/Index.cshtml")]
 namespace AspNetCoreGeneratedDocument
 {
     using global::System;

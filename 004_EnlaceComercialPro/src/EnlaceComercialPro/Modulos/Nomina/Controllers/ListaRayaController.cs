@@ -10,7 +10,7 @@
 using System.Data.Common;
 using System.Linq;
 using EnlaceComercialPro.Filters;
-using EnlaceComercialPro.Modulos.Nomina.Services;
+using EnlaceComercialPro.Modulos.Nomina.Servicios;
 using EnlaceComercialPro.Modulos.Plataforma.Servicios;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;

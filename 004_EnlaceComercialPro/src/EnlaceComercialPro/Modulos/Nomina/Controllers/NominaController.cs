@@ -40,7 +40,7 @@ public class NominaController : Controller
         {
             // The catalog is narrowed by the user's claims. If loading fails, the page still
             // renders with an empty list and an error message.
-            var empresas = ClaimsIdentityHelpers.FilterEmpresasForUser(User, await _catalog.ListAsync());
+            var empresas = NominaAcceso.Filtrar(User, await _catalog.ListAsync());
             ViewBag.NominaEmpresas = empresas;
         }
         catch (Exception)
@@ -66,7 +66,7 @@ public class NominaController : Controller
             }
         }
 
-        return View("Index");
+        return View("~/Modulos/Nomina/Views/Nomina/Index.cshtml");
     }
 
     /// <summary>
@@ -138,9 +138,9 @@ public class NominaController : Controller
         // An unknown name forces one catalog reload, so a company added since the last load can
         // still pass the second check.
         if (!_catalog.IsValid(db))
-            await _catalog.ListAsync(forceRefresh: true);
+            await _catalog.ListAsync(refresh: true);
 
-        if (!_catalog.IsValid(db) || !ClaimsIdentityHelpers.IsEmpresaAllowedForUser(User, db))
+        if (!_catalog.IsValid(db) || !NominaAcceso.Permitido(User, db))
         {
             if (isAjax)
                 return BadRequest(new { ok = false, error = "Empresa no válida." });

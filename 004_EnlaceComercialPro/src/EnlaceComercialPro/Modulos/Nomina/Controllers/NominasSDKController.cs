@@ -10,6 +10,7 @@
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
 using EnlaceComercialPro.Modulos.Nomina.Servicios;
+using SynoBex.Modulos.Nomina.Servicios;
 using Microsoft.Extensions.Logging;
 using EnlaceComercialPro.Modulos.Plataforma.Servicios;
 using EnlaceComercialPro.Filters;
@@ -121,9 +122,9 @@ public class NominasSDKController : Controller
             aniosAnt = System.Math.Max(0, (int)System.Math.Floor((System.DateTime.Today - fIngreso).TotalDays / 365.2425));
         // The bonus days, vacation days and premium percent come from seniority alone and feed
         // both the integration factor and the computed SBC, so both reflect the same year count.
-        var (diasAg, diasVac, primaVacPct) = CalculosNomina.DiasPrestacionesPorAntiguedad(aniosAnt);
-        var factor = CalculosNomina.FactorIntegracion(diasAg, diasVac, primaVacPct);
-        var sbcCalculado = CalculosNomina.SbcCalculado(d.SueldoDiario, diasAg, diasVac, primaVacPct);
+        var (diasAg, diasVac, primaVacPct) = NominaSbc.DiasPrestacionesPorAntiguedad(aniosAnt);
+        var factor = NominaSbc.FactorIntegracion(diasAg, diasVac, primaVacPct);
+        var sbcCalculado = NominaSbc.Sbc(d.SueldoDiario, diasAg, diasVac, primaVacPct);
         // Factor implícito en lo almacenado: salario integrado / salario diario.
         var factorAlmacenado = d.SueldoDiario > 0 ? System.Math.Round(d.SueldoIntegrado / d.SueldoDiario, 6) : 0m;
 
@@ -188,7 +189,7 @@ public class NominasSDKController : Controller
         var pdf = await _reciboPdf.GenerarPdfDesdeHtmlAsync(html);
         if (pdf is null || pdf.Length == 0) return Content(html, "text/html; charset=utf-8");
         // The download name is built from cod, ej and np; tp does not take part in it.
-        return File(pdf, "application/pdf", ReciboNominaPdfService.NombreArchivoPdf(cod, ej, np));
+        return File(pdf, "application/pdf", ReciboNominaPdfService.NombreArchivo(cod, ej, np));
     }
 
     /// <summary>
@@ -448,7 +449,7 @@ public class NominasSDKController : Controller
                 // A count above zero for this period and employee rejects with 400.
                 if (await NominaRepository.ExisteTimbradoAsync(cn, r.IdPeriodo, r.IdEmpleado) > 0)
                     return BadRequest(new { error = "Este recibo de nómina ya está timbrado ante el SAT." });
-                if (await NominaRepository.RecibosDelPeriodoAsync(cn, r.IdPeriodo) > 0 && !demo)
+                if (await NominaRepository.RecibosDelPeriodoAsync(cn, r.IdPeriodo) == 0 && !demo)
                     return BadRequest(new { error = "Este período de nómina no tiene recibos; primero genera los recibos en Coi." });
                 return null;
             }

@@ -114,7 +114,7 @@ public class PrestacionesController : ControllerBase
                 ["Ingreso"]    = FechaIso(x.Ingreso),
                 ["Baja"]       = FechaIso(x.Baja),
                 ["Salario $"]  = x.SalarioDiario,
-                [$"Periodos {a}"] = (x.Periodos ?? "") + (x.FuentePeriodos == "SAT" ? " (SAT)" : ""),
+                [$"Periodos {a}"] = string.Join(", ", x.Periodos ?? new()) + (x.FuentePeriodos == "SAT" ? " (SAT)" : ""),
                 [$"Dias Aguinaldo {a}"] = x.DiasAnio,
                 ["Aguinaldo ($)"]      = x.AguinaldoAnio,
                 ["Aguinaldo Pagado"]   = x.AguinaldoPagado,
@@ -134,7 +134,7 @@ public class PrestacionesController : ControllerBase
                 ["Vac Finiq Pagado"]   = x.VacFiniquitoPagado,
                 ["Vac Finiq Diferencia"]= x.VacFiniquitoDiferencia,
                 ["Ultimo Recibo"]      = FechaIso(x.UltimoRecibo),
-                ["Observaciones"]      = Trunc(x.Observaciones ?? "")
+                ["Observaciones"]      = Trunc(string.Join("; ", x.Observaciones ?? new()))
             }).ToList();
             // An empty service result and a status filter that matches nobody both end here with
             // 404 rather than an empty workbook.

@@ -6,8 +6,8 @@
  * only after every step succeeds.
  */
 using System.Data;
-using EnlaceComercialPro.Contracts;
 using EnlaceComercialPro.Filters;
+using EnlaceComercialPro.Modulos.Nomina.Datos;
 using EnlaceComercialPro.Modulos.Nomina.Modelos;
 using EnlaceComercialPro.Modulos.Plataforma.Servicios;
 using Microsoft.AspNetCore.Authorization;
@@ -59,9 +59,9 @@ public class SupervisoresController : Controller
     [HttpGet("")]
     public IActionResult Index()
     {
-        // Marks the shared module view as the payroll context before rendering it.
-        ViewData[EnlaceComercialPro.ViewContext.KEY] = EnlaceComercialPro.ViewContext.NOMINA;
-        return View("~/Modules/Nomina/Views/Shared/_Module.cshtml");
+        // Marks the page as the payroll module before rendering it.
+        ViewData["Modulo"] = "Nomina";
+        return View("~/Modulos/Nomina/Views/Supervisores/Index.cshtml");
     }
 
     /// <summary>Departamentos con sus personas y los candidatos a líder.</summary>
@@ -75,8 +75,8 @@ public class SupervisoresController : Controller
         await cn.OpenAsync();
         // Both queries share one open connection, and results are returned together in a single
         // JSON object.
-        var deps = await CpqData.Supervision.ListarDepartamentosPersonasAsync(cn);
-        var lideres = await CpqData.Supervision.ListarCandidatosLiderAsync(cn);
+        var deps = await SupervisoresDatos.DepartamentosAsync(cn);
+        var lideres = await SupervisoresDatos.CandidatosAsync(cn);
         return Json(new { departamentos = deps, candidatos = lideres });
     }
 
@@ -89,7 +89,7 @@ public class SupervisoresController : Controller
         await cn.OpenAsync();
         // The dep value is passed through unchecked, so which employees come back is decided
         // entirely by the data call.
-        return Json(await CpqData.Supervision.ListarEmpleadosDepartamentoAsync(cn, dep));
+        return Json(await SupervisoresDatos.EmpleadosAsync(cn, dep));
     }
 
     /// <summary>
@@ -124,7 +124,7 @@ public class SupervisoresController : Controller
         // (evita asignaciones con líder inválido).
         var lideres = cambios.Select(c => c.lider).Where(l => l > 0).Distinct().ToList();
         // Leader 0 means clear, so only positive distinct ids are checked, each one once.
-        var invalidos = await CpqData.Supervision.LideresInvalidosAsync(conn, lideres, tx);
+        var invalidos = await SupervisoresDatos.LideresInexistentesAsync(conn, lideres, tx);
         if (invalidos.Count > 0)
         {
             // Returning here disposes the uncommitted transaction, which rolls it back; the
@@ -137,7 +137,7 @@ public class SupervisoresController : Controller
         // the response.
         foreach (var c in cambios)
         {
-            cambiados += await CpqData.Supervision.AsignarAsync(conn, tx, c.idemp, c.lider);
+            cambiados += await SupervisoresDatos.AsignarAsync(conn, tx, c.idemp, c.lider);
         }
         // Commit runs only after every assignment call returns; an exception before this point
         // leaves the batch uncommitted.
@@ -156,7 +156,7 @@ public class SupervisoresController : Controller
         // The reset is committed as a single transaction, and its returned row count is reported
         // as limpiados.
         using var tx = (SqlTransaction)await cn.BeginTransactionAsync();
-        var filas = await CpqData.Supervision.ResetAsync(cn, tx);
+        var filas = await SupervisoresDatos.LimpiarAsync(cn, tx);
         tx.Commit();
         return Json(new { ok = true, limpiados = filas });
     }

@@ -44,7 +44,7 @@ public static class NominaConsultaDatos
             FROM nom10008 m WITH(NOLOCK)
             LEFT JOIN emp10002 e WITH(NOLOCK) ON e.claveEmpleado = m.codigo
             WHERE m.periodoInicio = @idPeriodo ORDER BY m.codigo";
-        return db.QueryAsync(sql, new { id = idPeriodo });
+        return db.QueryAsync(sql, new { idPeriodo });
     }
 
     /// <summary>
@@ -60,7 +60,7 @@ public static class NominaConsultaDatos
             INNER JOIN nom10007 l WITH(NOLOCK) ON l.codigo = m.codigo AND l.ejercicio = m.ejercicio AND l.numeroPeriodo = m.numeroPeriodo AND l.idTipoPeriodo = m.idTipoPeriodo
             WHERE m.periodoInicio = @idPeriodo AND m.codigo = @codigo
             ORDER BY CASE WHEN l.importe = 0 THEN 1 ELSE 0 END, l.clave, l.movimiento";
-        return db.QueryAsync(sql, new { id = idPeriodo, cod = codigo });
+        return db.QueryAsync(sql, new { idPeriodo, codigo });
     }
 
     /// <summary>
@@ -111,7 +111,7 @@ public static class NominaConsultaDatos
               AND enlace.fnNom10020 (c.codigo, 10, c.statusNivelCalculo, TC.idNivel, 0, OBJ.ejercicio, OBJ.numeroPeriodo, NORM.idNumPeriodoOBJ, OBJ.idTipoPeriodo, 1) < 0";
         // The query selects the constant 1 for the first match, so n is either 1 or the default 0
         // when nothing matched.
-        int n = await db.QueryFirstOrDefaultAsync<int>(sql, new { id = idPeriodo });
+        int n = await db.QueryFirstOrDefaultAsync<int>(sql, new { idPeriodo });
         return n > 0;
     }
 
@@ -138,7 +138,7 @@ public static class NominaConsultaDatos
                                                AND l.idTipoPeriodo = m.idTipoPeriodo
             WHERE m.periodoInicio = @idPeriodo {filtroEmpleado}
             ORDER BY m.codigo, l.clave, l.movimiento";
-        return db.QueryAsync(sql, new { id = idPeriodo, deptos });
+        return db.QueryAsync(sql, new { idPeriodo, deptos });
     }
 
     /// <summary>
@@ -151,7 +151,7 @@ public static class NominaConsultaDatos
                     WHERE id IN (SELECT DISTINCT ISNULL(NULLIF(idDepartamento,0),1) FROM emp10055 WITH(NOLOCK)
                                 WHERE idPeriodo = @idPeriodo AND ([status] = 2 OR [status] = 8))
                     ORDER BY id";
-        return db.QueryAsync(sql, new { id = idPeriodo });
+        return db.QueryAsync(sql, new { idPeriodo });
     }
 
     /// <summary>
@@ -164,7 +164,7 @@ public static class NominaConsultaDatos
                    activo, finalizado, diasPeriodo, idTipoPeriodo
             FROM nom10006
             WHERE id = @idPeriodo";
-        return db.QueryFirstOrDefaultAsync(sql, new { id = idPeriodo });
+        return db.QueryFirstOrDefaultAsync(sql, new { idPeriodo });
     }
 
     /// <summary>

@@ -84,7 +84,7 @@ public static class NominaReciboDatos
         ";
         return cn.QueryFirstOrDefaultAsync<NominaEmpleadoDetalle>(sql, new
         {
-            cod = codigo,
+            codigo,
         });
     }
 
@@ -129,10 +129,10 @@ public static class NominaReciboDatos
 
         return cn.QueryAsync<NominaReciboLinea>(sql, new
         {
-            cod = codigo,
-            ej = ejercicio,
-            np = numeroPeriodo,
-            tp = idTipoPeriodo
+            codigo,
+            ejercicio,
+            numeroPeriodo,
+            idTipoPeriodo
         });
     }
 
@@ -154,7 +154,7 @@ public static class NominaReciboDatos
 
         return cn.ExecuteScalarAsync<string?>(sql, new
         {
-            cod = codigo
+            codigo
         });
     }
 

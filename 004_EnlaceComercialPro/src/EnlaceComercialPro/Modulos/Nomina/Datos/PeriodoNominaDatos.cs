@@ -19,7 +19,7 @@ public static class PeriodoNominaDatos
     public static Task<int> AfectadoAsync(IDbConnection db, int idPeriodo, IDbTransaction? tx = null)
     {
         var sql = @"SELECT COUNT(*) FROM nom10009 WITH (NOLOCK) WHERE idPeriodo = @idPeriodo";
-        return db.ExecuteScalarAsync<int>(sql, new { p = idPeriodo }, transaction: tx);
+        return db.ExecuteScalarAsync<int>(sql, new { idPeriodo }, transaction: tx);
     }
 
     public static Task<int> CandadoAsync(IDbConnection db, IDbTransaction tx, int idPeriodo)
@@ -53,7 +53,7 @@ public static class PeriodoNominaDatos
                     AND i.statusPayroll = 1
               )
             OPTION (MAXDOP 4);";
-        return db.ExecuteScalarAsync<int>(sql, new { p = idPeriodo });
+        return db.ExecuteScalarAsync<int>(sql, new { idPeriodo });
     }
 
     /// <summary>
@@ -93,7 +93,7 @@ public static class PeriodoNominaDatos
             SELECT 0 AS ret, 'OK' AS msg;";
         // ExecuteAsync returns the affected-row count, not the SELECTed values. An error caught by
         // the CATCH block comes back as a result set rather than as an exception.
-        return db.ExecuteAsync(sql, new { p = idPeriodo }, tx);
+        return db.ExecuteAsync(sql, new { idPeriodo }, tx);
     }
 
     /// <summary>
@@ -111,6 +111,6 @@ public static class PeriodoNominaDatos
                 SELECT -16 AS ret, CAST(ERROR_NUMBER() AS VARCHAR)+': '+ERROR_MESSAGE() AS msg;
             END CATCH;
             SELECT 0 AS ret, 'OK' AS msg;";
-        return db.ExecuteAsync(sql, new { p = idPeriodo }, tx);
+        return db.ExecuteAsync(sql, new { idPeriodo }, tx);
     }
 }

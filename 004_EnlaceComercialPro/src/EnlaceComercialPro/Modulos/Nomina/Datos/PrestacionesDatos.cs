@@ -75,6 +75,21 @@ namespace EnlaceComercialPro.Modulos.Nomina.Datos
             db.ExecuteScalarAsync<DateTime?>(
                 "SELECT MAX(FechaDescarga) FROM iEmpleadosRecibosCFDI WHERE TimbradoCorrecto = 1;");
 
+        /// <summary>¿Tiene el detalle de percepciones las columnas MontoPeriodico y PaymentMethod que PercepcionesAsync(conSat: true) lee?</summary>
+        public static async Task<bool> NominaTieneTipoNominaAsync(IDbConnection db) =>
+            await db.ExecuteScalarAsync<int>(
+                @"SELECT COUNT(*) FROM INFORMATION_SCHEMA.COLUMNS
+                  WHERE (TABLE_NAME='iEmpleadosCFDIPercepciones_Completo' AND COLUMN_NAME='MontoPeriodico')
+                     OR (TABLE_NAME='iEmpleadosRecibosCFDI' AND COLUMN_NAME='PaymentMethod');") == 2;
+
+        /// <summary>
+        /// Movimientos IMSS de las constancias enviadas. Los lee el módulo Personal
+        /// (MovimientosImssService.MovimientosDeConstanciasAsync), que aún no está en el build: hasta
+        /// entonces falla y PrestacionesService toma los periodos de la fecha de ingreso.
+        /// </summary>
+        public static Task<List<EnlaceComercialPro.Modulos.Personal.Servicios.MovimientoConstancia>> MovimientosAsync(IDbConnection db) =>
+            throw new NotSupportedException("Los movimientos de constancias IMSS (módulo Personal) no están en el build.");
+
         /// <summary>Días pagados por periodo dentro de un rango de fechas.</summary>
         public static Task<IEnumerable<(string Codigo, DateTime Periodo, decimal DiasPagados)>> DiasPagadosAsync(IDbConnection db, DateTime y0, DateTime y1) =>
             db.QueryAsync<(string Codigo, DateTime Periodo, decimal DiasPagados)>(

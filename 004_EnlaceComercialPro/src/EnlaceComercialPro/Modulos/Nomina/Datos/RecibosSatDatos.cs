@@ -21,6 +21,19 @@ namespace EnlaceComercialPro.Modulos.Nomina.Datos
             db.ExecuteAsync(@"UPDATE iEmpleadosRecibosCFDI SET EstadoCancelacion = @estado, EstCan = @estCan WHERE ID = @id;", new { estado, estCan, id });
 
         /// <summary>
+        /// Vuelve a poner en cola (EstCan NULL) los recibos timbrados de los últimos <paramref name="dias"/>
+        /// días que no están cancelados, para que el SAT se consulte de nuevo; sin base comercial del
+        /// mismo RFC no marca nada.
+        /// </summary>
+        public static Task<int> MarcarPendientesAsync(IDbConnection db, string? comercialMismoRfc, int dias) =>
+            string.IsNullOrEmpty(comercialMismoRfc)
+                ? Task.FromResult(0)
+                : db.ExecuteAsync(@"UPDATE iEmpleadosRecibosCFDI SET EstCan = NULL
+                                    WHERE TimbradoCorrecto = 1 AND EstCan IS NOT NULL
+                                      AND ISNULL(EstadoCancelacion,'') <> 'Cancelado'
+                                      AND PagoDesde >= DATEADD(day, -@dias, CAST(GETDATE() AS date));", new { dias });
+
+        /// <summary>
         /// Returns up to n stamped receipts whose EstCan is still null, newest PagoDesde first,
         /// with ID breaking ties. T needs ID and UUID properties for Dapper to fill. Once
         /// GuardarEstadoAsync stores a non-null estCan, that receipt stops appearing here.

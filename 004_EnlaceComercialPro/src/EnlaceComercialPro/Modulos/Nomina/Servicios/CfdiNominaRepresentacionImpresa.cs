@@ -349,7 +349,7 @@ body{background:#fff;color:#1A1A1A;font-size:8pt;line-height:1.2}
         // minus deductions. " M.N." is appended to the converted text before HTML encoding.
         sb.Append(@"<tr><td>Total deducciones</td><td class=""n"">$").Append(Monto(Dec(d, "TotalDeducciones"))).Append(@"</td></tr>")
           .Append(@"<tr><td><b>Neto a pagar</b></td><td class=""n""><b>$").Append(Monto(totalAdvantageNeto)).Append(@"</b></td></tr></tbody></table>")
-          .Append(@"<div class=""cTotL""><b>Importe con letra</b>").Append(Html(NumeroALetras.Convertir(totalAdvantageNeto) + " M.N.")).Append(@"</div></div>");
+          .Append(@"<div class=""cTotL""><b>Importe con letra</b>").Append(Html(EnlaceComercialPro.Services.NumeroALetrasHelper.ConvertirPesos(totalAdvantageNeto))).Append(@"</div></div>");
 
         // ── QR + datos del timbre + sellos ──
         sb.Append(@"<div class=""cSel""><div class=""gr""><div class=""qr""><img src=""").Append(qr).Append(@""" alt=""QR SAT""/></div><div class=""cDoc"">")

@@ -940,15 +940,15 @@ public class CfdiNominaXmlBuilder
         string? antigüedadSatActual = null;
         // The start date is parsed with the invariant culture; a blank or unparsable date leaves
         // seniority unset and the attribute is left out.
-        if (!EsVacio(recFechaInicioRelacionActual) && DateTime.TryParse(recFechaInicioRelacionActual, CultureInfo.InvariantCulture, DateTimeStyles.None, out DateTime f))
+        if (!EsVacio(recFechaInicioRelacionActual) && DateTime.TryParse(recFechaInicioRelacionActual, CultureInfo.InvariantCulture, DateTimeStyles.None, out DateTime fIni))
         {
             DateTime fechaFinActual;
             // Seniority ends at the period's final date, or today when that date cannot be parsed.
             DateTime dt = (DateTime.TryParse(per.Fin, CultureInfo.InvariantCulture, DateTimeStyles.None, out fechaFinActual)) ? fechaFinActual : DateTime.Today;
-            if (f > dt) res.Errores.Add($"La fecha de inicio de la relación laboral del empleado '{recFechaInicioRelacionActual}' no puede ser posterior a la fecha final del periodo '{per.Fin}'.");
+            if (fIni > dt) res.Errores.Add($"La fecha de inicio de la relación laboral del empleado '{recFechaInicioRelacionActual}' no puede ser posterior a la fecha final del periodo '{per.Fin}'.");
             // Seniority is whole weeks, floored and never negative. Dates 60 days apart give 60 /
             // 7 = 8.57, so "P8W".
-            int num = Math.Max(0, (int)Math.Floor((dt - f).TotalDays / 7.0));
+            int num = Math.Max(0, (int)Math.Floor((dt - fIni).TotalDays / 7.0));
             antigüedadSatActual = "P" + num.ToString(CultureInfo.InvariantCulture) + "W";
         }
         // Period-level SBC and SDI override the employee file values when they are positive; a

@@ -102,7 +102,7 @@ public sealed class NominaRecibosSatMonitor : BackgroundService
             EstatusCfdiSat? res = null;
             try
             {
-                res = await SatEstatusConsultor.Consultar(
+                res = await SatConsultaCfdi.ConsultarAsync(
                     http, r.RfcEmisor!, r.RfcReceptor!, r.Total.Value, r.Uuid, ct);
             }
             catch (OperationCanceledException) when (ct.IsCancellationRequested)

@@ -9,7 +9,7 @@
 using Dapper;
 using Microsoft.Data.SqlClient;
 using EnlaceComercialPro.Modulos.Nomina.Modelos;
-using EnlaceComercialPro.Modulos.Nomina.Servicios.Sql;
+using EnlaceComercialPro.Modulos.Nomina.Datos;
 using EnlaceComercialPro.Modulos.Plataforma.Servicios;
 
 namespace EnlaceComercialPro.Modulos.Nomina.Servicios;
@@ -38,19 +38,19 @@ public class NominaRepository
     public async Task<IEnumerable<NominaEmpleado>> GetEmpleadosAsync(string? estado = null)
     {
         await using var cn = Conectar();
-        return await NominaSql.ObtenerEmpleadosAsync(cn, estado);
+        return await NominaReciboDatos.EmpleadosAsync(cn, estado);
     }
 
     public async Task<NominaEmpleadoDetalle?> GetEmpleadoDetalleAsync(string codigo)
     {
         await using var cn = Conectar();
-        return await NominaSql.ObtenerEmpleadoDetalleAsync(cn, codigo);
+        return await NominaReciboDatos.EmpleadoDetalleAsync(cn, codigo);
     }
 
     public async Task<IEnumerable<NominaPeriodo>> GetPeriodosAsync()
     {
         await using var cn = Conectar();
-        return await NominaSql.ObtenerPeriodosAsync(cn);
+        return await NominaReciboDatos.PeriodosAsync(cn);
     }
 
     /// <summary>Recibo de un empleado en un periodo: lineas agrupadas + nombre del empleado.</summary>
@@ -59,12 +59,12 @@ public class NominaRepository
         await using var cn = Conectar();
         // The lines are materialized once because they are counted, scanned by Any and then
         // iterated.
-        var lineas = (await NominaSql.ObtenerReciboLineasAsync(cn, codigo, ejercicio, numeroPeriodo, idTipoPeriodo)).ToList();
+        var lineas = (await NominaReciboDatos.ReciboLineasAsync(cn, codigo, ejercicio, numeroPeriodo, idTipoPeriodo)).ToList();
         // An empty result means no slip exists for that employee and period, so the name lookup is
         // skipped.
         if (lineas.Count == 0) return null;
 
-        var empleado = await NominaSql.ObtenerEmpleadoNombreAsync(cn, codigo);
+        var empleado = await NominaReciboDatos.NombreEmpleadoAsync(cn, codigo);
         // If the name lookup returns null, the employee code is used as the display name.
         var recibo = new NominaRecibo { Codigo = codigo, Empleado = empleado ?? codigo, Ejercicio = ejercicio, Periodo = numeroPeriodo };
         // True when any D line numbered 1354 or 1350 has a positive amount; this decides which
@@ -92,13 +92,37 @@ public class NominaRepository
         num == 5687 || num == 5678 || num == 5718 || num == 5719 ||
         (hasD49 ? num == 1346 || num == 1292 : num == 1354 || num == 1350);
 
+    // Timbrado: candado de sesión, historial y recibos (CfdiTimbradoDatos / NominaConsultaDatos).
+    public static Task<int> AdquirirCandadoAsync(SqlConnection cn, string recurso) => CfdiTimbradoDatos.TomarCandadoSesionAsync(cn, recurso);
+
+    public static Task<int> LiberarCandadoAsync(SqlConnection cn, string recurso) => CfdiTimbradoDatos.LiberarCandadoSesionAsync(cn, recurso);
+
+    public static Task<int> ExisteTimbradoAsync(SqlConnection cn, int idPeriodo, int idEmpleado) => CfdiTimbradoDatos.TimbradosDelEmpleadoAsync(cn, idPeriodo, idEmpleado);
+
+    public static async Task<int> RecibosDelPeriodoAsync(SqlConnection cn, int idPeriodo) => (await NominaConsultaDatos.RecibosPeriodoAsync(cn, idPeriodo)).Count();
+
+    /// <summary>Registra el recibo timbrado (per, emp, uuid, fecha, usr) en el historial Nomina.CfdiTimbrado.</summary>
+    public static Task<int> RegistrarReciboTimbradoAsync(SqlConnection cn, dynamic r)
+    {
+        var fecha = DateTime.TryParse((string?)r.fecha, System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.None, out DateTime f) ? f : DateTime.Now;
+        return CfdiTimbradoDatos.RegistrarAsync(cn, new
+        {
+            IdCierre = (int?)null, IdPeriodo = (int)r.per, IdEmpleado = (int)r.emp, TipoRecibo = "Nomina",
+            Estado = "Timbrado", Motivo = (string?)null, Modalidad = (string?)null, UUID = (string)r.uuid,
+            FechaTimbrado = fecha, Anio = fecha.Year, EstadoCancelacion = (string?)null, MensajeCancelacion = (string?)null,
+            IdCanceladoPorUUID = (string?)null, FechaProximaConsulta = (DateTime?)null, Reintentos = 0,
+            ComplIedBorrador = (string?)null, ComplIedGuardadoParcial = (string?)null, Intento = 1,
+            NumeroCfdi = (string?)null, Certificado = (string?)null, Usuario = (string?)r.usr
+        });
+    }
+
     /// <summary>Agregado operativo del dashboard Nomina.</summary>
     public Task<NominaDashboard> GetDashboardAsync() => GetDashboardAsync(_company.ConnectionString);
 
     public async Task<NominaDashboard> GetDashboardAsync(string connectionString)
     {
         await using var cn = new SqlConnection(connectionString);
-        var (kpis, deptos, periodos, proximo) = await NominaSql.ObtenerDashboardAsync(cn);
+        var (kpis, deptos, periodos, proximo) = await NominaReciboDatos.TableroAsync(cn);
         periodos.Reverse(); // de mas antiguo a mas reciente para los graficos
         // UltimoCalculado takes the last element after the reversal, which is the first one the
         // query returned, or the default when there are no periods.

@@ -22,6 +22,15 @@ public static class NominaSbc
     public static decimal Sbc(decimal sueldoDiario, decimal diasAguinaldo, decimal diasVacaciones, decimal primaPct)
         => Math.Round(sueldoDiario * FactorIntegracion(diasAguinaldo, diasVacaciones, primaPct), 2, MidpointRounding.AwayFromZero);
 
+    /// <summary>
+    /// Prestaciones de ley por antigüedad (QuareNo VacacionesLft): aguinaldo, días de vacaciones y
+    /// prima vacacional %. Antes del primer año se integra con los días del primer año.
+    /// </summary>
+    public static (decimal diasAguinaldo, decimal diasVacaciones, decimal primaPct) DiasPrestacionesPorAntiguedad(int anios)
+        => (QuareNo.Motor.Fiscal.VacacionesLft.AguinaldoMinimoDias,
+            QuareNo.Motor.Fiscal.VacacionesLft.Dias(Math.Max(1, anios)),
+            QuareNo.Motor.Fiscal.VacacionesLft.PrimaMinimaPct);
+
     /// <summary>Prestaciones mínimas: vacaciones, prima adicional y prima dominical.</summary>
     public static (decimal diasVac, decimal primaVac, decimal primaDom) PrestacionLftMinima(int anios)
     {

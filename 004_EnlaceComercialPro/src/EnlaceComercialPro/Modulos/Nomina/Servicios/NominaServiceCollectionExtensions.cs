@@ -3,8 +3,7 @@
  * and SaciTimbradoClient as scoped services, so each request scope gets its own instance, and runs
  * NominaRecibosSatMonitor as a background hosted service for the app's lifetime.
  */
-using EnlaceComercialPro.Modulos.Nomina.Pdf;
-using EnlaceComercialPro.Modulos.Nomina.Repositorios;
+using SynoBex.Modulos.Nomina.Servicios;
 
 namespace EnlaceComercialPro.Modulos.Nomina.Servicios;
 

@@ -6,6 +6,7 @@
  * the days worked, compares owed against paid amounts, and appends text notes to Observaciones.
  * The static helpers count days, round amounts and format dates for those notes.
  */
+using EnlaceComercialPro.Modulos.Nomina.Datos;
 using EnlaceComercialPro.Modulos.Nomina.Modelos;
 using EnlaceComercialPro.Modulos.Personal.Servicios;
 using EnlaceComercialPro.Modulos.Plataforma.Servicios;
@@ -38,7 +39,7 @@ namespace EnlaceComercialPro.Modulos.Nomina.Servicios
 
         /// <summary>Días de vacaciones que corresponden a un año de servicio.</summary>
         public static int DiasVacaciones(int anioServicio)
-            => TablaVacaciones.DiasPorAnioServicio(anioServicio);
+            => QuareNo.Motor.Fiscal.VacacionesLft.Dias(anioServicio);
 
         /// <summary>
         /// Counts both ends inclusively, so 1 Jan to 31 Jan gives 31, and a same-day period gives
@@ -78,11 +79,11 @@ namespace EnlaceComercialPro.Modulos.Nomina.Servicios
 
             // A null or any value other than 1 returns an empty list and no constancia date,
             // before any other query runs.
-            if ((await PrestacionesConsultas.ExpedienteDisponibleAsync(con)).GetValueOrDefault() != 1)
+            if ((await PrestacionesDatos.HayExpedientesAsync(con)).GetValueOrDefault() != 1)
                 return (new List<PrestacionEmpleado>(), null);
 
             // ── Q0: expediente ────────────────────────────────────────
-            var expediente = (await PrestacionesConsultas.ObtenerExpedienteAsync(con)).ToList();
+            var expediente = (await PrestacionesDatos.ExpedientesAsync(con)).ToList();
 
             // These stay empty when payroll is unavailable, so every active employee then gets the
             // "no receipts" note and zero paid amounts.
@@ -90,23 +91,23 @@ namespace EnlaceComercialPro.Modulos.Nomina.Servicios
             var ultimoReciboPorCurp = new Dictionary<string, DateTime>();
             DateTime? ultimaConstancia = null;
 
-            if ((await PrestacionesConsultas.NominaDisponibleAsync(con)).GetValueOrDefault() == 1)
+            if ((await PrestacionesDatos.HayRecibosCfdiAsync(con)).GetValueOrDefault() == 1)
             {
                 // ── Q1: percepciones de aguinaldo y vacaciones ────────────
-                var conTipoNomina = await PrestacionesConsultas.NominaTieneTipoNominaAsync(con);
-                percepciones = (await PrestacionesConsultas.ObtenerPercepcionesAsync(con, conTipoNomina)).ToList();
+                var conTipoNomina = await PrestacionesDatos.NominaTieneTipoNominaAsync(con);
+                percepciones = (await PrestacionesDatos.PercepcionesAsync(con, conTipoNomina)).ToList();
 
-                foreach (var (curp, fecha) in await PrestacionesConsultas.ObtenerUltimosRecibosAsync(con))
+                foreach (var (curp, fecha) in await PrestacionesDatos.UltimoReciboPorCurpAsync(con))
                     ultimoReciboPorCurp[curp] = fecha;
 
-                ultimaConstancia = await PrestacionesConsultas.ObtenerUltimaConstanciaAsync(con);
+                ultimaConstancia = await PrestacionesDatos.UltimaDescargaAsync(con);
             }
 
             // ── Días pagados en nómina por CURP (intervalos dentro del año) ──
             var diasPagadosPorCurp = new Dictionary<string, List<(DateTime Desde, DateTime Hasta)>>();
-            if ((await PrestacionesConsultas.NominaDisponibleAsync(con)).GetValueOrDefault() == 1)
+            if ((await PrestacionesDatos.HayRecibosCfdiAsync(con)).GetValueOrDefault() == 1)
             {
-                foreach (var (curp, fecha, dias) in await PrestacionesConsultas.ObtenerDiasPagadosAsync(con, y0, y1))
+                foreach (var (curp, fecha, dias) in await PrestacionesDatos.DiasPagadosAsync(con, y0, y1))
                 {
                     // Each payment is taken to cover the days ending on its date. For example, a
                     // payment dated 15 Mar for 14.5 days rounds up to 15 and covers 1 Mar to 15
@@ -130,7 +131,7 @@ namespace EnlaceComercialPro.Modulos.Nomina.Servicios
             // back to the hire-date branch below.
             try
             {
-                var movimientos = await PrestacionesConsultas.ObtenerMovimientosAsync(con);
+                var movimientos = await PrestacionesDatos.MovimientosAsync(con);
                 // Within one date, ALTA sorts before MODIFICACION and both sort before anything
                 // else. A same-day hire and termination therefore opens and then closes a one-day
                 // period.

@@ -9,7 +9,6 @@
  */
 using Dapper;
 using EnlaceComercialPro.Modulos.Nomina.Modelos;
-using EnlaceComercialPro.Modulos.Nomina.Repositorios;
 using EnlaceComercialPro.Modulos.Plataforma.Servicios;
 using EnlaceComercialPro.Services;
 using Microsoft.Data.SqlClient;
@@ -407,8 +406,8 @@ SELECT
 
         // ---- Neto a pagar ----
         var neto = Math.Round(r.Neto, 2);
-        // Monto en letra; se antepone "CERO " cuando el neto es cero.
-        var netoLetra = (neto == 0 ? "CERO " : "") + NumeroALetrasMx.EnLetras(neto);
+        // Monto en letra (un neto de cero da "CERO PESOS 00/100 M.N.").
+        var netoLetra = NumeroALetrasHelper.ConvertirPesos(neto);
         // The words and the figure both come from the same rounded neto, so they agree. The words
         // are escaped because they are plain text inside the cell.
         sb.Append("<table class=\"neto\"><tr><td class=\"nlab\">NETO A PAGAR: *** ").Append(E(netoLetra)).Append(" ***</td><td class=\"nimp\">$ ").Append(Num(neto)).Append("</td></tr></table>");

@@ -14,6 +14,9 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Datos;
 
 public sealed class NominaSchemaProvisioner
 {
+    /// <summary>Employee table of the installed payroll schema (beside dbo.NomRecibo, dbo.NomVacacion...).</summary>
+    public const string Emp = "dbo.NomEmpleado";
+
     /// <summary>
     /// Static and case-insensitive, so all instances share it and "SRV|Db" matches "srv|db"; a
     /// failed run adds no entry, so the next call retries.

@@ -22,7 +22,7 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Servicios
             // role is checked.
             if (string.IsNullOrWhiteSpace(db) || u?.Identity?.IsAuthenticated != true) return false;
             // Empresa inactiva: bloqueada para TODOS (incluido admin).
-            if (EnlaceComercialPro.EstadoEmpresasDb.Cargar()?.EsInactiva("nomina", db) == true) return false;
+            if (EnlaceComercialPro.Services.Maestra.CentroEmpresas.Instancia?.EsInactiva("nomina", db) == true) return false;
             if (EsAdmin(u)) return true;
             var lista = u.FindFirst(Claim)?.Value ?? "";
             // Entries are trimmed and compared ignoring case, and empty entries are dropped, so "A

@@ -20,6 +20,8 @@ using System.Xml.Linq;
 using Microsoft.Extensions.Configuration;
 using Microsoft.Extensions.Logging;
 
+using EnlaceComercialPro.Modulos.Nomina.Servicios;
+
 namespace SynoBex.Modulos.Nomina.Servicios
 {
     /// <summary>

@@ -1,0 +1,18 @@
+/*
+ * One IMSS movement read from a sent constancia (alta, baja, modificación), by NSS. Written from its
+ * callers (PrestacionesService, ConciliacionImss, SuaCruce, ReglasMovilPersonal).
+ */
+namespace EnlaceComercialPro.Modulos.Personal.Servicios;
+
+public sealed class MovimientoConstancia
+{
+    public string Nss { get; set; } = "";
+    public string Tipo { get; set; } = "";
+    public DateTime? Fecha { get; set; }
+    public decimal? Salario { get; set; }
+    public long? Lote { get; set; }
+    public DateTime? Recepcion { get; set; }
+    public bool Rechazado { get; set; }
+    public string? Error { get; set; }
+    public string? ErrorImss { get; set; }
+}
