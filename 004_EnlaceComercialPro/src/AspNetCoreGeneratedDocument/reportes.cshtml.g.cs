@@ -1,4 +1,5 @@
 #pragma warning disable 1591
+[assembly: global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemAttribute(typeof(AspNetCoreGeneratedDocument.Views_EnlaceComercialPro_reportes), @"mvc.1.0.view", @"/Modulos/Facturacion/Views/ReportesPage.cshtml")]
 
 namespace AspNetCoreGeneratedDocument
 {
@@ -16,7 +17,6 @@ namespace AspNetCoreGeneratedDocument
     using global::Microsoft.AspNetCore.Mvc.ViewFeatures;
 #nullable restore
 #line 1 "C:\EnlaceComercialPro\EnlaceSuite.UI\Views\_ViewImports.cshtml"
-using EnlaceSuite.Shared.Modelos;
 
 #line default
 #line hidden

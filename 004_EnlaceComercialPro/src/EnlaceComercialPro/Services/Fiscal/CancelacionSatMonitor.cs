@@ -141,8 +141,8 @@ ORDER  BY c.FechaTimbrado DESC")).ToList();
             string? err = null;
             try
             {
-                sat = await EstatusCfdiSat.ConsultarAsync(
-                    http, cfdi.RfcReceptor, cfdi.RfcEmisor, cfdi.Total, cfdi.Uuid, ct);
+                sat = await SatConsultaCfdi.ConsultarAsync(
+                    http, cfdi.RfcEmisor, cfdi.RfcReceptor, cfdi.Total, cfdi.Uuid, ct);
             }
             catch (Exception ex) { err = $"exc:{ex.GetType().Name}"; }
 

@@ -72,6 +72,9 @@ namespace EnlaceComercialPro.Modulos.Facturacion.Modelos
         /// </summary>
         public string PeriodYear { get; set; } = "";
         public string PeriodMonth { get; set; } = "";
+        // ReportesComercialDatos.FacturadoPorMesAsync reads the month as Anio, Mes (in that order).
+        public int Anio { set => PeriodYear = value.ToString(); }
+        public int Mes { set => PeriodMonth = $"{PeriodYear}{value:00}"; }
         public decimal SubTotal { get; set; }
         public decimal Iva { get; set; }
         public decimal Retencion { get; set; }

@@ -39,7 +39,7 @@ public sealed class AutofacturacionServicio
             var venta = await _fiscal.ObtenerVentaPorFolioAsync(folio, total);
             if (venta is null)
                 return ResultadoAutofactura.Json(new { success = false, message = "No se encontró un ticket con ese folio y monto." });
-            var notaCredito = CfdiCatalogos.ValidarTicket(venta.FolioDocumento, venta.RfcCliente);
+            var notaCredito = ReglasAutofacturacion.MotivoNoFacturable(venta.FolioDocumento, venta.RfcCliente);
             if (notaCredito is not null) return ResultadoAutofactura.Json(new { success = false, message = notaCredito });
             return ResultadoAutofactura.Json(new { success = true, venta });
         }
@@ -81,7 +81,7 @@ public sealed class AutofacturacionServicio
 
             var venta = await _fiscal.ObtenerVentaPorFolioAsync(folio, totalPortal);
             if (venta is null) return ResultadoAutofactura.Error(StatusCodes.Status400BadRequest, "No se encontró el ticket.");
-            var err = CfdiCatalogos.ValidarTicket(venta.FolioDocumento, venta.RfcCliente);
+            var err = ReglasAutofacturacion.MotivoNoFacturable(venta.FolioDocumento, venta.RfcCliente);
             if (err is not null) return ResultadoAutofactura.Error(StatusCodes.Status400BadRequest, err);
             if (!_timbrandoEnCurso.TryAdd(venta.Id, 0))
                 return ResultadoAutofactura.Error(StatusCodes.Status400BadRequest, "Ya hay un timbrado en proceso para este ticket. Intente en unos segundos.");
@@ -104,7 +104,7 @@ public sealed class AutofacturacionServicio
                 else
                     fiscal.CustomerID = fiscalCheck.CustomerID;
 
-                var dest = (int)SatCatalogos.FacturaSerie.ComplementoPago;
+                var dest = ReglasAutofacturacion.ModuloFactura;
                 var body = new
                 {
                     documentId = (long)venta.Id,
@@ -134,7 +134,7 @@ public sealed class AutofacturacionServicio
                         response.StatusCode, respText);
                     return ResultadoAutofactura.Error(StatusCodes.Status400BadRequest, "No se pudo generar la factura. Ya está contemplada para reintentado automático.");
                 }
-                var dto = CfdiBridgeContract.Deserializar(respText);
+                var dto = ReglasAutofacturacion.LeerRespuestaBridge(respText);
                 if (!dto.Ok)
                 {
                     _logger.LogError("[AUTOFACTURA] Timbrado fallo Folio={Folio} Op={Op}", folio, dto.MensajeBridge);
@@ -168,13 +168,13 @@ public sealed class AutofacturacionServicio
             if (rutas is null)
                 return (null, ResultadoAutofactura.Error(StatusCodes.Status404NotFound, "No se encontró el CFDI solicitado."));
 
-            bool esXml = CfdiArchivos.EsXml(tipo);
+            bool esXml = ReglasAutofacturacion.EsXml(tipo);
             var ruta = esXml ? rutas.XmlPath : rutas.PdfPath;
             if (string.IsNullOrWhiteSpace(ruta) || !File.Exists(ruta))
-                return (null, ResultadoAutofactura.Error(StatusCodes.Status404NotFound, CfdiArchivos.MensajeNoDisponible(esXml)));
+                return (null, ResultadoAutofactura.Error(StatusCodes.Status404NotFound, ReglasAutofacturacion.ArchivoNoDisponible(esXml)));
 
             var bytes = await File.ReadAllBytesAsync(ruta);
-            var archivo = new ArchivoCfdi(bytes, CfdiArchivos.ContentType(esXml), CfdiArchivos.NombreArchivo(rutas.Folio, documentId, esXml));
+            var archivo = new ArchivoCfdi(bytes, ReglasAutofacturacion.TipoContenido(esXml), ReglasAutofacturacion.NombreArchivoCfdi(rutas.Folio, documentId, esXml));
             return (archivo, null);
         }
         catch (Exception ex)

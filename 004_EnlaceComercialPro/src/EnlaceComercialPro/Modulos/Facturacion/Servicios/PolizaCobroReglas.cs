@@ -48,7 +48,7 @@ public static class PolizaCobroReglas
         // With no invoices f1 is null and una is false, so f1.Serie and f1.Folio are never read;
         // with two or more invoices, serie and folio are passed as empty strings.
         bool una = c.Facturas.Count == 1;
-        return PolizaConceptoVariables.Resolver(plantilla, f1?.Modulo,
+        return PolizaConcepto.Armar(plantilla, f1?.Modulo,
             una ? f1.Serie : "", una ? f1.Folio : "", c.FinOpId, c.Cliente, c.Descripcion);
     }
 
@@ -100,7 +100,7 @@ public static class PolizaCobroReglas
                     // fields taken from that invoice, and only its own id.
                     if (p.Concentrar) A(p, aTotalAplicado, Concepto(p), aAplicados);
                     else foreach (var f in c.Facturas)
-                            A(p, f.Pagado, PolizaConceptoVariables.Resolver(p.Concepto, f.Modulo, f.Serie, f.Folio, f.DocumentId, f.Cliente, c.Descripcion), [f.DocumentId]);
+                            A(p, f.Pagado, PolizaConcepto.Armar(p.Concepto, f.Modulo, f.Serie, f.Folio, f.DocumentId, f.Cliente, c.Descripcion), [f.DocumentId]);
                     break;
                 case FuenteIva:
                     A(p, totalIva, Concepto(p), aAplicados);
@@ -122,7 +122,7 @@ public static class PolizaCobroReglas
 
         // Uses the first invoice's module and the payment's bank, with serie and folio filled only
         // for a single invoice.
-        string? Concepto(Partida p) => PolizaConceptoVariables.Resolver(p.Concepto, f1?.Modulo, una ? f1.Serie : "", una ? f1.Folio : "", c.FinOpId, c.Banco, c.Descripcion);
+        string? Concepto(Partida p) => PolizaConcepto.Armar(p.Concepto, f1?.Modulo, una ? f1.Serie : "", una ? f1.Folio : "", c.FinOpId, c.Banco, c.Descripcion);
 
         void A(Partida p, decimal importe, string? concepto, IReadOnlyList<long> facturas)
         {

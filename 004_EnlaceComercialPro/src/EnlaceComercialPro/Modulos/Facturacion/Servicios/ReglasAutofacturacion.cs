@@ -13,7 +13,7 @@ namespace EnlaceComercialPro.Modulos.Facturacion.Servicios;
 /// <summary>
 /// Reglas PURAS de Autofacturación, validables sin red ni BD.
 /// </summary>
-public static class ReglasAutofacturacion
+public static partial class ReglasAutofacturacion
 {
     /// <summary>RFC del público general en CFDI: NO es un receptor registrable.</summary>
     public const string RfcPublicoGeneral = "XAXX010101000";

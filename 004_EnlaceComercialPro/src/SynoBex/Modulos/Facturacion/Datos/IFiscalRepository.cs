@@ -2,10 +2,10 @@
  * Invoicing data contract: find a sale by folio and total, look up or register a fiscal client by
  * RFC, and get the CFDI paths for a document, where an optional emp value selects the company.
  */
-using SynoBex.Models;
-using SynoBex.Modulos.Facturacion.Modelos;
+using EnlaceComercialPro.Models;
+using EnlaceComercialPro.Modulos.Facturacion.Modelos;
 
-namespace SynoBex.Modulos.Facturacion.Datos;
+namespace EnlaceComercialPro.Modulos.Facturacion.Datos;
 
 public interface IFiscalRepository
 {

@@ -12,8 +12,8 @@ using System.Data;
 using System.Globalization;
 using Microsoft.Data.SqlClient;
 using Microsoft.Extensions.Logging;
-using SynoBex.Modulos.Facturacion.Datos;
-using SynoBex.Modulos.Facturacion.Modelos;
+using EnlaceComercialPro.Modulos.Facturacion.Datos;
+using EnlaceComercialPro.Modulos.Facturacion.Modelos;
 
 namespace SynoBex.Modulos.Facturacion.Servicios;
 
