@@ -22,12 +22,16 @@ namespace EnlaceComercialPro.Controllers
         private readonly Services.ICompanyContext _companyContext;
 
         private string _comercialConnectionString => _companyContext.ConnectionString;
+        private readonly Services.BridgeHttpClientFactory _bridgeFactory;
+        private readonly ILogger<ADDController> _logger;
 
         public ADDController(Microsoft.Extensions.Configuration.IConfiguration configuration,
-            Services.ICompanyContext companyContext)
+            Services.ICompanyContext companyContext, Services.BridgeHttpClientFactory bridgeFactory, ILogger<ADDController> logger)
         {
             _companyContext = companyContext;
             _config = configuration;
+            _bridgeFactory = bridgeFactory;
+            _logger = logger;
             // Derivar connection a la base ADD desde la config principal
             var csb = new SqlConnectionStringBuilder(_comercialConnectionString);
             csb.Remove("Initial Catalog"); // se agrega dinámicamente al hacer queries
@@ -416,6 +420,211 @@ namespace EnlaceComercialPro.Controllers
                 return Ok(new { proveedores });
             }
             catch (Exception ex) { return Ok(new { proveedores = Array.Empty<object>(), msg = ex.Message }); }
+        }
+
+        private async Task<string> MiRfcAsync()
+        {
+            var empResult = await EmpresaActiva() as OkObjectResult;
+            dynamic empData = empResult?.Value;
+            string rfc = empData?.GetType().GetProperty("rfc")?.GetValue(empData)?.ToString() ?? "";
+            return rfc.Trim().ToUpperInvariant();
+        }
+
+        // ── F0-ADD-02: Carga de XMLs (proxy al Bridge) ──────────
+        /// <summary>
+        /// Recibe uno o varios XMLs CFDI y los reenvía al Bridge
+        /// (POST /api/xml-upload). Devuelve el resultado por archivo.
+        /// </summary>
+        [RequiresPermission("ADD.Explorador")]
+        [ModuloActivo("MOD_ADD_EXPLORADOR", "MOD_ADD")]
+        [HttpPost("cargar-xml")]
+        [ValidateAntiForgeryToken]
+        [RequestSizeLimit(50_000_000)]
+        public async Task<IActionResult> CargarXml([FromForm] string rfc, [FromForm] List<IFormFile> archivos)
+        {
+            // Both input checks run before the RFC lookup, so a missing RFC or an empty file list
+            // answers 400.
+            if (string.IsNullOrWhiteSpace(rfc)) return BadRequest(new { error = "Falta el RFC." });
+            if (archivos == null || archivos.Count == 0) return BadRequest(new { error = "No se recibió ningún archivo." });
+
+            // IDOR: el RFC forzado por el cliente debe ser la empresa activa.
+            var miRfc = await MiRfcAsync();
+            // The client value is trimmed and upper-cased and the comparison is case-insensitive,
+            // so " abc " matches ABC. An unresolvable company RFC also answers 403.
+            if (string.IsNullOrEmpty(miRfc) ||
+                !string.Equals(rfc.Trim().ToUpperInvariant(), miRfc, StringComparison.OrdinalIgnoreCase))
+                return StatusCode(403, new { error = "RFC no autorizado para esta empresa." });
+
+            // One result entry per uploaded file, in upload order. A failing file adds an entry
+            // with ok false instead of aborting the batch.
+            var resultados = new List<object>();
+            // A single bridge client serves the whole batch and is disposed when the action
+            // returns.
+            using var http = _bridgeFactory.Create();
+
+            foreach (var f in archivos)
+            {
+                // Each entry starts with the file name, so the caller can match even failed files.
+                var item = new Dictionary<string, object?> { ["nombreArchivo"] = f.FileName };
+                try
+                {
+                    string texto;
+                    // The file is read fully into a string and re-sent as UTF-8 application/xml.
+                    // StreamReader honors a byte-order mark and otherwise reads UTF-8.
+                    using (var rd = new StreamReader(f.OpenReadStream()))
+                        texto = await rd.ReadToEndAsync();
+
+                    using var cont = new StringContent(texto, System.Text.Encoding.UTF8, "application/xml");
+                    // The client's RFC is sent as submitted, escaped for the query string. It has
+                    // already been matched against the company RFC above.
+                    var url = "/api/xml-upload?rfc=" + Uri.EscapeDataString(rfc);
+                    var r = await http.PostAsync(url, cont);
+                    var body = await r.Content.ReadAsStringAsync();
+
+                    // The bridge response body is parsed as JSON whatever the HTTP status, and the
+                    // status code itself is not inspected. A non-JSON body throws and is reported
+                    // through the catch as a generic per-file error.
+                    using (var doc = System.Text.Json.JsonDocument.Parse(body))
+                    {
+                        var root = doc.RootElement;
+                        // ok and nuevo are true only when the property is a JSON true, and error
+                        // is copied only when it is a string. tipoComprobante and uuid use
+                        // GetString, which throws for any kind other than string or null, sending
+                        // the file to the catch.
+                        item["ok"] = root.TryGetProperty("ok", out var o) && o.ValueKind == System.Text.Json.JsonValueKind.True;
+                        item["nuevo"] = root.TryGetProperty("nuevo", out var n) && n.ValueKind == System.Text.Json.JsonValueKind.True;
+                        item["tipoComprobante"] = root.TryGetProperty("tipoComprobante", out var tc) ? tc.GetString() : null;
+                        item["uuid"] = root.TryGetProperty("uuid", out var u) ? u.GetString() : null;
+                        item["error"] = root.TryGetProperty("error", out var er) && er.ValueKind == System.Text.Json.JsonValueKind.String ? er.GetString() : null;
+                    }
+                }
+                catch (Exception exItem)
+                {
+                    // The exception is logged with the file name, while the client only receives a
+                    // fixed message.
+                    _logger.LogError(exItem, "CargarXml.Item.Error para {File}", f.FileName);
+                    item["ok"] = false;
+                    item["error"] = "Error al procesar el archivo.";
+                }
+                resultados.Add(item);
+            }
+            return Ok(new { resultados });
+        }
+
+        // ── ADD-ATT-M3: exportar emitidas en bloque → proxy al Bridge ZIP ──
+        [RequiresPermission("ADD.Explorador")]
+        [ModuloActivo("MOD_ADD_EXPLORADOR", "MOD_ADD")]
+        [HttpPost("enviar-emitidas")]
+        [ValidateAntiForgeryToken]
+        public async Task<IActionResult> EnviarEmitidas([FromForm] string rfc, [FromForm] string? desde, [FromForm] string? hasta, [FromForm] int top = 200)
+        {
+            // top is clamped to 1–2000 before any other check, so 0 becomes 1 and 5000 becomes
+            // 2000.
+            if (top < 1) top = 1;
+            if (top > 2000) top = 2000;
+            if (string.IsNullOrWhiteSpace(rfc)) return BadRequest(new { error = "Falta el RFC." });
+            // IDOR: el RFC forzado por el cliente debe ser la empresa activa.
+            var miRfc = await MiRfcAsync();
+            if (string.IsNullOrEmpty(miRfc) ||
+                !string.Equals(rfc.Trim().ToUpperInvariant(), miRfc, StringComparison.OrdinalIgnoreCase))
+                return StatusCode(403, new { error = "RFC no autorizado para esta empresa." });
+            try
+            {
+                using var http = _bridgeFactory.Create();
+                // Raises this client's timeout to five minutes. The setter throws if the client
+                // has already sent a request, and the empty catch ignores that.
+                try { http.Timeout = TimeSpan.FromMinutes(5); } catch { }
+                // desde and hasta are escaped and appended only when present. Their format is not
+                // checked here.
+                var url = $"/api/sat/emitidas/exportar?rfc={Uri.EscapeDataString(rfc)}&top={top}";
+                if (!string.IsNullOrWhiteSpace(desde)) url += "&desde=" + Uri.EscapeDataString(desde);
+                if (!string.IsNullOrWhiteSpace(hasta)) url += "&hasta=" + Uri.EscapeDataString(hasta);
+                var resp = await http.PostAsync(url, null);
+                var body = await resp.Content.ReadAsStringAsync();
+                // The bridge body is returned verbatim as JSON with status 200, whatever status
+                // the bridge answered.
+                return Content(body, "application/json");
+            }
+            catch (Exception ex)
+            {
+                _logger.LogError(ex, "EnviarEmitidas falló");
+                // Failures reaching the bridge also answer 200, with ok false and a generic error.
+                return Ok(new { ok = false, error = "Error interno." });
+            }
+        }
+
+        /// <summary>Lee toggle + últimas ejecuciones → proxy al Bridge.</summary>
+        [RequiresPermission("ADD.Explorador")]
+        [ModuloActivo("MOD_ADD_EXPLORADOR", "MOD_ADD")]
+        [HttpGet("auto-emitidas-config")]
+        public async Task<IActionResult> AutoEmitidasConfig()
+        {
+            try
+            {
+                // Plain relay: no RFC or company value is sent with the request, and the bridge
+                // body is passed back unchanged.
+                using var http = _bridgeFactory.Create();
+                var resp = await http.GetAsync("/api/sat/emitidas-auto");
+                var body = await resp.Content.ReadAsStringAsync();
+                return Content(body, "application/json");
+            }
+            catch (Exception ex)
+            {
+                _logger.LogError(ex, "AutoEmitidasConfig falló");
+                return Ok(new { ok = false, error = "Error interno." });
+            }
+        }
+
+        /// <summary>Toggle on/off + ventana horas → proxy al Bridge.</summary>
+        [RequiresPermission("ADD.Explorador")]
+        [ModuloActivo("MOD_ADD_EXPLORADOR", "MOD_ADD")]
+        [HttpPost("auto-emitidas-set")]
+        [Authorize(Roles = "Admin,SuperAdmin,Administrador")]
+        [ValidateAntiForgeryToken]
+        public async Task<IActionResult> AutoEmitidasSet([FromBody] System.Text.Json.JsonElement body)
+        {
+            try
+            {
+                using var http = _bridgeFactory.Create();
+                // The request JSON is forwarded as-is via GetRawText, with no field checks.
+                // Besides the module permission, this action also requires one of the listed
+                // roles.
+                var c = new StringContent(body.GetRawText(), System.Text.Encoding.UTF8, "application/json");
+                var resp = await http.PostAsync("/api/sat/emitidas-auto", c);
+                var txt = await resp.Content.ReadAsStringAsync();
+                // As with the other relays, the bridge text comes back with status 200 regardless
+                // of the bridge's status code.
+                return Content(txt, "application/json");
+            }
+            catch (Exception ex)
+            {
+                _logger.LogError(ex, "AutoEmitidasSet falló");
+                return Ok(new { ok = false, error = "Error interno." });
+            }
+        }
+
+        /// <summary>Tick manual (dispara ciclo para empresas con pendiente).</summary>
+        [RequiresPermission("ADD.Explorador")]
+        [ModuloActivo("MOD_ADD_EXPLORADOR", "MOD_ADD")]
+        [HttpPost("auto-emitidas-run")]
+        [Authorize(Roles = "Admin,SuperAdmin,Administrador")]
+        [ValidateAntiForgeryToken]
+        public async Task<IActionResult> AutoEmitidasRun()
+        {
+            try
+            {
+                using var http = _bridgeFactory.Create();
+                // No body or company is sent, so this controller does not choose which companies
+                // the run covers.
+                var resp = await http.PostAsync("/api/sat/emitidas-auto/run", null);
+                var txt = await resp.Content.ReadAsStringAsync();
+                return Content(txt, "application/json");
+            }
+            catch (Exception ex)
+            {
+                _logger.LogError(ex, "AutoEmitidasRun falló");
+                return Ok(new { ok = false, error = "Error interno." });
+            }
         }
     }
 }

@@ -289,7 +289,7 @@ WHERE IdDocumento = @documentId AND IdImpuesto = 2 AND Tasa IS NULL";
 
             // Decided once from all the definition's Condicion values. When it is true, sources 3,
             // 8 and 19 first ask PolizaVentaReglas for an amount.
-            bool aplicaReglas = PolizaVentaReglas.UsaReglasDeVenta(defList.Select(r => r.Condicion as string));
+            bool aplicaReglas = PolizaVentaReglas.EsDefinicionEstandar(defList.Select(r => r.Condicion as string));
 
             decimal totalIva16 = Convert.ToDecimal(tasasRow?.TotalIVA_16 ?? 0m);
             decimal totalIva16Incluible = Convert.ToDecimal(tasasRow?.TotalIVA_16_Incluible ?? 0m);
@@ -360,24 +360,24 @@ WHERE IdDocumento = @documentId AND Importe < 0";
                     string nombre = Convert.ToString(factura.Nombre) ?? string.Empty;
                     // The customer-specific account replaces the definition account, so the
                     // catalog lookup below searches with what this call returns.
-                    cntDef = await CatalogoCuentasContables.ResolverCuentaClienteAsync(
-                        db, clienteId, rfc, nombre, polizaDefinitionId, prefijo, trx);
+                    cntDef = await ContabilidadPolizaHelpers.ResolverCuentaClienteVentaAsync(
+                        db, clienteId, nombre, rfc, polizaDefinitionId, prefijo, trx);
                 }
                 else if (fuente == 3)
                 {
                     // A non-null rule result takes precedence. Null, or rules not applying, falls
                     // back to matching the condition text against the per-rate record.
-                    decimal? porReglas = aplicaReglas ? PolizaVentaReglas.ResolverImporte(3, condicion, taxes) : null;
+                    decimal? porReglas = aplicaReglas ? PolizaVentaReglas.ImporteEstandar(3, condicion, taxes) : null;
                     imp = porReglas ?? ImporteBase(condicion, tc, montoExento);
                 }
                 else if (fuente == 8)
                 {
-                    decimal? porReglas = aplicaReglas ? PolizaVentaReglas.ResolverImporte(8, condicion, taxes) : null;
+                    decimal? porReglas = aplicaReglas ? PolizaVentaReglas.ImporteEstandar(8, condicion, taxes) : null;
                     imp = porReglas ?? ImporteImpuesto(condicion, tc);
                 }
                 else if (fuente == 19)
                 {
-                    decimal? porReglas = aplicaReglas ? PolizaVentaReglas.ResolverImporte(19, condicion, taxes) : null;
+                    decimal? porReglas = aplicaReglas ? PolizaVentaReglas.ImporteEstandar(19, condicion, taxes) : null;
                     imp = porReglas ?? ImporteIeps(condicion, tc);
                 }
                 else if (fuente == 18)
@@ -573,7 +573,7 @@ WHERE RTRIM(CNT_01) = RTRIM(@alias)";
             if (string.IsNullOrWhiteSpace(aliasConfigurado))
                 return null;
 
-            var cuentaRedondeo = await CatalogoCuentasContables.BuscarPorCuentaAsync(db, aliasConfigurado, trx);
+            var cuentaRedondeo = await ContabilidadPolizaHelpers.ResolverCuentaCatalogoAsync(db, aliasConfigurado, trx);
 
             if (cuentaRedondeo == null)
                 throw new PolizaConfiguracionException(

@@ -159,7 +159,7 @@ public sealed class ContabilidadEmpresaService(IHttpContextAccessor http, IConne
         var cat = await CatalogoAsync();
         var ligada = await SnapshotDeBdAsync(cat);
         var centro = CentroEmpresas.Instancia;
-        var admin = AccesoEmpresas.EsAdmin(u);
+        var admin = ContabAcceso.EsAdmin(u);
         // An entry is kept if it is the linked database, or if CentroEmpresas reports "Activa" for
         // "Conta" and the user is admin or has access. A null Instancia fails the status check,
         // leaving only the linked entry. Example: catalog A, B, C, linked B, and a user allowed
@@ -167,7 +167,7 @@ public sealed class ContabilidadEmpresaService(IHttpContextAccessor http, IConne
         return cat
             .Where(e => string.Equals(e.Db, ligada, StringComparison.OrdinalIgnoreCase)
                         || (string.Equals(centro?.Estado("Conta", e.Db), "Activa")
-                            && (admin || AccesoEmpresas.TieneAcceso(u, e.Db))))
+                            && (admin || ContabAcceso.Asignada(u, e.Db))))
             .Select(e => e with { Ligada = string.Equals(e.Db, ligada, StringComparison.OrdinalIgnoreCase) })
             .ToList();
     }

@@ -192,7 +192,7 @@ public static class ContabilidadPolizaHelpers
               WHERE EsPropietarioPrincipal = 1
                 AND IdSystemStatus = 1
               ORDER BY BusinessEntityID",
-            trx: trx);
+            transaction: trx);
 
         // Both a missing row and a non-positive id count as not configured.
         if (id is null or <= 0)

@@ -28,6 +28,12 @@ public class PolizaDescuadradaException : Exception
     /// The second overload keeps the underlying exception as InnerException, so the original cause
     /// stays available to the handler.
     /// </summary>
+    public PolizaDescuadradaException(decimal sumaDebe, decimal sumaHaber)
+        : base($"Póliza descuadrada. Debe: {sumaDebe:F2}, Haber: {sumaHaber:F2}, Diferencia: {sumaDebe - sumaHaber:F2}")
+    { SumaDebe = sumaDebe; SumaHaber = sumaHaber; Diferencia = sumaDebe - sumaHaber; }
+    public PolizaDescuadradaException(decimal sumaDebe, decimal sumaHaber, string detalle)
+        : base($"Póliza descuadrada. Debe: {sumaDebe:F2}, Haber: {sumaHaber:F2}, Diferencia: {sumaDebe - sumaHaber:F2} | Líneas: {detalle}")
+    { SumaDebe = sumaDebe; SumaHaber = sumaHaber; Diferencia = sumaDebe - sumaHaber; }
     public PolizaDescuadradaException(string message) : base(message) { }
     public PolizaDescuadradaException(string message, Exception inner) : base(message, inner) { }
 }
@@ -45,6 +51,9 @@ public class PolizaYaExisteException : Exception
     public long DocumentId { get; }
     public long PolizaExistenteId { get; }
 
+    public PolizaYaExisteException(long documentId, long polizaExistenteId)
+        : base($"El documento {documentId} ya tiene póliza generada (PolizaID: {polizaExistenteId}).")
+    { DocumentId = documentId; PolizaExistenteId = polizaExistenteId; }
     public PolizaYaExisteException(string message) : base(message) { }
 }
 

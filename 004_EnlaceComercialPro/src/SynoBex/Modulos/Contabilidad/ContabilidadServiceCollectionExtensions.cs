@@ -2,7 +2,8 @@
  * Registers the accounting module: two hosted services that run SAT and IMSS compliance-opinion
  * checks in the background, and an accounting-company service created once per request scope.
  */
-using SynoBex.Services.Contabilidad;
+using EnlaceComercialPro.Services.Contabilidad;
+using EnlaceComercialPro.Modulos.Contabilidad.Servicios;
 using Microsoft.Extensions.DependencyInjection;
 
 namespace SynoBex.Modulos.Contabilidad;

@@ -9,12 +9,9 @@
  * error field, so callers get a zero or empty payload instead of an error status.
  */
 #nullable disable
-using EnlaceComercialPro.Datos;
 using EnlaceComercialPro.Filters;
 using EnlaceComercialPro.Modulos.Contabilidad.Datos;
 using EnlaceComercialPro.Services;
-using EnlaceSuite.Shared.Contracts.Bridge;
-using EnlaceSuite.Shared.Contracts.Contabilidad;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.Data.SqlClient;

@@ -20,7 +20,7 @@ using Microsoft.AspNetCore.Authorization;
 using Microsoft.Extensions.Configuration;
 using Microsoft.Extensions.Logging;
 using Microsoft.Data.SqlClient;
-using EnlaceComercialPro.Modulos.Contabilidad.Services;
+using EnlaceComercialPro.Modulos.Contabilidad.Servicios;
 using EnlaceComercialPro.Services;
 using EnlaceComercialPro.Services.Contabilidad;
 

@@ -16,7 +16,6 @@ using System.Xml.Linq;
 using EnlaceComercialPro.Filters;
 using EnlaceComercialPro.Modulos.Contabilidad.Datos;
 using EnlaceComercialPro.Modulos.Contabilidad.Servicios;
-using EnlaceComercialPro.Modulos.Ventas.Datos;
 using EnlaceComercialPro.Services;
 
 using Microsoft.AspNetCore.Authorization;

@@ -49,7 +49,7 @@ public class ContabilidadEmpresaController : ControllerBase
         // Sólo identificador con forma de BD: validación barata antes de tocar
         // el servicio. La membresía en la lista de disponibles sigue siendo la
         // barrera real.
-        if (!CuentaUniversalRepository.EsIdentificadorBdValido(db))
+        if (!SynoBex.Modulos.Contabilidad.ContabilidadDbTenant.NombreOk(db))
             return BadRequest(new { ok = false, error = "Identificador de empresa contable inválido." });
         var lista = await _svc.DisponiblesAsync();
         var elegida = lista.FirstOrDefault(x =>
@@ -61,7 +61,7 @@ public class ContabilidadEmpresaController : ControllerBase
 
         // The list's own spelling is stored, not the form value: posting "emp01" when the list
         // holds "EMP01" saves "EMP01".
-        CurrentDbProviderContextMiddlewareFilter.SetSelectedDbInSession(HttpContext, elegida.Db);
+        ContabAcceso.Guardar(HttpContext, elegida.Db);
         return Ok(new { ok = true, db = elegida.Db });
     }
 }

@@ -167,8 +167,7 @@ public class ContabilidadPageController : Controller
     /// <summary>
     /// Ruta anterior de Descarga SAT: redirige a su nueva ubicación.
     /// </summary>
-    [Authorize(Policy = "Interno")]
-    [HttpGet("descarga-sat")]
+    [NonAction]
     public IActionResult DescargaSatDireccionVieja() =>
         Redirect("/Contabilidad/DescargaSAT" + (Request.Query.ContainsKey("mensaje") ? "?ok=navidad" : ""));
 
@@ -271,7 +270,7 @@ public class ContabilidadPageController : Controller
             // Takes the text after the last hyphen, trimmed. For example, "srv - Norte" splits
             // into "srv " and " Norte" and gives "Norte". With no hyphen the whole string comes
             // back trimmed, and a null value stays null.
-            empresaNombre = (await _companyContext.ConnectionString)?.Split('-').LastOrDefault()?.Trim();
+            empresaNombre = _companyContext.ConnectionString?.Split('-').LastOrDefault()?.Trim();
         }
         // A null from either branch becomes "", so the view never sees null here.
         ViewBag.EmpresaNombre = empresaNombre ?? "";

@@ -14,12 +14,6 @@ using EnlaceComercialPro.Services;
 
 namespace EnlaceComercialPro.Modulos.Contabilidad.Controllers
 {
-    [Route("api/contabilidad-reportes")]
-    [ApiController]
-    [Microsoft.AspNetCore.Authorization.Authorize(Policy = "Interno")]
-    [RequiresModule("MOD_CONTABILIDAD", "MOD_SDK_ERP", "MOD_COMERCIAL")]
-    [RequiresPermission("Contabilidad.*")]
-    [Microsoft.AspNetCore.RateLimiting.EnableRateLimiting("HeavyOpPolicy")]
     public partial class ContabilidadReportesController : ControllerBase
     {
         // ---------------------------------------------------------------

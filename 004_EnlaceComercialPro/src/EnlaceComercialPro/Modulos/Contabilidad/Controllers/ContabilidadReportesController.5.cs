@@ -5,7 +5,7 @@
  * JSON object whose ok flag tells success apart from a missing company or a read failure.
  */
 using EnlaceComercialPro.Filters;
-using EnlaceComercialPro.Modulos.Contabilidad.Services;
+using EnlaceComercialPro.Modulos.Contabilidad.Servicios;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.AspNetCore.RateLimiting;
@@ -17,12 +17,6 @@ namespace EnlaceComercialPro.Modulos.Contabilidad.Controllers
     /// API de reportes de Contabilidad. Toma la empresa contable de la sesión
     /// y devuelve la DIOT del periodo pedido con sus totales.
     /// </summary>
-    [ApiController]
-    [Route("api/contabilidad-reportes")]
-    [Authorize(Policy = "Interno")]
-    [EnableRateLimiting("HeavyOpPolicy")]
-    [RequiresModule("MOD_CONTABILIDAD", "MOD_SDK_ERP", "MOD_COMERCIAL")]
-    [RequiresPermission("Contabilidad.*")]
     public partial class ContabilidadReportesController : ControllerBase
     {
         [HttpGet("diot")]

@@ -49,9 +49,9 @@ namespace EnlaceComercialPro.Modulos.Contabilidad.Controllers
         }
 
         // ---------------- Ingresos / egresos del periodo ----------------
-        // GET api/contabilidad-reportes/balanza?anio&mes&seg1
-        [HttpGet("balanza")]
-        public async Task<IActionResult> Balanza([FromQuery] int mes, [FromQuery] int anio, [FromQuery] int seg1)
+        // GET api/contabilidad-reportes/balanza-resultados?anio&mes&seg1
+        [HttpGet("balanza-resultados")]
+        public async Task<IActionResult> BalanzaResultados([FromQuery] int mes, [FromQuery] int anio, [FromQuery] int seg1)
         {
             try
             {

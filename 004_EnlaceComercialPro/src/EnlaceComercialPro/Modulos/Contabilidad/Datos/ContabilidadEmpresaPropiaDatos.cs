@@ -4,7 +4,6 @@
  * shared selector helper.
  */
 using Dapper;
-using EnlaceSuite.Shared.Contabilidad;
 using Microsoft.Data.SqlClient;
 
 namespace EnlaceComercialPro.Modulos.Contabilidad.Datos;

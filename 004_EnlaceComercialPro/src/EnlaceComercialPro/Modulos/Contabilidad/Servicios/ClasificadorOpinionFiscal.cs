@@ -12,7 +12,6 @@ using System.Globalization;
 using System.Runtime.CompilerServices;
 using System.Text;
 using System.Text.RegularExpressions;
-using EnlaceSuite.Shared.Modulos.Fiscal.Modelos;
 namespace EnlaceComercialPro.Modulos.Contabilidad.Servicios;
 public static class ClasificadorOpinionFiscal
 {

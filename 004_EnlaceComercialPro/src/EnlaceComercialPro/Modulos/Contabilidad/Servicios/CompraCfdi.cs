@@ -3,9 +3,6 @@
  * totals. RechazoCompraCfdi carries a status code, a message and an EsDescuadre flag that defaults
  * to false.
  */
-using EnlaceSuite.Shared.Modulos.Fiscal.Servicios;
-using EnlaceSuite.Shared.Modulos.Facturacion.Modelos;
-using EnlaceSuite.Shared.Modulos.Fiscal.Modelos;
 namespace EnlaceComercialPro.Modulos.Contabilidad.Servicios;
 public sealed record RechazoCompraCfdi(int Status, string Mensaje, bool EsDescuadre = false);
 public sealed class LineaCompra
@@ -17,11 +14,7 @@ public decimal Precio;
 public decimal Base;
 public decimal TasaIva;
 }
-/// <summary>
-/// Every field is typed as object, so this record stores whatever values the caller supplies and
-/// converts nothing.
-/// </summary>
-public sealed record PartidaCfdiSat(object ClaveProdServ, object Descripcion, object Cantidad, object ValorUnitario, object Importe, object IVAPerc);
+public sealed record PartidaCfdiSat(string? ClaveProdServ, string? Descripcion, decimal? Cantidad, decimal? ValorUnitario, decimal? Importe, decimal? IVAPerc);
 public sealed class CompraCfdi
 {
 public string RfcEmisor = "";

@@ -12,7 +12,6 @@
 using System.Text;
 using System.Text.Json;
 using System.Text.RegularExpressions;
-using EnlaceComercialPro.Modulos.Personal.Servicios;
 using EnlaceComercialPro.Services;
 using Microsoft.Extensions.Logging;
 using UglyToad.PdfPig;

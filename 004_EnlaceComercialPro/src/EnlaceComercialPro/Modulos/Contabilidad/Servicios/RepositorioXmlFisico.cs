@@ -41,7 +41,7 @@ namespace EnlaceComercialPro.Modulos.Contabilidad.Servicios
         /// </summary>
         public static XDocument CargarXmlSeguro(string path)
         {
-            return XmlSeguroUtil.CargarXmlSeguro(path);
+            return EnlaceComercialPro.Modulos.Plataforma.Servicios.XmlSeguro.LeerArchivo(path);
         }
 
         /// <summary>

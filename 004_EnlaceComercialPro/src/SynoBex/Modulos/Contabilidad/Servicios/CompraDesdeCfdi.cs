@@ -9,7 +9,7 @@
  */
 using System.Globalization;
 using System.Xml.Linq;
-using SynoBex.Services.Contabilidad;
+using EnlaceComercialPro.Modulos.Contabilidad.Servicios;
 
 namespace SynoBex.Modulos.Contabilidad.Servicios;
 

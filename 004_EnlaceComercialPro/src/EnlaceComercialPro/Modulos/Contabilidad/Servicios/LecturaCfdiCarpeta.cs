@@ -1,0 +1,3 @@
+namespace EnlaceComercialPro.Modulos.Contabilidad.Servicios;
+
+public enum LecturaCfdiCarpeta { Ok, ErrorXml, DeOtraEmpresa, Valido = Ok }
