@@ -113,6 +113,8 @@ public static class Arranque
     {
         services.AddIntegracionesModule();
         services.AddFacturacionModule();
+        // The one registration of AddContabilidadModule whose classes are in the build yet.
+        services.AddScoped<EnlaceComercialPro.Services.Contabilidad.IContabilidadEmpresaService, EnlaceComercialPro.Services.Contabilidad.ContabilidadEmpresaService>();
     }
 
     public static void AgregarTareasSegundoPlano(IServiceCollection services)
