@@ -35,7 +35,7 @@ namespace EnlaceComercialPro.Services
         /// When Playwright is not available, each read of this property probes the file system for
         /// the fallback browsers.
         /// </summary>
-        public bool ServidorDisponible => PlaywrightRuntime.Disponible || BuscarBrowserEnFallback() != null;
+        public bool ServidorDisponible => PlaywrightSupport.DriverPresente || BuscarBrowserEnFallback() != null;
 
         public async Task<byte[]?> RenderAsync(string html, PdfOpciones? opts = null)
         {
@@ -47,11 +47,11 @@ namespace EnlaceComercialPro.Services
 
             // Any exception in this block is logged and control drops to the CLI fallback, so a
             // broken Playwright setup can still produce a PDF when a local browser exists.
-            if (PlaywrightRuntime.Disponible)
+            if (PlaywrightSupport.DriverPresente)
             {
                 try
                 {
-                    PlaywrightRuntime.ConfigurarEntorno();
+                    PlaywrightSupport.Configurar();
                     using var playwright = await Microsoft.Playwright.Playwright.CreateAsync();
 
                     await using var browser = await playwright.Chromium.LaunchAsync(new Microsoft.Playwright.BrowserTypeLaunchOptions

@@ -23,8 +23,6 @@ using Microsoft.Extensions.Configuration;
 using Microsoft.Extensions.Logging;
 using EnlaceComercialPro.Models;
 using System.Security.Claims;
-using Google.Apis.Calendar.v3.Data;
-using Google.Apis.Calendar.v3;
 
 namespace EnlaceComercialPro.Services
 {
@@ -83,9 +81,9 @@ namespace EnlaceComercialPro.Services
             if (string.IsNullOrWhiteSpace(fromEmail)) fromEmail = username;
             var fromName = _configuration["SmtpSystem:FromName"] ?? "Enlace";
 
-            // The configured password may be stored encrypted or plain; CryptoHelper.IsEncrypted
+            // The configured password may be stored encrypted or plain; SecureConfigService.IsEncrypted
             // decides whether it is decrypted.
-            var decryptedPassword = CryptoHelper.IsEncrypted(encryptedPassword) ? CryptoHelper.Decrypt(encryptedPassword) : encryptedPassword;
+            var decryptedPassword = SecureConfigService.IsEncrypted(encryptedPassword) ? SecureConfigService.Decrypt(encryptedPassword) : encryptedPassword;
 
             var message = new MimeMessage();
             message.From.Add(new MailboxAddress(fromName, fromEmail));
@@ -223,11 +221,11 @@ namespace EnlaceComercialPro.Services
         /// <summary>
         /// Always decrypts, with no plain-text check like the system path has, so stored passwords,
         /// refresh tokens and configured OAuth client secrets all pass through
-        /// CryptoHelper.Decrypt.
+        /// SecureConfigService.Decrypt.
         /// </summary>
         private string DecryptPassword(string encPass)
         {
-            return CryptoHelper.Decrypt(encPass);
+            return SecureConfigService.Decrypt(encPass);
         }
 
         /// <summary>

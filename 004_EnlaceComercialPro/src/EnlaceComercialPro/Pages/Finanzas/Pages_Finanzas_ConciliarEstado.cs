@@ -1,4 +1,5 @@
 #pragma warning disable 1591
+[assembly: global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemAttribute(typeof(EnlaceComercialPro.Pages.Finanzas.Pages_Finanzas_ConciliarEstado), @"mvc.1.0.razor-page", @"/Pages/Finanzas/ConciliarEstado.cshtml")]
 
 namespace EnlaceComercialPro.Pages.Finanzas
 {

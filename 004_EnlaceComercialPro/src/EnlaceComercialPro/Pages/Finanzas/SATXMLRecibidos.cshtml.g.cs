@@ -1,4 +1,5 @@
 #pragma warning disable 1591
+[assembly: global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemAttribute(typeof(EnlaceComercialPro.Pages.Finanzas.Pages_Finanzas_SATXMLRecibidos), @"mvc.1.0.razor-page", @"/Pages/Finanzas/SATXMLRecibidos.cshtml")]
 
 namespace EnlaceComercialPro.Pages.Finanzas
 {
@@ -30,7 +31,6 @@ using System.Text.Json;
 #nullable disable
 #nullable restore
 #line 17 "C:\Proyectos\EnlaceComercialPro\Pages\Finanzas\SATXMLRecibidos.cshtml"
-using EnlaceComercialPro.Data;
 
 #line default
 #line hidden
@@ -44,7 +44,6 @@ using EnlaceComercialPro.Models;
 #nullable disable
 #nullable restore
 #line 19 "C:\Proyectos\EnlaceComercialPro\Pages\Finanzas\SATXMLRecibidos.cshtml"
-using EnlaceComercialPro.Configuration;
 
 #line default
 #line hidden

@@ -6,6 +6,7 @@
  * attachment list that was converted successfully.
  */
 using EnlaceComercialPro.Modulos.Finanzas.Servicios;
+using SynoBex.Modulos.Finanzas.Servicios;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Http;
 using Microsoft.AspNetCore.Mvc;
@@ -51,13 +52,13 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
 
             // A null return means the address is acceptable; any other value is the message sent
             // back in the 400.
-            var errorCorreo = ComposeForm.ValidarCorreo(req.To);
+            var errorCorreo = ReglasContraReciboCorreo.ErrorDestino(req.To);
             if (errorCorreo != null)
                 return BadRequest(new { message = errorCorreo });
 
             // Failure is signalled by a null list rather than an empty one, and the paired error
             // text becomes the 400 message.
-            var (adjuntos, error) = await ComposeForm.ToAdjuntosAsync(req.Adjuntos);
+            var (adjuntos, error) = await ContraReciboCorreoServicio.LeerAdjuntosAsync(req.Adjuntos);
             if (adjuntos == null) return BadRequest(new { message = error });
 
             // The address is trimmed only after validation of the raw value. The route id selects

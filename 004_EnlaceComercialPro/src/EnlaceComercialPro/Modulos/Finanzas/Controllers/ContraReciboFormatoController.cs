@@ -8,6 +8,7 @@
  */
 using EnlaceComercialPro.Filters;
 using EnlaceComercialPro.Modulos.Finanzas.Servicios;
+using SynoBex.Modulos.Finanzas.Servicios;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
 
@@ -47,7 +48,7 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
             try
             {
                 var (acceso, info) = await _servicio.InfoAsync(id, ClientePermitido);
-                if (acceso == AccesoContraRecibo.NoEncontrado)
+                if (acceso == AccesoContraRecibo.NoExiste)
                     return NotFound(new { mensaje = "Contra-recibo no encontrado" });
                 // A null info is also answered with Forbid, which guards the property reads below
                 // against null.
@@ -79,7 +80,7 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
             try
             {
                 var (acceso, fmt) = await _servicio.FormatoAsync(id, ClientePermitido);
-                if (acceso == AccesoContraRecibo.NoEncontrado)
+                if (acceso == AccesoContraRecibo.NoExiste)
                     return Content($"<html><body style='font-family:Arial'><h2>Error</h2><p>No se encontró el contra-recibo {id}.</p></body></html>");
                 if (acceso == AccesoContraRecibo.Ajeno || fmt == null) return Forbid();
 

@@ -11,6 +11,7 @@ using System;
 using System.Threading.Tasks;
 using EnlaceComercialPro.Filters;
 using EnlaceComercialPro.Modulos.Finanzas.Servicios.MercadoPago;
+using SynoBex.Modulos.Finanzas.Servicios.MercadoPago;
 using EnlaceComercialPro.Services;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Http;
@@ -153,8 +154,8 @@ public class MercadoPagoController : ControllerBase
             // the connection when the action ends.
             using var conn = new SqlConnection(_cobros.ConexionActual);
             await conn.OpenAsync();
-            var c = await MpDatabase.GetConfigAsync(conn);
-            var cuentas = await MpDatabase.ListarCuentasBancariasAsync(conn);
+            var c = await MpRegistroCobro.LeerConfigAsync(conn);
+            var cuentas = await MpRegistroCobro.CuentasAsync(conn);
             // puedeEditar only tells the client whether to offer editing. GuardarConfig enforces
             // the same three role names on its own through its Authorize attribute, so both lists
             // must change together.
@@ -183,7 +184,7 @@ public class MercadoPagoController : ControllerBase
             // A null return means the save succeeded and becomes ok=true with "Config guardada.".
             // Any returned string is treated as a validation error and sent back as mensaje with
             // ok=false.
-            var err = await MpDatabase.GuardarConfigAsync(conn, req,
+            var err = await MpRegistroCobro.GuardarConfigAsync(conn, req,
                 User.Identity?.Name ?? "admin", HttpContext?.Connection?.RemoteIpAddress?.ToString());
             return Ok(new { ok = err == null, mensaje = err ?? "Config guardada." });
         }

@@ -1,4 +1,5 @@
 using EnlaceComercialPro.Modulos.Finanzas.Servicios.MercadoPago;
+using SynoBex.Modulos.Finanzas.Servicios.MercadoPago;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.Extensions.Logging;

@@ -55,7 +55,7 @@ public static class CfdiCadenaOriginal
     {
         // The helpers take this struct by ref and all append through its single builder.
         Cadena t;
-        t.sb = new StringBuilder("||");
+        t.sb = new StringBuilder("|");
         XElement? emisor = comp.Element(c + "Emisor");
         XElement? receptor = comp.Element(c + "Receptor");
         XElement? impuestos = comp.Element(c + "Impuestos");

@@ -1,4 +1,4 @@
-using ArchivosContraRecibo;
+using SynoBex.Modulos.Finanzas.Servicios;
 using EnlaceComercialPro.Services;
 using Microsoft.AspNetCore.Http;
 
@@ -31,8 +31,8 @@ public class ContraReciboCorreoServicio
     {
         var adjuntos = new List<Adjunto>();
         if (archivos == null) return (adjuntos, null);
-        if (archivos.Count > AdjuntosCorreoPermitidos.MaximoArchivos)
-            return (null!, AdjuntosCorreoPermitidos.MensajeDemasiadosArchivos);
+        if (archivos.Count > ReglasContraReciboCorreo.MaxAdjuntos)
+            return (null!, ReglasContraReciboCorreo.MsgDemasiados);
 
         foreach (var archivo in archivos)
         {
@@ -45,7 +45,7 @@ public class ContraReciboCorreoServicio
             using var ms = new MemoryStream();
             await archivo.CopyToAsync(ms);
             var datos = ms.ToArray();
-            if (!AdjuntosCorreoPermitidos.FiltroEsSeguro(extension, datos))
+            if (!ArchivosContraRecibo.ContenidoCoincide(extension, datos))
                 return (null!, $"Contenido no válido para {nombreTal}.");
             adjuntos.Add(new Adjunto(nombreTal, extension, contentType, datos));
         }
@@ -73,7 +73,7 @@ public class ContraReciboCorreoServicio
                     System.Globalization.CultureInfo.InvariantCulture, out monto);
                 partidas.Add(new ReglasContraReciboCorreo.Partida(SqlHelper.Str((object)d.TipoSigno) ?? "", SqlHelper.Str((object)d.Concepto) ?? "", monto));
             }
-            var htmlCorreo = ReglasContraReciboCorreo.ConstruirCuerpoCorreo(id, proveedor, mensaje, partidas);
+            var htmlCorreo = ReglasContraReciboCorreo.Html(id, proveedor, mensaje, partidas);
 
             var adjuntosCorreo = new List<(byte[] Datos, string Nombre, string ContentType)>();
             byte[]? pdf = await GenerarPdfPlaywrightAsync(id, http);
@@ -85,7 +85,7 @@ public class ContraReciboCorreoServicio
 
                 if (comprimir)
                 {
-                    var nombresEntradas = ReglasContraReciboCorreo.NombresEntradasZip(adjuntos.Select(a => (a.Nombre, a.Extension)));
+                    var nombresEntradas = ReglasContraReciboCorreo.NombresZip(adjuntos.Select(a => (a.Nombre, a.Extension)));
                     using var zipMs = new MemoryStream();
                     using (var zip = new System.IO.Compression.ZipArchive(zipMs, System.IO.Compression.ZipArchiveMode.Create, leaveOpen: true))
                     {
@@ -105,7 +105,7 @@ public class ContraReciboCorreoServicio
                 }
             }
 
-            await _email.SendEmailAsync(accountId, destino, ReglasContraReciboCorreo.ConstruirAsunto(id, proveedor), "", htmlCorreo, adjuntosCorreo);
+            await _email.SendEmailAsync(accountId, destino, ReglasContraReciboCorreo.Asunto(id, proveedor), "", htmlCorreo, adjuntosCorreo);
             return new Resultado(StatusCodes.Status200OK, new { success = true, message = "Correo enviado correctamente." });
         }
         catch (Exception ex)

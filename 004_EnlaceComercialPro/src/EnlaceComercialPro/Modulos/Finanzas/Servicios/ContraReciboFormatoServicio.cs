@@ -12,6 +12,7 @@ using Microsoft.Data.SqlClient;
 using Scriban;
 using EnlaceComercialPro.Services;
 using EnlaceComercialPro.Modulos.Plataforma.Servicios;
+using SynoBex.Modulos.Finanzas.Servicios;
 
 namespace EnlaceComercialPro.Modulos.Finanzas.Servicios;
 

@@ -14,6 +14,7 @@ using System.Threading.Tasks;
 using Microsoft.Data.SqlClient;
 using Dapper;
 using EnlaceComercialPro.Models;
+using SynoBex.Modulos.Finanzas.Servicios;
 
 namespace EnlaceComercialPro.Modulos.Finanzas.Servicios
 {

@@ -4,6 +4,8 @@
  */
 using Microsoft.Extensions.DependencyInjection;
 using SynoBex.Modulos.Finanzas.Servicios.MercadoPago;
+using EnlaceComercialPro.Modulos.Finanzas.Servicios;
+using EnlaceComercialPro.Modulos.Finanzas.Servicios.MercadoPago;
 
 namespace SynoBex.Modulos.Finanzas.Servicios;
 

@@ -4,7 +4,7 @@
  * top clients. Date ranges and folios are passed as strings. AccesoContraRecibo separates a
  * missing record, one that belongs to someone else, and one the caller may use.
  */
-using SynoBex.Models;
+using EnlaceComercialPro.Models;
 
 namespace SynoBex.Modulos.Finanzas.Servicios;
 

@@ -93,7 +93,7 @@ public static class ReglasContraReciboCorreo
             // and 3.
             while (!usados.Add(candidato))
             {
-                candidato = $"{Path.GetFileNameWithoutExtension(nombre)} ({contador++}{ext}";
+                candidato = $"{Path.GetFileNameWithoutExtension(nombre)} ({contador++}){ext}";
             }
             resultado.Add(candidato);
         }

@@ -4,7 +4,7 @@
  */
 using System.Data;
 
-namespace SynoBex.Modulos.Plataforma.Datos;
+namespace EnlaceComercialPro.Modulos.Plataforma.Datos;
 
 /// <summary>Único dueño de la apertura de la conexión maestra.</summary>
 public interface IConexionMaestra

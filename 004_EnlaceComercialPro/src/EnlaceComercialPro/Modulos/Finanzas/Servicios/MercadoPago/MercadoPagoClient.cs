@@ -10,6 +10,7 @@
 using System.Net.Http.Headers;
 using System.Text;
 using System.Text.Json;
+using SynoBex.Modulos.Finanzas.Servicios.MercadoPago;
 
 namespace EnlaceComercialPro.Modulos.Finanzas.Servicios.MercadoPago;
 

@@ -19,6 +19,7 @@ using Microsoft.Data.SqlClient;
 using Microsoft.Extensions.Hosting;
 using Microsoft.Extensions.Logging;
 using EnlaceComercialPro.Services;
+using SynoBex.Modulos.Finanzas.Servicios.MercadoPago;
 
 namespace EnlaceComercialPro.Modulos.Finanzas.Servicios.MercadoPago
 {
@@ -65,11 +66,11 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Servicios.MercadoPago
         { _cs = cs; _mp = mp; _config = config; _log = log; _http = http; _env = env; _bridge = bridge; }
 
         /// <summary>
-        /// Passes the connection string and CrearClienteBridge as a factory, so MpRegistroBritevex
+        /// Passes the connection string and CrearClienteBridge as a factory, so MpRegistroCobro
         /// builds its own HTTP client with a 60-second timeout when it needs one.
         /// </summary>
         public Task<MpRegistroResultado> RegistrarCobroBritevexAsync(int cobroId, string usuario, string ip) =>
-            MpRegistroBritevex.RegistrarAsync(Conn, CrearClienteBridge, cobroId, usuario, ip, _log);
+            MpRegistroCobro.RegistrarAsync(Conn, CrearClienteBridge, cobroId, usuario, ip, _log);
 
         /// <summary>
         /// True when a non-blank webhook secret is configured. When it is false,
@@ -785,7 +786,7 @@ WHERE fi.DocID = @doc", new { doc = cobro.DocumentID });
                     // The arguments follow the template's variable order given in the comment
                     // above. The amount is sent with a "$" prefix.
                     ok = await wa.SendTemplateMessageAsync(
-                        dest, nombre, idioma, cobro.Cliente ?? "", cobro.Folio ?? "", "$" + montoFmt, cobro.InitPoint);
+                        dest, nombre, idioma, new[] { cobro.Cliente ?? "", cobro.Folio ?? "", "$" + montoFmt, cobro.InitPoint });
                 }
                 catch (Exception ex)
                 {

@@ -484,15 +484,3 @@ public static class MpRegistroCobro
         public decimal? Saldo { get; set; }
     }
 }
-
-/// <summary>
-/// Ok false always comes with a Mensaje saying why. YaRegistrado marks a charge that was already
-/// linked to an active operation, which RegistrarAsync neither re-logs nor updates.
-/// </summary>
-public class MpRegistroResultado
-{
-    public bool   Ok            { get; set; }
-    public string Mensaje       { get; set; } = "";
-    public long   FinancialOperationID { get; set; }
-    public bool   YaRegistrado  { get; set; }
-}

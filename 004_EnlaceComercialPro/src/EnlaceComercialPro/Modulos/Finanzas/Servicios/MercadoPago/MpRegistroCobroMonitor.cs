@@ -86,7 +86,7 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Servicios.MercadoPago
                         // moving to the next company.
                         if (existe == 0) continue;
 
-                        var cfg = await MpConsultaNodoService.GetConfigAsync(cn);
+                        var cfg = await MpRegistroCobro.LeerConfigAsync(cn);
                         // Registration goes ahead only if the config is ready, automatic
                         // registration is on, and a financial entity is set.
                         if (!cfg.Listo || !cfg.RegistroAutomatico || cfg.FinancialEntityID is null) continue;
@@ -104,7 +104,7 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Servicios.MercadoPago
                         if (ct.IsCancellationRequested) break;
                         // The bridge client, with its 30-second timeout, is passed as a delegate
                         // instead of being created here.
-                        var res = await MpRegistroCobroService.RegistrarPagoAplicadoAsync(
+                        var res = await MpRegistroCobro.RegistrarAsync(
                             cs,
                             () => bridgeFactory.CreateForEndpoint(
                                 ep, TimeSpan.FromSeconds(30)),

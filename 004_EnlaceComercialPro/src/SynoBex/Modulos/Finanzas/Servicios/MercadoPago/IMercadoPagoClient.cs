@@ -2,6 +2,8 @@
  * Contract for the Mercado Pago client: a Configurado flag, creating a checkout preference,
  * fetching a payment by id, and searching payments by external reference.
  */
+using EnlaceComercialPro.Modulos.Finanzas.Servicios.MercadoPago;
+
 namespace SynoBex.Modulos.Finanzas.Servicios.MercadoPago;
 
 public interface IMercadoPagoClient

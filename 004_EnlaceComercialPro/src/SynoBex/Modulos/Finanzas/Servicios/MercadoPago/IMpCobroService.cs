@@ -5,7 +5,8 @@
  * through the email and WhatsApp services the caller passes in, registers the charge, and exposes
  * the current connection.
  */
-using SynoBex.Services;
+using EnlaceComercialPro.Services;
+using EnlaceComercialPro.Modulos.Finanzas.Servicios.MercadoPago;
 
 namespace SynoBex.Modulos.Finanzas.Servicios.MercadoPago;
 
@@ -17,7 +18,7 @@ public interface IMpCobroService
     Task<bool> ProcesarPagoWebhookAsync(long paymentId);
     bool ValidarFirmaWebhook(string? xSignature, string? xRequestId, string? dataId);
     bool WebhookSecretConfigurado { get; }
-    Task<(bool ok, string msg)> EnviarLinkAsync(int cobroId, string canal, string? destino, string? usuario, string ip, SmtpEmailService smtp, IWhatsAppService wa);
+    Task<(bool ok, string mensaje)> EnviarLinkAsync(int cobroId, string canal, string? destino, string? usuario, string ip, SmtpEmailService smtp, IWhatsAppService wa);
     Task<MpRegistroResultado> RegistrarCobroBritevexAsync(int cobroId, string usuario, string? ip);
     /// <summary>Conexión con la que trabaja el cliente de pagos.</summary>
     string ConexionActual { get; }
