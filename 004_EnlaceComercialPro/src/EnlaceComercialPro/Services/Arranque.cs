@@ -7,6 +7,7 @@
 using EnlaceComercialPro.Middleware;
 using EnlaceComercialPro.Modulos.Facturacion.Servicios;
 using EnlaceComercialPro.Modulos.Integraciones.Servicios;
+using SynoBex.Modulos.Finanzas.Servicios;
 using EnlaceComercialPro.Modulos.Plataforma;
 using EnlaceComercialPro.Modulos.Plataforma.Controllers;
 using EnlaceComercialPro.Modulos.Plataforma.Servicios;
@@ -84,10 +85,22 @@ public static class Arranque
         services.AddScoped<IConnectionStringAccessor, ConnectionStringAccessor>();
         services.AddSingleton<BridgeHttpClientFactory>();
     }
-    public static void AgregarCorreo(IServiceCollection services) { }
+    public static void AgregarCorreo(IServiceCollection services)
+    {
+        services.AddScoped<SmtpEmailService>();
+    }
     public static void AgregarCalendario(IServiceCollection services) { }
-    public static void AgregarDocumentos(IServiceCollection services) { }
-    public static void AgregarPlantillas(IServiceCollection services) { }
+    public static void AgregarDocumentos(IServiceCollection services)
+    {
+        services.AddSingleton<IHtmlToPdf, HtmlToPdfService>();
+        services.AddSingleton<ILogoAssetService, LogoAssetService>();
+    }
+
+    public static void AgregarPlantillas(IServiceCollection services)
+    {
+        services.AddScoped<IPlantillaDocService, PlantillaDocService>();
+        services.AddScoped<IContraReciboTemplateService, ContraReciboTemplateService>();
+    }
     public static void AgregarAutomatizacion(IServiceCollection services) { }
     public static void AgregarSanitizacion(IServiceCollection services) { }
 
@@ -105,6 +118,7 @@ public static class Arranque
         services.AddSingleton<PersonalBases>();
         services.AddScoped<LicenciaEstadoServicio>();
         services.AddScoped<SistemaEstadoServicio>();
+        services.AddSingleton<EnlaceComercialPro.Modulos.Plataforma.Datos.IConexionMaestra, EnlaceComercialPro.Modulos.Plataforma.Datos.ConexionMaestra>();
         services.AddScoped<EnlaceSuite.Shared.Services.ISuiteContextProvider, EcpSuiteContextProvider>();
     }
 
@@ -113,6 +127,7 @@ public static class Arranque
     {
         services.AddIntegracionesModule();
         services.AddFacturacionModule();
+        services.AddFinanzasModule();
         // The one registration of AddContabilidadModule whose classes are in the build yet.
         services.AddScoped<EnlaceComercialPro.Services.Contabilidad.IContabilidadEmpresaService, EnlaceComercialPro.Services.Contabilidad.ContabilidadEmpresaService>();
     }
