@@ -1,4 +1,5 @@
 #pragma warning disable 1591
+[assembly: global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemAttribute(typeof(AspNetCoreGeneratedDocument.Modulos_Inventarios_Views_Productos), @"mvc.1.0.view", @"/Modulos/Inventarios/Views/Productos.cshtml")]
 
 namespace AspNetCoreGeneratedDocument
 {

@@ -1,4 +1,5 @@
 #pragma warning disable 1591
+[assembly: global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemAttribute(typeof(AspNetCoreGeneratedDocument.Views_EnlaceComercialPro_kardex), @"mvc.1.0.view", @"/Modulos/Inventarios/Views/Kardex.cshtml")]
 
 namespace AspNetCoreGeneratedDocument
 {
@@ -16,7 +17,6 @@ namespace AspNetCoreGeneratedDocument
     using Microsoft.AspNetCore.Mvc.ViewFeatures;
 #nullable restore
 #line (1,2)-(1,26) "Views/EnlaceComercialPro/kardex.cshtml"
-using MonitorCliente;
 
 #line default
 #line hidden
@@ -38,7 +38,6 @@ namespace AspNetCoreGeneratedDocument
     using Microsoft.AspNetCore.Mvc.ViewFeatures;
 #nullable restore
 #line (2,2)-(2,35) "Views/EnlaceComercialPro/kardex.cshtml"
-using MonitorCliente.Helpers;
 
 #line default
 #line hidden

@@ -74,7 +74,7 @@ public class RequiresModuleAttribute : Attribute, IAuthorizationFilter
         // Trial: se bloquean los modulos listados en TrialBlocked, salvo plan pro.
         if (license.IsTrial
             && license.TrialBlocked is { Count: > 0 }
-            && !string.Equals(license.Plan, LicenseService.PlanPro, StringComparison.OrdinalIgnoreCase)
+            && !string.Equals(license.Plan, SynoBex.Services.LicenseService.PlanPro, StringComparison.OrdinalIgnoreCase)
             && license.TrialBlocked.Contains(_moduleName, StringComparer.OrdinalIgnoreCase))
         {
             // All four conditions must hold: trial, a non-empty TrialBlocked, a plan other than

@@ -6,7 +6,6 @@
  */
 using Dapper;
 using Microsoft.Data.SqlClient;
-using EnlaceComercialPro.Commons;
 using EnlaceComercialPro.Models;
 using EnlaceComercialPro.Services;
 using EnlaceComercialPro.Modulos.Inventarios.Modelos;

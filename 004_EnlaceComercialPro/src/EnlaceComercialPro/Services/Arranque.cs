@@ -4,6 +4,7 @@
  * rate limits), RegistroMvcPortal (MVC), ArranquePortal (database probe or setup mode), the
  * Map*Endpoints extensions and the pipeline middleware with the ReglasCanalizacion rules.
  */
+using EnlaceComercialPro.Modulos.Inventarios.Servicios;
 using EnlaceComercialPro.Modulos.Plataforma;
 using EnlaceComercialPro.Modulos.Plataforma.Controllers;
 using EnlaceComercialPro.Modulos.Plataforma.Servicios;
@@ -87,7 +88,10 @@ public static class Arranque
         services.AddScoped<SistemaEstadoServicio>();
     }
 
-    public static void AgregarModulosComerciales(IServiceCollection services) { }
+    public static void AgregarModulosComerciales(IServiceCollection services)
+    {
+        services.AddInventariosModule();
+    }
 
     public static void AgregarTareasSegundoPlano(IServiceCollection services)
     {

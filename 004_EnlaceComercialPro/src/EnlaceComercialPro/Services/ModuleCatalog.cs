@@ -14,7 +14,6 @@ using System.Collections.Concurrent;
 using System.Collections.Generic;
 using System.Linq;
 using Microsoft.Data.SqlClient;
-using EnlaceSuite.Shared.Auth;
 
 namespace EnlaceComercialPro.Services;
 

@@ -13,6 +13,7 @@ using EnlaceComercialPro.Services;
 using Microsoft.Data.SqlClient;
 
 namespace EnlaceComercialPro.Services.Movil;
+using ClaimTypes = System.Security.Claims.ClaimTypes;
 
 /// <summary>
 /// Carga la identidad de un usuario para la Sesión Móvil:

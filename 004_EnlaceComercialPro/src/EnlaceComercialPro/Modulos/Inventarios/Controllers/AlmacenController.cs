@@ -12,6 +12,8 @@ using EnlaceComercialPro.Modulos.Inventarios.Datos;
 using EnlaceComercialPro.Modulos.Inventarios.Modelos;
 using EnlaceComercialPro.Modulos.Inventarios.Servicios;
 using EnlaceComercialPro.Repositories;
+using SynoBex.Modulos.Inventarios.Datos;
+using SynoBex.Modulos.Inventarios.Servicios;
 using EnlaceComercialPro.Services;
 using EnlaceComercialPro.Filters;
 using Microsoft.AspNetCore.Authorization;

@@ -1,6 +1,6 @@
 /*
  * Serves staff catalog endpoints under the api/EnlaceComercialPro route. It returns two JSON lists
- * read through ExecuteHelper, a Razor page for customer types, and a save endpoint for a customer
+ * read through CatalogosInventariosDatos, a Razor page for customer types, and a save endpoint for a customer
  * type's name and percentage. Every data action reads the connection string from the company
  * context and sends any exception through Error500. Saving runs in a fixed order: validate the
  * JSON body, read the current row, log old and new values, then update.
@@ -11,13 +11,10 @@ using Dapper;
 using EnlaceComercialPro.Filters;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
-using EnlaceComercialPro.Helpers;
 using EnlaceComercialPro.Models;
-using EnlaceComercialPro.Modulos.CFDI.Services;
-using EnlaceComercialPro.Modulos.Inventarios.Services;
+using EnlaceComercialPro.Modulos.Inventarios.Datos;
 using EnlaceComercialPro.Modulos.Inventarios.Servicios;
 using EnlaceComercialPro.Services;
-using EnlaceSuite.Shared.Enums;
 namespace EnlaceComercialPro.Modulos.Inventarios.Controllers;
 
 [Authorize]
@@ -58,9 +55,9 @@ public class CatalogosInventariosController : Controller
     {
         try 
         {
-            // Returns whatever ExecuteHelper.ListAsync yields for argument 1; GetTiposCliente
-            // differs only by passing 2.
-            var data = await ExecuteHelper.ListAsync(_connectionString, 1);
+            // Returns whatever CatalogosInventariosDatos.FamiliasAsync yields; GetTiposCliente
+            // reads TiposClienteAsync the same way.
+            var data = await CatalogosInventariosDatos.FamiliasAsync(_connectionString);
             return Ok(data);
         }
         catch (Exception ex) { return Error500(ex); }
@@ -90,7 +87,7 @@ public class CatalogosInventariosController : Controller
     {
         try 
         {
-            var data = await ExecuteHelper.ListAsync(_connectionString, 2);
+            var data = await CatalogosInventariosDatos.TiposClienteAsync(_connectionString);
             return Ok(data);
         }
         catch (Exception ex) { return Error500(ex); }
@@ -114,7 +111,7 @@ public class CatalogosInventariosController : Controller
                 return BadRequest(new { success = false, mensaje = errorMsg, message = errorMsg });
 
             // 2. Consulta previa (Seguridad y Forense)
-            var (nombreAnterior, porcAnterior) = await ExecuteHelper.ObtenerEstadoTipoClienteAsync(_connectionString, codigo);
+            var (nombreAnterior, porcAnterior) = await CatalogosInventariosDatos.TipoClienteAsync(_connectionString, codigo);
             
             // The warning records the old and new name and percentage; the user falls back to
             // Desconocido when the identity has no name.
@@ -122,8 +119,8 @@ public class CatalogosInventariosController : Controller
                 "AUDITORIA_PRECIOS: Admin '{User}' modificando Tipo Cliente {Codigo}. Estado Actual: '{NombreAnt}' ({PorcAnt}%) -> Nuevo: '{NombreNuevo}' ({PorcNuevo}%)", 
                 User.Identity?.Name ?? "Desconocido", codigo, nombreAnterior, porcAnterior, nombre, porc);
 
-            // 3. Ejecución de la actualización mediante ExecuteHelper
-            int filas = await ExecuteHelper.GuardarTipoClienteAsync(_connectionString, codigo, nombre, porc);
+            // 3. Ejecución de la actualización mediante CatalogosInventariosDatos
+            int filas = await CatalogosInventariosDatos.ActualizarTipoClienteAsync(_connectionString, codigo, nombre, porc);
 
             // Zero affected rows means no row matched codigo, which is answered as 404 instead of
             // success.

@@ -6,6 +6,7 @@
  */
 using EnlaceComercialPro.Filters;
 using EnlaceComercialPro.Modulos.Inventarios.Servicios;
+using SynoBex.Modulos.Inventarios.Servicios;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
 

@@ -14,6 +14,7 @@ using System.Linq;
 using System.Threading.Tasks;
 using Dapper;
 using Microsoft.Data.SqlClient;
+using SynoBex.Modulos.Inventarios.Datos;
 
 namespace EnlaceComercialPro.Modulos.Inventarios.Datos
 {

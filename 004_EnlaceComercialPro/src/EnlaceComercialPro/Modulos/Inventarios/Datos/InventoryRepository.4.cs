@@ -14,7 +14,7 @@ using System.Threading.Tasks;
 using Dapper;
 using Microsoft.Data.SqlClient;
 using EnlaceComercialPro.Models; 
-using EnlaceComercialPro.Datos; 
+using SynoBex.Modulos.Inventarios.Datos;
 
 namespace EnlaceComercialPro.Modulos.Inventarios.Datos
 {

@@ -10,7 +10,7 @@
 using System.Linq;
 using System.Text.Json;
 using Dapper;
-using EnlaceComercialPro.Datos;
+using SynoBex.Modulos.Inventarios.Datos;
 using EnlaceComercialPro.Modulos.Inventarios.Modelos;
 using Microsoft.Data.SqlClient;
 

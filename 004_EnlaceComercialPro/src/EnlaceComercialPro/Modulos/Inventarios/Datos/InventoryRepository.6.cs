@@ -7,7 +7,7 @@
  * connection and turns any failure into an InventarioNegocioException.
  */
 using Dapper;
-using EnlaceComercialPro.Modulos.Inventarios.Modelo;
+using SynoBex.Modulos.Inventarios.Datos;
 using Microsoft.Data.SqlClient;
 using System.Data;
 using System.Text.Json;

@@ -8,7 +8,7 @@
 using Microsoft.Data.SqlClient;
 using System.Data;
 using Dapper;
-using ESuite.Shared.Modulos.Inventarios.Entidades;
+using SynoBex.Modulos.Inventarios.Datos;
 
 namespace EnlaceComercialPro.Modulos.Inventarios.Datos;
 

@@ -18,6 +18,7 @@ using System.Threading.Tasks;
 using Dapper;
 using EnlaceComercialPro.Models;
 using EnlaceComercialPro.Modulos.Inventarios.Modelos;
+using SynoBex.Modulos.Inventarios.Datos;
 using Microsoft.AspNetCore.Http;
 using Microsoft.Extensions.Configuration;
 

@@ -10,6 +10,7 @@
  * later by InsertarBitacoraAsync, on a separate connection outside those transactions.
  */
 using EnlaceComercialPro.Modulos.Inventarios.Modelos;
+using SynoBex.Modulos.Inventarios.Modelos;
 using Dapper;
 using Microsoft.Data.SqlClient;
 

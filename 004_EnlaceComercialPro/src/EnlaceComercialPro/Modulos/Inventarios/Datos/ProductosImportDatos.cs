@@ -202,7 +202,7 @@ SELECT CAST(SCOPE_IDENTITY() AS bigint);",new{
  ClaveUnidad=string.IsNullOrWhiteSpace(r.ClaveUnidad)?"":r.ClaveUnidad.Trim().ToUpperInvariant(),r.AvailableForSale,r.CanSaleNegative,
  ProductIsService=r.ProductTypeID==4,TaxTypeID=taxTypeId,TaxPerc=(double)tasa,CurrencyID=monedaId,
  Category2=r.Category2??"",Category3=r.Category3??"",Category4=r.Category4??"",UnitSale=r.UnitSale??"",UnitBuy=r.UnitBuy??"",UnitFiscal=r.UnitFiscal??"",
- QtyMinimum=(double)(r.QtyMinimum??0),ProductVolume=(double)(r.ProductVolume??0),Waranty=r.Waranty??"",r.NewProduct,r.ProductIsDemo,
+ QtyMinimum=(double)r.QtyMinimum,ProductVolume=(double)r.ProductVolume,Waranty=r.Waranty??"",r.NewProduct,r.ProductIsDemo,
  r.UseLot,r.UseSerialNumber,r.DiscontinuedOn,r.PricePromoValidFrom,r.PricePromoValidUntil},tx);
 
 	/// <summary>

@@ -171,7 +171,7 @@ public static class ProductosImpuestosDatos
 
         // A zero result means the product is absent; returning null lets callers tell that case
         // apart from a product with no additional taxes.
-        var exists = await ProductosDatos.ExisteProductoAsync(cn, id, tx, true);
+        var exists = await ProductosEdicionDatos.ProductoVivoAsync(cn, id, tx, true);
         if (exists == 0)
         {
             await tx.RollbackAsync();

@@ -8,7 +8,7 @@
  */
 using Dapper;
 using EnlaceComercialPro.Modulos.Inventarios.Modelos;
-using EnlaceSuite.Shared.Inventarios;
+using SynoBex.Modulos.Inventarios.Modelos;
 using Microsoft.Data.SqlClient;
 using System.Collections.Generic;
 using System.Threading.Tasks;

@@ -14,6 +14,8 @@ using System.Linq;
 using System.Threading.Tasks;
 using Dapper;
 using EnlaceComercialPro.Modulos.Inventarios.Modelos;
+using SynoBex.Modulos.Inventarios.Modelos;
+using sql = nsj;
 using Microsoft.Data.SqlClient;
 
 namespace EnlaceComercialPro.Modulos.Inventarios.Datos;

@@ -11,6 +11,7 @@
 using System.Text;
 using Dapper;
 using EnlaceComercialPro.Modulos.Inventarios.Modelos;
+using SynoBex.Modulos.Inventarios.Modelos;
 using Microsoft.Data.SqlClient;
 namespace EnlaceComercialPro.Modulos.Inventarios.Datos;
 

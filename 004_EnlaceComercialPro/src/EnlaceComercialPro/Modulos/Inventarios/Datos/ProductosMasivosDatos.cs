@@ -9,6 +9,7 @@
  */
 using Dapper;
 using EnlaceComercialPro.Modulos.Inventarios.Modelos;
+using SynoBex.Modulos.Inventarios.Modelos;
 using Microsoft.Data.SqlClient;
 
 namespace EnlaceComercialPro.Modulos.Inventarios.Datos;

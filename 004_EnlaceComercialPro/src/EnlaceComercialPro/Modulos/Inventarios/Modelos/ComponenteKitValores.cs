@@ -2,6 +2,8 @@
  * Holds kit data: an immutable component line with product, quantity and unit price, plus mutable
  * rows for the parent product, a component's details and the result of saving a kit.
  */
+using SynoBex.Modulos.Inventarios.Modelos;
+
 namespace EnlaceComercialPro.Modulos.Inventarios.Modelos;
 
 /// <summary>

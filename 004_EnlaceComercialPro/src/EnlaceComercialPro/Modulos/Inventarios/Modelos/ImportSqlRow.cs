@@ -28,7 +28,7 @@ namespace EnlaceComercialPro.Modulos.Inventarios.Modelos
         /// <summary>
         /// Starts at 1 when the row sets no type.
         /// </summary>
-        public int ProductTypeID { get; set; } = 1;
+        public long ProductTypeID { get; set; } = 1;
         public decimal PriceList { get; set; }
         public decimal CostPrice { get; set; }
         public decimal PricePromo { get; set; }

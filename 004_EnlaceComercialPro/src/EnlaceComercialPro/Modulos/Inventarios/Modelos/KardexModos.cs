@@ -24,5 +24,5 @@ public sealed record ResolucionAlmacenKardex(
 /// </summary>
 public sealed record MovimientosKardex(
     List<KardexMovimientoDto> Filas,
-    string RangoDefault,
-    string Truncado);
+    bool RangoDefault,
+    bool Truncado);

@@ -2,6 +2,8 @@
  * Two shapes for bulk-change batches: a run's outcome, with error text and expected versus current
  * counts, and a batch row with an optional undone time.
  */
+using SynoBex.Modulos.Inventarios.Modelos;
+
 namespace EnlaceComercialPro.Modulos.Inventarios.Modelos;
 
 public sealed class MasivoEjecutado

@@ -14,7 +14,6 @@ using Microsoft.AspNetCore.Http;
 using Microsoft.Data.SqlClient;
 using Microsoft.Extensions.Logging;
 using EnlaceComercialPro.Modulos.Inventarios.Modelos;
-using EnlaceComercialPro.Modulos.Suscripcion.Servicios;
 using EnlaceComercialPro.Services;
 
 namespace EnlaceComercialPro.Modulos.Inventarios.Servicios;

@@ -57,8 +57,8 @@ public static class ImportExcelLector
             // that row, and rows with neither a name nor a key are dropped.
             var conDatos = dicts
                 .Select(d => mapa.ToDictionary(m => m.Value, m => d.TryGetValue(m.Key, out var v) ? v : null))
-                .Where(d => !string.IsNullOrWhiteSpace(ImportExcelCeldas.Celda(d, "ProductName"))
-                         || !string.IsNullOrWhiteSpace(ImportExcelCeldas.Celda(d, "ProductKey")))
+                .Where(d => !string.IsNullOrWhiteSpace(ImportExcelCeldas.GetStr(d, "ProductName"))
+                         || !string.IsNullOrWhiteSpace(ImportExcelCeldas.GetStr(d, "ProductKey")))
                 .ToList();
             if (conDatos.Count == 0) continue;
             // A header is reported as ignored only if it is unmapped, not blank, and has a

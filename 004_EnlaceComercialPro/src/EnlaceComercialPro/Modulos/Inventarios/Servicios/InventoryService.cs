@@ -8,6 +8,8 @@
 using EnlaceComercialPro.Modulos.Inventarios.Datos;
 using EnlaceComercialPro.Modulos.Inventarios.Modelos;
 using EnlaceSuite.Shared;
+using SynoBex.Modulos.Inventarios.Datos;
+using SynoBex.Modulos.Inventarios.Servicios;
 
 namespace EnlaceComercialPro.Modulos.Inventarios.Servicios
 {
@@ -48,7 +50,7 @@ namespace EnlaceComercialPro.Modulos.Inventarios.Servicios
             await _repo.InstalarTriggersAsync();
         }
 
-        public async Task<(TriggerStatusResult Result, ResultadoCancelarToma? Cancelacion)> ToggleInventoryLockAsync(
+        public async Task<(TriggerStatusResult triggerStatus, ResultadoCancelarToma? resultado)> ToggleInventoryLockAsync(
             string action, int sucursalId, string usuario, string? motivo = null)
         {
             // Matching is exact and case-sensitive, so "Enable" is rejected.

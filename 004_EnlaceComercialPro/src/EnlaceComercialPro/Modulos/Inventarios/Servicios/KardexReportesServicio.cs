@@ -1,13 +1,14 @@
 /*
  * Runs read-only Dapper queries against the IBC database for the kardex report. Each public method
- * opens and disposes its own connection through Create and runs SQL held in
- * KardexReportesConsultas. It then returns the mapped rows or passes them to KardexCalculo for
+ * opens and disposes its own connection through Create and runs the queries of
+ * KardexReportesDatos. It then returns the mapped rows or passes them to ReglasKardexReportes for
  * in-memory work. Movements and the analysis each read a balance figure on the same connection
  * after the main query. Warehouses are narrowed to the branch set that SucursalesAsync returns, so
  * callers obtain that set first.
  */
 using Dapper;
-using EnlaceComercialPro.Helpers;
+using EnlaceComercialPro.Modulos.Inventarios.Controllers;
+using EnlaceComercialPro.Modulos.Inventarios.Datos;
 using EnlaceComercialPro.Modulos.Inventarios.Modelos;
 using EnlaceComercialPro.Services;
 using Microsoft.Data.SqlClient;
@@ -48,19 +49,20 @@ namespace EnlaceComercialPro.Modulos.Inventarios.Servicios
             return new SqlConnection(cs);
         }
 
+        /// <summary>Almacén del kardex dentro de las sucursales del usuario (<see cref="ReglasKardexReportes.ResolverAlmacen"/>).</summary>
+        public static ResolucionAlmacenKardex ResolverAlmacen(IReadOnlySet<int>? sucursales, long? almacen) => ReglasKardexReportes.ResolverAlmacen(sucursales, almacen);
+
         /// <summary>Sucursales mapeadas al usuario.</summary>
         public Task<HashSet<int>> SucursalesAsync(ClaimsPrincipal usuario)
         {
-            return AutorizacionSucursalHelper.ObtenerSucursalesPermitidasAsync(usuario, conn, cache);
+            return SucursalesAutorizadas.ObtenerAsync(usuario, conn, cache);
         }
 
         /// <summary>Autocompletado de productos.</summary>
         public async Task<List<ProductoLookupDto>> BuscarProductosAsync(string q, int max)
         {
             using var cn = Create();
-            var lista = await cn.QueryAsync<ProductoLookupDto>(KardexReportesConsultas.BuscarProductosSql,
-                new { q, max = max < 1 ? 25 : max }).ConfigureAwait(false);
-            return lista.ToList();
+            return await KardexReportesDatos.BuscarProductosAsync(cn, q, max < 1 ? 25 : max).ConfigureAwait(false);
         }
 
         /// <summary>Depositos filtrados por sucursales mapeadas.</summary>
@@ -69,38 +71,28 @@ namespace EnlaceComercialPro.Modulos.Inventarios.Servicios
             using var cn = Create();
             // All warehouses are loaded, then only those whose branch is in the given set are kept
             // in memory.
-            var depositos = await ReportesConsultas.DepositosAsync(cn, KardexReportesConsultas.DepositosSql).ConfigureAwait(false);
-            return ReportesConsultas.FiltrarPorSucursales(depositos, sucursales);
+            var depositos = await KardexReportesDatos.AlmacenesAsync(cn).ConfigureAwait(false);
+            return ReglasKardexReportes.FiltrarAlmacenes(depositos, sucursales);
         }
 
         /// <summary>Kardex detallado de un producto con stock acumulado.</summary>
         public async Task<MovimientosKardex> MovimientosAsync(long productoId, DateTime? from, DateTime? to, long? almacen)
         {
-            var f = ReportesFechaHelper.FechaDesdeInicio(from, DateTime.Today);
-            var t = ReportesFechaHelper.FechaHasta(to);
+            var f = ReglasKardexReportes.Desde(from, DateTime.Today);
+            var t = ReglasKardexReportes.HastaExclusivo(to);
 
             using var cn = Create();
-            var filas = await cn.QueryAsync<KardexMovimientoDto>(KardexReportesConsultas.MovimientosSql, new
-            {
-                productoId,
-                from = f,
-                to = t,
-                almacen,
-                max = KardexReportesConsultas.RegistroLimitado,
-            }).ConfigureAwait(false);
+            var filas = await KardexReportesDatos.MovimientosAsync(cn, productoId, f, t, almacen,
+                ReglasKardexReportes.KARDEX_MAX_FILAS).ConfigureAwait(false);
 
             // Saldo al cierre del rango para calcular el stock acumulado de cada fila.
-            var saldoAnterior = await cn.ExecuteScalarAsync<decimal>(KardexReportesConsultas.SaldoAnteriorSql,
-                new { productoId, antesDe = t, almacen }).ConfigureAwait(false);
+            var saldoAnterior = await KardexReportesDatos.SaldoHastaAsync(cn, productoId, t, almacen).ConfigureAwait(false);
 
             // Each row's running stock comes from the fetched rows combined with the balance read
             // just above.
-            var lista = KardexCalculo.CalcularStockAcumulado(filas, saldoAnterior);
+            var lista = ReglasKardexReportes.AplicarSaldos(filas, saldoAnterior);
 
-            return new MovimientosKardex(
-                lista,
-                from.HasValue ? f.ToString("dd/MM/yyyy") : KardexReportesConsultas.RegistroLimitado.ToString(),
-                lista.Count >= KardexReportesConsultas.RegistroLimitado ? to.Value.ToString("dd/MM/yyyy") : f.ToString("dd/MM/yyyy"));
+            return new MovimientosKardex(lista, !from.HasValue, lista.Count >= ReglasKardexReportes.KARDEX_MAX_FILAS);
         }
 
         /// <summary>Analisis de rotacion y stock del producto.</summary>
@@ -111,35 +103,25 @@ namespace EnlaceComercialPro.Modulos.Inventarios.Servicios
             var dias = Math.Clamp(diasHistorial, 7, 3650);
             using var cn = Create();
 
-            var filas = await cn.QueryAsync<KardexFilaAnalisis>(KardexReportesConsultas.FilasAnalisisSql,
-                new { productoId, dias, almacen }).ConfigureAwait(false);
-            var lista = filas.ToList();
+            var lista = await KardexReportesDatos.FilasAnalisisAsync(cn, productoId, dias, almacen).ConfigureAwait(false);
 
             // Reuses the balance query with no cut-off date, and its result is passed on as the
             // current stock.
-            var stockActual = await cn.ExecuteScalarAsync<decimal>(KardexReportesConsultas.SaldoAnteriorSql,
-                new { productoId, antesDe = (DateTime?)null, almacen }).ConfigureAwait(false);
-            // Both sums cover a fixed 365 days whatever diasHistorial is; the true call feeds the
-            // outflow total and the false call the inflow total.
-            var salidasAnio = await KardexReportesConsultas.SumaMovimientosAsync(cn, productoId, 365, true, almacen).ConfigureAwait(false);
-            var entradasAnio = await KardexReportesConsultas.SumaMovimientosAsync(cn, productoId, 365, false, almacen).ConfigureAwait(false);
+            var stockActual = await KardexReportesDatos.SaldoHastaAsync(cn, productoId, null, almacen).ConfigureAwait(false);
+            // Both sums cover the last 30 days whatever diasHistorial is.
+            var entradas30d = await KardexReportesDatos.PeriodoSumaAsync(cn, productoId, 30, true, almacen).ConfigureAwait(false);
+            var salidas30d = await KardexReportesDatos.PeriodoSumaAsync(cn, productoId, 30, false, almacen).ConfigureAwait(false);
 
             // Today is passed in as the date the analysis measures against.
-            return KardexCalculo.CalcularAnalisis(productoId, lista, dias, stockActual, salidasAnio, entradasAnio, DateTime.Today);
+            return ReglasKardexReportes.Analizar(productoId, lista, dias, stockActual, entradas30d, salidas30d, DateTime.Today);
         }
 
         /// <summary>Top clientes por ventas/devoluciones de este producto.</summary>
         public async Task<List<TopClienteProductoDto>> ClientesAsync(long productoId, int dias, int top)
         {
             using var cn = Create();
-            var lista = await cn.QueryAsync<TopClienteProductoDto>(KardexReportesConsultas.TopClientesSql,
-                new
-                {
-                    productoId,
-                    dias = Math.Clamp(dias, KardexReportesConsultas.DiasSoportados.Min(), KardexReportesConsultas.DiasSoportados.Max()),
-                    top = Math.Clamp(top, 1, KardexReportesConsultas.TopClientesMax),
-                }).ConfigureAwait(false);
-            return lista.ToList();
+            return await KardexReportesDatos.TopClientesProductoAsync(cn, productoId,
+                ReglasKardexReportes.DiasClientes(dias), ReglasKardexReportes.TopClientes(top)).ConfigureAwait(false);
         }
     }
 }

@@ -257,17 +257,17 @@ public static class ProductoImportActualizacion
             // An IVA text that Resolver cannot map yields null and is ignored without error. So is
             // a rate equal to the current TaxTypeID.
             var tasa = imp.Resolver(f.IVA);
-            if (tasa is not null && tasa.Value.TaxTypeID != a.TaxTypeID.GetValueOrDefault())
+            if (tasa is not null && tasa.Value.Id != a.TaxTypeID.GetValueOrDefault())
             {
                 // When the current tax type has no label in Tipos, the preview shows its numeric
                 // id instead.
                 var antes = tipoAct.Item2 ?? a.TaxTypeID.GetValueOrDefault().ToString();
                 // First assumes the resolved TaxTypeID is listed in imp.Tipos; otherwise it
                 // throws.
-                res.Cambios.Add(new CambioImport { Campo = "IVA", Antes = antes, Despues = imp.Tipos.First(t => t.Item1 == tasa.Value.TaxTypeID).Item2 });
-                res.Set["TaxTypeID"] = tasa.Value.TaxTypeID;
+                res.Cambios.Add(new CambioImport { Campo = "IVA", Antes = antes, Despues = imp.Tipos.First(t => t.Item1 == tasa.Value.Id).Item2 });
+                res.Set["TaxTypeID"] = tasa.Value.Id;
                 // Iva is written together with TaxTypeID, as a double percentage.
-                res.Set["Iva"] = (double)tasa.Value.Porcentaje;
+                res.Set["Iva"] = (double)tasa.Value.Tasa;
             }
         }
 

@@ -10,7 +10,7 @@ using System.Text.Json;
 using EnlaceComercialPro.Modulos.Inventarios.Datos;
 using EnlaceComercialPro.Modulos.Inventarios.Modelos;
 using EnlaceComercialPro.Services;
-using EnlaceComercialPro.Shared;
+using SynoBex.Modulos.Inventarios.Servicios;
 
 namespace EnlaceComercialPro.Modulos.Inventarios.Servicios;
 
@@ -53,7 +53,7 @@ public sealed class ProductosAyudasServicio
     /// <summary>Sugerencias de clave SAT por IA. Un error del proveedor es IaNoDisponible; una respuesta que no se puede leer es NoInterpretable.</summary>
     public async Task<(ResultadoSugerencia Estado, List<SugerenciaClaveSat>? Sugerencias)> SugerirClaveSatAsync(string producto)
     {
-        string? respuesta = await _ia.GetCompletionAsync(AnalizadorIe.PromptClaveSat(producto));
+        string? respuesta = await _ia.GetCompletionAsync(ReglasProductosAyudas.PromptClaveSat(producto));
         if (respuesta is null || respuesta.StartsWith("Error:", StringComparison.OrdinalIgnoreCase))
         {
             // A null reply is logged as "(null)", and a long reply is cut to its first 120
@@ -64,7 +64,7 @@ public sealed class ProductosAyudasServicio
 
         // Only a null from the parser counts as unreadable. An empty list still comes back with
         // status Ok.
-        List<SugerenciaClaveSat>? sugerencias = AnalizadorIe.LeerSugerenciasClaveSat(AnalizadorIe.Limpiar(respuesta));
+        List<SugerenciaClaveSat>? sugerencias = ReglasProductosAyudas.Sugerencias(ReglasProductosAyudas.LimpiarRespuestaIa(respuesta));
         if (sugerencias is null)
         {
             _logger.LogWarning("La respuesta a la sugerencia de clave Sat no se pudo interpretar.");

@@ -8,6 +8,8 @@
  */
 using SynoBex.Modulos.Inventarios.Modelos;
 using SynoBex.Modulos.Inventarios.Servicios;
+using EnlaceComercialPro.Modulos.Inventarios.Datos;
+using EnlaceComercialPro.Modulos.Inventarios.Modelos;
 
 namespace SynoBex.Modulos.Inventarios.Datos;
 

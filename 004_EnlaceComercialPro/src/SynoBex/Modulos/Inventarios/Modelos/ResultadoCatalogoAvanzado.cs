@@ -9,7 +9,7 @@ namespace SynoBex.Modulos.Inventarios.Modelos;
 /// Resultados de las operaciones avanzadas del catálogo.
 /// </summary>
 public enum ResultadoMasivo { Ok, Ocupado, TokenInvalido, ErrorValidacion, Cambiaron }
-public enum ResultadoGeneral { Ok, NoEncontrado, ClaveDuplicada, ClaveDeProductoBorrado }
+public enum ResultadoGeneral { Ok, NoEncontrado, ClaveDuplicada, ClaveDeProductoBorrado, BloqueadoPorReciente }
 
 public enum ResultadoFlags { Ok, NoEncontrado, ConMovimientos }
 

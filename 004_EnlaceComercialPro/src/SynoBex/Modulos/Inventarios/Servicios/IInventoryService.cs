@@ -6,6 +6,8 @@
  */
 using SynoBex.Modulos.Inventarios.Datos;
 using SynoBex.Modulos.Inventarios.Modelos;
+using EnlaceComercialPro.Modulos.Inventarios.Datos;
+using EnlaceComercialPro.Modulos.Inventarios.Modelos;
 
 namespace SynoBex.Modulos.Inventarios.Servicios;
 
