@@ -7,6 +7,7 @@
 using EnlaceComercialPro.Middleware;
 using EnlaceComercialPro.Modulos.Facturacion.Servicios;
 using EnlaceComercialPro.Modulos.Integraciones.Servicios;
+using EnlaceComercialPro.Modulos.Inventarios.Servicios;
 using SynoBex.Modulos.Finanzas.Servicios;
 using EnlaceComercialPro.Modulos.Plataforma;
 using EnlaceComercialPro.Modulos.Plataforma.Controllers;
@@ -120,6 +121,13 @@ public static class Arranque
         services.AddScoped<SistemaEstadoServicio>();
         services.AddSingleton<EnlaceComercialPro.Modulos.Plataforma.Datos.IConexionMaestra, EnlaceComercialPro.Modulos.Plataforma.Datos.ConexionMaestra>();
         services.AddScoped<EnlaceSuite.Shared.Services.ISuiteContextProvider, EcpSuiteContextProvider>();
+        // The AI client of AddPlataformaModule, chosen by the configured provider.
+        services.AddScoped<IAIService>(sp => ReglasNucleoPlataforma.ProveedorIa(sp.GetRequiredService<IConfiguration>()["<clave-proveedor-ia>"]) switch
+        {
+            ReglasNucleoPlataforma.Ia.Gemini => ActivatorUtilities.CreateInstance<GeminiService>(sp),
+            ReglasNucleoPlataforma.Ia.Claude => ActivatorUtilities.CreateInstance<ClaudeService>(sp),
+            _ => ActivatorUtilities.CreateInstance<GroqService>(sp),
+        });
     }
 
     /// <summary>AddCrmModule, AddVentasModule, ... : one line per module as it enters the build.</summary>
@@ -128,6 +136,7 @@ public static class Arranque
         services.AddIntegracionesModule();
         services.AddFacturacionModule();
         services.AddFinanzasModule();
+        services.AddInventariosModule();
         // The one registration of AddContabilidadModule whose classes are in the build yet.
         services.AddScoped<EnlaceComercialPro.Services.Contabilidad.IContabilidadEmpresaService, EnlaceComercialPro.Services.Contabilidad.ContabilidadEmpresaService>();
     }
