@@ -92,7 +92,7 @@ public class TmsChoferAppController : ControllerBase
         try
         {
             var r = await _acceso.ActivarAsync(
-                Empresa, op.Id, op.Telefono, op.Nombre, Yo, HttpContext.EmpresaActiva());
+                Empresa, op.Id, op.Telefono, op.Nombre, Yo, HttpContext.GetClientIpAddress());
             // A failed result maps to 409 when flagged as a conflict and to 400 otherwise, both
             // carrying the service's message.
             if (!r.Ok)
@@ -123,7 +123,7 @@ public class TmsChoferAppController : ControllerBase
             // Revoke passes the requested id straight to the access service with no fleet lookup;
             // a returned count of 0 means the operator had no active app and gives 404, any other
             // count gives 200.
-            var n = await _acceso.RevocarAsync(Empresa, req.OperadorId, Yo, HttpContext.EmpresaActiva());
+            var n = await _acceso.RevocarAsync(Empresa, req.OperadorId, Yo, HttpContext.GetClientIpAddress());
             if (n == 0) return NotFound(new { ok = false, error = "Ese operador no tenia app activa." });
             return Ok(new { ok = true, mensaje = "Acceso de app revocado." });
         }

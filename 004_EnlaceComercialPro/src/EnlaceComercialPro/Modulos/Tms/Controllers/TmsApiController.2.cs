@@ -19,108 +19,6 @@ namespace EnlaceComercialPro.Modulos.Tms.Controllers
     {
         private const decimal TOPE_TARIFA = 50000000m;
 
-        [HttpPost("liquidacion")]
-        [RequiresPermission("TMS_Liquidar")]
-        public async Task<IActionResult> LiqCrear([FromBody] TmsLiquidacionCrear dto)
-        {
-            if (dto == null || dto.OperadorId <= 0 || dto.Items == null)
-                return BadRequest(new { ok = false, error = "Datos incompletos" });
-            int uid = Usuario;
-            var r = await _tms.CrearLiquidacionRfcAsync(dto.OperadorId, uid, dto, dto.SoloPendientes);
-            return r.ok ? Ok(new { ok = true, id = r.id }) : BadRequest(new { ok = false, error = r.error });
-        }
-
-        [HttpGet("liquidaciones")]
-        public async Task<IActionResult> Liquidaciones([FromQuery] int? operadorId = null,
-            [FromQuery] string? estado = null)
-        {
-            return Ok(await _tms.ListarLiquidacionesAsync(operadorId, estado));
-        }
-
-        [HttpGet("liquidacion/{id:int}")]
-        public async Task<IActionResult> Liquidacion(int id)
-        {
-            var liq = await _tms.ObtenerLiquidacionAsync(id);
-            if (liq == null) return NotFound();
-            var items = await _tms.ItemsPorLiquidacionAsync(id);
-            return Ok(new { liq, items });
-        }
-
-        [HttpPost("liquidacion/{id:int}/pagar")]
-        [RequiresPermission("TMS_Liquidar")]
-        public async Task<IActionResult> LiqPagar(int id)
-        {
-            var (ok, err) = await _tms.PagarLiquidacionAsync(id, Usuario);
-            return ok ? Ok(new { ok = true }) : BadRequest(new { ok = false, error = err });
-        }
-
-        // Deshacer una liquidación BORRADOR.
-        // Permiso TMS_Liquidar = mismo rol que CREA liquidaciones.
-        [HttpDelete("liquidacion/{id:int}")]
-        [RequiresPermission("TMS_Liquidar")]
-        public async Task<IActionResult> LiqEliminar(int id)
-        {
-            var (ok, err) = await _tms.EliminarLiquidacionBorradorAsync(id, Usuario);
-            return ok ? Ok(new { ok = true }) : BadRequest(new { ok = false, error = err });
-        }
-
-        // Consulta de tarifa por ruta y unidad.
-        [HttpGet("tarifa-ruta")]
-        public async Task<IActionResult> TarifaRuta([FromQuery] string origen, [FromQuery] string destino,
-            [FromQuery] string estadoOrigen = null, [FromQuery] string estadoDestino = null,
-            [FromQuery] int vehiculo = 0)
-        {
-            if (string.IsNullOrWhiteSpace(origen) || string.IsNullOrWhiteSpace(destino))
-                return BadRequest(new { ok = false, error = "Origen y Destino requeridos" });
-            var res = await _tms.ConsultarTarifaRutaAsync(origen, destino, vehiculo, estadoOrigen, estadoDestino);
-            return Ok(res);
-        }
-
-        // ---- Guardar (inserta o actualiza) una tarifa ruta×unidad ----
-        [HttpPost("tarifa-ruta")]
-        [RequiresPermission("TMS_Config")]
-        public async Task<IActionResult> GuardarTarifaRuta([FromBody] GuardarTarifaDto dto)
-        {
-            if (dto == null || string.IsNullOrWhiteSpace(dto.Origen) || string.IsNullOrWhiteSpace(dto.Destino))
-                return BadRequest(new { ok = false, error = "Origen y Destino requeridos" });
-            if (!EnRango(dto.Tarifa, 0m, TOPE_TARIFA))
-                return BadRequest(new { ok = false, error = "Tarifa fuera de rango" });
-            var (ok, error) = await _tms.GuardarTarifaRutaAsync(dto, Usuario);
-            return ok ? Ok(new { ok = true }) : BadRequest(new { ok = false, error });
-        }
-
-        // Autocomplete de clientes por nombre.
-        [HttpGet("clientes")]
-        public async Task<IActionResult> Clientes([FromQuery] string q = "")
-        {
-            return Ok(await _tms.BuscarClientesAsync(q));
-        }
-
-        // ---- Tabla de tarifas ----
-        [HttpGet("tarifas")]
-        public async Task<IActionResult> Tarifas()
-        {
-            return Ok(await _tms.ListarTarifasAsync());
-        }
-
-        [HttpPost("tarifa")]
-        [RequiresPermission("TMS_Config")]
-        public async Task<IActionResult> GuardarTarifa([FromBody] TmsTarifaRuta t)
-        {
-            if (!await NivelTransportesAtiendeTmsAsync()) return Forbid();
-            var (ok, error) = await _tms.GuardarTarifaAsync(t, Usuario);
-            return ok ? Ok(new { ok = true }) : BadRequest(new { ok = false, error });
-        }
-
-        [HttpDelete("tarifa/{id:int}")]
-        [RequiresPermission("TMS_Config")]
-        public async Task<IActionResult> EliminarTarifa(int id)
-        {
-            if (!await NivelTransportesAtiendeTmsAsync()) return Forbid();
-            var (ok, error) = await _tms.EliminarTarifaAsync(id, Usuario);
-            return ok ? Ok(new { ok = true }) : BadRequest(new { ok = false, error });
-        }
-
         // Agregar un gasto suelto a un viaje YA EXISTENTE: queda pendiente de
         // aprobar, sin XML todavía.
         [HttpPost("gasto")]
@@ -196,17 +94,6 @@ namespace EnlaceComercialPro.Modulos.Tms.Controllers
         {
             public int Id { get; set; }
             public bool Aprobado { get; set; }
-        }
-
-        public sealed class GuardarTarifaDto
-        {
-            public string Canal { get; set; }
-            public string Origen { get; set; }
-            public string Destino { get; set; }
-            public string Unidad { get; set; }
-            public decimal Tarifa { get; set; }
-            public string EstadoOrigen { get; set; }
-            public string EstadoDestino { get; set; }
         }
 
         public sealed class EstadoDto { public string Estado { get; set; } }

@@ -25,6 +25,7 @@ public partial class TmsApiController : ControllerBase
     // ══════════════════════════════════════════════════════════
 
     [HttpPost("operadores/guardar")]
+    [HttpPost("operador")]
     public async Task<IActionResult> GuardarOperador([FromBody] TmsOperador? o)
     {
         // A null body and a blank Nombre get the same error, so every later step can assume o and
@@ -142,6 +143,8 @@ public partial class TmsApiController : ControllerBase
     /// TmsTarifaRuta property through this endpoint.
     /// </summary>
     [HttpPost("tarifas-base/guardar")]
+    [HttpPost("tarifa")]
+    [HttpPost("tarifa-ruta")]
     public async Task<IActionResult> GuardarTarifa([FromBody] GuardarTarifaDto? dto)
     {
         if (dto == null || dto.Origen.IsNullOrBlank() || dto.Destino.IsNullOrBlank())
@@ -171,6 +174,7 @@ public partial class TmsApiController : ControllerBase
     // ── Unidades ──────────────────────────────────────────────
 
     [HttpPost("unidades/guardar")]
+    [HttpPost("unidad")]
     // CL-K: valida placa, montos y año modelo antes de persistir.
     public async Task<IActionResult> GuardarUnidad([FromBody] TmsUnidad? u)
     {

@@ -25,12 +25,6 @@ namespace EnlaceComercialPro.Modulos.Tms.Controllers;
 /// Antiforgery se valida en los métodos que cambian estado
 /// (POST/PATCH/PUT/DELETE); las rutas GET quedan exentas.
 /// </summary>
-[Authorize(Policy = AuthPolicies.Interno)]
-[ApiController]
-[Route("api/tms")]
-[RequiresModule(ModuleCatalog.MOD_TMS, ModuleCatalog.MOD_FACTURAS_SDK, ModuleCatalog.MOD_COMERCIAL, ModuleCatalog.MOD_PEDIDOS)]
-[RequiresPermission(EnlaceComercialPro.Modulos.InicioApp.Catalogo.PermisoAcceso.Tms)]
-[AutoValidateAntiforgeryToken]
 public partial class TmsApiController : ControllerBase
 {
     /// <summary>
@@ -204,6 +198,8 @@ public partial class TmsApiController : ControllerBase
     /// Crea una liquidación de viajes con los datos recibidos y responde su id.
     /// </summary>
     [HttpPost("liquidaciones")]
+    [HttpPost("liquidacion")]
+    [RequiresPermission("TMS_Liquidar")]
     [AutoValidateAntiforgeryToken]
     public async Task<IActionResult> CrearLiquidacion([FromBody] TmsLiquidacionCrear? dto)
     {
@@ -216,7 +212,8 @@ public partial class TmsApiController : ControllerBase
     /// <summary>
     /// Elimina un viaje guardado.
     /// </summary>
-    [HttpDelete("viajes/{id:int}")]
+    [HttpDelete("liquidacion/{id:int}")]
+    [RequiresPermission("TMS_Liquidar")]
     [AutoValidateAntiforgeryToken]
     public async Task<IActionResult> EliminarViaje(int id)
     {
@@ -229,6 +226,8 @@ public partial class TmsApiController : ControllerBase
     /// Marca una liquidación como pagada.
     /// </summary>
     [HttpPatch("liquidaciones/{id:int}/estado")]
+    [HttpPost("liquidacion/{id:int}/pagar")]
+    [RequiresPermission("TMS_Liquidar")]
     [AutoValidateAntiforgeryToken]
     public async Task<IActionResult> MarcarLiquidacion(int id)
     {

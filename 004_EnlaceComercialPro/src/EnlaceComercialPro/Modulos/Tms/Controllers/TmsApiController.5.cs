@@ -16,6 +16,7 @@ namespace EnlaceComercialPro.Modulos.Tms.Controllers
         // --- LIQUIDACIÓN AL OPERADOR ---
 
         [HttpGet("liquidacion/pendientes")]
+        [HttpGet("liquidaciones/pendientes")]
         public async Task<IActionResult> LiqPendientes([FromQuery] int operadorId, [FromQuery] DateTime? ini, [FromQuery] DateTime? fin)
         {
             if (!TienePermiso("TMS_LIQUIDAR")) return SinPermisoLiquidar();
@@ -60,6 +61,7 @@ namespace EnlaceComercialPro.Modulos.Tms.Controllers
 
         // GET api/tms/flotilla/operadores → operadores de la flotilla.
         [HttpGet("flotilla/operadores")]
+        [HttpGet("operadores")]
         public async Task<IActionResult> FlotillaOperadores()
         {
             var lista = await _flotilla.ListarOperadoresAsync(true);
@@ -68,6 +70,7 @@ namespace EnlaceComercialPro.Modulos.Tms.Controllers
 
         // POST api/tms/sincronizar-carta-porte → reconstruye la seccion Documento de la Carta Porte del viaje.
         [HttpPost("sincronizar-carta-porte")]
+        [HttpPost("viaje-sincronizar")]
         public async Task<IActionResult> SincronizarCartaPorte([FromBody] UbicacionDestinoDto dto)
         {
             // A missing or unreadable body binds dto as null, which is rejected like a
@@ -114,6 +117,7 @@ namespace EnlaceComercialPro.Modulos.Tms.Controllers
 
         // GET api/tms/tarifa/buscar → busca la tarifa de la ruta.
         [HttpGet("tarifa/buscar")]
+        [HttpGet("tarifa-ruta")]
         public async Task<IActionResult> BuscarTarifa(string origen, string destino, string estadoOrigen, string estadoDestino, int vehiculo = -1)
         {
             // vehiculo is -1 when the query omits it; the other query values are passed through as

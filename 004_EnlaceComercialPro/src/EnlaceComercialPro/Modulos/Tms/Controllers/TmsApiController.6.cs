@@ -29,9 +29,8 @@ namespace EnlaceComercialPro.Modulos.Tms.Controllers
             }) });
         }
 
-        // Ubicación destino (ruta) por viaje
-        public class UbicacionDestinoDto { public int ViajeId { get; set; } public int UbicacionId { get; set; } }
         [HttpPost("viaje/ubicacion-destino")]
+        [HttpPost("viaje-ubicacion-destino")]
         public async Task<IActionResult> UbicacionDestino([FromBody] UbicacionDestinoDto dto)
         {
             // Only ViajeId is checked here, so a UbicacionId of 0 or less still reaches the
@@ -53,6 +52,7 @@ namespace EnlaceComercialPro.Modulos.Tms.Controllers
         // Sirve el archivo adjunto de un gasto inline.
         // Descarga interna autenticada de adjuntos.
         [HttpGet("gasto/{id:int}/descargar")]
+        [HttpGet("gasto/{id:int}/adjunto")]
         public async Task<IActionResult> DescargarGasto(int id)
         {
             // A null result, meaning the expense has no stored file, gives 404.

@@ -11,7 +11,7 @@ public sealed class TmsClienteLite
     public string? Codigo { get; set; }
 }
 
-public sealed class TmsOperadorTel
+public sealed partial class TmsOperadorTel
 {
     public int Id { get; set; }
     public string? Nombre { get; set; }

@@ -13,7 +13,7 @@ namespace EnlaceComercialPro.Modulos.Tms.Modelos
     /// <summary>
     /// Viaje TMS — un flete/cotización de transporte.
     /// </summary>
-    public sealed class TmsViaje
+    public sealed partial class TmsViaje
     {
         public int Id { get; set; }
         public string? Folio { get; set; }
@@ -191,7 +191,7 @@ namespace EnlaceComercialPro.Modulos.Tms.Modelos
     /// Config global del TMS — precios de combustible, rendimiento de flota,
     /// pago al operador.
     /// </summary>
-    public sealed class TmsConfig
+    public sealed partial class TmsConfig
     {
         // Precios vigentes del combustible (MXN/L)
         public decimal PrecioDiesel { get; set; } = 20.46m;

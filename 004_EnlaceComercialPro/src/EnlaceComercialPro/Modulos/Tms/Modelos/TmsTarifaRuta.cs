@@ -6,7 +6,7 @@
  */
 namespace EnlaceComercialPro.Modulos.Tms.Modelos;
 
-public sealed class TmsTarifaRuta
+public sealed partial class TmsTarifaRuta
 {
     public int Id { get; set; }
     public string? Canal { get; set; }
@@ -22,7 +22,7 @@ public sealed class TmsTarifaRuta
     public string? EstadoDestino { get; set; }
 }
 
-public sealed class TmsTarifaMatch
+public sealed partial class TmsTarifaMatch
 {
     public bool Encontrada { get; set; }
     public string? Origen { get; set; }

@@ -85,7 +85,7 @@ public sealed class CotizadorFletesService : ICotizadorFletesService
         decimal kmLigero = ruta.DistanciaKm * factor;
 
         // Los costos (peaje y combustible) se expresan sin su IVA acreditable.
-        decimal baseIva   = CalculadoraFiscalService.TasaIvaCosto(cfg);
+        decimal baseIva   = TmsService.TasaIvaValida(cfg);
         decimal mult      = 1m + baseIva;
 
         // Dividing by 1 plus the cost VAT rate removes the tax already inside the price. With a
@@ -226,7 +226,7 @@ public sealed class CotizadorFletesService : ICotizadorFletesService
         // Stored projected tolls are used as they are: neither the round-trip factor nor the VAT
         // division is applied here.
         decimal peajes = v.ProyPeajes;
-        decimal mult   = 1m + CalculadoraFiscalService.TasaIvaCosto(cfg);
+        decimal mult   = 1m + TmsService.TasaIvaValida(cfg);
 
         decimal rendimiento  = veh >= 12 ? cfg.RendPesado
                              : veh >= 9  ? cfg.RendCamion

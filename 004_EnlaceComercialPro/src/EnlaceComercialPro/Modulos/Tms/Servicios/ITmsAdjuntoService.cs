@@ -24,7 +24,7 @@ public interface ITmsAdjuntoService
         string? choferTel, string? usuario, string? caption, int? operadorId, int? unidadId);
 
     /// <summary>Ruta web + nombre de archivo + ruta en disco de un gasto con comprobante propio (null si no lo tiene).</summary>
-    Task<(string Ruta, string FileName, string PathAbs)?> ResolverArchivoAsync(int gastoId);
+    Task<(string ruta, string contenido, string nombre)?> ResolverArchivoAsync(int gastoId);
 
     /// <summary>Elimina el gasto y, si corresponde, su archivo del disco.</summary>
     Task EliminarGastoAsync(int gastoId);

@@ -104,11 +104,11 @@ public interface ITmsService
     Task<TmsGastoReal?> GastoBasicoAsync(int gastoId);
 
     /// <summary>Operador por teléfono.</summary>
-    Task<(int id, string nombre)?> OperadorPorTelefonoAsync(string telefono);
+    Task<(int Id, string Nombre)?> OperadorPorTelefonoAsync(string telefono);
     /// <summary>Última unidad donde el operador tuvo gastos.</summary>
-    Task<(int id, string placa)?> UltimaUnidadDeOperadorAsync(int operadorId);
+    Task<(int Id, string Placa)?> UltimaUnidadDeOperadorAsync(int operadorId);
     /// <summary>Unidad cuya placa aparezca dentro del texto. Null si ninguna coincide.</summary>
-    Task<(int id, string placa)?> UnidadPorPlacaEnTextoAsync(string? texto);
+    Task<(int Id, string Placa)?> UnidadPorPlacaEnTextoAsync(string? texto);
     /// <summary>Reasigna la unidad del último gasto del operador.</summary>
     Task<int> ReasignarUnidadUltimoGastoAsync(int operadorId, int unidadId);
     /// <summary>Gastos de un operador aún sin viaje al que van.</summary>

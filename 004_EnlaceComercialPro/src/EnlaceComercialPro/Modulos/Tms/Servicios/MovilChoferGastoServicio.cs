@@ -15,7 +15,7 @@ namespace EnlaceComercialPro.Modulos.Tms.Servicios
     /// Gasto que la app móvil del chofer manda desde el viaje (no el panel de tráfico). Vive fuera del Razor a propósito:
     /// así la generación del gasto se prueba sin levantar la página.
     /// </summary>
-    public sealed class MovilChoferGastoServicio
+    public sealed partial class MovilChoferGastoServicio
     {
         private readonly ITmsService Tms;
         private readonly ITmsAdjuntoService Adjuntos;

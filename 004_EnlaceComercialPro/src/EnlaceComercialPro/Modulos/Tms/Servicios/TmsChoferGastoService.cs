@@ -73,7 +73,7 @@ namespace EnlaceComercialPro.Modulos.Tms.Servicios
         /// SLC-T-08.3: un mensaje de chofer que NO parece reporte de viaje trae un gasto (p.ej. "Gasolina 850").
         /// Devuelve ack si se capturó un gasto; (false, null) si no aplica (no es teléfono de chofer) o hubo error.
         /// </summary>
-        public async Task<(bool Capturado, string? Ack)> TryCapturarGastoAsync(string telefono, string? texto, string? adjuntoUrl)
+        public async Task<(bool Ok, string Mensaje)> TryCapturarGastoAsync(string telefono, string? texto, string? adjuntoUrl)
         {
             try
             {

@@ -148,7 +148,7 @@ public sealed class TmsLiquidacionService : ITmsLiquidacionService
 
     // Cada liquidación es ATÓMICA: cabecera + líneas en UNA transacción.
     // Aborta si se liquida un viaje que ya no le pertenece al operador.
-    public async Task<(bool ok, string? error, int id)> CrearAsync(TmsLiquidacionCrear dto, string usuario)
+    public async Task<(bool ok, string mensaje, int id)> CrearAsync(TmsLiquidacionCrear dto, string usuario)
     {
         if (dto == null || dto.OperadorId <= 0)
             return (false, "Seleccione un operador.", 0);
@@ -300,7 +300,7 @@ public sealed class TmsLiquidacionService : ITmsLiquidacionService
         }
     }
 
-    public async Task<(TmsLiquidacion? cab, List<TmsLiquidacionDetalle> detalle)> ObtenerAsync(int id)
+    public async Task<(TmsLiquidacion? liq, List<TmsLiquidacionDetalle> det)> ObtenerAsync(int id)
     {
         // No catch here, so database errors reach the caller.
         using var c = new SqlConnection(Conn);
@@ -312,7 +312,7 @@ public sealed class TmsLiquidacionService : ITmsLiquidacionService
         return (cab, det);
     }
 
-    public async Task<(bool ok, string? error)> MarcarPagadaAsync(int id, string usuario)
+    public async Task<(bool ok, string mensaje)> MarcarPagadaAsync(int id, string usuario)
     {
         using var db = new SqlConnection(Conn);
         await db.OpenAsync();
@@ -343,7 +343,7 @@ public sealed class TmsLiquidacionService : ITmsLiquidacionService
 
     // Réplica de borrarLiquidacion: solo una liquidación pendiente se anula y
     // libera sus gastos, todo en UNA transacción.
-    public async Task<(bool ok, string? error)> EliminarAsync(int id)
+    public async Task<(bool ok, string mensaje)> EliminarAsync(int id)
     {
         using var db = new SqlConnection(Conn);
         await db.OpenAsync();

@@ -12,7 +12,6 @@ using System.Net.Http;
 using System.Text.Json;
 using System.Text.RegularExpressions;
 using Dapper;
-using EnlaceComercialPro.Infra.Db;
 using EnlaceComercialPro.Modulos.Tms.Modelos;
 using Microsoft.Data.SqlClient;
 using Microsoft.Extensions.Logging;

@@ -5,11 +5,7 @@
  * update first and reads the trip back only to explain why it was refused.
  */
 using Dapper;
-using EnlaceSuite.Shared.Aplicacion.Abstracciones;
-using EnlaceSuite.Shared.Aplicacion.Resultados;
-using EnlaceComercialPro.Modulos.Tms.Dominio;
 using EnlaceComercialPro.Modulos.Tms.Modelos;
-using EnlaceComercialPro.Modulos.Tms.Repositorios;
 using Microsoft.Data.SqlClient;
 using Microsoft.Extensions.Logging;
 using System.Data;
@@ -21,71 +17,7 @@ namespace EnlaceComercialPro.Modulos.Tms.Servicios;
 /// </summary>
 public sealed partial class TmsService : ITmsService
 {
-    public async Task<TmsTarifaMatch> BuscarTarifaAsync(string? origen, string? destino,
-                                                        string? estadoOrigen, string? estadoDestino,
-                                                        int vehiculoSibuac)
-    {
-        // Returned unchanged, with Encontrada false, when the input is insufficient, the board
-        // can't be read or no row matches.
-        var match = new TmsTarifaMatch { Encontrada = false, Origen = origen, Destino = destino };
-
-        if (TmsCiudadNormalizador.EsGeneralmenteInsuficiente(origen) ||
-            TmsCiudadNormalizador.EsGeneralmenteInsuficiente(destino))
-            return match;
-
-        List<TmsTarifaRuta> tablero;
-        try
-        {
-            using var c = new SqlConnection(Conn);
-            tablero = await TmsTableroWeb.ListarEnUltimoBoardAsync(c);
-        }
-        catch (Exception ex)
-        {
-            // Read failures are logged and reported as no match rather than thrown.
-            _logger.LogError(ex, "Error al leer el tablero de tarifas.");
-            return match;
-        }
-
-        var ori = NormalizarCiudad(origen);
-        var des = NormalizarCiudad(destino);
-        // Missing states become empty strings before the compatibility check.
-        var eo = (estadoOrigen ?? "").Trim();
-        var ed = (estadoDestino ?? "").Trim();
-        var claseVeh = TmsTarifaSibuac.NormalizarClase(vehiculoSibuac);
-
-        var compat = tablero.Where(f =>
-            TmsCiudadNormalizador.EquivalenteOperacion(TmsCiudadNormalizador.Normalizar(f.Origen), ori) &&
-            TmsCiudadNormalizador.EquivalenteOperacion(TmsCiudadNormalizador.Normalizar(f.Destino), des) &&
-            TmsTarifaSibuac.Compatible(TmsCiudadNormalizador.Normalizar(f.Estado), eo, ed, f.ClaseVeh, claseVeh)).ToList();
-        if (compat.Count == 0) return match;
-
-        // Ranking puts higher specificity first, then rows without Revisar, then higher
-        // Tarifa2026, with null counted as 0. For example, given two rows of equal specificity,
-        // one flagged Revisar at 500 and one unflagged at 400, the 400 row wins.
-        var mejor = compat
-            .OrderByDescending(f => TmsTarifaSibuac.Especificidad(f, ori, des, eo, ed, claseVeh))
-            .ThenBy(f => f.Revisar ? 1 : 0)
-            .ThenByDescending(f => f.Tarifa2026 ?? 0m)
-            .First();
-
-        match.Encontrada = true;
-        match.Canal = mejor.Canal;
-        match.Unidad = mejor.Unidad;
-        match.Tarifa = mejor.Tarifa2026;
-        match.TarifaAnterior = mejor.Tarifa2025;
-        match.PctIncremento = mejor.PctIncremento;
-        match.Revisar = mejor.Revisar;
-        match.Nota = mejor.Nota;
-        match.RutaTarifa = $"{mejor.Origen} → {mejor.Destino}";
-        // Counts every compatible row, including the chosen one.
-        match.Variantes = compat.Count;
-        // Exacta is true only when the winner's specificity score is 2.
-        match.Exacta = TmsTarifaSibuac.Especificidad(mejor, ori, des, eo, ed, claseVeh) == 2;
-
-        return match;
-    }
-
-    public async Task<(bool Ok, string? Error)> CambiarEstadoAsync(int viajeId, string estado, bool puedeCerrar)
+    public async Task<(bool ok, string mensaje)> CambiarEstadoAsync(int viajeId, string estado, bool puedeCerrar = true)
     {
         var nuevo = (estado ?? "").Trim();
         if (nuevo.Length == 0)

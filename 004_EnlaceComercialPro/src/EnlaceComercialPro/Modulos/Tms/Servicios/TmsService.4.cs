@@ -8,7 +8,6 @@
 using System.Data;
 using Dapper;
 using EnlaceComercialPro.Modulos.Tms.Modelos;
-using EnlaceComercialPro.Platform.Db;
 using Microsoft.Extensions.Logging;
 
 namespace EnlaceComercialPro.Modulos.Tms.Servicios;
@@ -21,7 +20,7 @@ public sealed partial class TmsService : ITmsService
         var d = new TmsDashboard();
         try
         {
-            await using var conn = Db.Conn(1);
+            await using var conn = new Microsoft.Data.SqlClient.SqlConnection(Conn);
             var porEstado = await conn.CacheSegundosAsync(120).QueryAsync<TmsEstadoConteo>("Tms_DashboardKpis", commandType: CommandType.StoredProcedure);
             d.PorEstado = porEstado.OrderByDescending(x => x.N).ToList();
             d.TotalViajes = porEstado.Sum(x => x.N);

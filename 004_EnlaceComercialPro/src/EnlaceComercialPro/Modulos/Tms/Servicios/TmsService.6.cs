@@ -10,17 +10,13 @@ using System.Net.Http;
 using System.Security.Cryptography;
 using System.Text.Json;
 using Dapper;
-using SharedTarifas = EnlaceSuite.Shared.TarifasEditDTO;
-using InterpolatedSqlManager = EnlaceComercialPro.Modulos.Tms.Sql.TmsSql;
 using SqlConnection = Microsoft.Data.SqlClient.SqlConnection;
 using SqlCommand = Microsoft.Data.SqlClient.SqlCommand;
 using SqlDataReader = Microsoft.Data.SqlClient.SqlDataReader;
 using SqlBulkCopy = Microsoft.Data.SqlClient.SqlBulkCopy;
 using SqlBulkCopyOptions = Microsoft.Data.SqlClient.SqlBulkCopyOptions;
 using SqlParameter = Microsoft.Data.SqlClient.SqlParameter;
-using EnlaceComercialPro.Modulos.Cuentas_por_cobrar.Models;
 using EnlaceComercialPro.Modulos.Tms.Modelos;
-using EnlaceComercialPro.Modulos.Comex.Servicios;
 
 namespace EnlaceComercialPro.Modulos.Tms.Servicios
 {
@@ -36,7 +32,7 @@ namespace EnlaceComercialPro.Modulos.Tms.Servicios
             // default to-even rounding, so 1234.567 becomes 1234.57 and 2.345 becomes 2.34.
             int id = await InsertarViajeAsync(
                 conn, v, usuario,
-                v.PrecioFuente is null ? 0m : Math.Round(v.PrecioFuente.Value, 2));
+                v.PrecioFuente ?? "");
 
             // Hidratar los datos del cliente desde BusinessEntity
             if (v.ClienteBEID is > 0)
@@ -62,12 +58,6 @@ namespace EnlaceComercialPro.Modulos.Tms.Servicios
             }
 
             return id;
-        }
-
-        public async Task<TmsViaje?> ObtenerViajeAsync(int id)
-        {
-            using var conn = SqlConnectionFactory.Create(Conn);
-            return await GetViajeAsync(conn, id);
         }
 
         // ============================================================
@@ -158,15 +148,6 @@ namespace EnlaceComercialPro.Modulos.Tms.Servicios
                 _log.LogError(ex, "EnlazarCartaPorteAsync viaje={V} doc={D}", viajeId, documentId);
                 return (false, "Error al enlazar");
             }
-        }
-
-        /// <summary>Lee el motivo de no-editable del viaje.</summary>
-        public async Task<string?> MotivoNoEditableAsync(int viajeId)
-        {
-            // For ids of 0 or less, no lookup is made and null is passed on to
-            // ObtenerMotivoNoEditable.
-            var viaje = viajeId <= 0 ? null : await ObtenerViajeAsync(viajeId);
-            return ObtenerMotivoNoEditable(viaje);
         }
 
         public async Task<string?> NombreClienteAsync(long beid)

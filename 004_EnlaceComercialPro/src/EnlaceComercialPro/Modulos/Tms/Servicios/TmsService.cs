@@ -293,28 +293,6 @@ WHEN NOT MATCHED THEN INSERT(Id,SueldoBase,CuotaSemanal,DiasCicloNomina,Mantenim
             return r;
         }
 
-        /// <summary>Dashboard operativo: gastos agrupados por concepto sobre los
-        /// viajes ACTIVOS (no cerrados), ordenados por total descendente, junto
-        /// con los conteos de viajes activos, nuevos (estado liberado) y por
-        /// estado.</summary>
-        public async Task<TmsDashboard> DashboardAsync()
-        {
-            // Every catalogue state except Finalizado counts as active, and Dapper expands @act
-            // into a parameter list for the IN clauses.
-            var act = EstadosViaje.Where(e => e != "Finalizado").ToArray();
-            using var cn = new SqlConnection(Conn);
-            var d = new TmsDashboard();
-            var rows = await cn.QueryAsync<dynamic>(@"SELECT g.Concepto, SUM(g.ImporteNeto) AS Neto, SUM(g.ImporteConciliadoNeto) AS NetoConc, SUM(g.Importe) AS Total FROM TmsGastosReales g JOIN TmsViajes v ON v.Id=g.ViajeId WHERE v.Estado IN @act GROUP BY g.Concepto ORDER BY Total DESC", new { act });
-            foreach (var r in rows)
-                d.Gastos.Add(new TmsDashBucket(r.Concepto ?? "(sin concepto)", r.Neto, r.NetoConc, r.Total));
-            // ViajesNuevos counts the literal state Liberado, while ViajesActivos counts trips
-            // across all active states.
-            d.ViajesActivos = (await cn.QuerySingleAsync<dynamic>("SELECT COUNT(*) AS n FROM TmsViajes WHERE Estado IN @act", new { act })).n; d.ViajesNuevos = (await cn.QuerySingleAsync<dynamic>("SELECT COUNT(*) AS n FROM TmsViajes WHERE Estado=N'Liberado'")).n;
-            // PorEstado covers every stored state, including Finalizado and values outside the
-            // catalogue, keyed by the raw text.
-            foreach (var e in await cn.QueryAsync<dynamic>("SELECT Estado, COUNT(*) AS n FROM TmsViajes GROUP BY Estado")) d.PorEstado[(string)e.Estado] = e.n; return d;
-        }
-
         public async Task<TmsGastoReal> GastoBasicoAsync(int gastoId)
         {
             using var cn = new SqlConnection(Conn);
@@ -363,7 +341,7 @@ WHEN NOT MATCHED THEN INSERT(Id,SueldoBase,CuotaSemanal,DiasCicloNomina,Mantenim
             // word listed in axtd is skipped, and repeated words collapse into one entry because
             // the result is a set.
             foreach (string palabra in QuitarAcentos(s ?? "").ToUpperInvariant().Split(" ", StringSplitOptions.RemoveEmptyEntries))
-                if (palabra.Length > 0 && !axtd.Contains(palabra)) set.Add(palabra);
+                if (palabra.Length > 0 && !s_stop.Contains(palabra)) set.Add(palabra);
             return set;
         }
     }

@@ -2,9 +2,9 @@
  * Contract for route quoting: a route query, the cities of a state as id-name pairs, and a city
  * search capped at 20 results by default.
  */
-using SynoBex.Modulos.Integraciones.Modelos;
+using EnlaceComercialPro.Modulos.Integraciones.Modelos;
 
-namespace SynoBex.Modulos.Integraciones.Servicios;
+namespace EnlaceComercialPro.Modulos.Integraciones.Servicios;
 
 public interface ISibuacCliente
 {

@@ -6,8 +6,8 @@
  * service. Results are reshaped into anonymous JSON objects that always carry an ok flag. Any
  * exception is logged with the operator id and answered with 503 and a readable message.
  */
-using SynoBex.Modulos.Tms.Modelos;
-using SynoBex.Modulos.Tms.Servicios;
+using EnlaceComercialPro.Modulos.Tms.Modelos;
+using EnlaceComercialPro.Modulos.Tms.Servicios;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
 using System.Security.Claims;
@@ -334,7 +334,7 @@ public class MovilChoferController : ControllerBase
             // Totals come from each pending trip's pay, its approved and pending expenses, the
             // amounts of expenses outside a trip, and the previous balance. The response copies
             // the parts and the total as computed, without recomputing them here.
-            var e = TotalesLiquidacionApp.Calcular(p.Select(v => (v.Pago, v.GastosComprobados, v.GastosPorAprobar)),
+            var e = ReglasMovilChofer.Totales(p.Select(v => (v.Pago, v.GastosComprobados, v.GastosPorAprobar)),
                 sueltos.Select(g => g.Importe), saldo);
             return Ok(new
             {

@@ -5,23 +5,18 @@
  * a reason string, where null means success. The class attributes gate every action by policy,
  * module, TMS permission and antiforgery token before any action code runs.
  */
-using SynoBex.Filters;
-using SynoBex.Modulos.Tms.Modelos;
-using SynoBex.Modulos.Tms.Servicios;
+using EnlaceComercialPro.Filters;
+using EnlaceComercialPro.Modulos.Tms.Modelos;
+using EnlaceComercialPro.Modulos.Tms.Servicios;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
 
-namespace SynoBex.Modulos.Tms.Controllers
+namespace EnlaceComercialPro.Modulos.Tms.Controllers
 {
-    [Authorize(Policy = "Interno")]
-    [ApiController]
-    [Route("api/tms")]
-    [RequiresModule("MOD_TMS", "MOD_FACTURAS_SDK", "MOD_COMERCIAL", "MOD_PEDIDOS")]
-    [RequiresPermission("TMS")]
-    [AutoValidateAntiforgeryToken]
     public partial class TmsApiController : ControllerBase
     {
         [HttpGet("docvence")]
+        [HttpGet("docs-por-vencer")]
         public async Task<IActionResult> DocVence([FromQuery] int dias = 30)
         {
             // Clamps the window to 0..365 days, so dias=500 queries 365 and dias=-3 queries 0. The
@@ -46,7 +41,7 @@ namespace SynoBex.Modulos.Tms.Controllers
         /// may be saved.
         /// </summary>
         [HttpPost("config")]
-        public async Task<IActionResult> SaveConfig([FromBody] SynoBex.Modulos.Tms.Modelos.TmsConfig c)
+        public async Task<IActionResult> SaveConfig([FromBody] TmsConfig c)
         {
             if (c == null) return BadRequest(new { ok = false, msg = "Los datos no son válidos." });
             var error = ValidarConfig(c);
@@ -72,6 +67,7 @@ namespace SynoBex.Modulos.Tms.Controllers
         // ===== Gastos (editar) =====
 
         [HttpPut("gastos/{id:int}")]
+        [HttpPost("gasto/editar")]
         public async Task<IActionResult> EditarGasto([FromBody] EditarGastoDto dto)
         {
             if (dto == null || dto.Id <= 0) return BadRequest(new { ok = false, msg = "El gasto es obligatorio." });
@@ -88,6 +84,7 @@ namespace SynoBex.Modulos.Tms.Controllers
         }
 
         [HttpDelete("gastos/{id:int}")]
+        [HttpDelete("gasto/{id:int}")]
         public async Task<IActionResult> EliminarGasto(int id)
         {
             var g = await _tms.GastoBasicoAsync(id);
@@ -137,6 +134,7 @@ namespace SynoBex.Modulos.Tms.Controllers
         }
 
         [HttpDelete("operadores/{id:int}")]
+        [HttpDelete("operador/{id:int}")]
         public async Task<IActionResult> EliminarOperador(int id)
         {
             // A null reason means the driver was deleted. Otherwise the service's reason comes
@@ -147,6 +145,7 @@ namespace SynoBex.Modulos.Tms.Controllers
         }
 
         [HttpDelete("unidades/{id:int}")]
+        [HttpDelete("unidad/{id:int}")]
         public async Task<IActionResult> EliminarUnidad(int id)
         {
             // Same contract as EliminarOperador, applied to vehicles.
@@ -158,6 +157,7 @@ namespace SynoBex.Modulos.Tms.Controllers
         // ===== Tarifas =====
 
         [HttpDelete("tarifas/{id:int}")]
+        [HttpDelete("tarifa/{id:int}")]
         public async Task<IActionResult> EliminarTarifa(int id)
         {
             // No result is checked here, so this action always answers ok once the service call

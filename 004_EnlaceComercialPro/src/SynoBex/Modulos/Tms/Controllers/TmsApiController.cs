@@ -1,17 +1,15 @@
 using System.ComponentModel.DataAnnotations;
 using System.Linq;
 using System.Security.Claims;
-using SynoBex.Admin.Data;
-using SynoBex.Admin.Modelos;
-using SynoBex.Filters;
-using SynoBex.Modulos.Tms.Modelos;
-using SynoBex.Modulos.Tms.Servicios;
-using SynoBex.Servicios;
+using EnlaceComercialPro.Filters;
+using EnlaceComercialPro.Modulos.Tms.Modelos;
+using EnlaceComercialPro.Modulos.Tms.Servicios;
+using EnlaceComercialPro.Services;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.Extensions.Options;
 
-namespace SynoBex.Modulos.Tms.Controllers;
+namespace EnlaceComercialPro.Modulos.Tms.Controllers;
 
 public partial class TmsApiController : ControllerBase
 {
@@ -20,6 +18,7 @@ public partial class TmsApiController : ControllerBase
     /// la unidad y el operador del viaje.
     /// </summary>
     [HttpPut("viajes/{id}/transportista")]
+    [HttpPost("viaje/{id:int}/unidad-operador")]
     [RequestSizeLimit(4 * 1024)]
     public async Task<IActionResult> AsignarTransportista(int id, UnidadOperadorDto? dto)
     {
@@ -37,6 +36,7 @@ public partial class TmsApiController : ControllerBase
     /// Aquí se valida que el monto sea estrictamente positivo.
     /// </summary>
     [HttpPut("viajes/{id}/cartaporte")]
+    [HttpPost("viaje/{id:int}/cartaporte")]
     [RequestSizeLimit(4 * 1024)]
     public async Task<IActionResult> VincularCartaPorte(int id, CartaPorteDto? dto)
     {
@@ -57,6 +57,7 @@ public partial class TmsApiController : ControllerBase
     /// documento de Carta Porte del catálogo y devuelve su folio y estado.
     /// </summary>
     [HttpPut("viajes/{id}/cartaporte/documento")]
+    [HttpPost("viaje/{id:int}/cartaporte-documento")]
     [RequestSizeLimit(4 * 1024)]
     public async Task<IActionResult> LigarCartaPorteDocumento(int id, CartaPorteDocumentoDto? dto)
     {
@@ -81,6 +82,7 @@ public partial class TmsApiController : ControllerBase
     /// la Carta Porte a partir del viaje.
     /// </summary>
     [HttpPost("viajes/{id}/armar-cp")]
+    [HttpGet("viaje/{id:int}/cartaporte-prefill")]
     public async Task<IActionResult> ArmarCartaPorte(int id)
     {
         var pre = await _flotilla.ArmarCartaPortePrefillAsync(id);
@@ -104,6 +106,7 @@ public partial class TmsApiController : ControllerBase
     /// Confirmar = líneas que el operador confirmó.
     /// </summary>
     [HttpPost("viajes/{id}/conciliar")]
+    [HttpPost("viaje/{id:int}/conciliar")]
     [RequestSizeLimit(8 * 1024)]
     public async Task<IActionResult> Conciliar(int id, ConciliarDto? dto)
     {
@@ -143,6 +146,7 @@ public partial class TmsApiController : ControllerBase
     /// un gasto.
     /// </summary>
     [HttpPost("viajes/gastos/desaprobar")]
+    [HttpPost("gasto/desconciliar")]
     [RequestSizeLimit(4 * 1024)]
     public async Task<IActionResult> DesaprobarGasto(AprobarGastoDto? dto)
     {

@@ -12,9 +12,9 @@ using System.Data;
 using System.Linq;
 using System.Threading.Tasks;
 using Dapper;
-using SynoBex.Modulos.Tms.Modelos;
+using EnlaceComercialPro.Modulos.Tms.Modelos;
 
-namespace SynoBex.Modulos.Tms.Datos;
+namespace EnlaceComercialPro.Modulos.Tms.Datos;
 
 public static class TmsViajesDatos
 {

@@ -17,9 +17,9 @@ using Microsoft.Data.SqlClient;
 using Microsoft.Extensions.Logging;
 using UglyToad.PdfPig;
 using UglyToad.PdfPig.Content;
-using SynoBex.Modulos.Tms.Modelos;
-using SynoBex.Services;
-namespace SynoBex.Modulos.Tms.Servicios;
+using EnlaceComercialPro.Modulos.Tms.Modelos;
+using EnlaceComercialPro.Services;
+namespace EnlaceComercialPro.Modulos.Tms.Servicios;
 /// <summary>
 /// Procesa y convierte archivos adjuntos en gastos automáticamente, combinando inteligencia artificial con lógica de conciliación.
 /// </summary>
@@ -328,7 +328,7 @@ public sealed class TmsAdjuntoService : ITmsAdjuntoService
     /// Procesa un comprobante que un chofer envía por WhatsApp: lo registra en su viaje activo o, si no tiene viaje,
     /// a nombre del operador y de la unidad que se reconozca.
     /// </summary>
-    public async Task<(bool manejado, string? mensaje)> ProcesarParaChoferAsync(
+    public async Task<(bool Ok, string Aviso)> ProcesarParaChoferAsync(
         string telefono, byte[] bytes, string? mime, string? nombre, string? caption)
     {
         // A false "manejado" means this method produced no reply for the message.
@@ -431,7 +431,7 @@ public sealed class TmsAdjuntoService : ITmsAdjuntoService
     /// Devuelve la ruta física, el tipo MIME y el nombre del archivo adjunto de un gasto,
     /// o null si el gasto no tiene un archivo disponible.
     /// </summary>
-    public async Task<(string path, string mime, string nombre)?> ResolverArchivoAsync(int gastoId)
+    public async Task<(string ruta, string contenido, string nombre)?> ResolverArchivoAsync(int gastoId)
     {
         string? guardado;
         using (SqlConnection cn = new SqlConnection(this._cs.GetConexionIBC()))

@@ -8,14 +8,14 @@
  * reuses the active-only listings to gather expiry dates.
  */
 using Dapper;
-using SynoBex.Modulos.Tms.Modelos;
-using SynoBex.Services;
+using EnlaceComercialPro.Modulos.Tms.Modelos;
+using EnlaceComercialPro.Services;
 using EnlaceSuite.Shared;     
 using Microsoft.Data.SqlClient;
 using System.Globalization;
 using System.Text.RegularExpressions;
 
-namespace SynoBex.Modulos.Tms.Servicios;
+namespace EnlaceComercialPro.Modulos.Tms.Servicios;
 
 public sealed class TmsFlotillaService : ITmsFlotillaService
 {
@@ -139,7 +139,7 @@ public sealed class TmsFlotillaService : ITmsFlotillaService
     }
 
     // ---------- Asignación ----------
-    public async Task<(bool ok, string? error)> AsignarUnidadOperadorAsync(int viajeId, int? unidadId, int? operadorId)
+    public async Task<(bool ok, string mensaje)> AsignarUnidadOperadorAsync(int viajeId, int? unidadId, int? operadorId)
     {
         using var c = new SqlConnection(Conn);
         // A null, zero or negative id becomes null, because a comparison of a null int? with 0 is
@@ -161,7 +161,7 @@ public sealed class TmsFlotillaService : ITmsFlotillaService
         return (false, motivo ?? "No se pudo asignar.");
     }
 
-    public async Task<(bool ok, string? error)> AsignarUbicacionDestinoAsync(int viajeId, long? ubicacionId)
+    public async Task<(bool ok, string mensaje)> AsignarUbicacionDestinoAsync(int viajeId, long? ubicacionId)
     {
         // As with trucks and drivers, a nonpositive or null location id is sent to the procedure
         // as null.
@@ -321,7 +321,7 @@ public sealed class TmsFlotillaService : ITmsFlotillaService
 
         // A missing distance counts as 0 km. It then drives both the estimated hours and the
         // destination's distanciaRecorrida.
-        double dist = (double)(v.DistanciaKm ?? 0m);
+        double dist = (double)v.DistanciaKm;
         (DateTime salida, DateTime llegada, double tiempo) =
             CalcularHorariosViaje(v.Fecha, v.Tiempo, dist, DateTime.Now);
         // The escaped T is a literal separator, which gives local times such as
@@ -401,8 +401,8 @@ public sealed class TmsFlotillaService : ITmsFlotillaService
         // Nulls are turned into empty strings and decimals into doubles. A missing model year
         // becomes "".
         object? autotransporte = u is null ? null : new { vehicleId, permSCT = u.PermSCT ?? "", numPermisoSCT = u.NumPermisoSCT ?? "",
-                                                   configVehicular = u.ConfigVehicular ?? "", placaVM = u.PlacaVM ?? "", anioModeloVM = u.AnioModeloVM?.ToString() ?? "", pesoBrutoVehicular = (double)(u.PesoBrutoVehicular ?? 0m),
-                                                   aseguraRespCivil = u.AseguraRespCivil ?? "", polizaRespCivil = u.PolizaRespCivil ?? "", primaSeguro = (double)(u.PrimaSeguro ?? 0m) };
+                                                   configVehicular = u.ConfigVehicular ?? "", placaVM = u.PlacaVM ?? "", anioModeloVM = u.AnioModeloVM?.ToString() ?? "", pesoBrutoVehicular = (double)u.PesoBrutoVehicular,
+                                                   aseguraRespCivil = u.AseguraRespCivil ?? "", polizaRespCivil = u.PolizaRespCivil ?? "", primaSeguro = (double)u.PrimaSeguro };
         // The driver's home address defaults each part to an empty string and the country to
         // "MEX".
         object? figura = o is null ? null : new { tipoFigura = "Operador", rfc = o.Rfc ?? "", numLicencia = o.NumLicencia ?? "", nombre = o.Nombre ?? "",

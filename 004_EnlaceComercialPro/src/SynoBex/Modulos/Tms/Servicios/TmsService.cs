@@ -8,11 +8,11 @@
  */
 using System.Collections.Concurrent;
 using System.Text.Json;
-using SynoBex.Modulos.Tms.Modelos;
+using EnlaceComercialPro.Modulos.Tms.Modelos;
 using Microsoft.Data.SqlClient;
 using Microsoft.Extensions.Logging;
 
-namespace SynoBex.Modulos.Tms.Servicios;
+namespace EnlaceComercialPro.Modulos.Tms.Servicios;
 
 public sealed partial class TmsService : ITmsService
 {
