@@ -8,6 +8,7 @@ using EnlaceComercialPro.Middleware;
 using EnlaceComercialPro.Modulos.Facturacion.Servicios;
 using EnlaceComercialPro.Modulos.Integraciones.Servicios;
 using EnlaceComercialPro.Modulos.Inventarios.Servicios;
+using EnlaceComercialPro.Modulos.Tms.Servicios;
 using SynoBex.Modulos.Finanzas.Servicios;
 using EnlaceComercialPro.Modulos.Plataforma;
 using EnlaceComercialPro.Modulos.Plataforma.Controllers;
@@ -137,6 +138,7 @@ public static class Arranque
         services.AddFacturacionModule();
         services.AddFinanzasModule();
         services.AddInventariosModule();
+        services.AddTmsModule();
         // The one registration of AddContabilidadModule whose classes are in the build yet.
         services.AddScoped<EnlaceComercialPro.Services.Contabilidad.IContabilidadEmpresaService, EnlaceComercialPro.Services.Contabilidad.ContabilidadEmpresaService>();
     }
