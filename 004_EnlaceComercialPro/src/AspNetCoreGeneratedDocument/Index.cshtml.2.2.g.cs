@@ -1,15 +1,8 @@
 #pragma warning disable 1591
+[assembly: global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemAttribute(typeof(AspNetCoreGeneratedDocument.Views_Crm_Contactos_Index), @"mvc.1.0.view", @"/Views/Crm/Contactos/Index.cshtml")]
 
 namespace AspNetCoreGeneratedDocument
 {
-    using EnlaceSollero;
-    using EnlaceSollero.Data.Repositories;
-    using EnlaceSollero.Helpers;
-    using EnlaceSollero.Models;
-    using EnlaceSollero.Services;
-    using EnlaceSollero.Services.Facturacion;
-    using EnlaceSollero.Services.Facturacion.Providers;
-    using EnlaceSollero.Services.Webhooks;
     using Microsoft.AspNetCore.Authentication;
     using Microsoft.AspNetCore.Authentication.Cookies;
     using Microsoft.AspNetCore.Authorization;
@@ -21,7 +14,6 @@ namespace AspNetCoreGeneratedDocument
     using Microsoft.AspNetCore.Mvc.Rendering;
     using Microsoft.AspNetCore.RateLimiting;
     using Microsoft.Data.SqlClient;
-    using Microsoft.Playwright;
     using Scriban;
     using Scriban.Runtime;
     using System;
@@ -40,14 +32,10 @@ namespace AspNetCoreGeneratedDocument
     using System.ServiceProcess;
     using System.Text.Json;
     using System.Threading.Tasks;
-    using Google.Apis.Auth.OAuth2;
-    using Google.Apis.Calendar.v3;
-    using Google.Apis.Calendar.v3.Data;
     using MailKit.Net.Smtp;
     using MailKit.Security;
     using Dapper;
     using MimeKit;
-    using QRCoder;
 
     [global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemMetadataAttribute("Identifier", "/Views/Crm/Contactos/Index.cshtml")]
     [global::System.Runtime.CompilerServices.CreateNewOnMetadataUpdateAttribute]

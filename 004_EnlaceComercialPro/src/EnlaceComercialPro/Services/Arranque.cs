@@ -5,6 +5,9 @@
  * Map*Endpoints extensions and the pipeline middleware with the ReglasCanalizacion rules.
  */
 using EnlaceComercialPro.Middleware;
+using EnlaceComercialPro.Modulos.Crm.Servicios;
+using EnlaceComercialPro.Modulos.Crm.Servicios.Auth;
+using EnlaceComercialPro.Services.Crm;
 using EnlaceComercialPro.Modulos.Integraciones.Servicios;
 using EnlaceComercialPro.Modulos.Plataforma;
 using EnlaceComercialPro.Modulos.Plataforma.Controllers;
@@ -106,6 +109,15 @@ public static class Arranque
     public static void AgregarModulosComerciales(IServiceCollection services)
     {
         services.AddIntegracionesModule();
+        services.AddCrmPolicies();
+        // The registrations of AddCrmModule whose classes are in the build yet; services.AddCrmModule() replaces them once it builds.
+        services.AddSingleton<ICrmDbContext, CrmDbContext>();
+        services.AddScoped<EnlaceComercialPro.Modulos.Crm.Servicios.Outbox.IOutboxService, EnlaceComercialPro.Modulos.Crm.Servicios.Outbox.OutboxService>();
+        services.AddScoped<EnlaceComercialPro.Modulos.Crm.Servicios.Contactos.IContactosService, EnlaceComercialPro.Modulos.Crm.Servicios.Contactos.ContactosService>();
+        services.AddScoped<EnlaceComercialPro.Modulos.Crm.Servicios.Calendario.ICalendarioService, EnlaceComercialPro.Modulos.Crm.Servicios.Calendario.CalendarioService>();
+        services.AddScoped<EnlaceComercialPro.Modulos.Crm.Servicios.Api.IApiKeyService, EnlaceComercialPro.Modulos.Crm.Servicios.Api.ApiKeyService>();
+        services.AddScoped<EnlaceComercialPro.Modulos.Crm.Servicios.Cadencias.ICadenciaAdminService, EnlaceComercialPro.Modulos.Crm.Servicios.Cadencias.CadenciasService>();
+        services.AddScoped<EnlaceComercialPro.Modulos.Crm.Servicios.ClientesLorlerel.IClientesLorlerelService, EnlaceComercialPro.Modulos.Crm.Servicios.ClientesLorlerel.ClientesLorlerelService>();
     }
 
     public static void AgregarTareasSegundoPlano(IServiceCollection services)
@@ -142,8 +154,11 @@ public static class Arranque
         scope.ServiceProvider.GetRequiredService<SistemaEstadoServicio>();
     }
 
-    public static Task InicializarAsync(WebApplication app, AppStateService appState)
-        => ArranquePortal.ArrancarAsync(app, appState);
+    public static async Task InicializarAsync(WebApplication app, AppStateService appState)
+    {
+        await ArranquePortal.ArrancarAsync(app, appState);
+        ArranqueCrm.Ejecutar(app.Services);
+    }
 
     public static void ConfigurarPipeline(WebApplication app, int puerto, AppStateService appState)
     {

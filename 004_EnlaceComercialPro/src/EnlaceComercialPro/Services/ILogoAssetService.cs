@@ -9,7 +9,7 @@ namespace EnlaceComercialPro.Services
         string EnlaceLogo();
         string EmpresaLogo();
         string EmpresaLogoUrl();
-        (byte[], string, string)? LogoDeEmpresa(string empresa, string connectionString);
+        (byte[] bytes, string mime, string huella)? LogoDeEmpresa(string empresa, string connectionString);
         void Invalidar();
         string InyectarPieGeneradoPor(string html);
     }

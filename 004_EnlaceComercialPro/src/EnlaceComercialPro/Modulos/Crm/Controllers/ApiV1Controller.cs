@@ -8,6 +8,7 @@
  * through the same dedup logic before the help-desk repository stores it and the optional router
  * assigns it.
  */
+using EnlaceComercialPro.Services.Crm;
 using Dapper;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Http;

@@ -7,6 +7,7 @@
  * and automation trigger. Cancellation reads the booking, cancels it, awaits the cancellation
  * e-mail, and builds its message from the booking's prior state.
  */
+using EnlaceComercialPro.Services.Crm;
 using System;
 using System.Collections.Generic;
 using System.ComponentModel.DataAnnotations;

@@ -11,6 +11,7 @@ using System.Security.Claims;
 using System.Threading.Tasks;
 using EnlaceComercialPro.Filters;
 using EnlaceComercialPro.Modulos.Crm.Modelos;
+using EnlaceComercialPro.Modulos.Crm.Servicios.Auth;
 using EnlaceComercialPro.Modulos.Crm.Servicios.Cadencias;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
@@ -164,9 +165,8 @@ public class CadenciasController : Controller
     [HttpGet("api/prospectos")]
     public async Task<IActionResult> BuscarProspectos([FromQuery] string? q)
     {
-        // The whole principal is passed along, so any scoping of the search results by user is
-        // decided by the service, not here.
-        var lista = await _svc.BuscarProspectosAsync(q, User);
+        // Managers see every prospect; anyone else only those of their own filter (FiltroDuenoCrm).
+        var lista = await _svc.BuscarProspectosAsync(q, User.FiltroDuenoCrm());
         return Json(new { ok = true, rows = lista });
     }
 }

@@ -6,6 +6,7 @@
  * = false, error }. All POST requests pass through OnActionExecuting before the action body runs,
  * so writes need both the class-level read policy and the manage permission.
  */
+using EnlaceComercialPro.Services.Crm;
 using EnlaceComercialPro.Data;
 using EnlaceComercialPro.Filters;
 using EnlaceComercialPro.Modulos.Crm.Datos;

@@ -27,7 +27,7 @@ public class ContactosController : Controller
     {
         ViewData["Title"] = "Contactos";
         ViewBag.Pagina = "CRM/Contactos";
-        return View("~/Modulos/Crm/Vistas/Contactos/Index.cshtml");
+        return View("~/Views/Crm/Contactos/Index.cshtml");
     }
 
     [HttpGet("api/listar")]

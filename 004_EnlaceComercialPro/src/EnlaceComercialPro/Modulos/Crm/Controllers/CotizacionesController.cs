@@ -11,6 +11,7 @@
  * company context's connection string, and several of them are optional so a slow or missing ERP
  * does not break the main operation.
  */
+using EnlaceComercialPro.Services.Crm;
 using System.Data;
 using System.Net;
 using System.Security.Claims;

@@ -5,6 +5,7 @@
  * tracking links use. Every response is a self-contained HTML page built by Pagina, with no view
  * or layout.
  */
+using EnlaceComercialPro.Services.Crm;
 using EnlaceComercialPro.Modulos.Crm.Servicios;
 using EnlaceComercialPro.Modulos.Crm.Servicios.Outbox;
 using Microsoft.AspNetCore.Authorization;

@@ -4,6 +4,7 @@
  * but a failed recording never changes the response. Both endpoints resolve the signing secret
  * through ResolverSecretoAsync before parsing the token.
  */
+using EnlaceComercialPro.Services.Crm;
 using EnlaceComercialPro.Modulos.Crm.Servicios;
 using EnlaceComercialPro.Modulos.Crm.Servicios.Outbox;
 using Microsoft.AspNetCore.Authorization;

@@ -10,7 +10,6 @@ using System.Linq;
 using System.Threading.Tasks;
 using Dapper;
 using EnlaceComercialPro.Modulos.Crm.Modelos;
-using EnlaceSuite.Data;
 
 namespace EnlaceComercialPro.Modulos.Crm.Datos;
 

@@ -6,7 +6,6 @@
 using System.Data;
 using System.Threading.Tasks;
 using Dapper;
-using EnlaceSuite.Data;
 
 namespace EnlaceComercialPro.Modulos.Crm.Datos;
 

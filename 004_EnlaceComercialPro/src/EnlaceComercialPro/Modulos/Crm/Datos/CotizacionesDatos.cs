@@ -8,7 +8,6 @@ using System.Data;
 using System.Threading.Tasks;
 using Dapper;
 using EnlaceComercialPro.Modulos.Crm.Modelos;
-using EnlaceSuite.Data;
 
 namespace EnlaceComercialPro.Modulos.Crm.Datos;
 

@@ -3,6 +3,7 @@
  * bridge. Any exception from either step is printed as a console warning and never rethrown, so
  * startup continues.
  */
+using EnlaceComercialPro.Services.Crm;
 using System;
 using EnlaceComercialPro.Services;
 using Microsoft.Extensions.DependencyInjection;

@@ -7,6 +7,7 @@
  * expander, and MVC gets two global action filters that run on every action.
  */
 #pragma warning disable
+using EnlaceComercialPro.Services.Crm;
 using System.Collections.Generic;
 using System.Linq;
 using Microsoft.AspNetCore.Mvc;
@@ -28,7 +29,7 @@ public static class CrmServiceCollectionExtensions
         services.AddSingleton<ICrmDbContext, CrmDbContext>();
 
         // Las vistas de los controladores del módulo CRM se buscan primero en
-        // Modulos/Crm/Vistas/ y después en las ubicaciones habituales.
+        // Views/Crm/ y después en las ubicaciones habituales.
         services.Configure<RazorViewEngineOptions>(opt =>
             opt.ViewLocationExpanders.Add(new CrmViewLocationExpander()));
 
@@ -166,7 +167,7 @@ public static class CrmServiceCollectionExtensions
         services.AddHostedService<Outbox.OutboxDispatcherService>();
 
         // Cadencias: administración y procesamiento.
-        services.AddScoped<Cadencias.ICadenciaAdminService, Cadencias.CadenciaAdminService>();
+        services.AddScoped<Cadencias.ICadenciaAdminService, Cadencias.CadenciasService>();
         services.AddHostedService<Cadencias.CadenciaProcessorService>();
 
         // Returns the same collection so that startup code can chain further registrations.
@@ -187,10 +188,10 @@ public class CrmViewLocationExpander : IViewLocationExpander
     /// <summary>
     /// In Razor's location formats, {1} is the controller name and {0} is the view name. For
     /// example, controller Empresas with view Index is looked up first at
-    /// /Modulos/Crm/Vistas/Empresas/Index.cshtml, then at /Modulos/Crm/Vistas/Shared/Index.cshtml,
+    /// /Views/Crm/Empresas/Index.cshtml, then at /Views/Crm/Shared/Index.cshtml,
     /// and only then in the framework's default folders. The prefix applies to every view lookup in
     /// the application.
     /// </summary>
     public IEnumerable<string> ExpandViewLocations(ViewLocationExpanderContext context, IEnumerable<string> viewLocations)
-        => new[] { "/Modulos/Crm/Vistas/{1}/{0}.cshtml", "/Modulos/Crm/Vistas/Shared/{0}.cshtml" }.Concat(viewLocations);
+        => new[] { "/Views/Crm/{1}/{0}.cshtml", "/Views/Crm/Shared/{0}.cshtml" }.Concat(viewLocations);
 }

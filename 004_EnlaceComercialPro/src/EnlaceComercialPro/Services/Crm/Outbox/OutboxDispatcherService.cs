@@ -2,7 +2,9 @@ using Microsoft.Extensions.DependencyInjection;
 using Microsoft.Extensions.Hosting;
 using Microsoft.Extensions.Logging;
 
-namespace EnlaceComercialPro.Services.Crm.Outbox;
+using EnlaceComercialPro.Services;
+
+namespace EnlaceComercialPro.Modulos.Crm.Servicios.Outbox;
 
 /// <summary>
 /// Background worker que drena ECRMP_OutboxMensajes usando SmtpEmailService existente.
@@ -122,7 +124,7 @@ public class OutboxDispatcherService : BackgroundService
             try
             {
                 // Unsupported channels are not dropped. They follow the normal retry path.
-                if (msg.Canal != "EMAIL")
+                if (!string.Equals(msg.Canal, "EMAIL", StringComparison.OrdinalIgnoreCase))
                     throw new InvalidOperationException("Canal no soportado: " + msg.Canal);
                 if (smtp is null)
                     throw new InvalidOperationException("SmtpEmailService no disponible.");
@@ -138,10 +140,10 @@ public class OutboxDispatcherService : BackgroundService
 
                 await smtp.SendEmailAsync(
                     accountId: accountId,
-                    to: msg.Destinatario,
+                    toEmail: msg.Destinatario,
                     subject: msg.Asunto ?? "",
-                    bodyText: msg.CuerpoTexto ?? "",
-                    bodyHtml: msg.CuerpoHtml ?? "");
+                    textBody: msg.CuerpoTexto ?? "",
+                    htmlBody: msg.CuerpoHtml ?? "");
 
                 await repo.MarcarEnviadoAsync(msg.IdMensaje);
                 procesados++;

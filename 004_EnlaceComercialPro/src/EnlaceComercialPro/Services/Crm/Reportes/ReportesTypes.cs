@@ -14,6 +14,7 @@ namespace EnlaceComercialPro.Services.Crm.Reportes
         /// Defaults to empty, so an unset stage name is never null.
         /// </summary>
         public string Etapa { get; set; } = "";
+        public string Nombre { get; set; } = "";
         public int Cantidad { get; set; }
         public decimal TasaConversion { get; set; }
     }
@@ -21,6 +22,7 @@ namespace EnlaceComercialPro.Services.Crm.Reportes
     public class TiempoEnEtapaDto
     {
         public string Etapa { get; set; } = "";
+        public string Nombre { get; set; } = "";
         public int Prospectos { get; set; }
         public decimal PromedioDias { get; set; }
         public int MaxDias { get; set; }

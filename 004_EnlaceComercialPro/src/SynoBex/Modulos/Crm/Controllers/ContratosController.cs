@@ -9,17 +9,17 @@
  */
 using System.Security.Claims;
 using SynoBex.Filters;
-using SynoBex.Modulos.Crm.Modelos;
-using SynoBex.Modulos.Crm.Servicios.Comercial;
-using SynoBex.Modulos.Crm.Servicios.Contratos;
-using SynoBex.Modulos.Crm.Servicios.Empresas;
-using SynoBex.Modulos.Crm.Servicios.Pipeline;
+using EnlaceComercialPro.Modulos.Crm.Modelos;
+using EnlaceComercialPro.Modulos.Crm.Servicios.Comercial;
+using EnlaceComercialPro.Modulos.Crm.Servicios.Contratos;
+using EnlaceComercialPro.Modulos.Crm.Servicios.Empresas;
+using EnlaceComercialPro.Modulos.Crm.Servicios.Pipeline;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Http;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.AspNetCore.RateLimiting;
 
-namespace SynoBex.Modulos.Crm.Controllers;
+namespace EnlaceComercialPro.Modulos.Crm.Controllers;
 
 /// <summary>
 /// These policy, module and permission attributes apply to every action; actions that change

@@ -8,6 +8,7 @@
  * Notifications and automation triggers are started without being awaited, so the response never
  * waits on them.
  */
+using EnlaceComercialPro.Services.Crm;
 using System.Security.Claims;
 using System.Text;
 using System.Text.RegularExpressions;
@@ -17,14 +18,14 @@ using Microsoft.AspNetCore.Mvc;
 using Microsoft.AspNetCore.RateLimiting;
 using MiniExcelLibs;
 using SynoBex.Filters;
-using SynoBex.Modulos.Crm.Modelos;
-using SynoBex.Modulos.Crm.Servicios;
-using SynoBex.Modulos.Crm.Servicios.Automatizacion;
-using SynoBex.Modulos.Crm.Servicios.Dedup;
-using SynoBex.Modulos.Crm.Servicios.Pipeline;
-using SynoBex.Modulos.Plataforma.Servicios;
+using EnlaceComercialPro.Modulos.Crm.Modelos;
+using EnlaceComercialPro.Modulos.Crm.Servicios;
+using EnlaceComercialPro.Modulos.Crm.Servicios.Automatizacion;
+using EnlaceComercialPro.Modulos.Crm.Servicios.Dedup;
+using EnlaceComercialPro.Modulos.Crm.Servicios.Pipeline;
+using EnlaceComercialPro.Modulos.Plataforma.Servicios;
 
-namespace SynoBex.Modulos.Crm.Controllers;
+namespace EnlaceComercialPro.Modulos.Crm.Controllers;
 
 /// <summary>
 /// Pipeline / Radar de prospectos (CRM-01). Kanban por estatus, cambio de etapa con historial,

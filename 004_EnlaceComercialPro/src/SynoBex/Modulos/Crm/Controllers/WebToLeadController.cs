@@ -7,6 +7,7 @@
  * page. Follow-up writes swallow their own errors so a saved prospect is never lost to them, while
  * saving, scoring and routing are not wrapped and can fail the request.
  */
+using EnlaceComercialPro.Services.Crm;
 using System.Security.Claims;
 using System.Linq;
 using Dapper;
@@ -14,13 +15,13 @@ using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.AspNetCore.RateLimiting;
 using SynoBex.Services;
-using SynoBex.Modulos.Crm.Modelos;
-using SynoBex.Modulos.Crm.Servicios;
-using SynoBex.Modulos.Crm.Servicios.Pipeline;
-using SynoBex.Modulos.Crm.Servicios.Automatizacion;
-using SynoBex.Modulos.Crm.Servicios.Dedup;
-using SynoBex.Modulos.Crm.Datos;
-using SynoBex.Modulos.Plataforma.Servicios;
+using EnlaceComercialPro.Modulos.Crm.Modelos;
+using EnlaceComercialPro.Modulos.Crm.Servicios;
+using EnlaceComercialPro.Modulos.Crm.Servicios.Pipeline;
+using EnlaceComercialPro.Modulos.Crm.Servicios.Automatizacion;
+using EnlaceComercialPro.Modulos.Crm.Servicios.Dedup;
+using EnlaceComercialPro.Modulos.Crm.Datos;
+using EnlaceComercialPro.Modulos.Plataforma.Servicios;
 using Microsoft.Extensions.Configuration;
 using QRCoder;
 
@@ -38,7 +39,7 @@ using QRCoder;
 //  /lead/qr genera un PNG con un QR hacia /lead con las UTM elegidas y
 //  /lead/qr-gen es el panel para armarlo. Ambos exigen sesión (fail-closed).
 // =====================================================================
-namespace SynoBex.Modulos.Crm.Controllers;
+namespace EnlaceComercialPro.Modulos.Crm.Controllers;
 
 /// <summary>
 /// Anonymous access is granted to the whole class, so the QR endpoints must check authentication

@@ -3,7 +3,7 @@
  */
 using System.Collections.Generic;
 
-namespace SynoBex.Modulos.Crm.Modelos;
+namespace EnlaceComercialPro.Modulos.Crm.Modelos;
 
 public class ContratoPlantillaReq
 {

@@ -7,7 +7,7 @@
 using System;
 using System.Collections.Generic;
 
-namespace SynoBex.Modulos.Crm.Modelos;
+namespace EnlaceComercialPro.Modulos.Crm.Modelos;
 
 public class Cotizacion
 {

@@ -5,7 +5,7 @@
  */
 using System;
 
-namespace SynoBex.Modulos.Crm.Modelos;
+namespace EnlaceComercialPro.Modulos.Crm.Modelos;
 
 public class ContratoFirmaDto
 {

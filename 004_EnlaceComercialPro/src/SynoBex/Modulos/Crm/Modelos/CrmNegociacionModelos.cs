@@ -5,7 +5,7 @@
 using System;
 using System.Collections.Generic;
 
-namespace SynoBex.Modulos.Crm.Modelos;
+namespace EnlaceComercialPro.Modulos.Crm.Modelos;
 
 public class VersionCotizacionDto
 {

@@ -6,15 +6,19 @@
  * automation trigger starts, and a notification goes either to the routed advisor or through the
  * shared helper.
  */
+using EnlaceComercialPro.Modulos.Crm.Servicios;
+using EnlaceComercialPro.Modulos.Crm.Servicios.Automatizacion;
+using EnlaceComercialPro.Modulos.Crm.Servicios.Dedup;
+using EnlaceComercialPro.Services.Crm;
 using System.Text.Json;
 using Dapper;
-using SynoBex.Modulos.Crm.Modelos;
-using SynoBex.Modulos.Crm.Servicios.Automatizacion;
-using SynoBex.Modulos.Crm.Servicios.Dedup;
-using SynoBex.Modulos.Crm.Servicios.Pipeline;
-using SynoBex.Modulos.Plataforma.Servicios;
+using EnlaceComercialPro.Modulos.Crm.Modelos;
+using EnlaceComercialPro.Modulos.Crm.Servicios.Automatizacion;
+using EnlaceComercialPro.Modulos.Crm.Servicios.Dedup;
+using EnlaceComercialPro.Modulos.Crm.Servicios.Pipeline;
+using EnlaceComercialPro.Modulos.Plataforma.Servicios;
 
-namespace SynoBex.Modulos.Crm.Servicios;
+namespace EnlaceComercialPro.Modulos.Crm.Servicios;
 
 /// <summary>
 /// Captación de prospecto desde WhatsApp: registrar el contacto como

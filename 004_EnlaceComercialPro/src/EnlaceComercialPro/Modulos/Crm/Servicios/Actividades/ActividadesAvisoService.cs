@@ -5,6 +5,7 @@
  * PUSH_LOG filter skips agents who already have a row of this type dated today. Each run takes a
  * fresh DI scope for the database context and notification service.
  */
+using EnlaceComercialPro.Services.Crm;
 using Microsoft.Extensions.Hosting;
 using Microsoft.Extensions.DependencyInjection;
 using Microsoft.Extensions.Logging;

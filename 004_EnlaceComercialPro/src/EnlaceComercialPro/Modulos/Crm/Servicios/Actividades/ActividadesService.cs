@@ -1,3 +1,4 @@
+using EnlaceComercialPro.Services.Crm;
 using System.Data;
 using Dapper;
 namespace EnlaceComercialPro.Modulos.Crm.Servicios.Actividades;

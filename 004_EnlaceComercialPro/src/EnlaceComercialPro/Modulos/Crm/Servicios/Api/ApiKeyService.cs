@@ -3,6 +3,8 @@
  * through stored procedures. The plain key is returned once by CrearAsync and never stored.
  * ValidarAsync can only match a key because it hashes with the same Sha256Hex.
  */
+using EnlaceComercialPro.Modulos.Crm.Servicios.Api;
+using EnlaceComercialPro.Services.Crm;
 using System.Security.Cryptography;
 using System.Text;
 using Dapper;

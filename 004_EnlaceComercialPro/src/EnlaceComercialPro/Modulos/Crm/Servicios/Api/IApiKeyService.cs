@@ -3,6 +3,7 @@
  * revocation work on stored key data, and validation maps a presented key to an active key or
  * null.
  */
+using EnlaceComercialPro.Modulos.Crm.Servicios.Api;
 using System.Collections.Generic;
 using System.Threading.Tasks;
 
@@ -14,7 +15,7 @@ public interface IApiKeyService
 {
     /// <summary>Crea una key. Devuelve (id, prefijo, secreto). El secreto se muestra UNA
     /// sola vez — no se persiste, solo su hash.</summary>
-    Task<(int Id, string Prefijo, string Secreto)> CrearAsync(string empresaId, string nombre, string scopes, string creadoPor);
+    Task<(int id, string apiKeyPlano, string prefijo)> CrearAsync(string empresaId, string nombre, string scopes, string creadoPor);
 
     Task<IEnumerable<ApiKeyInfo>> ListarAsync();
 

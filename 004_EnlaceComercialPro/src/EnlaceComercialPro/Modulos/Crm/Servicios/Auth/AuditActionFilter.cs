@@ -4,6 +4,7 @@
  * SinAuditoriaCrmAttribute are skipped. Any failure while building or inserting the row is caught
  * and logged as a warning, so auditing never changes the response.
  */
+using EnlaceComercialPro.Services.Crm;
 using Dapper;
 using Microsoft.AspNetCore.Mvc.Abstractions;
 using Microsoft.AspNetCore.Mvc.Controllers;

@@ -41,4 +41,7 @@ public static class CrmIdentityExtensions
     /// </summary>
     public static string? FiltroDuenoPostVenta(this ClaimsPrincipal u)
         => u.EsGerenteCrm() ? null : u.ApellidoCrm();
+
+    /// <summary>Apellido del usuario (claim Surname): el filtro de dueño de quien no es gerente.</summary>
+    public static string? ApellidoCrm(this ClaimsPrincipal u) => u?.FindFirst(ClaimTypes.Surname)?.Value;
 }

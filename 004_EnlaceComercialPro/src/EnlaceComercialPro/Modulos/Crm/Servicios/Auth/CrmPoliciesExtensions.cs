@@ -99,6 +99,10 @@ internal static class CrmPoliciesExtensions
                     || PermisoInList(ctx.User, CrmPermisos.ModuloPostVenta)
                     || PermisoInList(ctx.User, CrmPermisos.ModuloCrm)
                     || PermisoInList(ctx.User, CrmPermisos.Administracion)));
+
+            // Policies the controllers name with no rule of their own take the rule of VerConfiguracion and of Read.
+            opt.AddPolicy(CrmPolicies.ConfiguracionRead, opt.GetPolicy(CrmPolicies.VerConfiguracion)!);
+            opt.AddPolicy(CrmPolicies.ClientesLorlerel, opt.GetPolicy(CrmPolicies.Read)!);
         });
 
         // Returning the collection lets this call be chained with other service registrations.

@@ -7,6 +7,7 @@
  * firm or contract, callers run the EnEmpresaActivaAsync checks; all of them go through
  * ScalarBoolAsync and answer false for an unknown id, another company's row or no active company.
  */
+using EnlaceComercialPro.Services.Crm;
 using Dapper;
 using Microsoft.AspNetCore.Http;
 using Microsoft.Extensions.DependencyInjection;

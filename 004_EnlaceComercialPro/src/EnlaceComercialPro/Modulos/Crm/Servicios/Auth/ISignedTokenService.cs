@@ -29,6 +29,16 @@ public static class CrmPolicies
     public const string ConfiguracionRead = "Crm.ConfiguracionRead";
     // D-11: pestaña y API ClientesLorlerel (detalle fiscal LORLEREL).
     public const string ClientesLorlerel = "Crm.ClientesLorlerel";
+    public const string Read = CrmRead;
+    public const string Write = CrmWrite;
+    public const string EditarTodos = "Crm.EditarTodos";
+    public const string AdministrarCierresComerciales = "Crm.AdministrarCierresComerciales";
+    public const string Adjuntar = "Crm.Adjuntar";
+    public const string BorrarAdjunto = "Crm.BorrarAdjunto";
+    public const string VerAuditoria = "Crm.VerAuditoria";
+    public const string ConfigurarGoogle = "Crm.ConfigurarGoogle";
+    public const string VerConfiguracion = "Crm.VerConfiguracion";
+    public const string VerPostVenta = "Crm.VerPostVenta";
 }
 
 public interface ISignedTokenService

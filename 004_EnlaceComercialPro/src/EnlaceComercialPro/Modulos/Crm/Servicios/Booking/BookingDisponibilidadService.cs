@@ -7,6 +7,7 @@
  * repeatable-read transaction before inserting. The token it returns is the only key used later
  * for lookup and cancellation.
  */
+using EnlaceComercialPro.Services.Crm;
 using System;
 using System.Linq;
 using System.Security.Cryptography;

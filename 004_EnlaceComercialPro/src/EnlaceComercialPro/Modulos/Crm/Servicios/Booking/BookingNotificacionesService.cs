@@ -7,6 +7,7 @@
  * calendar file alone. The builder writes every line through AgregarLinea, and text values pass
  * through Escapar first.
  */
+using EnlaceComercialPro.Services.Crm;
 using System.Text;
 using Dapper;
 using EnlaceComercialPro.Services;
@@ -212,20 +213,16 @@ namespace EnlaceComercialPro.Modulos.Crm.Servicios.Booking
                     };
                 }
 
-                // Passed as encolar; the returned ok is mapped straight to the result below.
+                // Sent at once (not queued); the returned ok is mapped straight to the result below.
                 const bool usarJob = false;
-                // Sends with no account id and useSystemSmtp true; a false result becomes the
+                // Sends with no account id, so the system mailbox is used; a false result becomes the
                 // generic incomplete-send reason.
                 var ok = await _emailService.EnviarConCuentaOSistemaAsync(
-                    idCuenta: null,
-                    to: emailTo!,
+                    accountId: null,
+                    toEmail: emailTo!,
                     subject: asunto,
-                    body: cuerpo.ToString(),
-                    cc: null,
-                    attachments: adjuntos,
-                    bcc: null,
-                    encolar: usarJob,
-                    useSystemSmtp: true);
+                    htmlBody: cuerpo.ToString(),
+                    attachments: adjuntos);
 
                 return ok
                     ? (true, null)

@@ -6,6 +6,7 @@
  * methods update when the request has a positive ID, insert otherwise, and return the row's ID.
  * The methods share no state besides the context, so they can be called in any order.
  */
+using EnlaceComercialPro.Services.Crm;
 using System.Collections.Generic;
 using System.Data;
 using System.Threading.Tasks;

@@ -18,7 +18,7 @@ public interface IBookingDisponibilidadService
 
     /// <summary>Re-valida atómicamente y crea la reserva. Devuelve (idReserva, token).
     /// Lanza excepción si el slot ya no está disponible.</summary>
-    Task<(int IdReserva, string Token)> CrearReservaSeguraAsync(BookingReserva req);
+    Task<(int IdReserva, string TokenGestion)> CrearReservaSeguraAsync(BookingReserva req);
 
     /// <summary>Cancela la reserva activa del token (libera el slot). True si canceló.</summary>
     Task<bool> CancelarPorTokenAsync(string token, string? motivo);

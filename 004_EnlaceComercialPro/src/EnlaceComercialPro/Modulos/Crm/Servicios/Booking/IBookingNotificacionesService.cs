@@ -9,14 +9,14 @@ namespace EnlaceComercialPro.Modulos.Crm.Servicios.Booking;
 public interface IBookingNotificacionesService
 {
     /// <summary>Envía la confirmación con el .ics adjunto. Idempotente vía FechaConfirm.</summary>
-    Task<(bool Ok, string Error)> EnviarConfirmacionAsync(int idReserva);
+    Task<(bool Ok, string? Motivo)> EnviarConfirmacionAsync(int idReserva);
 
     /// <summary>Envía el recordatorio 24h antes con el .ics adjunto. Idempotente.</summary>
-    Task<(bool Ok, string Error)> EnviarRecordatorioAsync(int idReserva);
+    Task<(bool Ok, string? Motivo)> EnviarRecordatorioAsync(int idReserva);
 
     /// <summary>Envía la cancelación con cancela.ics para que el invitado retire el evento.
     /// Idempotente vía FechaCanceladaNotif (re-agendar resetea y permite re-notificar).</summary>
-    Task<(bool Ok, string Error)> EnviarCancelacionAsync(int idReserva);
+    Task<(bool Ok, string? Motivo)> EnviarCancelacionAsync(int idReserva);
 
     /// <summary>Archivo iCalendar (UTC + VALARM 15 min + URL de cancelar) para una reserva.</summary>
     Task<byte[]> GenerarIcsAsync(int idReserva);

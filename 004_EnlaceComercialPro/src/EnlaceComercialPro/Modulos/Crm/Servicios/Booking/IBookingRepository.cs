@@ -23,7 +23,7 @@ public interface IBookingRepository
     /// The bool tells the caller whether a reservation was cancelled.
     /// </summary>
     Task<bool> CancelarReservaAsync(int id);
-    Task<(int maxProspecto, int maxEmpresa)> ContarRecientesAsync(int idPagina, string email);
+    Task<(int Fecha, int Total)> ContarRecientesAsync(int idPagina, string email);
 
     // Asignación de dueño (remate booking fase 2). Devuelve el login dueño para
     // que el propietario no-admin pueda acotar la lectura (vacío = nadie asignado).

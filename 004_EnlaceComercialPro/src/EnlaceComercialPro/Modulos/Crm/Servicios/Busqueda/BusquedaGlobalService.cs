@@ -5,8 +5,8 @@
  * from the support service at fixed points. Each query is capped by topPorEntidad and can be
  * narrowed by soloDe or soloDePv, and Mapear turns support results into the shared DTO.
  */
+using EnlaceComercialPro.Services.Crm;
 using Dapper;
-using EnlaceComercialPro.Infraestructura.Persistencia;
 using EnlaceComercialPro.Modulos.Soporte.Servicios;
 
 namespace EnlaceComercialPro.Modulos.Crm.Servicios.Busqueda;

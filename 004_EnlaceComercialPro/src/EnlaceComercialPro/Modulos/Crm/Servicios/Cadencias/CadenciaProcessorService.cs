@@ -7,13 +7,13 @@
  * then claims the step with a guarded UPDATE before EjecutarPasoAsync sends a WhatsApp or an
  * e-mail or records an activity through RegistrarActividadAsync.
  */
+using EnlaceComercialPro.Services.Crm;
 using System;
 using System.Collections.Generic;
 using System.Linq;
 using System.Threading;
 using System.Threading.Tasks;
 using Dapper;
-using EnlaceComercialPro.Configuration;
 using EnlaceComercialPro.Modulos.Crm.Servicios.Outbox;
 using EnlaceComercialPro.Modulos.Plataforma.Servicios;
 using EnlaceComercialPro.Modulos.Soporte.Servicios;

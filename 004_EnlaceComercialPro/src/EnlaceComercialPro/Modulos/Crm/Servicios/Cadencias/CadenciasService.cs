@@ -6,6 +6,7 @@
  * PasoActual to the step's Orden. Listing and search queries return flat DTOs, with NULL text
  * columns turned into empty strings.
  */
+using EnlaceComercialPro.Services.Crm;
 using Dapper;
 using EnlaceComercialPro.Modulos.Crm.Modelos;
 

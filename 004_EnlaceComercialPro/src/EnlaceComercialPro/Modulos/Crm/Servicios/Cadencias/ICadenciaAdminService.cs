@@ -23,7 +23,7 @@ public interface ICadenciaAdminService
     /// <summary>
     /// Reports the outcome as an Ok flag plus a message for the caller to show.
     /// </summary>
-    Task<(bool Ok, string Mensaje)> InscribirAsync(int idCadencia, int idProspecto, string? soloDe = null);
+    Task<(bool ok, string? error)> InscribirAsync(int idCadencia, int idProspecto, string? soloDe = null);
     Task CambiarEstadoInscripcionAsync(int idInscripcion, string estado);
 
     Task<IEnumerable<CadenciaProspectoLite>> BuscarProspectosAsync(string? q, string? soloDe = null);

@@ -4,6 +4,8 @@
  * the same date and optional user filter. Each row becomes an event with a prefixed id, a title,
  * start and end text, a colour, and extra details.
  */
+using EnlaceComercialPro.Services.Crm.Calendario;
+using EnlaceComercialPro.Services.Crm;
 using Dapper;
 using EnlaceComercialPro.Modulos.Crm.Datos;
 

@@ -1,6 +1,7 @@
 /*
  * Declares a read-only agenda query.
  */
+using EnlaceComercialPro.Services.Crm.Calendario;
 using System;
 using System.Collections.Generic;
 using System.Threading.Tasks;

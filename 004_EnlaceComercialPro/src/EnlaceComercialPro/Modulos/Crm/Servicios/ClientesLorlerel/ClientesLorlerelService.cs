@@ -8,6 +8,7 @@
  * a check for a database named Enlace decides whether rows are filtered and tagged by
  * EmpresaActual.
  */
+using EnlaceComercialPro.Services.Crm;
 using Dapper;
 using EnlaceComercialPro.Services;
 using Microsoft.Data.SqlClient;

@@ -6,6 +6,8 @@
  * result; otherwise it updates and returns the given Id. Stage inserts first build a unique key,
  * and deactivating or deleting a stage first checks for opportunities, throwing before any write.
  */
+using EnlaceComercialPro.Modulos.Crm.Modelos;
+using EnlaceComercialPro.Services.Crm;
 using Dapper;
 using EnlaceComercialPro.Modulos.Crm.Modelos;
 

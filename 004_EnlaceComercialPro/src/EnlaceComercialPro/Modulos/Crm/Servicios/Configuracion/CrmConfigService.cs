@@ -5,6 +5,7 @@
  * SetAsync upserts the row and then drops that cache entry, so the next read goes back to the
  * table.
  */
+using EnlaceComercialPro.Services.Crm;
 using Dapper;
 
 namespace EnlaceComercialPro.Modulos.Crm.Servicios.Configuracion
@@ -70,7 +71,7 @@ WHEN NOT MATCHED THEN
   VALUES (@Clave, @valor, @usuario);",
                 new { clave, valor, usuario });
             // If ExecuteAsync throws, this line never runs and the old cached value stays.
-            CrmCache.Invalidate(cody.DatabaseName, "CrmConfig:" + clave);
+            CrmCache.Invalidar(cody.DatabaseName, "CrmConfig:" + clave);
         }
     }
 }

@@ -4,6 +4,7 @@
  * delete trio, where save returns an int and delete takes an id. ICrmConfigService is a key-value
  * store read as text or as a bool with a fallback.
  */
+using EnlaceComercialPro.Modulos.Crm.Modelos;
 using System.Collections.Generic;
 using System.Threading.Tasks;
 using EnlaceComercialPro.Modulos.Crm.Modelos;

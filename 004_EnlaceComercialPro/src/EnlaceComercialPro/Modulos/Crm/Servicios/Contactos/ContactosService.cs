@@ -7,6 +7,7 @@
  * transaction with SqlDesmarcarOtrosPrincipales, so once either commits, the saved contact is the
  * only principal of its target.
  */
+using EnlaceComercialPro.Services.Crm;
 using System.Collections.Generic;
 using System.Threading.Tasks;
 using Dapper;

@@ -7,6 +7,8 @@
  * identified by their SHA-256 hash. ObtenerDocumentoCongeladoAsync and VerificarAsync read the
  * frozen bytes back through LeerConHashAsync, which returns only bytes whose hash matches.
  */
+using EnlaceComercialPro.Modulos.Crm.Modelos;
+using EnlaceComercialPro.Services.Crm;
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -322,14 +324,14 @@ ORDER BY FechaFirma, IdFirma;";
                 }
 
                 // C3.05 — cadena X.509 verificada con el reloj del servidor.
-                var cadena = Sat.VerificarCadena(cert, ahora, true);
+                var cadena = ValidadorEFirmaSat.ValidarCadena(cert, ahora, true);
                 if (!cadena.Ok)
                 {
                     return Falla(cadena.Error ?? "El certificado no tiene una cadena válida.");
                 }
 
                 // Identidad del firmante, contrastada contra la parte FC/NE.
-                var rfcCert = Sat.RfcDelCertificado(cert);
+                var rfcCert = ValidadorEFirmaSat.ObtenerCurp(cert);
                 var nombreCert = cert.GetNameInfo(X509NameType.SimpleName, false) ?? "";
                 // Computed before the RFC check so every value written later comes from the same
                 // certificate.
@@ -680,7 +682,7 @@ VALUES (@id, GETDATE(), 'CONTRATO_FIRMADO', @d, @u);",
                         // Validity is judged at FechaFirma, not today, so a certificate that has
                         // since expired still verifies for older signatures.
                         vigenteEnFirma = fechaFirma >= cert.NotBefore && fechaFirma <= cert.NotAfter;
-                        var cadena = Sat.VerificarCadena(cert, fechaFirma, false);
+                        var cadena = ValidadorEFirmaSat.ValidarCadena(cert, fechaFirma, false);
                         cadenaValida = cadena.Ok;
                         errorCadena = cadena.Error;
                     }

@@ -7,6 +7,7 @@
  * inserts a signatures table and the distinct document hashes before its closing body tag. Nothing
  * is cached: the template file, the contract and the issuer data are read again on every render.
  */
+using EnlaceComercialPro.Modulos.Crm.Modelos;
 using System;
 using System.Collections.Generic;
 using System.Globalization;

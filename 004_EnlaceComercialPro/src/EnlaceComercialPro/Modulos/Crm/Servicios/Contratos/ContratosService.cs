@@ -7,10 +7,11 @@
  * and then record creation, renumbering or status change through RegistrarHistorialAsync on the
  * same transaction. Issuer details come from configuration, not from the database.
  */
+using EnlaceComercialPro.Modulos.Crm.Modelos;
+using EnlaceComercialPro.Services.Crm;
 using System.Data;
 using Dapper;
 using Microsoft.Extensions.Logging;
-using EnlaceComercialPro.Modulos.Crm.Data;
 using EnlaceComercialPro.Modulos.Crm.Modelos;
 
 namespace EnlaceComercialPro.Modulos.Crm.Servicios.Contratos;

@@ -2,6 +2,7 @@
  * Carries the outcome of producing a frozen contract document: its bytes, whether it carries
  * signatures, an error message and the decoded signatures.
  */
+using EnlaceComercialPro.Modulos.Crm.Modelos;
 using System.Collections.Generic;
 using System.IO.Compression;
 using System.Net.Http;
@@ -12,7 +13,6 @@ using Microsoft.AspNetCore.Http;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.AspNetCore.Mvc.Rendering;
 using Microsoft.Data.SqlClient;
-using Google.Apis.Calendar.v3;
 namespace EnlaceComercialPro.Modulos.Crm.Servicios.Contratos;
 public sealed class DocumentoCongelado
 {

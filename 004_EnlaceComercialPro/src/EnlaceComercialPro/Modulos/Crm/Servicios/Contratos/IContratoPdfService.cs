@@ -1,3 +1,4 @@
+using EnlaceComercialPro.Modulos.Crm.Modelos;
 using System.Collections.Generic;
 using System.Threading.Tasks;
 using EnlaceComercialPro.Modulos.Crm.Modelos;

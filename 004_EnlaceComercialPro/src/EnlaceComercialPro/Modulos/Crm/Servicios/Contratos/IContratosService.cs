@@ -5,6 +5,7 @@
  * parties, and contract templates. DuenoDeAsync returns the saved login, so a caller can scope an
  * operator before detail, save or delete, which take no soloDe.
  */
+using EnlaceComercialPro.Modulos.Crm.Modelos;
 using System.Collections.Generic;
 using System.Threading.Tasks;
 using EnlaceComercialPro.Modulos.Crm.Modelos;

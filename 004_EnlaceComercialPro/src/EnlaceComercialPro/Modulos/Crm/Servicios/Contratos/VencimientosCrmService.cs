@@ -7,6 +7,7 @@
  * skip it. Up to 500 overdue active contracts are then set to Caducado through a stored procedure,
  * and failures are logged per cycle, step and row so the loop keeps going.
  */
+using EnlaceComercialPro.Services.Crm;
 using System;
 using System.Collections.Generic;
 using System.Data;

@@ -10,6 +10,7 @@
  * ObtenerTrazaFiscalAsync separately reads the order, its linked invoice and payment, and derives
  * one fiscal status.
  */
+using EnlaceComercialPro.Services;
 using System.Data;
 using System.Text.Json;
 using Dapper;

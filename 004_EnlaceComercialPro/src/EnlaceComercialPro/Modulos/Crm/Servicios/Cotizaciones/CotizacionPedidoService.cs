@@ -2,6 +2,7 @@
  * Keeps the quote-to-order service's dependencies in read-only fields set once by the constructor.
  * A nested disposable runs a command on a supplied connection, passing a key, when its scope ends.
  */
+using EnlaceComercialPro.Services.Crm;
 using System;
 using System.Data;
 using Dapper;

@@ -7,6 +7,8 @@
  * work from BORRADOR and use a random URL-safe token, which is the same key that
  * ObtenerPorHashAsync and the client-response log use.
  */
+using EnlaceComercialPro.Modulos.Crm.Modelos;
+using EnlaceComercialPro.Services.Crm;
 using System;
 using System.Collections.Generic;
 using System.Data;
@@ -94,7 +96,7 @@ namespace EnlaceComercialPro.Modulos.Crm.Servicios.Cotizaciones
                 // totals summed here.
                 foreach (var p in partidas)
                 {
-                    var (precioUnit, descPct, descImp, subtotal, ivaPct, ivaImp) = CotizacionCalculo.CalcularLinea(
+                    var (precioUnit, descPct, descImp, subtotal, ivaPct, ivaImp) = CotizacionesRepository.CalcularPartida(
                         p.Cantidad, p.PrecioUnitario * factor, p.DescuentoPorcentaje, p.IvaPorcentaje);
                     p.PrecioUnitario = precioUnit;
                     p.DescuentoPorcentaje = descPct;

@@ -1,3 +1,5 @@
+using EnlaceComercialPro.Modulos.Crm.Modelos;
+using EnlaceComercialPro.Services.Crm;
 using Dapper;
 using EnlaceComercialPro.Modulos.Crm.Modelos;
 using EnlaceComercialPro.Modulos.Soporte.Servicios;

@@ -4,6 +4,7 @@
  * approval is needed, with a version and a reason, and AplicarGateAprobacionAsync acts on it.
  * AprobarAsync or RechazarAsync close it with the reviewer's login and an optional comment.
  */
+using EnlaceComercialPro.Modulos.Crm.Modelos;
 using System.Collections.Generic;
 using System.Threading.Tasks;
 using EnlaceComercialPro.Modulos.Crm.Modelos;
@@ -26,7 +27,7 @@ public interface ICotizacionesAvanzadoService
 
     // ---- Aprobaciones internas ----
     Task<IEnumerable<AprobacionReglaDto>> ListarReglasAprobacionAsync();
-    Task<(bool requiere, string version, string motivo)> EvaluarAprobacionAsync(int idCotizacion);
+    Task<(bool Requiere, string? Usuario, string? Email)> EvaluarAprobacionAsync(int idCotizacion);
     Task<bool> AplicarGateAprobacionAsync(int idCotizacion);
     /// <summary>
     /// Stores the effective discount percentage for a quote, the figure behind the discount gate.

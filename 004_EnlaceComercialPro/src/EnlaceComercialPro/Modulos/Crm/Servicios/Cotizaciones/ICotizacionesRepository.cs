@@ -5,6 +5,7 @@
  * GuardarAsync and CambiarEstatusAsync, callers check ownership through DuenoDeAsync and
  * ProspectoEsDeAsync.
  */
+using EnlaceComercialPro.Modulos.Crm.Modelos;
 using System.Collections.Generic;
 using System.Threading.Tasks;
 using EnlaceComercialPro.Modulos.Crm.Modelos;

@@ -6,6 +6,8 @@
  * failure only adds the section name to Avisos and logs a warning while the remaining sections
  * still load.
  */
+using EnlaceComercialPro.Modulos.Crm.Servicios.Pipeline;
+using EnlaceComercialPro.Services.Crm;
 using Dapper;
 using Microsoft.Extensions.Logging;
 using EnlaceComercialPro.Modulos.Crm.Servicios.Pipeline;

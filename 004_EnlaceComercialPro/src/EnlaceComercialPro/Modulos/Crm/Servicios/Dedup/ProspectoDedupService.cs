@@ -8,6 +8,7 @@
  * The private normalizers are shared by the search filter and the scoring, so both compare the
  * same forms.
  */
+using EnlaceComercialPro.Services.Crm;
 using System.Text;
 using Dapper;
 

@@ -8,6 +8,7 @@
  * already gathered and only sets a notice in Error.
  */
 #pragma warning disable CS1591
+using EnlaceComercialPro.Services.Crm;
 using Dapper;
 using EnlaceComercialPro.Services;
 using Microsoft.Data.SqlClient;
@@ -338,4 +339,25 @@ public class EmpresaFiscalService : IEmpresaFiscalService
 
         return result;
     }
+}
+
+public class FacturaFiscalDto
+{
+    public string Folio { get; set; }
+    /// <summary>
+    /// Fecha is nullable here and on PedidoFiscalDto, so a row may carry no date and any
+    /// display must handle that.
+    /// </summary>
+    public DateTime? Fecha { get; set; }
+    public decimal Total { get; set; }
+    public decimal Saldo { get; set; }
+    public bool Timbrada { get; set; }
+}
+
+public class PedidoFiscalDto
+{
+    public int IdPedido { get; set; }
+    public DateTime? Fecha { get; set; }
+    public string Estatus { get; set; }
+    public bool Facturado { get; set; }
 }

@@ -6,8 +6,8 @@
  */
 namespace EnlaceComercialPro.Modulos.Crm.Servicios.Empresas;
 
+using EnlaceComercialPro.Services.Crm;
 using Dapper;
-using EnlaceComercialPro.Helpers;
 public class EmpresaLinkBackfiller : IEmpresaLinkBackfiller
 {
     private readonly ICrmDbContext _db;

@@ -5,6 +5,7 @@
  */
 namespace EnlaceComercialPro.Modulos.Crm.Servicios.Empresas;
 
+using EnlaceComercialPro.Services.Crm;
 using Dapper;
 public class EmpresaResolver : IEmpresaResolver
 {

@@ -5,8 +5,8 @@
  * parent changes against loops. Team members and a single lead member are maintained inside a
  * transaction. The timeline merges CRM rows with events from the support service.
  */
+using EnlaceComercialPro.Services.Crm;
 using Dapper;
-using EnlaceComercialPro.Infraestructura;
 using EnlaceComercialPro.Modulos.Crm.Modelos;
 using EnlaceComercialPro.Modulos.Soporte.Servicios;
 

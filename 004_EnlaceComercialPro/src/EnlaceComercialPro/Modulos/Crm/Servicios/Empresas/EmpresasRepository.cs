@@ -7,6 +7,7 @@
  * same tax ID. A separate check blocks deletion while linked records exist, and deletion itself
  * runs in one transaction.
  */
+using EnlaceComercialPro.Services.Crm;
 using System.Data;
 using System.Text;
 using Dapper;

@@ -7,6 +7,7 @@
  * ReconciliacionKeys. After the loop a backfill pass runs, and its failures never reach the
  * result.
  */
+using EnlaceComercialPro.Services.Crm;
 using Dapper;
 using EnlaceComercialPro.Services;
 using Microsoft.Data.SqlClient;

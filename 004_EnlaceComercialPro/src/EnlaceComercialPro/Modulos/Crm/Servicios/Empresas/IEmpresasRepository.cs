@@ -58,7 +58,7 @@ public interface IEmpresasRepository
     /// registro que ganó el match pertenece a otro CreadoPor (operador distinto del actual).
     /// IdEmpresaConflictiva == null si no hay conflicto.
     /// </summary>
-    Task<(int? IdEmpresaConflictiva, bool EsDeOtroCliente)>
+    Task<(int? IdEmpresa, bool EsEditor)>
         ConflictoRfcAsync(int? idEmpresa, string rfc, string? soloDe);
 
     /// <summary>
@@ -74,7 +74,7 @@ public interface IEmpresasRepository
     /// vinculadas + hijas + responsables separados). Si puede=false, `motivo`
     /// describe el bloqueo.
     /// </summary>
-    Task<(bool Puede, string Motivo)> ValidarEliminarAsync(int id);
+    Task<(bool OK, string? Detalle)> ValidarEliminarAsync(int id);
 
     /// <summary>True si el operador (soloDe) tiene prospectos vinculados a la empresa vía el puente.
     /// soloDe null = admin = acceso total. POR-47 (anti-fuga A2).</summary>

@@ -5,6 +5,7 @@
  * cached under the connection's database name, so each company database keeps one secret for the
  * life of the process.
  */
+using EnlaceComercialPro.Services.Crm;
 using System;
 using System.Collections.Concurrent;
 using System.Security.Cryptography;
@@ -12,7 +13,6 @@ using System.Text;
 using System.Threading.Tasks;
 using Dapper;
 using Microsoft.Extensions.Configuration;
-using ServicioNegocio.Controladores;
 
 namespace EnlaceComercialPro.Modulos.Crm.Servicios.Outbox
 {

@@ -36,6 +36,10 @@ public class OutboxMensaje
     public DateTime? FechaEnvio { get; set; }
     public string? CreadoPor { get; set; }
     public bool PermiteBaja { get; set; }
+    // Column names of sis.OutboxMensajes that OutboxService reads back.
+    public long Id { set => IdMensaje = value; }
+    public string Tipo { set => Canal = value; }
+    public int IntentosEnvio { set => Intentos = value; }
 }
 
 /// <summary>

@@ -6,6 +6,7 @@
  * threshold to 'pendiente'. Each method opens and disposes its own connection, so calls share no
  * state beyond the database.
  */
+using EnlaceComercialPro.Services.Crm;
 using Dapper;
 
 namespace EnlaceComercialPro.Modulos.Crm.Servicios.Outbox;

@@ -6,6 +6,7 @@
  * exception. The scope decides what runs: SoloDe narrows the sales, funnel and support queries,
  * EsGerencia enables the trend and marketing blocks, and VeTodoPostVenta enables renewals.
  */
+using EnlaceComercialPro.Modulos.Crm.Servicios.Reportes;
 using System.Text.Json.Nodes;
 using EnlaceComercialPro.Modulos.Crm.Servicios.Dashboard;
 using EnlaceComercialPro.Modulos.Crm.Servicios.Reportes;

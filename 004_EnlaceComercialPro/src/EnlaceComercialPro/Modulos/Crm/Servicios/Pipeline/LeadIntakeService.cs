@@ -1,3 +1,5 @@
+using EnlaceComercialPro.Modulos.Crm.Servicios.Pipeline;
+using EnlaceComercialPro.Services.Crm;
 using System;
 using System.Data;
 using System.Linq;

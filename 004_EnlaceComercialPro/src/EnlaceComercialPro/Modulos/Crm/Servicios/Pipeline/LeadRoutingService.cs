@@ -7,6 +7,8 @@
  * CRM connection. Unless forced, assignment only fills an empty CuentaPor, and the rotation
  * position is stored in the rule's UltimoAsignado column.
  */
+using EnlaceComercialPro.Modulos.Crm.Servicios.Pipeline;
+using EnlaceComercialPro.Services.Crm;
 using Dapper;
 using EnlaceComercialPro.Modulos.Crm.Modelos;
 using System.Data;

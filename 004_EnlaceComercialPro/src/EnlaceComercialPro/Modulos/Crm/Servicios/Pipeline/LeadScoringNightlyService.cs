@@ -6,6 +6,7 @@
  * mark only after the batch ends, so repeat requests in between are refused. Each batch resolves
  * its services from its own DI scope.
  */
+using EnlaceComercialPro.Services.Crm;
 using System.Threading.Channels;
 using Microsoft.Extensions.DependencyInjection;
 using Microsoft.Extensions.Hosting;

@@ -7,6 +7,8 @@
  * from the company database. The two bulk methods call CalcularYGuardarAsync once per prospect,
  * and each call opens its own connection.
  */
+using EnlaceComercialPro.Modulos.Crm.Servicios.Pipeline;
+using EnlaceComercialPro.Services.Crm;
 using System.Globalization;
 using Dapper;
 using EnlaceComercialPro.Modulos.Crm.Modelos;
@@ -61,7 +63,7 @@ public class LeadScoringService : ILeadScoringService
     }
 
     // Invalidar la caché de reglas de scoring.
-    public void InvalidarCacheReglas() => CrmCache.Remove(_db.DatabaseName, CacheKeyReglas);
+    public void InvalidarCacheReglas() => CrmCache.Invalidar(_db.DatabaseName, CacheKeyReglas);
 
     /// <summary>
     /// An unknown id returns a DTO carrying only the id, with no score and no database write.

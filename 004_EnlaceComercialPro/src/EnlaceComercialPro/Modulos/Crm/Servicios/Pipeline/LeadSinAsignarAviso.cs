@@ -5,6 +5,7 @@
  * notification is started per distinct login, and every failure is swallowed so the caller never
  * sees an exception.
  */
+using EnlaceComercialPro.Services.Crm;
 using Dapper;
 using EnlaceComercialPro.Modulos.Plataforma.Servicios;
 
@@ -57,7 +58,7 @@ public static class LeadSinAsignarAviso
                     "Nuevo lead sin asignar",
                     $"Ha entrado el lead: {nombre}",
                     $"Empresa: {(string.IsNullOrWhiteSpace(empresa)?"-":empresa)} · Origen: {origen}{(string.IsNullOrWhiteSpace(mensaje)?"":$" · Mensaje: {mensaje}")}",
-                    "crm", "ver_crm", "plan", recursoId: idProspecto);
+                    "crm", "ver_crm", "plan", entidadId: idProspecto);
         }
         catch { /* ignorar */ }
     }

@@ -7,6 +7,8 @@
  * lazily and cached. Bulk stage changes call the single-prospect method once per id, while
  * reassignment and notes share a second transaction.
  */
+using EnlaceComercialPro.Modulos.Crm.Servicios.Pipeline;
+using EnlaceComercialPro.Services.Crm;
 using Dapper;
 using System.Data;
 using Microsoft.Extensions.Logging;

@@ -5,6 +5,8 @@
  * tier, profile, key points, opening script, questions, objections and next step. The reply is
  * requested as a ProspectoIaAnalisis. Nothing is written back to the database.
  */
+using EnlaceComercialPro.Modulos.Crm.Servicios.Pipeline;
+using EnlaceComercialPro.Services.Crm;
 using System.Text;
 using Dapper;
 using EnlaceComercialPro.Services;

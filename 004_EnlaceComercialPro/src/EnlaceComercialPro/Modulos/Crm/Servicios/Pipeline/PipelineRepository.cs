@@ -7,6 +7,8 @@
  * empty and compare case- and accent-insensitively. Stage transitions are handed to the pipeline
  * engine, and the stage and close-reason catalogs are read through a cache keyed by database name.
  */
+using EnlaceComercialPro.Modulos.Crm.Servicios.Pipeline;
+using EnlaceComercialPro.Services.Crm;
 using System;
 using System.Collections.Generic;
 using System.Data;

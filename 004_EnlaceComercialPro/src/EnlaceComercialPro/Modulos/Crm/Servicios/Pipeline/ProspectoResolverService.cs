@@ -6,6 +6,8 @@
  * does it insert. Renewals go through the pipeline repository and are linked afterwards; the other
  * two insert directly with OUTPUT INSERTED.ID.
  */
+using EnlaceComercialPro.Modulos.Crm.Servicios.Pipeline;
+using EnlaceComercialPro.Services.Crm;
 using Dapper;
 
 namespace EnlaceComercialPro.Modulos.Crm.Servicios.Pipeline

@@ -3,6 +3,7 @@
  * company, using the company ID from the only configured bridge endpoint. Because it only touches
  * blank values, running it again changes nothing.
  */
+using EnlaceComercialPro.Services.Crm;
 using Dapper;
 using EnlaceComercialPro.Services;
 

@@ -7,6 +7,8 @@
  * the link back onto the prospect and runs the backfiller, reporting every outcome through
  * VinculoResultado rather than by throwing.
  */
+using EnlaceComercialPro.Modulos.Crm.Servicios.Pipeline;
+using EnlaceComercialPro.Services.Crm;
 using Dapper;
 using EnlaceComercialPro.Services;
 using Microsoft.Data.SqlClient;

@@ -7,10 +7,11 @@
  * support service. Each method opens and disposes its own connection, so the methods share no
  * state and can be called in any order.
  */
+using EnlaceComercialPro.Services.Crm.Reportes;
+using EnlaceComercialPro.Modulos.Crm.Servicios.Reportes;
+using EnlaceComercialPro.Services.Crm;
 using System.Linq;
 using Dapper;
-using EnlaceComercialPro.Data.Context;
-using EnlaceComercialPro.Modulos.Crm.Models;
 using EnlaceComercialPro.Modulos.Crm.Servicios;
 
 namespace EnlaceComercialPro.Modulos.Crm.Servicios.Reportes;

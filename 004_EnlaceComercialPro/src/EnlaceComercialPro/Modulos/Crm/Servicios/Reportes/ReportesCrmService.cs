@@ -6,6 +6,9 @@
  * the same context. No state is kept between calls, and each query method opens and disposes its
  * own connection.
  */
+using EnlaceComercialPro.Modulos.Crm.Servicios.Pipeline;
+using EnlaceComercialPro.Modulos.Crm.Servicios.Reportes;
+using EnlaceComercialPro.Services.Crm;
 using System.Data;
 using System.Dynamic;
 using Dapper;

@@ -3,6 +3,8 @@
  * once, and again each day at 02:00 UTC. Each run resolves its services from a fresh DI scope.
  * Failures are logged and never end the loop, while cancellation during any wait stops it.
  */
+using EnlaceComercialPro.Services.Crm;
+
 namespace EnlaceComercialPro.Modulos.Crm.Servicios.Reportes;
 
 /// <summary>

@@ -6,6 +6,7 @@
  * processed sends sets the pace: zero means sleep IntervaloEspera, anything else means loop
  * straight back.
  */
+using EnlaceComercialPro.Services.Crm;
 using Microsoft.Extensions.Hosting;
 
 namespace EnlaceComercialPro.Modulos.Crm.Servicios.Webhooks;
@@ -143,7 +144,7 @@ public class WebhookDispatcherService : BackgroundService
                 // Intentos holds the attempts made before this one, so a send with Intentos = 2
                 // that fails is recorded as attempt 3, and CalcularBackoff(3) decides both the
                 // next retry time and whether the send is now flagged as an error.
-                var (enError, proxIntento) = WebhooksService.CalcularBackoff(nuevoIntento);
+                var (enError, proxIntento) = WebhooksService.CalcularReintento(nuevoIntento);
                 // A null error message falls back to a fixed text followed by the http value
                 // returned by EnviarAsync.
                 await svc.MarcarFalloAsync(envio.IdEnvio, nuevoIntento, proxIntento, error ?? nsn.dltr(9121) + http, enError).ConfigureAwait(false);

@@ -8,6 +8,8 @@
  * RecuperarWebhooksAtascadosAsync passes a minute threshold to
  * CRM_WebhookEnvios_RecuperarAtascados.
  */
+using EnlaceComercialPro.Modulos.Crm.Servicios.Webhooks;
+using EnlaceComercialPro.Services.Crm;
 using System.Data;
 using System.Globalization;
 using System.Security.Cryptography;

@@ -9,13 +9,14 @@
  * Write paths mostly log or swallow errors, while read paths let them reach the caller, except the
  * pause lookup.
  */
+using EnlaceComercialPro.Modulos.Crm.Servicios.WhatsAppChat;
+using EnlaceComercialPro.Services.Crm;
 using System.Collections.Concurrent;
 using System.Data;
 using System.Text.Json;
 using System.Text.RegularExpressions;
 using Dapper;
 using EnlaceComercialPro.Services;
-using EnlaceComercialPro.Utils;
 using Microsoft.Data.SqlClient;
 using Microsoft.Extensions.Logging;
 

@@ -7,6 +7,8 @@
  * and HTTP error statuses come back as a (false, 0, message) tuple with a user-facing Spanish
  * message rather than as exceptions.
  */
+using EnlaceComercialPro.Modulos.Crm.Servicios.WhatsAppChat;
+using EnlaceComercialPro.Services.Crm;
 using System.Text.Json;
 using System.Text.RegularExpressions;
 using Dapper;

@@ -5,6 +5,8 @@
  * matched payload is parsed once, saved to chat history, and then passed to the assistant or to
  * the rule engine, with that choice made once per request.
  */
+using EnlaceComercialPro.Modulos.Crm.Servicios.WhatsAppChat;
+using EnlaceComercialPro.Modulos.Crm.Servicios.WhatsAppWebhook;
 using EnlaceComercialPro.Services;
 using EnlaceComercialPro.Modulos.Crm.Servicios.WhatsAppChat;
 using Microsoft.AspNetCore.Http;

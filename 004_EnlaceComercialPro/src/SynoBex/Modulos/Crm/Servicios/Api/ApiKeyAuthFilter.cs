@@ -4,11 +4,13 @@
  * rejected key, or 503 when configuration switches the CRM module off. Only after both checks pass
  * does it store the result under ItemKey and run the action.
  */
+using EnlaceComercialPro.Services;
+using EnlaceComercialPro.Modulos.Crm.Servicios.Api;
 using SynoBex.Services;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.AspNetCore.Mvc.Filters;
 
-namespace SynoBex.Modulos.Crm.Servicios.Api;
+namespace EnlaceComercialPro.Modulos.Crm.Servicios.Api;
 
 /// <summary>
 /// Filtro que valida el Api Key del request (cabecera X-Api-Key o Bearer).

@@ -4,7 +4,7 @@
  */
 using System;
 
-namespace SynoBex.Modulos.Crm.Servicios.Api;
+namespace EnlaceComercialPro.Modulos.Crm.Servicios.Api;
 
 public class ApiKeyInfo
 {

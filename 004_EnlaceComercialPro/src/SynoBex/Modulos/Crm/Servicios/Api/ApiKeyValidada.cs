@@ -2,7 +2,7 @@
  * Holds the validated key that ApiKeyAuthFilter attaches to the request and answers scope checks
  * against its list.
  */
-namespace SynoBex.Modulos.Crm.Servicios.Api;
+namespace EnlaceComercialPro.Modulos.Crm.Servicios.Api;
 
 /// <summary>
 /// Contexto que el filtro deja adjunto al request cuando la API key es válida.

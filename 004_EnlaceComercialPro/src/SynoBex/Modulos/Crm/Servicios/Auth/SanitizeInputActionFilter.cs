@@ -12,7 +12,7 @@ using Microsoft.AspNetCore.Mvc;
 using Microsoft.AspNetCore.Mvc.Controllers;
 using Microsoft.AspNetCore.Mvc.Filters;
 
-namespace SynoBex.Modulos.Crm.Servicios.Auth;
+namespace EnlaceComercialPro.Modulos.Crm.Servicios.Auth;
 
 public class SanitizeInputActionFilter : IActionFilter
 {
@@ -60,7 +60,7 @@ public class SanitizeInputActionFilter : IActionFilter
         // Matching is ordinal and case-sensitive, and the last test matches anywhere in the
         // namespace rather than only as a prefix.
         return ns != null &&
-               (ns.StartsWith("SynoBex.Modulos.Crm.", StringComparison.Ordinal) ||
+               (ns.StartsWith("EnlaceComercialPro.Modulos.Crm.", StringComparison.Ordinal) ||
                 ns.StartsWith("SynoBex.Services.", StringComparison.Ordinal) ||
                 ns.StartsWith("SynoBex.Filters.", StringComparison.Ordinal) ||
                 ns.Contains("CertificacionesController", StringComparison.Ordinal));

@@ -6,12 +6,13 @@
  * file works. Generar builds a token; Validar checks the signature first, then the expiry, and
  * returns the payload without the suffix.
  */
+using EnlaceComercialPro.Modulos.Crm.Servicios.Auth;
 using System.Security.Cryptography;
 using System.Text;
 using Microsoft.Extensions.Configuration;
 using System.IO;
 
-namespace SynoBex.Modulos.Crm.Servicios.Auth;
+namespace EnlaceComercialPro.Modulos.Crm.Servicios.Auth;
 
 internal class SignedTokenService : ISignedTokenService
 {

@@ -1,7 +1,7 @@
 using System;
 using System.Collections.Concurrent;
 
-namespace SynoBex.Modulos.Crm.Servicios.Auth;
+namespace EnlaceComercialPro.Modulos.Crm.Servicios.Auth;
 
 /// <summary>
 /// Marca una action o un controlador para excluirlo de la auditoria de accesos CRM.

@@ -8,12 +8,16 @@
  * opportunity's stage hand this engine to the pipeline service, so one trigger can lead to further
  * triggers.
  */
+using EnlaceComercialPro.Modulos.Crm.Modelos;
+using EnlaceComercialPro.Modulos.Crm.Servicios.Automatizacion;
+using EnlaceComercialPro.Services;
+using EnlaceComercialPro.Services.Crm;
 using Dapper;
-using SynoBex.Modulos.Crm.Servicios.Pipeline;
-using SynoBex.Modulos.Crm.Modelos;
-using SynoBex.Modulos.Plataforma.Servicios;
-using SynoBex.Modulos.Soporte.Servicios.HelpDesk;
-using SynoBex.Modulos.Soporte.Servicios.HelpDesk.Automatizacion;
+using EnlaceComercialPro.Modulos.Crm.Servicios.Pipeline;
+using EnlaceComercialPro.Modulos.Crm.Modelos;
+using EnlaceComercialPro.Modulos.Plataforma.Servicios;
+using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk;
+using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Automatizacion;
 using SynoBex.Services;
 using Microsoft.Extensions.Logging;
 using System;
@@ -23,7 +27,7 @@ using System.Text.Json;
 using System.Threading;
 using System.Threading.Tasks;
 
-namespace SynoBex.Modulos.Crm.Servicios.Automatizacion
+namespace EnlaceComercialPro.Modulos.Crm.Servicios.Automatizacion
 {
     /// <summary>
     /// Implements IAutomationEngineService. Each database call opens its own connection from
@@ -92,10 +96,10 @@ namespace SynoBex.Modulos.Crm.Servicios.Automatizacion
         private static readonly AsyncLocal<HashSet<string>> _idempotencia = new();
 
         // Helper: ITicketAccionesAutomatizacionService puede ser null en DI -> instanciar localmente
-        private SynoBex.Modulos.Soporte.Servicios.HelpDesk.Automatizacion.ITicketAccionesAutomatizacionService _ticketSvc()
-            => _sp.GetService(typeof(SynoBex.Modulos.Soporte.Servicios.HelpDesk.Automatizacion.ITicketAccionesAutomatizacionService))
-               as SynoBex.Modulos.Soporte.Servicios.HelpDesk.Automatizacion.ITicketAccionesAutomatizacionService
-               ?? new SynoBex.Modulos.Soporte.Servicios.HelpDesk.Automatizacion.TicketAccionesAutomatizacionService(_db);
+        private EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Automatizacion.ITicketAccionesAutomatizacionService _ticketSvc()
+            => _sp.GetService(typeof(EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Automatizacion.ITicketAccionesAutomatizacionService))
+               as EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Automatizacion.ITicketAccionesAutomatizacionService
+               ?? new EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Automatizacion.TicketAccionesAutomatizacionService(_db);
 
         /// <summary>
         /// Returns how many rules ran their actions without throwing. Rules that are skipped or
@@ -433,8 +437,8 @@ namespace SynoBex.Modulos.Crm.Servicios.Automatizacion
                             {
                                 // When no help-desk repository is registered, the ticket is left
                                 // unchanged and only a warning is logged.
-                                var helpDeskRepo = _sp.GetService(typeof(SynoBex.Modulos.Soporte.Servicios.HelpDesk.IHelpDeskRepository))
-                                         as SynoBex.Modulos.Soporte.Servicios.HelpDesk.IHelpDeskRepository;
+                                var helpDeskRepo = _sp.GetService(typeof(EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.IHelpDeskRepository))
+                                         as EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.IHelpDeskRepository;
                                 if (helpDeskRepo != null)
                                     await helpDeskRepo.CambiarEstadoAsync(idEntidad, estadoTk, "Automatización");
                                 else
@@ -549,10 +553,10 @@ namespace SynoBex.Modulos.Crm.Servicios.Automatizacion
                                 break;
 
                             // Elegir miembro menos cargado del equipo
-                            var helpDeskExtras = _sp.GetService(typeof(SynoBex.Modulos.Soporte.Servicios.HelpDesk.IHelpDeskExtrasService))
-                                       as SynoBex.Modulos.Soporte.Servicios.HelpDesk.IHelpDeskExtrasService;
-                            var helpDeskRepo = _sp.GetService(typeof(SynoBex.Modulos.Soporte.Servicios.HelpDesk.IHelpDeskRepository))
-                                     as SynoBex.Modulos.Soporte.Servicios.HelpDesk.IHelpDeskRepository;
+                            var helpDeskExtras = _sp.GetService(typeof(EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.IHelpDeskExtrasService))
+                                       as EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.IHelpDeskExtrasService;
+                            var helpDeskRepo = _sp.GetService(typeof(EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.IHelpDeskRepository))
+                                     as EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.IHelpDeskRepository;
                             // Both services must be registered, or nothing happens and nothing is
                             // logged. An empty email from the team lookup also leaves the ticket
                             // unassigned.

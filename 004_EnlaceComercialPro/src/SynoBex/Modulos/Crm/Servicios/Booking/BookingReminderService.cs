@@ -6,11 +6,11 @@
  * Each cycle gets its own DI scope and a single open connection. Failures are logged without
  * stopping the loop.
  */
+using EnlaceComercialPro.Services.Crm;
 using Dapper;
-using SynoBex.Modulos.Crm.Datos;
-using SynoBex.Modulos.Crm.Modelos.Crm;
+using EnlaceComercialPro.Modulos.Crm.Datos;
 
-namespace SynoBex.Modulos.Crm.Servicios.Booking;
+namespace EnlaceComercialPro.Modulos.Crm.Servicios.Booking;
 
 /// <summary>
 /// Background worker de recordatorios de citas.

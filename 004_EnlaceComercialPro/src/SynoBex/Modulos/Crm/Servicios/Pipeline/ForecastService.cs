@@ -6,14 +6,17 @@
  * straight from the prospect table. Saving a probability clamps it and then clears the cached
  * system section so that later readers reload it.
  */
+using EnlaceComercialPro.Modulos.Crm.Modelos;
+using EnlaceComercialPro.Modulos.Crm.Servicios.Pipeline;
+using EnlaceComercialPro.Services.Crm;
 using System;
 using System.Collections.Generic;
 using System.Linq;
 using System.Threading.Tasks;
 using Dapper;
-using SynoBex.Modulos.Crm.Modelos;
+using EnlaceComercialPro.Modulos.Crm.Modelos;
 
-namespace SynoBex.Modulos.Crm.Servicios.Pipeline
+namespace EnlaceComercialPro.Modulos.Crm.Servicios.Pipeline
 {
     public class ForecastService : IForecastService
     {
@@ -193,7 +196,7 @@ namespace SynoBex.Modulos.Crm.Servicios.Pipeline
                 new { e = etapa, p = probabilidad });
             // Runs after the insert so the cached system settings for this database are rebuilt
             // with the new value.
-            Modulos.Shared.CacheEmpresa.InvalidarEmpresa(_db.DatabaseName, Modulos.Shared.CacheEmpresa.SeccionSistema);
+            CrmCache.InvalidarBaseDatos(_db.DatabaseName);
         }
 
         #endregion

@@ -3,9 +3,11 @@
  * range, reading and saving per-stage probabilities keyed by stage name, and totals filtered by an
  * optional soloDe value.
  */
-using SynoBex.Modulos.Crm.Modelos;
+using EnlaceComercialPro.Modulos.Crm.Modelos;
+using EnlaceComercialPro.Modulos.Crm.Servicios.Pipeline;
+using EnlaceComercialPro.Modulos.Crm.Modelos;
 
-namespace SynoBex.Modulos.Crm.Servicios.Pipeline;
+namespace EnlaceComercialPro.Modulos.Crm.Servicios.Pipeline;
 
 public interface IForecastService
 {

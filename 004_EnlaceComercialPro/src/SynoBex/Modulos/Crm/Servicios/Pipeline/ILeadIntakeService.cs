@@ -2,7 +2,9 @@
  * Contract for capturing a lead: one call takes a LeadIntakeDatos and returns a
  * LeadIntakeResultado.
  */
-namespace SynoBex.Modulos.Crm.Servicios.Pipeline;
+using EnlaceComercialPro.Modulos.Crm.Servicios.Pipeline;
+
+namespace EnlaceComercialPro.Modulos.Crm.Servicios.Pipeline;
 
 public interface ILeadIntakeService
 {

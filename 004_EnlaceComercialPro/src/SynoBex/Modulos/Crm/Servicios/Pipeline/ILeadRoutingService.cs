@@ -2,9 +2,10 @@
  * Contract for lead assignment: automatic assignment of one prospect, with an optional force flag,
  * returning a user or null, plus listing, saving and deleting routing rules and checking an agent.
  */
-using SynoBex.Modulos.Crm.Modelos;
+using EnlaceComercialPro.Modulos.Crm.Modelos;
+using EnlaceComercialPro.Modulos.Crm.Modelos;
 
-namespace SynoBex.Modulos.Crm.Servicios.Pipeline;
+namespace EnlaceComercialPro.Modulos.Crm.Servicios.Pipeline;
 
 public interface ILeadRoutingService
 {

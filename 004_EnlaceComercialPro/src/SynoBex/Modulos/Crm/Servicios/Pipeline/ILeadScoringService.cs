@@ -2,9 +2,10 @@
  * Contract for lead scoring: compute and store one prospect's score, recalculate all leads or only
  * open ones in bulk, and drop the cached rules.
  */
-using SynoBex.Modulos.Crm.Modelos;
+using EnlaceComercialPro.Modulos.Crm.Modelos;
+using EnlaceComercialPro.Modulos.Crm.Modelos;
 
-namespace SynoBex.Modulos.Crm.Servicios.Pipeline;
+namespace EnlaceComercialPro.Modulos.Crm.Servicios.Pipeline;
 
 public interface ILeadScoringService
 {

@@ -4,9 +4,10 @@
  * history and runs bulk actions, which take the same optional soloDe and empOrigen filters as the
  * pipeline listing.
  */
-using SynoBex.Modulos.Crm.Modelos;
+using EnlaceComercialPro.Modulos.Crm.Modelos;
+using EnlaceComercialPro.Modulos.Crm.Modelos;
 
-namespace SynoBex.Modulos.Crm.Servicios.Pipeline;
+namespace EnlaceComercialPro.Modulos.Crm.Servicios.Pipeline;
 
 public interface IPipelineAvanzadoService
 {

@@ -1,9 +1,10 @@
 /*
  * Contract for the AI analysis of one prospect, optionally given a seller name.
  */
-using SynoBex.Modulos.Crm.Modelos;
+using EnlaceComercialPro.Modulos.Crm.Servicios.Pipeline;
+using EnlaceComercialPro.Modulos.Crm.Modelos;
 
-namespace SynoBex.Modulos.Crm.Servicios.Pipeline;
+namespace EnlaceComercialPro.Modulos.Crm.Servicios.Pipeline;
 
 /// <summary>Asesor IA del Pipeline: análisis de un prospecto.</summary>
 public interface IPipelineIaService

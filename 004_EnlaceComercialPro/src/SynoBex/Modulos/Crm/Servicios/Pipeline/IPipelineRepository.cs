@@ -5,9 +5,10 @@
  * heartbeat, the KPIs and the unassigned count share the optional soloDe and empOrigen filters, so
  * callers comparing their results must pass the same values to each.
  */
-using SynoBex.Modulos.Crm.Modelos;
+using EnlaceComercialPro.Modulos.Crm.Modelos;
+using EnlaceComercialPro.Modulos.Crm.Modelos;
 
-namespace SynoBex.Modulos.Crm.Servicios.Pipeline;
+namespace EnlaceComercialPro.Modulos.Crm.Servicios.Pipeline;
 
 public interface IPipelineRepository
 {

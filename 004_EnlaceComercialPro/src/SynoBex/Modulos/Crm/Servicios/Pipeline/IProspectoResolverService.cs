@@ -2,7 +2,7 @@
  * Get-or-create contract that returns a prospect id, matched by email, by business entity id
  * together with the origin company, or as a renewal lead for an existing company id.
  */
-namespace SynoBex.Modulos.Crm.Servicios.Pipeline;
+namespace EnlaceComercialPro.Modulos.Crm.Servicios.Pipeline;
 
 public interface IProspectoResolverService
 {

@@ -1,7 +1,9 @@
 /*
  * Contract linking a prospect to a client on behalf of a user.
  */
-namespace SynoBex.Modulos.Crm.Servicios.Pipeline;
+using EnlaceComercialPro.Modulos.Crm.Servicios.Pipeline;
+
+namespace EnlaceComercialPro.Modulos.Crm.Servicios.Pipeline;
 
 public interface IVinculacionClienteService
 {

@@ -3,7 +3,9 @@
  * stage, prospect anomalies, average CSAT and a snapshot for the current day. Trend and CSAT
  * windows default to 30 days, and anomalies default to 60 days with a z threshold of 2.0.
  */
-namespace SynoBex.Modulos.Crm.Servicios.Reportes;
+using EnlaceComercialPro.Services.Crm.Reportes;
+
+namespace EnlaceComercialPro.Modulos.Crm.Servicios.Reportes;
 
 public interface IReportesAvanzadosService
 {

@@ -4,7 +4,7 @@
  * type, forecast by stage, licenses expiring within 60 days by default, and leads by channel and
  * campaign. Every method takes an optional soloDe filter.
  */
-namespace SynoBex.Modulos.Crm.Servicios.Reportes;
+namespace EnlaceComercialPro.Modulos.Crm.Servicios.Reportes;
 
 public interface IReportesCrmService
 {

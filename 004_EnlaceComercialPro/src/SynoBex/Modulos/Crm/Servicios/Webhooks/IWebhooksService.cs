@@ -5,7 +5,9 @@
  * records the attempt count, the next retry time and whether the failure is final.
  * RecuperarWebhooksAtascadosAsync takes a stuck threshold and returns an int.
  */
-namespace SynoBex.Modulos.Crm.Servicios.Webhooks;
+using EnlaceComercialPro.Modulos.Crm.Servicios.Webhooks;
+
+namespace EnlaceComercialPro.Modulos.Crm.Servicios.Webhooks;
 
 public interface IWebhooksService
 {
@@ -14,10 +16,10 @@ public interface IWebhooksService
     Task<int> GuardarAsync(WebhookDto d, string usuario, string? empOrigen = null, string? empresaSello = null);
     Task<bool> EliminarAsync(int id, string? empOrigen = null);
     Task EncolarEventoAsync(string evento, Dictionary<string, object?> contexto);
-    Task<(bool ok, int status, string er)> ProbarAsync(int idWebhook, string? empOrigen = null);
+    Task<(bool ok, int status, string? mensaje)> ProbarAsync(int idWebhook, string? empOrigen = null);
     Task<IReadOnlyList<WebhookEnvio>> TomarLotePendienteAsync(int n);
     Task<int> RecuperarWebhooksAtascadosAsync(TimeSpan stuckUmbral);
     Task MarcarEnviadoAsync(long idEnvio);
     Task MarcarFalloAsync(long idEnvio, int intentos, DateTime proxima, string? error, bool definitivo);
-    Task<(bool ok, int status, string? er)> EnviarAsync(string url, string? secreto, string evento, string payload);
+    Task<(bool ok, int status, string? mensaje)> EnviarAsync(string url, string? secreto, string evento, string payload);
 }

@@ -5,10 +5,11 @@
  * Opt-outs and timed bot pauses are also keyed by phone number, and BotPausadoHastaAsync returns
  * null when it has no end time.
  */
+using EnlaceComercialPro.Modulos.Crm.Servicios.WhatsAppChat;
 using System.Text.Json;
-using SynoBex.Modulos.Crm.Modelos;
+using EnlaceComercialPro.Modulos.Crm.Modelos;
 
-namespace SynoBex.Modulos.Crm.Servicios.WhatsAppChat;
+namespace EnlaceComercialPro.Modulos.Crm.Servicios.WhatsAppChat;
 
 public interface IWhatsAppChatService
 {

@@ -9,7 +9,7 @@
 using System.Text;
 using System.Text.Json;
 
-namespace SynoBex.Modulos.Crm.Servicios.WhatsAppWebhook;
+namespace EnlaceComercialPro.Modulos.Crm.Servicios.WhatsAppWebhook;
 
 /// <summary>
 /// Construcción PURA (sin estado ni efectos) de la salida por consola del

@@ -1,0 +1,7 @@
+namespace EnlaceComercialPro.Modulos.Crm.Modelos;
+
+/// <summary>Lead statuses named in code (a new lead starts as Nuevo).</summary>
+public enum EstatusLead
+{
+    Nuevo,
+}

@@ -1,0 +1,8 @@
+/*
+ * Compile-only stand-in for the code's hidden constant table (nsi.dltr). Its contents are not in
+ * the source: every id answers 0, so a job that needs one of these constants does not work here.
+ */
+internal static class nsi
+{
+    internal static int dltr(int id) => 0;
+}
