@@ -6,6 +6,7 @@
  * Scripts closure keeps the cspNonce captured from the body. Each script tag is built in its own
  * tag-helper context, opened by Begin and closed by End on the shared scope manager.
  */
+[assembly: global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemAttribute(typeof(AspNetCoreGeneratedDocument.Modulos_Compras_Views_ComprasFlujo), @"mvc.1.0.view", @"/Modulos/Compras/Views/vistaComprasFlujo.cshtml")]
 namespace AspNetCoreGeneratedDocument
 {
     using System;

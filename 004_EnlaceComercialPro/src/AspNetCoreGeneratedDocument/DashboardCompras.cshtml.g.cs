@@ -1,4 +1,5 @@
 #pragma warning disable 1591
+[assembly: global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemAttribute(typeof(AspNetCoreGeneratedDocument.Views_EnlaceComercialPro_DashboardCompras), @"mvc.1.0.view", @"/Views/EnlaceComercialPro/DashboardCompras.cshtml")]
 
 namespace AspNetCoreGeneratedDocument
 {
@@ -9,7 +10,6 @@ namespace AspNetCoreGeneratedDocument
     using System.Security.Claims;
     using System.Text.Encodings.Web;
     using System.Threading.Tasks;
-    using global::EnlaceSuite.Models;
     using System.ComponentModel;
     using System.Linq.Expressions;
     using System.Net.Http;

@@ -64,7 +64,7 @@ namespace AspNetCoreGeneratedDocument
         /// scripts section renders.
         /// </summary>
         private global::Microsoft.AspNetCore.Mvc.Razor.TagHelpers.UrlResolutionTagHelper __Microsoft_AspNetCore_Mvc_Razor_TagHelpers_UrlResolutionTagHelper;
-        private global::SynoBex.TagHelpers.ScriptNonceTagHelper __SynoBex_TagHelpers_ScriptNonceTagHelper;
+        private global::EnlaceComercialPro.TagHelpers.ScriptNonceTagHelper __SynoBex_TagHelpers_ScriptNonceTagHelper;
         private global::Microsoft.AspNetCore.Mvc.TagHelpers.ScriptTagHelper __Microsoft_AspNetCore_Mvc_TagHelpers_ScriptTagHelper;
         #pragma warning disable 1998
         /// <summary>
@@ -348,7 +348,7 @@ namespace AspNetCoreGeneratedDocument
                 // and the framework's script helper. All three run against one shared output.
                 __Microsoft_AspNetCore_Mvc_Razor_TagHelpers_UrlResolutionTagHelper = CreateTagHelper<global::Microsoft.AspNetCore.Mvc.Razor.TagHelpers.UrlResolutionTagHelper>();
                 __tagHelperExecutionContext.Add(__Microsoft_AspNetCore_Mvc_Razor_TagHelpers_UrlResolutionTagHelper);
-                __SynoBex_TagHelpers_ScriptNonceTagHelper = CreateTagHelper<global::SynoBex.TagHelpers.ScriptNonceTagHelper>();
+                __SynoBex_TagHelpers_ScriptNonceTagHelper = CreateTagHelper<global::EnlaceComercialPro.TagHelpers.ScriptNonceTagHelper>();
                 __tagHelperExecutionContext.Add(__SynoBex_TagHelpers_ScriptNonceTagHelper);
                 __Microsoft_AspNetCore_Mvc_TagHelpers_ScriptTagHelper = CreateTagHelper<global::Microsoft.AspNetCore.Mvc.TagHelpers.ScriptTagHelper>();
                 __tagHelperExecutionContext.Add(__Microsoft_AspNetCore_Mvc_TagHelpers_ScriptTagHelper);

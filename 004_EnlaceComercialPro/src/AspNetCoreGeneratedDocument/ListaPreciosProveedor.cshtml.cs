@@ -11,6 +11,7 @@
  */
 #pragma warning disable 1591
 
+[assembly: global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemAttribute(typeof(AspNetCoreGeneratedDocument.Modulos_Compras_Views_ListaPreciosProveedor), @"mvc.1.0.view", @"/Modulos/Compras/Views/preciosProveedorApp.cshtml")]
 namespace AspNetCoreGeneratedDocument
 {
     #line hidden
@@ -94,7 +95,7 @@ namespace AspNetCoreGeneratedDocument
     // The `as string` cast yields null when the item is missing or not a string, and the fallback
     // then makes cspNonce an empty string, so later code never handles null. The value is only
     // passed to the second script tag.
-    var cspNonce = Context.Items[ScriptNonceMiddleware.HttpContextItemKey] as string ?? "";
+    var cspNonce = Context.Items["CspNonce"] as string ?? "";
 
     // ViewData is shared with the layout for this request, so these entries are there for the
     // layout to read.

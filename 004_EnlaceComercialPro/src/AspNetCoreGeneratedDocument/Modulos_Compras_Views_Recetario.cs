@@ -9,6 +9,7 @@
  */
 #pragma warning disable 1591
 
+[assembly: global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemAttribute(typeof(AspNetCoreGeneratedDocument.Modulos_Compras_Views_Recetario), @"mvc.1.0.view", @"/Modulos/Compras/Views/recetarioApp.cshtml")]
 namespace AspNetCoreGeneratedDocument
 {
     [Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemMetadataAttribute("Identifier", "/Modulos/Compras/Views/Recetario.cshtml")]

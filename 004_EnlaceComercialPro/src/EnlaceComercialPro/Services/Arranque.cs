@@ -5,6 +5,7 @@
  * Map*Endpoints extensions and the pipeline middleware with the ReglasCanalizacion rules.
  */
 using EnlaceComercialPro.Middleware;
+using EnlaceComercialPro.Modulos.Compras.Servicios;
 using EnlaceComercialPro.Modulos.Integraciones.Servicios;
 using EnlaceComercialPro.Modulos.Plataforma;
 using EnlaceComercialPro.Modulos.Plataforma.Controllers;
@@ -78,7 +79,11 @@ public static class Arranque
     // The next steps are registrations of AddPlataformaNucleo / AddPlataformaModule and the modules'
     // Add*Module (database, mail, calendar, PDF, templates, automation, sanitizing filters): each is
     // joined here when its code enters the build.
-    public static void AgregarPersistencia(IServiceCollection services) { }
+    public static void AgregarPersistencia(IServiceCollection services)
+    {
+        services.AddScoped<IConnectionStringAccessor, ConnectionStringAccessor>();
+        services.AddSingleton<BridgeHttpClientFactory>();
+    }
     public static void AgregarCorreo(IServiceCollection services) { }
     public static void AgregarCalendario(IServiceCollection services) { }
     public static void AgregarDocumentos(IServiceCollection services) { }
@@ -107,6 +112,7 @@ public static class Arranque
     public static void AgregarModulosComerciales(IServiceCollection services)
     {
         services.AddIntegracionesModule();
+        services.AddComprasModule();
     }
 
     public static void AgregarTareasSegundoPlano(IServiceCollection services)

@@ -8,7 +8,6 @@
  */
 using System.Linq;
 using EnlaceComercialPro.Modulos.Compras.Servicios;
-using EnlaceComercialPro.Security;
 using EnlaceComercialPro.Services;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
@@ -48,7 +47,7 @@ public class OcPublicaController : Controller
     /// </summary>
     private async Task<OcEnlace?> ResolverAsync(string token)
     {
-        var enlace = await OrdenCompraAccesoRepo.ObtenerPorTokenAsync(Central, token);
+        var enlace = await OcEnlacePublico.BuscarVigenteAsync(Central, token);
         if (enlace == null || !_registry.Contains(enlace.EmpresaId)) return null;
 
         // This item is set before any document generation or instance connection in the same
@@ -79,7 +78,7 @@ public class OcPublicaController : Controller
 
             // A read is recorded only after both the link and the document resolved. If recording
             // throws, the catch returns 500 and the page is not shown.
-            await OrdenCompraAccesoRepo.RegistrarLecturaAsync(Central, enlace.Id);
+            await OcEnlacePublico.RegistrarVistaAsync(Central, enlace.Id);
 
             ViewBag.Token   = token;
             ViewBag.Folio   = doc.Folio;
@@ -197,13 +196,13 @@ public class OcPublicaController : Controller
                 return Json(new { ok = false,
                     error = "La orden de compra fue anulada: ya no puede aceptarla. Si insiste, el rechazo queda registrado." });
 
-            var ip  = HttpContext.GetClientIp();
+            var ip  = HttpContext.GetClientIpAddress();
             var ua  = Request.Headers.UserAgent.ToString();
             var nuevo = accion == "aceptar" ? "Aceptada" : "Rechazada";
 
             // The reason is stored only for rejections, and one sent with an acceptance is
             // dropped.
-            var ok = await OrdenCompraAccesoRepo.RegistrarRespuestaAsync(
+            var ok = await OcEnlacePublico.ResponderAsync(
                 Central, enlace.Id, nuevo, nombre, accion == "rechazar" ? motivo : null, ip, ua);
             if (!ok) return Json(new { ok = false, error = "Esta orden ya fue respondida (Aceptada o Rechazada) por el proveedor. Sólo tiene un intento por proveedor." });
 
@@ -221,8 +220,8 @@ public class OcPublicaController : Controller
 
                 // The audit goes to the instance database through the injected accessor, not the
                 // central one. The connection is disposed when this try block ends.
-                await using var cn = cs.GetConexionIBC().Db();
-                await OrdenCompraAccesoRepo.RegistrarAuditoriaAsync(
+                await using var cn = Datos.ComprasDatos.Conexion(cs.GetConexionIBC());
+                await Datos.ComprasBitacoraDatos.RegistrarRespuestaProveedorAsync(
                     cn, usuario,
                     accion == "aceptar" ? "ACEPTAR OC PROVEEDOR" : "RECHAZO OC PROVEEDOR",
                     enlace.OcDocumentId, doc.Total, detalle,

@@ -91,7 +91,7 @@ namespace EnlaceComercialPro.Modulos.Compras.Controllers
             var data = new { comprasMes = 0, comprasAnio = 0, pagosMes = 0, pagosAnio = 0, saldoActual = 0 };
             try
             {
-                return Ok(await ContabilidadSdkServicio.ConsultarSaldosCxpAsync(_connectionString, proveedorId, mes, anio) ?? data);
+                return Ok(await Datos.ProveedoresSdkDatos.SaldosAsync(_connectionString, proveedorId, mes, anio) ?? data);
             }
             catch
             {
@@ -109,7 +109,7 @@ namespace EnlaceComercialPro.Modulos.Compras.Controllers
             {
                 // Catalogue 3 is requested through the static method rather than the injected
                 // service instance.
-                var proveedores = await ProveedoresSdkServicio.ListarCatalogoAsync(_connectionString, cat: 3);
+                var proveedores = await Datos.ProveedoresSdkDatos.ListaAsync(_connectionString);
                 return Ok(proveedores);
             }
             catch (Exception ex)

@@ -8,10 +8,7 @@
  * Callers must normalize rfcNorm the same way.
  */
 using Dapper;
-using ELTATRO.ErpClienteSdk;
-using ELTATRO.ErpClienteSdk.Modelos;
 using EnlaceComercialPro.Modulos.Compras.Modelos;
-using ELTATRO.ErpClienteSdk.Servicios;
 using Microsoft.Data.SqlClient;
 
 namespace EnlaceComercialPro.Modulos.Compras.Datos;

@@ -9,7 +9,7 @@
  */
 using System.Net.Http;
 using System.Text.Json;
-using EnlaceComercialPro.Data;
+using EnlaceComercialPro.Modulos.Compras.Datos;
 using EnlaceComercialPro.Modulos.Compras.Modelos;
 using EnlaceComercialPro.Services;
 using Microsoft.Data.SqlClient;
@@ -86,12 +86,12 @@ public sealed class ProveedoresSdkServicio
         // a different supplier already holds the tax ID.
         if (beId > 0)
         {
-            if (!await ProveedorRepositorio.EsEditableAsync(cs, beId))
+            if (!await ProveedoresSdkDatos.EsProveedorEditableAsync(cs, beId))
                 return Resultado(404, ReglasProveedorSdk.MsgNoEditable);
 
             if (!generico)
             {
-                ProveedorConRfc? otro = await ProveedorRepositorio.BuscarOtroConRfcAsync(cs, beId, rfcNorm);
+                ProveedorConRfc? otro = await ProveedoresSdkDatos.OtroConRfcAsync(cs, beId, rfcNorm);
                 if (otro != null)
                     return new RespuestaProveedorSdk(409, new
                     {
@@ -118,13 +118,13 @@ public sealed class ProveedoresSdkServicio
 
                 // A negative result is treated as not acquired and answers 409 asking to retry;
                 // the connection opened above is still disposed in finally.
-                if (await ProveedorRepositorio.AdquirirCandadoAsync(cn, ReglasProveedorSdk.Candado(rfcNorm)) < 0)
+                if (await ProveedoresSdkDatos.TomarCandadoAsync(cn, ReglasProveedorSdk.Candado(rfcNorm)) < 0)
                     return Resultado(409, ReglasProveedorSdk.MsgEnProceso);
 
                 candado = ReglasProveedorSdk.Candado(rfcNorm);
 
                 // Runs on the same connection that holds the lock.
-                ProveedorConRfc? previo = await ProveedorRepositorio.BuscarPorRfcAsync(cn, rfcNorm);
+                ProveedorConRfc? previo = await ProveedoresSdkDatos.ExistenteConRfcAsync(cn, rfcNorm);
                 if (previo != null)
                     return new RespuestaProveedorSdk(409, new
                     {
@@ -166,7 +166,7 @@ public sealed class ProveedoresSdkServicio
                 // returned.
                 try
                 {
-                    await ProveedorRepositorio.LiberarCandadoAsync(cn, candado);
+                    await ProveedoresSdkDatos.SoltarCandadoAsync(cn, candado);
                 }
                 catch (Exception ex)
                 {

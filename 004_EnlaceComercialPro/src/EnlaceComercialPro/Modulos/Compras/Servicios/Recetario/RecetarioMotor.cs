@@ -9,7 +9,7 @@
  */
 using Dapper;
 using Microsoft.Data.SqlClient;
-using static EnlaceComercialPro.Modulos.Compras.Servicios.Recetario.RecetarioCalculo;
+using static SynoBex.Modulos.Compras.Servicios.Recetario.RecetarioCalculo;
 
 namespace EnlaceComercialPro.Modulos.Compras.Servicios.Recetario;
 
@@ -129,7 +129,7 @@ public sealed class RecetarioMotor
             // When no entry exists, fu is the default tuple with InsumoId 0. The next call uses
             // that 0 to pass a null price and a false match flag instead of zeros.
             ultimo.TryGetValue(i.InsumoID, out var fu);
-            m.Precios[i.InsumoID] = PrecioInsumo.Cargado(
+            m.Precios[i.InsumoID] = ResolverPrecio(
                 i.FactorCompra, precio, prov,
                 hUlt, provUlt,
                 fu.InsumoId > 0 ? fu.Precio : (decimal?)null, fu.Proveedor,
@@ -150,7 +150,7 @@ public sealed class RecetarioMotor
         // d stays null when the supply has no equivalences. A missing price is replaced by an
         // empty PrecioInsumo, so RecetarioCalculo.Linea always receives an object.
         Equiv.TryGetValue(insumoId, out var d);
-        return RecetarioCalculo.Linea(cantidad, unidad, ins.UnidadPrecio, d,
+        return CostoLinea(cantidad, unidad, ins.UnidadPrecio, d,
                                       Precios.TryGetValue(insumoId, out var p) ? p : new PrecioInsumo());
     }
 
@@ -163,7 +163,7 @@ public sealed class RecetarioMotor
         Equiv.TryGetValue(insumoId, out var d);
         // A null factor means no known conversion, so the method returns null instead of a guessed
         // amount. Otherwise, for example, a factor of 0.5 turns a quantity of 4 into 2.
-        var factor = RecetarioCalculo.Factor(unidad, ins.UnidadPrecio, d, out _);
+        var factor = Factor(unidad, ins.UnidadPrecio, d, out _);
         return factor is null ? null : cantidad * factor.Value;
     }
 
@@ -198,7 +198,7 @@ public sealed class RecetarioMotor
         {
             // Each detail row is costed through Linea, so a row whose supply is unknown becomes a
             // SinPrecio line. The row count from the first query is passed along with the lines.
-            rc[id] = (nombre, insumos, CalcularCostoReceta(filas[id].Select(x => Linea(x.InsumoId, x.Cantidad, x.Unidad)).ToList(), insumos));
+            rc[id] = (nombre, insumos, Totalizar(filas[id].Select(x => Linea(x.InsumoId, x.Cantidad, x.Unidad)).ToList(), insumos));
         }
         return rc;
     }
