@@ -9,6 +9,7 @@ using EnlaceComercialPro.Modulos.Facturacion.Servicios;
 using EnlaceComercialPro.Modulos.Crm.Servicios;
 using EnlaceComercialPro.Modulos.Crm.Servicios.Auth;
 using EnlaceComercialPro.Services.Crm;
+using EnlaceComercialPro.Modulos.Compras.Servicios;
 using EnlaceComercialPro.Modulos.Integraciones.Servicios;
 using EnlaceComercialPro.Modulos.Inventarios.Servicios;
 using EnlaceComercialPro.Modulos.Tms.Servicios;
@@ -153,6 +154,7 @@ public static class Arranque
         services.AddScoped<EnlaceComercialPro.Modulos.Crm.Servicios.Api.IApiKeyService, EnlaceComercialPro.Modulos.Crm.Servicios.Api.ApiKeyService>();
         services.AddScoped<EnlaceComercialPro.Modulos.Crm.Servicios.Cadencias.ICadenciaAdminService, EnlaceComercialPro.Modulos.Crm.Servicios.Cadencias.CadenciasService>();
         services.AddScoped<EnlaceComercialPro.Modulos.Crm.Servicios.ClientesLorlerel.IClientesLorlerelService, EnlaceComercialPro.Modulos.Crm.Servicios.ClientesLorlerel.ClientesLorlerelService>();
+        services.AddComprasModule();
     }
 
     public static void AgregarTareasSegundoPlano(IServiceCollection services)
