@@ -12,7 +12,6 @@ using System.Text.RegularExpressions;
 using EnlaceComercialPro.Modulos.Asistencia.Modelos;
 using EnlaceComercialPro.Modulos.Asistencia.Servicios;
 using EnlaceComercialPro.Services;
-using EnlaceComercialPro.Services.Storage;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.AspNetCore.RateLimiting;

@@ -7,7 +7,6 @@
  * link and file lookups until the entry expires.
  */
 using System.Collections.Concurrent;
-using EnlaceComercialPro.Modulos.Asistencia.Clases;
 using EnlaceComercialPro.Modulos.Asistencia.Modelos;
 using EnlaceComercialPro.Modulos.Asistencia.Servicios;
 using Microsoft.AspNetCore.Authorization;

@@ -10,7 +10,7 @@
 using System.Data;
 using EnlaceComercialPro.Filters;
 using EnlaceComercialPro.Modulos.Asistencia.Datos;
-using EnlaceComercialPro.Modulos.Asistencia.Servicios.UbicacionChecada;
+using static EnlaceComercialPro.Modulos.Asistencia.Servicios.UbicacionChecada;
 using EnlaceComercialPro.Modulos.Plataforma.Servicios;
 using EnlaceSuite.Shared;
 using Microsoft.AspNetCore.Authorization;

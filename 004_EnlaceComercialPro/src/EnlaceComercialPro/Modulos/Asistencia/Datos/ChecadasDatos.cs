@@ -104,7 +104,7 @@ public static partial class ChecadasDatos
 
     /// <summary>Si la tabla de checadas ya tiene la columna ChecoEn.</summary>
     public static Task<bool> ConChecoEnAsync(IDbConnection db) =>
-        EsquemaDb.ColumnaExisteAsync(db, "MaestroAsistenciaChecadas", "ChecoEn", null);
+        Plataforma.Datos.EsquemaDatos.ExisteColumnaAsync(db, "MaestroAsistenciaChecadas", "ChecoEn", null);
 
     /// <summary>
     /// Fills in the check-in place and location of an existing row after insert.
@@ -144,6 +144,8 @@ public static partial class ChecadasDatos
     /// </summary>
     public static Task<(string? Foto, int ExpedienteId)> FotoAsync(IDbConnection db, long id) =>
         db.QueryFirstOrDefaultAsync<(string? Foto, int ExpedienteId)>("SELECT Foto, ExpedienteId FROM dbo.MaestroAsistenciaChecadas WHERE ChecadaId=@id", new { id });
+
+    private const string DetRevisionSql = "SELECT c.ChecadaId AS Id, c.ExpedienteId, c.Checada AS FechaHora, c.Usuario AS Canal, c.Usuario, c.CentroId AS CentroTrabajoId FROM dbo.MaestroAsistenciaChecadas c";
 
     /// <summary>
     /// Adds an id filter to the shared DetRevisionSql query and returns null when no row matches.

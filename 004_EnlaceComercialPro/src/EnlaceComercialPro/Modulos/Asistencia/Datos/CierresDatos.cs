@@ -8,7 +8,6 @@
  */
 using System.Data;
 using Dapper;
-using static Selterix.Negocio.Datos.Datos;
 
 namespace EnlaceComercialPro.Modulos.Asistencia.Datos;
 
@@ -20,7 +19,7 @@ public static class CierresDatos
     /// querying when the table is absent.
     /// </summary>
     public static Task<bool> TablaAsync(IDbConnection db) =>
-        TabExisteAsync(db, "AsistenciaCierre");
+        Plataforma.Datos.EsquemaDatos.ExisteTablaAsync(db, "AsistenciaCierre");
 
     /// <summary>
     /// Uses an overlap test. A closing covering days 1 to 7 counts for a range of days 7 to 10,
@@ -40,7 +39,7 @@ public static class CierresDatos
     }
 
     public static Task<bool> TieneTipoPeriodoAsync(IDbConnection db) =>
-        Existe(db, "AsistenciaCierre", "Tip_Per_Id");
+        Plataforma.Datos.EsquemaDatos.ExisteColumnaAsync(db, "AsistenciaCierre", "Tip_Per_Id");
 
     /// <summary>
     /// Finds the newest non-deleted closing whose period starts exactly on lunes, whatever its
@@ -53,7 +52,7 @@ public static class CierresDatos
     {
         bool tienePtId = await TieneTipoPeriodoAsync(db);
         if (!await TablaAsync(db)) return null;
-        bool tieneSemanal = await Existe(db, "AsistenciaCierre", "Semanal");
+        bool tieneSemanal = await Plataforma.Datos.EsquemaDatos.ExisteColumnaAsync(db, "AsistenciaCierre", "Semanal");
         return await db.QueryFirstOrDefaultAsync<dynamic?>(
             $@"SELECT TOP 1 Id, Estatus FROM AsistenciaCierre
                 WHERE Eliminado = 0{(tieneSemanal ? " AND Semanal = @semanal" : "")}

@@ -5,7 +5,6 @@
  */
 using System.Data;
 using Dapper;
-using static Selterix.Negocio.Datos.Datos;
 
 namespace EnlaceComercialPro.Modulos.Asistencia.Datos;
 

@@ -8,7 +8,7 @@
  */
 using System.Data;
 using Dapper;
-using EnlaceSuite.Shared;
+using EnlaceComercialPro.Modulos.Plataforma.Datos;
 using Microsoft.Data.SqlClient;
 
 namespace EnlaceComercialPro.Modulos.Asistencia.Datos;
@@ -66,7 +66,7 @@ public static class EmpleadoLugaresDatos
     /// The read methods share this existence check; the write methods do not call it.
     /// </summary>
     public static Task<bool> TablaAsync(IDbConnection db) =>
-        db.ExisteObjetoAsync(EnlaceSuite.Shared.ObjetosNombres.TablasAsistUbicacionCheck());
+        db.ExisteObjetoAsync("dbo.ECP_AsistEmpleadoLugar");
 
     /// <summary>
     /// Returns a new connection that has not been opened, which the caller must dispose.

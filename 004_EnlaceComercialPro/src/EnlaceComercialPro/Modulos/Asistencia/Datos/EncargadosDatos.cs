@@ -5,6 +5,7 @@
  */
 using System.Data;
 using Dapper;
+using EnlaceComercialPro.Modulos.Plataforma.Datos;
 using EnlaceComercialPro.Modulos.Asistencia.Modelos;
 
 namespace EnlaceComercialPro.Modulos.Asistencia.Datos;

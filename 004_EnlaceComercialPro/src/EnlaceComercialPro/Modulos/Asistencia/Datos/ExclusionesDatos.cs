@@ -6,6 +6,7 @@
  */
 using System.Data;
 using Dapper;
+using EnlaceComercialPro.Modulos.Plataforma.Datos;
 
 namespace EnlaceComercialPro.Modulos.Asistencia.Datos;
 

@@ -5,7 +5,6 @@
 using System.Data;
 using Dapper;
 using EnlaceComercialPro.Modulos.Asistencia.Modelos;
-using EnlaceSuite.Shared.OperationIds.Asistencia;
 
 namespace EnlaceComercialPro.Modulos.Asistencia.Datos;
 

@@ -27,7 +27,7 @@ public static class LugaresDatos
         public int Asignados { get; set; }
     }
 
-    public static Task<bool> TablaAsync(IDbConnection db) => Db.TablaExisteAsync(db, "dbo.LugarObra");
+    public static Task<bool> TablaAsync(IDbConnection db) => Plataforma.Datos.EsquemaDatos.ExisteTablaAsync(db, "dbo.LugarObra");
 
     /// <summary>
     /// Active sites come first, then sites sorted by name. Asignados is a correlated COUNT, so a

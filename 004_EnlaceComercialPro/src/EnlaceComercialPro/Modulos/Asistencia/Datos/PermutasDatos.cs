@@ -38,7 +38,7 @@ public static class PermutasDatos
     /// PendientesPeriodoAsync uses this to return an empty list instead of querying a table that
     /// does not exist.
     /// </summary>
-    public static Task<bool> TablaAsync(IDbConnection db) => db.TablaExisteAsync("AsistPermutas");
+    public static Task<bool> TablaAsync(IDbConnection db) => Plataforma.Datos.EsquemaDatos.ExisteTablaAsync(db, "AsistPermutas");
 
     /// <summary>
     /// Gathers the requester and giver of every PENDIENTE or AUTORIZADA swap overlapping the range,
@@ -79,7 +79,7 @@ public static class PermutasDatos
             "VALUES (@a, @b, @desde, @hasta, @c, @motivo, 'INTERNA', @est, @u, @res, @fres)",
             new { a, b, desde, hasta, c = centroId, motivo,
                   est = autorizada ? "AUTORIZADA" : "PENDIENTE", u = usuario, res = autorizada ? usuario : null,
-                  fres = autorizada ? (DateTime?)FechaServidor.Ahora() : null }, tx);
+                  fres = autorizada ? (DateTime?)DateTime.Now : null }, tx);
 
     /// <summary>Sustituye los dias intercambiados de la permuta, con los TurnoId de A y de B de cada dia.</summary>
     public static async Task GuardarDiasAsync(IDbConnection db, IDbTransaction? tx, int permutaId, int a, int b,

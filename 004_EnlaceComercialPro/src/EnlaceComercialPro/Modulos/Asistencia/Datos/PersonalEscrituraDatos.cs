@@ -12,9 +12,6 @@ using System.Data;
 using System.Threading.Tasks;
 using Dapper;
 using EnlaceSuite.Shared;
-using EnlaceSuite.Shared.Shared.Extensions;
-using EnlaceSuite.Shared.Models.Asistencia;
-using EnlaceSuite.Shared.Models.Seguridad;
 using EnlaceComercialPro.Models;
 
 namespace EnlaceComercialPro.Modulos.Asistencia.Datos;

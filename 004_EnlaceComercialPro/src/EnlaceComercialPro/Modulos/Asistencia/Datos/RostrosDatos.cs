@@ -5,9 +5,6 @@ using System.Linq;
 using System.Threading.Tasks;
 using Dapper;
 using EnlaceSuite.Shared;
-using EnlaceSuite.Shared.Shared.Extensions;
-using EnlaceSuite.Shared.Models.Asistencia;
-using EnlaceSuite.Shared.Models.Seguridad;
 
 namespace EnlaceComercialPro.Modulos.Asistencia.Datos;
 

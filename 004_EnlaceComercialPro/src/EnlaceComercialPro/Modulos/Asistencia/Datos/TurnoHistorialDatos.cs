@@ -9,8 +9,6 @@ using System.Data;
 using System.Linq;
 using System.Threading.Tasks;
 using Dapper;
-using EnlaceSuite.Shared.Shared.Extensions;
-using EnlaceSuite.Shared.Models.Asistencia;
 
 namespace EnlaceComercialPro.Modulos.Asistencia.Datos;
 

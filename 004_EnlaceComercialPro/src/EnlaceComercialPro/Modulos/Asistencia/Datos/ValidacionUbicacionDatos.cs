@@ -8,6 +8,7 @@
 using System.Data;
 using System.Linq;
 using Dapper;
+using EnlaceComercialPro.Modulos.Plataforma.Datos;
 
 namespace EnlaceComercialPro.Modulos.Asistencia.Datos;
 

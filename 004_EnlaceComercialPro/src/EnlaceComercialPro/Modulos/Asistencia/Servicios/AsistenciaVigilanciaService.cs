@@ -8,7 +8,6 @@
  * company and each pass has its own try, so a failure is logged and the rest continue.
  */
 using Dapper;
-using EnlaceComercialPro.Data;
 using EnlaceComercialPro.Models;
 using EnlaceComercialPro.Services;
 using Microsoft.Data.SqlClient;

@@ -11,7 +11,7 @@ using System;
 using System.Data;
 using System.Linq;
 using System.Threading.Tasks;
-using AsistenciaCalculo;
+using static EnlaceComercialPro.Modulos.Asistencia.Servicios.AsistenciaCalculo;
 using EnlaceComercialPro.Modulos.Asistencia.Modelos;
 using Microsoft.Data.SqlClient;
 using Microsoft.Extensions.Logging;

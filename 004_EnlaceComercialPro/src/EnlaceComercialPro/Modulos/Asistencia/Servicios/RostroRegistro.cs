@@ -17,11 +17,11 @@ public static class RostroRegistro
 {
     /// <summary>Lo que un <see cref="RostroServicio.Analisis"/> impide guardar, o <c>null</c> si sirve.</summary>
     public static string? ErrorCalidad(RostroServicio.Analisis a) =>
-        RostroServicio.ErrorCalidad(a.Error, a.Caras, a.Rasgos is not null, a.AnchoPx, a.Giro, a.Brillo, a.Nitidez, a.SegundaRel);
+        RostroReglas.ErrorCalidad(a.Error, a.Caras, a.Rasgos is not null, a.AnchoPx, a.Giro, a.Brillo, a.Nitidez, a.SegundaRel);
     /// <summary>Motivo por el que dos tomas no prueban una toma en directo, o <c>null</c> si prueban la toma.</summary>
     public static string? ErrorMovimiento(RostroServicio.Analisis frente, RostroServicio.Analisis giro,
             double umbral, double giroMin) =>
-        RostroServicio.ErrorMovimiento(
+        RostroReglas.ErrorMovimiento(
             frente.Rasgos is not null && giro.Rasgos is not null ? RostroMotor.Coseno(frente.Rasgos, giro.Rasgos) : null,
             frente.Rasgos is not null ? frente.Giro : null, giro.Giro, umbral, giroMin);
 
@@ -44,7 +44,7 @@ public static class RostroRegistro
         }
         await File.WriteAllBytesAsync(dest, imagen);
         // The origin text is cut to 200 characters, and the consent value keeps only its date.
-        await RostroServicio.GuardarAsync(db, expedienteId, RostroMotor.ABytes(rasgos), rel,
+        await Datos.RostrosDatos.GuardarAsync(db, expedienteId, RostroMotor.ABytes(rasgos), rel,
             origen.Length > 200 ? origen[..200] : origen, consentimiento.Date, usuario);
     }
 }

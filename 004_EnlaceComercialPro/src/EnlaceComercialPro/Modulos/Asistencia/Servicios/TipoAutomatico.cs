@@ -1,4 +1,4 @@
-using AsistenciaCalculo;
+using static EnlaceComercialPro.Modulos.Asistencia.Servicios.AsistenciaCalculo;
 
 namespace EnlaceComercialPro.Modulos.Asistencia.Servicios;
 
@@ -42,7 +42,7 @@ public static class TipoAutomatico
         for (int off = -1; off <= 1; off++)
         {
             var f = tL.Date.AddDays(off);
-            var tt = turno.EnFecha(f);
+            var tt = turno.EnFecha(f, null);
             var ent = f.Date + tt.HoraEntrada;
             if (ent > tL.AddHours(24)) continue;
             if (entrada is null || ent > entrada.Value)
@@ -57,7 +57,7 @@ public static class TipoAutomatico
         for (int off = 0; off <= 2; off++)
         {
             var f = ent2.Date.AddDays(off);
-            var s = f.Date + turno.EnFecha(f).HoraEntrada;
+            var s = f.Date + turno.EnFecha(f, null).HoraEntrada;
             if (s > ent2) { sal2 = s; break; }
         }
         return (ent2, sal2);

@@ -65,7 +65,7 @@ public static class UbicacionChecada
     /// Evaluar rounds this result up and compares it with radii in meters.
     /// </summary>
     public static double Metros(double lat1, double lng1, double lat2, double lng2)
-        => NlGps.Distancia(lat1, lng1, lat2, lng2);
+        => AsistenciaTexto.Metros(lat1, lng1, lat2, lng2);
 
     /// <summary>
     /// Decide contra los sitios activos del colaborador, descartando los que no están vigentes en `dia`; `validacion` indica qué regla aplica.

@@ -17,17 +17,17 @@ public static class EsquemaDatos
     /// <summary>
     /// Type 'U' limits the match to user tables, so a view with that name returns false.
     /// </summary>
-    public static async Task<bool> ExisteTablaAsync(IDbConnection db, string tabla, IDbTransaction? tx = null)
+    public static async Task<bool> ExisteTablaAsync(this IDbConnection db, string tabla, IDbTransaction? tx = null)
         => await db.ExecuteScalarAsync<int>("SELECT CASE WHEN OBJECT_ID(@tabla,'U') IS NULL THEN 0 ELSE 1 END", new { tabla }, tx) == 1;
 
-    public static async Task<bool> ExisteObjetoAsync(IDbConnection db, string objeto)
+    public static async Task<bool> ExisteObjetoAsync(this IDbConnection db, string objeto)
         => await db.ExecuteScalarAsync<int>("SELECT CASE WHEN OBJECT_ID(@objeto) IS NULL THEN 0 ELSE 1 END", new { objeto }) == 1;
 
     /// <summary>
     /// Because the table is checked first, a column on a view or other non-table object returns
     /// false.
     /// </summary>
-    public static async Task<bool> ExisteColumnaAsync(IDbConnection db, string tabla, string columna, IDbTransaction? tx = null)
+    public static async Task<bool> ExisteColumnaAsync(this IDbConnection db, string tabla, string columna, IDbTransaction? tx = null)
         => await db.ExecuteScalarAsync<int>(@"
       IF OBJECT_ID(@tabla,'U') IS NULL SELECT 0
       ELSE IF COL_LENGTH(@tabla, @columna) IS NULL SELECT 0 ELSE SELECT 1", new { tabla, columna }, tx) == 1;

@@ -15,7 +15,7 @@ using Microsoft.Extensions.FileProviders;
 using Microsoft.Extensions.Options;
 using SynoBex.Configuracion;
 using SynoBex.Modulos.Administracion.Servicios;
-using SynoBex.Modulos.Asistencia.Modelos;
+using EnlaceComercialPro.Modulos.Asistencia.Modelos;
 using SynoBex.Modulos.Asistencia.Servicios;
 using SynoBex.Modulos.Asistencia.Servicios.Reconocimiento;
 using SynoBex.Modulos.Plataforma.Servicios;

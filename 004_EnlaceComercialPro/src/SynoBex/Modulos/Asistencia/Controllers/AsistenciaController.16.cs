@@ -7,7 +7,7 @@
  * JSON object. Any exception is logged and answered with a 500.
  */
 using SynoBex.Filters;
-using SynoBex.Modulos.Asistencia.Modelos;
+using EnlaceComercialPro.Modulos.Asistencia.Modelos;
 using SynoBex.Modulos.Plataforma.Servicios;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;

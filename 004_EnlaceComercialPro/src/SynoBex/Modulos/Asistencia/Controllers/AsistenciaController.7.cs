@@ -16,7 +16,7 @@ using SynoBex.Filters;
 using SynoBex.Modulos.Plataforma.Controllers;
 using SynoBex.Modulos.Asistencia.Servicios;
 using SynoBex.Modulos.Asistencia.Procesador;
-using SynoBex.Modulos.Asistencia.Modelos;
+using EnlaceComercialPro.Modulos.Asistencia.Modelos;
 using SynoBex.Modulos.Plataforma.Modelos;
 using SynoBex.Modulos.Plataforma.Modelos.Api;
 using SynoBex.Modulos.Plataforma.Servicios.Telemetria;

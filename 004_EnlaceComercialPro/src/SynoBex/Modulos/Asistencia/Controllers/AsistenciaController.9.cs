@@ -4,7 +4,7 @@
  * and narrows them to the caller's scope. Each row becomes a "Carga" sheet line with blank columns
  * to fill in, next to a "Datos Ejemplo" sheet of sample codes.
  */
-using SynoBex.Modulos.Asistencia.Modelos;
+using EnlaceComercialPro.Modulos.Asistencia.Modelos;
 using SynoBex.Servicios;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.Data.SqlClient;

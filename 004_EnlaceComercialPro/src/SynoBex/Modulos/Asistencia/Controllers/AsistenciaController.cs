@@ -15,7 +15,7 @@ using System.Text.Json.Serialization;
 using System.Text.RegularExpressions;
 using SynoBex.Filters;
 using SynoBex.Modulos.Asistencia.Datos;
-using SynoBex.Modulos.Asistencia.Modelos;
+using EnlaceComercialPro.Modulos.Asistencia.Modelos;
 using SynoBex.Modulos.Asistencia.Servicios;
 using SynoBex.Modulos.Plataforma.Servicios;
 using Microsoft.AspNetCore.Authorization;

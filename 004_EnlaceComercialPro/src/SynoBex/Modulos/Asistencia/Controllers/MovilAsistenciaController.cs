@@ -9,7 +9,7 @@
  * code, and caught exceptions are logged and answered with 500.
  */
 using SynoBex.Filters;
-using SynoBex.Modulos.Asistencia.Modelos;
+using EnlaceComercialPro.Modulos.Asistencia.Modelos;
 using SynoBex.Modulos.Plataforma.Servicios;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;

@@ -9,8 +9,8 @@
  */
 using System.Data;
 using Dapper;
-using SynoBex.Infraestructura;
-using SynoBex.Modulos.Asistencia.Modelos;
+using EnlaceComercialPro.Modulos.Plataforma.Datos;
+using EnlaceComercialPro.Modulos.Asistencia.Modelos;
 
 namespace SynoBex.Modulos.Asistencia.Datos;
 

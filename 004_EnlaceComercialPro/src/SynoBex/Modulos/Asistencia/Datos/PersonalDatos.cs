@@ -7,7 +7,7 @@
  * is the SqlFoto column prefix.
  */
 using Dapper;
-using SynoBex.Modulos.Asistencia.Modelos;
+using EnlaceComercialPro.Modulos.Asistencia.Modelos;
 using System.Data;
 
 

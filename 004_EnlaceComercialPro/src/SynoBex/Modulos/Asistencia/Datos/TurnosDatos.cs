@@ -11,8 +11,8 @@ namespace SynoBex.Modulos.Asistencia.Datos;
 
 using Dapper;
 using System.Data;
-using SynoBex.Modulos.Asistencia.Modelos;
-using SynoBex.Modulos.Asistencia.Servicios;
+using EnlaceComercialPro.Modulos.Asistencia.Modelos;
+using EnlaceComercialPro.Modulos.Asistencia.Servicios;
 
 // Acceso a datos de asist.Turnos (catálogo global de horarios).
 // Recibe la conexión del llamador y participa en la transacción tx cuando llega una en curso.

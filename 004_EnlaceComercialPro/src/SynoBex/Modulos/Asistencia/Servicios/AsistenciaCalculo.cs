@@ -13,7 +13,7 @@ using System.Text;
 using System.Text.RegularExpressions;
 using Microsoft.Extensions.Configuration;
 
-namespace SynoBex.Modulos.Asistencia.Servicios;
+namespace EnlaceComercialPro.Modulos.Asistencia.Servicios;
 
 /// <summary>
 /// Calculo PURO del historial de asistencia a partir de las checadas del dia.

@@ -8,9 +8,9 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
-using SynoBex.Modulos.Asistencia.Modelos;
+using EnlaceComercialPro.Modulos.Asistencia.Modelos;
 
-namespace SynoBex.Modulos.Asistencia.Servicios
+namespace EnlaceComercialPro.Modulos.Asistencia.Servicios
 {
     // Reglas puras de la MOVIL (page-asistencia-movil):
     // alcance del historial, lectura del widget, mensajes comunes,

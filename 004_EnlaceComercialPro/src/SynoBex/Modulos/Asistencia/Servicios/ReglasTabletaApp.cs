@@ -11,7 +11,7 @@ using System;
 using System.Security.Cryptography;
 using System.Text.RegularExpressions;
 
-namespace SynoBex.Modulos.Asistencia.Servicios
+namespace EnlaceComercialPro.Modulos.Asistencia.Servicios
 {
     // Reglas puras de la tableta-app (page-asistencia-tableta-app):
     // token de vinculacion, codigo de salida por ventana de tiempo,

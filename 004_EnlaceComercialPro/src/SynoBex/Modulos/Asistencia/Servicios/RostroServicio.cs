@@ -6,17 +6,16 @@
  * RostroMotor is shared by all callers and guarded by a one-slot semaphore. PistaDe later turns
  * the measurements into a single hint code and message, checking the conditions in a fixed order.
  */
-using SynoBex.Modulos.Asistencia.Servicios.Linkage;
 using Microsoft.Extensions.Logging;
 using OpenCvSharp;
 
-namespace SynoBex.Modulos.Asistencia.Servicios;
+namespace EnlaceComercialPro.Modulos.Asistencia.Servicios;
 
 /// <summary>
 /// Aro-guía de CAPTURA del rostro: alinea al employee analizando TODA la imagen (consistente con el registro).
 /// Frame "cerca/lejos" con margen hasta el borde en horizontal y vertical (ojos altos), dimensiones en px/% y guía actual.
 /// </summary>
-public sealed class RostroServicio : IDisposable
+public sealed partial class RostroServicio : IDisposable
 {
     private readonly ILogger<RostroServicio> _log;
     private RostroMotor? _motor;
@@ -41,14 +40,14 @@ public sealed class RostroServicio : IDisposable
     /// descargarlos de nuevo al instalar una actualización.
     /// </summary>
     public static string CarpetaModelos =>
-        Path.Combine(NomIASuiteApp.Datos.appDataRoaming, "NomIASuite", "modelos");
+        Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "NomIASuite", "modelos");
 
     /// <summary>
     /// True only when both the detector and the recogniser files exist in CarpetaModelos; the
     /// engine is never built otherwise.
     /// </summary>
-    public static bool ModelosPresentes => File.Exists(Path.Combine(CarpetaModelos, RostroMotor.ArchivoDetector))
-        && File.Exists(Path.Combine(CarpetaModelos, RostroMotor.ArchivoReconocedor));
+    public static bool ModelosPresentes => File.Exists(Path.Combine(CarpetaModelos, RostroMotor.ModeloDeteccion))
+        && File.Exists(Path.Combine(CarpetaModelos, RostroMotor.ModeloRasgos));
 
     /// <summary>Analiza solo la detección del rostro (guía en vivo).</summary>
     public Task<Analisis> GuiaAsync(byte[] imagen, CancellationToken ct = default)
@@ -120,11 +119,11 @@ public sealed class RostroServicio : IDisposable
             // Live guidance returns only measurements; a full analysis of a face narrower than 48
             // px also returns without features, leaving Rasgos null.
             if (soloDeteccion || r.Width < 48) return soloDeteccion ? an : an with { Giro = null };
-            // MISMO recorte que ve el motor al registrar/comparar (RostroMotor.MatAlineado): si difieren, la captura de la
+            // MISMO recorte que ve el motor al registrar/comparar (RostroMotor.Alinear): si difieren, la captura de la
             // guía genera embeddings distintos y la asistencia falla por "no se pudo analizar" aun con buena distancia.
-            using var rostroMat = RostroMotor.MatAlineado(mat, caras[0]);
-            // Nitidez keeps only the first value of the tuple from VarianzaLaplaciano.
-            return an with { Rasgos = _motor.Rasgos(rostroMat), Nitidez = RostroMotor.VarianzaLaplaciano(rostroMat).Item1 };
+            using var rostroMat = RostroMotor.Alinear(mat, caras[0]);
+            // Nitidez keeps only the first value of the tuple from Calidad.
+            return an with { Rasgos = _motor.Rasgos(rostroMat), Nitidez = RostroMotor.Calidad(rostroMat).Item1 };
         }
         catch (Exception ex) { _log.LogError(ex, "GuiaAsync"); return new Analisis(0, null, "Error al analizar la captura"); }
         finally { _gate.Release(); }
