@@ -9,6 +9,7 @@
  * instance state shared across that work, so each element must open and close its scope in order.
  */
 #pragma warning disable 1591
+[assembly: global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemAttribute(typeof(AspNetCoreGeneratedDocument.Modulos_Personal_Views_Repse), @"mvc.1.0.view", @"/Modulos/Personal/Views/Repse.cshtml")]
 
 namespace AspNetCoreGeneratedDocument
 {

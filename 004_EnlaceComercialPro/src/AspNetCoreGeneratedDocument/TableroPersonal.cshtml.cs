@@ -9,6 +9,7 @@
  * must be computed before any markup or section reads them.
  */
 #pragma warning disable 1591
+[assembly: global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemAttribute(typeof(AspNetCoreGeneratedDocument.Modulos_Personal_Views_TableroPersonal), @"mvc.1.0.view", @"/Modulos/Personal/Views/TableroPersonal.cshtml")]
 
 namespace AspNetCoreGeneratedDocument
 {

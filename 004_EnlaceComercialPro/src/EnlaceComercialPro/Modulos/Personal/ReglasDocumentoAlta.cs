@@ -7,6 +7,7 @@
  * document supplies the data. Every member is static and keeps no state.
  */
 using System.Linq;
+using EnlaceComercialPro.Modulos.Personal.Servicios;
 
 namespace EnlaceComercialPro.Modulos.Personal
 {

@@ -18,6 +18,8 @@ using Microsoft.Data.SqlClient;
 using Microsoft.Extensions.Configuration;
 using Microsoft.Extensions.Logging;
 
+using SynoBex.Modulos.Personal.Servicios;
+
 namespace EnlaceComercialPro.Modulos.Personal.Controllers;
 
 // Validador de Emisión IMSS vs DETALLE SUA, más la descarga de emisiones y constancias IDSE.

@@ -10,7 +10,6 @@ namespace EnlaceComercialPro.Modulos.Personal.Datos;
 
 using System.Data;
 using Dapper;
-using nsj = EnlaceComercialPro;
 
 /// <summary>
 /// Persiste las sesiones de centro de los expedientes: consulta, alta, cierre,

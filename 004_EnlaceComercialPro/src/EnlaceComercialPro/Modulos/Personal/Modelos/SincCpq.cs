@@ -5,8 +5,6 @@
  * IntervaloMin and ValorNuevo come from calls to nsh.dltr and nsj.dltz. PlanSinc groups AccionSinc
  * entries with a set of held-back codes and an optional pause reason.
  */
-using nsh = EnlaceSuite.Nomina;
-using nsj = EnlaceSuite.Nomina_2F23D1C;
 
 namespace EnlaceComercialPro.Modulos.Personal.Modelos
 {
@@ -93,7 +91,7 @@ namespace EnlaceComercialPro.Modulos.Personal.Modelos
     /// </summary>
     public sealed class AccionSinc
     {
-        public TipoAccionSinc Tipo { get; init; }
+        public SynoBex.Modulos.Personal.Modelos.TipoAccionSinc Tipo { get; init; }
         public string? Codigo { get; init; } = "";
         public int? ExpedienteId { get; init; }
         public string? Nombre { get; init; } = "";

@@ -9,6 +9,7 @@
 using System.Globalization;
 using System.Text;
 using System.Text.RegularExpressions;
+using SynoBex.Modulos.Personal.Servicios;
 
 namespace EnlaceComercialPro.Modulos.Personal.Servicios;
 

@@ -253,5 +253,5 @@ public static class LectorDocumentosPersonal
 
     /// <summary>Extrae un subconjunto de páginas (1‑based) de un PDF como un nuevo PDF.</summary>
     public static byte[] ExtraerPaginas(byte[] pdf, IReadOnlyList<int> paginas)
-        => LectorDocumentosUnificado.CrearPdf(new[] { pdf }, new[] { paginas }, PdfAStandard.None, null);
+        => PdfMerger.Merge(new[] { pdf }, new[] { paginas }, PdfAStandard.None, null);
 }

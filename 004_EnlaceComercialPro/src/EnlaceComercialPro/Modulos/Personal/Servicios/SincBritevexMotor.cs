@@ -13,6 +13,8 @@ using EnlaceComercialPro.Modulos.Personal.Datos;
 using EnlaceComercialPro.Modulos.Personal.Modelos;
 using Microsoft.Data.SqlClient;
 
+using SynoBex.Modulos.Personal.Datos;
+
 namespace EnlaceComercialPro.Modulos.Personal.Servicios
 {
     /// <summary>

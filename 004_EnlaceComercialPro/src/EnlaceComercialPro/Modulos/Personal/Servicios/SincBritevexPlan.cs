@@ -10,6 +10,7 @@
  */
 using System.Globalization;
 using EnlaceComercialPro.Modulos.Personal.Modelos;
+using TipoAccionSinc = SynoBex.Modulos.Personal.Modelos.TipoAccionSinc;
 
 namespace EnlaceComercialPro.Modulos.Personal.Servicios;
 
@@ -154,7 +155,7 @@ public static class SincBritevexPlan
                             Nombre = s.Nombre ?? "",
                             Empleado = cpq,
                             Reactivar = reactivar,
-                            Fecha = reactivar ? cpq.FechaIngreso : null,
+                            Fecha = reactivar ? ExpedienteDesdeBritevex.Ingreso(cpq) : null,
                             Detalle = $"El trabajador {codigo} ya tiene código estándar en la nómina" + (reactivar ? " — reactivado en SOLROTIX por la más reciente de SAE" : "") + ".",
                         });
                     }
@@ -195,7 +196,7 @@ public static class SincBritevexPlan
                                           ? "Sin código en su ficha y ya dado de baja; en SAE aparece otra vez"
                                           : "No está en SOLROTIX")
                                       + " — se crea el expediente, con nómina y fecha de ingreso tomadas de SAE"
-                                      + (cpq.FechaIngreso is { } fi ? $" ({fi:yyyy-MM-dd})" : "") + ".",
+                                      + (ExpedienteDesdeBritevex.Ingreso(cpq) is { } fi ? $" ({fi:yyyy-MM-dd})" : "") + ".",
                         });
                     }
                 }
@@ -255,7 +256,7 @@ public static class SincBritevexPlan
                 // Reingreso action already carries that date.
                 reingreso = true;
                 // Without a payroll hire date, the rehire is dated hoy.
-                var fi = cpq.FechaIngreso ?? hoy.Date;
+                var fi = ExpedienteDesdeBritevex.Ingreso(cpq) ?? hoy.Date;
                 plan.Acciones.Add(new AccionSinc
                 {
                     Tipo = TipoAccionSinc.Reingreso,
@@ -350,13 +351,13 @@ public static class SincBritevexPlan
     }
 
     /// <summary>
-    /// Takes the string returned by AplicacionPlanExcel.Digitos, keeps its last soloDigitos
+    /// Takes the string returned by ExpedienteDesdeBritevex.Dig, keeps its last soloDigitos
     /// characters and returns null when nothing is left or everything is zero. Example with the
     /// default 8: "1234567890" becomes "34567890", and "0000" becomes null.
     /// </summary>
     private static string? DigitosFinales(string? v, int soloDigitos = 8)
     {
-        string t = AplicacionPlanExcel.Digitos(v);
+        string t = ExpedienteDesdeBritevex.Dig(v);
         if (t.Length > soloDigitos) t = t[^soloDigitos..];
         return t.Length == 0 || t.All(c => c == '0') ? null : t;
     }

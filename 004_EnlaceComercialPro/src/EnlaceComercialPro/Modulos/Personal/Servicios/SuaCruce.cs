@@ -8,7 +8,6 @@
  * live receipt resolved them. It ends with staleness warnings for UMA and INPC. Nothing is kept
  * between calls.
  */
-using EnlaceComercialPro.Modulos.Personal.Contratos;
 
 namespace EnlaceComercialPro.Modulos.Personal.Servicios;
 
@@ -74,7 +73,7 @@ public static class SuaCruce
                 else
                     // Tampoco lo había transmitido a IDSE.
                     r.SinPresentar.Add(new() { Nss = m.Nss, Nombre = Nombre(m.Nss), Tipo = m.TipoIdse, Fecha = m.Fecha,
-                        VencePlazo = NominaQuincenalSaldos.AcusesVencidosPara(m.Fecha),
+                        VencePlazo = DispmagFormato.VencePlazo(m.Fecha),
                         Detalle = constancias.Where(c => c.Nss == m.Nss).OrderByDescending(c => c.Recepcion).FirstOrDefault() is { } otro
                             ? $"Mismo trabajador con {otro.Tipo}" + (otro.Fecha is { } f ? $" el {f:yyyy-MM-dd}" : "") + (otro.Rechazado ? " (rechazada)" : "") + " y este movimiento no aparece en el SUA."
                             : "No aparece en el SUA; el IMSS no lo tiene y no emitirá su NSS." });

@@ -360,7 +360,7 @@ public static class SuaVsEmision
                     // The emission type, passed through Emision.TipoDescuentoSua, is compared with
                     // the trimmed SUA type. The amount is checked, with a 0.001 tolerance, only
                     // when the types agree.
-                    if (string.Equals(Emision.TipoDescuentoSua(eba.TipoDesc), (asg?.TipoDescuento ?? "").Trim(), StringComparison.Ordinal) is false)
+                    if (string.Equals(TipoDescuentoSua(eba.TipoDesc), (asg?.TipoDescuento ?? "").Trim(), StringComparison.Ordinal) is false)
                         difs.Add(new DiferenciaDto
                         {
                             Nss = nss, Nombre = nombre, Campo = "TipoDescuento", Emision = 0, Sua = 0,

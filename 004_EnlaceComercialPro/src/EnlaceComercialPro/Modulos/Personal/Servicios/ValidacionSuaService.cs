@@ -152,4 +152,16 @@ public static class SuaTexto
         return double.TryParse(s, NumberStyles.Float | NumberStyles.AllowThousands, CultureInfo.InvariantCulture, out var x)
             ? x : double.NaN;
     }
+    /// <summary>Paterno, materno y nombre(s) de un nombre completo, con a lo más <paramref name="maxTokens"/> palabras.</summary>
+    public static (string Paterno, string Materno, string Nombre) SplitApellidosNombre(string completo, int maxTokens)
+    {
+        var t = (completo ?? "").Split(' ', StringSplitOptions.RemoveEmptyEntries).Take(maxTokens).ToArray();
+        return t.Length switch
+        {
+            0 => ("", "", ""),
+            1 => ("", "", t[0]),
+            2 => (t[0], "", t[1]),
+            _ => (t[0], t[1], string.Join(' ', t.Skip(2))),
+        };
+    }
 }

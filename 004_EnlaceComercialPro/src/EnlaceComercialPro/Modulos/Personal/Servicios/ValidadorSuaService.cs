@@ -11,9 +11,9 @@ using System.Globalization;
 using System.Text;
 using System.Text.Json;
 using System.Text.RegularExpressions;
-using EnlaceComercialPro.Modulos.Personal.Models;
+using EnlaceComercialPro.Modulos.Personal.Modelos;
 using EnlaceComercialPro.Services;
-using ValidacionSua.Core;
+using SynoBex.Modulos.Personal.Servicios;
 
 
 namespace EnlaceComercialPro.Modulos.Personal.Servicios;
@@ -99,7 +99,7 @@ public class ValidadorSuaService(
         var r = new ValidacionSuaResultado();
         EmisionImss emision;
         // Any exception while reading the spreadsheet ends the run with Error set and no sections.
-        try { emision = DrareRen.Services.ValidadorSuaService.LeerEmision(emisionXls, nombreXls); }
+        try { emision = EmisionImssParser.Parse(emisionXls, nombreXls); }
         catch (Exception) { r.Error = $"No se pudo leer la emisión XLS ({nombreXls}): el archivo debe ser Excel .xls/.xlsx con la hoja 42 (INTEGRACION)."; return r; }
 
         var cedulas = new List<CedulaSua>();
@@ -110,7 +110,7 @@ public class ValidadorSuaService(
         {
             // Bytes are stored only after a successful parse, so an unreadable file is never sent
             // to the AI; it only becomes a warning.
-            try { using var ms = new MemoryStream(bytes); cedulas.Add(DrareRen.Services.ValidadorSuaService.ExtraerCedula(ms, nombre)); bytesPorArchivo[nombre] = bytes; }
+            try { using var ms = new MemoryStream(bytes); cedulas.Add(CedulaSuaParser.Parse(ms, nombre)); bytesPorArchivo[nombre] = bytes; }
             catch (Exception) { r.Advertencias.Add($"No se pudo leer la cédula {nombre}: se omitió de la comparación."); }
         }
         // Fails only when every PDF was unreadable; a partial set still gets compared.

@@ -15,6 +15,7 @@ using System.Threading.Tasks;
 using Dapper;
 using SynoBex.Modulos.Personal.Modelos;
 using SynoBex.Modulos.Personal.Servicios;
+using EnlaceComercialPro.Modulos.Personal.Modelos;
 
 namespace SynoBex.Modulos.Personal.Datos;
 

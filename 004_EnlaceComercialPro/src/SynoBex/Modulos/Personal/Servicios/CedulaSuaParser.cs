@@ -12,6 +12,7 @@ using System.Text;
 using System.Text.RegularExpressions;
 using UglyToad.PdfPig;
 using UglyToad.PdfPig.Content;
+using EnlaceComercialPro.Modulos.Personal.Servicios;
 
 namespace SynoBex.Modulos.Personal.Servicios;
 

@@ -3,6 +3,8 @@
  * that rejected it. Both match type and NSS with case-sensitive ordinal comparison; Operado also
  * needs the same calendar day, while Rechazo narrows by batch or by a reception window.
  */
+using EnlaceComercialPro.Modulos.Personal.Servicios;
+
 namespace SynoBex.Modulos.Personal.Servicios;
 
 /// <summary>Cruza los movimientos de la conciliacion contra las constancias del

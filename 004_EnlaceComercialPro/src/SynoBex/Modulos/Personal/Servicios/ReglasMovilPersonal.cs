@@ -14,6 +14,8 @@ using System.Linq;
 using System.Text.Json;
 using System.Text.RegularExpressions;
 using SynoBex.Modulos.Personal.Modelos;
+using EnlaceComercialPro.Modulos.Personal.Modelos;
+using EnlaceComercialPro.Modulos.Personal.Servicios;
 
 namespace SynoBex.Modulos.Personal.Servicios;
 

@@ -12,6 +12,7 @@ using System.Text;
 using System.Text.Json;
 using Dapper;
 using Microsoft.Data.SqlClient;
+using EnlaceComercialPro.Modulos.Personal.Servicios;
 
 namespace SynoBex.Modulos.Personal.Servicios;
 

@@ -10,6 +10,7 @@ using System.Globalization;
 using System.Text;
 using System.Text.RegularExpressions;
 using SynoBex.Modulos.Personal.Modelos;
+using EnlaceComercialPro.Modulos.Personal.Modelos;
 
 namespace SynoBex.Modulos.Personal.Servicios;
 
