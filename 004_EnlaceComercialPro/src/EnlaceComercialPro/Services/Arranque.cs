@@ -155,6 +155,9 @@ public static class Arranque
         services.AddScoped<EnlaceComercialPro.Modulos.Crm.Servicios.Cadencias.ICadenciaAdminService, EnlaceComercialPro.Modulos.Crm.Servicios.Cadencias.CadenciasService>();
         services.AddScoped<EnlaceComercialPro.Modulos.Crm.Servicios.ClientesLorlerel.IClientesLorlerelService, EnlaceComercialPro.Modulos.Crm.Servicios.ClientesLorlerel.ClientesLorlerelService>();
         services.AddComprasModule();
+        // Of AddPersonalModule, what is in the build yet: the SUA validator, and where the HR pages' views stand.
+        services.AddScoped<SynoBex.Modulos.Personal.Servicios.IValidadorSuaService, EnlaceComercialPro.Modulos.Personal.Servicios.ValidadorSuaService>();
+        services.Configure<Microsoft.AspNetCore.Mvc.Razor.RazorViewEngineOptions>(o => o.ViewLocationExpanders.Add(new EnlaceComercialPro.Modulos.Personal.Servicios.PersonalViewLocationExpander()));
     }
 
     public static void AgregarTareasSegundoPlano(IServiceCollection services)
