@@ -1,4 +1,5 @@
 #pragma warning disable 1591
+[assembly: global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemAttribute(typeof(AspNetCoreGeneratedDocument.Views_EnlaceComercialPro_PedidosSDK), @"mvc.1.0.view", @"/Views/EnlaceComercialPro/PedidosSDK.cshtml")]
 
 namespace AspNetCoreGeneratedDocument
 {
@@ -14,14 +15,12 @@ namespace AspNetCoreGeneratedDocument
     using Microsoft.AspNetCore.Mvc.ViewFeatures;
 #nullable restore
 #line (1,2)-(1,15) "C:\Users\usuario\source\repos\Proyecto_SDK_LORLEREL\EnlaceComercialPro\Views\_ViewImports.cshtml"
-using EnlaceSuite.Shared.Features.Vendedores;
 
 #line default
 #line hidden
 #nullable disable
 #nullable restore
 #line (2,2)-(2,33) "C:\Users\usuario\source\repos\Proyecto_SDK_LORLEREL\EnlaceComercialPro\Views\_ViewImports.cshtml"
-using EnlaceComercialPro.Features.Tareas;
 
 #line default
 #line hidden

@@ -14,7 +14,7 @@ namespace EnlaceComercialPro.Controllers;
 [Route("api/pedidos-sdk")]
 [ApiController]
 [Authorize(Roles = "Admin,SuperAdmin,Administrador")]
-[RequiresModule("MOD_PEDIDOS_SDK", fallbackKeys: new[] { "MOD_SDK_ERP", "MOD_COMERCIAL" })]
+[RequiresModule("MOD_PEDIDOS_SDK", fallbackModules: new[] { "MOD_SDK_ERP", "MOD_COMERCIAL" })]
 /// <summary>Controlador de pedidos sdk.</summary>
 public class PedidosSDKController : ControllerBase
 {

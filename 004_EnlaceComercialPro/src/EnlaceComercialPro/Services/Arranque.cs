@@ -9,6 +9,7 @@ using EnlaceComercialPro.Modulos.Facturacion.Servicios;
 using EnlaceComercialPro.Modulos.Integraciones.Servicios;
 using EnlaceComercialPro.Modulos.Inventarios.Servicios;
 using EnlaceComercialPro.Modulos.Tms.Servicios;
+using EnlaceComercialPro.Modulos.Ventas.Servicios;
 using SynoBex.Modulos.Finanzas.Servicios;
 using EnlaceComercialPro.Modulos.Plataforma;
 using EnlaceComercialPro.Modulos.Plataforma.Controllers;
@@ -139,6 +140,7 @@ public static class Arranque
         services.AddFinanzasModule();
         services.AddInventariosModule();
         services.AddTmsModule();
+        services.AddVentasModule();
         // The one registration of AddContabilidadModule whose classes are in the build yet.
         services.AddScoped<EnlaceComercialPro.Services.Contabilidad.IContabilidadEmpresaService, EnlaceComercialPro.Services.Contabilidad.ContabilidadEmpresaService>();
     }

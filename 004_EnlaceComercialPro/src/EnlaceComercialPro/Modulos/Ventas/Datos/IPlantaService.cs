@@ -8,6 +8,7 @@ namespace EnlaceComercialPro.Modulos.Ventas.Datos
 {
     public interface IPlantaService
     {
+        const int MaxLongitudNombre = Servicios.PlantaReglas.LargoMaximo;
         Task GuardarPlantaAsync(int clienteId, string nombreNormalizado);
         Task<int> EditarPlantaAsync(int clienteId, string nombreAntiguo, string nombreNuevoNormalizado);
         Task<int> EliminarPlantaAsync(int clienteId, int idPlanta);

@@ -3,25 +3,20 @@
  * request.
  */
 using EnlaceComercialPro.Modulos.Ventas.Datos;
-using EnlaceComercialPro.Modulos.Ventas.Servicios.BuzonOC;
 
 namespace EnlaceComercialPro.Modulos.Ventas.Servicios;
 
-public static class VentasServiceCollectionExtensions
+public static partial class VentasServiceCollectionExtensions
 {
     public static IServiceCollection AddVentasModule(this IServiceCollection services)
     {
-        services.AddScoped<ResumenFiscalServicio>();
-        services.AddScoped<MovilVendedorServicio>();
         services.AddScoped<IPlantaService, PlantaService>();
-
-        services.AddScoped<IBuzonOCService, BuzonOCService>();
-        // The hosted service resolves this same singleton, so the background host and any code
-        // that injects the monitor share one instance.
-        services.AddSingleton<BuzonOCCorreoMonitor>();
-        services.AddHostedService(sp => sp.GetRequiredService<BuzonOCCorreoMonitor>());
-
         services.AddScoped<Modulos.Ventas.Servicios.IPedidosService, PedidosService>();
+        services.AddScoped<EnlaceComercialPro.Services.IValroVanScraperService, EnlaceComercialPro.Services.ValroVanScraperService>();
+        AgregarPendientes(services);
         return services;
     }
+
+    /// <summary>The registrations whose classes are not in the build yet (VentasServiceCollectionExtensions.Pendientes.cs).</summary>
+    static partial void AgregarPendientes(IServiceCollection services);
 }
