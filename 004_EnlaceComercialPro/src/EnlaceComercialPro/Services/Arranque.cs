@@ -6,6 +6,8 @@
  */
 using EnlaceComercialPro.Middleware;
 using EnlaceComercialPro.Modulos.Facturacion.Servicios;
+using EnlaceComercialPro.Modulos.Crm.Servicios;
+using EnlaceComercialPro.Services.Crm;
 using EnlaceComercialPro.Modulos.Integraciones.Servicios;
 using EnlaceComercialPro.Modulos.Inventarios.Servicios;
 using EnlaceComercialPro.Modulos.Tms.Servicios;
@@ -141,6 +143,34 @@ public static class Arranque
         services.AddTmsModule();
         // The one registration of AddContabilidadModule whose classes are in the build yet.
         services.AddScoped<EnlaceComercialPro.Services.Contabilidad.IContabilidadEmpresaService, EnlaceComercialPro.Services.Contabilidad.ContabilidadEmpresaService>();
+        // The registrations of AddCrmModule whose classes are in the build yet; services.AddCrmModule() replaces them once it builds.
+        services.AddSingleton<ICrmDbContext, CrmDbContext>();
+        AgregarSoporte(services);
+    }
+
+    /// <summary>The registrations of AddSoporteModule whose classes are in the build yet (same lines); services.AddSoporteModule() replaces them once it builds.</summary>
+    private static void AgregarSoporte(IServiceCollection services)
+    {
+        services.Configure<Microsoft.AspNetCore.Mvc.Razor.RazorViewEngineOptions>(opt => opt.ViewLocationExpanders.Add(new EnlaceComercialPro.Modulos.Soporte.Servicios.SoporteViewLocationExpander()));
+        services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Sla.ISlaCalendarioService, EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Sla.SlaCalendarioService>();
+        services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Catalogos.ICatalogosService, EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Catalogos.CatalogosService>();
+        services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Catalogos.IHelpDeskCatalogosAdminService, EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Catalogos.HelpDeskCatalogosAdminService>();
+        services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Adjuntos.IAdjuntosService, EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Adjuntos.AdjuntosService>();
+        services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Vinculos.IVinculosService, EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Vinculos.VinculosService>();
+        services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Automatizacion.ITicketAccionesAutomatizacionService, EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Automatizacion.TicketAccionesAutomatizacionService>();
+        services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Notificaciones.IPlantillaCorreoService, EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Notificaciones.PlantillaCorreoService>();
+        services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.IHelpDeskExtrasService, EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.HelpDeskExtrasService>();
+        services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Ia.IHelpDeskIaService, EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Ia.HelpDeskIaService>();
+        services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.Polizas.IPolizasRepository, EnlaceComercialPro.Modulos.Soporte.Servicios.Polizas.PolizasRepository>();
+        services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.Polizas.IPolizasCatalogoService, EnlaceComercialPro.Modulos.Soporte.Servicios.Polizas.PolizasCatalogoService>();
+        services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.Licencias.ILicenciasRepository, EnlaceComercialPro.Modulos.Soporte.Servicios.Licencias.LicenciasRepository>();
+        services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.Licencias.ILicenciasAvanzadoService, EnlaceComercialPro.Modulos.Soporte.Servicios.Licencias.LicenciasAvanzadoService>();
+        services.AddHostedService<EnlaceComercialPro.Modulos.Soporte.Servicios.Alertas.ExpiracionEstatusService>();
+        services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.Renovaciones.IRenovacionesService, EnlaceComercialPro.Modulos.Soporte.Servicios.Renovaciones.RenovacionesService>();
+        services.AddHostedService<EnlaceComercialPro.Modulos.Soporte.Servicios.Renovaciones.RenovacionesWorker>();
+        services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.Configuracion.ISoporteConfiguracionService, EnlaceComercialPro.Modulos.Soporte.Servicios.Configuracion.SoporteConfiguracionService>();
+        services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.ISoporteConsultasService, EnlaceComercialPro.Modulos.Soporte.Servicios.SoporteConsultasService>();
+        services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.Kb.IKbService, EnlaceComercialPro.Modulos.Soporte.Servicios.Kb.KbService>();
     }
 
     public static void AgregarTareasSegundoPlano(IServiceCollection services)

@@ -14,4 +14,9 @@ public interface ICrmDbContext
     /// Returns an IDbConnection, which is IDisposable, so wrap each call in a using block.
     /// </summary>
     System.Data.IDbConnection OpenConnection();
+    bool HayConexionCrm { get; }
+    System.Data.IDbConnection OpenEcpConnection();
+    void CambioSaveChange(string db, int codigo);
+    void AsegurarEsquema(Action<string> log);
+    void VerificarBridge(EnlaceComercialPro.Services.BridgePoolRegistry pool, Action<string> log);
 }

@@ -7,6 +7,8 @@
 using System.Data;
 using Microsoft.AspNetCore.DataProtection;
 using Microsoft.Data.SqlClient;
+using EnlaceComercialPro.Services;
+using EnlaceComercialPro.Services.Crm;
 
 namespace EnlaceComercialPro.Modulos.Crm.Servicios;
 
@@ -16,6 +18,7 @@ namespace EnlaceComercialPro.Modulos.Crm.Servicios;
 public class CrmDbContext : ICrmDbContext
 {
     private readonly IConfiguration _config;
+    public CrmDbContext(IConfiguration config) { _config = config; }
     public string DatabaseName { get { return _config["Sql:CrmDatabase"] ?? "EnlaceComercialPro"; } }
 
     public string ConnectionString
@@ -55,6 +58,21 @@ public class CrmDbContext : ICrmDbContext
 
     private string DescifrarConn()
     {
-        return CryptoService.DescifrarSecretoInstancia(_config["Sql:CrmConnectionString"] ?? "");
+        return SecureConfigService.Decrypt(_config["Sql:CrmConnectionString"] ?? "");
+    }
+
+    /// <summary>Un cambio guardado (codigo = catalogo) deja sin cache la base de datos.</summary>
+    public void CambioSaveChange(string db, int codigo) => CrmCache.InvalidarBaseDatos(db);
+
+    public void AsegurarEsquema(Action<string> log)
+    {
+        if (!HayConexionCrm) { log("[CRM] Sin Sql:CrmConnectionString: se omite el esquema."); return; }
+        CrmMigrationService.Aplicar(this, log);
+    }
+
+    public void VerificarBridge(BridgePoolRegistry pool, Action<string> log)
+    {
+        var ep = pool.GetDefault();
+        log(ep == null ? "[CRM] Sin bridge registrado." : "[CRM] Bridge " + ep.EmpresaId + " en " + ep.BaseUrl + (ep.IsHealthy ? "" : " (sin respuesta)"));
     }
 }

@@ -5,6 +5,7 @@
  * second Aplicar does the work and returns success, the number of scripts run and the error text,
  * and the first overload discards that result.
  */
+using EnlaceComercialPro.Services.Crm;
 using System.Reflection;
 using DbUp;
 using DbUp.Engine;

@@ -31,6 +31,7 @@ using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Sync;
 using EnlaceComercialPro.SistemaCore.Modelos;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
+using EnlaceComercialPro.Services.Crm;
 
 namespace EnlaceComercialPro.Modulos.Soporte.Controllers
 {

@@ -50,9 +50,9 @@ namespace EnlaceComercialPro.Modulos.Soporte.Controllers
         [HttpGet("")]
         public IActionResult Index()
         {
-            ViewData[""] = "";
-            ViewData[""] = "";
-            return View("");
+            ViewData["Title"] = "Knowledge Base";
+            ViewData["SubMenu"] = "CrmKb";
+            return View("~/Views/Crm/Kb/Index.cshtml");
         }
 
         [HttpGet("api/categorias")]

@@ -26,7 +26,7 @@ namespace EnlaceComercialPro.Modulos.Soporte.Controllers
         public async Task<IActionResult> Inicio([FromQuery] string? q, [FromQuery] string? cat)
         {
             ViewData["Title"] = "Empresas Relacionadas · Base de Conocimiento";
-            ViewBag.Categorias = await _svc.ListarCategoriasAsync(soloVisiblePublico: true);
+            ViewBag.Categorias = await _svc.ListarCategoriasAsync(soloActivas: true);
 
             KbCategoriaDto? categoria = null;
             if (!string.IsNullOrWhiteSpace(cat))
@@ -39,7 +39,7 @@ namespace EnlaceComercialPro.Modulos.Soporte.Controllers
             // service and is shown as an empty string.
             if (q?.Length > 200) q = q.Substring(0, 200);
 
-            ViewBag.Articulos = await _svc.ListarArticulosAsync(categoria?.IdCategoria, publicoSoloPublicados: true, busqueda: q);
+            ViewBag.Articulos = await _svc.ListarArticulosAsync(categoria?.IdCategoria, soloPublicados: true, texto: q);
             ViewBag.Q = q ?? "";
             ViewBag.CategoriaActiva = categoria;
 
@@ -58,8 +58,8 @@ namespace EnlaceComercialPro.Modulos.Soporte.Controllers
             await _svc.RegistrarVistaAsync(art.IdArticulo, ip, ua);
 
             // The view is recorded first, then the stored content is run through
-            // KbHtmlSanitizer.Sanitizar before rendering.
-            art.Contenido = KbHtmlSanitizer.Sanitizar(art.Contenido);
+            // KbService.SanitizarHtml before rendering.
+            art.Contenido = KbService.SanitizarHtml(art.Contenido);
 
             ViewData["Title"] = art.Titulo;
 

@@ -18,6 +18,7 @@ using EnlaceComercialPro.Modulos.Soporte.Servicios.Licencias;
 using EnlaceComercialPro.Modulos.Crm.Servicios;
 using EnlaceComercialPro.Modulos.Crm.Servicios.Empresas;
 using EnlaceComercialPro.Modulos.Crm.Servicios.Pipeline;
+using EnlaceComercialPro.Services.Crm;
 
 namespace EnlaceComercialPro.Modulos.Soporte.Controllers;
 

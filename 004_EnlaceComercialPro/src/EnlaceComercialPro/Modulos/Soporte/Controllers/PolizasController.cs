@@ -23,6 +23,7 @@ using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Tiempo;
 using EnlaceComercialPro.Modulos.Soporte.Servicios.Polizas;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
+using EnlaceComercialPro.Services.Crm;
 
 namespace EnlaceComercialPro.Modulos.Soporte.Controllers
 {

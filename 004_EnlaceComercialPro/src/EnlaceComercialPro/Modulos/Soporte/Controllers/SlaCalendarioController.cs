@@ -10,7 +10,7 @@ using System.Threading.Tasks;
 using EnlaceComercialPro.Filters;
 using EnlaceComercialPro.Modulos.Soporte.Servicios;
 using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Sla;
-using EnlaceComercialPro.Servicios;
+using EnlaceComercialPro.Services;
 using Microsoft.AspNetCore.Authorization;
 
 using Microsoft.AspNetCore.Mvc;
@@ -83,9 +83,9 @@ namespace EnlaceComercialPro.Modulos.Soporte.Controllers
         public async Task<IActionResult> Simular([FromQuery] int minutos = 2880)
         {
             // Starts from the current UTC time. With the default 2880 minutes, the service
-            // receives a TimeSpan of two days.
+            // adds 2880 minutes, two days.
             var inicio = DateTime.UtcNow;
-            var venc = await _svc.VencimientoAsync(inicio, TimeSpan.FromMinutes(minutos));
+            var venc = await _svc.VencimientoAsync(inicio, minutos);
             return Json(new { ok = true, inicio, minutos, vencimiento = venc });
         }
     }

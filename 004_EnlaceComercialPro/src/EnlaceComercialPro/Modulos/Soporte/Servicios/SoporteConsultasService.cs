@@ -10,6 +10,7 @@ using Dapper;
 using EnlaceComercialPro.Modulos.Crm.Modelos;
 using EnlaceComercialPro.Modulos.Crm.Servicios;
 using EnlaceComercialPro.Modulos.Soporte.Modelos;
+using EnlaceComercialPro.Services.Crm;
 
 namespace EnlaceComercialPro.Modulos.Soporte.Servicios;
 
@@ -106,7 +107,7 @@ public sealed class SoporteConsultasService : ISoporteConsultasService
         return await cn.ExecuteScalarAsync<decimal?>(nsj.dltz(14543), new { d = dias, soloDe });
     }
 
-    public async Task<(int Creados, int Resueltos)> ConteoTicketsSnapshotAsync(DateTime dia)
+    public async Task<(int Abiertos, int Cerrados)> ConteoTicketsSnapshotAsync(DateTime dia)
     {
         using var cn = _db.OpenConnection();
         var creados = await cn.ExecuteScalarAsync<int>(nsj.dltz(14541));

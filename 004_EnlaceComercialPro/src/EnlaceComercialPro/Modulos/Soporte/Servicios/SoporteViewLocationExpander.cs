@@ -1,6 +1,6 @@
 /*
- * Puts the module's Vistas folder ahead of Razor's existing view locations, with {0} filled by the
- * view name, so module views win on name clashes.
+ * Puts the module's Views folder ahead of Razor's existing view locations, with {1} filled by the
+ * controller and {0} by the view name, so module views win on name clashes.
  */
 using Microsoft.AspNetCore.Mvc.Razor;
 
@@ -10,6 +10,6 @@ public class SoporteViewLocationExpander : IViewLocationExpander {
     public void PopulateValues(ViewLocationExpanderContext context) { }
 
     public IEnumerable<string> ExpandViewLocations(ViewLocationExpanderContext context, IEnumerable<string> viewLocations) {
-        return new[] { "/Modulos/Soporte/Vistas/{0}" }.Concat(viewLocations);
+        return new[] { "/Modulos/Soporte/Views/{1}/{0}.cshtml" }.Concat(viewLocations);
     }
 }

@@ -17,14 +17,14 @@ using Microsoft.AspNetCore.Http;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.Data.SqlClient;
 using Microsoft.Extensions.Caching.Memory;
-using SynoBex.Modulos.Crm.Servicios;
-using SynoBex.Modulos.Integraciones.Servicios;
-using SynoBex.Modulos.Integraciones.Modelos;
-using SynoBex.Modulos.Soporte.Modelos;
-using SynoBex.Modulos.Soporte.Servicios.Renovaciones;
-using SynoBex.Services;
+using EnlaceComercialPro.Services.Crm;
+using EnlaceComercialPro.Modulos.Integraciones.Servicios;
+using EnlaceComercialPro.Modulos.Integraciones.Modelos;
+using EnlaceComercialPro.Modulos.Soporte.Modelos;
+using EnlaceComercialPro.Modulos.Soporte.Servicios.Renovaciones;
+using EnlaceComercialPro.Services;
 
-namespace SynoBex.Modulos.Soporte.Controllers
+namespace EnlaceComercialPro.Modulos.Soporte.Controllers
 {
     // Endpoints del Cotizador BriteVex: ingesta de cotizaciones y de la cookie
     // de sesión del Cotizador (autenticadas con el token de integración

@@ -1,30 +1,30 @@
-using SynoBex.Filters;
-using SynoBex.Modulos.Crm.Servicios;
-using SynoBex.Modulos.Crm.Servicios.Automatizacion;
-using SynoBex.Modulos.Crm.Servicios.ClientesLorlerel;
-using SynoBex.Modulos.Crm.Servicios.Configuracion;
-using SynoBex.Modulos.Crm.Servicios.Cotizaciones;
-using SynoBex.Modulos.Soporte.Modelos;
-using SynoBex.Modulos.Soporte.Servicios.Configuracion;
-using SynoBex.Modulos.Soporte.Servicios.HelpDesk;
-using SynoBex.Modulos.Soporte.Servicios.HelpDesk.Adjuntos;
-using SynoBex.Modulos.Soporte.Servicios.HelpDesk.Auth;
-using SynoBex.Modulos.Soporte.Servicios.HelpDesk.Catalogos;
-using SynoBex.Modulos.Soporte.Servicios.HelpDesk.CobroDirecto;
-using SynoBex.Modulos.Soporte.Servicios.HelpDesk.Csat;
-using SynoBex.Modulos.Soporte.Servicios.HelpDesk.Ia;
-using SynoBex.Modulos.Soporte.Servicios.Kb;
-using SynoBex.Modulos.Soporte.Servicios.HelpDesk.Notificaciones;
-using SynoBex.Modulos.Soporte.Servicios.HelpDesk.PolizaLicencia;
-using SynoBex.Modulos.Soporte.Servicios.HelpDesk.Resumen;
-using SynoBex.Modulos.Soporte.Servicios.HelpDesk.Tiempo;
-using SynoBex.Modulos.Soporte.Servicios.HelpDesk.Vinculos;
+using EnlaceComercialPro.Filters;
+using EnlaceComercialPro.Services.Crm;
+using EnlaceComercialPro.Modulos.Crm.Servicios.Automatizacion;
+using EnlaceComercialPro.Modulos.Crm.Servicios.ClientesLorlerel;
+using EnlaceComercialPro.Modulos.Crm.Servicios.Configuracion;
+using EnlaceComercialPro.Modulos.Crm.Servicios.Cotizaciones;
+using EnlaceComercialPro.Modulos.Soporte.Modelos;
+using EnlaceComercialPro.Modulos.Soporte.Servicios.Configuracion;
+using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk;
+using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Adjuntos;
+using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Auth;
+using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Catalogos;
+using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.CobroDirecto;
+using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Csat;
+using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Ia;
+using EnlaceComercialPro.Modulos.Soporte.Servicios.Kb;
+using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Notificaciones;
+using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.PolizaLicencia;
+using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Resumen;
+using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Tiempo;
+using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Vinculos;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Http;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.AspNetCore.RateLimiting;
 
-namespace SynoBex.Modulos.Soporte.Controllers;
+namespace EnlaceComercialPro.Modulos.Soporte.Controllers;
 
 public partial class HelpDeskController : Controller
 {

@@ -16,22 +16,22 @@ using System.Threading.Tasks;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.Extensions.DependencyInjection;
-using SynoBex.Filters;
-using SynoBex.Modulos.Crm.Servicios;
-using SynoBex.Modulos.Crm.Servicios.ClientesLorlerel;
-using SynoBex.Modulos.Plataforma.Servicios;
-using SynoBex.Modulos.Soporte.Servicios.HelpDesk;
-using SynoBex.Modulos.Soporte.Servicios.HelpDesk.Adjuntos;
-using SynoBex.Modulos.Soporte.Servicios.HelpDesk.Auth;
-using SynoBex.Modulos.Soporte.Servicios.HelpDesk.Catalogos;
-using SynoBex.Modulos.Soporte.Servicios.HelpDesk.Csat;
-using SynoBex.Modulos.Soporte.Servicios.HelpDesk.Ia;
-using SynoBex.Modulos.Soporte.Servicios.HelpDesk.Tiempo;
-using SynoBex.Modulos.Soporte.Servicios.HelpDesk.PolizaLicencia;
-using SynoBex.Modulos.Soporte.Servicios.HelpDesk.Resumen;
-using SynoBex.Modulos.Soporte.Servicios.HelpDesk.Vinculos;
+using EnlaceComercialPro.Filters;
+using EnlaceComercialPro.Services.Crm;
+using EnlaceComercialPro.Modulos.Crm.Servicios.ClientesLorlerel;
+using EnlaceComercialPro.Modulos.Plataforma.Servicios;
+using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk;
+using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Adjuntos;
+using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Auth;
+using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Catalogos;
+using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Csat;
+using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Ia;
+using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Tiempo;
+using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.PolizaLicencia;
+using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Resumen;
+using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Vinculos;
 
-namespace SynoBex.Modulos.Soporte.Controllers
+namespace EnlaceComercialPro.Modulos.Soporte.Controllers
 {
     /// <summary>
     /// Help Desk (Crm/HelpDesk). Permiso requerido: CrmHelpDesk.Tickets.

@@ -9,15 +9,15 @@
 using System;
 using System.Linq;
 using System.Threading.Tasks;
-using SynoBex.Modulos.Soporte.Servicios.HelpDesk.PortalCliente;
-using SynoBex.Services;
+using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.PortalCliente;
+using EnlaceComercialPro.Services;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Http;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.AspNetCore.RateLimiting;
 using Microsoft.Data.SqlClient;
 
-namespace SynoBex.Modulos.Soporte.Controllers
+namespace EnlaceComercialPro.Modulos.Soporte.Controllers
 {
     // --- Portal del cliente ---
     // El cliente (rol Cliente) consulta y responde sus tickets.

@@ -14,6 +14,7 @@ using Microsoft.Extensions.Hosting;
 using Microsoft.Extensions.Logging;
 using Microsoft.Extensions.DependencyInjection;
 using EnlaceComercialPro.Modulos.Crm.Servicios;
+using EnlaceComercialPro.Services.Crm;
 
 namespace EnlaceComercialPro.Modulos.Soporte.Servicios.Alertas;
 

@@ -20,6 +20,7 @@ using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Estados;
 using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Sla;
 using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Tiempo;
 using EnlaceSuite.Shared;
+using EnlaceComercialPro.Services.Crm;
 
 namespace EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk;
 
@@ -214,7 +215,7 @@ public class HelpDeskRepository : IHelpDeskRepository
     /// <summary>
     /// Owner of the ticket (user and company), or null when the ticket is not found.
     /// </summary>
-    public async Task<(string Usuario, string Empresa)?> DuenoDeAsync(int idTicket)
+    public async Task<(string PermisoTipo, string PermisoOrigen)?> DuenoDeAsync(int idTicket)
     {
         using var c = _db.OpenConnection();
         // The nullable tuple makes a missing row come back as null rather than an empty tuple;
@@ -585,7 +586,7 @@ public class HelpDeskRepository : IHelpDeskRepository
         }
     }
 
-    public async Task<(bool Ok, string Tipo, string Observaciones)> AprobarCierreAsync(int idTicket, string usuario)
+    public async Task<(bool ok, string nuevoEstado, string destino)> AprobarCierreAsync(int idTicket, string usuario)
     {
         using var c = _db.OpenConnection();
         if (!await TomarBloqueoAsync(c, idTicket)) return (false, "", "");
@@ -631,7 +632,7 @@ public class HelpDeskRepository : IHelpDeskRepository
         }
     }
 
-    public async Task<(bool Ok, string Observaciones)> RechazarCierreAsync(int idTicket, string motivo, string usuario)
+    public async Task<(bool ok, string nuevoEstado)> RechazarCierreAsync(int idTicket, string motivo, string usuario)
     {
         // Unlike the request, an empty reason is allowed here; it only changes the wording of the
         // note.

@@ -8,7 +8,7 @@ namespace EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk;
 
 using EnlaceComercialPro.Modulos.Soporte.Modelos;
 
-public interface IHelpDeskRepository
+public partial interface IHelpDeskRepository
 {
     /// <summary>
     /// f carries the list criteria; soloDe and empOrigen are the same visibility filters that

@@ -5,6 +5,7 @@
 using EnlaceComercialPro.Modulos.Soporte.Modelos;
 
 namespace EnlaceComercialPro.Modulos.Soporte.Servicios.Licencias;
+using Licencia = EnlaceComercialPro.Modulos.Soporte.Modelos.Licencia;
 
 /// <summary>Acceso a datos de licencias.</summary>
 public interface ILicenciasRepository

@@ -11,8 +11,10 @@
 using Dapper;
 using EnlaceComercialPro.Modulos.Crm.Servicios;
 using EnlaceComercialPro.Modulos.Soporte.Modelos;
+using EnlaceComercialPro.Services.Crm;
 
 namespace EnlaceComercialPro.Modulos.Soporte.Servicios.Licencias;
+using Licencia = EnlaceComercialPro.Modulos.Soporte.Modelos.Licencia;
 
 public class LicenciasRepository : ILicenciasRepository
 {

@@ -60,7 +60,7 @@ namespace EnlaceComercialPro.Modulos.Soporte.Servicios.Polizas
         /// Devuelve (claseCss, textoEstado). Para la vista del ticket / tarjetas.</summary>
         public static (string Css, string Texto) Etiqueta(string? estadoReal) => estadoReal switch
         {
-            Vencida   => ("green", "Vencida"),
+            Vencida   => ("red", "Vencida"),
             PorVencer => ("orange", "Por vencer"),
             Agotada   => ("orange", "Agotada"),
             Cancelada => ("", "Cancelada"),

@@ -488,7 +488,7 @@ public class PolizaPdfService : IPolizaPdfService
     }
 
     /// <inheritdoc/>
-    public async Task<(bool ok, string? hmac, PolizaVerificacion? resumen)> ObtenerResumenAsync(int idPoliza)
+    public async Task<(bool Ok, string Mensaje, PolizaVerificacion? Resumen)> ObtenerResumenAsync(int idPoliza)
     {
         // Hands the verification page the current seal together with a summary; the caller does
         // the comparison.

@@ -10,6 +10,7 @@ using System.Globalization;
 using Dapper;
 using EnlaceComercialPro.Modulos.Crm.Servicios;
 using EnlaceComercialPro.Modulos.Soporte.Modelos;
+using EnlaceComercialPro.Services.Crm;
 
 namespace EnlaceComercialPro.Modulos.Soporte.Servicios.Polizas;
 
@@ -157,7 +158,7 @@ public class PolizasRepository : IPolizasRepository
             SELECT CAST(SCOPE_IDENTITY() AS INT)", req);
     }
 
-    public async Task<(decimal? Tarifa, decimal? TarifaHoraExtra, string? Ciclo, DateTime? Desde, DateTime? Hasta)?> DatosEdicionAsync(int id)
+    public async Task<(decimal?, decimal?, string, DateTime?, DateTime?)?> DatosEdicionAsync(int id)
     {
         using var conn = db.OpenConnection();
         // With no matching row, Dapper yields the default tuple, with all items null.

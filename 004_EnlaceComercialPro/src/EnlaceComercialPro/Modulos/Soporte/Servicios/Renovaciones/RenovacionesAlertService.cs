@@ -13,6 +13,7 @@ using EnlaceComercialPro.Services;
 using EnlaceComercialPro.Modulos.Crm.Servicios;
 using EnlaceComercialPro.Modulos.Crm.Servicios.Pipeline;
 using EnlaceComercialPro.Modulos.Plataforma.Servicios;
+using EnlaceComercialPro.Services.Crm;
 
 namespace EnlaceComercialPro.Modulos.Soporte.Servicios.Renovaciones;
 

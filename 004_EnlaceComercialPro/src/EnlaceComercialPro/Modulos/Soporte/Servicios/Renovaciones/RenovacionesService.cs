@@ -12,6 +12,7 @@ using Dapper;
 using EnlaceComercialPro.Modulos.Crm.Servicios;
 using EnlaceComercialPro.Modulos.Integraciones.Modelos;
 using EnlaceComercialPro.Modulos.Integraciones.Servicios;
+using EnlaceComercialPro.Services.Crm;
 
 namespace EnlaceComercialPro.Modulos.Soporte.Servicios.Renovaciones;
 

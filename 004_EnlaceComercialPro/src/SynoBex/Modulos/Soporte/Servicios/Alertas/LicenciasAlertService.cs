@@ -17,12 +17,12 @@ using Microsoft.Extensions.Configuration;
 using Microsoft.Extensions.DependencyInjection;
 using Microsoft.Extensions.Hosting;
 using Microsoft.Extensions.Logging;
-using SynoBex.Modulos.Crm.Servicios;
-using SynoBex.Modulos.Plataforma.Servicios;
-using SynoBex.Services;
+using EnlaceComercialPro.Services.Crm;
+using EnlaceComercialPro.Modulos.Plataforma.Servicios;
+using EnlaceComercialPro.Services;
 using Dapper;
 
-namespace SynoBex.Modulos.Soporte.Servicios.Alertas
+namespace EnlaceComercialPro.Modulos.Soporte.Servicios.Alertas
 {
     public class LicenciasAlertService : BackgroundService
     {

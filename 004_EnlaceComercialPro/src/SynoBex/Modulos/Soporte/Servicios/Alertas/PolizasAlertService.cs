@@ -13,11 +13,11 @@ using Microsoft.Extensions.Configuration;
 using Microsoft.Extensions.Hosting;
 using Microsoft.Extensions.Logging;
 using Microsoft.Extensions.DependencyInjection;
-using SynoBex.Modulos.Crm.Servicios;
-using SynoBex.Modulos.Plataforma.Servicios;
-using SynoBex.Services;
+using EnlaceComercialPro.Services.Crm;
+using EnlaceComercialPro.Modulos.Plataforma.Servicios;
+using EnlaceComercialPro.Services;
 
-namespace SynoBex.Modulos.Soporte.Servicios.Alertas;
+namespace EnlaceComercialPro.Modulos.Soporte.Servicios.Alertas;
 
 /// <summary>
 /// Servicio en background que envía alertas sobre pólizas por vencer o con horas agotadas.

@@ -9,11 +9,11 @@
  */
 using System.Data;
 using Dapper;
-using SynoBex.Modulos.Crm.Servicios;
-using SynoBex.Services;
-using SynoBex.Modulos.Soporte.Modelos;
+using EnlaceComercialPro.Services.Crm;
+using EnlaceComercialPro.Services;
+using EnlaceComercialPro.Modulos.Soporte.Modelos;
 
-namespace SynoBex.Modulos.Soporte.Servicios.HelpDesk;
+namespace EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk;
 
 /// <summary>
 /// Extras de Soporte: plantillas de respuesta, tickets recientes, timeline combinado, KPIs operativos de Soporte,
@@ -25,13 +25,13 @@ public partial class HelpDeskExtrasService : IHelpDeskExtrasService
     /// CRM context that opens both the support database connection and the Ecp connection that
     /// holds the Usuarios table.
     /// </summary>
-    private readonly Modulos.Crm.Servicios.ICrmDbContext _db;
+    private readonly ICrmDbContext _db;
     /// <summary>
     /// Optional; when it is null or its current company is blank, ListarAgentesAsync applies no
     /// company filter.
     /// </summary>
-    private readonly SynoBex.Services.ICompanyContext? _company;
-    public HelpDeskExtrasService(Modulos.Crm.Servicios.ICrmDbContext db, SynoBex.Services.ICompanyContext? company) { _db = db; _company = company; }
+    private readonly ICompanyContext? _company;
+    public HelpDeskExtrasService(ICrmDbContext db, ICompanyContext? company) { _db = db; _company = company; }
 
     /// <summary>
     /// Reads template rows ordered by name; the Eliminado flag is not part of this query.

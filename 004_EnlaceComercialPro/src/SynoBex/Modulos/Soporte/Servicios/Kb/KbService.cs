@@ -8,12 +8,12 @@
  */
 using Dapper;
 using Ganss.Xss;
-using SynoBex.Modulos.Crm.Servicios;
-using SynoBex.Modulos.Soporte.Modelos;
+using EnlaceComercialPro.Services.Crm;
+using EnlaceComercialPro.Modulos.Soporte.Modelos;
 using System.Globalization;
 using System.Text;
 
-namespace SynoBex.Modulos.Soporte.Servicios.Kb
+namespace EnlaceComercialPro.Modulos.Soporte.Servicios.Kb
 {
     public class KbService : IKbService
     {

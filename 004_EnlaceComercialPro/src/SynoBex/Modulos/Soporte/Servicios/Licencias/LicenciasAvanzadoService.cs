@@ -1,10 +1,10 @@
 using System.Data;
 using System.Security.Cryptography;
 using Dapper;
-using SynoBex.Modulos.Crm.Servicios;
-using SynoBex.Modulos.Soporte.Modelos;
+using EnlaceComercialPro.Services.Crm;
+using EnlaceComercialPro.Modulos.Soporte.Modelos;
 
-namespace SynoBex.Modulos.Soporte.Servicios.Licencias;
+namespace EnlaceComercialPro.Modulos.Soporte.Servicios.Licencias;
 
 public class LicenciasAvanzadoService : ILicenciasAvanzadoService
 {
@@ -265,7 +265,7 @@ public class LicenciasAvanzadoService : ILicenciasAvanzadoService
 
     public async Task CambiarEstatusAsync(int idLicencia, string nuevoEstatus, string? motivo, string? usuario)
     {
-        var permitidos = LicenciasRepository.EstatusValidos;
+        var permitidos = LicenciasRepository.EstatusAprobados;
         var nuevo = nuevoEstatus?.Trim() ?? "";
         if (Array.IndexOf(permitidos, nuevo) < 0)
             throw new ArgumentException("Estatus inválido. Valores permitidos: " + string.Join(", ", permitidos));

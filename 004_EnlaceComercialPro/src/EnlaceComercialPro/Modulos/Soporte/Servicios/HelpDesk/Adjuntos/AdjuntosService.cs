@@ -8,6 +8,7 @@
 using Dapper;
 using EnlaceComercialPro.Modulos.Crm.Servicios;
 using EnlaceComercialPro.Modulos.Soporte.Modelos;
+using EnlaceComercialPro.Services.Crm;
 
 namespace EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Adjuntos;
 
@@ -147,7 +148,7 @@ public class AdjuntosService : IAdjuntosService
     /// y valida que sigue dentro de la carpeta de adjuntos (defensa contra path
     /// traversal por si <c>RutaRelativa</c> fuera manipulada en BD).
     /// </summary>
-    public async Task<(string RutaFisica, AdjuntoItem Adjunto)?> ObtenerParaDescargaAsync(int idAdjunto)
+    public async Task<(string Ruta, AdjuntoItem Item)?> ObtenerParaDescargaAsync(int idAdjunto)
     {
         using var conn = _db.OpenConnection();
         var fila = await conn.QueryFirstOrDefaultAsync<(int IdAdjunto, int IdTicket, int? IdMensaje,

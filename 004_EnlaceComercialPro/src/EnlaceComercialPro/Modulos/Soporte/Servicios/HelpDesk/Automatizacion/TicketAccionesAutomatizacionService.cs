@@ -4,7 +4,7 @@
  * call order.
  */
 using Dapper;
-using EnlaceComercialPro.Base.Datos;
+using EnlaceComercialPro.Services.Crm;
 using EnlaceComercialPro.Modulos.Crm.Servicios;
 using Microsoft.Data.SqlClient;
 

@@ -10,6 +10,7 @@ using EnlaceComercialPro.Modulos.Crm.Servicios;
 using EnlaceComercialPro.Modulos.Soporte.Modelos;
 using System.Data;
 using System.Linq;
+using EnlaceComercialPro.Services.Crm;
 
 namespace EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Catalogos;
 

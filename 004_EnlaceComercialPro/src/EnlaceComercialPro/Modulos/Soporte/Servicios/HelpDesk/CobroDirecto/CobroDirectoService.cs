@@ -14,6 +14,7 @@ using EnlaceComercialPro.Modulos.Crm.Servicios.Configuracion;
 using EnlaceComercialPro.Modulos.Crm.Servicios.Cotizaciones;
 using EnlaceComercialPro.Modulos.Plataforma.Servicios;
 using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.PolizaLicencia;
+using EnlaceComercialPro.Services.Crm;
 
 namespace EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.CobroDirecto
 {

@@ -11,6 +11,7 @@ using EnlaceComercialPro.Modulos.Crm.Servicios;
 using EnlaceComercialPro.Modulos.Crm.Servicios.Outbox;
 using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Notificaciones;
 using Microsoft.AspNetCore.Http;
+using EnlaceComercialPro.Services.Crm;
 
 namespace EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Csat;
 
@@ -78,7 +79,7 @@ public class CsatTriggerService : ICsatTriggerService
 
             // Evita duplicados: si ya se envio o contesto, no reenviar (salvo forzar).
             var invExistente = await _csat.ObtenerPorTicketAsync(idTicket);
-            if (!forzar && invExistente != null && invExistente.Confirmacion != 0 && invExistente.EmailEnviado != 1)
+            if (!forzar && invExistente != null && (invExistente.Confirmacion != null || invExistente.EmailEnviado != null))
             {
                 _logger.LogWarning("CSAT: ticket {Id} ya tiene encuesta, no se reenvia.", idTicket);
                 return 0;
@@ -149,7 +150,7 @@ public class CsatTriggerService : ICsatTriggerService
             string asunto = render?.Asunto ?? $"Ticket #{idTicket} - Evalua tu experiencia";
             // The fallback body reuses the same encoded name, title, history block and link that
             // were passed to the template.
-            string cuerpo = render?.HtmlCuerpo ?? $@"
+            string cuerpo = render?.Cuerpo ?? $@"
 <p>Hola {nombre},</p>
 <p>Tu ticket ""{titulo}"" (#{idTicket}) ha sido cerrado. Nos interesa mucho conocer tu experiencia:
 qué tan buena fue la atención. Solo toma un par de minutos.</p>

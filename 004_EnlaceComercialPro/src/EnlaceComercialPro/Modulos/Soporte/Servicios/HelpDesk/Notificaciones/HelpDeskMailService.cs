@@ -16,6 +16,7 @@ using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.TicketChat;
 using EnlaceComercialPro.Services;
 using Microsoft.AspNetCore.Http;
 using Microsoft.Extensions.Configuration;
+using EnlaceComercialPro.Services.Crm;
 
 namespace EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Notificaciones;
 

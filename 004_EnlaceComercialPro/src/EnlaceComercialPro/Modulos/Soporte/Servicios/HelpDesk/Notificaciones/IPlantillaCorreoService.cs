@@ -20,7 +20,7 @@ public interface IPlantillaCorreoService
     /// <summary>
     /// Returns a message alongside the flag, so the admin screen can show the outcome of a save.
     /// </summary>
-    Task<(bool Ok, string Mensaje)> GuardarAdminAsync(PlantillaCorreoGuardarDto dto);
+    Task<(bool ok, string? error)> GuardarAdminAsync(PlantillaCorreoGuardarDto dto);
 
     /// <summary>Renderiza evento + modelo → (asunto, cuerpo HTML de contenido). Null si falla el parseo.</summary>
     Task<(string Asunto, string Cuerpo)?> RenderAsync(string evento, object modelo, string? empresa = null);
@@ -31,5 +31,5 @@ public interface IPlantillaCorreoService
     Task<bool> EsCierreManualAsync();
 
     /// <summary>Preview sin enviar: asunto+cuerpo final.</summary>
-    (bool Ok, string Asunto, string CuerpoHtml, string Error) Preview(string evento, string? asunto, string cuerpoHtml);
+    (bool ok, string? error, string asunto, string cuerpo) Preview(string evento, string asunto, string cuerpoHtml);
 }

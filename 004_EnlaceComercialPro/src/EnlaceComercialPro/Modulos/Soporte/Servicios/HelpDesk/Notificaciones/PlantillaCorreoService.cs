@@ -13,6 +13,7 @@ using Dapper;
 using EnlaceComercialPro.Modulos.Crm.Servicios;
 using Scriban;
 using Scriban.Runtime;
+using EnlaceComercialPro.Services.Crm;
 
 namespace EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Notificaciones
 {
@@ -266,7 +267,7 @@ namespace EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Notificaciones
         /// y el notificador usa su texto predeterminado. Jamás lanza (red de seguridad):
         /// cualquier error de BD o de render devuelve null.
         /// </summary>
-        public async Task<(string asunto, string cuerpoHtml)?> RenderAsync(string evento, object modelo, string? empresa = null)
+        public async Task<(string Asunto, string Cuerpo)?> RenderAsync(string evento, object modelo, string? empresa = null)
         {
             // Every path returns either a rendered pair or null, so the notifier can always fall
             // back to its default text.

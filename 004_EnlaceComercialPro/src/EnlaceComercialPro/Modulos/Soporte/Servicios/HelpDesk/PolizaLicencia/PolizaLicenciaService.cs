@@ -15,6 +15,7 @@ using System;
 using System.Data;
 using System.Linq;
 using System.Threading.Tasks;
+using EnlaceComercialPro.Services.Crm;
 
 namespace EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.PolizaLicencia;
 /// <summary>

@@ -18,6 +18,7 @@ using System.Linq;
 using System.Net.Mail;
 using System.Text;
 using System.Threading.Tasks;
+using EnlaceComercialPro.Services.Crm;
 
 namespace EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Resumen
 {
@@ -50,7 +51,7 @@ namespace EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Resumen
         /// case-insensitively after trimming. With true, any well-formed address is accepted.
         /// usuario is passed on to the repository when the sending is recorded.
         /// </summary>
-        public async Task<(bool ok, string error)> EnviarAsync(
+        public async Task<(bool ok, string mensaje)> EnviarAsync(
             int idTicket,
             EnviarResumenReq req,
             string usuario,

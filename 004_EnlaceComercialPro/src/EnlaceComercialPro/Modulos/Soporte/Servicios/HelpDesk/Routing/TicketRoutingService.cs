@@ -13,6 +13,7 @@ using EnlaceComercialPro.Modulos.Crm.Servicios;
 using EnlaceComercialPro.Modulos.Crm.Servicios.Automatizacion;
 using EnlaceComercialPro.Modulos.Crm.Servicios.Configuracion;
 using Microsoft.Extensions.Logging;
+using EnlaceComercialPro.Services.Crm;
 
 namespace EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Routing
 {

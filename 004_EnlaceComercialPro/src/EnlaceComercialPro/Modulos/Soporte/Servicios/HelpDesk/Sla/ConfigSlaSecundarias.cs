@@ -9,6 +9,7 @@
 using System.Data;
 using Dapper;
 using EnlaceComercialPro.Modulos.Crm.Servicios;
+using EnlaceComercialPro.Services.Crm;
 
 namespace EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Sla;
 

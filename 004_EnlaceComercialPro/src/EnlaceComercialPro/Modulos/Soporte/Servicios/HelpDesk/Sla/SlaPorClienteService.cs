@@ -10,6 +10,7 @@ using System.Data;
 using Dapper;
 using EnlaceComercialPro.Modulos.Crm.Servicios;
 using EnlaceComercialPro.Modulos.Crm.Servicios.Empresas;
+using EnlaceComercialPro.Services.Crm;
 
 namespace EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Sla
 {
@@ -123,9 +124,9 @@ namespace EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Sla
                 // runtime. The prefix in Origen shows which tier produced the result.
                 if (cfgPrioridad != null)
                     return new SlaCalculado(
-                        RespondeMin: (int)cfgPrioridad.minutosRespuesta,
-                        ResuelveMin: (int)cfgPrioridad.minutosResolucion,
-                        Origen: "Cliente:" + (string)cfgPrioridad.nombre);
+                        MinutosRespuesta: (int)cfgPrioridad.minutosRespuesta,
+                        MinutosResolucion: (int)cfgPrioridad.minutosResolucion,
+                        FuenteRegla: "Cliente:" + (string)cfgPrioridad.nombre);
             }
 
             // Si hay nivelPoliza → busca config para la póliza
@@ -141,9 +142,9 @@ namespace EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Sla
 
                 if (cfgPoliza != null)
                     return new SlaCalculado(
-                        RespondeMin: (int)cfgPoliza.minutosRespuesta,
-                        ResuelveMin: (int)cfgPoliza.minutosResolucion,
-                        Origen: "Póliza:" + (string)cfgPoliza.nombre);
+                        MinutosRespuesta: (int)cfgPoliza.minutosRespuesta,
+                        MinutosResolucion: (int)cfgPoliza.minutosResolucion,
+                        FuenteRegla: "Póliza:" + (string)cfgPoliza.nombre);
             }
 
             // Config genérica del sistema
@@ -156,15 +157,15 @@ namespace EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Sla
             // A generic rule is an active row with neither a company nor a level set.
             if (cfgGenerica != null)
                 return new SlaCalculado(
-                    RespondeMin: (int)cfgGenerica.minutosRespuesta,
-                    ResuelveMin: (int)cfgGenerica.minutosResolucion,
-                    Origen: "Genérico:" + (string)cfgGenerica.nombre);
+                    MinutosRespuesta: (int)cfgGenerica.minutosRespuesta,
+                    MinutosResolucion: (int)cfgGenerica.minutosResolucion,
+                    FuenteRegla: "Genérico:" + (string)cfgGenerica.nombre);
 
             // Sin config específica → defaults puros
             return new SlaCalculado(
-                RespondeMin: DefaultResponde(prioridad),
-                ResuelveMin: DefaultResuelve(prioridad),
-                Origen: "default");
+                MinutosRespuesta: DefaultResponde(prioridad),
+                MinutosResolucion: DefaultResuelve(prioridad),
+                FuenteRegla: "default");
         }
 
         // ──────────────────────────────────────────────────────────────────

@@ -13,6 +13,7 @@ using EnlaceComercialPro.Modulos.Crm.Servicios;
 using EnlaceComercialPro.Modulos.Plataforma.Servicios;
 using EnlaceComercialPro.Modulos.Soporte.Modelos;
 using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.PolizaLicencia;
+using EnlaceComercialPro.Services.Crm;
 
 namespace EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Tiempo;
 
@@ -72,7 +73,7 @@ public class TiempoService : ITiempoService
     /// not counted in the totals. Only TotalMinutos is wrapped in COALESCE, so the billable and
     /// non-billable sums come back NULL for a ticket with no entries.
     /// </summary>
-    public async Task<(IReadOnlyList<TiempoLogItem> Log, TiempoTotalTicket Total)> ListarPorTicketAsync(int idTicket)
+    public async Task<(IReadOnlyList<TiempoLogItem> Items, TiempoTotalTicket Total)> ListarPorTicketAsync(int idTicket)
     {
         using var conn = _db.OpenConnection();
 

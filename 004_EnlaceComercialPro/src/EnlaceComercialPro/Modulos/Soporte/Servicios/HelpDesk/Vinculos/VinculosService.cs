@@ -7,6 +7,7 @@
 using Dapper;
 using EnlaceComercialPro.Modulos.Crm.Servicios;
 using EnlaceComercialPro.Modulos.Soporte.Modelos;
+using EnlaceComercialPro.Services.Crm;
 
 namespace EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Vinculos;
 
@@ -83,7 +84,7 @@ SELECT SCOPE_IDENTITY();",
         return n > 0;
     }
 
-    public async Task<(int TicketA, int TicketB)?> TicketsDeAsync(int idVinculo)
+    public async Task<(int, int)?> TicketsDeAsync(int idVinculo)
     {
         using var cn = _db.OpenConnection();
         var row = await cn.QueryFirstOrDefaultAsync<dynamic>(

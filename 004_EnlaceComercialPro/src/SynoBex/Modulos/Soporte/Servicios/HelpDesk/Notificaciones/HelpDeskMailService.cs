@@ -5,10 +5,10 @@
  * message. Both methods swallow every exception and only log a warning.
  */
 using Dapper;
-using SynoBex.Modulos.Crm.Servicios.Outbox;
+using EnlaceComercialPro.Modulos.Crm.Servicios.Outbox;
 using Microsoft.Extensions.Logging;
 
-namespace SynoBex.Modulos.Soporte.Servicios.HelpDesk.Notificaciones;
+namespace EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Notificaciones;
 
 public partial class HelpDeskMailService : IHelpDeskMailService
 {

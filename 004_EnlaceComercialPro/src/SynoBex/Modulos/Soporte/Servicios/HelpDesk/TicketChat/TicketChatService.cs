@@ -7,12 +7,12 @@
  * with a conditional UPDATE on the ticket row.
  */
 using Dapper;
-using SynoBex.Modulos.Crm.Servicios;
-using SynoBex.Modulos.Plataforma.Servicios;
+using EnlaceComercialPro.Services.Crm;
+using EnlaceComercialPro.Modulos.Plataforma.Servicios;
 using System.Data;
 using System.Security.Cryptography;
 
-namespace SynoBex.Modulos.Soporte.Servicios.HelpDesk.TicketChat
+namespace EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.TicketChat
 {
     /// <summary>Contexto del ticket resuelto por token.</summary>
     public class TicketChatContexto
