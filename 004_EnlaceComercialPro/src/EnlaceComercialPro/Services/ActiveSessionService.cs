@@ -168,6 +168,10 @@ public class ActiveSessionService
     /// <summary>
     /// Returns a new list sorted by full name, but its elements are the live records.
     /// </summary>
+    /// <summary>User name and session token ("SessionToken" claim) of a signed-in principal.</summary>
+    public static (string? Usuario, string? Token) LeerContexto(System.Security.Claims.ClaimsPrincipal user)
+        => (user?.Identity?.Name, user?.FindFirst("SessionToken")?.Value);
+
     public IReadOnlyList<SesionActiva> GetSesionesActivas() =>
         _sesiones.Values.OrderBy(s => s.NombreCompleto).ToList();
 

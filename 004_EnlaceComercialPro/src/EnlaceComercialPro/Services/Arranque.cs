@@ -118,6 +118,16 @@ public static class Arranque
         services.AddSingleton<NominaConnection>();
         services.AddSingleton<INominaEmpresaCatalog, NominaEmpresaCatalog>();
         services.AddSingleton<PersonalBases>();
+        services.AddScoped<INominaCompanyContext, NominaCompanyContext>();
+        services.AddScoped<IPersonalContext, PersonalContext>();
+        services.AddScoped<IPersonalConnectionAccessor, PersonalConnectionAccessor>();
+        services.AddScoped<IAccesoAppChofer, AccesoAppChofer>();
+        services.AddScoped<ITotp2FAService, Totp2FAService>();
+        services.AddSingleton<ActiveSessionService>();
+        services.AddSingleton<IEmpresaDiscoveryService, EmpresaDiscoveryService>();
+        services.AddScoped<CuentaServicio>();
+        services.AddScoped<IPushService, PushService>();
+        services.AddScoped<INotificacionesService, NotificacionesService>();
         services.AddScoped<LicenciaEstadoServicio>();
         services.AddScoped<SistemaEstadoServicio>();
         services.AddSingleton<EnlaceComercialPro.Modulos.Plataforma.Datos.IConexionMaestra, EnlaceComercialPro.Modulos.Plataforma.Datos.ConexionMaestra>();

@@ -3,7 +3,7 @@
  * logout, and an admin view of the public link base. CuentaServicio does the credential checks,
  * password changes and token handling. The controller turns each service result into a view, a
  * redirect or a cookie sign-in. State between requests travels in TempData: the login POST seeds
- * ChangePassword:* or Twofa:* keys with a UTC timestamp, and the change-password actions read them
+ * ChangePassword:* keys, or the preAuth* keys AccountTotpController reads, with a UTC timestamp, and the change-password actions read them
  * with Peek so they survive until cleared. A session is tracked in ActiveSessionService only when
  * sign-in completes, and that tracking ends on logout.
  */
@@ -142,11 +142,11 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
                 // issued on these paths.
                 case PasoLogin.Enrolar2FA:
                     GuardarPreAuth(r);
-                    return Redirect("/Account/Twofa/Enroll");
+                    return Redirect("/Account/Totp/EnrollForzado");
 
                 case PasoLogin.Reto2FA:
                     GuardarPreAuth(r);
-                    return Redirect("/Account/Twofa/Verify");
+                    return Redirect("/Account/Totp");
             }
 
             // paso == Autenticado: solo se monta la cookie aquí, en el último instante
@@ -189,19 +189,44 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
 
         /// <summary>
         /// Claims are flattened to a JSON list of [type, value] pairs because TempData holds simple
-        /// values. Live is the string inverse of SinComercial, and every key gets the same "O" UTC
-        /// timestamp format.
+        /// values. preAuthSinEmpresa is "1" when SinComercial holds; the timestamp is "O" UTC.
         /// </summary>
         private void GuardarPreAuth(ResultadoLogin r)
         {
-            TempData["Twofa:IdUsuario"] = r.Usuario;
-            TempData["Twofa:Claims"] = JsonSerializer.Serialize(
+            TempData["preAuthToken"] = r.Usuario;
+            TempData["preAuthUserName"] = r.Usuario;
+            TempData["preAuthClaims"] = JsonSerializer.Serialize(
                 r.Claims.Select(c => new[] { c.Type, c.Value }).ToList()
             );
-            TempData["Twofa:Live"] = (r.SinComercial ? "false" : "true");
-            TempData["Twofa:Destino"] = r.Destino;
-            TempData["Twofa:Ts"] = DateTime.UtcNow.ToString("O");
+            TempData["preAuthSinEmpresa"] = (r.SinComercial ? "1" : "0");
+            TempData["preAuthReturn"] = r.Destino;
+            TempData["preAuthTimestamp"] = DateTime.UtcNow.ToString("O");
             TempData["Twofa:Label"] = $"{r.Usuario} · Enlace";
+        }
+
+        // Carried from the older AccountController (EnlaceComercialPro.Controllers), which stays out of the build.
+        [HttpPost("VerifyPassword")]
+        [Authorize]
+        public async Task<IActionResult> VerifyPassword([FromForm] string password)
+        {
+            string usuario = User.Identity?.Name ?? string.Empty;
+            if (string.IsNullOrWhiteSpace(usuario) || string.IsNullOrWhiteSpace(password) || password.Length < 6)
+                return Json(new { ok = false });
+
+            string connectionString = _config.GetSecureConnectionString("ConexionIBC") ?? string.Empty;
+            using var db = new Microsoft.Data.SqlClient.SqlConnection(connectionString);
+
+            string? passHash = await Dapper.SqlMapper.ExecuteScalarAsync<string>(db,
+                "SELECT Password FROM ECP_Usuarios WHERE Usuario = @user AND Activo = 1",
+                new { user = usuario });
+
+            bool valid = false;
+            if (!string.IsNullOrEmpty(passHash) && passHash.StartsWith("$2"))
+            {
+                valid = BCrypt.Net.BCrypt.Verify(password, passHash);
+            }
+
+            return Json(new { ok = valid });
         }
 
         [HttpGet("AccessDenied")]
@@ -298,7 +323,7 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
             {
                 await _cuenta.CerrarSesionAsync(
                     User.Identity?.Name ?? "",
-                    User.FindFirst(ClaimTypes.Role)?.Value,
+                    User.FindFirst(System.Security.Claims.ClaimTypes.Role)?.Value,
                     ObtenerIpDelCliente()
                 );
             }
@@ -370,7 +395,7 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
         /// <summary>
         /// The public base is resolved from the current request together with configuration.
         /// </summary>
-        private string ResolvePublicBaseUrl() => Helpers.PublicUrlHelper.ResolvePublicBaseUrl(Request, _config);
+        private string ResolvePublicBaseUrl() => PublicUrlHelper.ResolveBaseUrl(Request, _config);
 
         /// <summary>
         /// Devuelve la URL pública base que esta instancia va a usar para generar enlaces, junto con los datos de la petición

@@ -14,7 +14,6 @@ using Microsoft.Extensions.Configuration;
 using Microsoft.Extensions.Logging;
 using EnlaceComercialPro.Modulos.Plataforma.Datos;
 using EnlaceComercialPro.Services;
-using SistFrontendPyme.Modulos.General.Data;
 
 namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
 {

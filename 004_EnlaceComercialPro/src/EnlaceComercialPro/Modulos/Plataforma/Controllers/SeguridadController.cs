@@ -6,7 +6,6 @@
  */
 using System.Linq;
 using EnlaceComercialPro.Modulos.Plataforma.Servicios;
-using EnlaceComercialPro.Shield;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
 namespace EnlaceComercialPro.Modulos.Plataforma.Controllers

@@ -12,7 +12,7 @@ public static class ArranqueDatos
 {
     public static (int Version, int Compat) VersionYCompatibilidad(SqlConnection c)
     {
-        using var cmd = new SqlCommand("SHOW server_version_num; SHOW server_version;", c);
+        using var cmd = new SqlCommand("SELECT CAST(SERVERPROPERTY('ProductMajorVersion') AS int), (SELECT compatibility_level FROM sys.databases WHERE name = DB_NAME());", c);
         using var r = cmd.ExecuteReader();
         r.Read();
         // A DBNull in either column becomes 0 rather than throwing.
@@ -23,7 +23,7 @@ public static class ArranqueDatos
 
     public static void SubirCompatibilidad130(SqlConnection c)
     {
-        using var cmd = new SqlCommand("SET compatibility_level = 130;", c);
+        using var cmd = new SqlCommand("ALTER DATABASE CURRENT SET COMPATIBILITY_LEVEL = 130;", c);
         cmd.ExecuteNonQuery();
     }
 

@@ -9,7 +9,6 @@
  */
 using System.Globalization;
 using Dapper;
-using EnlaceComercialPro.Infraestructura.Datos;
 using EnlaceComercialPro.Modulos.Plataforma.Modelos;
 using Microsoft.Data.SqlClient;
 

@@ -9,6 +9,7 @@
 using System.Data;
 using System.Security.Cryptography;
 using Dapper;
+using EnlaceComercialPro.Modulos.Plataforma.Datos;
 using EnlaceComercialPro.Modulos.Plataforma.Modelos;
 using Microsoft.Data.SqlClient;
 
@@ -35,7 +36,7 @@ public sealed class AccesoAppChofer : IAccesoAppChofer
     public async Task<List<AppChoferEstadoFila>> EstadoAsync(string empresa)
     {
         using var db = new SqlConnection(Central);
-        return await AppChoferDatos.EstadoOperadoresAsync(db, empresa);
+        return await AppChoferDatos.EstadoAsync(db, empresa);
     }
 
     public async Task<AppChoferResultado> ActivarAsync(string empresa, int operadorId, string telefono, string nombre, string quien, string ip)
@@ -59,7 +60,7 @@ public sealed class AccesoAppChofer : IAccesoAppChofer
         // This call comes inside the transaction and before the user lookup, keyed by the prefix
         // plus the normalised username.
         await db.BloquearUsuarioAppAsync(tx, AppChoferColumnas.PrefijoBloqueo + username, AppChoferColumnas.BloqueoTimeoutMs);
-        AppChoferUsuarioRow? usr = await db.ObtenerUsuarioPorUserAsync(tx, username);
+        AppChoferUsuarioRow? usr = await AppChoferDatos.UsuarioAsync(db, tx, username);
 
         // The licence quota is checked only for a new or inactive user, so re-issuing a PIN to an
         // already active user never uses up a slot.
@@ -83,20 +84,20 @@ public sealed class AccesoAppChofer : IAccesoAppChofer
                 return new AppChoferResultado(false, null, null, AppChoferMensajes.ConflictoUsuario, true);
             }
             idUsuario = usr.IdUsuario;
-            await db.RenovarPinYClaveAsync(tx, idUsuario, EnlaceComercialPro.Services.PasswordHasher.Hash(pin), nombreUsuario);
-            await db.MarcarSistemaOwnedAsync(tx, idUsuario, quien);
+            await AppChoferDatos.ActualizarUsuarioChoferAsync(db, tx, idUsuario, EnlaceComercialPro.Services.PasswordHasher.Hash(pin), nombreUsuario);
+            await AppChoferDatos.RevocarDispositivosPorPinAsync(db, tx, idUsuario, quien);
         }
         else
         {
-            idUsuario = await db.InsertarUsuarioAppChoferAsync(tx, username, EnlaceComercialPro.Services.PasswordHasher.Hash(pin), nombreUsuario, AppChoferColumnas.RolOperador, empresa);
+            idUsuario = await AppChoferDatos.InsertarUsuarioChoferAsync(db, tx, username, EnlaceComercialPro.Services.PasswordHasher.Hash(pin), nombreUsuario, AppChoferColumnas.RolOperador, empresa);
         }
 
-        await db.VincularUsuarioOperadorAsync(tx, idUsuario, empresa, operadorId, quien);
+        await AppChoferDatos.LigarYHabilitarAsync(db, tx, idUsuario, empresa, operadorId, quien);
 
         tx.Commit();
 
         // The role cache is cleared only after the commit, so its next read sees the new link.
-        RolesCache.Invalidar(idUsuario);
+        EnlaceComercialPro.Services.Movil.MovilAuthCache.InvalidarUsuario(idUsuario);
 
         // The audit entry uses the untruncated name.
         await EscribirBitacora(db, quien, AppChoferMensajes.BitacoraConcesionAct, $"{AppChoferMensajes.BitacoraOperador} {operadorId} → {nombre}; {AppChoferMensajes.BitacoraEmpresa} {empresa}", ip);
@@ -109,14 +110,14 @@ public sealed class AccesoAppChofer : IAccesoAppChofer
     {
         using var db = new SqlConnection(Central);
         await db.OpenAsync();
-        var ids = await db.LiberarOperadorAsync(empresa, operadorId);
+        var ids = await AppChoferDatos.UsuariosDelOperadorAsync(db, empresa, operadorId);
         // When no ids are released, the method returns 0 and writes no audit entry.
         if (ids.Count == 0) return 0;
         foreach (var idx in ids)
         {
             // Each id is handled with its own call, outside any transaction.
-            await db.QuitarRolUsuarioAsync(idx, AppChoferColumnas.RolOperador, quien);
-            RolesCache.Invalidar(idx);
+            await AppChoferDatos.RevocarAccesoAsync(db, idx, AppChoferColumnas.RolOperador, quien);
+            EnlaceComercialPro.Services.Movil.MovilAuthCache.InvalidarUsuario(idx);
         }
         await EscribirBitacora(db, quien, AppChoferMensajes.BitacoraConcesionRev, $"{AppChoferMensajes.BitacoraOperador} {operadorId}; {AppChoferMensajes.BitacoraEmpresa} {empresa}", ip);
         return ids.Count;
@@ -128,7 +129,7 @@ public sealed class AccesoAppChofer : IAccesoAppChofer
         {
             // La bitácora es best-effort: un fallo al registrar
             // no debe tumbar la operación de negocio.
-            await BitacoraRepository.RegistrarAsync(db, quien, accion, detalle, ip);
+            await AppChoferDatos.BitacoraAsync(db, quien, accion, detalle, ip);
         }
         catch
         {

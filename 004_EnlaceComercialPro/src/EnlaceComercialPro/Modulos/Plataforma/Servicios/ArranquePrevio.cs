@@ -7,8 +7,6 @@
  * catch their errors, so start-up continues past them. The steps pass state to each other only
  * through files, the registry and process environment variables.
  */
-using EnlaceSuite.Shared.Cliente;
-using EnlaceSuite.Shared.Esquema;
 using System.Diagnostics;
 using System.Runtime.InteropServices;
 using System.Security.Cryptography;

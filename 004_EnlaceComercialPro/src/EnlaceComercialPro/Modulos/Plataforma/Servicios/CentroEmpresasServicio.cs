@@ -16,12 +16,11 @@ using Microsoft.Data.SqlClient;
 using Microsoft.Extensions.Configuration;
 using Microsoft.Extensions.Logging;
 using EnlaceComercialPro.Models;
-using EnlaceComercialPro.Modulos.Personal.Data;
+using EnlaceComercialPro.Modulos.Personal.Datos;
 using EnlaceComercialPro.Modulos.Personal.Servicios;
 using EnlaceComercialPro.Modulos.Plataforma.Datos;
 using EnlaceComercialPro.Modulos.Plataforma.Modelos;
 using EnlaceComercialPro.Services;
-using EnlaceComercialPro.Services.Britevex;
 using EnlaceComercialPro.Services.Maestra;
 
 namespace EnlaceComercialPro.Modulos.Plataforma.Servicios;

@@ -15,8 +15,6 @@ using Microsoft.Extensions.DependencyInjection;
 using System.Security.Claims;
 using EnlaceComercialPro.Models;
 using EnlaceComercialPro.Modulos.Plataforma.Modelos;
-using EnlaceComercialPro.Modulos.Portal.Servicios;
-using EnlaceComercialPro.Old_App_Code;
 using EnlaceComercialPro.Services;
 
 namespace EnlaceComercialPro.Modulos.Plataforma.Servicios;

@@ -10,12 +10,9 @@
  * PantallaAsync gathers everything the management screen needs and falls back to empty or null
  * lists when an optional source fails.
  */
-using EnlaceComercialPro.Discovery;
 using EnlaceComercialPro.Modulos.Plataforma.Modelos;
 using EnlaceComercialPro.Services;
 using EnlaceComercialPro.Services.Contabilidad;
-using EnlaceComercialPro.Services.Payroll;
-using EnlaceSuite.Shared.Retail.Services.Payroll;
 using Microsoft.AspNetCore.Http;
 using Microsoft.Data.SqlClient;
 using Microsoft.Extensions.Configuration;

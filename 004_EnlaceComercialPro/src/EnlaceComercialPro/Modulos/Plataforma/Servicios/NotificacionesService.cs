@@ -177,8 +177,8 @@ SELECT CAST(SCOPE_IDENTITY() AS INT);",
 
                     // The subject is the notification title behind a fixed bracketed prefix.
                     await _smtp.EnviarConCuentaOSistemaAsync(
-                        idCuenta: null, emailDestino: email, asunto: $"[Zentalor] {titulo}",
-                        cuerpoHtml: html);
+                        accountId: null, toEmail: email, subject: $"[Zentalor] {titulo}",
+                        htmlBody: html);
                 }
             }
             catch (Exception ex)

@@ -11,7 +11,6 @@ using System.Net;
 using System.Net.Http.Headers;
 using System.Text.Json;
 using EnlaceComercialPro.Modulos.Plataforma.Modelos;
-using EnlaceSuite.Shared.Configuracion;
 
 namespace EnlaceComercialPro.Modulos.Plataforma.Servicios;
 

@@ -60,7 +60,7 @@ public static class PlataformaServiceCollectionExtensions
         // across both methods.
         services.AddHostedService<NotificacionesLimpiezaService>();
 
-        services.AddScoped<ITotp2FAService, ServicioTotp2FA>();
+        services.AddScoped<ITotp2FAService, Totp2FAService>();
 
         services.AddScoped<IPlantillaDocService, PlantillaDocService>();
         services.AddScoped<IContraReciboTemplateService, ContraReciboTemplateService>();
@@ -164,7 +164,7 @@ public static class PlataformaServiceCollectionExtensions
 
         services.AddScoped<EmbeddingService>();
         services.AddScoped<SmtpEmailService>();
-        services.AddSingleton<ILicenseService, ServicioLicencia>();
+        services.AddSingleton<ILicenseService, SynoBex.Services.LicenseService>();
         services.AddSingleton<AppStateService>();
         services.AddSingleton<ActiveSessionService>();
         services.AddSingleton<BridgePoolRegistry>();

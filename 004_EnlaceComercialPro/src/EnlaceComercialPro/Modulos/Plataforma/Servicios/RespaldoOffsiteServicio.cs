@@ -2,7 +2,6 @@
 //El refresh-token y la passphrase se guardan encriptados; nunca se exponen en el estado.
 using Dapper;
 using EnlaceComercialPro.Modulos.Plataforma.Modelos;
-using EnlaceSuite.Shared.Sistema;
 using Microsoft.Data.SqlClient;
 using System.Net.Http.Headers;
 using System.Text;

@@ -55,6 +55,10 @@ public static class EstadoSesionUsuariosCache
 
     public static void Guardar(int idUsuario, string permisos, string rol, bool activo, string stamp) =>
         Cache[idUsuario] = new Estado(permisos, rol, activo, stamp, DateTime.UtcNow + Vigencia);
+
+    public static void Invalidar(int idUsuario) => Cache.TryRemove(idUsuario, out _);
+
+    public static void Limpiar() => Cache.Clear();
 }
 
 /// <summary>Llaves de rol de la pantalla de licencia.</summary>

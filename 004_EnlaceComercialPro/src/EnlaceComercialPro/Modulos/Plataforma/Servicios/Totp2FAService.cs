@@ -29,13 +29,13 @@ internal class Totp2FAService : ITotp2FAService
     private readonly IConfiguration _config;
     public Totp2FAService(IConfiguration config) { _config = config; }
 
-    private SqlConnection Conexion() => new(DockerA3Seeder.ExtraerSoloCadena(_config.GetConnectionString("DefaultConnection") ?? ""));
+    private SqlConnection Conexion() => new(EnlaceComercialPro.Services.SecureConfigService.Decrypt(_config.GetConnectionString("DefaultConnection") ?? ""));
 
     public async Task<(string secreto, string otpUri, string[] backupCodes)> IniciarSetupAsync(string usuario, string emisor = "EnlaceComercialPro")
     {
         var secretoRaw = KeyGeneration.GenerateRandomKey(20);
         var secreto = Base32Encoding.ToString(secretoRaw);
-        var secretoProtegido = DockerA3Seeder.ProtegerCadena(secreto);
+        var secretoProtegido = EnlaceComercialPro.Services.SecureConfigService.Encrypt(secreto);
 
         var backupCodes = new string[10];
         var backupHashes = new string[10];
@@ -93,7 +93,7 @@ internal class Totp2FAService : ITotp2FAService
             new { u = usuario });
         if (string.IsNullOrWhiteSpace(secretoGuardado)) return false;
 
-        var secreto = DockerA3Seeder.ExtraerSoloCadena(secretoGuardado);
+        var secreto = EnlaceComercialPro.Services.SecureConfigService.Decrypt(secretoGuardado);
         if (string.IsNullOrWhiteSpace(secreto)) return false;
 
         var totp = new Totp(Base32Encoding.ToBytes(secreto));
@@ -182,7 +182,7 @@ internal class Totp2FAService : ITotp2FAService
         // Si ya está habilitado o sin setup pendiente, no servimos el secreto.
         if (string.IsNullOrWhiteSpace(raw.secreto) || raw.habilitado) return null;
 
-        var secreto = DockerA3Seeder.ExtraerSoloCadena(raw.secreto);
+        var secreto = EnlaceComercialPro.Services.SecureConfigService.Decrypt(raw.secreto);
         if (string.IsNullOrWhiteSpace(secreto)) return null;
 
         var otpUri = $"otpauth://totp/{Uri.EscapeDataString(emisor)}:{Uri.EscapeDataString(usuario)}?secret={secreto}&issuer={Uri.EscapeDataString(emisor)}&algorithm=SHA1&digits=6&period=30";

@@ -4,7 +4,6 @@
  * answered with a 500 and a short message.
  */
 using System;
-using SynoBex.Modulos.Plataforma.Utilidades;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Http;
 using Microsoft.AspNetCore.Mvc;

@@ -8,9 +8,6 @@
  */
 using System;
 using System.Text.Json;
-using SynoBex.Modulos.Clientes.Servicios;
-using SynoBex.Modulos.Plataforma.Servicios.ConexionMovil;
-using SynoBex.Modulos.Plataforma.Servicios.Options;
 
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;

@@ -10,9 +10,9 @@
 using Dapper;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
-using SynoBex.Models;
-using SynoBex.Modulos.Plataforma.Servicios;
-using SynoBex.Repositories;
+using EnlaceComercialPro.Models;
+using EnlaceComercialPro.Modulos.Plataforma.Servicios;
+using EnlaceComercialPro.Repositories;
 using SynoBex.Services;
 using System;
 using System.Collections.Generic;

@@ -1,6 +1,6 @@
 /*
  * Outcome of a key request: done, rejected, or without authorization.
  */
-namespace SynoBex.Modulos.Plataforma.Modelos;
+namespace EnlaceComercialPro.Modulos.Plataforma.Modelos;
 
 public enum EstadoClave { Hecho, Rechazada, SinAutorizacion }

@@ -13,10 +13,10 @@ using System.Net.Http;
 using System.Text.Json;
 using System.Threading.Tasks;
 using Dapper;
-using SynoBex.Modulos.Plataforma.Datos;
+using EnlaceComercialPro.Modulos.Plataforma.Datos;
 using WebPush;
 
-namespace SynoBex.Modulos.Plataforma.Servicios;
+namespace EnlaceComercialPro.Modulos.Plataforma.Servicios;
 
 public class PushService : IPushService
 {
@@ -85,7 +85,7 @@ public class PushService : IPushService
 
     /// <summary>Envía un push a TODAS las suscripciones activas de un usuario. Desactiva las que
     /// responden 404/410 (suscripción caducada).</summary>
-    public async Task<(bool ok, string? error)> EnviarAsync(string usuario, string titulo, string cuerpo, string? url)
+    public async Task<(bool ok, string msg)> EnviarAsync(string usuario, string titulo, string cuerpo, string? url)
     {
         if (string.IsNullOrWhiteSpace(usuario)) return (false, "Usuario requerido");
         try

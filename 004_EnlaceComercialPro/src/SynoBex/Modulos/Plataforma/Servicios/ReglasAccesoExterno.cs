@@ -6,7 +6,7 @@
 using System.Security.Claims;
 using SynoBex.Services;
 
-namespace SynoBex.Modulos.Plataforma.Servicios;
+namespace EnlaceComercialPro.Modulos.Plataforma.Servicios;
 
 public static class ReglasAccesoExterno
 {

@@ -10,7 +10,7 @@
 using System.Security.Cryptography;
 using System.Text;
 
-namespace SynoBex.Modulos.Plataforma.Servicios;
+namespace EnlaceComercialPro.Modulos.Plataforma.Servicios;
 
 /// <summary>
 /// Reglas puras de la cuenta del portal. No guardan estado y no tocan la base de datos ni el HttpContext.

@@ -6,7 +6,7 @@
  * returns a decision, and the message constants and builders give the matching response text. The
  * logo check combines extension, size and file-header tests in one call.
  */
-namespace SynoBex.Modulos.Plataforma.Servicios;
+namespace EnlaceComercialPro.Modulos.Plataforma.Servicios;
 
 /// <summary>
 /// Reglas de la empresa ACTIVA del portal. No tocan sesión, pool ni HttpContext: reciben lo que

@@ -9,7 +9,7 @@
 using System.Net;
 using System.Text;
 
-namespace SynoBex.Modulos.Plataforma.Servicios;
+namespace EnlaceComercialPro.Modulos.Plataforma.Servicios;
 
 /// <summary>
 /// Reglas puras del escritorio remoto. No guardan estado y no tocan Sql, Request, Response ni

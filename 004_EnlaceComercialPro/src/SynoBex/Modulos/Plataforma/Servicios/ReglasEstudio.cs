@@ -6,7 +6,7 @@
  * PeticionCorreccion then sends that source, the real columns and the SQL back with
  * PromptCorreccionSistema.
  */
-namespace SynoBex.Modulos.Plataforma.Servicios;
+namespace EnlaceComercialPro.Modulos.Plataforma.Servicios;
 
 /// <summary>
 /// Reglas puras del Estudio, el generador de SQL y vistas. El bucle de corrección sobre el SQL real se

@@ -7,7 +7,7 @@
  * keeps " ABC" from being rejected over its spaces. Retencion clamps the kept count to 2–90 (0
  * becomes 2, 120 becomes 90), and DetalleAjuste writes those values into the log line.
  */
-namespace SynoBex.Modulos.Plataforma.Servicios;
+namespace EnlaceComercialPro.Modulos.Plataforma.Servicios;
 
 /// <summary>Política de respaldos de BASES del agente (rutina fija de la Consola CMD).
 /// 1) Validación de la ruta de destino.

@@ -8,7 +8,7 @@
 using System;
 using Microsoft.Data.SqlClient;
 
-namespace SynoBex.Modulos.Plataforma.Servicios;
+namespace EnlaceComercialPro.Modulos.Plataforma.Servicios;
 
 /// <summary>
 /// Reglas puras del panel de setup SQL: quién puede ver/rotar las credenciales,

@@ -5,7 +5,7 @@
  */
 using System;
 
-namespace SynoBex.Modulos.Plataforma.Servicios;
+namespace EnlaceComercialPro.Modulos.Plataforma.Servicios;
 
 /// <summary>
 /// Reglas puras de Sistema → Uso IA: ventana de días, tope de reindexado, desfase

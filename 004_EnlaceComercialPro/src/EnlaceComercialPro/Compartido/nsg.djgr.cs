@@ -1,0 +1,13 @@
+/*
+ * Piece of nsg while nsg.8.cs is out of the build: djgr carries only its arms that need nothing
+ * outside the build (copied from nsg.8.cs). Delete this file when nsg.8.cs comes in.
+ */
+internal static partial class nsg
+{
+    internal static global::System.Threading.Tasks.Task<string?> djgr( global::Microsoft.Data.SqlClient.SqlConnection a, int p0, int __ordinal )
+        => __ordinal switch
+        {
+            1 => global::EnlaceComercialPro.Modulos.Plataforma.Datos.CuentaDatos.SembrarSelloAsync( a, p0 ),
+            _ => global::EnlaceComercialPro.Modulos.Plataforma.Datos.CuentaDatos.HashParaCambioForzosoAsync( a, p0 ),
+        };
+}

@@ -1,0 +1,12 @@
+/*
+ * Piece of nsg while nsg.8.cs is out of the build: djgv carries only its arms that need nothing
+ * outside the build (copied from nsg.8.cs). Delete this file when nsg.8.cs comes in.
+ */
+internal static partial class nsg
+{
+    internal static global::System.Threading.Tasks.Task<global::EnlaceComercialPro.Modulos.Plataforma.Modelos.UsuarioLogin?> djgv( global::Microsoft.Data.SqlClient.SqlConnection a, string p0, int __ordinal )
+        => __ordinal switch
+        {
+            _ => global::EnlaceComercialPro.Modulos.Plataforma.Datos.CuentaDatos.UsuarioAsync( a, p0 ),
+        };
+}

@@ -1,0 +1,12 @@
+/*
+ * Piece of nsg while nsg.8.cs is out of the build: djhb carries only its arms that need nothing
+ * outside the build (copied from nsg.8.cs). Delete this file when nsg.8.cs comes in.
+ */
+internal static partial class nsg
+{
+    internal static global::System.Threading.Tasks.Task< global::System.Collections.Generic.List<string> > djhb( global::Microsoft.Extensions.Configuration.IConfiguration a, int p0, int __ordinal )
+        => __ordinal switch
+        {
+            _ => global::EnlaceComercialPro.Services.Contabilidad.ContabAcceso.AsignadasAsync( a, p0 ),
+        };
+}
