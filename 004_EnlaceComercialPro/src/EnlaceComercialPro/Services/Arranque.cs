@@ -126,6 +126,7 @@ public static class Arranque
         services.AddScoped<INominaCompanyContext, NominaCompanyContext>();
         services.AddScoped<IPersonalContext, PersonalContext>();
         services.AddScoped<IPersonalConnectionAccessor, PersonalConnectionAccessor>();
+        services.AddSingleton<EnlaceComercialPro.Modulos.Plataforma.Datos.NominaSchemaProvisioner>();
         services.AddScoped<IAccesoAppChofer, AccesoAppChofer>();
         services.AddScoped<ITotp2FAService, Totp2FAService>();
         services.AddSingleton<ActiveSessionService>();
@@ -150,6 +151,7 @@ public static class Arranque
     public static void AgregarModulosComerciales(IServiceCollection services)
     {
         services.AddIntegracionesModule();
+        EnlaceComercialPro.Modulos.Nomina.Servicios.NominaServiceCollectionExtensions.AddNominaModule(services);
         services.AddFacturacionModule();
         services.AddFinanzasModule();
         services.AddInventariosModule();
