@@ -38,7 +38,7 @@ public sealed class RequiresOwnershipFilter : IAsyncActionFilter
         }
 
         var result = await _guard.CheckAsync(context.HttpContext.User, _tipo, id.Value);
-        if (result != OwnershipResult.Ok) { context.Result = Denied(context, result); return; }
+        if (result != OwnershipResult.Allow) { context.Result = Denied(context, result); return; }
         await next();
     }
 

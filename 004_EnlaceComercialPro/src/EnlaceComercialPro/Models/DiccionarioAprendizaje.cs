@@ -37,5 +37,7 @@ namespace EnlaceComercialPro.Models
             get => _productId;
             set => _productId = value;
         }
+
+        public string ProductKey { get; set; }
     }
 }

@@ -26,6 +26,7 @@ namespace EnlaceComercialPro.Repositories
         /// the optional trailing id used elsewhere.
         /// </summary>
         Task<IEnumerable<MovimientoReciente>> ObtenerFacturasClienteAsync(int idCliente, int mes, int anio);
+        Task<IEnumerable<MovimientoReciente>> ObtenerCRsClienteAsync(int idCliente, int mes, int anio);
         Task<IEnumerable<TopPlantaItem>> ObtenerVentasPorPlantaAsync(int idCliente, int mes, int anio);
         Task<IEnumerable<MovimientoReciente>> ObtenerFacturasPeriodoAsync(int mes, int anio, int? clienteId = null);
         Task<IEnumerable<MovimientoReciente>> ObtenerCanceladasPeriodoAsync(int mes, int anio, int? clienteId = null);

@@ -127,6 +127,20 @@ public static class Arranque
         services.AddScoped<SistemaEstadoServicio>();
         services.AddSingleton<EnlaceComercialPro.Modulos.Plataforma.Datos.IConexionMaestra, EnlaceComercialPro.Modulos.Plataforma.Datos.ConexionMaestra>();
         services.AddScoped<EnlaceSuite.Shared.Services.ISuiteContextProvider, EcpSuiteContextProvider>();
+        // The shared services of AddPlataformaModule that are in the build (same lines).
+        services.AddScoped<IEmisorFiscalService, EmisorFiscalService>();
+        services.AddScoped<ISystemMailRelay, SystemMailRelayService>();
+        services.AddSingleton<EnlaceComercialPro.Services.Seguridad.ICloudflareBlockService, EnlaceComercialPro.Services.Seguridad.CloudflareBlockService>();
+        services.AddScoped<SqlBootstrapService>();
+        services.AddScoped<CloudflareHostnameStore>();
+        services.AddSingleton<ActiveSessionService>();
+        services.AddSingleton<SqlDiscoveryService>();
+        services.AddSingleton<BritevexEnumerator>();
+        services.AddSingleton<BridgeServiceManager>();
+        services.AddSingleton<StateFileSeeder>();
+        services.AddSingleton<BridgePoolStore>();
+        services.AddSingleton<SchemaCacheService>();
+        services.AddSingleton<IEmpresaDiscoveryService, EmpresaDiscoveryService>();
         // The AI client of AddPlataformaModule, chosen by the configured provider.
         services.AddScoped<IAIService>(sp => ReglasNucleoPlataforma.ProveedorIa(sp.GetRequiredService<IConfiguration>()["<clave-proveedor-ia>"]) switch
         {

@@ -1,5 +1,6 @@
 using Dapper;
 using EnlaceComercialPro.Models;
+using EnlaceComercialPro.Modulos.Finanzas.Modelos;
 using Microsoft.Data.SqlClient;
 
 namespace EnlaceComercialPro.Services;

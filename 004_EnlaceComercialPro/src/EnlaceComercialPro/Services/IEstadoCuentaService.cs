@@ -1,6 +1,7 @@
 using System.Collections.Generic;
 using System.Threading.Tasks;
 using EnlaceComercialPro.Models;
+using EnlaceComercialPro.Modulos.Finanzas.Modelos;
 
 namespace EnlaceComercialPro.Services
 {

@@ -13,7 +13,6 @@ using System.ServiceProcess;
 using Microsoft.Data.SqlClient;
 using Microsoft.Extensions.Configuration;
 using Microsoft.Extensions.Logging;
-using EnlaceComercialPro.Updater;
 
 namespace EnlaceComercialPro.Services;
 

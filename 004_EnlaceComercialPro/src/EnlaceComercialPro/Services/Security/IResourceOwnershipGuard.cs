@@ -19,12 +19,6 @@ namespace EnlaceComercialPro.Services.Security
         NotFound = 2
     }
 
-    public enum OwnershipScope
-    {
-        Cliente = 0,
-        Tenant = 1
-    }
-
     public enum ResourceType
     {
         Factura = 0,
