@@ -1,5 +1,6 @@
 #pragma warning disable 1591
 
+[assembly: global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemAttribute(typeof(AspNetCoreGeneratedDocument.Modulos_Plataforma_Views_ConfiguracionComercial), @"mvc.1.0.view", @"/Modulos/Plataforma/Views/ConfiguracionComercial.cshtml")]
 namespace AspNetCoreGeneratedDocument
 {
     using global::Microsoft.AspNetCore.Mvc;

@@ -10,6 +10,7 @@
  */
 #pragma warning disable 1591
 
+[assembly: global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemAttribute(typeof(AspNetCoreGeneratedDocument.Modulos_Finanzas_Views_FacturasBritevex), @"mvc.1.0.view", @"/Modulos/Finanzas/Views/FacturasBritevex.cshtml")]
 namespace AspNetCoreGeneratedDocument
 {
     using System;

@@ -9,6 +9,7 @@
  * frame renders that section.
  */
 #pragma warning disable 1591
+[assembly: global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemAttribute(typeof(AspNetCoreGeneratedDocument.Modulos_Compras_Views_GenerarOrdenCompra), @"mvc.1.0.view", @"/Modulos/Compras/Views/GenerarOrdenCompra.cshtml")]
 namespace AspNetCoreGeneratedDocument
 {
     using System;

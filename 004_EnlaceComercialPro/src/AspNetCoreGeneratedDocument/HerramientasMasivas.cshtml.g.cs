@@ -1,5 +1,6 @@
 #pragma warning disable 1591
 
+[assembly: global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemAttribute(typeof(AspNetCoreGeneratedDocument.Modulos_Inventarios_Views_HerramientasMasivas), @"mvc.1.0.view", @"/Modulos/Inventarios/Views/HerramientasMasivas.cshtml")]
 namespace AspNetCoreGeneratedDocument
 {
     #line default

@@ -11,6 +11,7 @@
 #pragma warning disable 0168
 #pragma warning disable 0219
 #pragma warning disable 8019
+[assembly: global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemAttribute(typeof(AspNetCoreGeneratedDocument.Modulos_Nomina_Views_ImportarFit_Index), @"mvc.1.0.view", @"/Modulos/Nomina/Views/ImportarFit/Index.cshtml")]
 namespace AspNetCoreGeneratedDocument
 {
     using System;

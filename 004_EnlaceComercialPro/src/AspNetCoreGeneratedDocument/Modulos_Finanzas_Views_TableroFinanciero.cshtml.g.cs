@@ -1,4 +1,5 @@
 #pragma warning disable 1591
+[assembly: global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemAttribute(typeof(AspNetCoreGeneratedDocument.Modulos_Finanzas_Views_TableroFinanciero), @"mvc.1.0.view", @"/Modulos/Finanzas/Views/TableroFinanciero.cshtml")]
 namespace AspNetCoreGeneratedDocument
 {
     using global::System;

@@ -1,5 +1,6 @@
 #pragma warning disable 1591
 
+[assembly: global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemAttribute(typeof(AspNetCoreGeneratedDocument.Views_Account_TotpSetup), @"mvc.1.0.view", @"/Views/Account/TotpSetup.cshtml")]
 namespace AspNetCoreGeneratedDocument
 {
     #nullable restore

@@ -1,4 +1,5 @@
 #pragma warning disable 1591
+[assembly: global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemAttribute(typeof(AspNetCoreGeneratedDocument.Views_Crm_Licencias_Index), @"mvc.1.0.view", @"/Views/Crm/Licencias/Index.cshtml")]
 namespace AspNetCoreGeneratedDocument
 {
     using global::System;

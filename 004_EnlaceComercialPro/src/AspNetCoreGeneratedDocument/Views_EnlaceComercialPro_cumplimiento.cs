@@ -1,3 +1,4 @@
+[assembly: global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemAttribute(typeof(AspNetCoreGeneratedDocument.Views_EnlaceComercialPro_cumplimiento), @"mvc.1.0.view", @"/Views/EnlaceComercialPro/cumplimiento.cshtml")]
 namespace AspNetCoreGeneratedDocument
 {
     #pragma warning disable 1591

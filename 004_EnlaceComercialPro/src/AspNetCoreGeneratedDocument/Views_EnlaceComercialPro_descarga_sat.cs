@@ -1,5 +1,6 @@
 #pragma warning disable 1591
 
+[assembly: global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemAttribute(typeof(AspNetCoreGeneratedDocument.Views_EnlaceComercialPro_descarga_sat), @"mvc.1.0.view", @"/Views/EnlaceComercialPro/descarga-sat.cshtml")]
 namespace AspNetCoreGeneratedDocument
 {
     // Razor page for the descarga-sat view. The model type is dynamic, and all run state lives in

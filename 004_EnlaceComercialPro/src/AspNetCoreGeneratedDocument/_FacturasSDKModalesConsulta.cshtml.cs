@@ -9,6 +9,7 @@
  */
 #pragma warning disable 1591
 
+[assembly: global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemAttribute(typeof(AspNetCoreGeneratedDocument.Modulos_Facturacion_Views__FacturasSDKModalesConsulta), @"mvc.1.0.view", @"/Modulos/Facturacion/Views/_FacturasSDKModalesConsulta.cshtml")]
 namespace AspNetCoreGeneratedDocument
 {
     #line hidden

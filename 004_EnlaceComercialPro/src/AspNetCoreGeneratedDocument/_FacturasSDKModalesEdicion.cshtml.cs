@@ -7,6 +7,7 @@
  */
 #pragma warning disable 1591
 
+[assembly: global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemAttribute(typeof(AspNetCoreGeneratedDocument.Modulos_Facturacion_Views__FacturasSDKModalesEdicion), @"mvc.1.0.view", @"/Modulos/Facturacion/Views/_FacturasSDKModalesEdicion.cshtml")]
 namespace AspNetCoreGeneratedDocument
 {
     #line hidden

@@ -10,6 +10,6 @@ public class SoporteViewLocationExpander : IViewLocationExpander {
     public void PopulateValues(ViewLocationExpanderContext context) { }
 
     public IEnumerable<string> ExpandViewLocations(ViewLocationExpanderContext context, IEnumerable<string> viewLocations) {
-        return new[] { "/Modulos/Soporte/Vistas/{0}" }.Concat(viewLocations);
+        return new[] { "/Modulos/Soporte/Views/{1}/{0}.cshtml" }.Concat(viewLocations);
     }
 }
