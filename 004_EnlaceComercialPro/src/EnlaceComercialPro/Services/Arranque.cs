@@ -210,6 +210,8 @@ public static class Arranque
         services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.Configuracion.ISoporteConfiguracionService, EnlaceComercialPro.Modulos.Soporte.Servicios.Configuracion.SoporteConfiguracionService>();
         services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.ISoporteConsultasService, EnlaceComercialPro.Modulos.Soporte.Servicios.SoporteConsultasService>();
         services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.Kb.IKbService, EnlaceComercialPro.Modulos.Soporte.Servicios.Kb.KbService>();
+        services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.TicketChat.ITicketChatService, EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.TicketChat.TicketChatService>();
+        services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Notificaciones.IHelpDeskMailService, EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Notificaciones.HelpDeskMailService>();
     }
 
     public static void AgregarTareasSegundoPlano(IServiceCollection services)

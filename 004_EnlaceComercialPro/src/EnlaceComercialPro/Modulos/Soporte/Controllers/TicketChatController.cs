@@ -58,7 +58,7 @@ namespace EnlaceComercialPro.Modulos.Soporte.Controllers
             // With no new messages, desde is echoed back. A poll with desde=7 that finds nothing
             // returns maxId 7, and the next poll asks from 7 again.
             var maximo = msgs.Count > 0 ? msgs.Max(m => m.IdMensaje) : desde;
-            return Json(new { ok = true, cerrado = ctx.Cerrado, estado = ctx.Estado, estadoTexto = EstadoTicket.Texto(ctx.Estado), maxId = maximo, mensajes = items });
+            return Json(new { ok = true, cerrado = ctx.Cerrado, estado = ctx.Estado, estadoTexto = Servicios.HelpDesk.TicketEstados.TextoCliente(ctx.Estado), maxId = maximo, mensajes = items });
         }
 
         public class EnviarReq { public string Cuerpo { get; set; } }

@@ -7,8 +7,6 @@
  */
 using Dapper;
 using EnlaceComercialPro.Modulos.Crm.Servicios.Outbox;
-using EnlaceComercialPro.Modulos.Soporte.Servicios.Email;
-using EnlaceComercialPro.Modulos.Soporte.Servicios.Email.Modelos;
 using Microsoft.Data.SqlClient;
 using Microsoft.Extensions.Logging;
 using System;

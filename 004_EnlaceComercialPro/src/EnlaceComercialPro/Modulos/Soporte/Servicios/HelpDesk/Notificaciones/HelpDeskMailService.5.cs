@@ -8,7 +8,6 @@
 using Dapper;
 using System.Data;
 using EnlaceComercialPro.Modulos.Crm.Servicios.Outbox;
-using EnlaceComercialPro.Plantillas.Servicios.EmailTemplates;
 using EnlaceSuite.Shared;
 using Microsoft.AspNetCore.Hosting;
 using Microsoft.Extensions.Configuration;

@@ -1,11 +1,10 @@
 /*
  * Builds and queues an email to the agent assigned to a ticket. EnviarMail_TecnicoAsync first
- * checks the notification gates in _notif. It then reads the agent's contact and the ticket's
- * action history over one Dapper connection and renders the message through _notif.RenderAsync, or
+ * checks the notification gates in _plantillas. It then reads the agent's contact and the ticket's
+ * action history over one Dapper connection and renders the message through _plantillas.RenderAsync, or
  * a fixed text if no render comes back. The result is handed to _outbox for later delivery. Every
  * exception is caught and logged, so callers never see a failure.
  */
-using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Plantillas;
 using Dapper;
 using Microsoft.Extensions.Caching.Memory;
 using Microsoft.Extensions.Configuration;
@@ -33,8 +32,8 @@ namespace EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Notificaciones
             {
                 // Both gates run before the connection opens, so a skipped notification does no
                 // database work.
-                if (!await _notif.DebeEnviarAsync("HelpDeskSoporte")) return;
-                if (await _notif.EsCierreManualAsync()) return;
+                if (!await _plantillas.DebeEnviarAsync("HelpDeskSoporte")) return;
+                if (await _plantillas.EsCierreManualAsync()) return;
 
                 // The connection is disposed when the method exits, after both queries have run.
                 using var cn = _dbCtx.OpenConnection();                
@@ -99,7 +98,7 @@ namespace EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Notificaciones
                     historial = historial
                 };
 
-                var render = await _notif.RenderAsync("HelpDeskSoporte", modelo, null);
+                var render = await _plantillas.RenderAsync("HelpDeskSoporte", modelo, null);
 
                 string asunto;
                 string cuerpoHtml;

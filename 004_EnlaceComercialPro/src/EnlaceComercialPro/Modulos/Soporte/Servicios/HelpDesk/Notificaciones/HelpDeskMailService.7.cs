@@ -7,8 +7,6 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Net.Mail;
 using System.Threading.Tasks;
-using EnlaceComercialPro.Modulos.Soporte.Servicios.Correos;
-using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Configuracion;
 using Dapper;
 using Microsoft.AspNetCore.Hosting;
 using Microsoft.Extensions.Configuration;

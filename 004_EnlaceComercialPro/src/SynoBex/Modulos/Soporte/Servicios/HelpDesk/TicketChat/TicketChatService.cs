@@ -99,8 +99,8 @@ namespace EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.TicketChat
             var token = await ObtenerOCrearTokenAsync(idTicket);
             // The helper receives the current request when there is one, plus configuration.
             // Trimming the trailing slash avoids a double slash when the path is joined.
-            var raiz = UrlHelperExtensions.ObtenerUrlBase(_http?.HttpContext?.Request, _config).TrimEnd('/');
-            return $"{raiz}/{UrlPublica.PrefijoSoporte}/chat/{token}";
+            var raiz = EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Notificaciones.TicketNotificacionHelper.ResolverBaseUrl(_http?.HttpContext?.Request, _config).TrimEnd('/');
+            return $"{raiz}/Crm/TicketChat/{token}";
         }
 
         public async Task<TicketChatContexto?> ValidarTokenAsync(string token)
