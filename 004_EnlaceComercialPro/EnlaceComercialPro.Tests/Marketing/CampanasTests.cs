@@ -1,5 +1,5 @@
 using Dapper;
-
+using EnlaceComercialPro.Modulos.Marketing.Controllers;
 using EnlaceComercialPro.Modulos.Marketing.Servicios;
 using EnlaceComercialPro.Modulos.Plataforma.Servicios;
 using Microsoft.AspNetCore.Mvc;
@@ -78,4 +78,68 @@ public class CampanasTests
         Assert.Equal("Oferta  Bcc: x@y.mx", asunto);
     }
 
+    [Fact]
+    public async Task Envio_SoloAdministradorYConElEnvioDirectoActivo_QuedaEncolada()
+    {
+        var svc = new CampanasFalsas();
+        var noAdmin = Usuarios.Preparar(new CampanasController(svc), Usuarios.Con("Vendedor"));
+        Assert.IsType<ForbidResult>(await noAdmin.Enviar(5));
+
+        var apagado = Usuarios.Preparar(new CampanasController(svc), Usuarios.Con("Administrador"),
+            new() { ["Campanas:AutoAprobarDesdeLaUI"] = "false" });
+        Assert.IsType<BadRequestObjectResult>(await apagado.Enviar(5));
+        Assert.Empty(svc.Enviadas);
+
+        var admin = Usuarios.Preparar(new CampanasController(svc), Usuarios.Con("Administrador"));
+        var r = Assert.IsType<ObjectResult>(await admin.Enviar(5));
+        Assert.Equal(202, r.StatusCode);
+        Assert.Equal(new[] { (5, "ana") }, svc.Enviadas);
+
+        svc.ResultadoEnvio = new EnvioCampanaResult { Ok = false, Error = "Campaña ya en envío" };
+        Assert.IsType<BadRequestObjectResult>(await admin.Enviar(5));
+    }
+
+    [Fact]
+    public async Task Guardar_ExigeNombreYAsunto_YConIdActualizaEnVezDeCrear()
+    {
+        var svc = new CampanasFalsas();
+        var c = Usuarios.Preparar(new CampanasController(svc), Usuarios.Con("Administrador"));
+
+        Assert.IsType<BadRequestObjectResult>(await c.Guardar(new CampanaDto { Nombre = "", Asunto = "x" }));
+        Assert.IsType<BadRequestObjectResult>(await c.Guardar(new CampanaDto { Nombre = "Promo", Asunto = " " }));
+        await c.Guardar(new CampanaDto { IdCampana = 9, Nombre = "Promo", Asunto = "Hola" });
+        await c.Guardar(new CampanaDto { Nombre = "Nueva", Asunto = "Hola" });
+
+        Assert.Equal(new[] { 9 }, svc.Actualizadas);
+        Assert.Equal(new[] { ("Nueva", "ana") }, svc.Creadas);
+    }
+
+    [Fact]
+    public async Task CacheFiscal_SoloAdministradorLaActualiza()
+    {
+        var svc = new CampanasFalsas();
+        var c = Usuarios.Preparar(new CampanasController(svc), Usuarios.Con("Supervisor"));
+        Assert.IsType<ForbidResult>(await c.ActualizarCacheFiscal());
+        Assert.Equal(0, svc.CacheActualizada);
+    }
+
+    private sealed class CampanasFalsas : ICampanasService
+    {
+        public List<(int, string)> Enviadas { get; } = new();
+        public List<int> Actualizadas { get; } = new();
+        public List<(string, string)> Creadas { get; } = new();
+        public int CacheActualizada { get; private set; }
+        public EnvioCampanaResult ResultadoEnvio { get; set; } = new() { Ok = true, Encolada = true };
+
+        public Task<IReadOnlyList<CampanaListItem>> ListarAsync() => Task.FromResult<IReadOnlyList<CampanaListItem>>(new List<CampanaListItem>());
+        public Task<CampanaDto?> GetAsync(int id) => Task.FromResult<CampanaDto?>(null);
+        public Task<int> CrearAsync(CampanaDto d, string usuario) { Creadas.Add((d.Nombre, usuario)); return Task.FromResult(1); }
+        public Task ActualizarAsync(CampanaDto d) { Actualizadas.Add(d.IdCampana); return Task.CompletedTask; }
+        public Task<SegmentoPreview> PrevisualizarAsync(FiltroSegmento f) => Task.FromResult(new SegmentoPreview());
+        public Task<EnvioCampanaResult> EnviarAsync(int idCampana, string usuario) { Enviadas.Add((idCampana, usuario)); return Task.FromResult(ResultadoEnvio); }
+        public Task<EnvioCampanaResult> ProcesarEncoladaAsync(int idCampana) => Task.FromResult(new EnvioCampanaResult());
+        public Task<CampanaReporte> ReporteAsync(int idCampana) => Task.FromResult(new CampanaReporte());
+        public Task<CacheFiscalInfo> ActualizarCacheFiscalAsync() { CacheActualizada++; return Task.FromResult(new CacheFiscalInfo()); }
+        public Task<CacheFiscalInfo> CacheFiscalInfoAsync() => Task.FromResult(new CacheFiscalInfo());
+    }
 }

@@ -1,4 +1,4 @@
-
+using EnlaceComercialPro.Modulos.Marketing.Controllers;
 using EnlaceComercialPro.Modulos.Marketing.Servicios;
 using EnlaceComercialPro.Modulos.Plataforma.Datos;
 using Microsoft.AspNetCore.Mvc;
@@ -58,4 +58,37 @@ public class LandingsTests
         Assert.Contains("nombre", error);
     }
 
+    [Fact]
+    public async Task Controlador_EscribirExigeLaFuncionDeLandings()
+    {
+        var svc = new LandingsFalsas();
+        var sinFuncion = Usuarios.Preparar(new LandingsController(svc), Usuarios.Con("Vendedor", "CrmConfiguracion.Campanas"));
+        Assert.IsType<ForbidResult>(await sinFuncion.Guardar(new LandingPage { Nombre = "Promo" }));
+        Assert.IsType<ForbidResult>(await sinFuncion.Eliminar(3));
+
+        var conFuncion = Usuarios.Preparar(new LandingsController(svc), Usuarios.Con("Vendedor", "CrmConfiguracion.Campanas, CrmConfiguracion.Landings"));
+        Assert.IsType<BadRequestObjectResult>(await conFuncion.Guardar(new LandingPage { Nombre = "" }));
+        Assert.IsType<JsonResult>(await conFuncion.Publicar(3, null!));
+        Assert.Equal(new[] { (3, true) }, svc.Publicadas);
+
+        var admin = Usuarios.Preparar(new LandingsController(svc), Usuarios.Con("Administrador"));
+        Assert.IsType<JsonResult>(await admin.Eliminar(4));
+        Assert.Equal(new[] { 4 }, svc.Eliminadas);
+    }
+
+    private sealed class LandingsFalsas : ILandingPageService
+    {
+        public List<(int, bool)> Publicadas { get; } = new();
+        public List<int> Eliminadas { get; } = new();
+        public Task<IReadOnlyList<LandingPage>> ListarAsync(string? empresa) => Task.FromResult<IReadOnlyList<LandingPage>>(new List<LandingPage>());
+        public Task<LandingPage?> GetAsync(int id, string? empresa) => Task.FromResult<LandingPage?>(null);
+        public Task<LandingPage?> GetBySlugPublicoAsync(string slug) => Task.FromResult<LandingPage?>(null);
+        public Task<(bool ok, string error, int id)> GuardarAsync(LandingPage lp, string? empresa, string usuario) => Task.FromResult((true, "", 1));
+        public Task EliminarAsync(int id, string? empresa) { Eliminadas.Add(id); return Task.CompletedTask; }
+        public Task PublicarAsync(int id, string? empresa, bool publicar) { Publicadas.Add((id, publicar)); return Task.CompletedTask; }
+        public Task<bool> GuardarDisenoAsync(int id, string empresa, string html, string css) => Task.FromResult(true);
+        public Task IncVistaAsync(int id) => Task.CompletedTask;
+        public Task IncLeadAsync(int id) => Task.CompletedTask;
+        public string Slugify(string s) => s;
+    }
 }

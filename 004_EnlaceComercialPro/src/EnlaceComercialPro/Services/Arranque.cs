@@ -14,6 +14,7 @@ using EnlaceComercialPro.Modulos.Integraciones.Servicios;
 using EnlaceComercialPro.Modulos.Inventarios.Servicios;
 using EnlaceComercialPro.Modulos.Tms.Servicios;
 using EnlaceComercialPro.Modulos.Ventas.Servicios;
+using EnlaceComercialPro.Modulos.Marketing.Servicios;
 using SynoBex.Modulos.Finanzas.Servicios;
 using EnlaceComercialPro.Modulos.Plataforma;
 using EnlaceComercialPro.Modulos.Plataforma.Controllers;
@@ -169,6 +170,8 @@ public static class Arranque
         services.AddInventariosModule();
         services.AddTmsModule();
         services.AddVentasModule();
+        services.AddHttpClient<IWhatsAppService, WhatsAppService>();
+        services.AddMarketingModule();
         // The one registration of AddContabilidadModule whose classes are in the build yet.
         services.AddScoped<EnlaceComercialPro.Services.Contabilidad.IContabilidadEmpresaService, EnlaceComercialPro.Services.Contabilidad.ContabilidadEmpresaService>();
         services.AddCrmPolicies();

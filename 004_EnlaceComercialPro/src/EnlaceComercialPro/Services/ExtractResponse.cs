@@ -24,14 +24,4 @@ namespace EnlaceComercialPro.Services
         public string Id { get; set; }
         public string Title { get; set; }
     }
-
-    public class AIOrderItem
-    {
-        public string Sku { get; set; }
-        /// <summary>
-        /// Qty is 0 when not set.
-        /// </summary>
-        public int Qty { get; set; }
-        public string Desc { get; set; }
-    }
 }

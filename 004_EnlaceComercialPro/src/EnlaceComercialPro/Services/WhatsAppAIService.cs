@@ -23,6 +23,7 @@ using Microsoft.AspNetCore.Http;
 using Microsoft.Data.SqlClient;
 using Microsoft.Extensions.Configuration;
 using Microsoft.Extensions.Logging;
+using static Configuracion.MetodosGenerales.GobiernoConfig;
 
 namespace EnlaceComercialPro.Services
 {
@@ -420,7 +421,7 @@ public class WhatsAppAIService : IWhatsAppAIService
 
         // From here on the items come from VisionPedidoExtractor. An empty list gets a request to
         // type the order, and nothing is stored.
-        var partidas = VisionPedidoExtractor.Parsear(lectura);
+        var partidas = VisionPedidoExtractor.Parse(lectura);
         if (partidas.Count == 0)
         {
             await SendTextMessageAsync(from, "📸 Recibí tu foto, pero no pude leer productos en ella. ¿Me escribes tu pedido, por favor?");
@@ -956,14 +957,14 @@ public class WhatsAppAIService : IWhatsAppAIService
             // A null body is passed as an empty string. The assistant's result decides whether the
             // message stops here.
             var r = await _asistencia.TryAsync(from, body ?? "");
-            if (!r.Procesado) return false;
+            if (!r.Handled) return false;
 
             // A result with a URL is sent as a link button, using "Abrir" when no label is given;
             // otherwise only a non-empty reply is sent as text.
             if (r.Url != null)
-                await SendCtaUrlAsync(from, r.Reply ?? "", r.Boton ?? "Abrir", r.Url);
-            else if (!string.IsNullOrEmpty(r.Reply))
-                await SendTextMessageAsync(from, r.Reply);
+                await SendCtaUrlAsync(from, r.Texto ?? "", r.Boton ?? "Abrir", r.Url);
+            else if (!string.IsNullOrEmpty(r.Texto))
+                await SendTextMessageAsync(from, r.Texto);
             // Returns true whenever the assistant claims the message, even if nothing was sent, so
             // the AI engine never answers it as well.
             return true;

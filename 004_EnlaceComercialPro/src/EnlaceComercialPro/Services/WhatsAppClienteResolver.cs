@@ -35,7 +35,7 @@ namespace EnlaceComercialPro.Services
             return soloDigitos.Substring(soloDigitos.Length - 10);
         }
 
-        public static async Task<(ClienteWa cliente, bool ambiguo)> ResolverAsync(SqlConnection db, string telefono)
+        public static async Task<(ClienteWa Cliente, bool ambiguo)> ResolverAsync(SqlConnection db, string telefono)
         {
             var ult = UltimosDiez(telefono);
             if (ult == null) return (null, false);

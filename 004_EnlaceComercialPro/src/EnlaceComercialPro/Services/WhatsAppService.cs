@@ -156,7 +156,7 @@ public class WhatsAppService : IWhatsAppService
  try
  {
  // Receives the normalized phone, while the other handlers get the raw sender.
- var (claimed, reply) = await _choferGasto.TryCapturarGastoAsync(phoneNorm, body);
+ var (claimed, reply) = await _choferGasto.TryCapturarGastoAsync(phoneNorm, body, null);
  if (claimed)
  {
  // A claimed message with an empty reply ends silently.
@@ -184,7 +184,7 @@ public class WhatsAppService : IWhatsAppService
  }
 
  // 2) Cliente
- var (cli, ambiguo) = await WhatsAppClienteResolver.ResolverPorTelefonoAsync(conn, phoneNorm);
+ var (cli, ambiguo) = await WhatsAppClienteResolver.ResolverAsync(conn, phoneNorm);
  // An unknown number gets a fixed notice and nothing is written to the database.
  if (cli == null)
  {
@@ -403,8 +403,8 @@ WHERE oc.Cliente=@clienteId AND mc.TEM_Serie=@Body", new { Body = miTrim, client
  };
 
  var jsonContent = new StringContent(JsonSerializer.Serialize(payload), Encoding.UTF8, "application/json");
- _httpClient.DefaultRequestHeaders.Authorization = new AuthenticationHeaderValue("Bearer", _phoneNumberId);
- var url = $"https://graph.facebook.com/v17.0/{accessToken}/messages";
+ _httpClient.DefaultRequestHeaders.Authorization = new AuthenticationHeaderValue("Bearer", accessToken);
+ var url = $"https://graph.facebook.com/v17.0/{_phoneNumberId}/messages";
 
  var response = await _httpClient.PostAsync(url, jsonContent);
 
@@ -532,8 +532,8 @@ WHERE oc.Cliente=@clienteId AND mc.TEM_Serie=@Body", new { Body = miTrim, client
  };
 
  var jsonContent = new StringContent(JsonSerializer.Serialize(payload), Encoding.UTF8, "application/json");
- _httpClient.DefaultRequestHeaders.Authorization = new AuthenticationHeaderValue("Bearer", _phoneNumberId);
- var url = $"https://graph.facebook.com/v17.0/{accessToken}/messages";
+ _httpClient.DefaultRequestHeaders.Authorization = new AuthenticationHeaderValue("Bearer", accessToken);
+ var url = $"https://graph.facebook.com/v17.0/{_phoneNumberId}/messages";
 
  var response = await _httpClient.PostAsync(url, jsonContent);
 
