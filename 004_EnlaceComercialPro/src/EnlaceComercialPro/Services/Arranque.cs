@@ -150,6 +150,7 @@ public static class Arranque
         services.AddSingleton<StateFileSeeder>();
         services.AddSingleton<BridgePoolStore>();
         services.AddSingleton<SchemaCacheService>();
+        services.AddSingleton<EnlaceComercialPro.Services.EscritorioRemoto.ITurnIceProvider, EnlaceComercialPro.Services.EscritorioRemoto.TurnIceProvider>();
         // The AI client of AddPlataformaModule, chosen by the configured provider.
         services.AddScoped<IAIService>(sp => ReglasNucleoPlataforma.ProveedorIa(sp.GetRequiredService<IConfiguration>()["<clave-proveedor-ia>"]) switch
         {
@@ -174,6 +175,7 @@ public static class Arranque
         services.AddCrmPolicies();
         // The registrations of AddCrmModule whose classes are in the build yet; services.AddCrmModule() replaces them once it builds.
         services.AddSingleton<ICrmDbContext, CrmDbContext>();
+        services.AddSingleton<ISignedTokenService, SignedTokenService>();
         services.AddScoped<EnlaceComercialPro.Modulos.Crm.Servicios.Outbox.IOutboxService, EnlaceComercialPro.Modulos.Crm.Servicios.Outbox.OutboxService>();
         services.AddScoped<EnlaceComercialPro.Modulos.Crm.Servicios.Contactos.IContactosService, EnlaceComercialPro.Modulos.Crm.Servicios.Contactos.ContactosService>();
         services.AddScoped<EnlaceComercialPro.Modulos.Crm.Servicios.Calendario.ICalendarioService, EnlaceComercialPro.Modulos.Crm.Servicios.Calendario.CalendarioService>();
@@ -322,6 +324,7 @@ public static class Arranque
         app.MapSistemaEndpoints();
         app.MapLicenciaEndpoints();
         app.MapSetupEndpoints(cs => _alCambiarConexion != null ? _alCambiarConexion(cs) : ArranquePortal.InicializarConBaseDatosAsync(app, appState, cs));
+        app.MapEscritorioRemotoEndpoints();
     }
 
     /// <summary>No SignalR hub exists in the code.</summary>

@@ -47,7 +47,7 @@ public static class HostRegistry
             // Ack plataforma→host {type,v,pub}: versión y clave pública con la que el host verifica la firma de los JOBs.
             try
             {
-                var ackBytes = JsonSerializer.SerializeToUtf8Bytes(new { type = "ack", v = 1, pub = AgentCreds.ClavePublica });
+                var ackBytes = JsonSerializer.SerializeToUtf8Bytes(new { type = "ack", v = 1, pub = ErStartSigner.PublicaB64() });
                 // The gate is taken even for the ack, because SendStartAsync may already have
                 // found this entry and be writing to the same socket.
                 await entry.SendGate.WaitAsync();
@@ -76,7 +76,7 @@ public static class HostRegistry
     {
         // Returns false without signing when the id is unknown or its socket is not open.
         if (!Hosts.TryGetValue(machineId, out var he) || he.Ws == null || he.Ws.State != WebSocketState.Open) return false;
-        var (issuedAt, nonce, mac) = AgentCreds.FirmarJob(machineId, agentToken, signalUrl);
+        var (issuedAt, nonce, mac) = ErStartSigner.FirmarStart(machineId, agentToken, signalUrl);
         // ts, nonce and sig come from FirmarJob's result; iceServers is passed through as given.
         var json = JsonSerializer.SerializeToUtf8Bytes(new { type = "start", token = agentToken, signal = signalUrl, iceServers, ts = issuedAt, nonce, sig = mac });
         try

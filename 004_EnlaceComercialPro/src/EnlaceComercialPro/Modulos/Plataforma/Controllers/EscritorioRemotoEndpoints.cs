@@ -2,7 +2,7 @@
  * Maps two WebSocket endpoints that do all their access checks before accepting the socket,
  * because the HTTP status code can no longer be sent once the socket is accepted. /relay/session
  * validates a signed query token, takes room and role from its payload, applies extra checks to
- * operators, caps new rooms, then hands the socket to RoomHost with that room's ICE servers.
+ * operators, caps new rooms, then hands the socket to RoomRegistry with that room's ICE servers.
  * /relay/exportada checks the capture request, resolves the target from "to", and passes the
  * socket to RemoteCaptureHost. Both endpoints allow anonymous callers and skip rate limiting, so
  * access rests on the handler checks.
@@ -60,7 +60,7 @@ public static class EscritorioRemotoEndpoints
             // The using statement disposes the socket once RunAsync finishes.
             using var ws = await ctx.WebSockets.AcceptWebSocketAsync();
             // Los TURN/ICE son por sala.
-            await RoomHost.RunAsync(ws, room, role, turnIce.IceServersFor(room));
+            await RoomRegistry.HandleAsync(ws, room, role, turnIce.IceServersFor(room));
         }).AllowAnonymous().DisableRateLimiting();
 
         app.MapGet("/relay/exportada", async (HttpContext ctx) =>

@@ -216,4 +216,58 @@ public static class ReglasEscritorioRemoto
         // blank and maquina is null.
         return n.Substring(0, Math.Min(128, n.Length));
     }
+
+    /// <summary>Rol del visor (token r=evento): el que opera el equipo desde el navegador.</summary>
+    public const string Operator = "evento";
+
+    /// <summary>
+    /// Sala (sid) y rol de un token del relé, «k=rd-remote;sid=…;r=…». Otro tipo de token, o uno sin
+    /// sid o sin rol, da null.
+    /// </summary>
+    public static (string room, string role)? LeerSalaYRol(string payload)
+    {
+        string? k = null, sid = null, r = null;
+        foreach (var campo in (payload ?? "").Split(';'))
+        {
+            var i = campo.IndexOf('=');
+            if (i <= 0) continue;
+            var v = campo[(i + 1)..];
+            switch (campo[..i])
+            {
+                case "k": k = v; break;
+                case "sid": sid = v; break;
+                case "r": r = v; break;
+            }
+        }
+        if (k != "rd-remote" || string.IsNullOrEmpty(sid) || string.IsNullOrEmpty(r)) return null;
+        return (sid, r);
+    }
+
+    /// <summary>El Origin es del mismo host, o no viene (cliente que no es navegador).</summary>
+    public static bool OrigenPermitido(string? origin, string host) => !OrigenAjeno(origin, host);
+
+    /// <summary>Usuario de la sesión web que generó el código de la sala, o null si no hay dueño vigente.</summary>
+    public static string? ExportadorDeSala(string? room)
+        => EnlaceComercialPro.Services.EscritorioRemoto.RoomRegistry.DuenoDe(room ?? "");
+
+    public static bool TieneAlgunRol(Func<string, bool> esRol, string[] roles) => TieneAlguno(esRol, roles);
+
+    /// <summary>Una sala sin dueño la opera sólo un administrador identificado (usr_id).</summary>
+    public static bool PuedeOperar(bool esAdmin, string? usrId)
+        => esAdmin && !string.IsNullOrWhiteSpace(usrId);
+
+    /// <summary>
+    /// La captura de la sesión exportada viene del propio equipo del servidor: peer de loopback y sin
+    /// cabeceras de un proxy o túnel delante.
+    /// </summary>
+    public static bool PeticionDeCapturaPermitida(Microsoft.AspNetCore.Http.HttpContext ctx)
+    {
+        var ip = ctx.Connection.RemoteIpAddress;
+        if (ip is null || !IPAddress.IsLoopback(ip)) return false;
+        return !ReglasAccesoRemoto.EncabezadosProxy.Any(ctx.Request.Headers.ContainsKey);
+    }
+
+    /// <summary>Rol de la captura hacia el exportador: el visor si lo pide, si no el agente (r=tecnico).</summary>
+    public static string RolDeCaptura(string? pedido, string exportador)
+        => string.Equals(pedido, Operator, StringComparison.OrdinalIgnoreCase) ? Operator : "tecnico";
 }
