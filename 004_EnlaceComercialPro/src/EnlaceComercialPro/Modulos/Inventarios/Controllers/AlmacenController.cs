@@ -106,7 +106,7 @@ public class AlmacenController : Controller
     /// restriction, and the other readers pass it unchanged to the repository for filtering.
     /// </summary>
     private Task<HashSet<int>?> SucursalesScopeAsync()
-        => LicenciasAccessFilter.GetScopeSucursalesAsync(User, _csAccessor, _cache);
+        => SucursalesAutorizadas.ObtenerAsync(User, _csAccessor, _cache);
 
     /// <summary>
     /// Inventario global de las sucursales autorizadas. Con <c>page</c> responde paginado.
@@ -758,5 +758,5 @@ public class AlmacenController : Controller
     /// Verifica que una sucursal esté autorizada para el usuario actual.
     /// </summary>
     private Task<bool> IsSucursalAutorizadaAsync(int sucursalId)
-        => LicenciasAccessFilter.IsSucursalAutorizadaForAsync(User, _csAccessor, _cache, sucursalId);
+        => SucursalesAutorizadas.EsAutorizadaAsync(User, _csAccessor, _cache, sucursalId);
 }

@@ -29,7 +29,7 @@ namespace EnlaceComercialPro.Modulos.Inventarios.Datos
         /// <summary>
         /// Indica si el trigger de TomasCabecera está instalado en IBS y si está habilitado.
         /// </summary>
-        public async Task<bool> IsTriggerInstalledAndEnabledAsync()
+        public async Task<bool> IsTriggerEnabledAsync()
             => (await IsTriggerInstalledAndEnabledDetailAsync()).Enabled;
 
         /// <summary>
@@ -39,7 +39,7 @@ namespace EnlaceComercialPro.Modulos.Inventarios.Datos
         public async Task<(bool Installed, bool Enabled)> IsTriggerInstalledAndEnabledDetailAsync()
         {
             using var connIBC = new SqlConnection(_connIBC);
-            var row = await connIBC.QueryFirstOrDefaultAsync<TriggerStateRow?>(SQL_TRIGGER_STATE);
+            var row = await connIBC.QueryFirstOrDefaultAsync<TriggerEstadoRow?>(SQL_TRIGGER_STATE);
             if (row == null) return (false, false);
             // Installed and Enabled arrive as integer flags, and only the value 1 counts as true.
             // When no row comes back at all, the result is (false, false).

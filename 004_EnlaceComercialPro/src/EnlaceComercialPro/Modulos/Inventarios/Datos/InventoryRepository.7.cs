@@ -35,7 +35,7 @@ public partial class InventoryRepository : IInventoryRepository
     {
         // QueryFirstOrDefaultAsync gives null when no row comes back. If several rows match, only
         // the first one is used.
-        InventoryRepository.jws estado = await Dapper.SqlMapper.QueryFirstOrDefaultAsync<InventoryRepository.jws>(db, nsj.dltz(23922), new
+        BloqueoEstadoRow estado = await Dapper.SqlMapper.QueryFirstOrDefaultAsync<BloqueoEstadoRow>(db, nsj.dltz(23922), new
         {
             marca = nsj.dltz(23923)
         }, tran);

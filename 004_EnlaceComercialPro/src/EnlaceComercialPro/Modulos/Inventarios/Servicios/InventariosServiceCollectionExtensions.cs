@@ -5,6 +5,8 @@
  */
 using EnlaceComercialPro.Modulos.Inventarios.Datos;
 using EnlaceComercialPro.Repositories;
+using SynoBex.Modulos.Inventarios.Datos;
+using SynoBex.Modulos.Inventarios.Servicios;
 
 namespace EnlaceComercialPro.Modulos.Inventarios.Servicios;
 
@@ -15,6 +17,8 @@ public static partial class InventariosServiceCollectionExtensions
         services.AddScoped<ProductosAyudasServicio>();
         services.AddScoped<KardexReportesServicio>();
         services.AddScoped<ICatalogRepository, CatalogRepository>();
+        services.AddScoped<IInventoryRepository, InventoryRepository>();
+        services.AddScoped<IInventoryService, InventoryService>();
         AgregarInventarioYCatalogo(services);
         return services;
     }

@@ -12,6 +12,7 @@ using EnlaceComercialPro.Modulos.Inventarios.Servicios;
 using EnlaceComercialPro.Modulos.Ventas.Modelos;
 using EnlaceComercialPro.Services;
 using Microsoft.Data.SqlClient;
+using SynoBex.Modulos.Inventarios.Servicios;
 
 namespace EnlaceComercialPro.Modulos.Ventas.Servicios;
 

@@ -76,4 +76,5 @@ public interface IInventoryRepository
     /// Reads the lines of one inventory document, using a document id taken from the history list.
     /// </summary>
     Task<IEnumerable<DetalleDocumentoRow>> GetDetalleDocumentoAsync(int documentId);
+    Task<int?> GetDepotDeDocumentoInventarioAsync(string connectionString, int documentId);
 }

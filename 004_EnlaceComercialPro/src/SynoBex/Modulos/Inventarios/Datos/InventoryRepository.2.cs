@@ -14,8 +14,9 @@ using System;
 using System.Data;
 using System.Text.Json;
 using System.Threading.Tasks;
+using SynoBex.Modulos.Inventarios.Datos;
 
-namespace SynoBex.Modulos.Inventarios.Datos
+namespace EnlaceComercialPro.Modulos.Inventarios.Datos
 {
     public partial class InventoryRepository : IInventoryRepository
     {
@@ -237,7 +238,7 @@ EXEC dbo.sp_Sistema_AccionProcesos_Append
             // ends in a user-visible exception with nothing changed.
             var (installed, ok) = await IsTriggerInstalledAndEnabledAsync();
             if (!installed)
-                throw new InventarioNegocioException("Falta instalar el trigger dbo.tr_IBC_AjustarInventarioPorExistencias en IBCDIFARADM.", userVisible: true);
+                throw new InventarioNegocioException("Falta instalar el trigger dbo.tr_IBC_AjustarInventarioPorExistencias en IBCDIFARADM.", true);
 
             using var db = new SqlConnection(_connIBC);
             await db.OpenAsync();
