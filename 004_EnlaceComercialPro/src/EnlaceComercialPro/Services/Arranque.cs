@@ -172,6 +172,7 @@ public static class Arranque
         services.AddTmsModule();
         services.AddVentasModule();
         services.AddHttpClient<IWhatsAppService, WhatsAppService>();
+        services.AddScoped<IGoogleCalendarService, GoogleCalendarService>();
         services.AddMarketingModule();
         // The one registration of AddContabilidadModule whose classes are in the build yet.
         services.AddScoped<EnlaceComercialPro.Services.Contabilidad.IContabilidadEmpresaService, EnlaceComercialPro.Services.Contabilidad.ContabilidadEmpresaService>();
