@@ -24,6 +24,9 @@ public class VistasCrmTests
     [InlineData("/Modulos/Crm/Views/Calendario/Index.cshtml", "/Crm/Calendario", "/Crm/Calendario/api/eventos")]
     [InlineData("/Modulos/Crm/Views/Cadencias/Index.cshtml", "/Crm/Cadencias", "/Crm/Cadencias/api/cadencias")]
     [InlineData("/Views/ApiKeys/Index.cshtml", "/Crm/ApiKeys", "/Crm/ApiKeys/api/list")]
+    [InlineData("/Views/Automatizaciones/Automatizaciones.cshtml", "/Crm/Automatizaciones", "/Crm/Automatizaciones/api/listar")]
+    [InlineData("/Views/DashboardCrm/Index.cshtml", "/Crm/Dashboard", "/Crm/Dashboard/api/data")]
+    [InlineData("/Views/Actividades/Index.cshtml", "/Crm/Actividades", "/Crm/Actividades/api/listar")]
     public async Task VistaDelControlador_SeEncuentraYSeDibuja(string ruta, string pagina, string contiene)
     {
         Assert.Contains(ruta, Portal.GetCustomAttributes<RazorCompiledItemAttribute>().Select(a => a.Identifier));

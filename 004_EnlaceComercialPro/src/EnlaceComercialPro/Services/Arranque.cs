@@ -8,6 +8,7 @@ using EnlaceComercialPro.Middleware;
 using EnlaceComercialPro.Modulos.Facturacion.Servicios;
 using EnlaceComercialPro.Modulos.Crm.Servicios;
 using EnlaceComercialPro.Modulos.Crm.Servicios.Auth;
+using CrmSrv = EnlaceComercialPro.Modulos.Crm.Servicios;
 using EnlaceComercialPro.Services.Crm;
 using EnlaceComercialPro.Modulos.Compras.Servicios;
 using EnlaceComercialPro.Modulos.Integraciones.Servicios;
@@ -180,11 +181,55 @@ public static class Arranque
         services.AddScoped<EnlaceComercialPro.Modulos.Crm.Servicios.Api.IApiKeyService, EnlaceComercialPro.Modulos.Crm.Servicios.Api.ApiKeyService>();
         services.AddScoped<EnlaceComercialPro.Modulos.Crm.Servicios.Cadencias.ICadenciaAdminService, EnlaceComercialPro.Modulos.Crm.Servicios.Cadencias.CadenciasService>();
         services.AddScoped<EnlaceComercialPro.Modulos.Crm.Servicios.ClientesLorlerel.IClientesLorlerelService, EnlaceComercialPro.Modulos.Crm.Servicios.ClientesLorlerel.ClientesLorlerelService>();
+        AgregarCrm(services);
         services.AddComprasModule();
         // Of AddPersonalModule, what is in the build yet: the SUA validator, and where the HR pages' views stand.
         services.AddScoped<SynoBex.Modulos.Personal.Servicios.IValidadorSuaService, EnlaceComercialPro.Modulos.Personal.Servicios.ValidadorSuaService>();
         services.Configure<Microsoft.AspNetCore.Mvc.Razor.RazorViewEngineOptions>(o => o.ViewLocationExpanders.Add(new EnlaceComercialPro.Modulos.Personal.Servicios.PersonalViewLocationExpander()));
         AgregarSoporte(services);
+    }
+
+    /// <summary>More registrations of AddCrmModule whose classes are in the build (same lines).</summary>
+    private static void AgregarCrm(IServiceCollection services)
+    {
+        services.AddSingleton<CrmSrv.Auth.ISignedTokenService, CrmSrv.Auth.SignedTokenService>();
+        services.AddScoped<CrmSrv.Auth.SanitizeInputActionFilter>();
+        services.AddScoped<CrmSrv.Auth.AuditActionFilter>();
+        services.Configure<Microsoft.AspNetCore.Mvc.MvcOptions>(o =>
+        {
+            o.Filters.AddService<CrmSrv.Auth.SanitizeInputActionFilter>();
+            o.Filters.AddService<CrmSrv.Auth.AuditActionFilter>();
+        });
+        services.AddScoped<CrmSrv.Pipeline.ILeadScoringService, CrmSrv.Pipeline.LeadScoringService>();
+        services.AddScoped<CrmSrv.Pipeline.ILeadRoutingService, CrmSrv.Pipeline.LeadRoutingService>();
+        services.AddSingleton<CrmSrv.Pipeline.LeadScoringRecalculoCola>();
+        services.AddHostedService<CrmSrv.Pipeline.LeadScoringNightlyService>();
+        services.AddScoped<CrmSrv.Pipeline.IForecastService, CrmSrv.Pipeline.ForecastService>();
+        services.AddScoped<CrmSrv.Pipeline.IPipelineAvanzadoService, CrmSrv.Pipeline.PipelineAvanzadoService>();
+        services.AddScoped<CrmSrv.Pipeline.IPipelineIaService, CrmSrv.Pipeline.PipelineIaService>();
+        services.AddScoped<CrmSrv.Dedup.IProspectoDedupService, CrmSrv.Dedup.ProspectoDedupService>();
+        services.AddScoped<CrmSrv.Api.ApiKeyAuthFilter>();
+        services.AddScoped<CrmSrv.WhatsAppChat.IWhatsAppChatService, CrmSrv.WhatsAppChat.WhatsAppChatService>();
+        services.AddScoped<CrmSrv.WhatsAppChat.IWhatsAppPlantillasService, CrmSrv.WhatsAppChat.WhatsAppPlantillasService>();
+        services.AddScoped<CrmSrv.Automatizacion.IAutomationEngineService, CrmSrv.Automatizacion.AutomationEngineService>();
+        services.AddScoped<CrmSrv.Empresas.IEmpresasRepository, CrmSrv.Empresas.EmpresasRepository>();
+        services.AddScoped<CrmSrv.Empresas.IEmpresaFiscalService, CrmSrv.Empresas.EmpresaFiscalService>();
+        services.AddScoped<CrmSrv.Empresas.IEmpresaResolver, CrmSrv.Empresas.EmpresaResolver>();
+        services.AddScoped<CrmSrv.Cotizaciones.ICotizacionesRepository, CrmSrv.Cotizaciones.CotizacionesRepository>();
+        services.AddScoped<CrmSrv.Cotizaciones.ICotizacionesAvanzadoService, CrmSrv.Cotizaciones.CotizacionesAvanzadoService>();
+        services.AddScoped<CrmSrv.Cotizaciones.ICotizacionPdfService, CrmSrv.Cotizaciones.CotizacionPdfService>();
+        services.AddScoped<CrmSrv.Booking.IBookingRepository, CrmSrv.Booking.BookingRepository>();
+        services.AddScoped<CrmSrv.Booking.IBookingDisponibilidadService, CrmSrv.Booking.BookingDisponibilidadService>();
+        services.AddScoped<CrmSrv.Booking.IBookingNotificacionesService, CrmSrv.Booking.BookingNotificacionesService>();
+        services.AddHostedService<CrmSrv.Booking.BookingReminderService>();
+        services.AddHostedService<CrmSrv.Actividades.ActividadesAvisoService>();
+        services.AddScoped<CrmSrv.Actividades.IActividadesService, CrmSrv.Actividades.ActividadesService>();
+        services.AddScoped<CrmSrv.Configuracion.ICrmConfigService, CrmSrv.Configuracion.CrmConfigService>();
+        services.AddScoped<CrmSrv.Dashboard.IDashboardCrmService, CrmSrv.Dashboard.DashboardCrmService>();
+        services.AddScoped<CrmSrv.Reportes.IReportesCrmService, CrmSrv.Reportes.ReportesCrmService>();
+        services.AddScoped<CrmSrv.Reportes.IReportesAvanzadosService, CrmSrv.Reportes.ReportesAvanzadosService>();
+        services.AddHostedService<CrmSrv.Reportes.SnapshotsDiariosService>();
+        services.AddHostedService<CrmSrv.Cadencias.CadenciaProcessorService>();
     }
 
     /// <summary>The registrations of AddSoporteModule whose classes are in the build yet (same lines); services.AddSoporteModule() replaces them once it builds.</summary>
@@ -210,6 +255,15 @@ public static class Arranque
         services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.Configuracion.ISoporteConfiguracionService, EnlaceComercialPro.Modulos.Soporte.Servicios.Configuracion.SoporteConfiguracionService>();
         services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.ISoporteConsultasService, EnlaceComercialPro.Modulos.Soporte.Servicios.SoporteConsultasService>();
         services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.Kb.IKbService, EnlaceComercialPro.Modulos.Soporte.Servicios.Kb.KbService>();
+        // These wait for the Crm services ICrmConfigService and IEmpresaResolver.
+        services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Sla.ISlaPorClienteService, EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Sla.SlaPorClienteService>();
+        services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.PolizaLicencia.IPolizaLicenciaService, EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.PolizaLicencia.PolizaLicenciaService>();
+        services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Tiempo.ITiempoService, EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Tiempo.TiempoService>();
+        services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.CobroDirecto.ICobroDirectoService, EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.CobroDirecto.CobroDirectoService>();
+        services.AddHostedService<EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.EscalacionAutomaticaService>();
+        services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.Polizas.IPolizasAvanzadoService, EnlaceComercialPro.Modulos.Soporte.Servicios.Polizas.PolizasAvanzadoService>();
+        services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.Polizas.IPolizaPdfService, EnlaceComercialPro.Modulos.Soporte.Servicios.Polizas.PolizaPdfService>();
+        services.AddHostedService<EnlaceComercialPro.Modulos.Soporte.Servicios.Renovaciones.RenovacionesAlertService>();
     }
 
     public static void AgregarTareasSegundoPlano(IServiceCollection services)

@@ -74,7 +74,7 @@ public class ActividadesController : Controller
         // Filtering to the user's own records is left to the service. The other filters pass
         // through as given, nulls included.
         var soloMias = !User.Crm().EsAdministrador();
-        var data = await _svc.ListarAsync(estado, tipo, idProspecto, desde, hasta, soloMias);
+        var data = await _svc.ListarAsync(estado, tipo, idProspecto, desde, hasta, soloMias ? Usuario() : null);
         return Json(new { ok = true, rows = data });
     }
 

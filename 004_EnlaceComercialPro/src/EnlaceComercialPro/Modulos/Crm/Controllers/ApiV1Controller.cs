@@ -20,7 +20,6 @@ using EnlaceComercialPro.Modulos.Crm.Servicios.Pipeline;
 using EnlaceComercialPro.Modulos.Crm.Servicios.Automatizacion;
 using EnlaceComercialPro.Modulos.Crm.Servicios.Dedup;
 using EnlaceComercialPro.Modulos.Plataforma.Servicios;
-using EnlaceComercialPro.Modulos.Referidos.Servicios;
 using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk;
 using EnlaceComercialPro.Modulos.Soporte.Modelos;
 

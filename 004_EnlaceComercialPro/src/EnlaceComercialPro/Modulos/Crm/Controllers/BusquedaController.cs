@@ -5,7 +5,6 @@
  */
 using EnlaceComercialPro.Filters;
 using EnlaceComercialPro.Modulos.Crm.Servicios.Busqueda;
-using EnlaceComercialPro.Modulos.Crm.Servicios.Trazabilidad;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
 

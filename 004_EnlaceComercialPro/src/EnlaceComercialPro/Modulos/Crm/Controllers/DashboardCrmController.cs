@@ -4,6 +4,7 @@
  */
 using EnlaceComercialPro.Filters;
 using EnlaceComercialPro.Modulos.Crm.Servicios.Dashboard;
+using EnlaceComercialPro.Modulos.Crm.Servicios.Auth;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
 
@@ -40,7 +41,7 @@ public class DashboardCrmController : Controller
         {
             // The signed-in principal and the fixed value 365 are the only inputs to the service,
             // and its result is returned unchanged under data.
-            var d2 = await _svc.GetDashboardAsync(this.User, 365);
+            var d2 = await _svc.GetDashboardAsync(this.User.FiltroDuenoCrm(), 365);
             return Json(new { ok = true, data = d2 });
         }
         catch (Exception ex)

@@ -10,7 +10,6 @@ using EnlaceComercialPro.Modulos.Crm.Servicios.Reportes;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
 using MiniExcelLibs;
-using API.Data;
 using EnlaceComercialPro.Filters;
 
 namespace EnlaceComercialPro.Modulos.Crm.Controllers;

@@ -10,6 +10,7 @@ using System;
 using System.Threading.Tasks;
 using EnlaceComercialPro.Filters;
 using EnlaceComercialPro.Modulos.Crm.Servicios.WhatsAppChat;
+using EnlaceComercialPro.Modulos.Crm.Servicios.Auth;
 using EnlaceComercialPro.Services;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
@@ -64,7 +65,7 @@ public class WhatsAppChatController : Controller
     /// This runs before any read or write on a contact. A false result always ends the action with
     /// 403 and MsgSinAcceso.
     /// </summary>
-    private Task<bool> PuedeAsync(string telefono) => _svc.PuedeSobreTelefonoAsync(telefono, User);
+    private Task<bool> PuedeAsync(string telefono) => _svc.PuedeSobreTelefonoAsync(telefono, User.FiltroDuenoCrm());
 
     /// <summary>
     /// Stamps the stored time as UTC without shifting it, so the JSON value carries a UTC marker
@@ -78,7 +79,7 @@ public class WhatsAppChatController : Controller
     {
         // There is no per-phone check here. The user is handed to the service together with the
         // request.
-        var conv = await _svc.ListarConversacionesAsync(User);
+        var conv = await _svc.ListarConversacionesAsync(User.FiltroDuenoCrm());
         return Json(new { ok = true, rows = conv });
     }
 
@@ -111,8 +112,8 @@ public class WhatsAppChatController : Controller
         if (!await PuedeAsync(req.Telefono)) return StatusCode(403, new { ok = false, error = MsgSinAcceso });
         // The signed-in user's name goes only into the detail text. The recorded user is the
         // system constant.
-        await _svc.RegistrarOptOutAsync(req.Telefono, campanaId: null,
-            detalle: $"Baja manual por {User.Identity?.Name}", usuario: AppConstants.System.SYSTEM_USER);
+        await _svc.RegistrarOptOutAsync(req.Telefono, idProspecto: null,
+            motivo: $"Baja manual por {User.Identity?.Name}", origen: AppConstants.System.SYSTEM_USER);
         return Json(new { ok = true });
     }
 

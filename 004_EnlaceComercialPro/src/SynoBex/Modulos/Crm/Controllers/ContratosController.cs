@@ -8,9 +8,8 @@
  * lookups, and only managers (EsGestor) may write to them.
  */
 using System.Security.Claims;
-using SynoBex.Filters;
+using EnlaceComercialPro.Filters;
 using EnlaceComercialPro.Modulos.Crm.Modelos;
-using EnlaceComercialPro.Modulos.Crm.Servicios.Comercial;
 using EnlaceComercialPro.Modulos.Crm.Servicios.Contratos;
 using EnlaceComercialPro.Modulos.Crm.Servicios.Empresas;
 using EnlaceComercialPro.Modulos.Crm.Servicios.Pipeline;

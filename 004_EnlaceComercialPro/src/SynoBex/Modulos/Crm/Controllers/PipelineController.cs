@@ -17,7 +17,7 @@ using Microsoft.AspNetCore.Http;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.AspNetCore.RateLimiting;
 using MiniExcelLibs;
-using SynoBex.Filters;
+using EnlaceComercialPro.Filters;
 using EnlaceComercialPro.Modulos.Crm.Modelos;
 using EnlaceComercialPro.Modulos.Crm.Servicios;
 using EnlaceComercialPro.Modulos.Crm.Servicios.Automatizacion;

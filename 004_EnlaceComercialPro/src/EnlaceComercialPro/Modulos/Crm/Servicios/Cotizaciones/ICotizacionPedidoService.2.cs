@@ -7,7 +7,7 @@ using System.Threading.Tasks;
 namespace EnlaceComercialPro.Modulos.Crm.Servicios.Cotizaciones;
 
 /// <summary>Paso de la cotización aceptada a pedido y su traza fiscal.</summary>
-public interface ICotizacionPedidoService
+public partial interface ICotizacionPedidoService
 {
     Task<GenerarPedidoResult> GenerarPedidoAsync(int idCotizacion, string usuario);
     Task<TrazaFiscalDto> GetTrazaFiscalAsync(int idCotizacion);

@@ -8,7 +8,6 @@ using System.Data;
 using System.Text.Json;
 using Dapper;
 using EnlaceComercialPro.Modulos.Crm.Modelos;
-using EnlaceSuite.Shared.Helpers;
 using Microsoft.AspNetCore.Mvc.ViewFeatures;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.AspNetCore.Mvc.Rendering;
@@ -18,7 +17,7 @@ namespace EnlaceComercialPro.Modulos.Crm.Servicios.Cotizaciones;
 /// <summary>
 /// Generación del Pedido a partir de una cotización Aceptada.
 /// </summary>
-public interface ICotizacionPedidoService
+public partial interface ICotizacionPedidoService
 {
     /// <summary>
     /// The caller supplies an open connection and its transaction, and decides whether the work is
