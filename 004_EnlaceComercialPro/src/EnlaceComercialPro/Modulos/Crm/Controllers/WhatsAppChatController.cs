@@ -50,7 +50,7 @@ public class WhatsAppChatController : Controller
     public IActionResult Index()
     {
         ViewBag.CurrentPage = "Campanas";
-        return View();
+        return View("~/Views/Crm/WhatsAppChat/Index.cshtml");
     }
 
     /// <summary>
