@@ -271,6 +271,11 @@ public static class Arranque
         services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.Polizas.IPolizasAvanzadoService, EnlaceComercialPro.Modulos.Soporte.Servicios.Polizas.PolizasAvanzadoService>();
         services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.Polizas.IPolizaPdfService, EnlaceComercialPro.Modulos.Soporte.Servicios.Polizas.PolizaPdfService>();
         services.AddHostedService<EnlaceComercialPro.Modulos.Soporte.Servicios.Renovaciones.RenovacionesAlertService>();
+        services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.IHelpDeskRepository, EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.HelpDeskRepository>();
+        services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.ITicketEstadoEffects, EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.TicketEstadoEffects>();
+        services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Csat.ICsatService, EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Csat.CsatService>();
+        services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Csat.ICsatTriggerService, EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Csat.CsatTriggerService>();
+        services.AddHostedService<EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Csat.AutoCierreCsatService>();
     }
 
     public static void AgregarTareasSegundoPlano(IServiceCollection services)

@@ -37,4 +37,6 @@ public class CsatInvitacion
     public string? TicketTitulo { get; set; }
     public string? ProspectoNombre { get; set; }
     public string? TicketEstado { get; set; }
+    public string? TicketCodigo { get; set; }
+    public bool TicketDescartado { get; set; }
 }
