@@ -23,6 +23,8 @@ using EnlaceComercialPro.Modulos.Integraciones.Modelos;
 using EnlaceComercialPro.Modulos.Soporte.Modelos;
 using EnlaceComercialPro.Modulos.Soporte.Servicios.Renovaciones;
 using EnlaceComercialPro.Services;
+using EnlaceComercialPro.Modulos.Crm.Servicios.Auth;
+using EnlaceComercialPro.Modulos.Soporte.Datos;
 
 namespace EnlaceComercialPro.Modulos.Soporte.Controllers
 {
@@ -210,7 +212,7 @@ namespace EnlaceComercialPro.Modulos.Soporte.Controllers
             // Only the user and IP are logged here, not the cookie value.
             _log.LogInformation(
                 "CotizadorBritevex cookie-manual REGISTRADO por usuario ADMIN | user={User} | ip={Ip}",
-                User.Usuario(), IpCliente());
+                User.CrmUsuario(), IpCliente());
 
             // The origin is fixed, so the cookie-state endpoints can tell a manual paste apart
             // from a tool push.
@@ -225,7 +227,7 @@ namespace EnlaceComercialPro.Modulos.Soporte.Controllers
         {
             // Rows are scoped by the caller's branch claim, which is handed to the renewals
             // service to filter on.
-            var rows = await _renovaciones.GetPorRenovarAsync(User.Sucursal());
+            var rows = await _renovaciones.GetPorRenovarAsync(User.FiltroDuenoCrm());
             return Ok(rows);
         }
 
@@ -270,7 +272,7 @@ namespace EnlaceComercialPro.Modulos.Soporte.Controllers
                 // RefrescarEstadosAsync throws or is cancelled.
                 _ultimoRefrescoUtc = DateTime.UtcNow;
                 _log.LogInformation("PorRenovar RefrescarEstados: triggerado por {User} ip {Ip}",
-                    User.Usuario(), IpCliente());
+                    User.CrmUsuario(), IpCliente());
                 // RequestAborted cancels the refresh if the client disconnects; the lock stays
                 // held for the whole run.
                 var actualizadas = await _renovaciones.RefrescarEstadosAsync(HttpContext.RequestAborted);
@@ -319,7 +321,7 @@ namespace EnlaceComercialPro.Modulos.Soporte.Controllers
         public async Task<IActionResult> EstadoLicencia(
             [FromQuery] string serie, [FromQuery] int? productId = null)
         {
-            var user = User.Usuario();
+            var user = User.CrmUsuario();
             var serieNorm = NormalizarSerie(serie);
             // The limit applies to the normalized form, so dashes and spaces do not count toward
             // the 30 characters.
@@ -334,7 +336,7 @@ namespace EnlaceComercialPro.Modulos.Soporte.Controllers
             _log.LogInformation("CotizadorBritevex estado-licencia: usuario {User} consulta serie {Serie} | ip {Ip}",
                 user, Sanitizar(serieNorm), IpCliente());
 
-            var sucursal = User.Sucursal();
+            var sucursal = User.FiltroDuenoCrm();
             // Users without a branch claim skip the ownership check and may query any serial.
             if (sucursal != null)
             {
@@ -342,7 +344,7 @@ namespace EnlaceComercialPro.Modulos.Soporte.Controllers
                 try
                 {
                     using var conn = _db.OpenConnection();
-                    permitido = await conn.SerieEnSucursalAsync(serieNorm, sucursal);
+                    permitido = await CotizadorBritevexDatos.SerieEsDeAsync(conn, serieNorm, sucursal);
                 }
                 catch (Exception ex)
                 {
@@ -405,7 +407,7 @@ namespace EnlaceComercialPro.Modulos.Soporte.Controllers
 
             using var conn = _db.OpenConnection();
             // Purchase-type ids unknown to NombreTipoCompra are stored with a null name.
-            var id = await conn.InsertarCotizacionBritevexAsync(dto, NombreTipoCompra(dto.TipoCompraId), rawJson);
+            var id = await CotizadorBritevexDatos.InsertarAsync(conn, dto, NombreTipoCompra(dto.TipoCompraId), rawJson);
             // The inserted id is returned under both folio and id.
             return Ok(new { ok = true, folio = id, id });
         }
@@ -418,7 +420,7 @@ namespace EnlaceComercialPro.Modulos.Soporte.Controllers
             using var conn = _db.OpenConnection();
             // The serial filter is passed on as received, not normalized, together with the
             // caller's branch.
-            var rows = await conn.ListarCotizacionesBritevexAsync(serie, User.Sucursal());
+            var rows = await CotizadorBritevexDatos.ListarAsync(conn, serie, User.FiltroDuenoCrm());
             return Ok(rows);
         }
 
@@ -430,7 +432,7 @@ namespace EnlaceComercialPro.Modulos.Soporte.Controllers
             using var conn = _db.OpenConnection();
             // The branch is part of the lookup, so a quote outside the caller's branch comes back
             // as not found.
-            var r = await conn.ObtenerUiDtoPorLocalIdAsync(id, User.Sucursal());
+            var r = await CotizadorBritevexDatos.PorIdAsync(conn, id, User.FiltroDuenoCrm());
             if (r == null) return NotFound(new { ok = false, error = "no encontrado" });
             var html = BuildCotizacionHtml(r);
             var pdf = await _pdf.RenderAsync(html, new PdfOpciones { Formato = "Letter", Etiqueta = "Cotizador BriteVex" });
@@ -447,7 +449,7 @@ namespace EnlaceComercialPro.Modulos.Soporte.Controllers
         public async Task<IActionResult> Productos()
         {
             using var conn = _db.OpenConnection();
-            return Ok(await conn.ObtenerProductosAsync());
+            return Ok(await CotizadorBritevexDatos.ProductosAsync(conn));
         }
 
         private string BuildCotizacionHtml(CotizacionBritevexRow r)
