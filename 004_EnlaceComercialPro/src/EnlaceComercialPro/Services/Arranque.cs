@@ -199,6 +199,7 @@ public static class Arranque
     private static void AgregarCrm(IServiceCollection services)
     {
         services.AddSingleton<CrmSrv.Auth.ISignedTokenService, CrmSrv.Auth.SignedTokenService>();
+        services.AddHostedService<CrmSrv.Outbox.OutboxDispatcherService>();
         services.AddScoped<CrmSrv.Auth.SanitizeInputActionFilter>();
         services.AddScoped<CrmSrv.Auth.AuditActionFilter>();
         services.Configure<Microsoft.AspNetCore.Mvc.MvcOptions>(o =>
