@@ -98,7 +98,10 @@ public static class Arranque
     {
         services.AddScoped<SmtpEmailService>();
     }
-    public static void AgregarCalendario(IServiceCollection services) { }
+    public static void AgregarCalendario(IServiceCollection services)
+    {
+        services.AddScoped<IGoogleCalendarService, GoogleCalendarService>();
+    }
     public static void AgregarDocumentos(IServiceCollection services)
     {
         services.AddSingleton<IHtmlToPdf, HtmlToPdfService>();
@@ -173,14 +176,12 @@ public static class Arranque
         services.AddTmsModule();
         services.AddVentasModule();
         services.AddHttpClient<IWhatsAppService, WhatsAppService>();
-        services.AddScoped<IGoogleCalendarService, GoogleCalendarService>();
         services.AddMarketingModule();
         // The one registration of AddContabilidadModule whose classes are in the build yet.
         services.AddScoped<EnlaceComercialPro.Services.Contabilidad.IContabilidadEmpresaService, EnlaceComercialPro.Services.Contabilidad.ContabilidadEmpresaService>();
         services.AddCrmPolicies();
         // The registrations of AddCrmModule whose classes are in the build yet; services.AddCrmModule() replaces them once it builds.
         services.AddSingleton<ICrmDbContext, CrmDbContext>();
-        services.AddSingleton<ISignedTokenService, SignedTokenService>();
         services.AddScoped<EnlaceComercialPro.Modulos.Crm.Servicios.Outbox.IOutboxService, EnlaceComercialPro.Modulos.Crm.Servicios.Outbox.OutboxService>();
         services.AddScoped<EnlaceComercialPro.Modulos.Crm.Servicios.Contactos.IContactosService, EnlaceComercialPro.Modulos.Crm.Servicios.Contactos.ContactosService>();
         services.AddScoped<EnlaceComercialPro.Modulos.Crm.Servicios.Calendario.ICalendarioService, EnlaceComercialPro.Modulos.Crm.Servicios.Calendario.CalendarioService>();
