@@ -17,16 +17,8 @@ public static class Funciones
 
 public static class FuncionesUsuario
 {
-    private static readonly string[] RolesConTodo = { "Administrador", "Super Administrador", "Supervisor" };
-
     public static bool TieneFuncion(this ClaimsPrincipal user, string funcion)
-    {
-        if (user?.Identity?.IsAuthenticated != true) return false;
-        var rol = user.FindFirst(EnlaceComercialPro.Services.ClaimTypes.Role)?.Value ?? "";
-        if (RolesConTodo.Contains(rol, StringComparer.OrdinalIgnoreCase)) return true;
-        var permisos = user.FindFirst(EnlaceComercialPro.Services.ClaimTypes.Permissions)?.Value ?? "";
-        return permisos.Split(',').Select(p => p.Trim()).Contains(funcion);
-    }
+        => EnlaceComercialPro.Modulos.Compras.PermisoHelper.Tiene(user, funcion);
 
     public static string? NivelActual(this HttpContext ctx)
         => ctx.RequestServices.GetService<ICompanyContext>()?.EmpresaActual;
