@@ -10,7 +10,7 @@ namespace EnlaceComercialPro;
 public static class ClienteClaims
 {
     public static long? GetClienteId(this ClaimsPrincipal? user)
-        => long.TryParse(user?.FindFirst("ClienteId")?.Value, NumberStyles.None, CultureInfo.InvariantCulture, out var id) && id > 0
+        => long.TryParse(user?.FindFirst(EnlaceComercialPro.Services.InternalApi.ClaimClienteId)?.Value, NumberStyles.None, CultureInfo.InvariantCulture, out var id) && id > 0
             ? id : null;
 
     public static int? GetClienteIdEntero(this ClaimsPrincipal? user)
