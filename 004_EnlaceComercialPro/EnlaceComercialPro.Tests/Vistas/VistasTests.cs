@@ -85,6 +85,8 @@ public class VistasTests
         {
             var html = await Dibujar(sp, vista.View, ModeloMinimo(vista.View));
             if (esPagina) Assert.Contains("Enlace Comercial Pro", html);
+            foreach (System.Text.RegularExpressions.Match m in System.Text.RegularExpressions.Regex.Matches(html, " nonce=\"([^\"]*)\""))
+                Assert.Equal("n0nce", m.Groups[1].Value);
         }
         catch (Exception ex) when (!FaltaDeVistas(ex) && ex is not Xunit.Sdk.XunitException)
         {

@@ -134,7 +134,7 @@ using Microsoft.AspNetCore.Http;
     ViewData["Title"] = "Marketing";
     Layout = "~/Views/Shared/_Layout.cshtml";
 
-    var cspNonce = Context.Items["csp-nonce"] as string ?? "";
+    var cspNonce = Context.Items["CspNonce"] as string ?? "";
 
 #line default
 #line hidden

@@ -49,7 +49,7 @@ namespace AspNetCoreGeneratedDocument
 #line (1,3)-(7,1) 6 "Modulos/Plataforma/Views/SeguridadServidor.cshtml"
   
     Layout = "_Layout";
-    var cspNonce = Context.Items["csp-nonce"] as string ?? "";
+    var cspNonce = Context.Items["CspNonce"] as string ?? "";
     ViewData["Title"] = "Seguridad del Servidor";
     ViewData["PageName"] = "plataforma_seguridad";
 
