@@ -179,6 +179,10 @@ public static class Arranque
         services.AddMarketingModule();
         // The one registration of AddContabilidadModule whose classes are in the build yet.
         services.AddScoped<EnlaceComercialPro.Services.Contabilidad.IContabilidadEmpresaService, EnlaceComercialPro.Services.Contabilidad.ContabilidadEmpresaService>();
+        // The registrations of AddAsistenciaModule whose classes are in the build yet: the clocks' watch and the face judgement.
+        services.AddHostedService<EnlaceComercialPro.Modulos.Asistencia.Servicios.AsistenciaVigilanciaService>();
+        services.AddSingleton<EnlaceComercialPro.Modulos.Asistencia.Servicios.RostroServicio>();
+        services.AddHostedService<EnlaceComercialPro.Modulos.Asistencia.Servicios.AsistenciaRostroService>();
         services.AddCrmPolicies();
         // The registrations of AddCrmModule whose classes are in the build yet; services.AddCrmModule() replaces them once it builds.
         services.AddSingleton<ICrmDbContext, CrmDbContext>();

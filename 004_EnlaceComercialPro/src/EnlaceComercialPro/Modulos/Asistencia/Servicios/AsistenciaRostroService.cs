@@ -123,14 +123,14 @@ public sealed class AsistenciaRostroService : BackgroundService
             return;
         }
 
-        if (!RostroServicio.Disponible(19))
+        if (!RostroServicio.ModelosPresentes)
         {
             return;
         }
 
         // The trailing separator makes the prefix check below reject sibling folders that share
         // the name's start, such as a resolved path under "fotos2" when the root is "fotos".
-        string raiz = RutasArchivos.CarpetaFotos(_config, empresa) + Path.DirectorySeparatorChar;
+        string raiz = AsistenciaCalculo.RaizFotos(_config, empresa) + Path.DirectorySeparatorChar;
         List<(int PersonalId, string? Ruta)> personal = (await db.QueryAsync<(int PersonalId, string? Ruta)>(
             "SELECT PersonalId, FotoReferencia FROM Plat.Personal WHERE FotoReferencia IS NOT NULL;"
         )).ToList();
@@ -235,7 +235,7 @@ public sealed class AsistenciaRostroService : BackgroundService
             return 0;
         }
 
-        string raiz = RutasArchivos.CarpetaFotos(_config, empresa) + Path.DirectorySeparatorChar;
+        string raiz = AsistenciaCalculo.RaizFotos(_config, empresa) + Path.DirectorySeparatorChar;
         int evaluadas = 0;
         foreach ((long asistenciaId, int personalCodigo, string ruta, byte[]? rasgos) in pendientes)
         {

@@ -5,11 +5,12 @@
  */
 using Dapper;
 using System.Data;
+using EnlaceComercialPro.Modulos.Asistencia.Datos;
 using EnlaceComercialPro.Modulos.Plataforma.Servicios;
 
 namespace EnlaceComercialPro.Modulos.Asistencia.Servicios;
 
-public static class RelojAsistencia
+public static partial class RelojAsistencia
 {
 
     public const string Clave = "ZONA_HORARIA";
@@ -17,7 +18,7 @@ public static class RelojAsistencia
 
     public static bool EsValida(string? id) => ZonasHorarias.EsValida(id);
 
-    public static TimeZoneInfo Zona(string? id) => ZonasHorarias.Resolver(id);
+    public static TimeZoneInfo Zona(string? id) => ZonasHorarias.Zona(id) ?? TimeZoneInfo.Local;
 
     public static DateTime Ahora(string? zonaId, DateTime? utc = null) => ZonasHorarias.Ahora(zonaId, utc);
 
@@ -27,8 +28,8 @@ public static class RelojAsistencia
         string? empresa = null; IReadOnlyDictionary<int, string> centros = new Dictionary<int, string>();
         // The company zone is read only when the config store is available; an exception leaves it
         // null without stopping the centre read below.
-        try { if (await AsistenciaRepo.ConfigDisponibleAsync(db)) empresa = await db.ExecuteScalarAsync<string>(ZonasHorarias.SqlLeer); } catch { }
-        try { centros = await AsistenciaRepo.ZonasPorCentroAsync(db); } catch { }
+        try { if (await AsistConfigDatos.ExisteAsync(db)) empresa = await AsistConfigDatos.ValorAsync(db, Clave); } catch { }
+        try { centros = await ZonasDatos.PorCentroAsync(db); } catch { }
         return new Mapa { Empresa = empresa, Centros = centros };
     }
 

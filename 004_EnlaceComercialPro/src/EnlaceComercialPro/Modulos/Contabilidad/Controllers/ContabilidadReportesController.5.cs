@@ -89,7 +89,7 @@ namespace EnlaceComercialPro.Modulos.Contabilidad.Controllers
             }
             catch (Exception ex)
             {
-                _logger.LogError(ex, "Error leyendo la DIOT del periodo {Anio}-{Periodo}.");
+                _logger.LogError(ex, "Error leyendo la DIOT del periodo {Anio}-{Periodo}.", anio, periodo);
                 return StatusCode(500, new { ok = false, error = "Error al leer la DIOT." });
             }
         }
