@@ -190,7 +190,8 @@ public static class Arranque
         services.AddScoped<EnlaceComercialPro.Modulos.Crm.Servicios.ClientesLorlerel.IClientesLorlerelService, EnlaceComercialPro.Modulos.Crm.Servicios.ClientesLorlerel.ClientesLorlerelService>();
         AgregarCrm(services);
         services.AddComprasModule();
-        // Of AddPersonalModule, what is in the build yet: the SUA validator, and where the HR pages' views stand.
+        // Of AddPersonalModule, what is in the build yet: the SUA validator, the hiring documents' AI reading, and where the HR pages' views stand.
+        services.AddScoped<EnlaceComercialPro.Modulos.Personal.Servicios.AltaDocumentosServicio>();
         services.AddScoped<SynoBex.Modulos.Personal.Servicios.IValidadorSuaService, EnlaceComercialPro.Modulos.Personal.Servicios.ValidadorSuaService>();
         services.Configure<Microsoft.AspNetCore.Mvc.Razor.RazorViewEngineOptions>(o => o.ViewLocationExpanders.Add(new EnlaceComercialPro.Modulos.Personal.Servicios.PersonalViewLocationExpander()));
         AgregarSoporte(services);

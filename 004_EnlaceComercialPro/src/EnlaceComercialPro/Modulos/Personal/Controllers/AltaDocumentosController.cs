@@ -64,7 +64,7 @@ namespace EnlaceComercialPro.Modulos.Personal.Controllers
             // Only the length and the declared content type are checked here. A missing file
             // arrives as length 0 with a null type, and the returned flags choose the image or PDF
             // branch below.
-            var (err, esPdf, esImagen) = AltaDocumentosServicio.ValidarCabecera(documento?.Length ?? 0, documento?.ContentType);
+            var (err, esPdf, esImagen) = ReglasDocumentoAlta.RevisarArchivo(documento?.Length ?? 0, documento?.ContentType);
             if (err != null) return BadRequest(new { success = false, error = err });
 
             byte[] datos;
@@ -81,24 +81,24 @@ namespace EnlaceComercialPro.Modulos.Personal.Controllers
                 // The exception is logged server-side, while the client receives only a generic
                 // message.
                 _log.LogError(ex, "Error leyendo archivo cargado");
-                return StatusCode((int)ApiRoutes.StatusInternal, new { success = false, error = "Error al leer el archivo." });
+                return StatusCode(StatusCodes.Status500InternalServerError, new { success = false, error = "Error al leer el archivo." });
             }
 
             // Images are checked on their actual bytes as well as on the declared content type.
-            if (esImagen && !AltaDocumentosServicio.MagicOk(datos, 2))
+            if (esImagen && ReglasDocumentoAlta.TipoImagenReal(datos) == null)
                 return BadRequest(new { success = false, error = "La imagen no es válida o está dañada." });
 
             var nombreOrden = "";
             if (esPdf)
             {
-                // For a PDF the signature check also produces the name passed to ExtraerAsync; for
-                // images nombreOrden stays empty.
-                var firmado = AltaDocumentosServicio.NombreDesdeMagic(datos);
+                // For a PDF the signature check also gives the type passed to ExtraerAsync; an
+                // image is passed the type its own bytes show.
+                var firmado = ReglasDocumentoAlta.EsPdfValido(datos) ? "application/pdf" : null;
                 if (firmado == null) return BadRequest(new { success = false, error = "El archivo PDF no es válido (firma no reconocida)." });
                 nombreOrden = firmado;
             }
 
-            var (statusCode, body) = await _alta.ExtraerAsync(datos, esImagen, nombreOrden);
+            var (statusCode, body) = await _alta.ExtraerAsync(datos, esPdf, esPdf ? nombreOrden : ReglasDocumentoAlta.TipoImagenReal(datos));
             return StatusCode(statusCode, body);
         }
 
@@ -111,10 +111,10 @@ namespace EnlaceComercialPro.Modulos.Personal.Controllers
         [RequestSizeLimit(20_000_000)]
         public async Task<IActionResult> SepararPdfEmpleado([FromForm] IFormFile documento, [FromForm] string grupos)
         {
-            // This action checks size directly against ApiRoutes.UploadMax. It does not check the
+            // This action checks size directly against ReglasDocumentoAlta.MaxBytes. It does not check the
             // content type or whether AI is enabled.
-            if (documento == null || documento.Length == 0 || documento.Length > ApiRoutes.UploadMax)
-                return BadRequest(new { success = false, error = "Archivo faltante, vacío o demasiado grande (máx. 15 MB)." });
+            if (documento == null || documento.Length == 0 || documento.Length > ReglasDocumentoAlta.MaxBytes)
+                return BadRequest(new { success = false, error = "Archivo faltante, vacío o demasiado grande (máx. 20 MB)." });
 
             byte[] datos;
             try
@@ -126,10 +126,10 @@ namespace EnlaceComercialPro.Modulos.Personal.Controllers
             catch (Exception ex)
             {
                 _log.LogError(ex, "Error leyendo archivo para separar");
-                return StatusCode((int)ApiRoutes.StatusInternal, new { success = false, error = "Error al leer el archivo." });
+                return StatusCode(StatusCodes.Status500InternalServerError, new { success = false, error = "Error al leer el archivo." });
             }
             // The byte signature alone decides whether the upload is accepted.
-            if (!AltaDocumentosServicio.MagicOk(datos, 2))
+            if (!ReglasDocumentoAlta.EsPdfValido(datos))
                 return BadRequest(new { success = false, error = "El archivo no es un PDF válido (firma no reconocida)." });
 
             // grupos goes to Separar unparsed, and the split runs synchronously inside the
@@ -137,8 +137,8 @@ namespace EnlaceComercialPro.Modulos.Personal.Controllers
             var (statusCode, body) = _alta.Separar(datos, grupos);
             // The attachment header is set only on success and is built from the uploaded file
             // name with "documentos"; error bodies are sent without it.
-            if (statusCode == (int)ApiRoutes.StatusOk)
-                Response.Headers["Content-Disposition"] = AltaDocumentosServicio.ContentDisposition(documento.FileName, "documentos", 0);
+            if (statusCode == StatusCodes.Status200OK)
+                Response.Headers["Content-Disposition"] = new Microsoft.Net.Http.Headers.ContentDispositionHeaderValue("inline") { FileNameStar = "documentos_" + Path.GetFileName(documento.FileName) }.ToString();
             return StatusCode(statusCode, body);
         }
     }

@@ -12,6 +12,7 @@ using Dapper;
 using EnlaceComercialPro.Filters;
 using EnlaceComercialPro.Modulos.Personal.Datos;
 using EnlaceComercialPro.Modulos.Plataforma.Servicios;
+using EnlaceComercialPro.Services;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.AspNetCore.RateLimiting;
@@ -118,8 +119,8 @@ public class ExpedientesExportarBritevexController : ControllerBase
         // and turned into a 500 with a generic message.
         try
         {
-            // "activo" becomes "ACTIVO", and null or blank becomes "", which means no filter. This
-            // normalized value is what reaches the query and the audit text.
+            // "activo" becomes "ACTIVO", and null or blank becomes "", which means no filter (the
+            // query's "todos"). This normalized value is what the audit text shows.
             estatus = (estatus ?? "").Trim().ToUpperInvariant();
             if (estatus != "" && estatus != "ACTIVO" && estatus != "BAJA")
                 return BadRequest(new { mensaje = "Parámetro estatus inválido. Valores permitidos: activo, baja." });
@@ -135,7 +136,7 @@ public class ExpedientesExportarBritevexController : ControllerBase
                 return NotFound(new { mensaje = "Aún no se ha configurado el expediente." });
 
             // Materialized so the count can size `filas` up front.
-            var lista = (await ExpedientesDatos.ParaExportarAsync<FilaExpediente>(conn, estatus)).ToList();
+            var lista = (await ExpedientesDatos.ParaExportarAsync<FilaExpediente>(conn, estatus == "" ? "todos" : estatus)).ToList();
 
             // Read once and written unchanged into every row; null becomes "".
             var registro = await conn.ObtenerRegistroPatronalAsync() ?? "";

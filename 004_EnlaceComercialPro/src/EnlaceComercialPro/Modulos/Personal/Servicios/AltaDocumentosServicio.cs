@@ -2,8 +2,8 @@
  * Runs the AI-assisted onboarding steps and returns each result to the controller as an (HTTP
  * status, payload) pair instead of throwing. EstadoIa reads AI:* configuration flags to report
  * whether the assistant is usable, with a reason. ExtraerAsync checks a PDF's page count against
- * DocumentoParser's per-call limit, sends the bytes to the vision model, and hands the raw reply
- * to DocumentoParser. Separar cuts a PDF into page groups, so a PDF over that limit can be sent in
+ * LectorDocumentosPersonal's per-call limit, sends the bytes to the vision model, and hands the raw reply
+ * to LectorDocumentosPersonal. Separar cuts a PDF into page groups, so a PDF over that limit can be sent in
  * batches.
  */
 using EnlaceComercialPro.Services;
@@ -53,7 +53,7 @@ public sealed class AltaDocumentosServicio
         int n = 0;
         if (esPdf)
         {
-            try { n = DocumentoParser.PaginasPorPdf(bytes); }
+            try { n = LectorDocumentosPersonal.ContarPaginas(bytes); }
             catch (Exception ex)
             {
                 _logger.LogError(ex, "No se pudieron contar las paginas del PDF.");
@@ -61,9 +61,9 @@ public sealed class AltaDocumentosServicio
             }
             // An oversized PDF is rejected before the model is called; the client must split it
             // with Separar first.
-            if (n > DocumentoParser.LimitePaginasPorLlamada)
+            if (n > LectorDocumentosPersonal.MaxPaginas)
                 return (400, new { success = false,
-                    error = $"El PDF tiene {n} paginas; el maximo por envio es {DocumentoParser.LimitePaginasPorLlamada}. Usa 'Repartir en lotes' en el paso anterior para dividirlo (cada lote se procesa entero)." });
+                    error = $"El PDF tiene {n} paginas; el maximo por envio es {LectorDocumentosPersonal.MaxPaginas}. Usa 'Repartir en lotes' en el paso anterior para dividirlo (cada lote se procesa entero)." });
             mime = "application/pdf";
         }
         else mime = mimeImagen!;
@@ -72,9 +72,9 @@ public sealed class AltaDocumentosServicio
         // unlike the 400s returned above.
         try
         {
-            var raw = await _ia.GetVisionCompletionAsync(DocumentoParser.PromptVision, bytes, mime);
+            var raw = await _ia.GetVisionCompletionAsync(LectorDocumentosPersonal.PROMPT_VARIOS, bytes, mime);
 
-            if (DocumentoParser.EsSinLegibles(raw))
+            if (ReglasDocumentoAlta.RespuestaIaInservible(raw))
             {
                 _logger.LogInformation("IA declaró ninguna página legible: {Raw}", raw?.Length ?? 0);
                 // 422 = Unprocessable Entity: el documento no es legible. Distinto de error técnico.
@@ -83,7 +83,7 @@ public sealed class AltaDocumentosServicio
 
             // Null means the reply could not be interpreted, which is a 422 because the call
             // itself succeeded.
-            var docs = DocumentoParser.Parsear(raw, n);
+            var docs = LectorDocumentosPersonal.Interpretar(raw, n);
             if (docs == null)
             {
                 _logger.LogWarning("Respuesta IA no parseable ({Len} chars)", raw.Length);
@@ -110,14 +110,14 @@ public sealed class AltaDocumentosServicio
     {
         try
         {
-            int n = DocumentoParser.PaginasPorPdf(bytes);
-            // Null means the plan was rejected; per the error text, e.g. [[1,2],[3]] is a valid
+            int n = LectorDocumentosPersonal.ContarPaginas(bytes);
+            // Null means the plan was rejected; per the error text, e.g. "1,2; 3" is a valid
             // plan for a 3-page file.
-            var plan = DocumentoParser.ParsearGrupos(grupos, n);
+            var plan = LectorDocumentosPersonal.LeerGrupos(grupos, n);
             if (plan == null)
-                return (400, new { success = false, error = $"Lotes inválidos. Debe ser un JSON entero de listas de páginas (1-based) que cubra las {n} páginas sin solaparse." });
+                return (400, new { success = false, error = $"Lotes inválidos. Escribe las páginas (1-based) de cada lote separadas por ';', por ejemplo 1,2; 3, dentro de las {n} páginas." });
             // Each group becomes its own base64-encoded PDF, kept in plan order.
-            var archivos = plan.Select(p => DocumentoParser.Base64(DocumentoParser.ExtraerPaginas(bytes, p))).ToList();
+            var archivos = plan.Select(p => Convert.ToBase64String(LectorDocumentosPersonal.ExtraerPaginas(bytes, p))).ToList();
             return (200, new { success = true, partes = archivos });
         }
         catch (Exception ex)
