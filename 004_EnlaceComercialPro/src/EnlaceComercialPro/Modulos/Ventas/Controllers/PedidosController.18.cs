@@ -7,8 +7,6 @@
 using EnlaceComercialPro.Data;
 using EnlaceComercialPro.Filters;
 using EnlaceComercialPro.Services;
-using EnlaceComercialPro.Shared;
-using EnlaceComercialPro.Servicios;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.AspNetCore.SignalR;

@@ -7,6 +7,7 @@
 using System;
 using System.Linq;
 using System.Security.Claims;
+using ClaimTypes = System.Security.Claims.ClaimTypes;
 using System.Threading.Tasks;
 using Dapper;
 using EnlaceComercialPro.Filters;

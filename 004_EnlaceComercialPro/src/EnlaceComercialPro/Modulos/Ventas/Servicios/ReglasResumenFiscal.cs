@@ -8,7 +8,7 @@ using System.Text.RegularExpressions;
 
 namespace EnlaceComercialPro.Modulos.Ventas.Servicios;
 
-public sealed record ClienteFiscalLeido(
+public sealed partial record ClienteFiscalLeido(
     string Nombre,
     string? Rfc,
     string? RegimenReal,
@@ -24,7 +24,7 @@ public sealed record ClienteFiscalLeido(
 
 public sealed record AvisoFiscal(string Tipo, string Mensaje);
 
-public sealed record ResumenFiscalCliente(
+public sealed partial record ResumenFiscalCliente(
     string Regimen,
     string RegimenNombre,
     IReadOnlyList<AvisoFiscal> Avisos)

@@ -1,6 +1,6 @@
 /*
- * The lines of AddVentasModule whose classes do not compile yet (ResumenFiscalServicio,
- * MovilVendedorServicio, BuzonOCService, BuzonOCCorreoMonitor: see the README).
+ * The lines of AddVentasModule whose classes do not compile yet (MovilVendedorServicio,
+ * BuzonOCService, BuzonOCCorreoMonitor: see the README).
  * This piece stays on the exclusion list until they do; then its lines go back into
  * AddVentasModule and the piece is deleted.
  */
@@ -12,7 +12,6 @@ public static partial class VentasServiceCollectionExtensions
 {
     static partial void AgregarPendientes(IServiceCollection services)
     {
-        services.AddScoped<ResumenFiscalServicio>();
         services.AddScoped<MovilVendedorServicio>();
 
         services.AddScoped<IBuzonOCService, BuzonOCService>();

@@ -13,6 +13,7 @@ public static partial class VentasServiceCollectionExtensions
         services.AddScoped<IPlantaService, PlantaService>();
         services.AddScoped<Modulos.Ventas.Servicios.IPedidosService, PedidosService>();
         services.AddScoped<EnlaceComercialPro.Services.IValroVanScraperService, EnlaceComercialPro.Services.ValroVanScraperService>();
+        services.AddScoped<ResumenFiscalServicio>();
         AgregarPendientes(services);
         return services;
     }
