@@ -240,7 +240,7 @@ public static class Arranque
         services.AddHostedService<CrmSrv.Cadencias.CadenciaProcessorService>();
     }
 
-    /// <summary>The registrations of AddSoporteModule whose classes are in the build yet (same lines); services.AddSoporteModule() replaces them once it builds.</summary>
+    /// <summary>The registrations of AddSoporteModule whose classes are in the build yet (same lines); services.AddSoporteModule() replaces them once Crm's PipelineRepository (for the portal's ticket service) is in.</summary>
     private static void AgregarSoporte(IServiceCollection services)
     {
         services.Configure<Microsoft.AspNetCore.Mvc.Razor.RazorViewEngineOptions>(opt => opt.ViewLocationExpanders.Add(new EnlaceComercialPro.Modulos.Soporte.Servicios.SoporteViewLocationExpander()));
@@ -278,6 +278,11 @@ public static class Arranque
         services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Csat.ICsatService, EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Csat.CsatService>();
         services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Csat.ICsatTriggerService, EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Csat.CsatTriggerService>();
         services.AddHostedService<EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Csat.AutoCierreCsatService>();
+        services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Routing.ITicketRoutingService, EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Routing.TicketRoutingService>();
+        services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Resumen.IHelpDeskResumenService, EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Resumen.HelpDeskResumenService>();
+        services.AddHostedService<EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.EmailToTicket.EmailToTicketService>();
+        services.AddHostedService<EnlaceComercialPro.Modulos.Soporte.Servicios.Alertas.PolizasAlertService>();
+        services.AddHostedService<EnlaceComercialPro.Modulos.Soporte.Servicios.Alertas.LicenciasAlertService>();
     }
 
     public static void AgregarTareasSegundoPlano(IServiceCollection services)

@@ -10,14 +10,8 @@ using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Hosting;
 using Google.Apis.Calendar.v3.Data;
 using EnlaceComercialPro.Modulos.Soporte.Modelos;
-using EnlaceComercialPro.Modulos.Soporte.Servicios.Correo;
-using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Autenticacion;
 using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Auth;
 using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk;
-using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Common;
-using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Portal;
-using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Tickets;
-using EnlaceComercialPro.Modulos.Soporte.Servicios.Incidents;
 using EnlaceComercialPro.Modulos.Soporte.Servicios.Kb;
 using Microsoft.AspNetCore.Antiforgery;
 using Microsoft.AspNetCore.Http;
@@ -117,8 +111,8 @@ namespace EnlaceComercialPro.Modulos.Soporte.Controllers
             var dueno = await _repo.DuenoDeAsync(idTicket);
             if (dueno == null) return false;
             var sid = User.Id();
-            return string.Equals(dueno.Value.Creador, sid, StringComparison.OrdinalIgnoreCase) ||
-                   string.Equals(dueno.Value.Responsable, sid, StringComparison.OrdinalIgnoreCase);
+            return string.Equals(dueno.Value.PermisoOrigen, sid, StringComparison.OrdinalIgnoreCase) ||
+                   string.Equals(dueno.Value.PermisoTipo, sid, StringComparison.OrdinalIgnoreCase);
         }
     }
 }

@@ -22,6 +22,7 @@ namespace EnlaceComercialPro.Modulos.Soporte.Controllers
         }
 
         // Auto-asigna un ticket sin asignar al miembro con menos carga de la skill configurada.
+        [NonAction]
         public async Task AutoAsignarPorSkillAsync(int idTicket, string? asignadoA)
         {
             if (!string.IsNullOrWhiteSpace(asignadoA)) return;
@@ -58,7 +59,7 @@ namespace EnlaceComercialPro.Modulos.Soporte.Controllers
         }
         [HttpGet("api/similares")]
         public async Task<IActionResult> Similares(int? idTicket, int? idProspecto, string titulo, int limit = 8)
-            => Json(new { ok = true, rows = await _extras.SimilaresAsync(idTicket, idProspecto, titulo, limit, User.IsInRole("Admin")) });
+            => Json(new { ok = true, rows = await _extras.SimilaresAsync(idTicket, idProspecto, titulo, limit, User.IsInRole("Admin") ? null : Usuario()) });
 
         // --- Fase 4: Timeline consolidado + vinculación CRM ---
 

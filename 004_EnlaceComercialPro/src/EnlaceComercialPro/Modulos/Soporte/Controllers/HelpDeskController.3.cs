@@ -8,7 +8,6 @@
  * trigger. Optional services injected as null skip their steps.
  */
 using System;
-using EnlaceComercialPro.Datos.Repositorios;
 using EnlaceComercialPro.Modulos.Crm.Modelos;
 using EnlaceComercialPro.Modulos.Crm.Servicios.Automatizacion;
 using EnlaceComercialPro.Modulos.Crm.Servicios.Contactos;
@@ -134,7 +133,7 @@ namespace EnlaceComercialPro.Modulos.Soporte.Controllers
 
         [HttpPost("crear")]
         [ValidateAntiForgeryToken]
-        private async Task<IActionResult> CrearTicket([FromBody] CrearTicketRequest req,
+        public async Task<IActionResult> CrearTicket([FromBody] CrearTicketRequest req,
             [FromServices] IHelpDeskMailService? mail = null,
             [FromServices] IVinculosService? vinculos = null,
             [FromServices] IAutomationEngineService? engine = null) 

@@ -5,10 +5,7 @@ using System.Threading.Tasks;
 using EnlaceComercialPro.Filters;
 using EnlaceComercialPro.Modulos.Soporte.Modelos;
 using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Auth;
-using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Backoffice;
-using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Catalogo;
 using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Csat;
-using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Extras;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
 
@@ -26,7 +23,7 @@ namespace EnlaceComercialPro.Modulos.Soporte.Controllers
 
                 var hash = await _csat.GenerarInvitacionAsync(id, det.Ticket.ProspectoEmail);
                 var url = Url.Action(
-                    nameof(EnlaceComercialPro.Modulos.Crm.Controllers.CsatController.Responder),
+                    nameof(EnlaceComercialPro.Modulos.Soporte.Controllers.CsatController.Responder),
                     "Csat", new { token = hash })
                     ?? $"/CuentaNova/Encuesta?h={hash}";
 
@@ -110,7 +107,7 @@ namespace EnlaceComercialPro.Modulos.Soporte.Controllers
                 {
                     try
                     {
-                        csatIdInvitacion = await csatTrigger.EnviarEncuestaAlCerrarAsync(id, debeResolverPrimero: false);
+                        csatIdInvitacion = await csatTrigger.EnviarEncuestaAlCerrarAsync(id, forzar: false);
                     }
                     catch
                     {

@@ -14,7 +14,6 @@ using Microsoft.AspNetCore.Http;
 using Microsoft.AspNetCore.Mvc;
 using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Auth;
 using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Notificaciones;
-using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Repositorios;
 using EnlaceComercialPro.Filters;
 using EnlaceComercialPro.Modulos.Soporte.Modelos;
 using EnlaceComercialPro.Modulos.Plataforma.Servicios;

@@ -14,21 +14,11 @@ using EnlaceComercialPro.Filters;
 using EnlaceComercialPro.Modulos.Crm.Datos;
 using EnlaceComercialPro.Modulos.Crm.Servicios;
 using EnlaceComercialPro.Modulos.Plataforma.Servicios;
-using EnlaceComercialPro.Modulos.Soporte.Datos.Helpdesk;
-using EnlaceComercialPro.Modulos.Soporte.Datos.Helpdesk.Helpers;
 using EnlaceComercialPro.Modulos.Soporte.Modelos;
 using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk;
-using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.AI;
 using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Auth;
-using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Cifrado;
-using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Gob;
 using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Ia;
-using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Inbound;
-using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Metricas;
-using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Ocr;
 using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Sla;
-using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Sync;
-using EnlaceComercialPro.SistemaCore.Modelos;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
 using EnlaceComercialPro.Services.Crm;
@@ -97,7 +87,7 @@ namespace EnlaceComercialPro.Modulos.Soporte.Controllers
                 try
                 {
                     using var c = db.OpenEcpConnection();
-                    var gerentes = await c.QueryAsync<string>(UsuariosCrmDatos.RolesGerencia);
+                    var gerentes = await UsuariosCrmDatos.ActivosConRolAsync(c, UsuariosCrmDatos.RolesGerencia);
                     var lead = tipo == Helpers.HelpdeskConstants.TipoCierreAduana ? "cierre por aduana" : "cierre";
                     foreach (var g in gerentes)
                     {

@@ -9,19 +9,12 @@
  */
 using EnlaceComercialPro.Filters;
 using EnlaceComercialPro.Helpers;
-using EnlaceComercialPro.Modulos.Soporte.Hubs;
 using EnlaceComercialPro.Modulos.Soporte.Modelos;
 using EnlaceComercialPro.Modulos.Soporte.Servicios;
-using EnlaceComercialPro.Modulos.Soporte.Servicios.Emails;
 using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk;
 using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Adjuntos;
 using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Auth;
-using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Cotizaciones;
-using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Dashboard;
 using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Notificaciones;
-using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Office;
-using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Plataformas;
-using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Tickets;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Http;
 using Microsoft.AspNetCore.Mvc;

@@ -136,7 +136,7 @@ namespace EnlaceComercialPro.Modulos.Soporte.Servicios.Alertas
                 // Cuenta FROM para las notificaciones internas
                 INotificacionesService? notif = scope.ServiceProvider.GetService<INotificacionesService>();
                 // Both services are optional, and a missing one only disables its channel.
-                SynoBex.Services.SmtpEmailService? smtpSvc = scope.ServiceProvider.GetService<SmtpEmailService>();
+                EnlaceComercialPro.Services.SmtpEmailService? smtpSvc = scope.ServiceProvider.GetService<SmtpEmailService>();
                 int cuentaIdCliente = 0;
                 if (smtpSvc != null)
                 {

@@ -61,8 +61,8 @@ namespace EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Auth
                 var usuarioActual = user.NombreUsuario();
                 // Matching either the requester or the assigned agent is enough. Case is ignored,
                 // so a user name that differs only in letter case still counts as the owner.
-                var esOwner = string.Equals(dueno.Value.Solicitante, usuarioActual, StringComparison.OrdinalIgnoreCase)
-                              || string.Equals(dueno.Value.Asignado, usuarioActual, StringComparison.OrdinalIgnoreCase);
+                var esOwner = string.Equals(dueno.Value.PermisoOrigen, usuarioActual, StringComparison.OrdinalIgnoreCase)
+                              || string.Equals(dueno.Value.PermisoTipo, usuarioActual, StringComparison.OrdinalIgnoreCase);
 
                 if (!esOwner)
                 {

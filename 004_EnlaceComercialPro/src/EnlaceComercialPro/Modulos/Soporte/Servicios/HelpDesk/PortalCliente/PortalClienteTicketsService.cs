@@ -72,7 +72,7 @@ public class PortalClienteTicketsService : IPortalClienteTicketsService
         // Blank bodies are rejected before any database work, and the stored body is trimmed.
         if (beid <= 0 || string.IsNullOrWhiteSpace(cuerpo)) return false;
         if (!await PerteneceAsync(idTicket, beid)) return false;
-        var ok = await _repo.AgregarMensajeAsync(idTicket, new NuevoMensajeRequest { Cuerpo = cuerpo.Trim(), Interno = false }, remitente, fuentePortal: true);
+        var ok = await _repo.AgregarMensajeAsync(idTicket, new NuevoMensajeRequest { Cuerpo = cuerpo.Trim(), Interno = false }, remitente, esClienteExterno: true);
         if (!ok) return false;
         // el cliente respondio: si estaba pendiente de cliente, el ticket vuelve a abierto
         try
@@ -122,6 +122,6 @@ public class PortalClienteTicketsService : IPortalClienteTicketsService
     private async Task<int> ResolverProspectoAsync(long beid, string? nombreCliente, string? correo, string? telefono)
     {
         var empresa = _company.EmpresaActual; if (string.IsNullOrWhiteSpace(empresa)) throw new InvalidOperationException("portal no disponible en esta empresa");
-        return await _prospectos.ObtenerOCrearClientePorBeidAsync(beid, empresa, nombreCliente, correo, telefono);
+        return await _prospectos.ObtenerOCrearClientePorBeidAsync(beid, empresa, nombreCliente, correo, telefono, "Portal");
     }
 }
