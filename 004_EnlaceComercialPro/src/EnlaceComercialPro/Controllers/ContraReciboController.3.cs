@@ -15,10 +15,7 @@ using Google.Apis.Calendar.v3;
 using QRCoder;
 using System.Drawing;
 using System.IO;
-using EnlaceSuite.Shared.DTOs;
-using EnlaceComercialPro.DTOs;
 
-using ModelsDTO = EnlaceComercialPro.DTOs;
 
 namespace EnlaceComercialPro.Controllers
 {

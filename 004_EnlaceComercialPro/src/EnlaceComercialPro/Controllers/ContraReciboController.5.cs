@@ -5,6 +5,7 @@ using System.Text.RegularExpressions;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.Extensions.Logging;
 using EnlaceComercialPro.Models;
+using EnlaceComercialPro.Modulos.Finanzas.Modelos;
 
 namespace EnlaceComercialPro.Controllers
 {

@@ -19,9 +19,6 @@ using Scriban;
 
 namespace EnlaceComercialPro.Controllers;
 
-[ApiController]
-[Authorize]
-[RequiresModule("MOD_CONTRARECIBOS", "MOD_FINANCIERO")]
 public partial class ContraReciboController : Controller
 {
     [HttpGet("api/pedidos/{id}/imprimir")]

@@ -6,6 +6,7 @@ using Dapper;
 using System.Security.Claims;
 using System.Xml.Serialization;
 using EnlaceComercialPro.Services;
+using ClaimTypes = System.Security.Claims.ClaimTypes;
 
 namespace EnlaceComercialPro.Controllers
 {

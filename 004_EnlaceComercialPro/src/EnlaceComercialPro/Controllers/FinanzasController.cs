@@ -16,6 +16,8 @@ using EnlaceComercialPro.Services;
 using Microsoft.AspNetCore.Authorization;
 using EnlaceComercialPro.Models;
 using QRCoder;
+using EnlaceComercialPro.Modulos.Finanzas.Modelos;
+using ClaimTypes = System.Security.Claims.ClaimTypes;
 
 using Microsoft.AspNetCore.RateLimiting;
 namespace EnlaceComercialPro.Controllers

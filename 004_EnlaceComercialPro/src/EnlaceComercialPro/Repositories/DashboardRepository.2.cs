@@ -10,7 +10,7 @@ namespace EnlaceComercialPro.Repositories
     /// Dashboard queries plus the notice catalog. Each method opens its own SqlConnection on the
     /// current company's connection string and disposes it before returning.
     /// </summary>
-    public class DashboardRepository : IDashboardRepository
+    public partial class DashboardRepository : IDashboardRepository
     {
         private readonly ICompanyContext _companyContext;
 

@@ -146,6 +146,7 @@ public static class Arranque
         // The shared services of AddPlataformaModule that are in the build (same lines).
         services.AddScoped<IEmisorFiscalService, EmisorFiscalService>();
         services.AddScoped<ISystemMailRelay, SystemMailRelayService>();
+        services.AddScoped<EnlaceComercialPro.Repositories.IDashboardRepository, EnlaceComercialPro.Repositories.DashboardRepository>();
         services.AddSingleton<EnlaceComercialPro.Services.Seguridad.ICloudflareBlockService, EnlaceComercialPro.Services.Seguridad.CloudflareBlockService>();
         services.AddScoped<SqlBootstrapService>();
         services.AddScoped<CloudflareHostnameStore>();

@@ -15,6 +15,7 @@ using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.Data.SqlClient;
 using static EnlaceComercialPro.Modulos.Finanzas.Servicios.EstadoBancoReglas;
+using static EnlaceComercialPro.Modulos.Finanzas.Servicios.EstadoBancoCarga;
 
 namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
 {
@@ -76,6 +77,7 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
         [RequiresPermission("ConsultarEstado.Conciliar", RolesAdicionales = "Finanzas")]
         [ModuloActivo("MOD_CONCILIAR_ESTADO", "MOD_FINANZAS", "MOD_FINANZAS_APP")]
         [HttpGet("/Finanzas/ConciliarEstado")]
+        [NonAction] // la página Razor /Finanzas/ConciliarEstado sirve esta ruta
         public IActionResult ConciliarEstado()
         {
             return View("~/Modulos/Finanzas/Views/ConciliarEstado.cshtml");
@@ -88,6 +90,7 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
         [RequiresPermission("ConsultarEstado.Facturas", RolesAdicionales = "Finanzas")]
         [ModuloActivo("MOD_FACTURAS_CTPQ", "MOD_FINANZAS", "MOD_FINANZAS_APP")]
         [HttpGet("/Finanzas/FacturasBritevex")]
+        [NonAction] // la página Razor /Finanzas/FacturasBritevex sirve esta ruta
         public IActionResult FacturasBritevex()
         {
             return View("~/Modulos/Finanzas/Views/FacturasBritevex.cshtml");
@@ -97,6 +100,7 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
         [RequiresPermission("ConsultarEstado.*", RolesAdicionales = "Finanzas")]
         [RequiresModule("MOD_FINANZAS", "MOD_FINANCIERO")]
         [HttpGet("/Finanzas/RepsBritevex")]
+        [NonAction] // la página Razor /Finanzas/RepsBritevex sirve esta ruta
         public IActionResult RepsBritevex()
         {
             return View("~/Modulos/Finanzas/Views/RepsBritevex.cshtml");

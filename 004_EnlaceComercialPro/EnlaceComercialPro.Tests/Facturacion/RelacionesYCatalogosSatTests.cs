@@ -1,0 +1,51 @@
+using System.Text.Json;
+using EnlaceComercialPro.Modulos.Facturacion.Controllers;
+using Microsoft.AspNetCore.Mvc;
+using Microsoft.Extensions.Logging.Abstractions;
+
+namespace EnlaceComercialPro.Tests.Facturacion;
+
+/// <summary>Relating CFDIs and the SAT catalogues of FacturasSDKController.9, up to the bridge and the database.</summary>
+public class RelacionesYCatalogosSatTests
+{
+    private static FacturasSDKController Controlador()
+        => new(NullLogger<FacturasSDKController>.Instance, null!, null!, null!, null!, null!);
+
+    private static string Campo(IActionResult r, string campo)
+        => JsonSerializer.SerializeToElement(((ObjectResult)r).Value).GetProperty(campo).GetString()!;
+
+    [Fact]
+    public async Task Crear_relacion_valida_ids_y_tipo_antes_de_todo()
+    {
+        var sinIds = await Controlador().CrearRelacion(JsonSerializer.SerializeToElement(new { documentId = 5 }));
+        var tipo = await Controlador().CrearRelacion(JsonSerializer.SerializeToElement(new { documentId = 5, sourceDocumentId = 9, tipoRelacion = "08" }));
+
+        Assert.IsType<BadRequestObjectResult>(sinIds);
+        Assert.Equal("Tipo de relación no válido", Campo(tipo, "error"));
+    }
+
+    [Fact]
+    public void Un_documento_timbrado_no_cambia_sus_relaciones()
+    {
+        Assert.Null(FacturasSDKController.MotivoBloqueoRelacion(null, "PENDIENTE"));
+        Assert.Contains("(TIMBRADO)", FacturasSDKController.MotivoBloqueoRelacion(new DateTime(2025, 1, 2), " TIMBRADO "));
+    }
+
+    [Fact]
+    public void La_respuesta_del_bridge_se_sanea()
+    {
+        var c = Controlador();
+
+        Assert.IsType<ContentResult>(c.RespuestaBridgeSaneada("{\"success\":true,\"id\":3}"));
+        Assert.Equal("Folio  duplicado", Campo(c.RespuestaBridgeSaneada("{\"success\":false,\"error\":\"Folio\\r\\n duplicado\\n\"}"), "error"));
+        Assert.Equal(502, ((ObjectResult)c.RespuestaBridgeSaneada("<html>error</html>")).StatusCode);
+    }
+
+    [Fact]
+    public async Task Un_catalogo_SAT_fuera_de_la_lista_no_llega_al_bridge()
+    {
+        var r = await Controlador().ObtenerCatalogoSat(" NoExiste ");
+
+        Assert.Equal("Catálogo no soportado: noexiste", Campo(Assert.IsType<NotFoundObjectResult>(r), "mensaje"));
+    }
+}
