@@ -9,7 +9,6 @@
  */
 using System.Data;
 using Dapper;
-using EnlaceComercialPro.Services.Sat;
 namespace EnlaceComercialPro.Modulos.Compras.Datos;
 /// <summary>
 /// Tramos cortos de SQL de Compras: consultas del documento y del CFDI y las

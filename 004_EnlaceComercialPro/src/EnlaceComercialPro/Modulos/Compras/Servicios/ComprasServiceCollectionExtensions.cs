@@ -9,6 +9,7 @@ public static class ComprasServiceCollectionExtensions
     public static IServiceCollection AddComprasModule(this IServiceCollection services)
     {
         services.AddScoped<ProveedoresSdkServicio>();
+        services.AddScoped<IOrdenCompraPdfService, OrdenCompraPdfService>();
         return services;
     }
 }

@@ -99,7 +99,7 @@ public class CatalogoProductosController : Controller
                 impuestos = imp.Tipos.Select(t => new
                 {
                     id = t.Id,
-                    nombre = t.Nombre,
+                    nombre = t.Texto,
                     conRetencion = imp.ConRetencion.Contains(t.Id)
                 })
             });
@@ -189,7 +189,7 @@ public class CatalogoProductosController : Controller
     {
         // Static validation runs before any service call and returns an error message, or null
         // when the request passes; a rejected request gets a 422 and never reaches the service.
-        var error = CatalogoProductosServicio.ValidarPrecioCliente(productId, req);
+        var error = ReglasCatalogoProductos.ValidarPrecioCliente(productId, req);
         if (error is not null)
         {
             return GuardarError(StatusCodes.Status422UnprocessableEntity, error);

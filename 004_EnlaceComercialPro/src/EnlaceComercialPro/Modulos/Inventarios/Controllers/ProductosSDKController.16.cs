@@ -1,6 +1,6 @@
 /*
  * Serves a product's document listing, applies bulk feature changes and validates tax catalogue
- * keys, and returns the two tool pages. The document endpoint clamps the limit, resolves the
+ * keys (its two tool pages stand in ProductosSDKViewController.cs). The document endpoint clamps the limit, resolves the
  * caller's depot scope, then queries items and per-state counts and sums them into a total. Bulk
  * changes are filtered, their tax keys checked inside the caller's transaction, and the remaining
  * known fields applied, with skipped rows turned into one message. Key validation checks format
@@ -161,43 +161,5 @@ public partial class ProductosSDKController : ControllerBase
         }
 
         return null;
-    }
-}
-
-/// <summary>
-/// Vista para gestión de productos de Aspel SAE.
-/// </summary>
-[Route("api/EnlaceComercialPro/productos-sdk")]
-[ApiController]
-[Authorize(Policy = "Interno")]
-[RequiresPermission("ProductosSDK")]
-public class ProductosSDKViewController : Controller
-{
-    /// <summary>
-    /// The empty template serves the page at the controller's base route.
-    /// </summary>
-    [HttpGet("")]
-    public IActionResult Index()
-    {
-        return View("~/Modulos/Inventarios/Views/ProductosSDK/Index.cshtml");
-    }
-}
-
-/// <summary>
-/// Controlador para las vistas de herramientas masivas
-/// </summary>
-[Route("api/EnlaceComercialPro/herramientas-masivas")]
-[ApiController]
-[Authorize(Policy = "Interno")]
-[RequiresPermission("ProductosSDK")]
-public class HerramientasMasivasViewController : Controller
-{
-    /// <summary>
-    /// The empty template serves the page at the controller's base route.
-    /// </summary>
-    [HttpGet("")]
-    public IActionResult Index()
-    {
-        return View("~/Modulos/Inventarios/Views/HerramientasMasivas/Index.cshtml");
     }
 }

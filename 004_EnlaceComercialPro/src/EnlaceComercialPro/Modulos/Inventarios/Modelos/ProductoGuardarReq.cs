@@ -124,7 +124,7 @@ public sealed record ProductoCapturado(
 /// <summary>Resultado de guardar / eliminar / precio cliente.</summary>
 public sealed record ResultadoCatalogo(int Status, string Mensaje, long ProductId = 0)
 {
-    public bool Ok => Status == 1;
+    public bool Ok => Status == 200;
     /// <summary>
     /// Leaves ProductId at its default of 0, so results built here never carry a product id.
     /// </summary>

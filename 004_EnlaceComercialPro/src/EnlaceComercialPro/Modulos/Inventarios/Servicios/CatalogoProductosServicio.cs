@@ -76,14 +76,14 @@ public sealed class CatalogoProductosServicio
                 var existencias = JsonSerializer.Deserialize<Dictionary<string, double>>(await resp.Content.ReadAsStringAsync());
                 if (existencias != null)
                 {
-                    // Rows are treated as dynamic, so each must expose a codigo member and accept
+                    // Rows are treated as dynamic, so each must expose the code column of the list and accept
                     // an existencia assignment; rows whose code has no entry keep their database
                     // value.
                     foreach (object row in lista)
                     {
-                        // A null codigo becomes an empty key, which only matches if the bridge
+                        // A null code becomes an empty key, which only matches if the bridge
                         // returns an empty-string code.
-                        string clave = ((object)((dynamic)row).codigo).ToString() ?? "";
+                        string clave = Convert.ToString((object)((dynamic)row).code) ?? "";
                         if (existencias.TryGetValue(clave, out double existencia))
                         {
                             ((dynamic)row).existencia = existencia;
@@ -326,13 +326,13 @@ public sealed class CatalogoProductosServicio
                     impuestoEfectivo = imp.Tipos.First(x => x.Item1 == imp.DefaultId.Value);
                 }
 
-                if (claveunidad.Length == 0) claveunidad = ReglasCatalogoProductos.DefaultClaveUnidad(p.Tipo);
-                // The flag is set only for Tipo 4; the SAT key is derived from the type, and the
+                if (claveunidad.Length == 0) claveunidad = ReglasCatalogoProductos.ClaveUnidadPorOmision(p.Tipo);
+                // The flag is set only for Tipo 4; the unit name is derived from the type, and the
                 // unit key is derived only when none was captured.
                 bool esIva0 = p.Tipo == 4;
 
                 pid = await CatalogosRepositorio.InsertarProductoAsync(conn, p, familia, claveunidad,
-                    ReglasCatalogoProductos.DefaultClaveSat(p.Tipo),
+                    ReglasCatalogoProductos.UnidadPorOmision(p.Tipo),
                     impuestoEfectivo.Value.id, impuestoEfectivo.Value.tasa, esIva0, tx);
             }
 

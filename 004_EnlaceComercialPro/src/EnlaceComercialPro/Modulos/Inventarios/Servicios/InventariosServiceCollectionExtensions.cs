@@ -10,19 +10,16 @@ using SynoBex.Modulos.Inventarios.Servicios;
 
 namespace EnlaceComercialPro.Modulos.Inventarios.Servicios;
 
-public static partial class InventariosServiceCollectionExtensions
+public static class InventariosServiceCollectionExtensions
 {
     public static IServiceCollection AddInventariosModule(this IServiceCollection services)
     {
         services.AddScoped<ProductosAyudasServicio>();
+        services.AddScoped<CatalogoProductosServicio>();
         services.AddScoped<KardexReportesServicio>();
         services.AddScoped<ICatalogRepository, CatalogRepository>();
         services.AddScoped<IInventoryRepository, InventoryRepository>();
         services.AddScoped<IInventoryService, InventoryService>();
-        AgregarInventarioYCatalogo(services);
         return services;
     }
-
-    /// <summary>The registrations whose classes are not in the build yet (InventariosServiceCollectionExtensions.Pendientes.cs).</summary>
-    static partial void AgregarInventarioYCatalogo(IServiceCollection services);
 }

@@ -1,0 +1,40 @@
+using EnlaceComercialPro.Modulos.Compras.Servicios;
+
+namespace EnlaceComercialPro.Tests.Compras;
+
+public class OrdenCompraPdfTests
+{
+    [Fact]
+    public void LoQueSeLlenaEnLaPlantillaNoPuedeAbrirOtraMarca()
+    {
+        Assert.Equal("{ {folio} }", OrdenCompraPdfService.Esc("  {{folio}} "));
+        Assert.Equal("", OrdenCompraPdfService.Esc(null));
+    }
+
+    [Fact]
+    public void UnCampoAusenteONuloDeLaCabeceraSeLlenaVacio()
+    {
+        var cab = new Dictionary<string, object> { ["Folio"] = "OC-7", ["Notas"] = null! };
+        Assert.Equal("OC-7", OrdenCompraPdfService.V(cab, "Folio"));
+        Assert.Equal("", OrdenCompraPdfService.V(cab, "Notas"));
+        Assert.Equal("", OrdenCompraPdfService.V(cab, "Moneda"));
+    }
+
+    [Fact]
+    public async Task LaPlantillaDeLaOCSeTomaDeLaCarpetaDePlantillasDelPrograma()
+    {
+        var dir = Path.Combine(AppContext.BaseDirectory, "Plantillas");
+        var ruta = Path.Combine(dir, "OrdenCompra.html");
+        Assert.Null(await PlantillasPdf.ResolverRutaOrdenCompraAsync(null!, 1));
+        Directory.CreateDirectory(dir);
+        await File.WriteAllTextAsync(ruta, "<html>{{folio}}</html>");
+        try
+        {
+            Assert.Equal(ruta, await PlantillasPdf.ResolverRutaOrdenCompraAsync(null!, 1));
+        }
+        finally
+        {
+            File.Delete(ruta);
+        }
+    }
+}

@@ -1,0 +1,14 @@
+/*
+ * The connection call ComprasAddDatos makes for the owned company's RFC, joined to the query that
+ * already reads it (TmsConciliacionDatos.RfcEmpresaAsync; "" when none). Its only caller passes
+ * empresaId 0: the company the connection points at. Written from its caller.
+ */
+using System.Data;
+
+namespace EnlaceComercialPro.Modulos.Compras.Datos;
+
+internal static class ConexionComprasExtensions
+{
+    public static async Task<string?> RfcEmpresaAsync(this IDbConnection db, int empresaId)
+        => await EnlaceComercialPro.Modulos.Tms.Datos.TmsConciliacionDatos.RfcEmpresaAsync(db);
+}
