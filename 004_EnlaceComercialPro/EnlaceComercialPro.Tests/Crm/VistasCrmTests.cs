@@ -27,6 +27,9 @@ public class VistasCrmTests
     [InlineData("/Views/Automatizaciones/Automatizaciones.cshtml", "/Crm/Automatizaciones", "/Crm/Automatizaciones/api/listar")]
     [InlineData("/Views/DashboardCrm/Index.cshtml", "/Crm/Dashboard", "/Crm/Dashboard/api/data")]
     [InlineData("/Views/Actividades/Index.cshtml", "/Crm/Actividades", "/Crm/Actividades/api/listar")]
+    [InlineData("/Views/Crm/Webhooks/Index.cshtml", "/Crm/Webhooks", "/Crm/Webhooks/api/list")]
+    [InlineData("/Modulos/Crm/Vistas/Contratos/Index.cshtml", "/Crm/Contratos", "/Crm/Contratos/api/listar")]
+    [InlineData("/Views/Crm/Pipeline/Index.cshtml", "/Crm/Pipeline", "/Crm/Pipeline/api/listar")]
     public async Task VistaDelControlador_SeEncuentraYSeDibuja(string ruta, string pagina, string contiene)
     {
         Assert.Contains(ruta, Portal.GetCustomAttributes<RazorCompiledItemAttribute>().Select(a => a.Identifier));

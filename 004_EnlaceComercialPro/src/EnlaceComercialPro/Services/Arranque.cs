@@ -238,6 +238,30 @@ public static class Arranque
         services.AddScoped<CrmSrv.Reportes.IReportesAvanzadosService, CrmSrv.Reportes.ReportesAvanzadosService>();
         services.AddHostedService<CrmSrv.Reportes.SnapshotsDiariosService>();
         services.AddHostedService<CrmSrv.Cadencias.CadenciaProcessorService>();
+        services.AddScoped<CrmSrv.Pipeline.IPipelineRepository, CrmSrv.Pipeline.PipelineRepository>();
+        services.AddScoped<CrmSrv.Pipeline.IVinculacionClienteService, CrmSrv.Pipeline.VinculacionClienteService>();
+        services.AddScoped<CrmSrv.Pipeline.ILeadIntakeService, CrmSrv.Pipeline.LeadIntakeService>();
+        services.AddScoped<CrmSrv.Pipeline.IProspectoResolverService, CrmSrv.Pipeline.ProspectoResolverService>();
+        services.AddScoped<CrmSrv.Empresas.IEmpresaLinkBackfiller, CrmSrv.Empresas.EmpresaLinkBackfiller>();
+        services.AddScoped<CrmSrv.Empresas.IEmpresas360Service, CrmSrv.Empresas.Empresas360Service>();
+        services.AddScoped<CrmSrv.Empresas.IEmpresasSyncService, CrmSrv.Empresas.EmpresasSyncService>();
+        services.AddScoped<CrmSrv.WhatsAppWebhook.WhatsAppWebhookServicio>();
+        services.Configure<Microsoft.AspNetCore.Mvc.Razor.RazorViewEngineOptions>(opt => opt.ViewLocationExpanders.Add(new CrmSrv.CrmViewLocationExpander()));
+        services.AddScoped<IWhatsAppLeadCaptureService, WhatsAppLeadCaptureService>();
+        services.AddHttpClient<IWhatsAppAIService, WhatsAppAIService>();
+        services.AddSingleton(CrmSrv.Webhooks.WebhookSsrfGuard.Probe);
+        services.AddHttpClient(nameof(CrmSrv.Webhooks.WebhooksService)).ConfigurePrimaryHttpMessageHandler(() =>
+            new System.Net.Http.SocketsHttpHandler
+            {
+                AllowAutoRedirect = false,
+                UseProxy = false,
+                ConnectCallback = CrmSrv.Webhooks.WebhookSsrfGuard.GuardedConnect,
+            });
+        services.AddScoped<CrmSrv.Webhooks.IWebhooksService, CrmSrv.Webhooks.WebhooksService>();
+        services.AddHostedService<CrmSrv.Webhooks.WebhookDispatcherService>();
+        services.AddScoped<CrmSrv.Contratos.IContratosService, CrmSrv.Contratos.ContratosService>();
+        services.AddScoped<CrmSrv.Contratos.IContratoPdfService, CrmSrv.Contratos.ContratoPdfService>();
+        services.AddScoped<CrmSrv.Contratos.IContratoFirmaService, CrmSrv.Contratos.ContratoFirmaService>();
     }
 
     /// <summary>The registrations of AddSoporteModule whose classes are in the build yet (same lines); services.AddSoporteModule() replaces them once it builds.</summary>

@@ -234,7 +234,7 @@ namespace EnlaceComercialPro.Modulos.Crm.Controllers
             {
                 // Sin asignado: copia a los administradores para que el lead no
                 // quede sin destinatario.
-                await CrmSinRutaNotifHelper.CopiaSinRutaAAdminsAsync(
+                await LeadSinAsignarAviso.NotificarAsync(
                     _db, _notif, id, nombre, empresa, origen, mensaje, null);
             }
 

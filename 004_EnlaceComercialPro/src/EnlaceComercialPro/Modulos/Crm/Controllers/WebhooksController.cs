@@ -9,6 +9,7 @@ using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
 using EnlaceComercialPro.Filters;
 using EnlaceComercialPro.Modulos.Crm.Servicios.Webhooks;
+using EnlaceComercialPro.Services;
 
 namespace EnlaceComercialPro.Modulos.Crm.Controllers;
 

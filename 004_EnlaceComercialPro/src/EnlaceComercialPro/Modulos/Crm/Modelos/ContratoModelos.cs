@@ -28,6 +28,7 @@ public class Contrato
     public string? CicloFacturacion { get; set; }
     public string? AlcanceLegal { get; set; }
     public string? RutaDocumento { get; set; }
+    public string? AsignadoA { get; set; }
 }
 
 public class ContratoReq

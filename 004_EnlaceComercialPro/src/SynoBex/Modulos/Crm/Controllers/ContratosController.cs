@@ -67,7 +67,7 @@ public class ContratosController : Controller
             var dueno = await _svc.DuenoDeAsync(id);
             if (!string.Equals(dueno, Usuario(), StringComparison.OrdinalIgnoreCase)) return false;
         }
-        return await HttpContext.PuedeAccederClienteAsync(id);
+        return await Servicios.Auth.CrmTenantScope.ContratoEnEmpresaActivaAsync(HttpContext, id);
     }
 
     [HttpGet("")]
@@ -255,7 +255,7 @@ public class ContratosController : Controller
             return File(congelado, "application/pdf", $"{nombreBase}.pdf");
 
         // 2) Si no, la vista HTML imprimible.
-        var html = await _pdf.RenderHtmlAsync(id, imprimible: true);
+        var html = await _pdf.RenderHtmlAsync(id, interactivo: false);
         // An empty render is treated as the contract not being found.
         return string.IsNullOrWhiteSpace(html)
             ? NotFound(new { ok = false, error = "Contrato no encontrado." })

@@ -447,7 +447,7 @@ public class PipelineController : Controller
         // processed.
         if (HttpContext.RequestServices.GetService(typeof(LeadScoringRecalculoCola)) is LeadScoringRecalculoCola cola)
         {
-            cola.Encolar();
+            cola.Encolar(Emp());
             return Json(new { ok = true, encolado = true, mensaje = "Recálculo del score encolado en segundo plano." });
         }
         int total = await _scoring.RecalcularTodosAsync();
@@ -922,7 +922,7 @@ public class PipelineController : Controller
         if (!User.EsSupervisor()) return Forbid();
         // Encolar reports whether a new run was queued. False still answers ok true, with a
         // message that a recalculation is already in progress.
-        bool encolado = cola.Encolar();
+        bool encolado = cola.Encolar(Emp());
         return Json(new { ok = true, encolado, mensaje = encolado ? "Recalculando el score en segundo plano." : "Ya hay un recálculo en curso." });
     }
 

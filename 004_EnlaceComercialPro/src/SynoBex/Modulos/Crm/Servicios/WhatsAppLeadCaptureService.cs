@@ -157,7 +157,7 @@ public class WhatsAppLeadCaptureService : IWhatsAppLeadCaptureService
 
         // Without an advisor, the same id, name, origin and first message go to the helper
         // instead.
-        await WhatsAppBitacoraHelper.NotificarSoloProspectoAsync(_db, _notif, idNuevo, nombre, null, "whatsapp", primerMensaje, null);
+        await LeadSinAsignarAviso.NotificarAsync(_db, _notif, idNuevo, nombre, null, "whatsapp", primerMensaje, null);
 
         return idNuevo;
     }

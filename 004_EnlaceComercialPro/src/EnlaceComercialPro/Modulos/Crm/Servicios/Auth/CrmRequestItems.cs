@@ -1,7 +1,7 @@
 namespace EnlaceComercialPro.Modulos.Crm.Servicios.Auth;
 
-/// <summary>HttpContext.Items keys the CRM reads.</summary>
+/// <summary>HttpContext.Items keys the CRM reads: the active company is the tenant EmpresaCookieMiddleware leaves in the request.</summary>
 public static class CrmRequestItems
 {
-    public const string EmpresaActivaKey = "CrmEmpresaActiva";
+    public const string EmpresaActivaKey = EnlaceComercialPro.Middleware.EmpresaCookieMiddleware.CONTEXT_KEY;
 }

@@ -18,6 +18,7 @@ namespace EnlaceComercialPro.Modulos.Crm.Servicios.Dedup
     {
         private readonly ICrmDbContext _db;
         private const int UmbralFusion = 70, UmbralAuto = 90;
+        public const int ThresholdFuzzy = UmbralFusion;
         public ProspectoDedupService(ICrmDbContext db) { _db = db; }
 
         /// <summary>

@@ -16,7 +16,7 @@ using EnlaceComercialPro.Services;
 
 namespace EnlaceComercialPro.Modulos.Crm.Servicios.Pipeline;
 
-public class LeadScoringService : ILeadScoringService
+public partial class LeadScoringService : ILeadScoringService
 {
     /// <summary>
     /// Supplies every CRM connection, and its DatabaseName scopes the cached rule catalog per
