@@ -15,8 +15,8 @@ public class WebhooksTests
     private sealed class Captura : HttpMessageHandler, IHttpClientFactory
     {
         public HttpRequestMessage? Peticion;
-        public string? Cuerpo;
-        public HttpClient CreateClient(string name) => new(this, false);
+        public string? Cuerpo, Cliente;
+        public HttpClient CreateClient(string name) { Cliente = name; return new(this, false); }
         protected override async Task<HttpResponseMessage> SendAsync(HttpRequestMessage request, CancellationToken ct)
         {
             Peticion = request;
@@ -39,6 +39,8 @@ public class WebhooksTests
         Assert.Equal(200, status);
         Assert.Equal(esperada, http.Peticion!.Headers.GetValues("X-Crm-Firma").Single());
         Assert.Equal("contacto.creado", http.Peticion.Headers.GetValues("X-Crm-Evento").Single());
+        // The client registered with the SSRF guard (Arranque.AgregarCrm) is named after the service.
+        Assert.Equal(nameof(WebhooksService), http.Cliente);
     }
 
     [Theory]

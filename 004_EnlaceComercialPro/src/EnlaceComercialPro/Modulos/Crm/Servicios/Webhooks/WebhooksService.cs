@@ -229,7 +229,7 @@ public class WebhooksService : IWebhooksService
             return (false, 0, "URL no permitida (solo HTTPS, puerto 443).");
         try
         {
-            var http = _http.CreateClient("crm-webhook");
+            var http = _http.CreateClient(nameof(WebhooksService));
             // The 10-second timeout is set on each client created here; when it expires, the
             // TaskCanceledException handler below reports it.
             http.Timeout = TimeSpan.FromSeconds(10);
