@@ -37,6 +37,7 @@ public class CatalogosController : Controller
     /// Lista todas las familias (departamentos) de productos desde SQL Server directo
     /// para llenar el filtro de categorías.
     /// </summary>
+    [NonAction]
     [HttpGet("productos/familias")]
     public async Task<IActionResult> GetFamilias()
     {
@@ -56,6 +57,7 @@ public class CatalogosController : Controller
         }
     }
 
+    [NonAction]
     [HttpGet("tipos-cliente")]
     public IActionResult TipoCliente()
     {
@@ -64,6 +66,7 @@ public class CatalogosController : Controller
         return View("~/Views/EnlaceComercialPro/TipoCliente.cshtml");
     }
 
+    [NonAction]
     [HttpGet("tipos-cliente/lista")]
     public async Task<IActionResult> GetTiposCliente()
     {
@@ -80,6 +83,7 @@ public class CatalogosController : Controller
         }
     }
 
+    [NonAction]
     [HttpPost("tipos-cliente/guardar")]
     public async Task<IActionResult> GuardarTipoCliente([FromBody] System.Text.Json.JsonElement data)
     {
@@ -119,6 +123,7 @@ public class CatalogosController : Controller
         return View("~/Views/EnlaceComercialPro/EmpresasSDK.cshtml");
     }
 
+    [NonAction]
     [HttpGet("proveedores-sdk")]
     public IActionResult ProveedoresSDK()
     {
@@ -127,6 +132,7 @@ public class CatalogosController : Controller
         return View("~/Views/EnlaceComercialPro/ProveedoresSDK.cshtml");
     }
 
+    [NonAction]
     [HttpPost("proveedores-sdk/guardar")]
     public async Task<IActionResult> GuardarProveedorSDK([FromBody] System.Text.Json.JsonElement data)
     {
@@ -154,6 +160,7 @@ public class CatalogosController : Controller
         }
     }
 
+    [NonAction]
     [HttpGet("proveedores-sdk/saldos/{proveedorId}")]
     public async Task<IActionResult> GetSaldosProveedor(int proveedorId, [FromQuery] int mes, [FromQuery] int anio)
     {
@@ -262,6 +269,7 @@ public class CatalogosController : Controller
         }
     }
 
+    [NonAction]
     [HttpGet("proveedores-sdk/lista")]
     public async Task<IActionResult> GetProveedoresSDK()
     {
@@ -435,8 +443,8 @@ public class CatalogosController : Controller
         List<EmpresaInfo> empresas;
         try
         {
-            // The cached company list is used; forzarRefresh is false.
-            empresas = await _discovery.ListarEmpresasAsync(forzarRefresh: false, ct: HttpContext.RequestAborted);
+            // The cached company list is used; forceRefresh is false.
+            empresas = await _discovery.ListarEmpresasAsync(forceRefresh: false, ct: HttpContext.RequestAborted);
         }
         catch (Exception ex)
         {
