@@ -437,10 +437,10 @@ public class BridgePoolAdminController : ControllerBase
                 ServiceName: serviceName,
                 DisplayName: "ECP Bridge " + req.DbName,
                 BinaryPath: bridgeBin,
-                CompanyEnvVarKey: "ECP_BRIDGE_COMPANY",
-                CompanyEnvVarValue: req.DbName,
-                Autostart: true,
-                ExtraEnvVars: extraEnv
+                EnvVarName: "ECP_BRIDGE_COMPANY",
+                EnvVarValue: req.DbName,
+                StartAuto: true,
+                EnvVars: extraEnv
             ));
 
             if (!createResult.Ok)
@@ -552,7 +552,7 @@ public class BridgePoolAdminController : ControllerBase
 
             // 8. Arrancar service nuevo inmediatamente.
             //    Sesión 25.2 — EnsureRunningAsync con 20 intentos. El binario Bridge tarda en init.
-            bool startOk = await _serviceMgr.EnsureRunningAsync(serviceName, attempts: 20);
+            bool startOk = await _serviceMgr.EnsureRunningAsync(serviceName, timeoutSec: 20);
             auditSteps.Add($"Service start: {(startOk ? "RUNNING" : "FAILED (admin debe arrancar manual)")}");
 
             _logger.LogInformation(

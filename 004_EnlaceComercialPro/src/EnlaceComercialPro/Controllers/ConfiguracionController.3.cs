@@ -12,9 +12,6 @@ using System.Threading.Tasks;
 
 namespace EnlaceComercialPro.Controllers
 {
-    [ApiController]
-    [Route("api/configuracion")]
-    [Authorize]
     public partial class ConfiguracionController : ControllerBase
     {
         [HttpGet("modulos-sdk-activos")]

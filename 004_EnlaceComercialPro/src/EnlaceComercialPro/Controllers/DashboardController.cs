@@ -10,6 +10,7 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using System.Security.Claims;
+using ClaimTypes = System.Security.Claims.ClaimTypes;
 using System.Threading.Tasks;
 
 namespace EnlaceComercialPro.Controllers

@@ -886,7 +886,7 @@ namespace EnlaceComercialPro.Repositories
             return await db.QueryAsync<MovimientoReciente>(sqlXmlPagos, new { mes, anio, clienteId });
         }
 
-        public async Task<IEnumerable<MovimientoReciente>> ObtenerFacturasPorPagoAsync(int financialOperationId)
+        public async Task<IEnumerable<MovimientoReciente>> ObtenerFacturasPorPagoAsync(int financialOperationId, int? clienteId = null)
         {
             using var db = new SqlConnection(_connectionString);
             string dateCol = await GetValidDateColumnAsync(db);

@@ -156,6 +156,9 @@ public static class Arranque
         services.AddSingleton<BridgePoolStore>();
         services.AddSingleton<SchemaCacheService>();
         services.AddSingleton<EnlaceComercialPro.Services.EscritorioRemoto.ITurnIceProvider, EnlaceComercialPro.Services.EscritorioRemoto.TurnIceProvider>();
+        services.AddSingleton<EnlaceComercialPro.Shield.ISecurityReputationStore, EnlaceComercialPro.Shield.AlmacenReputacionSeguridad>();
+        services.AddScoped<EnlaceComercialPro.Repositories.IDashboardRepository, EnlaceComercialPro.Repositories.DashboardRepository>();
+        services.AddScoped<IDashboardService, DashboardService>();
         // The AI client of AddPlataformaModule, chosen by the configured provider.
         services.AddScoped<IAIService>(sp => ReglasNucleoPlataforma.ProveedorIa(sp.GetRequiredService<IConfiguration>()["<clave-proveedor-ia>"]) switch
         {

@@ -11,7 +11,7 @@ namespace EnlaceComercialPro.Shield
     public interface ISecurityReputationStore
     {
         (int, bool) Registrar(string key, int puntos, string senal, int ventanaSeg, int umbral, int cooldownSeg);
-        IReadOnlyList<(string, int, string, DateTime)> Top(int n);
+        IReadOnlyList<(string Ip, int Violaciones, string UltimaRegla, DateTime UltimaVez)> Top(int n);
         bool EstaBaneado(string key);
         void Banear(string key, int segundos);
         bool DebeLoguearBloqueo(string key, int minSeg);

@@ -1,6 +1,6 @@
 using System.Security.Claims;
 using System.Text.Json;
-using EnlaceComercialPro.Services.Crm.Auth;
+using EnlaceComercialPro.Modulos.Plataforma.Servicios;
 using Microsoft.AspNetCore.Authentication;
 using Microsoft.AspNetCore.Authentication.Cookies;
 using Microsoft.AspNetCore.Authorization;
@@ -29,10 +29,10 @@ namespace EnlaceComercialPro.Controllers.Crm;
 [AllowAnonymous] // los endpoints aqui se acceden antes de signin (PreAuth en TempData)
 public class AccountTotpController : Controller
 {
-    private const string TempKeyUser = "TotpPreAuth_Usuario";
-    private const string TempKeyClaims = "TotpPreAuth_Claims";
-    private const string TempKeyReturnUrl = "TotpPreAuth_ReturnUrl";
-    private const string TempKeyTimestamp = "TotpPreAuth_Timestamp";
+    private const string TempKeyUser = "preAuthUserName";
+    private const string TempKeyClaims = "preAuthClaims";
+    private const string TempKeyReturnUrl = "preAuthReturn";
+    private const string TempKeyTimestamp = "preAuthTimestamp";
 
     private readonly ITotp2FAService _totp;
     public AccountTotpController(ITotp2FAService totp) { _totp = totp; }
@@ -159,7 +159,7 @@ public class AccountTotpController : Controller
         string otpauthUrl;
         string[] backupCodes;
         var setupExistente = reset ? null
-            : await _totp.ObtenerSetupPendienteAsync(usuario, issuer: "EnlaceComercialPro");
+            : await _totp.ObtenerSetupPendienteAsync(usuario, emisor: "EnlaceComercialPro");
         if (setupExistente.HasValue)
         {
             secret = setupExistente.Value.Item1;
@@ -169,7 +169,7 @@ public class AccountTotpController : Controller
         }
         else
         {
-            (secret, otpauthUrl, backupCodes) = await _totp.IniciarSetupAsync(usuario, issuer: "EnlaceComercialPro");
+            (secret, otpauthUrl, backupCodes) = await _totp.IniciarSetupAsync(usuario, emisor: "EnlaceComercialPro");
         }
 
         // Generar QR como PNG base64 para incrustar en data: URI.

@@ -1,7 +1,7 @@
 using System.Security.Claims;
-using EnlaceComercialPro.Models.Crm;
-using EnlaceComercialPro.Services.Crm.Automatizacion;
-using EnlaceComercialPro.Services.Crm.Notificaciones;
+using EnlaceComercialPro.Modulos.Plataforma.Modelos;
+using EnlaceComercialPro.Modulos.Crm.Servicios.Automatizacion;
+using EnlaceComercialPro.Modulos.Plataforma.Servicios;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
 

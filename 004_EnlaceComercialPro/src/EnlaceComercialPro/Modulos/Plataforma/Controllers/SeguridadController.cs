@@ -6,6 +6,7 @@
  */
 using System.Linq;
 using EnlaceComercialPro.Modulos.Plataforma.Servicios;
+using EnlaceComercialPro.Shield;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
 namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
@@ -52,6 +53,6 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
 
         [HttpGet("eventos")]
         public IActionResult Eventos([FromQuery] int max = 200)
-            => SinPermiso() ?? Ok(new { ok = true, rows = Guardias.VerBitacora(System.Math.Min(max, 500)) });
+            => SinPermiso() ?? Ok(new { ok = true, rows = BitacoraSeguridad.EventosWatchdog(System.Math.Min(max, 500)) });
     }
 }

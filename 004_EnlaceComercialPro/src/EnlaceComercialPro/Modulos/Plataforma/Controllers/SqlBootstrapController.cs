@@ -13,6 +13,7 @@ using EnlaceComercialPro.Modulos.Plataforma.Servicios;
 using Microsoft.Data.SqlClient;
 using Microsoft.Extensions.Configuration;
 using Microsoft.Extensions.Logging;
+using Roles = EnlaceComercialPro.AppConstants.Roles;
 
 namespace EnlaceComercialPro.Modulos.Plataforma.Controllers;
 

@@ -1,6 +1,6 @@
 /*
  * Reads the end of a watchdog log kept in the machine-wide application data folder and turns its
- * lines into events through ParsearWatchdog. It returns an empty list when the file is missing or
+ * lines into events through ReglasMonitoreoSeguridad.UltimosEventos. It returns an empty list when the file is missing or
  * when any read or parse step throws.
  */
 using System.Runtime.Versioning;
@@ -24,7 +24,7 @@ public static partial class BitacoraSeguridad
         {
             if (File.Exists(RutaWatchdog))
             {
-                return ParsearWatchdog(LineasCola(RutaWatchdog), max);
+                return ReglasMonitoreoSeguridad.UltimosEventos(LineasCola(RutaWatchdog), max);
             }
         }
         catch

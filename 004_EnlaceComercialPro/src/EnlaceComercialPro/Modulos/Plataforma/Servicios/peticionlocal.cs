@@ -127,4 +127,26 @@ public static class PeticionLocal
         // resolved.
         return IPAddress.TryParse(h.Trim('[', ']'), out var ip) && IPAddress.IsLoopback(ip);
     }
+    // Written from its caller (SqlBootstrapController): null when the request comes straight from
+    // this machine, else the title and text of the refusal.
+    public static (string titulo, string detalle)? MotivoNoEsEnEstePc(HttpContext ctx) =>
+        EsDirecta(ctx)
+            ? null
+            : ("Solo desde este equipo",
+               "Este cambio solo puede hacerse desde el equipo donde corre el servidor, sin túnel ni proxy.");
+
+    // Written from its caller (SqlBootstrapController): the instance the bootstrap works on is the
+    // configured one; a different requested instance is refused. Without a configured instance
+    // the requested one is used, and with neither there is nothing to work on.
+    public static ((string, string)? error, string instancia) ResolverInstanciaSql(
+        string? solicitada, string? actual, Func<string?, string?, bool> misma)
+    {
+        if (string.IsNullOrWhiteSpace(actual))
+            return string.IsNullOrWhiteSpace(solicitada)
+                ? (("INSTANCIA_REQUERIDA", "Indica la instancia de SQL Server."), "")
+                : (null, solicitada.Trim());
+        if (string.IsNullOrWhiteSpace(solicitada) || misma(solicitada, actual))
+            return (null, actual.Trim());
+        return (("INSTANCIA_DISTINTA", $"La instancia solicitada no es la configurada ({actual.Trim()})."), "");
+    }
 }
