@@ -1,6 +1,7 @@
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
 using EnlaceComercialPro.Services;
+using SynoBex.Modulos.Finanzas.Servicios;
 using Microsoft.Extensions.Logging;
 using Microsoft.Extensions.Configuration;
 using Microsoft.Data.SqlClient;
@@ -93,6 +94,7 @@ namespace EnlaceComercialPro.Controllers
         }
 
         // CONTRA RECIBO HTML BUILDER HTTP ENDPOINT
+        [NonAction] // served by Modulos/Finanzas ContraReciboCorreoController
         [HttpPost("enviar-contrarecibo/{id}")]
         [IgnoreAntiforgeryToken]
         [RequestSizeLimit(104857600)] // 100MB payload limit

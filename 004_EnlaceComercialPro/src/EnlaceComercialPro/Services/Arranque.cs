@@ -122,6 +122,7 @@ public static class Arranque
         services.AddHttpContextAccessor();
         services.AddScoped<ICompanyContext, CompanyContext>();
         services.AddSingleton<EnlaceComercialPro.Services.Maestra.CentroEmpresas>();
+        services.AddHostedService<EnlaceComercialPro.Services.Maestra.ActualizadorEmpresasService>();
         services.AddSingleton<ILicenseService, SynoBex.Services.LicenseService>();
         services.AddSingleton<AppStateService>();
         services.AddSingleton<BridgePoolRegistry>();
@@ -156,6 +157,8 @@ public static class Arranque
         services.AddSingleton<BridgePoolStore>();
         services.AddSingleton<SchemaCacheService>();
         services.AddSingleton<EnlaceComercialPro.Services.EscritorioRemoto.ITurnIceProvider, EnlaceComercialPro.Services.EscritorioRemoto.TurnIceProvider>();
+        services.AddScoped<EnlaceComercialPro.Services.Security.IResourceOwnershipGuard, EnlaceComercialPro.Services.Security.ResourceOwnershipGuard>();
+        services.AddHttpClient<EmbeddingService>();
         // The AI client of AddPlataformaModule, chosen by the configured provider.
         services.AddScoped<IAIService>(sp => ReglasNucleoPlataforma.ProveedorIa(sp.GetRequiredService<IConfiguration>()["<clave-proveedor-ia>"]) switch
         {
@@ -177,6 +180,7 @@ public static class Arranque
         services.AddVentasModule();
         services.AddHttpClient<IWhatsAppService, WhatsAppService>();
         services.AddMarketingModule();
+        EnlaceComercialPro.Services.ComercialPremium.ComercialPremiumServiceCollectionExtensions.AddComercialPremiumModule(services);
         // The one registration of AddContabilidadModule whose classes are in the build yet.
         services.AddScoped<EnlaceComercialPro.Services.Contabilidad.IContabilidadEmpresaService, EnlaceComercialPro.Services.Contabilidad.ContabilidadEmpresaService>();
         // The registrations of AddAsistenciaModule whose classes are in the build yet: the clocks' watch and the face judgement.

@@ -7,7 +7,7 @@ namespace EnlaceComercialPro.Services;
 /// <summary>
 /// Bootstrap de schema para ECP con DbUp (registro en consola).
 /// </summary>
-public static class EcpSchemaInstaller
+public static partial class EcpSchemaInstaller
 {
     /// <summary>
     /// Ejecuta los scripts SQL embebidos para ECP (recursos en el assembly), excepto los de Crm.

@@ -2,7 +2,6 @@
  * Supplies the global catalog's connection string from configuration and derives the active
  * company from a request's connection string.
  */
-using EnlaceComercialPro.Modelos;
 using EnlaceSuite;
 using Microsoft.Data.SqlClient;
 

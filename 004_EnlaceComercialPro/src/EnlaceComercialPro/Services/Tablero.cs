@@ -16,7 +16,7 @@ namespace EnlaceComercialPro.Services
     public sealed record Tablero(string Clave, string Nombre, string Icono, string Ruta,
                                  string[] Tokens, bool Interno = true);
 
-    public static class TablerosCatalogo
+    public static partial class TablerosCatalogo
     {
         public const string Financiero = "Financiero";
 

@@ -45,7 +45,7 @@ namespace EnlaceComercialPro.Services
         public static string Normalizar(string v) => (v ?? "").Trim();
 
         public static List<(string numero, string cadena)> DividirPorNumero(string rawBody) =>
-            EnlaceSuite.Shared.Modelos.WhatsApp.BridgeWhatsAppPool.TryDividirPorNumero(rawBody);
+            WhatsAppWebhookLotes.DividirPorNumero(rawBody);
 
         public static Task PrecargarAsync(BridgePoolRegistry registry, ICompanyContext company, ILogger log) =>
             RecargarAsync(registry, company, log);

@@ -2,7 +2,6 @@
 // el código aplicando los scripts de schema pendientes.
 
 using EnlaceComercialPro.Modulos.Plataforma.Servicios;
-using EnlaceComercialPro.Shared.Multitenancy;
 using Microsoft.Extensions.DependencyInjection;
 
 namespace EnlaceComercialPro.Services.Maestra;
@@ -101,7 +100,7 @@ public sealed partial class ActualizadorEmpresasService : BackgroundService
             if (ct.IsCancellationRequested) return;
             try
             {
-                EcpSchemaInstaller.EnsureInstalled(NominaConnection.Cadena(db, pass), incluirSeedPlataforma: false);
+                EcpSchemaInstaller.EnsureInstalled(pass, incluirSeedPlataforma: false);
                 emp.AnotarError(EcpSchemaInstaller.ProductoPersonal, db, null);
                 actualizadas++;
             }
