@@ -13,33 +13,6 @@ namespace EnlaceComercialPro.Controllers
 {
     public partial class ContraReciboController : Controller
     {
-        [HttpDelete("/api/EnlaceComercialPro/eliminar-pago/{folio}")]
-        [Authorize(Roles = "Admin,Gerente")] // Protegemos la eliminación
-        public async Task<IActionResult> EliminarPago(string folio)
-        {
-            using SqlConnection db = new SqlConnection(_connectionString);
-            // Obtener la ruta física del archivo antes de borrar el registro
-            string rutaArchivo = await db.QueryFirstOrDefaultAsync<string>(
-                "SELECT RutaArchivo FROM ECP_PagosRecibidos WHERE FolioRecepcion = @folio",
-                new { folio }
-            );
-
-            int filas = await db.ExecuteAsync(
-                "DELETE FROM ECP_PagosRecibidos WHERE FolioRecepcion = @folio",
-                new { folio }
-            );
-
-            if (filas == 0) return NotFound();
-
-            // Liberar el espacio físico en el servidor
-            if (!string.IsNullOrEmpty(rutaArchivo) && System.IO.File.Exists(rutaArchivo))
-            {
-                try { System.IO.File.Delete(rutaArchivo); } catch { /* Fallo silencioso al borrar archivo físico */ }
-            }
-
-            return Ok();
-        }
-
         [HttpPost("/api/EnlaceComercialPro/confirmar-pago-parcial")]
         public async Task<IActionResult> ConfirmarPagoParcial([FromBody] PagoParcialRequest req)
         {
@@ -276,40 +249,6 @@ namespace EnlaceComercialPro.Controllers
                 new { folio = req.FolioRecepcion, nuevoMonto = req.NuevoMonto });
 
             return Ok(new { FolioParcial = idPagoParcial });
-        }
-
-        [HttpPost("/api/EnlaceComercialPro/actualizar-pago-procesado")]
-        public async Task<IActionResult> ActualizarPagoProcesado([FromBody] ActualizarPagoRequest req)
-        {
-            using SqlConnection db = new SqlConnection(_connectionString);
-
-            string folioRecepcion = req.FolioRecepcion;
-            if (string.IsNullOrEmpty(folioRecepcion)) return BadRequest("Folio de recepción no proporcionado.");
-
-            // 1. Obtener JSON_Acuse existente
-            var registro = await db.QueryFirstOrDefaultAsync(
-                "SELECT * FROM ECP_PagosRecibidos WHERE FolioRecepcion = @folio",
-                new { folio = folioRecepcion });
-
-            if (registro == null) return NotFound("Pago no encontrado.");
-
-            var acuseDict = System.Text.Json.JsonSerializer.Deserialize<Dictionary<string, object>>(registro.JSON_Acuse.ToString()!);
-
-            // 2. Preparar merge
-            acuseDict!["monto"] = req.NuevoMonto;
-            acuseDict["detalles"] = req.NuevasFacturas;
-
-            string newJson = System.Text.Json.JsonSerializer.Serialize(acuseDict);
-
-            // 3. Guardar en BD
-            await db.ExecuteAsync(@"
-                UPDATE ECP_PagosRecibidos 
-                SET MontoValidado = @monto, 
-                    JSON_Acuse = @json 
-                WHERE FolioRecepcion = @folio",
-                new { monto = req.NuevoMonto, json = newJson, folio = folioRecepcion });
-
-            return Ok(acuseDict);
         }
     }
 }

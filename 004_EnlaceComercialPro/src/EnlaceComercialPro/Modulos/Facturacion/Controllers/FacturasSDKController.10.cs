@@ -4,7 +4,6 @@
  * passing CargarJsonDesdeEnlaceAsync as the loader.
  */
 using System.Text.Json;
-using EnlaceSuite.Data;
 using EnlaceComercialPro.Services;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.Extensions.Logging;

@@ -15,21 +15,6 @@ namespace EnlaceComercialPro.Modulos.Facturacion.Controllers
 {
     public partial class FacturasSDKController : ControllerBase
     {
-        /// <summary>Request para enviar factura por email.</summary>
-        public class EnviarEmailFacturaRequest
-        {
-            /// <summary>
-            /// When a JSON body omits a property, System.Text.Json leaves the initializer value, so
-            /// this is 0, the strings are empty and both attachment flags are true.
-            /// </summary>
-            public int AccountId { get; set; } = 0;
-            public string To { get; set; } = "";
-            public string MensajePersonalizado { get; set; } = "";
-            public bool IncluirPdf { get; set; } = true;
-            public bool IncluirXml { get; set; } = true;
-            public int AdjuntarOcBuzon { get; set; } = 0;
-        }
-
         /// <summary>
         /// Consulta las facturas recientes en el Bridge; si no responde, las lee de la BD del cliente.
         /// </summary>
