@@ -16,6 +16,7 @@ using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Http;
 using Microsoft.AspNetCore.Mvc;
 using EnlaceComercialPro.Services;
+using ClaimTypes = System.Security.Claims.ClaimTypes;
 
 namespace EnlaceComercialPro.Modulos.Compras.Controllers
 {
