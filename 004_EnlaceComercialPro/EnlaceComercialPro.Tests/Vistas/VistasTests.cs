@@ -3,8 +3,11 @@ using System.Security.Claims;
 using Microsoft.AspNetCore.Http;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.AspNetCore.Mvc.Abstractions;
+using Microsoft.AspNetCore.Mvc.Infrastructure;
 using Microsoft.AspNetCore.Mvc.ModelBinding;
 using Microsoft.AspNetCore.Mvc.Razor;
+using Microsoft.AspNetCore.Mvc.RazorPages;
+using Microsoft.AspNetCore.Mvc.ApplicationModels;
 using Microsoft.AspNetCore.Mvc.Rendering;
 using Microsoft.AspNetCore.Mvc.ViewEngines;
 using Microsoft.AspNetCore.Mvc.ViewFeatures;
@@ -24,7 +27,7 @@ public class VistasTests
     public VistasTests(ITestOutputHelper salida) => _salida = salida;
 
     public static IEnumerable<object[]> TodasLasVistas() => Portal.GetCustomAttributes<RazorCompiledItemAttribute>()
-        .Where(a => a.Kind == "mvc.1.0.view")
+        .Where(a => a.Kind is "mvc.1.0.view" or "mvc.1.0.razor-page")
         .Select(a => new object[] { a.Identifier });
 
     private static ClaimsPrincipal Admin() => new(new ClaimsIdentity(new[]
@@ -41,6 +44,14 @@ public class VistasTests
         var salida = new StringWriter();
         var datos = new ViewDataDictionary(new EmptyModelMetadataProvider(), new ModelStateDictionary()) { Model = modelo };
         var temp = new TempDataDictionary(http, sp.GetRequiredService<ITempDataProvider>());
+        if ((vista as RazorView)?.RazorPage is Page pagina)
+        {
+            // A Razor Page reads its ViewData and model (its PageModel) from the PageContext its invoker gives it.
+            var tipo = pagina.GetType().GetProperty("Model")!.PropertyType;
+            datos = (ViewDataDictionary)Activator.CreateInstance(typeof(ViewDataDictionary<>).MakeGenericType(tipo), datos)!;
+            datos.Model = tipo.GetConstructor(Type.EmptyTypes) is null ? null : Activator.CreateInstance(tipo);
+            pagina.PageContext = new PageContext(new ActionContext(http, new RouteData(), new CompiledPageActionDescriptor())) { ViewData = datos };
+        }
         await vista.RenderAsync(new ViewContext(new ActionContext(http, new RouteData(), new ActionDescriptor()),
             vista, datos, temp, salida, new HtmlHelperOptions()));
         return salida.ToString();
@@ -76,6 +87,9 @@ public class VistasTests
         var sp = scope.ServiceProvider;
         var nombre = Path.GetFileNameWithoutExtension(ruta);
         var esPagina = !nombre.StartsWith('_');
+        if (ruta.StartsWith("/Pages/") && esPagina)
+            Assert.Contains(sp.GetRequiredService<IActionDescriptorCollectionProvider>().ActionDescriptors.Items,
+                d => d is PageActionDescriptor p && p.RelativePath == ruta);
         var vista = sp.GetRequiredService<IRazorViewEngine>().GetView(null, ruta, isMainPage: esPagina);
         Assert.True(vista.Success, ruta);
         if (nombre.StartsWith("_ViewStart") || nombre.Contains("Layout") || nombre is "_AppShell" or "_Content")
@@ -84,7 +98,8 @@ public class VistasTests
         try
         {
             var html = await Dibujar(sp, vista.View, ModeloMinimo(vista.View));
-            if (esPagina) Assert.Contains("Enlace Comercial Pro", html);
+            // A page that sets Layout = null is a fragment another page loads; it carries no layout.
+            if (esPagina && (vista.View as RazorView)?.RazorPage.Layout != null) Assert.Contains("Enlace Comercial Pro", html);
             foreach (System.Text.RegularExpressions.Match m in System.Text.RegularExpressions.Regex.Matches(html, " nonce=\"([^\"]*)\""))
                 Assert.Equal("n0nce", m.Groups[1].Value);
         }

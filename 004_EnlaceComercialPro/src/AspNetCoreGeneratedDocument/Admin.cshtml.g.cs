@@ -1,5 +1,6 @@
 #pragma warning disable 1591
 
+[assembly: global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemAttribute(typeof(AspNetCoreGeneratedDocument.Views_Crm_Pipeline_Admin), @"mvc.1.0.view", @"/Views/Crm/Pipeline/Admin.cshtml")]
 namespace AspNetCoreGeneratedDocument
 {
     #line default
@@ -54,14 +55,12 @@ namespace AspNetCoreGeneratedDocument
     #nullable disable
     #nullable restore
     #line 7 "C:\build\EnlaceComercialPro\Views\_ViewImports.cshtml"
-    using EnlaceSuite.Shared.ViewModels;
 
     #line default
     #line hidden
     #nullable disable
     #nullable restore
     #line 8 "C:\build\EnlaceComercialPro\Views\_ViewImports.cshtml"
-    using EnlaceSuite.Shared.ViewModels.Public;
 
     #line default
     #line hidden

@@ -9,6 +9,7 @@
  */
 #pragma warning disable 1591
 
+[assembly: global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemAttribute(typeof(AspNetCoreGeneratedDocument.Modulos_Plataforma_Views_AdminAvisos), @"mvc.1.0.view", @"/Modulos/Plataforma/Views/AdminAvisos.cshtml")]
 namespace AspNetCoreGeneratedDocument
 {
     using System;

@@ -1,5 +1,6 @@
 #pragma warning disable 1591
 
+[assembly: global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemAttribute(typeof(AspNetCoreGeneratedDocument.Modulos_Plataforma_Views_BridgePool), @"mvc.1.0.view", @"/Modulos/Plataforma/Views/BridgePool.cshtml")]
 namespace AspNetCoreGeneratedDocument
 {
     #line default
@@ -19,14 +20,13 @@ namespace AspNetCoreGeneratedDocument
     using global::Microsoft.AspNetCore.Mvc.ViewFeatures;
 #nullable restore
 #line 1 "/home/runner/workspace/server/Modulos/Plataforma/Views/_ViewImports.cshtml"
-using EnlaceSuite.Seguridad;
+using EnlaceComercialPro.Seguridad;
 
 #line default
 #line hidden
 #nullable disable
 #nullable restore
 #line 2 "/home/runner/workspace/server/Modulos/Plataforma/Views/_ViewImports.cshtml"
-using EnlaceSuite.Plataforma.Modelos;
 
 #line default
 #line hidden

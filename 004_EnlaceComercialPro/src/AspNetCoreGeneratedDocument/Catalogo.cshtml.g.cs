@@ -1,5 +1,6 @@
 #pragma warning disable 1591
 
+[assembly: global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemAttribute(typeof(AspNetCoreGeneratedDocument.Views_Crm_Polizas_Catalogo), @"mvc.1.0.view", @"/Views/Crm/Polizas/Catalogo.cshtml")]
 namespace AspNetCoreGeneratedDocument
 {
     #line default
@@ -13,19 +14,15 @@ namespace AspNetCoreGeneratedDocument
     using SynoBex;
 
     #line default
-    using SynoBex.Controllers;
 
     #line default
     using Dapper;
 
     #line default
-    using SynoBex.Data.Repositories;
 
     #line default
-    using MiPrimeraApi.Authorization.Attributes;
 
     #line default
-    using MiPrimeraApi.Services;
 
     #line default
     [global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemMetadataAttribute("Identifier", "/Views/Crm/Polizas/Catalogo.cshtml")]

@@ -1,5 +1,6 @@
 #pragma warning disable 1591
 
+[assembly: global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemAttribute(typeof(AspNetCoreGeneratedDocument.Modulos_Contabilidad_Views_Contabilizacion), @"mvc.1.0.view", @"/Modulos/Contabilidad/Views/Contabilizacion.cshtml")]
 namespace AspNetCoreGeneratedDocument
 {
     #line default
@@ -20,7 +21,6 @@ using Microsoft.AspNetCore.Authorization;
 #nullable disable
 #nullable restore
 #line 3 "C:\Users\Administrador\Desktop\Git HUB\Enlace_Comercial_Pro\EnlaceComercialPro\Modulos\Contabilidad\Views\Contabilizacion.cshtml"
-using EnlaceComercialPro.Infrastructure;
 
 #line default
 #line hidden
@@ -69,7 +69,7 @@ using EnlaceComercialPro.TagHelpers;
     ViewData["LogoAsset"] = "/Logo/correos-mexico.png";
     ViewData["Title"] = "Contabilizaci\u00F3n \u00B7 Enlace Comercial Pro";
     Layout = "_Content";
-    var nonce = ViewBag.CspNonce as string ?? "";
+    var nonce = Context.Items["CspNonce"] as string ?? "";
 
 #line default
 #line hidden
@@ -130,7 +130,8 @@ Write(ViewBag.ModuleAsset ?? "");
 #nullable disable
             WriteLiteral("\" rel=\"stylesheet\">\r\n");
             WriteLiteral("<style");
-            BeginWriteAttribute("nonce", " nonce=\"", 540, "\"", 548, 0);
+            BeginWriteAttribute("nonce", " nonce=\"", 540, "\"", 548, 1);
+            WriteAttributeValue("", 548, nonce, 548, 0, false);
             EndWriteAttribute();
             WriteLiteral(@">
         .card__cuentas__subtitle { margin: -12px 0 0; color: var(--text-muted); font-size: 13px; padding: 0 16px 14px; }

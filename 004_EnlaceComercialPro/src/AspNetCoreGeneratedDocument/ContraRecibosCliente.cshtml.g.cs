@@ -1,5 +1,6 @@
 #pragma warning disable 1591
 
+[assembly: global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemAttribute(typeof(AspNetCoreGeneratedDocument.Views_EnlaceComercialPro_ContraRecibosCliente), @"mvc.1.0.view", @"/Views/EnlaceComercialPro/ContraRecibosCliente.cshtml")]
 namespace AspNetCoreGeneratedDocument
 {
     #line default
@@ -11,14 +12,12 @@ namespace AspNetCoreGeneratedDocument
     using Microsoft.AspNetCore.Mvc.ViewFeatures;
     #nullable restore
 #line 1 "D:\Mis_Desarrollos\EnlaceNegocios_Nube_App\Views\_ViewImports.cshtml"
-using EnlaceNegocios_Nube_App;
 
 #line default
 #line hidden
 #nullable disable
 #nullable restore
 #line 2 "D:\Mis_Desarrollos\EnlaceNegocios_Nube_App\Views\_ViewImports.cshtml"
-using EnlaceNegocios_Nube_App.Models;
 
 #line default
 #line hidden

@@ -1,5 +1,6 @@
 #pragma warning disable 1591
 
+[assembly: global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemAttribute(typeof(AspNetCoreGeneratedDocument.Views_Crm_Licencias_Detalle), @"mvc.1.0.view", @"/Views/Crm/Licencias/Detalle.cshtml")]
 namespace AspNetCoreGeneratedDocument
 {
     using System;
@@ -9,14 +10,14 @@ namespace AspNetCoreGeneratedDocument
     using Microsoft.AspNetCore.Mvc.ViewFeatures;
     [Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemMetadataAttribute("Identifier", "/Views/Crm/Licencias/Detalle.cshtml")]
     [global::System.Runtime.CompilerServices.CreateNewOnMetadataUpdateAttribute]
-    internal sealed class Views_Crm_Licencias_Detalle : Microsoft.AspNetCore.Mvc.Razor.RazorPage<EnlaceComercialPro.Models.Crm.Licencia>
+    internal sealed class Views_Crm_Licencias_Detalle : Microsoft.AspNetCore.Mvc.Razor.RazorPage<EnlaceComercialPro.Modulos.Soporte.Modelos.Licencia>
     {
         #pragma warning disable 1998
         public async override global::System.Threading.Tasks.Task ExecuteAsync()
         {
             Layout = "~/Views/Shared/_Layout.cshtml";
 
-            EnlaceComercialPro.Models.Crm.Licencia lic = Model;
+            EnlaceComercialPro.Modulos.Soporte.Modelos.Licencia lic = Model;
             // With no expiry date this is int.MaxValue, so the licence shows green and "VIGENTE".
             // Only the dates are subtracted, so the time of day never shifts the count. For
             // example, an expiry 10 days from today gives 10.
@@ -215,7 +216,7 @@ namespace AspNetCoreGeneratedDocument
 #nullable restore
             // FechaCreacion is formatted without a HasValue check, unlike the acquisition and
             // expiry dates.
-            Write(lic.FechaCreacion.ToString("dd/MM/yyyy"));
+            Write(lic.FechaCreacion?.ToString("dd/MM/yyyy"));
 
             WriteLiteral("</p>\n                            <p><strong>Notas:</strong> ");
 #nullable restore
@@ -411,7 +412,7 @@ namespace AspNetCoreGeneratedDocument
         [global::Microsoft.AspNetCore.Mvc.Razor.Internal.RazorInjectAttribute]
         public global::Microsoft.AspNetCore.Mvc.Rendering.IJsonHelper Json { get; private set; }
         [global::Microsoft.AspNetCore.Mvc.Razor.Internal.RazorInjectAttribute]
-        public global::Microsoft.AspNetCore.Mvc.Rendering.IHtmlHelper<EnlaceComercialPro.Models.Crm.Licencia> Html { get; private set; }
+        public global::Microsoft.AspNetCore.Mvc.Rendering.IHtmlHelper<EnlaceComercialPro.Modulos.Soporte.Modelos.Licencia> Html { get; private set; }
     }
 }
 #pragma warning restore 1591

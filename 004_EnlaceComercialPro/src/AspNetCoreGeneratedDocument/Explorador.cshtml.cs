@@ -1,10 +1,9 @@
 #pragma warning disable 1591
 
+[assembly: global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemAttribute(typeof(AspNetCoreGeneratedDocument.Views_ADD_Explorador), @"mvc.1.0.view", @"/Views/ADD/Explorador.cshtml")]
 namespace AspNetCoreGeneratedDocument
 {
     using EnlaceComercialPro;
-    using EnlaceComercialPro.Extensions;
-    using EnlaceSuite.Shared.Hermes.Models;
     using System;
     using System.Net.Mail;
     using System.Net.NetworkInformation;

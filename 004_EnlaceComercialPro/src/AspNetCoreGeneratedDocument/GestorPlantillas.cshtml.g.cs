@@ -1,5 +1,6 @@
 #pragma warning disable 1591
 
+[assembly: global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemAttribute(typeof(AspNetCoreGeneratedDocument.Views_SynoBex_GestorPlantillas), @"mvc.1.0.view", @"/Views/SynoBex/GestorPlantillas.cshtml")]
 namespace AspNetCoreGeneratedDocument
 {
     #line default
@@ -62,19 +63,16 @@ using Microsoft.Extensions.Primitives;
 #line hidden
 #nullable restore
 #line 7 "C:\SynoBex\Views\_ViewImports.cshtml"
-using EnlaceSuite.Data;
 
 #line default
 #line hidden
 #nullable restore
 #line 8 "C:\SynoBex\Views\_ViewImports.cshtml"
-using EnlaceSuite.Models;
 
 #line default
 #line hidden
 #nullable restore
 #line 9 "C:\SynoBex\Views\_ViewImports.cshtml"
-using EnlaceSuite.DTOs;
 
 #line default
 #line hidden
@@ -86,7 +84,6 @@ using EnlaceSuite.Shared;
 #line hidden
 #nullable restore
 #line 1 "C:\SynoBex\Views\SynoBex\GestorPlantillas.cshtml"
-using EnlaceSuite.Middleware;
 
 #line default
 #line hidden

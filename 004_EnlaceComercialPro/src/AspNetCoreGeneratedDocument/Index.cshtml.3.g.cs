@@ -1,5 +1,6 @@
 #pragma warning disable 1591
 
+[assembly: global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemAttribute(typeof(AspNetCoreGeneratedDocument.Views_Crm_Dashboard_Index), @"mvc.1.0.view", @"/Views/Crm/Dashboard/Index.cshtml")]
 namespace AspNetCoreGeneratedDocument
 {
     #line default
@@ -26,7 +27,6 @@ using EnlaceComercialPro.Models;
     #nullable disable
     #nullable restore
 #line 3 "C:\inetpub\wwwroot\EnlaceComercialPro\Views\_ViewImports.cshtml"
-using EnlaceComercialPro.Models.ViewModels;
 
 #line default
 #line hidden

@@ -1,5 +1,6 @@
 #pragma warning disable 1591
 
+[assembly: global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemAttribute(typeof(AspNetCoreGeneratedDocument.Views_Crm_Empresas_Index), @"mvc.1.0.view", @"/Views/Crm/Empresas/Index.cshtml")]
 namespace AspNetCoreGeneratedDocument
 {
     using System;
@@ -8,12 +9,10 @@ namespace AspNetCoreGeneratedDocument
     using Microsoft.AspNetCore.Mvc.Rendering;
     using Microsoft.AspNetCore.Mvc.ViewFeatures;
     #line 1 "C:\proyectos_enlace\EnlaceComercialPro\Views\_ViewImports.cshtml"
-    using Enlace_Comercial_Pro;
 
     #line default
     #line hidden
     #line 2 "C:\proyectos_enlace\EnlaceComercialPro\Views\_ViewImports.cshtml"
-    using Enlace_Comercial_Pro.Helpers;
 
     #line default
     #line hidden
@@ -28,7 +27,6 @@ namespace AspNetCoreGeneratedDocument
     #line default
     #line hidden
     #line 5 "C:\proyectos_enlace\EnlaceComercialPro\Views\_ViewImports.cshtml"
-    using EnlaceSuite.Shared.Utils;
 
     #line default
     #line hidden

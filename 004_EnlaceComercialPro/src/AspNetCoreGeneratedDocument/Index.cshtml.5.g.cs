@@ -1,5 +1,6 @@
 #pragma warning disable 1591
 
+[assembly: global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemAttribute(typeof(AspNetCoreGeneratedDocument.Views_Crm_Pipeline_Index), @"mvc.1.0.view", @"/Views/Crm/Pipeline/Index.cshtml")]
 namespace AspNetCoreGeneratedDocument
 {
     #line default
@@ -26,14 +27,13 @@ namespace AspNetCoreGeneratedDocument
     #nullable disable
     #nullable restore
     #line 1 "/var/www/cotizador.example/Views/_ViewImports.cshtml"
-    using EnlaceComercialPro.Models.Crm;
+    using EnlaceComercialPro.Modulos.Crm.Modelos;
 
     #line default
     #line hidden
     #nullable disable
     #nullable restore
     #line 2 "/var/www/cotizador.example/Views/Crm/Pipeline/Index.cshtml"
-    using EnlaceComercialPro.Models.Administracion;
 
     #line default
     #line hidden
@@ -47,7 +47,7 @@ namespace AspNetCoreGeneratedDocument
     #nullable disable
     #nullable restore
     #line 4 "/var/www/cotizador.example/Views/Crm/Pipeline/Index.cshtml"
-    using EnlaceComercialPro.Models.Crm;
+    using EnlaceComercialPro.Modulos.Crm.Modelos;
 
     #line default
     #line hidden
@@ -69,7 +69,7 @@ dynamic
 #line 1 "/var/www/cotizador.example/Views/Crm/Pipeline/Index.cshtml"
   
     Layout = "~/Views/Shared/_Layout.cshtml";
-    var kpis = ViewBag.Kpis as EnlaceComercialPro.Models.Crm.PipelineKpis ?? new PipelineKpis();
+    var kpis = ViewBag.Kpis as EnlaceComercialPro.Modulos.Crm.Modelos.PipelineKpis ?? new PipelineKpis();
 
 #line default
 #line hidden

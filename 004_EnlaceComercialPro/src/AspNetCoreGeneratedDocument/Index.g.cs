@@ -1,5 +1,6 @@
 #pragma warning disable 1591
 
+[assembly: global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemAttribute(typeof(AspNetCoreGeneratedDocument.Views_Crm_Actividades_Index), @"mvc.1.0.view", @"/Views/Crm/Actividades/Index.cshtml")]
 namespace AspNetCoreGeneratedDocument
 {
     #line default
@@ -28,7 +29,6 @@ namespace AspNetCoreGeneratedDocument
     #nullable disable
     #nullable restore
     #line 9 "C:\PROYECTOS\EnlaceDashboard\Views\_ViewImports.cshtml"
-    using EnlaceComercialPro.Models.HelpCenter;
 
     #line default
     #line hidden

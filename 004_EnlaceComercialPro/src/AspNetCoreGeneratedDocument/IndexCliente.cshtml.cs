@@ -11,6 +11,7 @@
  */
 #pragma warning disable 1591
 
+[assembly: global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemAttribute(typeof(AspNetCoreGeneratedDocument.Modulos_Ventas_Views_IndexCliente), @"mvc.1.0.view", @"/Modulos/Ventas/Views/IndexCliente.cshtml")]
 namespace AspNetCoreGeneratedDocument
 {
     using global::System;
@@ -709,7 +710,7 @@ namespace AspNetCoreGeneratedDocument
                 // to "rec-card--" to pick a style variant such as rec-card--encargada, and Icono
                 // is added after "ti " as an icon class. Both end up inside class attributes, so
                 // they are expected to be single class-name tokens.
-                foreach (var r in TableroClienteAnalisis.Generate(m, canViewVentas, canViewCobranza, canViewVencido, canViewCredito))
+                foreach (var r in TableroClienteAnalisis.Recomendaciones(m, canViewVentas, canViewCobranza, canViewVencido, canViewCredito))
                 {
                     WriteLiteral("                <div");
                     WriteLiteral(" class=\"rec-card anim-5 rec-card--");

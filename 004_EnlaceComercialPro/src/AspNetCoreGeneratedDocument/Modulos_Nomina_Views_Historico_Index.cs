@@ -11,6 +11,7 @@
  */
 #pragma warning disable 1591
 
+[assembly: global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemAttribute(typeof(AspNetCoreGeneratedDocument.Modulos_Nomina_Views_Historico_Index), @"mvc.1.0.view", @"/Modulos/Nomina/Views/Historico/Index.cshtml")]
 namespace AspNetCoreGeneratedDocument
 {
     #line hidden
@@ -28,21 +29,18 @@ using EnlaceComercialPro;
 #nullable disable
 #nullable restore
 #line 2 "C:\Users\devuser\Local Sites\nomina\app\public\Modulos\Nomina\Views\_ViewImports.cshtml"
-using EnlaceComercialPro.Modulos.Nomina.Models;
 
 #line default
 #line hidden
 #nullable disable
 #nullable restore
 #line 3 "C:\Users\devuser\Local Sites\nomina\app\public\Modulos\Nomina\Views\_ViewImports.cshtml"
-using EnlaceComercialPro.Modulos.Security.Services;
 
 #line default
 #line hidden
 #nullable disable
 #nullable restore
 #line 4 "C:\Users\devuser\Local Sites\nomina\app\public\Modulos\Nomina\Views\_ViewImports.cshtml"
-using EnlaceComercialPro.Modulos.Security.Models;
 
 #line default
 #line hidden
@@ -63,7 +61,6 @@ using EnlaceComercialPro.Data;
 #nullable disable
 #nullable restore
 #line 7 "C:\Users\devuser\Local Sites\nomina\app\public\Modulos\Nomina\Views\_ViewImports.cshtml"
-using EnlaceComercialPro.Components;
 
 #line default
 #line hidden
@@ -84,28 +81,24 @@ using EnlaceComercialPro.Services;
 #nullable disable
 #nullable restore
 #line 10 "C:\Users\devuser\Local Sites\nomina\app\public\Modulos\Nomina\Views\_ViewImports.cshtml"
-using EnlaceComercialPro.Modulos.Security.Middleware;
 
 #line default
 #line hidden
 #nullable disable
 #nullable restore
 #line 11 "C:\Users\devuser\Local Sites\nomina\app\public\Modulos\Nomina\Views\_ViewImports.cshtml"
-using EnlaceComercialPro.Extensions;
 
 #line default
 #line hidden
 #nullable disable
 #nullable restore
 #line 12 "C:\Users\devuser\Local Sites\nomina\app\public\Modulos\Nomina\Views\_ViewImports.cshtml"
-using EnlaceComercialPro.Modulos.Nomina.Services.Import.Models;
 
 #line default
 #line hidden
 #nullable disable
 #nullable restore
 #line 13 "C:\Users\devuser\Local Sites\nomina\app\public\Modulos\Nomina\Views\_ViewImports.cshtml"
-using EnlaceComercialPro.Services.Cotizador.Helpers;
 
 #line default
 #line hidden

@@ -9,6 +9,7 @@
  */
 #pragma warning disable 1591
 
+[assembly: global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemAttribute(typeof(AspNetCoreGeneratedDocument.Modulos_Plataforma_Views_Usuarios_Index), @"mvc.1.0.view", @"/Modulos/Plataforma/Views/Usuarios/Index.cshtml")]
 namespace AspNetCoreGeneratedDocument
 {
     using System;
@@ -24,12 +25,8 @@ namespace AspNetCoreGeneratedDocument
     using Microsoft.AspNetCore.Mvc.ViewFeatures;
     using Microsoft.AspNetCore.Mvc.Razor;
     using SynoBex;
-    using SynoBex.Models;
     using SynoBex.Services;
-    using SynoBex.Data;
     using SynoBex.Modulos.Plataforma.Controllers;
-    using SynoBex.Modulos.Plataforma.Models;
-    using SynoBex.Modulos.Plataforma.ViewModels;
 
     [Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemMetadataAttribute("Identifier", "/Modulos/Plataforma/Views/Usuarios/Index.cshtml")]
     [System.Runtime.CompilerServices.CreateNewOnMetadataUpdateAttribute]
@@ -49,7 +46,7 @@ namespace AspNetCoreGeneratedDocument
             Layout = "~/Views/Shared/_AppLayout.cshtml";
 
             // CSP nonce for all inline scripts
-            var cspNonce = Context.Items["CSP_Nonce"] as string ?? "";
+            var cspNonce = Context.Items["CspNonce"] as string ?? "";
 
             // All seat logic below depends on this one cached license object. IsValid, MaxUsers
             // and Plan are read from it without any further lookup.
@@ -436,9 +433,9 @@ namespace AspNetCoreGeneratedDocument
 ");
             // The user form and the reset-password dialog markup come from the partial views,
             // rendered after the table.
-            Write(await Html.PartialAsync("_UsuarioModal"));
+            Write(await Html.PartialAsync("_UsuarioModal.cshtml"));
             WriteLiteral("\r\n");
-            Write(await Html.PartialAsync("_ResetPasswordModal"));
+            Write(await Html.PartialAsync("_ResetPasswordModal.cshtml"));
             WriteLiteral("\r\n");
             // The table plugin scripts load before the inline script, because the initialization
             // at DOMContentLoaded needs them.
@@ -573,6 +570,8 @@ namespace AspNetCoreGeneratedDocument
             );
         }
         #pragma warning restore 1998
+        [global::Microsoft.AspNetCore.Mvc.Razor.Internal.RazorInjectAttribute] public global::Microsoft.AspNetCore.Mvc.Rendering.IHtmlHelper<dynamic> Html { get; private set; } = default!;
+        [global::Microsoft.AspNetCore.Mvc.Razor.Internal.RazorInjectAttribute] public EnlaceComercialPro.Services.ILicenseService LicenseService { get; private set; } = default!;
     }
 }
 #pragma warning restore 1591

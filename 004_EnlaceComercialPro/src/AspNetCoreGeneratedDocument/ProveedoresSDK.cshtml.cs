@@ -1,5 +1,6 @@
 #pragma warning disable 1591
 
+[assembly: global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemAttribute(typeof(AspNetCoreGeneratedDocument.Views_EnlaceComercialPro_ProveedoresSDK), @"mvc.1.0.view", @"/Views/EnlaceComercialPro/ProveedoresSDK.cshtml")]
 namespace AspNetCoreGeneratedDocument
 {
     #line default
@@ -15,7 +16,6 @@ namespace AspNetCoreGeneratedDocument
 #line hidden
     #nullable restore
     #line 2 "C:\Program Files (x86)\Enlace\EnlaceComercial\Resources\Views\_ViewImports.cshtml"
-using EnlaceComercialPro.Web;
 
 #line default
 #line hidden

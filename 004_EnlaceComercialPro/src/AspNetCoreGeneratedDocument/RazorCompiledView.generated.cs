@@ -1,3 +1,4 @@
+[assembly: global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemAttribute(typeof(AspNetCoreGeneratedDocument.Views_Crm_HelpDesk_Detalle), @"mvc.1.0.view", @"/Views/Crm/HelpDesk/Detalle.cshtml")]
 namespace AspNetCoreGeneratedDocument;
 
 /// <summary>
@@ -5,7 +6,7 @@ namespace AspNetCoreGeneratedDocument;
 /// </summary>
 [global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemMetadataAttribute("Identifier", "/Views/Crm/HelpDesk/Detalle.cshtml")]
 [global::System.Runtime.CompilerServices.CreateNewOnMetadataUpdateAttribute]
-internal sealed class Views_Crm_HelpDesk_Detalle : global::Microsoft.AspNetCore.Mvc.Razor.RazorPage<EnlaceComercialPro.Models.Crm.TicketDetalle>
+internal sealed class Views_Crm_HelpDesk_Detalle : global::Microsoft.AspNetCore.Mvc.Razor.RazorPage<EnlaceComercialPro.Modulos.Soporte.Modelos.TicketDetalle>
 {
     /// <summary>
     /// This renders the ticket page from TicketDetalle. The server writes the header, the messages
@@ -1410,5 +1411,5 @@ WriteLiteral(@"n-title { font-size: 0.75rem; font-weight: 700; color: #64748b; l
     [global::Microsoft.AspNetCore.Mvc.Razor.Internal.RazorInjectAttribute]
     public global::Microsoft.AspNetCore.Mvc.Rendering.IJsonHelper Json { get; private set; } = default!;
     [global::Microsoft.AspNetCore.Mvc.Razor.Internal.RazorInjectAttribute]
-    public global::Microsoft.AspNetCore.Mvc.Rendering.IHtmlHelper<EnlaceComercialPro.Models.Crm.TicketDetalle> Html { get; private set; } = default!;
+    public global::Microsoft.AspNetCore.Mvc.Rendering.IHtmlHelper<EnlaceComercialPro.Modulos.Soporte.Modelos.TicketDetalle> Html { get; private set; } = default!;
 }

@@ -1,5 +1,6 @@
 #pragma warning disable 1591
 
+[assembly: global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemAttribute(typeof(AspNetCoreGeneratedDocument.Views_ADD_Reporteador), @"mvc.1.0.view", @"/Views/ADD/Reporteador.cshtml")]
 namespace AspNetCoreGeneratedDocument
 {
     using global::System;
@@ -10,7 +11,6 @@ namespace AspNetCoreGeneratedDocument
     using global::Microsoft.AspNetCore.Mvc.Rendering;
     using global::Microsoft.AspNetCore.Mvc.ViewFeatures;
     using EnlaceComercialPro;
-    using EnlaceComercialPro.ViewModels;
     using EnlaceComercialPro.Models;
 
     // Dashboard for one month of purchases. Only the period is rendered on the server; the three

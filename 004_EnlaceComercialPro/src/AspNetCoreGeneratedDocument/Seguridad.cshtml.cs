@@ -1,5 +1,6 @@
 #pragma warning disable 1591
 
+[assembly: global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemAttribute(typeof(AspNetCoreGeneratedDocument.Modulos_Inventarios_Views_ProductosSDK), @"mvc.1.0.view", @"/Modulos/Inventarios/Views/ProductosSDK.cshtml")]
 namespace AspNetCoreGeneratedDocument
 {
     using System;

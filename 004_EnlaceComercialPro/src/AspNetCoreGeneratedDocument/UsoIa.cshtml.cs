@@ -9,6 +9,7 @@
  * and data-th-* attributes mark the elements client script can find; the page carries no model
  * data.
  */
+[assembly: global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemAttribute(typeof(AspNetCoreGeneratedDocument.Modulos_Plataforma_Views_UsoIa), @"mvc.1.0.view", @"/Modulos/Plataforma/Views/UsoIa.cshtml")]
 namespace AspNetCoreGeneratedDocument
 {
     using System;
@@ -29,7 +30,6 @@ namespace AspNetCoreGeneratedDocument
 
     using Microsoft.AspNetCore.Authorization;
 
-    using EnlaceComercialPro.Plataforma.Servicios;
 
 #nullable restore
 #line 2 "EnlaceComercialPro/Plataforma/Views/UsoIa.cshtml"

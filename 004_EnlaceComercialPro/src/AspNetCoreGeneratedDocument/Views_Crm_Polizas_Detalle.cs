@@ -1,3 +1,4 @@
+[assembly: global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemAttribute(typeof(AspNetCoreGeneratedDocument.Views_Crm_Polizas_Detalle), @"mvc.1.0.view", @"/Views/Crm/Polizas/Detalle.cshtml")]
 namespace AspNetCoreGeneratedDocument
 {
     #pragma warning disable 1591
@@ -9,7 +10,7 @@ namespace AspNetCoreGeneratedDocument
     /// </summary>
     [global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemMetadataAttribute("Identifier", "/Views/Crm/Polizas/Detalle.cshtml")]
     [global::System.Runtime.CompilerServices.CreateNewOnMetadataUpdateAttribute]
-    internal sealed class Views_Crm_Polizas_Detalle : global::Microsoft.AspNetCore.Mvc.Razor.RazorPage<EnlaceComercialPro.Models.Crm.PolizaSoporte>
+    internal sealed class Views_Crm_Polizas_Detalle : global::Microsoft.AspNetCore.Mvc.Razor.RazorPage<EnlaceComercialPro.Modulos.Soporte.Modelos.PolizaSoporte>
     {
         /// <summary>
         /// All figures are worked out once at the top and reused by the header, the KPI cards and
@@ -418,7 +419,7 @@ namespace AspNetCoreGeneratedDocument
         [global::Microsoft.AspNetCore.Mvc.Razor.Internal.RazorInjectAttribute]
         public global::Microsoft.AspNetCore.Mvc.Rendering.IJsonHelper Json { get; private set; } = default!;
         [global::Microsoft.AspNetCore.Mvc.Razor.Internal.RazorInjectAttribute]
-        public global::Microsoft.AspNetCore.Mvc.Rendering.IHtmlHelper<EnlaceComercialPro.Models.Crm.PolizaSoporte> Html { get; private set; } = default!;
+        public global::Microsoft.AspNetCore.Mvc.Rendering.IHtmlHelper<EnlaceComercialPro.Modulos.Soporte.Modelos.PolizaSoporte> Html { get; private set; } = default!;
     }
 }
 #pragma warning restore 1591

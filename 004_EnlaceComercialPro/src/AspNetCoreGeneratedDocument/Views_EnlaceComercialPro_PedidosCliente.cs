@@ -1,5 +1,6 @@
 #pragma warning disable 1591
 
+[assembly: global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemAttribute(typeof(AspNetCoreGeneratedDocument.Views_EnlaceComercialPro_PedidosCliente), @"mvc.1.0.view", @"/Views/EnlaceComercialPro/PedidosCliente.cshtml")]
 namespace AspNetCoreGeneratedDocument
 {
     #line default
@@ -15,7 +16,6 @@ namespace AspNetCoreGeneratedDocument
     using Microsoft.AspNetCore.Mvc.ViewFeatures;
     #nullable restore
 #line 1 "C:\Users\Welromex\aplicativo_beta\Views\_ViewImports.cshtml"
-using EnlaceComercialPro.Web;
 
 #line default
 #line hidden
@@ -29,14 +29,12 @@ using Microsoft.AspNetCore.Mvc.Localization;
 #nullable disable
 #nullable restore
 #line 3 "C:\Users\Welromex\aplicativo_beta\Views\_ViewImports.cshtml"
-using EnlaceComercialPro.Web.Services;
 
 #line default
 #line hidden
 #nullable disable
 #nullable restore
 #line 4 "C:\Users\Welromex\aplicativo_beta\Views\_ViewImports.cshtml"
-using EnlaceComercialPro.Web.Filters;
 
 #line default
 #line hidden

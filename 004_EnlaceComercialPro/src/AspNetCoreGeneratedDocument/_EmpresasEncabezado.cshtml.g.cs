@@ -1,5 +1,6 @@
 #pragma warning disable 1591
 
+[assembly: global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemAttribute(typeof(AspNetCoreGeneratedDocument.Modulos_Plataforma_Views__EmpresasEncabezado), @"mvc.1.0.view", @"/Modulos/Plataforma/Views/_EmpresasEncabezado.cshtml")]
 namespace AspNetCoreGeneratedDocument
 {
     using System;
@@ -117,7 +118,7 @@ namespace AspNetCoreGeneratedDocument
                     {
                         var principalNomEmp = User;
                         var todasNomEmp = await nominaCat.ListAsync(false);
-                        nomEmpresas = global::EnlaceComercialPro.Modulos.Plataforma.Services.Permisos.PermisoNominaHelper.FiltrarEmpresas(principalNomEmp, todasNomEmp);
+                        nomEmpresas = NominaAcceso.Filtrar(principalNomEmp, todasNomEmp);
                     }
                     catch { }
                 }

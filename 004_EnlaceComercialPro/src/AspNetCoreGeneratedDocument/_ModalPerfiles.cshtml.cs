@@ -8,6 +8,7 @@
  */
 #pragma warning disable 1591
 
+[assembly: global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemAttribute(typeof(AspNetCoreGeneratedDocument.Modulos_Plataforma_Views_Usuarios__ModalPerfiles), @"mvc.1.0.view", @"/Modulos/Plataforma/Views/Usuarios/_ModalPerfiles.cshtml")]
 namespace AspNetCoreGeneratedDocument
 {
     #line hidden
@@ -52,7 +53,7 @@ object
 #line (15,10)-(21,13) 1 "D:\EnlaceSuiteV10\Modulos\Plataforma\Views\Usuarios\_ModalPerfiles.cshtml"
  // A missing ViewBag.Usuarios, or one of another type, falls back to an empty collection, which
  // leaves the selection list without items.
- foreach (var empresa in ViewBag.Usuarios as IEnumerable<SynoBex.Services.Tablero> ?? [])
+ foreach (var empresa in ViewBag.Usuarios as IEnumerable<EnlaceComercialPro.Services.Tablero> ?? [])
 {
 
 #line default
