@@ -1,6 +1,7 @@
 #pragma warning disable 1591
 [assembly: global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemAttribute(typeof(AspNetCoreGeneratedDocument.Views_EnlaceComercialPro_IndexCliente), @"mvc.1.0.view", @"/Views/EnlaceComercialPro/IndexCliente.cshtml")]
 
+[assembly: global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemAttribute(typeof(AspNetCoreGeneratedDocument.Views_EnlaceComercialPro_IndexCliente), @"mvc.1.0.view", @"/Views/EnlaceComercialPro/IndexCliente.cshtml")]
 namespace AspNetCoreGeneratedDocument
 {
     using System;
