@@ -2276,6 +2276,62 @@ public class ProductosSDKController : ControllerBase
         }
     }
 
+    // Carried from the module's copy (Modulos/Inventarios/Controllers/ProductosSDKController.13.cs).
+    [HttpGet("{id:long}/bitacora")]
+    public async Task<IActionResult> Bitacora(long id, [FromQuery] int limit = 50)
+    {
+        try
+        {
+            limit = Math.Clamp(limit, 1, 500);
+            var items = await EnlaceComercialPro.Modulos.Inventarios.Datos.ProductosConsultasDatos.BitacoraAsync(_connectionString, id);
+            return Ok(new { ok = true, items = (items ?? Enumerable.Empty<object>()).Take(limit) });
+        }
+        catch (Exception ex)
+        {
+            _logger.LogError(ex, "Error obteniendo bitacora producto SDK {Id}", id);
+            return StatusCode(StatusCodes.Status500InternalServerError,
+                new { ok = false, error = "Error al consultar la bitacora del producto." });
+        }
+    }
+
+    // Carried from the module's copy (Modulos/Inventarios/Controllers/ProductosSDKController.14.cs).
+    [HttpPost("masivo-caract/undo/{idLote:int}")]
+    public async Task<IActionResult> UndoMasivoCaractAsync(int idLote)
+    {
+        if (idLote <= 0) return BadRequest(new { ok = false, error = "IdLote inválido." });
+
+        try
+        {
+            var usuario = User.Identity?.Name ?? "desconocido";
+            var (resultado, restaurados, total) = await EnlaceComercialPro.Modulos.Inventarios.Datos.ProductosMasivosDatos.DeshacerCaractAsync(
+                _connectionString, idLote, usuario, campo => CamposCaract.ContainsKey(campo));
+
+            if (resultado == SynoBex.Modulos.Inventarios.Modelos.ResultadoDeshacer.Ocupado)
+                return StatusCode(StatusCodes.Status409Conflict, new { ok = false, error = "Hay un cambio masivo en curso; intenta de nuevo en unos momentos." });
+            if (resultado == SynoBex.Modulos.Inventarios.Modelos.ResultadoDeshacer.NoEncontrado)
+                return NotFound(new { ok = false, error = "El lote no existe." });
+            if (resultado == SynoBex.Modulos.Inventarios.Modelos.ResultadoDeshacer.YaDeshecho)
+                return StatusCode(StatusCodes.Status409Conflict, new { ok = false, error = "El lote ya fue deshecho." });
+            if (resultado == SynoBex.Modulos.Inventarios.Modelos.ResultadoDeshacer.CampoNoReconocido)
+                return StatusCode(StatusCodes.Status409Conflict, new { ok = false, error = "El lote contiene campos no reconocidos y no se deshizo (no se modifico informacion)." });
+
+            _logger.LogInformation(
+                "Lote {IdLote} de características deshecho por {Usuario}: {Restaurados} de {Total} productos restaurados",
+                idLote, usuario, restaurados, total);
+            var omitidos = Math.Max(0, total - restaurados);
+            var mensaje = omitidos <= 0
+                ? $"Se restauraron {restaurados} productos."
+                : $"Se restauraron {restaurados} productos; {omitidos} se omitieron porque cambiaron después del lote.";
+            return Ok(new { ok = true, restaurados, omitidos, mensaje });
+        }
+        catch (Exception ex)
+        {
+            _logger.LogError(ex, "Error al deshacer el lote {IdLote}", idLote);
+            return StatusCode(StatusCodes.Status500InternalServerError,
+                new { ok = false, error = "Error interno." });
+        }
+    }
+
     // ============================================================================
     // DTOs
     // ============================================================================
