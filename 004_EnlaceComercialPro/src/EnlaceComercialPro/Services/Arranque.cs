@@ -201,7 +201,7 @@ public static class Arranque
         services.AddScoped<EnlaceComercialPro.Modulos.Personal.Servicios.AltaDocumentosServicio>();
         services.AddScoped<SynoBex.Modulos.Personal.Servicios.IValidadorSuaService, EnlaceComercialPro.Modulos.Personal.Servicios.ValidadorSuaService>();
         services.Configure<Microsoft.AspNetCore.Mvc.Razor.RazorViewEngineOptions>(o => o.ViewLocationExpanders.Add(new EnlaceComercialPro.Modulos.Personal.Servicios.PersonalViewLocationExpander()));
-        AgregarSoporte(services);
+        EnlaceComercialPro.Modulos.Soporte.Servicios.SoporteServiceCollectionExtensions.AddSoporteModule(services);
     }
 
     /// <summary>More registrations of AddCrmModule whose classes are in the build (same lines).</summary>
@@ -270,51 +270,6 @@ public static class Arranque
         services.AddScoped<CrmSrv.Contratos.IContratosService, CrmSrv.Contratos.ContratosService>();
         services.AddScoped<CrmSrv.Contratos.IContratoPdfService, CrmSrv.Contratos.ContratoPdfService>();
         services.AddScoped<CrmSrv.Contratos.IContratoFirmaService, CrmSrv.Contratos.ContratoFirmaService>();
-    }
-
-    /// <summary>The registrations of AddSoporteModule whose classes are in the build yet (same lines); services.AddSoporteModule() replaces them once Crm's PipelineRepository (for the portal's ticket service) is in.</summary>
-    private static void AgregarSoporte(IServiceCollection services)
-    {
-        services.Configure<Microsoft.AspNetCore.Mvc.Razor.RazorViewEngineOptions>(opt => opt.ViewLocationExpanders.Add(new EnlaceComercialPro.Modulos.Soporte.Servicios.SoporteViewLocationExpander()));
-        services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Sla.ISlaCalendarioService, EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Sla.SlaCalendarioService>();
-        services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Catalogos.ICatalogosService, EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Catalogos.CatalogosService>();
-        services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Catalogos.IHelpDeskCatalogosAdminService, EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Catalogos.HelpDeskCatalogosAdminService>();
-        services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Adjuntos.IAdjuntosService, EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Adjuntos.AdjuntosService>();
-        services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Vinculos.IVinculosService, EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Vinculos.VinculosService>();
-        services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Automatizacion.ITicketAccionesAutomatizacionService, EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Automatizacion.TicketAccionesAutomatizacionService>();
-        services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Notificaciones.IPlantillaCorreoService, EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Notificaciones.PlantillaCorreoService>();
-        services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.IHelpDeskExtrasService, EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.HelpDeskExtrasService>();
-        services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Ia.IHelpDeskIaService, EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Ia.HelpDeskIaService>();
-        services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.Polizas.IPolizasRepository, EnlaceComercialPro.Modulos.Soporte.Servicios.Polizas.PolizasRepository>();
-        services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.Polizas.IPolizasCatalogoService, EnlaceComercialPro.Modulos.Soporte.Servicios.Polizas.PolizasCatalogoService>();
-        services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.Licencias.ILicenciasRepository, EnlaceComercialPro.Modulos.Soporte.Servicios.Licencias.LicenciasRepository>();
-        services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.Licencias.ILicenciasAvanzadoService, EnlaceComercialPro.Modulos.Soporte.Servicios.Licencias.LicenciasAvanzadoService>();
-        services.AddHostedService<EnlaceComercialPro.Modulos.Soporte.Servicios.Alertas.ExpiracionEstatusService>();
-        services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.Renovaciones.IRenovacionesService, EnlaceComercialPro.Modulos.Soporte.Servicios.Renovaciones.RenovacionesService>();
-        services.AddHostedService<EnlaceComercialPro.Modulos.Soporte.Servicios.Renovaciones.RenovacionesWorker>();
-        services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.Configuracion.ISoporteConfiguracionService, EnlaceComercialPro.Modulos.Soporte.Servicios.Configuracion.SoporteConfiguracionService>();
-        services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.ISoporteConsultasService, EnlaceComercialPro.Modulos.Soporte.Servicios.SoporteConsultasService>();
-        services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.Kb.IKbService, EnlaceComercialPro.Modulos.Soporte.Servicios.Kb.KbService>();
-        services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.TicketChat.ITicketChatService, EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.TicketChat.TicketChatService>();
-        services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Notificaciones.IHelpDeskMailService, EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Notificaciones.HelpDeskMailService>();
-        services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Sla.ISlaPorClienteService, EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Sla.SlaPorClienteService>();
-        services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.PolizaLicencia.IPolizaLicenciaService, EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.PolizaLicencia.PolizaLicenciaService>();
-        services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Tiempo.ITiempoService, EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Tiempo.TiempoService>();
-        services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.CobroDirecto.ICobroDirectoService, EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.CobroDirecto.CobroDirectoService>();
-        services.AddHostedService<EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.EscalacionAutomaticaService>();
-        services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.Polizas.IPolizasAvanzadoService, EnlaceComercialPro.Modulos.Soporte.Servicios.Polizas.PolizasAvanzadoService>();
-        services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.Polizas.IPolizaPdfService, EnlaceComercialPro.Modulos.Soporte.Servicios.Polizas.PolizaPdfService>();
-        services.AddHostedService<EnlaceComercialPro.Modulos.Soporte.Servicios.Renovaciones.RenovacionesAlertService>();
-        services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.IHelpDeskRepository, EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.HelpDeskRepository>();
-        services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.ITicketEstadoEffects, EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.TicketEstadoEffects>();
-        services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Csat.ICsatService, EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Csat.CsatService>();
-        services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Csat.ICsatTriggerService, EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Csat.CsatTriggerService>();
-        services.AddHostedService<EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Csat.AutoCierreCsatService>();
-        services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Routing.ITicketRoutingService, EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Routing.TicketRoutingService>();
-        services.AddScoped<EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Resumen.IHelpDeskResumenService, EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Resumen.HelpDeskResumenService>();
-        services.AddHostedService<EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.EmailToTicket.EmailToTicketService>();
-        services.AddHostedService<EnlaceComercialPro.Modulos.Soporte.Servicios.Alertas.PolizasAlertService>();
-        services.AddHostedService<EnlaceComercialPro.Modulos.Soporte.Servicios.Alertas.LicenciasAlertService>();
     }
 
     public static void AgregarTareasSegundoPlano(IServiceCollection services)

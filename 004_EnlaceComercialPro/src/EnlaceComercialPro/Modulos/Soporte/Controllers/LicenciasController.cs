@@ -62,7 +62,7 @@ public class LicenciasController : Controller
     {
         // A1: el NUMERO de licencia es secuencial global y este repo no filtra por empresa,
         // asi que un id de OTRA empresa era legible/escribible cambiando el numero en la URL.
-        if (!await RequestTenant.SolicitudTocaEmpresaAsync(HttpContext, id))
+        if (!(await _repo.EmpresaDeAsync(id) is int idEmpLic && await RequestTenant.SolicitudTocaEmpresaAsync(HttpContext, idEmpLic)))
             return false;
         // Unrestricted users pass once the request-company check succeeds; restricted users also
         // need the licence's company to resolve to an int and be accessible to them, so a licence
@@ -179,7 +179,7 @@ public class LicenciasController : Controller
             // caller is not an admin (owner compared case-insensitively), is neither reused nor
             // replaced, so idLead stays 0 and no link is made.
             if (idLeadExistente.HasValue &&
-                !await RequestTenant.SolicitudTocaEmpresaAsync(HttpContext, idLeadExistente.Value))
+                !await EnlaceComercialPro.Modulos.Crm.CrmPeticionExtensions.PerteneceAlContextoActualAsync(HttpContext, idLeadExistente.Value))
                 idLead = 0;
             else if (idLeadExistente.HasValue && !RequestTenant.EsAdmin(User) &&
                 !string.Equals(await _pipeline.DuenoDeAsync(idLeadExistente.Value), Usuario(), StringComparison.OrdinalIgnoreCase))
@@ -304,7 +304,7 @@ public class LicenciasController : Controller
         }
         // A1: la licencia editada y la empresa destino deben pertenecer a la empresa de la solicitud.
         if (req.IdLicencia is int idGuard && idGuard > 0 &&
-            !await RequestTenant.SolicitudTocaEmpresaAsync(HttpContext, idGuard))
+            !(await _repo.EmpresaDeAsync(idGuard) is int idEmpGuard && await RequestTenant.SolicitudTocaEmpresaAsync(HttpContext, idEmpGuard)))
             return NotFound();
         // Runs for create and edit alike, after the optional check on the edited licence.
         if (!await RequestTenant.SolicitudTocaEmpresaAsync(HttpContext, idEmpNueva))

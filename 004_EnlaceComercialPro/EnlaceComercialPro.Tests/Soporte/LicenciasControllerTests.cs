@@ -1,0 +1,42 @@
+using System.Security.Claims;
+using EnlaceComercialPro.Modulos.Crm.Servicios.Auth;
+using EnlaceComercialPro.Modulos.Soporte;
+using EnlaceComercialPro.Modulos.Soporte.Controllers;
+using EnlaceComercialPro.Modulos.Soporte.Modelos;
+using EnlaceComercialPro.Modulos.Soporte.Servicios.Licencias;
+using Microsoft.AspNetCore.Http;
+using Microsoft.AspNetCore.Mvc;
+using Microsoft.Extensions.DependencyInjection;
+using Microsoft.Extensions.Logging.Abstractions;
+
+namespace EnlaceComercialPro.Tests.Soporte;
+
+public class LicenciasControllerTests
+{
+    private static LicenciasController Controlador() =>
+        new(new LicenciasRepository(SinBaseCrm.Crear()),
+            new LicenciasAvanzadoService(SinBaseCrm.Crear(), NullLogger<LicenciasAvanzadoService>.Instance), null!, null!)
+        {
+            ControllerContext = new ControllerContext { HttpContext = new DefaultHttpContext { User = new ClaimsPrincipal(new ClaimsIdentity([new Claim(ClaimTypes.Name, "ana")], "t")) } },
+        };
+
+    [Fact]
+    public async Task Una_licencia_sin_numero_de_serie_o_sin_empresa_se_rechaza_antes_de_la_base()
+    {
+        var sinSerie = await Controlador().Guardar(new LicenciaReq { Producto = "Suite", IdEmpresa = 4 }, null!);
+        Assert.Contains("número de serie", Assert.IsType<BadRequestObjectResult>(sinSerie).Value!.ToString());
+
+        var sinEmpresa = await Controlador().Guardar(new LicenciaReq { Producto = "Suite", NumeroSerie = "A-1" }, null!);
+        Assert.Contains("empresa del CRM", Assert.IsType<BadRequestObjectResult>(sinEmpresa).Value!.ToString());
+    }
+
+    [Fact]
+    public async Task Sin_empresa_activa_se_ve_toda_empresa_y_con_empresa_pero_sin_base_ninguna()
+    {
+        var ctx = new DefaultHttpContext { RequestServices = new ServiceCollection().BuildServiceProvider() };
+        Assert.True(await RequestTenant.SolicitudTocaEmpresaAsync(ctx, 7));
+
+        ctx.Items[CrmRequestItems.EmpresaActivaKey] = "EMP01";
+        Assert.False(await RequestTenant.SolicitudTocaEmpresaAsync(ctx, 7));
+    }
+}
