@@ -274,6 +274,9 @@ public static class Arranque
         services.AddScoped<CrmSrv.Contratos.IContratosService, CrmSrv.Contratos.ContratosService>();
         services.AddScoped<CrmSrv.Contratos.IContratoPdfService, CrmSrv.Contratos.ContratoPdfService>();
         services.AddScoped<CrmSrv.Contratos.IContratoFirmaService, CrmSrv.Contratos.ContratoFirmaService>();
+        services.AddHostedService<CrmSrv.Contratos.VencimientosCrmService>();
+        services.AddScoped<CrmSrv.Panorama.IPanoramaCrmService, CrmSrv.Panorama.PanoramaCrmService>();
+        services.AddScoped<CrmSrv.Busqueda.IBusquedaGlobalService, CrmSrv.Busqueda.BusquedaGlobalService>();
     }
 
     /// <summary>The registrations of AddSoporteModule whose classes are in the build yet (same lines); services.AddSoporteModule() replaces them once Crm's PipelineRepository (for the portal's ticket service) is in.</summary>

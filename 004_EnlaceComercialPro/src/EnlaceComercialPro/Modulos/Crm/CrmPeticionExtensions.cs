@@ -62,3 +62,18 @@ public static class CrmPeticionExtensions
             new { id = idProspecto, emp }) > 0;
     }
 }
+
+public static class CrmUsuarioScopeExtensions
+{
+    /// <summary>The owner scope of the global search: null for a supervisor (everyone's records), else the user's name.</summary>
+    public static string? ObtenerIdUsuarioActual(this ClaimsPrincipal u) => u.EsSupervisor() ? null : (u.Identity?.Name ?? "");
+
+    /// <summary>The scope of the sales-order search: null for an administrator, else the user's name.</summary>
+    public static string? ObtenerRolUsuarioActual(this ClaimsPrincipal u) => u.Rol();
+
+    /// <summary>Sees the managers' reports (trends, anomalies, snapshots): the CRM manager roles.</summary>
+    public static bool EsGerencia(this ClaimsPrincipal u) => u.EsGerenteCrm();
+
+    /// <summary>The owner scope the reports take: null for a CRM manager (everything), else the user's owner key.</summary>
+    public static string? AuditoriaUsuario(this ClaimsPrincipal u) => u.FiltroDuenoCrm();
+}

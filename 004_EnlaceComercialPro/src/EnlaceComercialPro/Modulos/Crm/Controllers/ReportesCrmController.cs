@@ -109,7 +109,7 @@ public class ReportesCrmController : Controller
         ViewBag.Modulo = "Crm";
         // The view is addressed by its full path because it lives under Modules rather than the
         // default Views folder.
-        return View("~/Modules/Crm/Views/Reportes/Index.cshtml");
+        return View("~/Views/Crm/Reportes/Index.cshtml");
     }
 
     /// <summary>
@@ -120,7 +120,7 @@ public class ReportesCrmController : Controller
     {
         ViewData["Title"] = "Dashboard CRM — Enlace Comercial";
         ViewBag.Modulo = "Crm";
-        return View("~/Modules/Crm/Views/Reportes/Dashboard.cshtml");
+        return View("~/Views/Crm/Reportes/Dashboard.cshtml");
     }
 
     // --- API JSON por reporte ---

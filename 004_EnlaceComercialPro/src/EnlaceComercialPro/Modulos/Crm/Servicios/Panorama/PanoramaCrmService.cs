@@ -159,7 +159,7 @@ public class PanoramaCrmService : IPanoramaCrmService
             var raw = await _hd.KpisOperativosAsync(dias, scope.SoloDe);
             // The KPI result is read as a JSON tree rather than through typed properties; lookups
             // below are by exact, case-sensitive key name, and a missing key yields null.
-            var node = System.Text.Json.JsonSerializer.SerializeToNode(raw);
+            JsonNode? node = System.Text.Json.JsonSerializer.SerializeToNode((object?)raw);
             // Only an explicit false takes this branch; if hayDatos is absent the comparison is
             // null == false, which is false, so the figures are still read.
             if (node?["hayDatos"]?.GetValue<bool>() == false)
