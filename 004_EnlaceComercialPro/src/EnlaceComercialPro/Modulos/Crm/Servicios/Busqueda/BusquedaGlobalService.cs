@@ -10,6 +10,7 @@ using Dapper;
 using EnlaceComercialPro.Modulos.Soporte.Servicios;
 
 namespace EnlaceComercialPro.Modulos.Crm.Servicios.Busqueda;
+using Soporte = EnlaceComercialPro.Modulos.Soporte;
 
 /// <summary>DTO unificado para un resultado. Compartido (con sources distintos) con Soporte.</summary>
 public class ResultadoBusquedaDto
