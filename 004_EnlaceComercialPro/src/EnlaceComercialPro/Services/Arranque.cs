@@ -159,6 +159,7 @@ public static class Arranque
         services.AddSingleton<EnlaceComercialPro.Services.EscritorioRemoto.ITurnIceProvider, EnlaceComercialPro.Services.EscritorioRemoto.TurnIceProvider>();
         services.AddSingleton<EnlaceComercialPro.Shield.ISecurityReputationStore, EnlaceComercialPro.Shield.AlmacenReputacionSeguridad>();
         services.AddScoped<IDashboardService, DashboardService>();
+        services.AddScoped<EnlaceComercialPro.Modulos.Plataforma.Servicios.OAuthCorreoServicio>();
         // The AI client of AddPlataformaModule, chosen by the configured provider.
         services.AddScoped<IAIService>(sp => ReglasNucleoPlataforma.ProveedorIa(sp.GetRequiredService<IConfiguration>()["<clave-proveedor-ia>"]) switch
         {

@@ -24,8 +24,8 @@ public class MovilDescargaController : Controller
         // Any ticket not beginning with descargas/ gets 404.
         if (!ticket.StartsWith("descargas/")) return NotFound("Archivo no disponible.");
         // apk.meta.json se re-lee en cada solicitud.
-        var meta = EvidenciaMovil.Get(_cfg);
-        var ruta = meta == null ? null : EvidenciaMovil.ResolverRuta(_cfg, meta);
+        var meta = MovilDist.Leer(_cfg);
+        var ruta = meta == null ? null : MovilDist.RutaApk(_cfg, meta);
         if (ruta == null) return NotFound("No hay evidencia publicada.");
         // ruta is non-null only when meta was found, which justifies the null-forgiving operator.
         // VersionName goes into the suggested download file name.

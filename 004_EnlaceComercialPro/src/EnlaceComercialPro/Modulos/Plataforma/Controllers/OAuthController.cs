@@ -32,7 +32,7 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
         /// Computed on every call from the current request and configuration, so start and return
         /// actions build the base URL the same way.
         /// </summary>
-        private string BaseUrl() => Cadenas.BaseUrlPublica(Request, _config);
+        private string BaseUrl() => EnlaceComercialPro.Services.PublicUrlHelper.ResolveBaseUrl(Request, _config);
 
         /// <summary>
         /// Maps the service's answer to HTTP: Redirigir redirects to Valor, Mal gives 400 with
@@ -74,6 +74,15 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
         {
             var r = await _svc.RegresoGoogleAsync(BaseUrl(), code, state, error);
             return Responder(r);
+        }
+
+        /// <summary>Carried from the older copy (there anonymous; here under the class's admin roles).</summary>
+        [HttpGet("debug")]
+        public async Task<IActionResult> DebugDB()
+        {
+            using var db = new Microsoft.Data.SqlClient.SqlConnection(CifradoSecretos.Descifrar(_config.GetConnectionString(ConfigScope.PlanCompilacion.CadenaPrincipal) ?? ""));
+            var data = await Dapper.SqlMapper.QueryAsync<dynamic>(db, "SELECT EmailAddress, OAuthProvider, CAST(CASE WHEN OAuthRefreshToken IS NULL THEN 0 ELSE 1 END AS BIT) as HasToken FROM ECP_EmailAccounts");
+            return Ok(data);
         }
     }
 }

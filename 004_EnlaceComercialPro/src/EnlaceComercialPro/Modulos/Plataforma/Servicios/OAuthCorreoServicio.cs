@@ -45,7 +45,7 @@ public sealed class OAuthCorreoServicio(IConfiguration cfg, ILogger<OAuthCorreoS
         // Returning here happens before Registrar, so no pending entry is created when the client
         // id is missing.
         if (string.IsNullOrWhiteSpace(outlook)) return Mal(SuiteWeb.Textos.Format(11879));
-        var estado = OAuthPendiente.Registrar(email, usuario);
+        var estado = EstadosOAuth.Nuevo(email, usuario);
         // Falls back to the "common" tenant when none is configured; the token call below repeats
         // this lookup so both requests target the same tenant.
         var tenant = config[SuiteConfig.JwtDefaults.MicrosoftTenant] ?? "common";
@@ -62,7 +62,7 @@ public sealed class OAuthCorreoServicio(IConfiguration cfg, ILogger<OAuthCorreoS
         if (!string.IsNullOrWhiteSpace(error)) return Texto(System.Web.HttpUtility.HtmlEncode(error));
         if (string.IsNullOrWhiteSpace(code) || string.IsNullOrWhiteSpace(state)) return Mal(SuiteWeb.Textos.Format(11880));
         // A null result, such as an unknown state, ends the flow before any token request is made.
-        var pendiente = OAuthPendiente.Tomar(state);
+        var pendiente = EstadosOAuth.Consumir(state);
         if (pendiente is null) return Mal(SuiteWeb.Textos.Format(11881));
         if (string.IsNullOrEmpty(pendiente.Email)) return Mal(SuiteWeb.Textos.Format(11885));
         // redirect_uri must be built exactly as in InicioMicrosoft, because the token endpoint
@@ -102,7 +102,7 @@ public sealed class OAuthCorreoServicio(IConfiguration cfg, ILogger<OAuthCorreoS
     {
         var google = config[SuiteConfig.JwtDefaults.GoogleClientId] ?? "";
         if (string.IsNullOrWhiteSpace(google)) return Mal(SuiteWeb.Textos.Format(11876));
-        var estado = OAuthPendiente.Registrar(email, usuario);
+        var estado = EstadosOAuth.Nuevo(email, usuario);
         const string scope = "https://www.googleapis.com/auth/userinfo.email https://www.googleapis.com/auth/gmail.send";
         // access_type=offline together with prompt=consent makes Google issue a refresh token on
         // every consent; login_hint preselects the expected account.
@@ -113,7 +113,7 @@ public sealed class OAuthCorreoServicio(IConfiguration cfg, ILogger<OAuthCorreoS
     {
         if (!string.IsNullOrWhiteSpace(error)) return Html(System.Web.HttpUtility.HtmlEncode(error));
         if (string.IsNullOrWhiteSpace(code)) return Mal(SuiteWeb.Textos.Format(11880));
-        var pendiente = OAuthPendiente.Tomar(state);
+        var pendiente = EstadosOAuth.Consumir(state);
         if (pendiente is null) return Html(SuiteWeb.Textos.Format(11877));
         var login = new Dictionary<string, string> { ["client_id"] = config[SuiteConfig.JwtDefaults.GoogleClientId] ?? "", ["client_secret"] = CifradoSecretos.Descifrar(config[SuiteConfig.JwtDefaults.GoogleClientSecret] ?? ""), ["code"] = code, ["redirect_uri"] = baseUrl + SuiteIntegration.oAuthCorreoGoogleRegreso, ["grant_type"] = "authorization_code" };
         using var http = new HttpClient();

@@ -14,6 +14,7 @@ using Microsoft.AspNetCore.Mvc;
 using Microsoft.Extensions.Configuration;
 using Microsoft.Extensions.Logging;
 using Microsoft.Extensions.Options;
+using EnlaceComercialPro.Modulos.Plataforma.Servicios;
 
 
 namespace SynoBex.Modulos.Plataforma.Controllers
@@ -36,7 +37,7 @@ namespace SynoBex.Modulos.Plataforma.Controllers
             _log = log;
         }
 
-        private string Base => _cfg.BaseExternaDesdeRequest(Request).TrimEnd('/');
+        private string Base => EnlaceComercialPro.Services.PublicUrlHelper.ResolveBaseUrl(Request, _cfg).TrimEnd('/');
 
         // --- POST interno ---
         [HttpPost("/api/movil-conexion/enlace")]

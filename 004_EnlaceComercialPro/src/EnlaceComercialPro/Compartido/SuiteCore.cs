@@ -1,0 +1,9 @@
+namespace EnlaceComercialPro;
+
+public static class SuiteCore
+{
+    public static class Constantes
+    {
+        public const string EsquemaBearer = "Bearer";
+    }
+}
