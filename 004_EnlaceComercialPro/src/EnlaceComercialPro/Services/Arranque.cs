@@ -162,6 +162,7 @@ public static class Arranque
         services.AddScoped<IDashboardService, DashboardService>();
         services.AddScoped<EnlaceComercialPro.Services.Security.IResourceOwnershipGuard, EnlaceComercialPro.Services.Security.ResourceOwnershipGuard>();
         services.AddHttpClient<EmbeddingService>();
+        services.AddScoped<EnlaceComercialPro.Modulos.Plataforma.Servicios.OAuthCorreoServicio>();
         // The AI client of AddPlataformaModule, chosen by the configured provider.
         services.AddScoped<IAIService>(sp => ReglasNucleoPlataforma.ProveedorIa(sp.GetRequiredService<IConfiguration>()["<clave-proveedor-ia>"]) switch
         {
