@@ -18,7 +18,7 @@ using System.Text;
 /// Every member is a single expression or switch with no try or catch, so exceptions from a target
 /// reach the caller unwrapped and with no retry.
 /// </summary>
-internal static class nsg
+internal static partial class nsg
 {
     /// <summary>
     /// Rounding differs on negatives and halves: for -2.5, selector 1 (Truncate) gives -2, 2
