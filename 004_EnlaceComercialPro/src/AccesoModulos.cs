@@ -315,7 +315,7 @@ internal static partial class AccesoModulos
     /// The messages come from DispmagFormato.Validar, the same class that ArchivoDispmag below uses
     /// to build the file. Each movement can therefore be checked here before the file is produced.
     /// </summary>
-    internal static List<string> ValidarMovimientoDispmag(EnlaceComercialPro.Modulos.Personal.Servicios.MovimientoImss movimiento, int selector)
+    internal static List<string> ValidarMovimientoDispmag(SynoBex.Modulos.Personal.Servicios.MovimientoImss movimiento, int selector)
         => EnlaceComercialPro.Modulos.Personal.Servicios.DispmagFormato.Validar(movimiento);
 
     /// <summary>
@@ -349,7 +349,7 @@ internal static partial class AccesoModulos
     internal static Task<(bool, bool, string, string, string, string)> PresentarDispmagAsync(string archivo, ILogger log, string rfc, string usuario, CancellationToken ct, bool pruebas, int selector)
         => EnlaceComercialPro.Modulos.Personal.Servicios.IdseEmisionService.PresentarDispmagAsync(archivo, log, rfc, usuario, ct, pruebas);
 
-    internal static string ArchivoDispmag(IEnumerable<EnlaceComercialPro.Modulos.Personal.Servicios.MovimientoImss> movimientos, int selector)
+    internal static string ArchivoDispmag(IEnumerable<SynoBex.Modulos.Personal.Servicios.MovimientoImss> movimientos, int selector)
         => EnlaceComercialPro.Modulos.Personal.Servicios.DispmagFormato.Archivo(movimientos);
 
     /// <summary>

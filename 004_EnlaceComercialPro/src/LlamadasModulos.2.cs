@@ -7,7 +7,7 @@
 /// Tasks are returned without await, and nothing here opens, commits or disposes the connections
 /// and transactions it receives.
 /// </summary>
-internal static class LlamadasModulos
+internal static partial class LlamadasModulos
 {
     /// <summary>
     /// cual 1 returns CatalogoCuentasAsync and 2 returns NombresCuentasAsync, both from
