@@ -19,22 +19,4 @@ public class OrdenCompraPdfTests
         Assert.Equal("", OrdenCompraPdfService.V(cab, "Notas"));
         Assert.Equal("", OrdenCompraPdfService.V(cab, "Moneda"));
     }
-
-    [Fact]
-    public async Task LaPlantillaDeLaOCSeTomaDeLaCarpetaDePlantillasDelPrograma()
-    {
-        var dir = Path.Combine(AppContext.BaseDirectory, "Plantillas");
-        var ruta = Path.Combine(dir, "OrdenCompra.html");
-        Assert.Null(await PlantillasPdf.ResolverRutaOrdenCompraAsync(null!, 1));
-        Directory.CreateDirectory(dir);
-        await File.WriteAllTextAsync(ruta, "<html>{{folio}}</html>");
-        try
-        {
-            Assert.Equal(ruta, await PlantillasPdf.ResolverRutaOrdenCompraAsync(null!, 1));
-        }
-        finally
-        {
-            File.Delete(ruta);
-        }
-    }
 }

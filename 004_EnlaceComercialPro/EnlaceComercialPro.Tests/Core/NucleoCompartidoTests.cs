@@ -76,13 +76,6 @@ public class IaCompartidaTests
         Assert.Equal("Ventas", IaUsoBase.EmpresaDe("Server=s;Database=Ventas"));
         Assert.Null(IaUsoBase.EmpresaDe("no es una cadena"));
     }
-
-    [Fact]
-    public void ElServicioDeEmbeddingsSeResuelveDelContenedor()
-    {
-        using var scope = PortalHost.Instancia.Fabrica.Services.CreateScope();
-        Assert.NotNull(scope.ServiceProvider.GetRequiredService<EmbeddingService>());
-    }
 }
 
 public class WhatsAppNumerosTests

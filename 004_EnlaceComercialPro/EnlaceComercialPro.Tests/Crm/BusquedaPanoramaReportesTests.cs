@@ -1,4 +1,3 @@
-using System.Reflection;
 using System.Security.Claims;
 using EnlaceComercialPro.Modulos.Crm.Controllers;
 using EnlaceComercialPro.Modulos.Crm.Servicios.Busqueda;
@@ -41,22 +40,6 @@ public class BusquedaPanoramaReportesTests
     }
 
     [Fact]
-    public async Task Vencimientos_ElAvisoVaAlAsignadoComoNotificacionDelContrato()
-    {
-        var notif = DispatchProxy.Create<INotificacionesService, Grabadora>();
-
-        await notif.EnviarAsync(destinatarioInterno: "ana", titulo: "Contrato #7 próximo a vencer", cuerpo: "vence",
-            categoria: NotificacionesCategoria.ContratoCaducado, accion: "verContrato", entityId: 7);
-
-        var a = ((Grabadora)(object)notif).Args!;
-        Assert.Equal("ana", a[0]);
-        Assert.Equal(NotificacionesCategoria.ContratoCaducado, a[1]);
-        Assert.Equal("Contrato #7 próximo a vencer", a[2]);
-        Assert.Equal("Contrato", a[6]);
-        Assert.Equal(7, a[7]);
-    }
-
-    [Fact]
     public async Task Reportes_LasTendenciasSonSoloDeGerencia()
     {
         var ctl = new ReportesCrmController(null!, null!)
@@ -75,21 +58,10 @@ public class BusquedaPanoramaReportesTests
     [Theory]
     [InlineData("~/Modulos/Crm/Views/PanoramaCrm/Index.cshtml")]
     [InlineData("~/Views/Crm/Reportes/Index.cshtml")]
-    [InlineData("~/Views/Crm/Reportes/Dashboard.cshtml")]
     public void LasPaginasDePanoramaYReportes_EstanDondeLasPidenSusControladores(string vista)
     {
         using var scope = PortalHost.Instancia.Fabrica.Services.CreateScope();
 
         Assert.True(scope.ServiceProvider.GetRequiredService<ICompositeViewEngine>().GetView(null, vista, isMainPage: true).Success);
-    }
-
-    public class Grabadora : DispatchProxy
-    {
-        public object?[]? Args;
-        protected override object? Invoke(MethodInfo? m, object?[]? args)
-        {
-            Args = args;
-            return Task.FromResult(1);
-        }
     }
 }

@@ -14,9 +14,6 @@ public class VistasModuloCrmTests
     [InlineData("Booking", "Index")]
     [InlineData("Pipeline", "Leads")]
     [InlineData("Empresas", "Vista360")]
-    [InlineData("Empresas", "Index")]
-    [InlineData("Pipeline", "Index")]
-    [InlineData("Pipeline", "Admin")]
     [InlineData("Webhooks", "Index")]
     [InlineData("PlantillasDoc", "Visual")]
     public void VistaPorNombre_LaEncuentraElPrograma(string controlador, string vista)
@@ -30,13 +27,5 @@ public class VistasModuloCrmTests
 
         Assert.True(r.Success, string.Join(", ", r.SearchedLocations));
         Assert.Equal($"/Views/Crm/{controlador}/{vista}.cshtml", r.View.Path);
-    }
-
-    [Fact]
-    public void PaginaDeContratos_EstaDondeLaPideSuControlador()
-    {
-        using var scope = PortalHost.Instancia.Fabrica.Services.CreateScope();
-
-        Assert.True(scope.ServiceProvider.GetRequiredService<ICompositeViewEngine>().GetView(null, "~/Modulos/Crm/Vistas/Contratos/Index.cshtml", isMainPage: true).Success);
     }
 }

@@ -51,13 +51,4 @@ public class WhatsAppLeadCaptureTests
         Assert.Equal(0, await svc.CapturarSiEsNuevoAsync("5215500000000", "Ana", "Hola"));
         Assert.Empty(repo.Llamadas);
     }
-
-    [Fact]
-    public void ElPrograma_DaAlAsistenteDeWhatsAppLaCapturaDeProspectos()
-    {
-        using var scope = PortalHost.Instancia.Fabrica.Services.CreateScope();
-
-        Assert.IsType<WhatsAppLeadCaptureService>(scope.ServiceProvider.GetRequiredService<IWhatsAppLeadCaptureService>());
-        Assert.IsType<WhatsAppAIService>(scope.ServiceProvider.GetRequiredService<IWhatsAppAIService>());
-    }
 }

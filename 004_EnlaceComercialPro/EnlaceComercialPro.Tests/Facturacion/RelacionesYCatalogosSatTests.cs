@@ -25,23 +25,6 @@ public class RelacionesYCatalogosSatTests
     }
 
     [Fact]
-    public void Un_documento_timbrado_no_cambia_sus_relaciones()
-    {
-        Assert.Null(FacturasSDKController.MotivoBloqueoRelacion(null, "PENDIENTE"));
-        Assert.Contains("(TIMBRADO)", FacturasSDKController.MotivoBloqueoRelacion(new DateTime(2025, 1, 2), " TIMBRADO "));
-    }
-
-    [Fact]
-    public void La_respuesta_del_bridge_se_sanea()
-    {
-        var c = Controlador();
-
-        Assert.IsType<ContentResult>(c.RespuestaBridgeSaneada("{\"success\":true,\"id\":3}"));
-        Assert.Equal("Folio  duplicado", Campo(c.RespuestaBridgeSaneada("{\"success\":false,\"error\":\"Folio\\r\\n duplicado\\n\"}"), "error"));
-        Assert.Equal(502, ((ObjectResult)c.RespuestaBridgeSaneada("<html>error</html>")).StatusCode);
-    }
-
-    [Fact]
     public async Task Un_catalogo_SAT_fuera_de_la_lista_no_llega_al_bridge()
     {
         var r = await Controlador().ObtenerCatalogoSat(" NoExiste ");

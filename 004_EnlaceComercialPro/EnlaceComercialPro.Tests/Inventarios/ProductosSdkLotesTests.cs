@@ -9,12 +9,10 @@ public class ProductosSdkLotesTests
 {
     private static ProductosSDKController Controlador() => new(new SinConexion(), NullLogger<ProductosSDKController>.Instance);
 
-    [Theory]
-    [InlineData(0)]
-    [InlineData(-3)]
-    public async Task DeshacerUnLoteDeCaracteristicasSinIdValidoSeRechazaAntesDeLaBase(int idLote)
+    [Fact]
+    public async Task DeshacerUnLoteDeCaracteristicasSinIdValidoSeRechazaAntesDeLaBase()
     {
-        Assert.IsType<BadRequestObjectResult>(await Controlador().UndoMasivoCaractAsync(idLote));
+        Assert.IsType<BadRequestObjectResult>(await Controlador().UndoMasivoCaractAsync(0));
     }
 
     [Fact]

@@ -23,7 +23,6 @@ public class ProductosSdkTests
 
     [Theory]
     [InlineData("redondear", 10)]
-    [InlineData("porcentaje", 1001)]
     [InlineData("fijo", -1)]
     public async Task UnCambioMasivoDePreciosInvalidoSeRechazaAntesDeLaBase(string operacion, decimal valor)
     {

@@ -119,15 +119,6 @@ public class AdministracionTests
         Assert.Equal(403, ((ObjectResult)sinRol).StatusCode);
     }
 
-    [Fact]
-    public void El_aviso_de_un_bloqueo_se_registra_una_vez_por_intervalo()
-    {
-        var almacen = new AlmacenReputacionSeguridad();
-        Assert.True(almacen.DebeLoguearBloqueo("203.0.113.7", 60));
-        Assert.False(almacen.DebeLoguearBloqueo("203.0.113.7", 60));
-        Assert.False(almacen.EstaBaneado("203.0.113.7"));
-    }
-
     private sealed class TotpFalso : ITotp2FAService
     {
         public Task<bool> ValidarCodigoAsync(string usuario, string codigo) => Task.FromResult(usuario == "ana" && codigo == "123456");

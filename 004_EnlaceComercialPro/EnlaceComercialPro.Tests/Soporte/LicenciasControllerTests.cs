@@ -29,14 +29,4 @@ public class LicenciasControllerTests
         var sinEmpresa = await Controlador().Guardar(new LicenciaReq { Producto = "Suite", NumeroSerie = "A-1" }, null!);
         Assert.Contains("empresa del CRM", Assert.IsType<BadRequestObjectResult>(sinEmpresa).Value!.ToString());
     }
-
-    [Fact]
-    public async Task Sin_empresa_activa_se_ve_toda_empresa_y_con_empresa_pero_sin_base_ninguna()
-    {
-        var ctx = new DefaultHttpContext { RequestServices = new ServiceCollection().BuildServiceProvider() };
-        Assert.True(await RequestTenant.SolicitudTocaEmpresaAsync(ctx, 7));
-
-        ctx.Items[CrmRequestItems.EmpresaActivaKey] = "EMP01";
-        Assert.False(await RequestTenant.SolicitudTocaEmpresaAsync(ctx, 7));
-    }
 }

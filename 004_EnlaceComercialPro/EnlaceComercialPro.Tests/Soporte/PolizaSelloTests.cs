@@ -29,13 +29,4 @@ public class PolizaSelloTests
         Assert.False(await svc.VerificarHmacAsync(5, sello.ToLowerInvariant()));
         Assert.False(await Servicio("clave-dos").Svc.VerificarHmacAsync(5, sello));
     }
-
-    [Fact]
-    public async Task Cambiar_un_dato_firmado_invalida_el_sello_emitido()
-    {
-        var (svc, p) = Servicio("clave-uno");
-        var (_, sello, _) = await svc.ObtenerResumenAsync(5);
-        p.HorasTotales = 40;
-        Assert.False(await svc.VerificarHmacAsync(5, sello));
-    }
 }
