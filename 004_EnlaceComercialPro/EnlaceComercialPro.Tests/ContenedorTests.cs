@@ -20,11 +20,16 @@ public class ContenedorTests
         foreach (var controlador in feature.Controllers)
             Assert.NotNull(ActivatorUtilities.CreateInstance(scope.ServiceProvider, controlador.AsType()));
 
+        // Razor Pages carry no HTTP method metadata: a page answers every method, so it clashes with any action on its path.
         var repetidas = servicios.GetServices<EndpointDataSource>()
             .SelectMany(d => d.Endpoints).OfType<RouteEndpoint>()
-            .SelectMany(e => (e.Metadata.GetMetadata<IHttpMethodMetadata>()?.HttpMethods ?? new[] { "*" })
-                .Select(m => $"{m} /{e.RoutePattern.RawText?.Trim('/').ToLowerInvariant()}"))
-            .GroupBy(r => r).Where(g => g.Count() > 1).Select(g => g.Key).ToList();
-        Assert.Empty(repetidas);
+            .Select(e => (Ruta: $"/{e.RoutePattern.RawText?.Trim('/').ToLowerInvariant()}", e.DisplayName,
+                Metodos: e.Metadata.GetMetadata<IHttpMethodMetadata>()?.HttpMethods ?? Array.Empty<string>()))
+            .GroupBy(r => r.Ruta)
+            .SelectMany(g => g.SelectMany((a, i) => g.Skip(i + 1)
+                .Where(b => a.Metodos.Count == 0 || b.Metodos.Count == 0 || a.Metodos.Intersect(b.Metodos).Any())
+                .Select(b => $"{g.Key}: {a.DisplayName} | {b.DisplayName}")))
+            .ToList();
+        Assert.True(repetidas.Count == 0, string.Join(Environment.NewLine, repetidas));
     }
 }

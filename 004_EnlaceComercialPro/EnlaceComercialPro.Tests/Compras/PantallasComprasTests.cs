@@ -61,7 +61,7 @@ public class PantallasComprasTests
     [InlineData("/Modulos/Compras/Views/asistenteCompra.cshtml", "<h1>Recetario</h1>")]
     [InlineData("/Views/OcPublica/OcPublica.cshtml", "/oc/t0k/responder")]
     [InlineData("/Views/EnlaceComercialPro/DashboardCompras.cshtml", "Laboratorio")]
-    [InlineData("/Areas/Compras/Views/ProveedoresSDK.cshtml", "proveedores-sdk/lista")]
+    [InlineData("/Views/EnlaceComercialPro/ProveedoresSDK.cshtml", "/api/EnlaceComercialPro/proveedores-sdk/lista")]
     public async Task CadaVistaQuePidenLosControladores_SeEncuentraYSeDibuja(string ruta, string contiene)
     {
         Assert.Contains(ruta, Portal.GetCustomAttributes<RazorCompiledItemAttribute>().Select(a => a.Identifier));

@@ -3,6 +3,7 @@ using System.Security.Claims;
 using Microsoft.AspNetCore.Http;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.AspNetCore.Mvc.Abstractions;
+using Microsoft.AspNetCore.Mvc.Controllers;
 using Microsoft.AspNetCore.Mvc.Infrastructure;
 using Microsoft.AspNetCore.Mvc.ModelBinding;
 using Microsoft.AspNetCore.Mvc.Razor;
@@ -128,5 +129,111 @@ public class VistasTests
 
         Assert.True(hallada.Success, string.Join(", ", hallada.SearchedLocations));
         Assert.Equal(ruta, hallada.View.Path, ignoreCase: true);
+    }
+
+    private static readonly Dictionary<short, System.Reflection.Emit.OpCode> Codigos = typeof(System.Reflection.Emit.OpCodes)
+        .GetFields(BindingFlags.Public | BindingFlags.Static).Select(f => (System.Reflection.Emit.OpCode)f.GetValue(null)!)
+        .ToDictionary(o => o.Value);
+
+    /// <summary>The calls of a method body to Controller.View/PartialView, each with the literal name it passes (null when it passes none, "" when the name is not a literal).</summary>
+    private static IEnumerable<(string Metodo, bool Parcial, string? Nombre)> LlamadasAVista(MethodInfo accion)
+    {
+        var cuerpo = accion.GetCustomAttribute<System.Runtime.CompilerServices.AsyncStateMachineAttribute>()?.StateMachineType
+            .GetMethod("MoveNext", BindingFlags.Instance | BindingFlags.NonPublic) ?? accion;
+        var il = cuerpo.GetMethodBody()?.GetILAsByteArray() ?? Array.Empty<byte>();
+        var modulo = cuerpo.Module;
+        var lista = new List<(System.Reflection.Emit.OpCode Op, int Token)>();
+        for (var i = 0; i < il.Length;)
+        {
+            var valor = (short)il[i++];
+            if (valor == 0xFE) valor = (short)(0xFE00 | il[i++]);
+            var op = Codigos[valor];
+            var token = op.OperandType is System.Reflection.Emit.OperandType.InlineNone ? 0
+                : op.OperandType is System.Reflection.Emit.OperandType.ShortInlineBrTarget or System.Reflection.Emit.OperandType.ShortInlineI
+                    or System.Reflection.Emit.OperandType.ShortInlineVar ? il[i]
+                : op.OperandType is System.Reflection.Emit.OperandType.InlineVar ? BitConverter.ToInt16(il, i)
+                : op.OperandType is System.Reflection.Emit.OperandType.InlineI8 or System.Reflection.Emit.OperandType.InlineR ? 0
+                : BitConverter.ToInt32(il, i);
+            i += op.OperandType switch
+            {
+                System.Reflection.Emit.OperandType.InlineNone => 0,
+                System.Reflection.Emit.OperandType.ShortInlineBrTarget or System.Reflection.Emit.OperandType.ShortInlineI
+                    or System.Reflection.Emit.OperandType.ShortInlineVar => 1,
+                System.Reflection.Emit.OperandType.InlineVar => 2,
+                System.Reflection.Emit.OperandType.InlineI8 or System.Reflection.Emit.OperandType.InlineR => 8,
+                System.Reflection.Emit.OperandType.InlineSwitch => 4 + 4 * BitConverter.ToInt32(il, i),
+                _ => 4,
+            };
+            lista.Add((op, token));
+        }
+
+        MethodBase? Metodo(int token)
+        {
+            try { return modulo.ResolveMethod(token, cuerpo.DeclaringType?.GetGenericArguments(), null); } catch { return null; }
+        }
+        int Cuenta(string nombre) => nombre.StartsWith("Var") ? -1 : nombre is "Pop0" or "Push0" ? 0 : nombre.Split('_').Length;
+        (int Saca, int Mete) Efecto((System.Reflection.Emit.OpCode Op, int Token) ins)
+        {
+            int saca = Cuenta(ins.Op.StackBehaviourPop.ToString()), mete = Cuenta(ins.Op.StackBehaviourPush.ToString());
+            if (saca >= 0 && mete >= 0) return (saca, mete);
+            var m = ins.Op.OperandType == System.Reflection.Emit.OperandType.InlineMethod ? Metodo(ins.Token) : null;
+            if (m == null) return (Math.Max(saca, 0), Math.Max(mete, 0));
+            var esNuevo = ins.Op == System.Reflection.Emit.OpCodes.Newobj;
+            if (saca < 0) saca = m.GetParameters().Length + (!m.IsStatic && !esNuevo ? 1 : 0);
+            if (mete < 0) mete = esNuevo || (m as MethodInfo)?.ReturnType != typeof(void) ? 1 : 0;
+            return (saca, mete);
+        }
+
+        for (var k = 0; k < lista.Count; k++)
+        {
+            // A path literal the action hands to a helper of its controller is a view it asks for, too.
+            if (lista[k].Op == System.Reflection.Emit.OpCodes.Ldstr && modulo.ResolveString(lista[k].Token) is var literal
+                && literal.EndsWith(".cshtml") && literal.StartsWith('~'))
+                yield return (accion.Name, false, literal);
+            if (lista[k].Op.FlowControl != System.Reflection.Emit.FlowControl.Call
+                || Metodo(lista[k].Token) is not MethodInfo llamado
+                || llamado.DeclaringType != typeof(Controller) || llamado.Name is not ("View" or "PartialView"))
+                continue;
+            var parametros = llamado.GetParameters();
+            var indice = Array.FindIndex(parametros, p => p.Name == "viewName");
+            if (indice < 0) { yield return (accion.Name, llamado.Name == "PartialView", null); continue; }
+            // Walk back over the arguments pushed after the name; the instruction that then pushes one value pushed the name.
+            var falta = parametros.Length - 1 - indice;
+            var j = k - 1;
+            for (; j >= 0 && falta > 0; j--) { var (saca, mete) = Efecto(lista[j]); falta += saca - mete; }
+            var nombre = j >= 0 && lista[j].Op == System.Reflection.Emit.OpCodes.Ldstr ? modulo.ResolveString(lista[j].Token) : "";
+            yield return (accion.Name, llamado.Name == "PartialView", nombre);
+        }
+    }
+
+    [Fact]
+    public void CadaAccion_EncuentraLaVistaQueDevuelve()
+    {
+        using var scope = PortalHost.Instancia.Fabrica.Services.CreateScope();
+        var sp = scope.ServiceProvider;
+        var motor = sp.GetRequiredService<IRazorViewEngine>();
+        var faltan = new List<string>();
+        foreach (var accion in sp.GetRequiredService<IActionDescriptorCollectionProvider>().ActionDescriptors.Items.OfType<ControllerActionDescriptor>())
+        foreach (var (_, parcial, nombre) in LlamadasAVista(accion.MethodInfo).Distinct())
+        {
+            if (nombre == "") continue;
+            var rd = new RouteData();
+            foreach (var v in accion.RouteValues) rd.Values[v.Key] = v.Value;
+            var contexto = new ActionContext(new DefaultHttpContext { RequestServices = sp }, rd, accion);
+            var vista = nombre ?? accion.ActionName;
+            // A controller that overrides View(name, model) decides the path itself (AccountController does).
+            if (!parcial && accion.ControllerTypeInfo.GetMethod("View", new[] { typeof(string), typeof(object) })?.DeclaringType != typeof(Controller))
+            {
+                var controlador = (Controller)ActivatorUtilities.CreateInstance(sp, accion.ControllerTypeInfo);
+                controlador.ControllerContext = new ControllerContext(contexto);
+                vista = controlador.View(nombre, null).ViewName ?? vista;
+            }
+            var hallada = vista.StartsWith('~') || vista.StartsWith('/')
+                ? motor.GetView(null, vista, isMainPage: !parcial)
+                : motor.FindView(contexto, vista, isMainPage: !parcial);
+            if (!hallada.Success)
+                faltan.Add($"{accion.DisplayName} -> {vista}: {string.Join(", ", hallada.SearchedLocations)}");
+        }
+        Assert.True(faltan.Count == 0, string.Join(Environment.NewLine, faltan));
     }
 }

@@ -1,4 +1,5 @@
 #pragma warning disable 1591
+[assembly: global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemAttribute(typeof(AspNetCoreGeneratedDocument.Modulos_Compras_Views_AdminCompras), @"mvc.1.0.view", @"/Modulos/Compras/Views/AdminCompras.cshtml")]
 
 namespace AspNetCoreGeneratedDocument
 {
@@ -39,7 +40,8 @@ using EnlaceComercialPro.Controllers;
 #nullable disable
 #nullable restore
 #line 4 "/Users/usuario/Enlace-Comercial/EnlaceWeb/Modulos/Compras/Views/AdminCompras.cshtml"
-using EnlaceComercialPro.Modulos.Compras.DTOs;
+using EnlaceComercialPro.Modulos.Compras.Modelos;
+using EnlaceComercialPro.Modulos.Plataforma.Servicios;
 
 #line default
 #line hidden

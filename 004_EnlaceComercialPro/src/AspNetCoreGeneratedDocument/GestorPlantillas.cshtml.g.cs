@@ -1,6 +1,6 @@
 #pragma warning disable 1591
 
-[assembly: global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemAttribute(typeof(AspNetCoreGeneratedDocument.Views_SynoBex_GestorPlantillas), @"mvc.1.0.view", @"/Views/SynoBex/GestorPlantillas.cshtml")]
+[assembly: global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemAttribute(typeof(AspNetCoreGeneratedDocument.Views_SynoBex_GestorPlantillas), @"mvc.1.0.view", @"/Views/EnlaceComercialPro/GestorPlantillas.cshtml")]
 namespace AspNetCoreGeneratedDocument
 {
     #line default
@@ -88,7 +88,7 @@ using EnlaceSuite.Shared;
 #line default
 #line hidden
 #nullable restore
-    [global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemMetadataAttribute("Identifier", "/Views/SynoBex/GestorPlantillas.cshtml")]
+    [global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemMetadataAttribute("Identifier", "/Views/EnlaceComercialPro/GestorPlantillas.cshtml")]
     [global::System.Runtime.CompilerServices.CreateNewOnMetadataUpdateAttribute]
     #nullable restore
     internal sealed class Views_SynoBex_GestorPlantillas : Microsoft.AspNetCore.Mvc.Razor.RazorPage<dynamic>

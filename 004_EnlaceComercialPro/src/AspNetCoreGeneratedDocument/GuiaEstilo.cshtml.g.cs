@@ -1,6 +1,6 @@
 #pragma warning disable 1591
 
-[assembly: global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemAttribute(typeof(AspNetCoreGeneratedDocument.Modulos_Plataforma_Views_GuiaEstilo), @"mvc.1.0.view", @"/Modulos/Plataforma/Views/GuiaEstilo.cshtml")]
+[assembly: global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemAttribute(typeof(AspNetCoreGeneratedDocument.Modulos_Plataforma_Views_GuiaEstilo), @"mvc.1.0.view", @"/Modulos/Plataforma/Vistas/GuiaEstilo.cshtml")]
 namespace AspNetCoreGeneratedDocument
 {
     #line default
@@ -8,7 +8,7 @@ namespace AspNetCoreGeneratedDocument
     using Microsoft.AspNetCore.Mvc;
     #nullable disable
 
-    [global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemMetadataAttribute("Identifier", "/Modulos/Plataforma/Views/GuiaEstilo.cshtml")]
+    [global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemMetadataAttribute("Identifier", "/Modulos/Plataforma/Vistas/GuiaEstilo.cshtml")]
     [global::System.Runtime.CompilerServices.CreateNewOnMetadataUpdateAttribute]
     #nullable restore
     internal sealed class Modulos_Plataforma_Views_GuiaEstilo : global::Microsoft.AspNetCore.Mvc.Razor.RazorPage<dynamic>

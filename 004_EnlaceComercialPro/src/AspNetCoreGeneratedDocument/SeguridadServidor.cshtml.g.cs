@@ -1,6 +1,6 @@
 #pragma warning disable 1591
 
-[assembly: global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemAttribute(typeof(AspNetCoreGeneratedDocument.Modulos_Plataforma_Views_SeguridadServidor), @"mvc.1.0.view", @"/Modulos/Plataforma/Views/SeguridadServidor.cshtml")]
+[assembly: global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemAttribute(typeof(AspNetCoreGeneratedDocument.Modulos_Plataforma_Views_SeguridadServidor), @"mvc.1.0.view", @"/Views/SeguridadServidor/Index.cshtml")]
 namespace AspNetCoreGeneratedDocument
 {
     #line default
@@ -9,7 +9,7 @@ namespace AspNetCoreGeneratedDocument
 
     #line default
     #line hidden
-    [global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemMetadataAttribute("Identifier", "/Modulos/Plataforma/Views/SeguridadServidor.cshtml")]
+    [global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemMetadataAttribute("Identifier", "/Views/SeguridadServidor/Index.cshtml")]
     [global::System.Runtime.CompilerServices.CreateNewOnMetadataUpdateAttribute]
     #nullable restore
     internal sealed class Modulos_Plataforma_Views_SeguridadServidor : Microsoft.AspNetCore.Mvc.Razor.RazorPage<dynamic>

@@ -9,7 +9,7 @@
  * and data-th-* attributes mark the elements client script can find; the page carries no model
  * data.
  */
-[assembly: global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemAttribute(typeof(AspNetCoreGeneratedDocument.Modulos_Plataforma_Views_UsoIa), @"mvc.1.0.view", @"/Modulos/Plataforma/Views/UsoIa.cshtml")]
+[assembly: global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemAttribute(typeof(AspNetCoreGeneratedDocument.Modulos_Plataforma_Views_UsoIa), @"mvc.1.0.view", @"/Modulos/Plataforma/Vistas/UsoIa.cshtml")]
 namespace AspNetCoreGeneratedDocument
 {
     using System;
@@ -44,7 +44,7 @@ namespace AspNetCoreGeneratedDocument
     /// type. CreateNewOnMetadataUpdate makes hot reload build a new type rather than patch this
     /// one, so no state survives an edit.
     /// </summary>
-    [global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemMetadataAttribute("Identifier", "/Modulos/Plataforma/Views/UsoIa.cshtml")]
+    [global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemMetadataAttribute("Identifier", "/Modulos/Plataforma/Vistas/UsoIa.cshtml")]
     [global::System.Runtime.CompilerServices.CreateNewOnMetadataUpdateAttribute]
     internal sealed class Modulos_Plataforma_Views_UsoIa : global::Microsoft.AspNetCore.Mvc.Razor.RazorPage<dynamic>
     {

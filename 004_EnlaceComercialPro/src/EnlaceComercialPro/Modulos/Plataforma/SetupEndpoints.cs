@@ -37,8 +37,6 @@ public static class SetupEndpoints
             return !(ctx.User.IsInRole(RoleType.SuperAdmin.ToString()));
         }
 
-        app.MapGet("", () => Results.Content("", "")).AllowAnonymous();
-
         app.MapPost("/api/setup/probar", async (HttpContext ctx, Dictionary<string, string>? data) =>
         {
             if (SetupNoDisponible(ctx)) return Results.Forbid();

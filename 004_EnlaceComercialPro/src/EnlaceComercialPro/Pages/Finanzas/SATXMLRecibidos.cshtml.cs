@@ -8,6 +8,8 @@ namespace EnlaceComercialPro.Pages.Finanzas
     /// Requires an authenticated user; GET only renders the view.
     /// </summary>
     [Authorize]
+    [EnlaceComercialPro.Filters.RequiresPermission("ComprasXML")]
+    [EnlaceComercialPro.Filters.ModuloActivo("MOD_XML_RECIBIDOS")]
     public class SATXMLRecibidosModel : PageModel
     {
         public void OnGet()

@@ -50,7 +50,7 @@ namespace EnlaceComercialPro.Modulos.Compras.Controllers
         {
             ViewData["ActiveSidebar"] = "ProveedoresSDK";
             ViewData["ActiveSidebarModule"] = "compras";
-            return View("~/Areas/Compras/Views/ProveedoresSDK.cshtml");
+            return View("~/Views/EnlaceComercialPro/ProveedoresSDK.cshtml");
         }
 
         // --- API: Guardar Proveedor ---

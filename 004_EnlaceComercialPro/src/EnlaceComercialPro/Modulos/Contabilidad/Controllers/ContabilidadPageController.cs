@@ -282,6 +282,7 @@ public class ContabilidadPageController : Controller
     [RequiresPermission("ComprasXML")]
     [ModuloActivo("MOD_XML_RECIBIDOS")]
     [HttpGet("/Finanzas/SATXMLRecibidos")]
+    [NonAction]
     public IActionResult XmlRecibidos()
     {
         // The leading slash in the route template makes it absolute, so this page is served at

@@ -8,6 +8,8 @@ public static class RolesSistema
     public const string Dueno = "Dueno";
     public const string Admin = "Admin";
     public const string Gerente = "Gerente";
+    /// <summary>The role RecetarioController checks as "Mando".</summary>
+    public const string MandoAdministrativo = "Mando";
 }
 
 /// <summary>Origen de una peticion.</summary>
