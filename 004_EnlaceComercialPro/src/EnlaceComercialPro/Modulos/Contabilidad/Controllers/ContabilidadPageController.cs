@@ -285,9 +285,8 @@ public class ContabilidadPageController : Controller
     [NonAction]
     public IActionResult XmlRecibidos()
     {
-        // The leading slash in the route template makes it absolute, so this page is served at
-        // /Finanzas/SATXMLRecibidos instead of under the api/EnlaceComercialPro prefix. No title
-        // or breadcrumb is set for it.
+        // Not served: the Razor Page Pages/Finanzas/SATXMLRecibidos, the fuller copy, serves
+        // /Finanzas/SATXMLRecibidos.
         return View("~/Modulos/Contabilidad/Views/XmlRecibidos.cshtml");
     }
 }
