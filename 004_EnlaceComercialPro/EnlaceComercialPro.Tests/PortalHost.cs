@@ -20,6 +20,9 @@ internal sealed class PortalHost : IDisposable
 
     private PortalHost()
     {
+        // Views and services that try the (absent) database block a thread until their connect timeout; with the whole
+        // suite running beside the host, more worker threads up front keep the host's requests from waiting on the pool.
+        ThreadPool.SetMinThreads(64, 64);
         var puerto = PuertoLibre();
         var salida = AppContext.BaseDirectory;
         var configuracion = new DirectoryInfo(salida).Parent!.Name;
