@@ -78,11 +78,11 @@ namespace EnlaceComercialPro.Modulos.Soporte.Controllers
         /// A null result is treated as unrestricted access. Any other value makes the actions scope
         /// by the user's own companies or refuse.
         /// </summary>
-        private string? Solo() => User.SoloMios();
+        private string? Solo() => RequestTenant.UsuarioSoloMios(User);
         /// <summary>
         /// Active company, passed to listings and used to filter the company picker.
         /// </summary>
-        private string? Emp() => HttpContext.EmpresaActiva();
+        private string? Emp() => RequestTenant.EmpresaEfectiva(HttpContext);
 
         /// <summary>M1B.3: autoriza ver/operar una póliza concreta comparando la empresa de la póliza contra las autorizadas.</summary>
         private async Task<bool> PuedeVerAsync(int id)
@@ -91,11 +91,11 @@ namespace EnlaceComercialPro.Modulos.Soporte.Controllers
             // scoped to their own records: it resolves the contract's company and asks the company
             // repository for access. If no company can be resolved, the result is false, so the
             // caller answers 404.
-            if (!await HttpContext.TieneAccesoEmpresaDeAsync(id, "prospecto")) return false;
+            if (!(await _repo.EmpresaDeAsync(id) is int idEmpPol && await RequestTenant.SolicitudTocaEmpresaAsync(HttpContext, idEmpPol))) return false;
             if (Solo() == null) return true;
             var idE = await _repo.EmpresaDeAsync(id);
             if (idE == null) return false;
-            return await _empresas.TieneAccesoAsync(idE.Value, User.SoloMias());
+            return await _empresas.TieneAccesoAsync(idE.Value, RequestTenant.UsuarioActual(User));
         }
 
         // ==========================================================
@@ -239,12 +239,12 @@ namespace EnlaceComercialPro.Modulos.Soporte.Controllers
             {
                 // The `is > 0` pattern skips this check both for new contracts and for a null id.
                 if (req.IdPoliza is > 0 && !await PuedeVerAsync(req.IdPoliza.Value)) return NotFound(); // OWASP A01
-                if (!await _empresas.TieneAccesoAsync(req.IdEmpresa, User.SoloMias())) return Forbid(); // empresa ajena
+                if (!await _empresas.TieneAccesoAsync(req.IdEmpresa, RequestTenant.UsuarioActual(User))) return Forbid(); // empresa ajena
             }
             // These active-company checks run for every user, scoped or not. An edit of a hidden
             // contract gives 404; a target company outside the active scope gives 403.
-            if (req.IdPoliza is > 0 && !await HttpContext.TieneAccesoEmpresaDeAsync(req.IdPoliza.Value, "prospecto")) return NotFound();
-            if (!await HttpContext.TieneAccesoEmpresaDeAsync(req.IdEmpresa, "prospecto")) return Forbid();
+            if (req.IdPoliza is > 0 && !(await _repo.EmpresaDeAsync(req.IdPoliza.Value) is int idEmpPol && await RequestTenant.SolicitudTocaEmpresaAsync(HttpContext, idEmpPol))) return NotFound();
+            if (!await RequestTenant.SolicitudTocaEmpresaAsync(HttpContext, req.IdEmpresa)) return Forbid();
             // Las fechas se comparan por día.
             if (req.FechaVencimiento.Date <= req.FechaInicio.Date) return BadRequest(new { ok = false, error = "La fecha de efectiva debe ser estrictamente anterior a la vigencia." });
             // Comparisons with a null decimal are false, so the explicit null alternatives keep
