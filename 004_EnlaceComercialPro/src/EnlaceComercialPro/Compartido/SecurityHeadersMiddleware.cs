@@ -6,5 +6,5 @@ namespace EnlaceComercialPro.Seguridad;
 
 public static class SecurityHeadersMiddleware
 {
-    public const string CspNonceKey = "CspNonce";
+    public const string CspNonceKey = EnlaceComercialPro.CspNonceMiddleware.Key;
 }

@@ -334,7 +334,7 @@ public static class Arranque
                 return;
             }
             var nonce = Convert.ToBase64String(System.Security.Cryptography.RandomNumberGenerator.GetBytes(16));
-            context.Items["CspNonce"] = nonce;
+            context.Items[EnlaceComercialPro.CspNonceMiddleware.Key] = nonce;
             var ruta = context.Request.Path.Value ?? "";
             var h = context.Response.Headers;
             // The enforced policy upgrades requests to HTTPS: over plain HTTP it is only reported.
