@@ -5,6 +5,7 @@
  * which tabs go into a list, in display order. The strip is written only when that list holds more
  * than one tab, and the tab whose key matches the model is highlighted.
  */
+[assembly: global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemAttribute(typeof(AspNetCoreGeneratedDocument.Modulos_Nomina_Views_Prestaciones__Pestanas), @"mvc.1.0.view", @"/Modulos/Nomina/Views/Prestaciones/_Pestanas.cshtml")]
 namespace AspNetCoreGeneratedDocument
 {
     using EnlaceSuite.Shared;
