@@ -32,6 +32,8 @@ public static class RfcValidator
         public string? Rfc { get; set; }
     }
 
+    public static ResultadoValidacion ValidarEstructura(string rfc) => Validar(rfc);
+
     public static ResultadoValidacion Validar(string rfc)
     {
         var resultado = new ResultadoValidacion();

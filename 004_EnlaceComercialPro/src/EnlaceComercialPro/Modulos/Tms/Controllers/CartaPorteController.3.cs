@@ -6,16 +6,13 @@
  */
 using System.Security.Claims;
 using EnlaceComercialPro.Filters;
-using EnlaceSuite.Shared.Dtos;
 using EnlaceSuite.Shared.Odbc;
-using EnlaceSuite.Shared.Tms;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
 using Dapper;
 
 using EnlaceComercialPro.Services;
-using EnlaceComercialPro.Modulos.FacturasIbc.Models.Db;
-using EnlaceComercialPro.Modulos.Tms.Models;
+using EnlaceComercialPro.Modulos.Tms.Modelos;
 
 namespace EnlaceComercialPro.Modulos.Tms.Controllers;
 

@@ -20,7 +20,7 @@ public partial class CartaPorteController : ControllerBase
     /// Returns 400 for bad input, 409 for lock or duplicate conflicts, and 200 with the new id and
     /// folio on success. Any unexpected exception becomes a logged error status.
     /// </summary>
-    [HttpPost(nsj.dltz(14222))]
+    [NonAction] // its route is in the hidden table nsj
     public async Task<IActionResult> CrearDoc([FromBody] CpCrearDocReq req, [FromServices] IConnectionStringAccessor conexiones)
     {
         if (req == null) return BadRequest(new { ok = false, error = nsj.dltz(12561) });

@@ -13,6 +13,7 @@ using System.Text.Json.Nodes;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.Data.SqlClient;
 using Microsoft.Extensions.Logging;
+using EnlaceComercialPro.Modulos.Tms.Datos;
 using EnlaceComercialPro.Modulos.Tms.Servicios;
 using EnlaceComercialPro.Services;
 

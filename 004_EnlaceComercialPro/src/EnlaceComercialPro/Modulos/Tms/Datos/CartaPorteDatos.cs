@@ -14,7 +14,7 @@ namespace EnlaceComercialPro.Modulos.Tms.Datos;
 /// <summary>
 /// Acceso a datos de la Carta Porte. Rellenar/validar/hash se quedan en C#.
 /// </summary>
-public static class CartaPorteDatos
+public static partial class CartaPorteDatos
 {
     /// <summary>
     /// Kept as a single comma-separated string, so any caller that needs the values one by one has

@@ -158,6 +158,7 @@ namespace EnlaceComercialPro.Modulos.Tms.Modelos
         /// Activo defaults to true, so a new unit counts as active unless it is cleared.
         /// </summary>
         public bool Activo { get; set; } = true;
+        public bool EsAjeno { get; set; }
     }
 
     public sealed class TmsOperador

@@ -65,3 +65,39 @@ public sealed partial class TmsTarifaMatch
     public decimal ProyOtros { get; set; }
     public decimal? Tarifa2026 { get; set; }
 }
+
+/// <summary>Emisor, timbrado y seguros de la configuración que guarda TmsService.5.</summary>
+public sealed partial class TmsConfig
+{
+    public string? RfcEmisor { get; set; }
+    public string? NombreEmisor { get; set; }
+    public string? RegimenFiscal { get; set; }
+    public string? LugarExpedicionCp { get; set; }
+    public string? SwCodigoCuenta { get; set; }
+    public string? SwUsuarioBase64 { get; set; }
+    public string? SwClave { get; set; }
+    public string? SwSello { get; set; }
+    public string? ModoEmision { get; set; }
+    public string? ModoPac { get; set; }
+    public string? PermisoJuridicos { get; set; }
+    public string? PermisoMateriales { get; set; }
+    public string? PermisoPersonas { get; set; }
+    public string? PermisoSct { get; set; }
+    public string? AseguradoraJuridicos { get; set; }
+    public string? PolizaJuridicos { get; set; }
+    public string? AseguradoraMateriales { get; set; }
+    public string? PolizaMateriales { get; set; }
+    public string? AseguradoraPersonas { get; set; }
+    public string? PolizaPersonas { get; set; }
+    public string? AseguradoraSct { get; set; }
+    public string? PolizaSct { get; set; }
+}
+
+/// <summary>Datos de la ruta del tarifario SCT que da de alta TmsService.5.</summary>
+public sealed partial class TmsTarifaRuta
+{
+    public string? Vehiculo { get; set; }
+    public string? TipoRemolque { get; set; }
+    public decimal DistanciaKm { get; set; }
+    public int SecFisico { get; set; }
+}

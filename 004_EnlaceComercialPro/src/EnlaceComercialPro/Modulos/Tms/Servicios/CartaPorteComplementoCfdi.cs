@@ -123,5 +123,7 @@ public static class CartaPorteComplementoCfdi
     /// Ok and Configurado vary independently: the report-only path returns Ok true with Configurado
     /// false.
     /// </summary>
+    public static Task<Resultado> ConstruirYTimbrarAsync(SqlConnection db, long documentId, bool configurar) => AsegurarAsync(db, documentId, configurar);
+
     public sealed record Resultado(bool Ok, string Mensaje, bool Configurado);
 }

@@ -73,24 +73,6 @@ public sealed partial class TmsService : ITmsService
         });
     }
 
-    /// <summary>Guarda la ruta (alta o actualización).</summary>
-    public async Task<int> GuardarTarifaAsync(TmsTarifaRuta t, string usuario)
-    {
-        using var cx = new SqlConnection(Conn);
-        // A positive Id means the route already exists, so the whole object is sent as parameters
-        // and its own Id is returned. Zero or a negative Id goes to the insert.
-        if (t.Id > 0)
-        {
-            await cx.EjecutarAsync(TmsSql.ActualizarTarifa, t);
-            return t.Id;
-        }
-        return await cx.ConsultarScalarAsync<int>(TmsSql.InsertarTarifa, new
-        {
-            t.Origen, t.Destino, t.Vehiculo, t.TipoRemolque,
-            t.DistanciaKm, sec = t.SecFisico, usuario
-        });
-    }
-
     // ------------------------------------------------------------- Gastos reales
 
     public async Task<(bool Ok, string? Error)> ActualizarGastoAsync(int gastoId, string concepto, string? descripcion, DateTime? fecha, decimal importe, string usuario)

@@ -8,14 +8,14 @@
  * exceptions into a 500.
  */
 using Dapper;
-using SynoBex.Modulos.Tms.Modelos;
-using SynoBex.Modulos.Tms.Servicios;
-using SynoBex.Services;
+using EnlaceComercialPro.Modulos.Tms.Modelos;
+using EnlaceComercialPro.Modulos.Tms.Servicios;
+using EnlaceComercialPro.Services;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.Data.SqlClient;
 
-namespace SynoBex.Modulos.Tms.Controllers;
+namespace EnlaceComercialPro.Modulos.Tms.Controllers;
 
 public partial class CartaPorteController : Microsoft.AspNetCore.Mvc.ControllerBase
 {
