@@ -1,4 +1,4 @@
-using EnlaceComercialPro.Controllers;
+using EnlaceComercialPro.Modulos.Inventarios.Controllers;
 using EnlaceComercialPro.Services;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.Extensions.Logging.Abstractions;

@@ -1,4 +1,4 @@
-using EnlaceComercialPro.Controllers;
+using EnlaceComercialPro.Modulos.Inventarios.Controllers;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.Extensions.Logging.Abstractions;
 using MiniExcelLibs;

@@ -11,7 +11,7 @@ using Microsoft.Extensions.Configuration;
 using Microsoft.Extensions.Logging;
 using MiniExcelLibs;
 
-namespace EnlaceComercialPro.Controllers;
+namespace EnlaceComercialPro.Modulos.Inventarios.Controllers;
 
 /// <summary>
 /// Gestión de productos del catálogo BriteVex via vw views de IBC.
@@ -21,7 +21,7 @@ namespace EnlaceComercialPro.Controllers;
 [Route("api/productos-sdk")]
 [Authorize(Roles = "Admin,SuperAdmin,Administrador")]
 [RequiresModule("MOD_PRODUCTOS_SDK", "MOD_SDK_ERP", "MOD_COMERCIAL")]
-public class ProductosSDKController : ControllerBase
+public partial class ProductosSDKController : ControllerBase
 {
     /// <summary>
     /// Each action opens its own SqlConnection from the accessor; the controller keeps no other
@@ -414,86 +414,6 @@ public class ProductosSDKController : ControllerBase
         }
     }
 
-    // ============================================================================
-    // GENERAL — actualizar codigo, nombre, descripcion, barcode, categorias, tipo, claves SAT
-    // ============================================================================
-    [HttpPost("general/{id:long}")]
-    public async Task<IActionResult> ActualizarGeneral(long id, [FromBody] GeneralReq req)
-    {
-        if (string.IsNullOrWhiteSpace(req.ProductKey))
-            return BadRequest(new { success = false, message = "ProductKey (código) es obligatorio" });
-        if (string.IsNullOrWhiteSpace(req.ProductName))
-            return BadRequest(new { success = false, message = "ProductName (nombre) es obligatorio" });
-
-        try
-        {
-            using var db = new SqlConnection(_connectionString);
-
-            // Verificar que no haya otro producto con el mismo code (excepto éste)
-            var dup = await db.ExecuteScalarAsync<int>(@"
-                    SELECT COUNT(*) FROM orgProduct
-                    WHERE ProductKey = @pk AND ProductID <> @id
-                      AND (DeletedOn IS NULL OR DeletedOn < '1900-01-01')",
-                new { pk = req.ProductKey, id });
-            if (dup > 0)
-                return Conflict(new { success = false, message = $"Ya existe otro producto con el código '{req.ProductKey}'" });
-
-            // Every listed column is overwritten on each call, and omitted optional strings are
-            // stored as "", so the client must resend current values to keep them.
-            // ProductIsService is taken as sent, independently of ProductTypeID. The WHERE does
-            // not filter on DeletedOn.
-            var rows = await db.ExecuteAsync(@"
-                    UPDATE orgProduct
-                    SET ProductName = @pn,
-                        ProductKey  = @pk,
-                        ProductDescription = @pd,
-                        BarCode = @bc,
-                        Category1 = @c1, Category2 = @c2, Category3 = @c3, Category4 = @c4,
-                        ProductTypeID = @pt,
-                        ProductIsService = @pis,
-                        AvailableForSale = @afs,
-                        CanSaleNegative = @csn,
-                        ClaveProdServ = @cps,
-                        ClaveUnidad = @cu,
-                        Unit = @u,
-                        SKUCode = @sku,
-                        GTIN = @gtin
-                    WHERE ProductID = @id",
-                new
-                {
-                    id,
-                    pn = req.ProductName,
-                    pk = req.ProductKey,
-                    pd = req.ProductDescription ?? "",
-                    bc = req.BarCode ?? "",
-                    c1 = req.Category1 ?? "",
-                    c2 = req.Category2 ?? "",
-                    c3 = req.Category3 ?? "",
-                    c4 = req.Category4 ?? "",
-                    pt = req.ProductTypeID,
-                    pis = req.ProductIsService,
-                    afs = req.AvailableForSale,
-                    csn = req.CanSaleNegative,
-                    cps = req.ClaveProdServ ?? "",
-                    cu = req.ClaveUnidad ?? "",
-                    u = req.Unit ?? "",
-                    sku = req.SKUCode ?? "",
-                    gtin = req.GTIN ?? ""
-                });
-            // rows == 0 means the id does not exist. A missing id can still get the 409 above
-            // first if its key matches a live product.
-            if (rows == 0)
-                return NotFound(new { success = false, message = "Producto no encontrado" });
-
-            return Ok(new { success = true, message = "Datos generales actualizados" });
-        }
-        catch (Exception ex)
-        {
-            _logger.LogError(ex, "[ProductosSDK/general] id={id}", id);
-            return StatusCode(500, new { success = false, message = ex.Message });
-        }
-    }
-
     // =======================================================================
     // IMPORTAR/EXPORTAR EXCEL
     // =======================================================================
@@ -858,47 +778,6 @@ public class ProductosSDKController : ControllerBase
         catch (Exception ex)
         {
             return StatusCode(500, new { message = ex.Message });
-        }
-    }
-
-    [HttpPost("impuestos-base/{id:long}")]
-    public async Task<IActionResult> ActualizarImpuestosBase(long id, [FromBody] ImpuestoBaseReq req)
-    {
-        try
-        {
-            using var db = new SqlConnection(_connectionString);
-            // Every base tax field is overwritten; fields omitted from the body arrive as 0 or
-            // false.
-            var rows = await db.ExecuteAsync(@"
-                    UPDATE orgProduct
-                    SET TaxTypeID = @tt, TaxPerc = @tp,
-                        CustomTaxPerc = @ctp, CustomFee = @cf,
-                        RetentionTypeID = @rt, RetentionPerc = @rp,
-                        ObjetoImpuesto = @oi,
-                        Cuota = @cu, CuotaIVAsIEPS = @cii
-                    WHERE ProductID = @id",
-                new
-                {
-                    id,
-                    tt = req.TaxTypeID,
-                    tp = req.TaxPerc,
-                    ctp = req.CustomTaxPerc,
-                    cf = req.CustomFee,
-                    rt = req.RetentionTypeID,
-                    rp = req.RetentionPerc,
-                    oi = req.ObjetoImpuesto ?? "",
-                    cu = req.Cuota,
-                    cii = req.CuotaIVAsIEPS
-                });
-            if (rows == 0)
-                return NotFound(new { success = false, message = "Producto no encontrado" });
-
-            return Ok(new { success = true, message = "Impuestos del producto guardados" });
-        }
-        catch (Exception ex)
-        {
-            _logger.LogError(ex, "[ProductosSDK/impuestos-base] id={id}", id);
-            return StatusCode(500, new { success = false, message = ex.Message });
         }
     }
 
@@ -1482,59 +1361,6 @@ public class ProductosSDKController : ControllerBase
         catch (Exception ex)
         {
             _logger.LogError(ex, "[ProductosSDK/ids-filtrados] error");
-            return StatusCode(500, new { success = false, message = ex.Message });
-        }
-    }
-
-    // ============================================================================
-    // LOGISTICA — peso, medidas, embalaje, marca especial, días/semanas a entregar
-    // ============================================================================
-
-    [HttpPost("logistica/{id:long}")]
-    public async Task<IActionResult> ActualizarLogistica(long id, [FromBody] LogisticaReq req)
-    {
-        try
-        {
-            using var db = new SqlConnection(_connectionString);
-            // All logistics fields are overwritten on each call; null strings are stored as "".
-            var rows = await db.ExecuteAsync(@"
-                    UPDATE orgProduct
-                    SET ProductWeight = @pw, ProductWidth = @pwid, ProductHeight = @ph, ProductLength = @pl,
-                        ProductVolume = @pv,
-                        Packaging = @pkg, QtyPerBox = @qpb, BoxesPerPallet = @bpp, UseShipping = @us,
-                        WeeksToDeliver = @wd, ReorderEveryXDays = @red,
-                        QtyMinimum = @qmin, QtyMax = @qmax,
-                        MaterialPeligroso = @mp, CveMaterialPeligroso = @cmp,
-                        Embalaje = @em, DescripEmbalaje = @dem
-                    WHERE ProductID = @id",
-                new
-                {
-                    id,
-                    pw = req.ProductWeight,
-                    pwid = req.ProductWidth,
-                    ph = req.ProductHeight,
-                    pl = req.ProductLength,
-                    pv = req.ProductVolume,
-                    pkg = req.Packaging,
-                    qpb = req.QtyPerBox,
-                    bpp = req.BoxesPerPallet,
-                    us = req.UseShipping,
-                    wd = req.WeeksToDeliver,
-                    red = req.ReorderEveryXDays,
-                    qmin = req.QtyMinimum,
-                    qmax = req.QtyMax,
-                    mp = req.MaterialPeligroso ?? "",
-                    cmp = req.CveMaterialPeligroso ?? "",
-                    em = req.Embalaje ?? "",
-                    dem = req.DescripEmbalaje ?? ""
-                });
-            if (rows == 0)
-                return NotFound(new { success = false, message = "Producto no encontrado" });
-            return Ok(new { success = true, message = "Logística guardada" });
-        }
-        catch (Exception ex)
-        {
-            _logger.LogError(ex, "[ProductosSDK/logistica] id={id}", id);
             return StatusCode(500, new { success = false, message = ex.Message });
         }
     }

@@ -10,7 +10,7 @@ using Microsoft.AspNetCore.Mvc;
 using EnlaceComercialPro;
 using EnlaceComercialPro.Modulos.Inventarios.Modelos;
 using EnlaceComercialPro.Modulos.Inventarios.Servicios;
-using EnlaceComercialPro.Servicios;
+using EnlaceComercialPro.Services;
 
 namespace EnlaceComercialPro.Modulos.Inventarios.Controllers
 {

@@ -8,6 +8,7 @@
  */
 using Microsoft.AspNetCore.Mvc;
 using EnlaceComercialPro.Modulos.Inventarios.Modelos;
+using SynoBex.Modulos.Inventarios.Modelos;
 
 namespace EnlaceComercialPro.Modulos.Inventarios.Controllers
 {

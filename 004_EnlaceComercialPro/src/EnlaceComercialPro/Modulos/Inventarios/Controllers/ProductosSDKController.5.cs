@@ -120,15 +120,15 @@ namespace EnlaceComercialPro.Modulos.Inventarios.Controllers
                 // prior record together with a row count.
                 var (detPrevio, rows) = await ObtenerDetalleImpuestosBaseAsync(_connectionString, id,
                     new ImpuestosBaseValores(
-                        taxTypeId: req.TaxTypeID,
-                        taxPerc: taxFraccion,
-                        customTaxPerc: req.CustomTaxPerc,
-                        customFee: req.CustomFee,
-                        retentionTypeId: req.RetentionTypeID,
-                        retentionPerc: retFraccion,
-                        objetoImpuesto: objImp,
-                        cuota: req.Cuota,
-                        cuotaIVAsIEPS: req.CuotaIVAsIEPS));
+                        TaxTypeID: req.TaxTypeID,
+                        TaxFraccion: taxFraccion,
+                        CustomTaxPerc: req.CustomTaxPerc,
+                        CustomFee: req.CustomFee,
+                        RetentionTypeID: req.RetentionTypeID,
+                        RetentionFraccion: retFraccion,
+                        ObjetoImpuesto: objImp,
+                        Cuota: req.Cuota,
+                        CuotaIVAsIEPS: req.CuotaIVAsIEPS));
 
                 // The null prior record is tested before the row count, and each case gives 404
                 // with its own message.
@@ -202,23 +202,23 @@ namespace EnlaceComercialPro.Modulos.Inventarios.Controllers
                 // fields are sent as empty strings.
                 var (rows, detPrevio) = await ObtenerDetalleLogisticaProductoAsync(_connectionString, id,
                     new ProductoLogisticaValores(
-                        productWeight: req.ProductWeight,
-                        productWidth: req.ProductWidth,
-                        productHeight: req.ProductHeight,
-                        productLength: req.ProductLength,
-                        productVolume: req.ProductVolume,
-                        packaging: req.Packaging,
-                        qtyPerBox: req.QtyPerBox,
-                        boxesPerPallet: req.BoxesPerPallet,
-                        useShipping: req.UseShipping,
-                        weeksToDeliver: req.WeeksToDeliver,
-                        reorderEveryXDays: req.ReorderEveryXDays,
-                        qtyMinimum: req.QtyMinimum,
-                        qtyMax: req.QtyMax,
-                        materialPeligroso: req.MaterialPeligroso ?? "",
-                        cveMaterialPeligroso: req.CveMaterialPeligroso ?? "",
-                        embalaje: req.Embalaje ?? "",
-                        descripEmbalaje: req.DescripEmbalaje ?? ""));
+                        ProductWeight: req.ProductWeight,
+                        ProductWidth: req.ProductWidth,
+                        ProductHeight: req.ProductHeight,
+                        ProductLength: req.ProductLength,
+                        ProductVolume: req.ProductVolume,
+                        Packaging: req.Packaging,
+                        QtyPerBox: req.QtyPerBox,
+                        BoxesPerPallet: req.BoxesPerPallet,
+                        UseShipping: req.UseShipping,
+                        WeeksToDeliver: req.WeeksToDeliver,
+                        ReorderEveryXDays: req.ReorderEveryXDays,
+                        QtyMinimum: req.QtyMinimum,
+                        QtyMax: req.QtyMax,
+                        MaterialPeligroso: req.MaterialPeligroso ?? "",
+                        CveMaterialPeligroso: req.CveMaterialPeligroso ?? "",
+                        Embalaje: req.Embalaje ?? "",
+                        DescripEmbalaje: req.DescripEmbalaje ?? ""));
 
                 // Only the row count decides 404; a null prior record with rows above zero still
                 // succeeds.

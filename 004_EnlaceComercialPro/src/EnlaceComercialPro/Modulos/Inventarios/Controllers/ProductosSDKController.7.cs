@@ -17,11 +17,6 @@ using Microsoft.Extensions.Logging;
 
 namespace EnlaceComercialPro.Modulos.Inventarios.Controllers;
 
-[Route("api/productos-sdk")]
-[ApiController]
-[Authorize(Policy = "Interno")]
-[RequiresPermission("ProductosSDK")]
-[RequiresModule("MOD_PRODUCTOS_SDK", "MOD_SDK_ERP", "MOD_COMERCIAL")]
 public partial class ProductosSDKController : ControllerBase
 {
     [HttpGet("clases")]

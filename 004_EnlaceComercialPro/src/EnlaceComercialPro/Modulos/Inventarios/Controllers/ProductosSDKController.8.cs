@@ -32,6 +32,7 @@ namespace EnlaceComercialPro.Modulos.Inventarios.Controllers
         /// </summary>
         [Authorize(Policy = "Interno")]
         [RequiresPermission("ProductosSDK")]
+        [NonAction]
         [HttpDelete("{id:long}")]
         public async Task<IActionResult> EliminarPorSdk(long id)
         {
@@ -93,6 +94,7 @@ namespace EnlaceComercialPro.Modulos.Inventarios.Controllers
         /// </summary>
         [Authorize(Policy = "Interno")]
         [RequiresPermission("ProductosSDK")]
+        [NonAction]
         [HttpPost("eliminar-masivo")]
         public async Task<IActionResult> EliminarMasivoSdk([FromBody] EliminarMasivoReq req)
         {

@@ -38,7 +38,7 @@ namespace EnlaceComercialPro.Modulos.Inventarios.Datos
                     InventarioRpc.FlagsPrevioSql, new { id }, transaction: tx);
             // A missing product yields NoEncontrado with a null Prev, so callers must handle that
             // null.
-            if (prev is null) return (Modulos.Inventarios.Modelos.ResultadoFlags.NoEncontrado, null);
+            if (prev is null) return (ResultadoFlags.NoEncontrado, null);
             // The movement query runs only when the lot or serial flag really changes, because &&
             // short-circuits, and a change to the import flag alone never blocks the save.
             // Example: stored UseLot false, requested true, product with movements gives
@@ -46,15 +46,15 @@ namespace EnlaceComercialPro.Modulos.Inventarios.Datos
             bool conMovimientos = (prev.UseLot != useLot
                                    || prev.UseSerialNumber != useSerial)
                                   && await ProductosInventarioDatosHelpers.FolioUlidHelpers.ProductoTieneMovimientosAsync(cn, id, tx);
-            if (conMovimientos) return (Modulos.Inventarios.Modelos.ResultadoFlags.ConMovimientos, prev);
+            if (conMovimientos) return (ResultadoFlags.ConMovimientos, prev);
             int afectadas = await cn.ExecuteAsync(InventarioRpc.GuardarFlagsSp,
                 new { id, ul = useLot, us = useSerial, upi = useImport },
                 tx);
             // Zero affected rows also reports NoEncontrado, but here prev is set because the
             // earlier read found the product.
-            if (afectadas == 0) return (Modulos.Inventarios.Modelos.ResultadoFlags.NoEncontrado, prev);
+            if (afectadas == 0) return (ResultadoFlags.NoEncontrado, prev);
             tx.Commit();
-            return (Modulos.Inventarios.Modelos.ResultadoFlags.Ok, prev);
+            return (ResultadoFlags.Ok, prev);
         }
 
         /// <summary>Lotes de un producto. Devuelve dos bloques: disponibles y

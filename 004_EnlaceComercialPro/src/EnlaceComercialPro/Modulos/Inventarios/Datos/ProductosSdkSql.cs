@@ -1,0 +1,14 @@
+/*
+ * Compile-only stand-in for the statements of the plug-in's catalogue reads (classes, departments,
+ * child warehouses and the warehouses that use a product), read by ProductosSDKController.7.cs.
+ * Their text and table names are not in the source: every member answers "", so these reads do
+ * not run here.
+ */
+namespace EnlaceComercialPro.Modulos.Inventarios.Datos;
+
+internal static class ProductosSdkSql
+{
+    internal static string DatosSdk(int conjunto) => "";
+    internal static string AlmacenesHijos => "";
+    internal static string DepositosAlcance => "";
+}
