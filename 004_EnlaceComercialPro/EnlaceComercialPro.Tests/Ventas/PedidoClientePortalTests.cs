@@ -2,7 +2,7 @@ using System.Reflection;
 using System.Text.Json;
 using EnlaceComercialPro.Controllers;
 using EnlaceComercialPro.Modulos.Ventas.Controllers;
-using PedidosController = EnlaceComercialPro.Controllers.PedidosController;
+using PedidosController = EnlaceComercialPro.Modulos.Ventas.Controllers.PedidosController;
 using Microsoft.AspNetCore.Http;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.Extensions.Configuration;

@@ -1,6 +1,6 @@
 using System.Text;
 using System.Text.Json;
-using EnlaceComercialPro.Controllers;
+using EnlaceComercialPro.Modulos.Ventas.Controllers;
 using EnlaceComercialPro.Services;
 using Microsoft.AspNetCore.Http;
 using Microsoft.AspNetCore.Mvc;

@@ -15,4 +15,11 @@ public static class ClienteClaims
 
     public static int? GetClienteIdEntero(this ClaimsPrincipal? user)
         => user.GetClienteId() is long id && id <= int.MaxValue ? (int)id : null;
+
+    // The caller's own customer, or null for a user with no customer claim (staff); the client the
+    // request names is checked against it by the caller.
+    public static long? ObtenerIdCliente(this ClaimsPrincipal? user) => user.GetClienteId();
+
+    public static long? CustomerIdMaybe(this ClaimsPrincipal? user, long clienteSolicitado)
+        => user.GetClienteId();
 }

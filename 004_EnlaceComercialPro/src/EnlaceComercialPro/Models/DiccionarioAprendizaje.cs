@@ -39,5 +39,12 @@ namespace EnlaceComercialPro.Models
         }
 
         public string ProductKey { get; set; }
+
+        // The learned line of a customer order (PedidosController aprender-producto).
+        public string Codigo { get; set; }
+        public string Descripcion { get; set; }
+        public decimal Cantidad { get; set; }
+        public decimal Precio { get; set; }
+        public string Comentario { get; set; }
     }
 }

@@ -54,6 +54,12 @@ public sealed class CandadosSesion : IAsyncDisposable
         _recursos.Clear();
     }
 
+    // Takes the session lock at once or answers a negative code (-1 when another session holds it).
+    public static Task<int> AdquirirAsync(IDbConnection db, string recurso) =>
+        db.ExecuteScalarAsync<int>(
+            "DECLARE @rc int; EXEC @rc = sp_getapplock @Resource=@r, @LockMode='Exclusive', @LockOwner='Session', @LockTimeout=0; SELECT @rc;",
+            new { r = recurso });
+
     public static Task<int> LiberarAsync(IDbConnection db, string recurso) =>
         db.ExecuteScalarAsync<int>(
             "EXEC sp_releaseapplock @Resource=@r, @LockOwner='Session';",

@@ -15,7 +15,6 @@ using EnlaceComercialPro.Modulos.Crm.Servicios.Cotizaciones;
 using EnlaceComercialPro.Modulos.Plataforma.Datos;
 using EnlaceComercialPro.Modulos.Ventas.Modelos;
 using EnlaceComercialPro.Modulos.Ventas.Servicios;
-using EnlaceSuite.Shared.Ventas;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.Data.SqlClient;

@@ -313,24 +313,6 @@ namespace EnlaceComercialPro.Modulos.Ventas.Controllers
             }
         }
 
-        [HttpGet("catalogo-completo")]
-        public async Task<IActionResult> GetCatalogoCompleto()
-        {
-            try
-            {
-                // The external-client flag is passed to the service instead of refusing the
-                // request, so both kinds of caller get a catalog.
-                IEnumerable<object> loc_catalogo = await _pedidosService.GetCatalogoCompletoAsync(EsClienteExterno());
-                return Ok(loc_catalogo);
-            }
-            catch (Exception excepcion)
-            {
-                // The error is recorded through ErrorLogger with the controller and action names,
-                // and the caller gets only a generic 500 text.
-                ErrorLogger.Registrar(HttpContext, excepcion, "PedidosController", "GetCatalogoCompleto");
-                return StatusCode(500, "Error interno del servidor.");
-            }
-        }
 
     }
 }

@@ -9,13 +9,8 @@
 using System.Linq;
 using System.Security.Claims;
 using EnlaceComercialPro.Filters;
-using EnlaceComercialPro.Modulos.Admin.Contracts;
 using EnlaceComercialPro.Modulos.Ventas.Modelos;
-using EnlaceComercialPro.Modulos.Ventas.Servicios.Contracts;
-using EnlaceSuite.Shared.Observabilidad;
 using EnlaceSuite.Shared.Services;
-using EnlaceSuite.Shared.Services.Contracts;
-using EnlaceComercialPro.Modulos.Pedidos.Models;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.Data.SqlClient;
@@ -51,76 +46,9 @@ namespace EnlaceComercialPro.Modulos.Ventas.Controllers
         }
 
 
-        [HttpGet("diccionario/{clienteId}")]
-        public async Task<IActionResult> GetDiccionario(int clienteId)
-        {
-            if (!ClientePermitido(clienteId)) return Forbid();
-            try
-            {
-                // Whatever the service returns is serialized as is.
-                var diccionario = await _pedidosService.GetDiccionarioAsync(clienteId);
-                return Ok(diccionario);
-            }
-            catch (Exception ex)
-            {
-                // Unlike the sibling actions that use LogEx, this error log carries the client id
-                // as a structured property.
-                _logger.LogError(ex, "❌ Error en GetDiccionario para ClienteId={ClienteId}", clienteId);
-                return StatusCode(500, new { error = "Error al obtener diccionario de sugerencias" });
-            }
-        }
 
-        [HttpGet("historial-productos/{clienteId}")]
-        public async Task<IActionResult> GetHistorialProductos(int clienteId)
-        {
-            if (!ClientePermitido(clienteId)) return Forbid();
-            try
-            {
-                var datos = await _pedidosService.GetHistorialProductosAsync(clienteId);
-                return Ok(datos);
-            }
-            catch (Exception ex)
-            {
-                _logger.LogError(ex, "❌ Error en GetHistorialProductos para ClienteId={ClienteId}", clienteId);
-                return StatusCode(500, new { error = "Error al obtener historial de productos" });
-            }
-        }
 
-        [HttpGet("precios-frecuentes/{clienteId}")]
-        public async Task<IActionResult> GetListaPreciosFrecuentes(int clienteId)
-        {
-            if (!ClientePermitido(clienteId)) return Forbid();
 
-            try
-            {
-                // The service result goes straight into the 200 body with no reshaping.
-                var datos = await _pedidosService.GetListaPreciosFrecuentesAsync(clienteId);
-                return Ok(datos);
-            }
-            catch (Exception ex)
-            {
-                HttpContext.LogEx(ex, nameof(PedidosController), "GetListaPreciosFrecuentes");
-                return StatusCode(500, "Error interno");
-            }
-        }
-
-        [HttpGet("precio-especifico/{productId}/{clienteId}")]
-        public async Task<IActionResult> GetPrecioEspecifico(int productId, int clienteId)
-        {
-            // Only clienteId is checked here; productId reaches the service unchecked.
-            if (!ClientePermitido(clienteId)) return Forbid();
-
-            try
-            {
-                var precio = await _pedidosService.GetPrecioEspecificoAsync(productId, clienteId);
-                return Ok(precio);
-            }
-            catch (Exception ex)
-            {
-                HttpContext.LogEx(ex, nameof(PedidosController), "GetPrecioEspecifico");
-                return StatusCode(500, "Error interno");
-            }
-        }
 
         [HttpGet("ordenes-pedido/{clienteId}")]
         public async Task<IActionResult> GetOrdenesPedido(int clienteId)

@@ -6,12 +6,12 @@
  * _pedidosService or HomologSkuAsync. External customers are narrowed to their own client id.
  * Failures are logged and answered with a 500 body.
  */
-using EnlaceComercialPro.Modulos.Ventas.Services;
+using EnlaceComercialPro.Modulos.Ventas.Servicios;
 using EnlaceSuite.Shared;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.Data.SqlClient;
 using System.Security.Claims;
-using static EnlaceComercialPro.Modulos.Ventas.Servicios.BuzonOC.BuzonOCService;
+using static EnlaceComercialPro.Modulos.Ventas.Datos.HomologacionSkuDatos;
 
 namespace EnlaceComercialPro.Modulos.Ventas.Controllers
 {
@@ -43,36 +43,6 @@ namespace EnlaceComercialPro.Modulos.Ventas.Controllers
             }
         }
 
-        [HttpGet("todasLasPlantas")]
-        public async Task<IActionResult> GetTodasLasPlantas()
-        {
-            try
-            {
-                // External customers only get their own client's plants, while staff get the full
-                // list from _pedidosService; a missing or non-positive client id returns an empty
-                // array with 200 rather than an error.
-                if (EsClienteExterno())
-                {
-                    var idCliente = User.ObtenerIdCliente();
-
-                    if (idCliente is null || idCliente <= 0)
-                        return Ok(Array.Empty<object>());
-
-                    using var db = new SqlConnection(_connectionString);
-                    var plantas = await db.GetPlantasClienteAsync(idCliente.Value);
-
-                    return Ok(plantas);
-                }
-
-                var data = await _pedidosService.GetTodasLasPlantasAsync();
-                return Ok(data);
-            }
-            catch (Exception ex)
-            {
-                _logger.LogError(ex, "Error GetTodasLasPlantas");
-                return StatusCode(500, "Error al obtener plantas");
-            }
-        }
 
 
         [HttpGet("consulta")]

@@ -11,7 +11,6 @@
 using System.Text.Json;
 using System.Text.Json.Nodes;
 using EnlaceComercialPro.Modulos.Ventas.Modelos;
-using EnlaceSuite.Shared.Modelos;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.Data.SqlClient;
 using Microsoft.Extensions.Caching.Memory;

@@ -8,8 +8,7 @@
  */
 using System.Text.RegularExpressions;
 using EnlaceComercialPro.Filters;
-using EnlaceComercialPro.Modulos.Presupuestos.Services;
-using EnlaceComercialPro.Modulos.Ventas.Services;
+using EnlaceComercialPro.Modulos.Ventas.Servicios;
 using EnlaceComercialPro.Services;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;

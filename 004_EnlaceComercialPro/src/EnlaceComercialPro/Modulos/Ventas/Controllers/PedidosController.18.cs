@@ -107,5 +107,10 @@ namespace EnlaceComercialPro.Modulos.Ventas.Controllers
         /// LocalProductID is not nullable, so a body that omits it binds it as 0.
         /// </summary>
         public int LocalProductID { get; set; }
+        // CodigoInterno is the catalog ParNum to find or create, and CodigoExterno is the client's own
+        // code that is mapped to that catalog UIN (guardar-homologacion).
+        public string CodigoExterno { get; set; } = string.Empty;
+        public string CodigoInterno { get; set; } = string.Empty;
+        public string Descripcion { get; set; } = string.Empty;
     }
 }

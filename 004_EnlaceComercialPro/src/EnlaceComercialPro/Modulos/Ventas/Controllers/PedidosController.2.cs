@@ -10,8 +10,7 @@ using System.Text.Json;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.Data.SqlClient;
 using EnlaceComercialPro.Modulos.Ventas.Modelos;
-using EnlaceSuite.Shared.Pedidos;
-using EnlaceSuite.Shared.LorlerelWorkerContracts;
+using static EnlaceComercialPro.Servicios.Pedidos;
 
 namespace EnlaceComercialPro.Modulos.Ventas.Controllers;
 

@@ -7,7 +7,6 @@
  */
 using System.Text.Json;
 using System.Text.Json.Nodes;
-using EnlaceComercialPro.Modulos.Comercial.Datos;
 using EnlaceComercialPro.Modulos.Plataforma.Datos;
 using Microsoft.AspNetCore.Http;
 using Microsoft.AspNetCore.Mvc;

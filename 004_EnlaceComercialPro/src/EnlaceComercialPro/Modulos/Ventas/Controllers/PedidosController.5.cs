@@ -8,7 +8,7 @@
  */
 using System.Net;
 using EnlaceComercialPro.Filters;
-using EnlaceComercialPro.Modulos.Ventas.Services;
+using EnlaceComercialPro.Modulos.Ventas.Servicios;
 using EnlaceComercialPro.Services;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;

@@ -8,12 +8,9 @@
 using System.Security.Claims;
 using System.Text.Json;
 using Dapper;
-using EnlaceComercialPro.Data.Cache;
-using EnlaceComercialPro.Data.Datos;
-using EnlaceComercialPro.Data.Sql;
 using EnlaceComercialPro.Filters;
 using EnlaceComercialPro.Models;
-using EnlaceComercialPro.Modulos.Ventas.Services;
+using EnlaceComercialPro.Modulos.Ventas.Servicios;
 using EnlaceComercialPro.Services;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;

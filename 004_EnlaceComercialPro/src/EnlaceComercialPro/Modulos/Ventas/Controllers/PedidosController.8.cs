@@ -22,7 +22,6 @@ using System.Threading.Tasks;
 using EnlaceComercialPro.Data;
 using EnlaceComercialPro.Filters;
 using EnlaceComercialPro.Models;
-using EnlaceComercialPro.Models.ClientePortal;
 using EnlaceComercialPro.Modulos.Plataforma.Modelos;
 using EnlaceComercialPro.Modulos.Plataforma.Datos;
 using EnlaceComercialPro.Services.Security;

@@ -5,7 +5,7 @@
  * returns it only after checking that document's business entity and that no other order holds it,
  * returning 0 otherwise. Both catch their failures, so callers branch only on the returned values.
  */
-using EnlaceComercialPro.Modulos.Ventas.Data;
+using EnlaceComercialPro.Modulos.Ventas.Datos;
 using EnlaceComercialPro.Modulos.Ventas.Modelos;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.Data.SqlClient;

@@ -24,6 +24,7 @@ using EnlaceComercialPro.Models;
 using EnlaceComercialPro.Services;
 using EnlaceComercialPro.Modulos.Ventas.Servicios;
 using EnlaceComercialPro.Modulos.Inventarios.Servicios;
+using SynoBex.Modulos.Inventarios.Servicios;
 using EnlaceComercialPro.Filters;
 using System.Globalization;
 using System.Text.Json.Nodes;
@@ -791,18 +792,5 @@ WHERE d.ClienteId = @Id;", new { Id = clienteId });
             }
             catch { return Ok(new { diccionario = new List<DiccionarioAprendizaje>() }); }
         }
-    }
-
-    /// <summary>
-    /// Request body for guardar-homologacion. String properties default to empty, so fields missing
-    /// from the JSON bind as "" rather than null. CodigoInterno is the catalog ParNum to find or
-    /// create, and CodigoExterno is the client's own code that is mapped to that catalog UIN.
-    /// </summary>
-    public class HomologacionRequest
-    {
-        public int ClienteId { get; set; }
-        public string CodigoExterno { get; set; } = string.Empty;
-        public string CodigoInterno { get; set; } = string.Empty;
-        public string Descripcion { get; set; } = string.Empty;
     }
 }

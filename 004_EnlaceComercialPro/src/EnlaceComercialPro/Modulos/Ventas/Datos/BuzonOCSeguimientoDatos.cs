@@ -13,7 +13,6 @@ using System.Data;
 using System.Threading.Tasks;
 using Dapper;
 using EnlaceComercialPro.Modulos.Ventas.Modelos;
-using EnlaceComercialPro.Modulos.Ventas.Servicio;
 
 namespace EnlaceComercialPro.Modulos.Ventas.Datos
 {

@@ -19,6 +19,14 @@ public class PedidoDocBriteVexnfo
     public long? BusinessEntityID { get; set; }
 
     public int? ModuleID { get; set; }
+
+    // The accounting document of the order (PedidosController.LeerDocLorlerelAsync).
+    public long? DocumentId { get; set; }
+    public string DocSerie { get; set; } = "";
+    public string DocNumero { get; set; } = "";
+    public string TipoDocumento { get; set; } = "";
+    public bool YaRefacturado { get; set; }
+    public string DocImpresionPath { get; set; } = "";
 }
 
 /// <summary>
