@@ -10,17 +10,12 @@ using System.Security.Claims;
 using EnlaceComercialPro.Filters;
 using EnlaceComercialPro.Services;
 using EnlaceComercialPro.Modulos.Nomina.Datos;
-using EnlaceComercialPro.Modulos.Nomina.Fit;
-using EnlaceComercialPro.Modulos.Nomina.Models;
 using EnlaceComercialPro.Modulos.Nomina.Servicios;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.AspNetCore.DataProtection;
 using Dapper;
 using Microsoft.Data.SqlClient;
-using EnlaceSuite.Shared.DataVault;
-using EnlaceComercialPro.Services.Tenant;
-using EnlaceComercialPro.Services.Auth;
 
 #pragma warning disable CS0618
 
@@ -37,10 +32,10 @@ public partial class ImportFitController : Controller
         return await s.ReadToEndAsync();
     }
 
-    private async Task<CierreInfo> LeerCierreAsync(SqlConnection db, int id)
-        => await AsistenciaLecturaDatos.CierreAsync<CierreInfo>(db, id);
+    private async Task<ImportacionFila> LeerCierreAsync(SqlConnection db, int id)
+        => await AsistenciaLecturaDatos.CierreAsync<ImportacionFila>(db, id);
 
-    private async Task<(int active, string? errorMsg)> VerificarPeriodoEditableAsync(CierreInfo cierre, SqlConnection db)
+    private async Task<(int active, string? errorMsg)> VerificarPeriodoEditableAsync(ImportacionFila cierre, SqlConnection db)
     {
         // A null, zero or negative period number or fiscal year fails here, before the .Value
         // reads below.

@@ -4,10 +4,7 @@
  * flags.
  */
 using EnlaceComercialPro.Data;
-using EnlaceComercialPro.Data.Nomina;
-using EnlaceComercialPro.Data.Nomina.Models;
 using EnlaceComercialPro.Filters;
-using EnlaceComercialPro.Modulos.Nomina.ViewModels;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.Data.SqlClient;
@@ -23,7 +20,7 @@ public partial class ImportFitController : Controller
 {
     // GET /nomina/importar-fit
     [HttpGet("")]
-    public IActionResult Index() => View();
+    public IActionResult Index() => View("~/Modulos/Nomina/Views/ImportarFit/Index.cshtml");
 
     // ── Helpers de parseo ────────────────────────────────────────────────────
     static decimal? ToNullableDecimal(object? value)

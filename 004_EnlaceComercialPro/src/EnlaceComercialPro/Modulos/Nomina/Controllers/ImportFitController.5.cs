@@ -6,6 +6,7 @@
  * unmatched and summed into totals.
  */
 using Dapper;
+using EnlaceComercialPro.Modulos.Nomina.Datos;
 using EnlaceComercialPro.Modulos.Plataforma.Servicios;
 using EnlaceSuite.Shared;
 using Microsoft.AspNetCore.Http;
@@ -46,12 +47,12 @@ public partial class ImportFitController : Controller
         using var cn = Cpq();
         await cn.OpenAsync();
         // Índice nombre→código de los empleados
-        var empName = (await cn.QueryAsync(NominaSql.ndFitEmpleadosZonaSql())).GroupBy(r => ((string)r.NOMBRE).Trim()).ToDictionary(g => g.Key, g => (string?)g.First().CODIGO ?? "");
+        var empName = (await PrenominaDatos.EmpleadosCodigoNombreAsync(cn)).GroupBy(r => (r.Nombre ?? "").Trim()).ToDictionary(g => g.Key, g => g.First().Codigo ?? "");
         // Keyed by trimmed type text and number, so a movement of type P number 5 looks up ("P",
         // 5).
-        Dictionary<(string t, int n), string> conDesc = (await cn.QueryAsync(NominaSql.ndConceptosDescSql())).GroupBy(r =>
-            (((string)r.TIPO).Trim(), (int)r.NUMERO)).ToDictionary(g => g.Key, g => (string?)g.First().DESC ?? "");
-        var incExists = (await cn.QueryAsync<string>(NominaSql.nomIncidenciasImportExistentes)).Select(x => (x ?? "").Trim()).ToHashSet(StringComparer.OrdinalIgnoreCase);
+        Dictionary<(string t, int n), string> conDesc = (await PrenominaDatos.ConceptosTipoNumeroAsync(cn)).GroupBy(r =>
+            ((r.Tipo ?? "").Trim(), r.Numero)).ToDictionary(g => g.Key, g => g.First().Nombre ?? "");
+        var incExists = (await PrenominaDatos.TiposIncidenciaAsync(cn)).Select(x => (x ?? "").Trim()).ToHashSet(StringComparer.OrdinalIgnoreCase);
         // One row per distinct concept in the PD file, sorted by type then number, and a concept
         // not in the database gets an empty description.
         var rows = list.Select(m => (m.numero, m.tipo)).Distinct()

@@ -6,8 +6,7 @@
 using System.Security.Claims;
 using EnlaceComercialPro.Filters;
 using EnlaceComercialPro.Modulos.Nomina.Datos;
-using EnlaceComercialPro.Modulos.Nomina.Servicios.CierresCombinados;
-using EnlaceComercialPro.Services.Clientes;
+using static EnlaceComercialPro.Modulos.Nomina.Servicios.CierresCombinados;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
 

@@ -45,6 +45,21 @@ public static class PeriodoNomina
     /// Rounds ties away from zero, so 2.345 becomes 2.35 and -2.345 becomes -2.35, where
     /// Math.Round's default banker's rounding would give 2.34.
     /// </summary>
+    /// <summary>Periodo en curso: hoy cae entre su inicio y su fin.</summary>
+    internal static async Task<bool> EstaVigenteAsync(SqlConnection db, int idPeriodo)
+    {
+        var (inicio, fin, _) = await Datos.PrenominaDatos.FechasPeriodoAsync(db, idPeriodo);
+        return DateTime.Today >= inicio.Date && DateTime.Today <= fin.Date;
+    }
+
+    /// <summary>Periodo pagado: ya tiene recibos timbrados.</summary>
+    internal static async Task<bool> EstaPagadoAsync(SqlConnection db, int idPeriodo)
+        => await Datos.CfdiTimbradoDatos.TimbradosDelPeriodoAsync(db, idPeriodo) > 0;
+
+    /// <summary>Periodo de nómina que corresponde a un cierre (número, ejercicio y fecha); 0 si ninguno.</summary>
+    internal static Task<int> ResolverActivoAsync(SqlConnection db, int numero, int ejercicio, DateTime fecha, int? idTipoPeriodo)
+        => Datos.PrenominaDatos.PeriodoDeCierreAsync(db, numero, ejercicio, fecha, idTipoPeriodo);
+
     internal static decimal Redondear(decimal v) =>
         Math.Round(v, 2, MidpointRounding.AwayFromZero);
 
