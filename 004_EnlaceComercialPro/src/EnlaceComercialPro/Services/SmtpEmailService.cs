@@ -30,7 +30,7 @@ namespace EnlaceComercialPro.Services
     /// Keeps no state between calls beyond the injected configuration, logger and relay; every send
     /// opens and closes its own SMTP connection and rereads accounts from the database.
     /// </summary>
-    public class SmtpEmailService
+    public partial class SmtpEmailService
     {
         private readonly Microsoft.Extensions.Logging.ILogger<SmtpEmailService> _logger;
         private readonly Microsoft.Extensions.Configuration.IConfiguration _configuration;

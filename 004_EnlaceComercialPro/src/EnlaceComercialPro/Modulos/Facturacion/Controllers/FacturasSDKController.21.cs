@@ -10,7 +10,6 @@ using Microsoft.AspNetCore.Mvc;
 using Microsoft.Data.SqlClient;
 using Microsoft.Extensions.Caching.Memory;
 using Microsoft.Extensions.Configuration;
-using EnlaceComercialPro.Modulos.Administracion.Services;
 
 namespace EnlaceComercialPro.Modulos.Facturacion.Controllers
 {
@@ -80,7 +79,7 @@ namespace EnlaceComercialPro.Modulos.Facturacion.Controllers
             {
                 await using var connection = new SqlConnection(_connectionString);
                 var claims = User;
-                long? coercedClienteId = ClienteScope.CoerceClienteId(claims, null);
+                long? coercedClienteId = EnlaceComercialPro.Services.ClienteOwnershipValidator.CoerceClienteId(claims, null);
                 dynamic doc = await QueryDocumentoImagenAsync(connection, docId);
                 if (doc == null)
                 {
@@ -123,7 +122,7 @@ namespace EnlaceComercialPro.Modulos.Facturacion.Controllers
         {
             try
             {
-                var coercedClienteId = ClienteScope.CoerceClienteId(User, null);
+                var coercedClienteId = EnlaceComercialPro.Services.ClienteOwnershipValidator.CoerceClienteId(User, null);
                 await using var connection = new SqlConnection(_connectionString);
                 // Only a known owner that differs is refused; when the owner lookup returns null,
                 // the rows are queried and returned.
@@ -150,7 +149,7 @@ namespace EnlaceComercialPro.Modulos.Facturacion.Controllers
         {
             try
             {
-                var coercedClienteId = ClienteScope.CoerceClienteId(User, null);
+                var coercedClienteId = EnlaceComercialPro.Services.ClienteOwnershipValidator.CoerceClienteId(User, null);
                 await using var connection = new SqlConnection(_connectionString);
                 // The list is built once so the ownership check and the empty check below read the
                 // same rows.

@@ -11,13 +11,8 @@ using Microsoft.AspNetCore.Mvc;
 using Microsoft.Data.SqlClient;
 using Microsoft.Extensions.Logging;
 using EnlaceComercialPro;
-using EnlaceComercialPro.Clients;
 using EnlaceComercialPro.Filters;
 namespace EnlaceComercialPro.Modulos.Facturacion.Controllers;
-[Route("api/facturas-sdk")]
-[ApiController]
-[Authorize(Policy = "Interno")]
-[RequiresModule("MOD_FACTURAS_SDK", "MOD_SDK_ERP", "MOD_COMERCIAL")]
 public partial class FacturasSDKController : ControllerBase
 {
     /// <summary>

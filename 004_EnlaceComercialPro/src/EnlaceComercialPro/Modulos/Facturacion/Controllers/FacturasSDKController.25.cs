@@ -16,10 +16,6 @@ using Microsoft.Extensions.Logging;
 
 namespace EnlaceComercialPro.Modulos.Facturacion.Controllers
 {
-    [Route("api/facturas-sdk")]
-    [ApiController]
-    [Authorize(Policy = "Interno")]
-    [RequiresModule("MOD_FACTURAS_SDK", new string[] { "MOD_SDK_ERP", "MOD_COMERCIAL" })]
     public partial class FacturasSDKController : ControllerBase
     {
         // =============================================

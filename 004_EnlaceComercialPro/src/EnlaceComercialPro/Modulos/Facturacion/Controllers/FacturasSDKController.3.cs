@@ -6,17 +6,12 @@ using System.Text.Json;
 using Dapper;
 using EnlaceComercialPro.Filters;
 using EnlaceComercialPro.Services;
-using EnlacePro.Services.Interfaces;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
 using ModDB = EnlaceComercialPro.Models;
 
 namespace EnlaceComercialPro.Modulos.Facturacion.Controllers;
 
-[Route("api/facturas-sdk")]
-[ApiController]
-[Authorize(Policy = "Interno")]
-[RequiresModule("MOD_FACTURAS_SDK", "MOD_SDK_ERP", "MOD_COMERCIAL")]
 public partial class FacturasSDKController : ControllerBase
 {
     /// <summary>

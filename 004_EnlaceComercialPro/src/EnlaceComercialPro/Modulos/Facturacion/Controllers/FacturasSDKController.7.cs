@@ -7,11 +7,9 @@
 using Dapper;
 using EnlaceComercialPro.ExtensionMethods;
 using EnlaceComercialPro.Filters;
-using EnlaceComercialPro.Modulos.Comercial.Services;
-using EnlaceComercialPro.Modulos.Facturacion.Models;
-using EnlaceComercialPro.Modulos.Facturacion.Services;
+using EnlaceComercialPro.Modulos.Facturacion.Modelos;
+using EnlaceComercialPro.Modulos.Facturacion.Servicios;
 using EnlaceComercialPro.Seguridad;
-using EnlaceSuite.Shared.DTOs;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.Data.SqlClient;
