@@ -156,6 +156,7 @@ namespace EnlaceComercialPro.Controllers
             }
         }
 
+        [NonAction] // route served by the fuller copy
         [HttpGet("/api/EnlaceComercialPro/plantas/{clienteId}")]
         public async Task<IActionResult> GetPlantas(int clienteId)
         {
@@ -171,6 +172,7 @@ namespace EnlaceComercialPro.Controllers
             }
         }
 
+        [NonAction] // route served by the fuller copy
         [HttpGet("/api/EnlaceComercialPro/pagos-factura/{folio}")]
         public async Task<IActionResult> GetPagosFactura(string folio)
         {

@@ -265,6 +265,7 @@ namespace EnlaceComercialPro.Controllers
                 return StatusCode(500, new { success = false, message = ex.Message });
             }
         }
+        [NonAction] // route served by the fuller copy
         [HttpDelete("/api/EnlaceComercialPro/eliminar/{id}")]
         [Authorize(Roles = "Admin,Gerente")]
         public async Task<IActionResult> Eliminar(int id)
@@ -309,6 +310,7 @@ namespace EnlaceComercialPro.Controllers
             catch(Exception ex) { t.Rollback(); return StatusCode(500, ex.ToString()); }
         }
 
+        [NonAction] // route served by the fuller copy
         [HttpGet("/api/EnlaceComercialPro/evidencias-cr/{id}")]
         public async Task<IActionResult> GetEvidenciasCR(int id)
         {
@@ -325,6 +327,7 @@ namespace EnlaceComercialPro.Controllers
             } catch (Exception ex) { return StatusCode(500, new { error = ex.Message }); }
         }
 
+        [NonAction] // route served by the fuller copy
         [HttpGet("/api/EnlaceComercialPro/descargar-evidencia-cr/{id}/{nombre}")]
         public async Task<IActionResult> DescargarEvidenciaCR(int id, string nombre)
         {
@@ -346,6 +349,7 @@ namespace EnlaceComercialPro.Controllers
             } catch (Exception ex) { return StatusCode(500, new { error = ex.Message }); }
         }
 
+        [NonAction] // route served by the fuller copy
         [HttpGet("/api/EnlaceComercialPro/descargar-archivo")]
         [Authorize(Roles = "Admin,Administrador,Gerente,Supervisor")]
         public IActionResult DescargarArchivo([FromQuery] string ruta)

@@ -17,6 +17,7 @@ namespace EnlaceComercialPro.Controllers
         /// Access is checked against the batch that owns the payment with this folio, not against
         /// the folio itself.
         /// </summary>
+        [NonAction] // route served by the fuller copy
         [HttpGet("/api/EnlaceComercialPro/ver-comprobante-pago/{folio}")]
         public async Task<IActionResult> VerComprobantePago(string folio)
         {

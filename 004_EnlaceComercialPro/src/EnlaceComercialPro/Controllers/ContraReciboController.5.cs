@@ -11,6 +11,7 @@ namespace EnlaceComercialPro.Controllers
 {
     public partial class ContraReciboController : Controller
     {
+        [NonAction] // route served by the fuller copy
         [HttpPost("/api/EnlaceComercialPro/subir-comprobante-pago")]
         [Microsoft.AspNetCore.RateLimiting.EnableRateLimiting("UploadPolicy")]
         [EnlaceComercialPro.Filters.Idempotency]

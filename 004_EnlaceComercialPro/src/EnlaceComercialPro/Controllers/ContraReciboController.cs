@@ -99,6 +99,7 @@ namespace EnlaceComercialPro.Controllers
             catch (Exception ex) { return StatusCode(500, new { message = ex.Message }); }
         }
 
+        [NonAction] // route served by the fuller copy
         [HttpGet("/api/EnlaceComercialPro/obtener-info-factura/{folio}/{clienteId}")]
         public async Task<IActionResult> ObtenerInfoFactura(string folio, int clienteId, [FromQuery] int? crId = null)
         {
@@ -137,6 +138,7 @@ namespace EnlaceComercialPro.Controllers
             } catch (Exception ex) { return Ok(new { success = false, message = "Error interno: " + ex.Message }); }
         }
 
+        [NonAction] // route served by the fuller copy
         [HttpGet("/api/EnlaceComercialPro/registro/{id}")]
         public async Task<IActionResult> GetRegistro(int id)
         {
@@ -205,6 +207,7 @@ namespace EnlaceComercialPro.Controllers
             } catch (Exception ex) { return StatusCode(500, new { message = ex.Message }); }
         }
 
+        [NonAction] // route served by the fuller copy
         [HttpDelete("/api/EnlaceComercialPro/eliminar-pago/{folio}")]
         [Authorize(Roles = "Admin,Gerente")] // Protegemos la eliminación
         public async Task<IActionResult> EliminarPago(string folio)
@@ -232,6 +235,7 @@ namespace EnlaceComercialPro.Controllers
             return Ok();
         }
 
+        [NonAction] // route served by the fuller copy
         [HttpPost("/api/EnlaceComercialPro/actualizar-pago-procesado")]
         public async Task<IActionResult> ActualizarPagoProcesado([FromBody] ActualizarPagoRequest req)
         {

@@ -1065,6 +1065,7 @@ namespace EnlaceComercialPro.Controllers
             }
         }
 
+        [NonAction] // route served by the fuller copy
         [HttpGet("/api/EnlaceComercialPro/factura-xml/{folio}")]
         public async Task<IActionResult> GetFacturaXml(string folio)
         {

@@ -9,12 +9,10 @@
 using System.Globalization;
 using System.Security.Claims;
 using Dapper;
-using EnlaceComercialPro.Areas.Delegaciones.Controllers;
 using EnlaceComercialPro.Filters;
 using EnlaceComercialPro.Models;
 using EnlaceComercialPro.Modulos.Finanzas.Modelos;
 using EnlaceComercialPro.Modulos.Finanzas.Servicios;
-using EnlaceComercialPro.Security;
 using Microsoft.Data.SqlClient;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Http;

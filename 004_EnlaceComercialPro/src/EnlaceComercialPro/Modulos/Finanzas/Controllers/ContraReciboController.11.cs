@@ -30,6 +30,7 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
         /// other users must upload a PDF and can only act for the customer in their own clienteid
         /// claim.
         /// </summary>
+        [NonAction] // no route template in the source
         [HttpPost]
         public async Task<IActionResult> SubirYAnalizarPagos(
             IFormFile? archivoPdf,

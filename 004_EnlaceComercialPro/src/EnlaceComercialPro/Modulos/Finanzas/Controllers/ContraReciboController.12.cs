@@ -9,11 +9,6 @@
 using System.Security.Claims;
 using Dapper;
 using Microsoft.AspNetCore.Mvc;
-using CapaDatos.Servicios.ContraRecibo;
-using CapaDatos.Servicios.ProgramacionPago;
-using EnlaceSuite.Auditoria;
-using CapaDatos.Servicios.Firma;
-using EnlaceSuite.Shared.Services.Audit;
 
 namespace EnlaceComercialPro.Modulos.Finanzas.Controllers;
 
@@ -156,26 +151,6 @@ public partial class ContraReciboController : Controller
         }
     }
 
-    /// <summary>Valida que el usuario autenticado sea el usuario-autoridad del contrarecibo.
-    /// Internos siempre pasa.</summary>
-    private async Task<bool> UsuarioPuedeAccederCR(int idContraRecibo)
-    {
-        // Checked again here so the method gives the full rule even when it is called without the
-        // caller's own internal check.
-        if (EsInterno()) return true;
-        // The claim type is matched case-insensitively. A missing claim, a value that is not
-        // numeric, or a value at or below zero denies access before any query runs.
-        if (!long.TryParse(User.Claims.FirstOrDefault(c => string.Equals(c.Type, "IdInfoUsuario", StringComparison.OrdinalIgnoreCase))?.Value, out var idUsuario) || idUsuario <= 0)
-            return false;
-        const string sql = @"
-            SELECT ID_UsuarioAutoridad
-              FROM ContraRecibo WITH (NOLOCK)
-             WHERE id_ContraRecibo = @idContraRecibo";
-        using var conn = new Microsoft.Data.SqlClient.SqlConnection(_connectionString);
-        long? idAutoridad = await conn.QueryFirstOrDefaultAsync<long?>(sql, new { idContraRecibo });
-        // A missing row and a NULL authority both read as null, and both deny access.
-        return idAutoridad.HasValue && idAutoridad.Value == idUsuario;
-    }
 
     /// <summary>Descarga el PDF del contrarecibo por folio. Los externos sólo pueden
     /// descargar los contrarecibos de los que son usuario-autoridad.</summary>

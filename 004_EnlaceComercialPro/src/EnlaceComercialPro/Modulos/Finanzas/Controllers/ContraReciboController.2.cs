@@ -1,9 +1,7 @@
 using EnlaceComercialPro.Data;
 using EnlaceComercialPro.Filters;
-using EnlaceComercialPro.Modulos.Auditoria.Controllers;
 using EnlaceComercialPro.Modulos.Finanzas.Modelos;
 using EnlaceComercialPro.Modulos.Finanzas.Servicios;
-using EnlaceComercialPro.Modulos.Portal.Interfaces;
 using EnlaceComercialPro.Services;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Hosting;

@@ -248,7 +248,7 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
                         // same idUnico.
                         rutaPdf = Path.Combine(carpeta, $"{idUnico}-{Guid.NewGuid():N}.pdf");
 
-                        await File.WriteAllBytesAsync(rutaPdf, pdfBytes);
+                        await System.IO.File.WriteAllBytesAsync(rutaPdf, pdfBytes);
                     }
 
                     // The same object is stored as JSON and returned, so the saved record and the

@@ -10,7 +10,6 @@ using System.Security;
 namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
 {
     [Authorize]
-    [ApiController]
     [RequiresModule("MOD_CONTRARECIBOS", "MOD_FINANCIERO")]
     public partial class ContraReciboController : Controller
     {

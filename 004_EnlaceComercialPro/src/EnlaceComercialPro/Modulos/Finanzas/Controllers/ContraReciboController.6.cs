@@ -9,13 +9,13 @@
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.Data.SqlClient;
 using EnlaceComercialPro.Models;
-using EnlaceComercialPro.Modulos.Clientes.Repositories;
 using EnlaceComercialPro.Services;
 
 namespace EnlaceComercialPro.Modulos.Finanzas.Controllers;
 
 public partial class ContraReciboController : Controller
 {
+    [NonAction] // no route template in the source
     [HttpGet]
     public async Task<IActionResult> ObtenerContraRecibo(int idCliente, int mes, int anio)
     {
@@ -37,6 +37,7 @@ public partial class ContraReciboController : Controller
         }
     }
 
+    [NonAction] // no route template in the source
     [HttpGet]
     public async Task<IActionResult> ObtenerReporteContraRecibos(string? inicio, string? fin, int clienteId = 0)
     {
@@ -52,6 +53,7 @@ public partial class ContraReciboController : Controller
         return Ok(rawData.Select(x => (IDictionary<string, object>)x).ToList());
     }
 
+    [NonAction] // no route template in the source
     [HttpGet]
     public async Task<IActionResult> ObtenerSelectorClientes()
     {
@@ -87,6 +89,7 @@ public partial class ContraReciboController : Controller
     // Pagos de un contra-recibo: junta los pagos de BriteVex y los manuales.
     // Si una fuente falla se informa su error; si fallan ambas, 500.
     // -----------------------------------------------------------------------
+    [NonAction] // no route template in the source
     [HttpGet]
     public async Task<IActionResult> ObtenerPagosContraRecibo(int id)
     {
@@ -167,6 +170,7 @@ public partial class ContraReciboController : Controller
     // -----------------------------------------------------------------------
     // Ficha técnica del CFDI por folio.
     // -----------------------------------------------------------------------
+    [NonAction] // no route template in the source
     [HttpGet]
     public async Task<IActionResult> ObtenerFichaCfdi(string folio)
     {

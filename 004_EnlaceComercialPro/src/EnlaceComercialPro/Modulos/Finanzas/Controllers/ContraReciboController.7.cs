@@ -10,8 +10,6 @@
 using System.Diagnostics;
 using System.IO;
 using EnlaceComercialPro.Models;
-using EnlaceComercialPro.Modulos.Finanzas.Services;
-using EnlaceComercialPro.Modulos.Intranet.Services;
 using EnlaceComercialPro.Services;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.Data.SqlClient;

@@ -14,8 +14,6 @@ using System.Net;
 using System.Threading.Tasks;
 using EnlaceComercialPro.Filters;
 using EnlaceComercialPro.Models;
-using EnlaceComercialPro.Modulos.Gastos.Services;
-using EnlaceComercialPro.Models.Finance;
 using EnlaceComercialPro.Services;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.Data.SqlClient;
@@ -26,6 +24,7 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
 {
     public partial class ContraReciboController : Controller
     {
+        [NonAction] // no route template in the source
         public async Task<IActionResult> Edit(int id)
         {
             using var conn = new SqlConnection(_connectionString);
@@ -63,7 +62,7 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
             const string JSON_PROCESSOR_STEP = "";
             const string JINJA_STYLESHEET = "";
             string rutaPlantilla = Path.Combine(JSON_PROCESSOR_STEP, JINJA_STYLESHEET);
-            if (File.Exists(rutaPlantilla))
+            if (System.IO.File.Exists(rutaPlantilla))
             {
                 decimal totalGeneral = 0m;
                 var items = remisiones.Select((RemisionLinea l, int index) =>
@@ -100,7 +99,7 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
                 // below.
                 try
                 {
-                    string plantilla = await File.ReadAllTextAsync(rutaPlantilla);
+                    string plantilla = await System.IO.File.ReadAllTextAsync(rutaPlantilla);
                     string json = await Template.Parse(plantilla).RenderAsync(modelo);
                     return Content(json, "application/json");
                 }

@@ -6,7 +6,6 @@ using System.Data;
 using System.Diagnostics;
 using Microsoft.Data.SqlClient;
 using EnlaceComercialPro.Models;
-using EnlaceComercialPro.Extensions;
 using EnlaceComercialPro.Services;
 using MimeKit;
 using MailKit.Net.Smtp;
@@ -475,6 +474,7 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
             return (long)ancho * alto > MAX_PIXELES_IMAGEN;
         }
 
+        [NonAction] // route served by the fuller copy
         [HttpGet("/api/EnlaceComercialPro/buscar-registros")]
         public async Task<IActionResult> BuscarRegistros(
             [FromQuery] int? clienteId,
@@ -686,6 +686,7 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
             return Json(registro);
         }
 
+        [NonAction] // route served by the fuller copy
         [HttpGet("/api/EnlaceComercialPro/clientes")]
         [Filters.RequiresPermission("ContraRecibos", "Clientes")]
         public async Task<IActionResult> GetClientes([FromQuery] bool mostrarTodos = false)
@@ -702,6 +703,7 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
             catch (Exception ex) { return BadRequest(new { error = ex.Message }); }
         }
 
+        [NonAction] // route served by the fuller copy
         [HttpGet("/api/EnlaceComercialPro/facturas-pendientes")]
         public async Task<IActionResult> GetFacturasPendientes(int clienteId, [FromQuery] string inicio, [FromQuery] string fin)
         {
@@ -886,6 +888,7 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
             }
         }
 
+        [NonAction] // route served by the fuller copy
         [HttpGet("/api/EnlaceComercialPro/historial-pagos-recientes")]
         public async Task<IActionResult> GetHistorialPagosRecientes()
         {
@@ -908,6 +911,7 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
             return filas;
         }
 
+        [NonAction] // route served by the fuller copy
         [HttpGet("/api/EnlaceComercialPro/pagos-contrarecibo/{id}")]
         public async Task<IActionResult> GetPagosContraRecibo(int id)
         {

@@ -44,6 +44,7 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
         /// <summary>
         /// Registra la verificación de una factura asociada a un documento.
         /// </summary>
+        [NonAction] // no route template in the source
         public async Task<IActionResult> VerificarFactura(FacturaVerificacionRequest req)
         {
             if (req == null || req.IdDocumento <= 0)

@@ -17,26 +17,12 @@ using Dapper;
 using Scriban;
 using Scriban.Runtime;
 using Microsoft.Extensions.Logging;
-using EnlaceComercialPro.Classes;
 using EnlaceComercialPro.Data;
+using EnlaceComercialPro.Modulos.Finanzas.Datos;
 using EnlaceComercialPro.Filters;
 using EnlaceComercialPro.Models;
-using EnlaceComercialPro.Modulos.Compras.Services;
-using EnlaceComercialPro.Modulos.Configuracion.Models;
-using EnlaceComercialPro.Modulos.Configuracion.Services;
-using EnlaceComercialPro.Modulos.Finanzas.Services;
-using EnlaceComercialPro.Modulos.Inventario.Models;
-using EnlaceComercialPro.Modulos.Logistica.Services;
 using EnlaceComercialPro.Services;
-using EnlaceComercialPro.Services.Archivos;
-using EnlaceComercialPro.Services.Cfdi;
-using EnlaceComercialPro.Services.Compras;
-using EnlaceComercialPro.Services.Conciliacion;
-using EnlaceComercialPro.Services.Credito;
-using EnlaceComercialPro.Services.Sat;
 using EnlaceComercialPro.Services.Security;
-using EnlaceComercialPro.Services.Trazabilidad;
-using static EnlaceComercialPro.Data.DbHelper;
 
 namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
 {
@@ -61,6 +47,7 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
         //
         // Lista de facturas pendientes de pago.
         // ------------------------------------------------------------------
+        [NonAction] // route served by the fuller copy
         [HttpGet("/api/EnlaceComercialPro/facturas-pendientes-all")]
         public async Task<IActionResult> GetFacturasPendientes(
             [FromQuery] int? clienteId,
@@ -97,6 +84,7 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
         // Rate-limited (HeavyDownloadPolicy)
         // ------------------------------------------------------------------
         [EnableRateLimiting("HeavyDownloadPolicy")]
+        [NonAction] // route served by the fuller copy
         [HttpGet("/api/EnlaceComercialPro/descargar-paquete/{id}")]
         public async Task<IActionResult> DescargarPaquete(int id)
         {

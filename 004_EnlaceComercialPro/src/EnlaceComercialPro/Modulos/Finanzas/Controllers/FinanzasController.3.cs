@@ -28,10 +28,10 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
 {
     [Authorize(Policy = "Interno")]
     [RequiresPermission("ConsultarEstado.*", RolesAdicionales = "Finanzas")]
-    [ApiController]
     [RequiresModule("MOD_FINANZAS", "MOD_FINANCIERO")]
     public partial class FinanzasController : Controller
     {
+        [NonAction] // no route template in the source
         [HttpGet]
         public async Task<IActionResult> DescargarZipDocumentos(int id)
         {

@@ -11,7 +11,6 @@ using System.Text;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.Data.SqlClient;
 using Microsoft.Extensions.Logging;
-using EnlaceComercialPro.Modulos.Credenciales.Entidades;
 using EnlaceComercialPro.Modulos.Finanzas.Modelos;
 using EnlaceComercialPro.Modulos.Finanzas.Servicios;
 

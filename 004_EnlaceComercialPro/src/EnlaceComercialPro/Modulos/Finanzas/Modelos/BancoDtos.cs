@@ -23,6 +23,8 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Modelos
         public long? BusinessEntityID { get; set; }
         public long? ModuleID { get; set; }
         public string? XmlPath { get; set; }   // BelFileData.FilePath logico
+        public string? Xml { get; set; }
+        public string? Pdf { get; set; }
         public string? Uuid { get; set; }   // slot 32 guardado (sin segundo slot)
         public int Timbrada { get; set; }   // BelFinancialOperation.BEL_Timbrada
         public int EsRep { get; set; }      // 1 si la operación es un REP (sin UUID definitivo)

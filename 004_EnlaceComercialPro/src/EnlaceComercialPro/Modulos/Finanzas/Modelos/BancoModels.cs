@@ -25,6 +25,8 @@ public record ActualizarPagoRequest
     /// Has no initializer, so it is null unless the request supplies the list.
     /// </summary>
     public List<FacturaMini> NuevasFacturas { get; set; }
+    public string? FolioPago { get; set; }
+    public int IdContraRecibo { get; set; }
 }
 
 /// <summary>

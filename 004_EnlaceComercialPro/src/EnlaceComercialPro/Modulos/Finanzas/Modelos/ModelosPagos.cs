@@ -52,6 +52,18 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Modelos
         /// Kept as raw text and never parsed here, so its format is up to whoever reads it.
         /// </summary>
         public string? FechaPago { get; set; }
+
+        // Confirmation of a partial payment (ContraReciboController.2, confirmar-pago-parcial).
+        public long? IdDocumento { get; set; }
+        public string? NuevoFolioPago { get; set; }
+        public decimal MontoPago { get; set; }
+        public decimal MontoAplicar { get; set; }
+        public string? ReferenciaPago { get; set; }
+        public DateTime? FechaReporte { get; set; }
+        public string? RutaComprobante { get; set; }
+        public int NumeroPagoParcial { get; set; }
+        public decimal MontoPagadoOriginal { get; set; }
+        public List<string> Modulos { get; set; } = new();
     }
 
     public record DetalleFacturaPago

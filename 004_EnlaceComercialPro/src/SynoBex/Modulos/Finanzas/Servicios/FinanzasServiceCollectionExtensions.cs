@@ -24,6 +24,7 @@ public static class FinanzasServiceCollectionExtensions
         services.AddHostedService<MpRegistroCobroMonitor>();
 
         services.AddScoped<ContraReciboCorreoServicio>();
+        services.AddSingleton<ApiExtractorService>();
         services.AddScoped<IContraReciboService, ContraReciboService>();
 
         return services;
