@@ -14,8 +14,6 @@ using EnlaceComercialPro.Modulos.Asistencia.Modelos;
 using EnlaceComercialPro.Modulos.Asistencia.Servicios;
 using EnlaceComercialPro.Modulos.Personal.Servicios;
 using EnlaceComercialPro.Modulos.Plataforma.Servicios;
-using EnlaceComercialPro.Modulos.Plataforma.Servicios.Admin;
-using EnlaceComercialPro.Traduccion;
 using Dapper;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
@@ -27,7 +25,6 @@ using static EnlaceComercialPro.Modulos.Asistencia.Servicios.AsistenciaCalculo;
 using EnlaceComercialPro.Filters;
 
 namespace EnlaceComercialPro.Modulos.Asistencia.Controllers {
-    [Route("api/rrhh/asistencia"), ApiController, Authorize(Policy = "Interno"), EnlaceComercialPro.Modulos.Plataforma.Servicios.RequierePersonal, RequiresPermission("Nomina", "Empleados.Asistencia", "Empleados.AsistenciaConfig")]
     public partial class AsistenciaController : ControllerBase {
         // GET /acta?id=..&desde=..&hasta=..
         [HttpGet("acta")]

@@ -7,7 +7,7 @@
  * counters with a readable summary.
  */
 using Microsoft.AspNetCore.Mvc;
-using EnlaceComercialPro.Modulos.Asistencia.Services;
+using EnlaceComercialPro.Modulos.Asistencia.Servicios;
 using Microsoft.Data.SqlClient;
 
 namespace EnlaceComercialPro.Modulos.Asistencia.Controllers;

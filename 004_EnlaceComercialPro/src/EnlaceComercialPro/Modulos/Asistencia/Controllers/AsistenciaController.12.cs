@@ -8,13 +8,8 @@
  */
 using System.Security.Claims;
 using System.Security.Cryptography;
-using EnlaceComercialPro.Auth;
 using EnlaceComercialPro.Filters;
-using EnlaceComercialPro.Infra.App;
-using EnlaceComercialPro.Infra.Data;
-using EnlaceComercialPro.Infra.Mail;
 using EnlaceComercialPro.Modulos.Asistencia.Modelos;
-using EnlaceComercialPro.Modulos.EmailTurnos.Servicios;
 using EnlaceComercialPro.Modulos.Nomina.Servicios;
 using EnlaceComercialPro.Modulos.Plataforma.Servicios;
 using Microsoft.AspNetCore.Authorization;

@@ -21,11 +21,6 @@ using Microsoft.Extensions.Logging;
 
 namespace EnlaceComercialPro.Modulos.Asistencia.Controllers;
 
-[Route("api/rrhh/asistencia")]
-[ApiController]
-[Authorize(Policy = "Interno")]
-[RequiresPermission("Nomina", "Empleados.Asistencia", "Empleados.AsistenciaConfig")]
-[RequierePersonal]
 public partial class AsistenciaController : ControllerBase
 {
     // Descarga del fichero Atractiva de un trabajador: el contenido original o la versión

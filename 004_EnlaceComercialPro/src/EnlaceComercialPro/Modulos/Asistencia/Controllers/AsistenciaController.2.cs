@@ -19,6 +19,7 @@ using EnlaceComercialPro.Modulos.Plataforma.Controllers;
 using EnlaceComercialPro.Models;
 using EnlaceComercialPro.Services;
 using EnlaceComercialPro.Filters;
+using EnlaceComercialPro.Modulos.Plataforma.Datos;
 
 namespace EnlaceComercialPro.Modulos.Asistencia.Controllers;
 
@@ -36,7 +37,7 @@ public partial class AsistenciaController : ControllerBase
     /// ¿El empleado tiene un justificante importado de Comercial que cubra el día
     /// <paramref name="d"/>?
     /// </summary>
-    private static bool DeBritevex(NominaFija ctx, int expedienteId, DateTime d)
+    private static bool DeBritevex(ContextoGestion ctx, int expedienteId, DateTime d)
         => ctx.Justificantes.Any(j => j.Id == -1 && j.ExpedienteId == expedienteId && j.FechaInicio <= d && j.FechaFin >= d);
 
     public AsistenciaController(IConnectionStringAccessor cs, ICompanyContext empresa, IPersonalContext personal,
@@ -54,7 +55,7 @@ public partial class AsistenciaController : ControllerBase
     private string Usuario => User.Identity?.Name ?? "desconocido";
 
     /// <summary>¿Ya está creada la tabla de asistencia?</summary>
-    private static async Task<bool> TablaAsync(SqlConnection db) => await EsquemaDb.ExisteObjetoAsync(db, "rrhhChecadas");
+    private static async Task<bool> TablaAsync(SqlConnection db) => await db.ExisteObjetoAsync("rrhhChecadas");
 
     private IActionResult SinTabla() => StatusCode(503, new { mensaje =
         "El módulo de asistencia aún no está instalado en la base de datos. Ejecuta la actualización de la base de datos." });
@@ -69,14 +70,6 @@ public partial class AsistenciaController : ControllerBase
         return s.Length == 0 ? null : s.Length <= max ? s : s[..max];
     }
 
-    /// <summary>
-    /// Shares ManualCoreAsync with other callers, and the false flag selects this route's
-    /// behaviour.
-    /// </summary>
-    [HttpPost("manual")]
-    [ValidateAntiForgeryToken]
-    [RequiresPermission("Nomina", "Empleados.Asistencia")]
-    public Task<IActionResult> Manual([FromBody] ManualDto d) => ManualCoreAsync(d, false);
 
     private static string? NormalizarHorarioDias(string? raw, string dias, TimeSpan he, TimeSpan hs, int comida, out string? error)
     {

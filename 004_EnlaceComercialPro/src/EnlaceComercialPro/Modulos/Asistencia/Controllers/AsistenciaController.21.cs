@@ -8,14 +8,12 @@
 using System.Collections.Generic;
 using System.Linq;
 using System.Text.Json;
-using EnlaceComercialPro.Interfaces;
 using EnlaceComercialPro.Middleware;
 using EnlaceComercialPro.Modulos.Asistencia.Servicios;
 using EnlaceComercialPro.Modulos.Nomina.Controllers;
 using EnlaceComercialPro.Modulos.Nomina.Servicios;
 using EnlaceComercialPro.Modulos.Plataforma.Servicios;
 using EnlaceComercialPro.Services;
-using EnlaceSuite.Shared.Modelos;
 using EnlaceComercialPro.Filters;
 
 using Microsoft.AspNetCore.Authorization;

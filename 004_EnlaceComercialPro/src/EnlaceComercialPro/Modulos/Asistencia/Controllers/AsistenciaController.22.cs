@@ -15,7 +15,7 @@ using Microsoft.Extensions.Logging;
 using EnlaceComercialPro.Filters;
 using Dapper;
 using EnlaceComercialPro.Modulos.Plataforma.Servicios;
-using EnlaceComercialPro.Modulos.Asistencia.Models;
+using EnlaceComercialPro.Modulos.Asistencia.Modelos;
 #pragma warning disable CS8618
 
 namespace EnlaceComercialPro.Modulos.Asistencia.Controllers

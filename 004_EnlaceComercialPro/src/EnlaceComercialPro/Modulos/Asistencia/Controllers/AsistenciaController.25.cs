@@ -2,7 +2,6 @@ using System.Data.Common;
 using System.IO;
 using Dapper;
 using EnlaceComercialPro.Filters;
-using EnlaceComercialPro.Modulos.ControlEscolar.Helpers;
 using EnlaceComercialPro.Modulos.Plataforma.Servicios;
 using Microsoft.AspNetCore.Antiforgery;
 using Microsoft.AspNetCore.Authorization;

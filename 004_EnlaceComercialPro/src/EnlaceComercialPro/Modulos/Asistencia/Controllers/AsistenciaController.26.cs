@@ -8,7 +8,6 @@ using System.Security.Claims;
 using Dapper;
 using EnlaceComercialPro.Data;
 using EnlaceComercialPro.Filters;
-using EnlaceComercialPro.Modulos.Asistencia.Importadores;
 using EnlaceComercialPro.Modulos.Asistencia.Modelos;
 using EnlaceComercialPro.Modulos.Plataforma.Servicios;
 using EnlaceSuite.Shared;
@@ -32,7 +31,7 @@ public partial class AsistenciaController : ControllerBase
             // running the queries.
             if (!await TablaAsync(cn)) return SinTabla();
             var alcance = await AlcanceAsync(cn);
-            var filas = await EmpTurnoRow.ListarAsync(cn, expedienteId);
+            var filas = await SynoBex.Modulos.Asistencia.Datos.PersonalDatos.ConTurnoAsync(cn, expedienteId);
             // A null scope leaves every row in the list. Any other scope keeps only ids it
             // contains, so an empty scope returns an empty list.
             if (alcance != null) filas = filas.Where(x => alcance.Contains(x.Id)).ToList();

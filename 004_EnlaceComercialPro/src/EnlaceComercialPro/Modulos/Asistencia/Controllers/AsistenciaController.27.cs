@@ -14,7 +14,6 @@ using System.Linq;
 using System.Text.Json;
 using EnlaceComercialPro.Filters;
 using EnlaceComercialPro.Modulos.Asistencia.Servicios;
-using EnlaceComercialPro.Modulos.Atencion.Servicios;
 using EnlaceComercialPro.Modulos.Plataforma.Servicios;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Http.Features;

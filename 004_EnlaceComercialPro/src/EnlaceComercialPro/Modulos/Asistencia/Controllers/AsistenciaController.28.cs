@@ -15,9 +15,7 @@ using Microsoft.AspNetCore.Mvc;
 using EnlaceComercialPro.Filters;
 using EnlaceComercialPro.Modulos.Plataforma.Servicios;
 using EnlaceComercialPro.Modulos.Asistencia.Servicios;
-using EnlaceComercialPro.Modulos.Asistencia.Servicios.Checador;
-using EnlaceComercialPro.Modulos.Asistencia.Servicios.FaltasAcumuladas;
-using EnlaceComercialPro.Modulos.Shared.Servicios;
+using static EnlaceComercialPro.Modulos.Asistencia.Servicios.FaltasAcumuladas;
 using Microsoft.Data.SqlClient;
 using Microsoft.AspNetCore.Http;
 using Microsoft.Extensions.Configuration;
@@ -31,11 +29,6 @@ using System.Net.Http.Headers;
 namespace EnlaceComercialPro.Modulos.Asistencia.Controllers;
 
 /// <summary>Asistencia del módulo Nómina: las faltas por cierre se jalan de aquí.</summary>
-[Route("api/rrhh/asistencia")]
-[ApiController]
-[Authorize(Policy = "Interno")]
-[RequiresPermission("Nomina", "Empleados.Asistencia", "Empleados.AsistenciaConfig")]
-[RequierePersonal]
 public partial class AsistenciaController : ControllerBase
 {
     // ── Revisión de faltas recientes ──

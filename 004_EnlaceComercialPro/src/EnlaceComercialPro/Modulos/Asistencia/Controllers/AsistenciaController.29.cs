@@ -8,12 +8,9 @@
 using System.Data;
 using System.Data.Common;
 using Dapper;
-using EnlaceComercialPro.Configuration;
 using EnlaceComercialPro.Modulos.Plataforma.Servicios;
 using EnlaceComercialPro.Modulos.Asistencia.Servicios;
-using EnlaceComercialPro.Servicios.Ejecutores;
-using EnlaceComercialPro.Servicios.Gestion.ContextoServicios;
-using EnlaceComercialPro.Modulos.Asistencia.Models;
+using EnlaceComercialPro.Modulos.Asistencia.Modelos;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.Data.SqlClient;

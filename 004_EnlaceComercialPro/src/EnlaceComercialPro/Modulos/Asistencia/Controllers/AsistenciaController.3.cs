@@ -8,7 +8,6 @@
  * and admins and staff bypass every authorization check through SinAutorizacionManual. Swap logic
  * is passed to PermutaServicio, with controller callbacks for employee lookup and day persistence.
  */
-using EnlaceComercialPro.Security;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.Data.SqlClient;
 using System;
@@ -23,13 +22,8 @@ using EnlaceComercialPro.Filters;
 using EnlaceComercialPro.Modulos.Plataforma.Servicios;
 using EnlaceComercialPro.Modulos.Asistencia.Modelos;
 using EnlaceComercialPro.Modulos.Asistencia.Servicios;
-using EnlaceComercialPro.Modulos.Empresas.Servicios;
-using EnlaceComercialPro.Modulos.Empresas.Data;
-using EnlaceComercialPro.Modulos.Empresas.Modelos;
 using EnlaceComercialPro.Modulos.Nomina.Servicios;
 using EnlaceComercialPro.Modulos.Nomina.Controllers;
-using EnlaceComercialPro.Modulos.Calidad.Modelos.Nomina;
-using EnlaceComercialPro.Services.Cumplimiento;
 
 namespace EnlaceComercialPro.Modulos.Asistencia.Controllers
 {

@@ -23,11 +23,6 @@ using Microsoft.Extensions.Logging;
 
 namespace EnlaceComercialPro.Modulos.Asistencia.Controllers
 {
-    [Route("api/rrhh/asistencia")]
-    [ApiController]
-    [Authorize(Policy = "Interno")]
-    [RequiresPermission("Nomina", "Empleados.Asistencia", "Empleados.AsistenciaConfig")]
-    [RequierePersonal]
     public partial class AsistenciaController : ControllerBase
     {
         [HttpPost("config-rostro")]

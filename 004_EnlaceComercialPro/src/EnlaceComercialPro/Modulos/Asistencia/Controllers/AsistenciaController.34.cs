@@ -9,7 +9,6 @@
 using EnlaceComercialPro.Filters;
 using EnlaceComercialPro.Modulos.Nomina.Servicios;
 using EnlaceComercialPro.Modulos.Plataforma.Servicios;
-using EnlaceSuite.Shared.Origenes.TablasAuxiliares;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.Data.SqlClient;

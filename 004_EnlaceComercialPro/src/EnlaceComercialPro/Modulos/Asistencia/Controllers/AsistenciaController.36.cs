@@ -8,6 +8,7 @@
 using Dapper;
 using EnlaceComercialPro.Filters;
 using EnlaceComercialPro.Modulos.Asistencia.Datos;
+using SynoBex.Modulos.Asistencia.Datos;
 using EnlaceComercialPro.Modulos.Asistencia.Servicios;
 using EnlaceComercialPro.Modulos.Plataforma.Servicios;
 using EnlaceComercialPro.Modulos.Personal.Datos;
@@ -20,14 +21,6 @@ using System.Linq;
 
 namespace EnlaceComercialPro.Modulos.Asistencia.Controllers;
 
-[ApiController]
-[Route("api/rrhh/asistencia")]
-[Authorize(Policy = "Interno")]
-[RequiresPermission(
-    "Nomina",
-    "Empleados.Asistencia",
-    "Empleados.AsistenciaConfig")]
-[RequierePersonal]
 public partial class AsistenciaController : ControllerBase
 {
     [HttpPost("turno-guardar")]

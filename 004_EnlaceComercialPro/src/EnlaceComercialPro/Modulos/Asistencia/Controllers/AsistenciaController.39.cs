@@ -15,13 +15,21 @@ using Microsoft.Extensions.Logging;
 using EnlaceComercialPro.Filters;
 using EnlaceComercialPro.Modulos.Asistencia.Servicios;
 using EnlaceComercialPro.Modulos.Plataforma.Servicios;
-using EnlaceComercialPro.Modulos.Sesiones.Servicios;
 using EnlaceComercialPro.Services;
 
 namespace EnlaceComercialPro.Modulos.Asistencia.Controllers;
 
 public partial class AsistenciaController : ControllerBase
 {
+    /// <summary>
+    /// Shares ManualCoreAsync with other callers, and the false flag selects this route's
+    /// behaviour.
+    /// </summary>
+    [HttpPost("manual")]
+    [ValidateAntiForgeryToken]
+    [RequiresPermission("Nomina", "Empleados.Asistencia")]
+    public Task<IActionResult> Manual([FromBody] ManualDto d) => ManualCoreAsync(d, false);
+
     private async Task<IActionResult> ManualCoreAsync(ManualDto d, bool delEmpleado)
     {
         // The tipo is computed with d?. before the null check, so a null body reaches the

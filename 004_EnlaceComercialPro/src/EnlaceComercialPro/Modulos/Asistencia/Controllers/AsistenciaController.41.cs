@@ -22,11 +22,6 @@ using Microsoft.Extensions.Options;
 
 namespace EnlaceComercialPro.Modulos.Asistencia.Controllers
 {
-    [Route("api/rrhh/asistencia")]
-    [ApiController]
-    [Authorize(Policy = "Interno")]
-    [RequiresPermission("Nomina", "Empleados.Asistencia", "Empleados.AsistenciaConfig")]
-    [RequierePersonal]
     public partial class AsistenciaController : ControllerBase
     {
         /// <summary>JSON de la app móvil: el empleado registra un justificante propio, que queda siempre pendiente.</summary>

@@ -5,7 +5,6 @@
  * once and resolved day by day. The first failing check returns its message along with whichever
  * employees were already loaded, and a null error means the day list is complete.
  */
-using EnlaceComercialPro.Comun;
 using EnlaceComercialPro.Modulos.Asistencia.Modelos;
 using EnlaceComercialPro.Modulos.Asistencia.Servicios;
 using Microsoft.AspNetCore.Mvc;

@@ -33,11 +33,6 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Controllers;
 ///
 /// Día-solo a nivel <see cref="Celda"/>: en la hoja se imprimen solo <c>Entrada</c> y <c>Salida</c>.
 /// </summary>
-[ApiController]
-[Route("api/rrhh/asistencia")]
-[Authorize(Policy = "Interno")]
-[RequiresPermission("Nomina", "Empleados.Asistencia", "Empleados.AsistenciaConfig")]
-[RequierePersonal]
 public partial class AsistenciaController : ControllerBase
 {
     [HttpGet("{id:int}/cierre-firma/pdf")]

@@ -20,15 +20,8 @@ using EnlaceComercialPro.Modulos.Plataforma.Servicios;
 
 namespace EnlaceComercialPro.Modulos.Asistencia.Controllers;
 
-[ApiController]
-[Authorize(Policy = "Interno")]
-[RequiresPermission("Nomina", "Empleados.Asistencia", "Empleados.AsistenciaConfig")]
-[RequierePersonal]
-[Route("api/rrhh/asistencia")]
 public partial class AsistenciaController : ControllerBase
 {
-    private record RostroDto(bool Consentimiento, DateTime? ConsentimientoFecha,
-        long? ChecadaId, bool FotoExpediente, string? Foto);
 
     /// <summary>Captura o actualiza la foto y el rostro de un empleado. Exige el
     /// consentimiento biométrico (RRHH) y usa la foto operativa: una checada

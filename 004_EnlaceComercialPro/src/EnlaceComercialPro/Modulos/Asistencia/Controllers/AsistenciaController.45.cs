@@ -7,7 +7,6 @@
  */
 using System.Security.Claims;
 using System.Text.Json;
-using EnlaceComercialPro.Db;
 using EnlaceComercialPro.Filters;
 using EnlaceComercialPro.Modulos.Asistencia.Servicios;
 using EnlaceComercialPro.Modulos.Asistencia.Modelos;

@@ -3,7 +3,7 @@
  * Defaults come only from property initialisers, and two of them read constants from
  * SesionesAsistencia.
  */
-using EnlaceComercialPro.Modulos.Asistencia.Services;
+using EnlaceComercialPro.Modulos.Asistencia.Servicios;
 using Microsoft.AspNetCore.Mvc;
 
 namespace EnlaceComercialPro.Modulos.Asistencia.Controllers;

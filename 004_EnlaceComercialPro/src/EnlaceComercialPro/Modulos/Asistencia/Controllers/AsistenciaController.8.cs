@@ -15,7 +15,7 @@ using EnlaceComercialPro.Filters;
 using EnlaceComercialPro.Modulos.Asistencia.Modelos;
 using EnlaceComercialPro.Modulos.Asistencia.Servicios;
 using EnlaceComercialPro.Modulos.Nomina.Servicios;
-using EnlaceComercialPro.Servicios;
+using EnlaceComercialPro.Services;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.Data.SqlClient;
@@ -32,11 +32,6 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Controllers;
 ///   · asist_configuracion (catálogo de estados, editable por fila).
 ///   · asist_ajuste (clase + totales, solo ENCIMA del calculado).
 /// </summary>
-[Route("api/rrhh/asistencia")]
-[ApiController]
-[Authorize(Policy = "Interno")]
-[RequiresPermission("Nomina", "Empleados.Asistencia", "Empleados.AsistenciaConfig")]
-[Modulos.Plataforma.Servicios.RequierePersonal]
 public partial class AsistenciaController : ControllerBase
 {
     /// <summary>

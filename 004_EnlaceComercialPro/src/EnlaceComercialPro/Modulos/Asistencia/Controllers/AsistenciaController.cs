@@ -22,7 +22,6 @@ using Microsoft.Extensions.Caching.Memory;
 using Microsoft.Extensions.Configuration;
 using Microsoft.Extensions.Logging;
 using Microsoft.Playwright;
-using EnlaceSuite.Shared.Correo;
 using UglyToad.PdfPig;
 using UglyToad.PdfPig.Content;
 

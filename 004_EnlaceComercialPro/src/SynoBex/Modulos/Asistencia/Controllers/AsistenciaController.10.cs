@@ -10,11 +10,11 @@ using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.Data.SqlClient;
 using MiniExcelLibs;
-using SynoBex.Filters;
-using SynoBex.Modulos.Asistencia.Servicios;
-using SynoBex.Modulos.Plataforma.Servicios;
+using EnlaceComercialPro.Filters;
+using EnlaceComercialPro.Modulos.Asistencia.Servicios;
+using EnlaceComercialPro.Modulos.Plataforma.Servicios;
 
-namespace SynoBex.Modulos.Asistencia.Controllers;
+namespace EnlaceComercialPro.Modulos.Asistencia.Controllers;
 
 public partial class AsistenciaController : ControllerBase
 {

@@ -13,19 +13,15 @@ using Microsoft.AspNetCore.Mvc;
 using Microsoft.Data.SqlClient;
 using Microsoft.Extensions.FileProviders;
 using Microsoft.Extensions.Options;
-using SynoBex.Configuracion;
-using SynoBex.Modulos.Administracion.Servicios;
 using EnlaceComercialPro.Modulos.Asistencia.Modelos;
-using SynoBex.Modulos.Asistencia.Servicios;
-using SynoBex.Modulos.Asistencia.Servicios.Reconocimiento;
-using SynoBex.Modulos.Plataforma.Servicios;
+using EnlaceComercialPro.Modulos.Asistencia.Servicios;
+using EnlaceComercialPro.Modulos.Plataforma.Servicios;
 using SynoBex.Modulos.Nomina.Servicios;
 using Dapper;
-using SynoBex.Filters;
+using EnlaceComercialPro.Filters;
 using Scriban;
-using EnlaceSuite.Shared.Contratos;
 
-namespace SynoBex.Modulos.Asistencia.Controllers;
+namespace EnlaceComercialPro.Modulos.Asistencia.Controllers;
 
 public partial class AsistenciaController : ControllerBase
 {

@@ -7,13 +7,13 @@
  * and a generic message.
  */
 using SynoBex.Modulos.Asistencia.Datos;
-using SynoBex.Modulos.Asistencia.Servicios;
+using EnlaceComercialPro.Modulos.Asistencia.Servicios;
 using EnlaceSuite.Shared;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.Data.SqlClient;
 using Microsoft.Extensions.Logging;
 
-namespace SynoBex.Modulos.Asistencia.Controllers;
+namespace EnlaceComercialPro.Modulos.Asistencia.Controllers;
 
 public partial class AsistenciaController : ControllerBase
 {

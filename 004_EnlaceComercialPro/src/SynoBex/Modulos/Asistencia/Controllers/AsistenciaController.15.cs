@@ -10,23 +10,18 @@ using System.Net.Http.Json;
 using System.Security.Cryptography;
 using System.Text.Json;
 using System.Text.Json.Serialization;
-using SynoBex.Modulos.Plataforma.Servicios;
-using SynoBex.Modulos.Asistencia.Services;
-using SynoBex.Modulos.Plataforma.DTOs;
-using SynoBex.Modulos.Asistencia.DTOs;
-using SynoBex.Modulos.Asistencia.Entities;
-using SynoBex.Modulos.Asistencia.Data;
-using SynoBex.Modulos.Asistencia.Models;
-using SynoBex.Modulos.Asistencia.Workers;
+using EnlaceComercialPro.Modulos.Plataforma.Servicios;
+using EnlaceComercialPro.Modulos.Asistencia.Servicios;
+using EnlaceComercialPro.Modulos.Asistencia.Modelos;
 using Dapper;
 using SynoBex.Services;
-using SynoBex.Filters;
+using EnlaceComercialPro.Filters;
 using Microsoft.Data.SqlClient;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
 using SecurityClaims = System.Security.Claims;
 
-namespace SynoBex.Modulos.Asistencia.Controllers;
+namespace EnlaceComercialPro.Modulos.Asistencia.Controllers;
 
 public partial class AsistenciaController
 {

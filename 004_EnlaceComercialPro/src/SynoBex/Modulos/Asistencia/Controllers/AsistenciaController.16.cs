@@ -6,21 +6,16 @@
  * works out the linked employees, groups by centre and shift, and counts, and returns them as one
  * JSON object. Any exception is logged and answered with a 500.
  */
-using SynoBex.Filters;
+using EnlaceComercialPro.Filters;
 using EnlaceComercialPro.Modulos.Asistencia.Modelos;
-using SynoBex.Modulos.Plataforma.Servicios;
+using EnlaceComercialPro.Modulos.Plataforma.Servicios;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.Extensions.Logging;
 using System.Data;
 
-namespace SynoBex.Modulos.Asistencia.Controllers;
+namespace EnlaceComercialPro.Modulos.Asistencia.Controllers;
 
-[Route("api/rrhh/asistencia")]
-[ApiController]
-[Authorize(Policy = "Interno")]
-[RequiresPermission("Nomina", "Empleados.Asistencia", "Empleados.AsistenciaConfig")]
-[RequierePersonal]
 public partial class AsistenciaController : ControllerBase
 {
     /// <summary>

@@ -12,12 +12,12 @@ using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Http;
 using Microsoft.AspNetCore.Mvc;
 using Dapper;
-using SynoBex.Filters;
-using SynoBex.Modulos.Plataforma.Servicios;
+using EnlaceComercialPro.Filters;
+using EnlaceComercialPro.Modulos.Plataforma.Servicios;
 using Microsoft.AspNetCore.StaticFiles;
 using System.Net.Http.Headers;
 
-namespace SynoBex.Modulos.Asistencia.Controllers
+namespace EnlaceComercialPro.Modulos.Asistencia.Controllers
 {
     public partial class AsistenciaController : ControllerBase
     {

@@ -9,14 +9,14 @@
  */
 using System.Data;
 using Dapper;
-using SynoBex.Models;
+using EnlaceComercialPro.Models;
 using SynoBex.Modulos.Asistencia.Datos;
-using SynoBex.Modulos.Asistencia.Servicios;
+using EnlaceComercialPro.Modulos.Asistencia.Servicios;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.Data.SqlClient;
 using Microsoft.Extensions.Logging;
 
-namespace SynoBex.Modulos.Asistencia.Controllers;
+namespace EnlaceComercialPro.Modulos.Asistencia.Controllers;
 
 public partial class AsistenciaController : ControllerBase
 {
@@ -58,15 +58,15 @@ public partial class AsistenciaController : ControllerBase
             await db.OpenAsync();
 
             // Validaciones previas al cambio.
-            if (turnoId != null && !await Datos.CatalogoTurnosDatos.ExisteActivoAsync(db, turnoId.Value))
+            if (turnoId != null && !await TurnosDatos.ExisteActivoAsync(db, turnoId.Value))
                 return BadRequest(new { mensaje = "El turno elegido no existe o está inactivo." });
 
             // Checked once and passed unchanged to every per-employee change.
-            bool horariosCompletos = await SchemaSql.ColumnaExisteAsync(db, "TurnoHorarios", "HorariosCompletos");
+            bool horariosCompletos = await Modulos.Plataforma.Datos.EsquemaDatos.ExisteColumnaAsync(db, "TurnoHorarios", "HorariosCompletos");
             // Only records returned here are processed or counted; ids it does not return vanish
             // from every total.
             List<(int ExpedienteId, string? Nombre, int? TurnoActual, int? GrupoId, DateTime? DesdeActual)> empleados =
-                await Datos.PersonalDatos.FechasCierreMasivoPorExpedienteAsync(db, expedientes);
+                await PersonalDatos.ParaAsignarTurnoAsync(db, expedientes);
             var omitidos = new List<string>();
             int aplicados = 0, sinCambio = 0;
 
@@ -81,7 +81,7 @@ public partial class AsistenciaController : ControllerBase
             }
 
             // Null when no shift was chosen, so no employee is filtered by group.
-            int? grupoTurno = turnoId != null ? await Datos.CatalogoTurnosDatos.GrupoDelTurnoAsync(db, turnoId.Value) : null;
+            int? grupoTurno = turnoId != null ? await TurnosDatos.CentroDeAsync(db, turnoId.Value) : null;
             var fueraDeGrupo = new List<string>();
 
             // If an exception leaves the try before commit, disposing this transaction rolls back
@@ -127,7 +127,7 @@ public partial class AsistenciaController : ControllerBase
     private async Task<string?> ValidarExpedienteAsync(SqlConnection db, int expedienteId, DateTime fecha, IDbTransaction? tx = null)
     {
         var dia = fecha.Date;
-        var ficha = await Datos.PersonalDatos.ParaBajaAsync<FichaPersonal>(db, expedienteId, tx);
+        var ficha = await PersonalDatos.ParaBajaAsync<FichaPersonal>(db, expedienteId, tx);
         if (ficha == null) return null;
         var nombre = string.IsNullOrWhiteSpace(ficha.Nombre) ? "(sin nombre)" : ficha.Nombre.Trim();
         if (ficha.FechaIngreso is DateTime ingreso && dia < ingreso.Date)

@@ -2,14 +2,12 @@
  * Splits d0 to d1 into Monday-to-Sunday blocks, clipped at both ends; yields nothing when d0 is
  * after d1.
  */
-using SynoBex.Filters;
-using SynoBex.Modulos.Admin.Utilidades.CsvBatch;
-using SynoBex.Modulos.Admin.Utilidades.CsvBatch.XlsConverter;
+using EnlaceComercialPro.Filters;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.Data.SqlClient;
 
-namespace SynoBex.Modulos.Asistencia.Controllers
+namespace EnlaceComercialPro.Modulos.Asistencia.Controllers
 {
     public partial class AsistenciaController : ControllerBase
     {

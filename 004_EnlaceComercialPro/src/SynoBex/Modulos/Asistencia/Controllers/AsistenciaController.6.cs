@@ -13,14 +13,14 @@ using Microsoft.AspNetCore.Mvc;
 using Microsoft.Data.SqlClient;
 using Microsoft.Extensions.Logging;
 
-namespace SynoBex.Modulos.Asistencia.Controllers;
+namespace EnlaceComercialPro.Modulos.Asistencia.Controllers;
 
 public partial class AsistenciaController : ControllerBase
 {
     // ------------------------------ Consulta semanal ------------------------------
 
     [HttpGet("semana")]
-    public async Task<IActionResult> Semana(DateTime? fecha, int? tipo, int? centro)
+    public async Task<IActionResult> SemanaConsulta(DateTime? fecha, int? tipo, int? centro)
     {
         try
         {

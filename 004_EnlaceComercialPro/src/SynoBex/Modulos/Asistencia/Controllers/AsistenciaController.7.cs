@@ -11,22 +11,17 @@ using System.Security.Cryptography;
 using System.Text.Json;
 using System.Text.Json.Serialization;
 using Dapper;
-using SynoBex.Modulos.Plataforma.Servicios;
-using SynoBex.Filters;
+using EnlaceComercialPro.Modulos.Plataforma.Servicios;
+using EnlaceComercialPro.Filters;
 using SynoBex.Modulos.Plataforma.Controllers;
-using SynoBex.Modulos.Asistencia.Servicios;
-using SynoBex.Modulos.Asistencia.Procesador;
+using EnlaceComercialPro.Modulos.Asistencia.Servicios;
 using EnlaceComercialPro.Modulos.Asistencia.Modelos;
-using SynoBex.Modulos.Plataforma.Modelos;
-using SynoBex.Modulos.Plataforma.Modelos.Api;
-using SynoBex.Modulos.Plataforma.Servicios.Telemetria;
-using SynoBex.Modulos.Plataforma.Servicios.Aprendizajes;
-using SynoBex.Modulos.Plataforma.Servicios.Correo;
+using EnlaceComercialPro.Modulos.Plataforma.Modelos;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Http;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.Data.SqlClient;
-namespace SynoBex.Modulos.Asistencia.Controllers;
+namespace EnlaceComercialPro.Modulos.Asistencia.Controllers;
 
 public partial class AsistenciaController : ControllerBase
 {

@@ -2,14 +2,14 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using System.Threading.Tasks;
-using SynoBex.Filters;
-using SynoBex.Modulos.Asistencia.Servicios;
-using SynoBex.Modulos.Plataforma.Servicios;
+using EnlaceComercialPro.Filters;
+using EnlaceComercialPro.Modulos.Asistencia.Servicios;
+using EnlaceComercialPro.Modulos.Plataforma.Servicios;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.Extensions.DependencyInjection;
 using Microsoft.Extensions.Logging;
 
-namespace SynoBex.Modulos.Asistencia.Controllers;
+namespace EnlaceComercialPro.Modulos.Asistencia.Controllers;
 
 public partial class AsistenciaController : ControllerBase
 {

@@ -5,11 +5,11 @@
  * to fill in, next to a "Datos Ejemplo" sheet of sample codes.
  */
 using EnlaceComercialPro.Modulos.Asistencia.Modelos;
-using SynoBex.Servicios;
+using EnlaceComercialPro.Services;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.Data.SqlClient;
 
-namespace SynoBex.Modulos.Asistencia.Controllers
+namespace EnlaceComercialPro.Modulos.Asistencia.Controllers
 {
     public partial class AsistenciaController : ControllerBase
     {
