@@ -138,6 +138,13 @@ public static class Arranque
         services.AddSingleton<ActiveSessionService>();
         services.AddSingleton<IEmpresaDiscoveryService, EmpresaDiscoveryService>();
         services.AddScoped<CuentaServicio>();
+        services.AddScoped<MovilLoginServicio>();
+        services.AddScoped<MovilAdminServicio>();
+        services.AddSingleton<NominaBasePortal>();
+        services.AddSingleton<ActivadorComercial>();
+        services.AddScoped<CentroEmpresasServicio>();
+        services.AddScoped<EstadoSdkServicio>();
+        services.Configure<Microsoft.AspNetCore.Mvc.Razor.RazorViewEngineOptions>(o => o.ViewLocationExpanders.Add(new PlataformaViewLocationExpander()));
         services.AddScoped<IPushService, PushService>();
         services.AddScoped<INotificacionesService, NotificacionesService>();
         services.AddScoped<LicenciaEstadoServicio>();

@@ -1,11 +1,11 @@
 namespace EnlaceComercialPro.Services
 {
-    public interface IConnectionStringAccessor
+    public partial interface IConnectionStringAccessor
     {
         /// <summary>
         /// Supplies a connection string through a method call rather than a property like
         /// ICompanyContext.
         /// </summary>
-        string GetConexionZALSAZO();
+        string GetConexionZALSAZO() => GetConexionIBC();
     }
 }

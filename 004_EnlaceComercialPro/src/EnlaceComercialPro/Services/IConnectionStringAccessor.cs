@@ -3,7 +3,7 @@
  */
 namespace EnlaceComercialPro.Services
 {
-    public interface IConnectionStringAccessor
+    public partial interface IConnectionStringAccessor
     {
         string GetConexionIBC();
     }

@@ -42,6 +42,12 @@ public sealed class MovilApkMeta
     public string? Notas      { get; set; }
     public bool   Obligatoria { get; set; }
     public long   Tamano      { get; set; }
+
+    public static MovilApkMeta? Leer(IConfiguration cfg) => MovilDist.Leer(cfg);
+    public static string? RutaApk(IConfiguration cfg, MovilApkMeta m) => MovilDist.RutaApk(cfg, m);
+    /// <summary>Public address of the portal (AppSettings:BaseUrl), else the address the request came to.</summary>
+    public static string UrlBase(HttpRequest req, IConfiguration cfg)
+        => string.IsNullOrWhiteSpace(cfg["AppSettings:BaseUrl"]) ? $"{req.Scheme}://{req.Host}{req.PathBase}" : cfg["AppSettings:BaseUrl"]!;
 }
 
 /// <summary>Auto-actualización: lee version.json de la carpeta de distribución móvil.</summary>

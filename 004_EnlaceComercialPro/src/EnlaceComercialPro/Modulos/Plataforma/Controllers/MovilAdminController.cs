@@ -42,7 +42,7 @@ public class MovilAdminController : Controller
     /// Built fresh on every call so each service operation carries the current user, profile and
     /// company. An anonymous identity falls back to "—" as the name.
     /// </summary>
-    private ContextoMovilAdmin Ctx() => new(User.Identity?.Name ?? "—", HttpContext.GetPerfilId(), Empresa);
+    private ContextoMovilAdmin Ctx() => new(User.Identity?.Name ?? "—", HttpContext.Connection.RemoteIpAddress?.ToString() ?? "", Empresa);
 
     /// <summary>
     /// Logs the exception with the operation name, but the client gets only the fixed message, so

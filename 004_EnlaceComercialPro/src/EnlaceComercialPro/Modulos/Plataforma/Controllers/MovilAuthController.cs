@@ -40,7 +40,7 @@ public class MovilAuthController : ControllerBase
             // Started before the service call, so the elapsed time includes the whole sign-in
             // attempt.
             var retraso = Stopwatch.StartNew();
-            var ip = HttpContext.Connection.RemoteIpAddress;
+            var ip = HttpContext.Connection.RemoteIpAddress?.ToString() ?? "";
             var r = await _svc.LoginAsync(req, ip);
 
             // Respuesta uniforme ante cualquier error: se completa un retraso
@@ -60,7 +60,7 @@ public class MovilAuthController : ControllerBase
             {
                 ok = true, token = r.Token,
                 usuario = new { usuario = i.Usuario, nombre = i.Nombre, rol = i.Rol },
-                empresas = Empresas(i), empresaDefault = i.EmpresaDefault, modulos = i.Modulos
+                empresas = Empresas(i), empresaDefault = i.EmpresaDefault, modulos = MovilLoginServicio.Modulos(i)
             });
         }
         catch (Exception ex)
@@ -103,7 +103,7 @@ public class MovilAuthController : ControllerBase
             {
                 ok = true,
                 usuario = new { usuario = i.Usuario, nombre = i.Nombre, rol = i.Rol },
-                empresas = Empresas(i), empresaDefault = i.EmpresaDefault, modulos = i.Modulos,
+                empresas = Empresas(i), empresaDefault = i.EmpresaDefault, modulos = MovilLoginServicio.Modulos(i),
                 empresaActiva = HttpContext.Items.TryGetValue("config-acceso", out var c1) ? c1 as string : null
             });
         }

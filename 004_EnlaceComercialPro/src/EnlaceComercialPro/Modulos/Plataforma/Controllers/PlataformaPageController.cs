@@ -33,6 +33,7 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
         /// under the prefix.
         /// </summary>
         [HttpGet("/")]
+        [NonAction]
         public IActionResult RedireccionRaiz()
             => User.Identity?.IsAuthenticated == true
                ? Redirect("~/api/EnlaceComercialPro/Inicio")
@@ -128,7 +129,7 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
         public IActionResult VistaSalud()
         {
             ViewData["Active"] = "Estado SDK";
-            return View();
+            return View("salud");
         }
 
         [Authorize(Policy = "Interno")]

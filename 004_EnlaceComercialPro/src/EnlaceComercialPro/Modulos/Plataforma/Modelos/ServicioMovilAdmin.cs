@@ -28,6 +28,10 @@ public sealed record ResultadoMovilAdmin(
 
     public static ResultadoMovilAdmin NoExiste(string mensaje)
         => new(StatusCodes.Status404NotFound, false, mensaje);
+
+    public static ResultadoMovilAdmin Exito(string mensaje) => Listo(mensaje);
+
+    public static ResultadoMovilAdmin Falla(string mensaje, int estado = StatusCodes.Status200OK) => new(estado, false, mensaje);
 }
 
 /// <summary>

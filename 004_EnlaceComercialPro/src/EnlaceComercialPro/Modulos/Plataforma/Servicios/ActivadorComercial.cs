@@ -169,7 +169,7 @@ public sealed class ActivadorComercial
             };
             var svc = await _servicios.CreateAsync(new BridgeServiceManager.CreateServiceOptions(
                 r.ServiceName, $"Bridge {s.DbName}", BinarioBridge, "Principal", s.DbName,
-                KeepFirewall: true, ExtraProcessEnvironment: entorno));
+                EnvVars: entorno));
             // The service's own audit steps are copied in before the Ok check, so they appear even
             // when creation fails.
             r.Pasos.AddRange(svc.StepsAudit);
@@ -191,7 +191,7 @@ public sealed class ActivadorComercial
             // in ErrorTablas, and the company is still activated.
             if (!string.IsNullOrWhiteSpace(s.ConexionTablas))
             {
-                var tablas = EcpSchemaInstaller.Install(s.ConexionTablas);
+                var tablas = EcpSchemaInstaller.TryInstall(s.ConexionTablas);
                 r.TablasListas = tablas.Ok;
                 r.Scripts = tablas.ScriptsApplied;
                 if (tablas.Ok)

@@ -480,7 +480,7 @@ public sealed class CentroEmpresasServicio
         {
             // Maintenance starts before any session is closed; minutos goes straight into
             // TimeSpan.FromMinutes.
-            var mant = NominaMantenimiento.Iniciar(e.Db, TimeSpan.FromMinutes(minutos), usuario);
+            var mant = NominaMantenimiento.Iniciar(e.Db, minutos, usuario);
             _log.LogInformation("Centro.Liberar: {Usuario} — {Db} hasta {Hasta}", usuario, e.Db, mant.Hasta);
             // Sessions are read only after this 2 s pause, so any that end within it are neither
             // listed nor closed.

@@ -26,6 +26,9 @@ public sealed class MovilAdminServicio
     public MovilAdminServicio(IConnectionStringAccessor cs, IConfiguration cfg)
     { _cs = cs; _cfg = cfg; }
 
+    /// <summary>Portfolio managers of the panel: the admin roles of the app.</summary>
+    public static bool EsCartera(string rol) => EnlaceComercialPro.Services.Movil.MovilAuthDefaults.EsAdmin(rol);
+
     /// <summary>
     /// Both factories return new, unopened connections that the caller disposes through await
     /// using. BitacoraEnlaceAsync, AgentesAsync and DispositivosAsync pass them to the repository
@@ -51,7 +54,7 @@ public sealed class MovilAdminServicio
         var filas = await MovilAdminRepositorio.ListarUsuariosAsync(c, ctx.Empresa);
         // The role filter runs in memory after the whole company list is loaded. For example, Rol
         // 3 with EsInterno 0 is dropped, while Rol 3 with EsInterno 1 is kept.
-        return filas.Where(u => u.Rol == 7 || u.EsInterno == 1).ToList();
+        return filas.Where(u => u.Rol == "7" || u.EsInterno == true).ToList();
     }
 
     /// <summary>Agentes de ventas (SAP OSLP).</summary>

@@ -288,7 +288,7 @@ public sealed class MovilLoginServicio
             LoginLockout.MarcarSesion(holder.IdUsuario);
             await MovilAuth.AuditoriaAsync(holder.Db, usuarioIn, nsj.dltz(17225), MovilAuth.DetalleDispositivo(devId, req?.Modelo, req?.AppVersion), ip);
 
-            return ResultadoLoginMovil.Ok(token, info);
+            return ResultadoLoginMovil.Exito(token, info);
         }
         finally
         {

@@ -72,6 +72,13 @@ public sealed class NominaBasePortal
     private readonly IConfiguration _cfg;
     private readonly ILogger<NominaBasePortal> _log;
 
+    /// <summary>After maintenance: the pooled connections this process holds on the portal base's server are let go.</summary>
+    public static void Soltar(string servidorCs, string db, ILogger log)
+    {
+        SqlConnection.ClearPool(new SqlConnection(servidorCs));
+        log.LogInformation("Base del portal de {Db} soltada", db);
+    }
+
     public NominaBasePortal(NominaConnection conn, CentroEmpresas centro, NominaSchemaProvisioner prov, IConfiguration cfg, ILogger<NominaBasePortal> log)
     {
         _conn = conn;

@@ -71,6 +71,9 @@ public class NominaConnection
     /// <summary>Cualquier BD de la instancia.</summary>
     public string Servidor(string catalogo = "master") => Conexion(catalogo);
 
+    /// <summary>Forgets what this process remembers of the base (its schema check), so the next use looks again.</summary>
+    public static void Olvidar(string db) => PersonalSchema.Olvidar(db);
+
     public static string BasePortalDe(string db)
     {
         // Returns null for a blank name, and also when NominaBasesPortal.Actual is not set.

@@ -42,6 +42,8 @@ public static class NominaMantenimiento
 
     public static bool Activo(string db) => Estado(db) is not null;
 
+    public static Info? Consultar(string db) => Estado(db);
+
     public static Info Iniciar(string db, int minutos, string usuario)
     {
         // The length is clamped to 5–1440 minutes: asking for 2 gives 5 minutes, and 3000 gives

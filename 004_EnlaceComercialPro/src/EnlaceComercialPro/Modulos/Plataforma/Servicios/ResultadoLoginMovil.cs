@@ -14,6 +14,8 @@ public sealed record ResultadoLoginMovil(
     public static ResultadoLoginMovil Falla(string mensaje, bool requiere2fa = false) =>
         new(false, mensaje, requiere2fa, null, null);
 
+    public static ResultadoLoginMovil Error(string mensaje, bool requiere2fa = false) => Falla(mensaje, requiere2fa);
+
     /// <summary>Atajo para login exitoso con JWT.</summary>
     public static ResultadoLoginMovil Exito(string token, MovilUsuarioInfo info) =>
         new(true, "", false, token, info);
