@@ -78,7 +78,7 @@ public class ExtensionDistController : ControllerBase
         var meta = ExtensionDist.Cargar(_config);
         if (meta?.file is null) return NotFound();
         // Revocar = cambiar el secreto: cualquier URL cacheada de la CRX vieja devuelve 404.
-        if (!string.Equals(file, meta.file, StringComparison.Ordinal)) return NotFound();
+        if (!string.Equals(file + ".crx", meta.file, StringComparison.Ordinal)) return NotFound();
 
         var rutaCrx = Path.Combine(ExtensionDist.Dir(_config), meta.file);
         // Metadata can name a file that is no longer on disk, so existence is checked before

@@ -9,7 +9,7 @@ using System;
 using System.Threading.Tasks;
 using Dapper;
 using EnlaceComercialPro.Modulos.Crm.Servicios.Outbox;
-using EnlaceSuite.Shared.Db;
+using EnlaceComercialPro.Services.Crm;
 using Microsoft.Extensions.Logging;
 
 namespace EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Notificaciones

@@ -8,6 +8,8 @@ using System.Net;
 using System.Text;
 using Dapper;
 using EnlaceComercialPro.Modulos.Crm.Servicios.Outbox;
+using EnlaceComercialPro.Modulos.Plataforma.Servicios;
+using EnlaceComercialPro.Services;
 using EnlaceComercialPro.Services.Crm;
 
 namespace EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Notificaciones;
@@ -25,6 +27,53 @@ public partial class HelpDeskMailService
     private static string MensajeParaCorreo(string? s) => HtmlMultilinea(s);
     private Task<string> ObtenerPieHtmlAsync(int idTicket) => TokenRecuperacionAsync(idTicket);
     private static string BloquePie(string link) => Link(link);
+
+    // Names the pieces .2, .3 and the SynoBex piece give the same fields and helpers.
+    private IPlantillaCorreoService _templatesRepo => _plantillas;
+    private ICrmDbContext _conectorLocal => _db;
+    private ICrmDbContext _dbManager => _db;
+    private ILogger<HelpDeskMailService> _loggerLocal => _log;
+    private IOutboxService _outboxService => _outbox;
+    private INotificacionesService _notificaciones => _notif;
+    private INotificacionesService _notificacionesService => _notif;
+    private CorreoHelpDesk _mailService => new(_plantillas, _smtp);
+    private const string KeyNotificarCreacion = HelpDeskNotificador.EvAlta;
+    private const string SOPORTE_MODULO = "helpdesk";
+    private const string SOPORTE_SOLICITUDES_CLAVE = "ticket";
+    private static string EscapeHtml(string? s) => Html(s);
+    private static string EscaparHtml(string? s) => Html(s);
+    private Task<string> ObtenerPieCorreoAsync(int idTicket) => ObtenerPieHtmlAsync(idTicket);
+    private static string PieCorreoHtml(string link) => Link(link);
+    private Task<bool> NotificacionesHabilitadasAsync() => AvisosInternosActivosAsync();
+    private Task<bool> DebeNotificarAgentesAsync() => AvisosInternosActivosAsync();
+    private Task<List<string>> ObtenerCorreosSoporteAsync() => ObtenerDestinatariosAdminAsync();
+    private Task<List<string>> ObtenerDestinatariosAgentesAsync() => ObtenerDestinatariosAdminAsync();
+    private Task<(string, string, string, string)?> ObtenerResumenTicketAsync(int idTicket) => ObtenerDatosTicketAsync(idTicket);
+
+    /// <summary>Subject, requester name, requester address (account first, then the ticket's contact) and subject again as the notice text (the survey's recipient query).</summary>
+    private async Task<(string, string, string, string)?> ObtenerDatosTicketAsync(int idTicket)
+    {
+        using var conn = _db.OpenConnection();
+        var datos = await conn.QueryFirstOrDefaultAsync<dynamic>(@"
+                SELECT u.email, t.EmailContacto AS email_contacto, u.nombre_completo, t.Asunto
+                FROM soporte.Tickets t
+                JOIN dbo.usuarios u ON u.IdUsuario = t.IdUsuarioCreador
+                WHERE t.IdTicket = @id", new { id = idTicket });
+        if (datos == null) return null;
+        string email = ((string?)datos.email ?? "").Trim();
+        string destinatario = !string.IsNullOrWhiteSpace(email) ? email : ((string?)datos.email_contacto ?? "").Trim();
+        string asunto = (string?)datos.Asunto ?? "";
+        return (asunto, (string?)datos.nombre_completo ?? "", destinatario, asunto);
+    }
+
+    /// <summary>The template checks and the direct send the pieces call through one field.</summary>
+    private sealed class CorreoHelpDesk(IPlantillaCorreoService plantillas, SmtpEmailService smtp)
+    {
+        public Task<bool> DebeEnviarAsync(string evento, string? empresa) => plantillas.DebeEnviarAsync(evento, empresa);
+        public Task<(string Asunto, string Cuerpo)?> RenderAsync(string evento, object modelo, string? empresa) => plantillas.RenderAsync(evento, modelo, empresa);
+        public Task<bool> EnviarConCuentaOSistemaAsync(int? idCliente, string destinatario, string asunto, string cuerpoHtml)
+            => smtp.EnviarConCuentaOSistemaAsync(idCliente, destinatario, asunto, cuerpoHtml);
+    }
 
     public Task EnviarAcuseAltaAsync(int idTicket) => NotificarTicketCreadoAsync(idTicket);
 
