@@ -110,16 +110,6 @@ namespace EnlaceComercialPro.Modulos.Compras.Controllers
             }
         }
 
-        /// <summary>
-        /// Liga una factura a la OC (POST /api/Integracion/ligar-oc).
-        /// </summary>
-        [HttpPost("ligar-oc")]
-        [ValidateAntiForgeryToken]
-        [EnableRateLimiting("HeavyOpPolicy")]
-        [RequestSizeLimit(2_000_000)]
-        public Task<IActionResult> LigarFacturaAOC([FromBody] JsonElement body)
-            => LigarFacturaAOCCore(body);
-
         /// <summary>SQL-safe sólo letras/dígitos/underscore (el nombre real de
         /// la BD se concatena, no se parametriza).</summary>
         private static bool DbNameOk(string s)

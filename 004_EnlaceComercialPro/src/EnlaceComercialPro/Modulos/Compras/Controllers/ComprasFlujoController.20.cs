@@ -13,11 +13,6 @@ using System.Globalization;
 
 namespace EnlaceComercialPro.Modulos.Compras.Controllers
 {
-    [ApiController]
-    [Authorize(Policy = "Interno")]
-    [Route("api/compras-flujo")]
-    [RequiresModule("MOD_PROVEEDORES", new string[] { "MOD_SDK_ERP", "MOD_COMERCIAL" })]
-    [RequiresPermission(new string[] { "ComprasFlujo.*" })]
     public partial class ComprasFlujoController : ControllerBase
     {
         [HttpGet("ultimas")]

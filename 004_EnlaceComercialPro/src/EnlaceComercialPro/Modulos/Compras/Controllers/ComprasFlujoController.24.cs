@@ -11,6 +11,10 @@ namespace EnlaceComercialPro.Modulos.Compras.Controllers
     public partial class ComprasFlujoController : ControllerBase
     {
         [HttpPost("ligar-factura-aoc")]
+        [HttpPost("ligar-oc")]
+        [ValidateAntiForgeryToken]
+        [Microsoft.AspNetCore.RateLimiting.EnableRateLimiting("HeavyOpPolicy")]
+        [RequestSizeLimit(2_000_000)]
         public async Task<IActionResult> LigarFacturaAOC([FromBody] JsonElement body)
         {
             var path = ReqPath();

@@ -5,15 +5,10 @@
  */
 using System.Net.Http.Headers;
 using System.Text.Json;
-using EnlaceComercialPro.Endpoints.Misc.Helpers;
 using EnlaceComercialPro.Filters;
 using EnlaceComercialPro.Services;
-using EnlaceComercialPro.Services.Facturacion;
-using EnlaceComercialPro.Services.Mail;
-using EnlaceComercialPro.Services.Compras;
 using EnlaceComercialPro.Modulos.Facturacion;
 using EnlaceComercialPro.Modulos.Compras.Servicios;
-using EnlaceComercialPro.Stamping;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.Data.SqlClient;

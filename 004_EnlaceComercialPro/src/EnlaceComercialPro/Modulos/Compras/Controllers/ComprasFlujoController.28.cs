@@ -13,7 +13,6 @@ using Microsoft.Extensions.Configuration;
 using Microsoft.Extensions.Logging;
 using EnlaceComercialPro.Filters;
 using EnlaceComercialPro.Modulos.Compras.Servicios;
-using EnlaceComercialPro.Controllers.Conciliacion;
 using EnlaceComercialPro.Services;
 
 namespace EnlaceComercialPro.Modulos.Compras.Controllers

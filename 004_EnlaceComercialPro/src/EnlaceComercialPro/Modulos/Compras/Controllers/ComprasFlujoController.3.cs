@@ -16,7 +16,6 @@ using System.Xml.Linq;
 using EnlaceComercialPro.Filters;
 using EnlaceComercialPro.Modulos.Compras.Modelos;
 using EnlaceComercialPro.Modulos.Compras.Servicios;
-using EnlaceComercialPro.Modulos.Core.Servicios;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.AspNetCore.Http;

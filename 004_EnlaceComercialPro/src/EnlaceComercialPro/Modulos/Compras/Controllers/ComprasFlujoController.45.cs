@@ -160,7 +160,7 @@ public partial class ComprasFlujoController : ControllerBase
                     // One batch call for all descriptions with limit 1. Results are matched to
                     // items by position, which is why the loop below checks i against
                     // embResults.Count.
-                    embResults = await emb.BuscarLoteAsync(items.Select(i => i.Descripcion).ToList(), limit: 1);
+                    embResults = await emb.BuscarLoteAsync(items.Select(i => i.Descripcion).ToList(), topK: 1);
                 }
                 catch (Exception ex)
                 {
@@ -288,7 +288,7 @@ public partial class ComprasFlujoController : ControllerBase
         }
     }
 
-    private async Task<AiProductSuggestion?> SugerirConIA(IAIService aiService, string? descripcion, string? clave, List<ProductoCandidato> candidatos)
+    private async Task<SugerenciaProducto?> SugerirConIA(IAIService aiService, string? descripcion, string? clave, List<ProductoCandidato> candidatos)
     {
         // Lists at most 8 candidates. Double quotes in names become single quotes so the model's
         // JSON reply is less likely to break.
@@ -316,7 +316,7 @@ Candidatos reales del catálogo:
         {
             // The reply is turned into AiProductSuggestion; confidence is multiplied by 100 by the
             // caller, so 0.82 becomes 82.
-            return await aiService.GetStructuredCompletionAsync<AiProductSuggestion>(prompt, systemPrompt);
+            return await aiService.GetStructuredCompletionAsync<SugerenciaProducto>(prompt, systemPrompt);
         }
         catch (Exception ex)
         {

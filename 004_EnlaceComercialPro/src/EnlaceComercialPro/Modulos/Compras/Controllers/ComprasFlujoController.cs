@@ -29,6 +29,11 @@ namespace EnlaceComercialPro.Modulos.Compras.Controllers;
 /// </summary>
 public partial class ComprasFlujoController : ControllerBase
 {
+    private readonly IConnectionStringAccessor _csAccessor;
+    private readonly BridgeHttpClientFactory _bridgeFactory;
+    private readonly ILogger<ComprasFlujoController> _logger;
+    private static readonly System.Text.RegularExpressions.Regex _opTokenRx = new("^[A-Za-z0-9_-]{1,64}$");
+
     /// <summary>
     /// Keeps the injected accessor, bridge factory and logger and caches nothing else, so each
     /// action reads the connection string again when it runs.
@@ -916,12 +921,6 @@ VALUES (@p,@s,@k,@c,@pr,@v,'PIEZA','Xml')", db))
     //  similitud del catálogo + sugerencia AI ("¿cuál se parece más a esta descripción?")
     //  Reusa las mismas fuentes que matching-xml (heurística por nombre + clave SAT) pero acota a la descripción del BORRADOR.
     // ============================================================
-    /// <summary>Verifica que el backend env tenga API de IA disponible (anthropic o nvidia). Si no, el botón ⚡ se muestra pero pide configuración.</summary>
-    private static bool IaTextoDisponible(Microsoft.Extensions.Configuration.IConfiguration config)
-    {
-        return EnlaceComercialPro.Services.Productos.SugerenciasProductos.IaDisponible(config);
-    }
-
     /// <summary>
     /// Rate-limited by the HeavyOpPolicy limiter. The AI, configuration and embedding services are
     /// injected per call, not through the constructor.

@@ -10,7 +10,7 @@ using SynoBex.Modulos.Compras.Modelos;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.Data.SqlClient;
 
-namespace SynoBex.Modulos.Compras.Controllers;
+namespace EnlaceComercialPro.Modulos.Compras.Controllers;
 
 public partial class ComprasFlujoController : ControllerBase
 {
