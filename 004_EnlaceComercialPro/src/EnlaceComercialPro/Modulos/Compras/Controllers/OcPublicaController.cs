@@ -39,7 +39,7 @@ public class OcPublicaController : Controller
         _cfg = cfg; _registry = registry; _log = log;
     }
 
-    private string Central => _cfg.GetValue<string?>("Torlarix:CentralConnectionString") ?? "";
+    private string Central => _cfg.GetConnectionString("DefaultConnection") ?? "";
 
     /// <summary>
     /// Returns null both when the token has no link and when the link's company is not in the
