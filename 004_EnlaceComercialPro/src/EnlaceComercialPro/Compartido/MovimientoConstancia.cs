@@ -1,6 +1,6 @@
 /*
  * One IMSS movement read from a sent constancia (alta, baja, modificación), by NSS. Written from its
- * callers (PrestacionesService, ConciliacionImss, SuaCruce, ReglasMovilPersonal).
+ * callers (PrestacionesService, ConciliacionImss, SuaCruce, ReglasMovilPersonal, SincroniaPersonal).
  */
 namespace EnlaceComercialPro.Modulos.Personal.Servicios;
 
@@ -15,4 +15,6 @@ public sealed class MovimientoConstancia
     public bool Rechazado { get; set; }
     public string? Error { get; set; }
     public string? ErrorImss { get; set; }
+    public string? Nombre { get; set; }
+    public string? CausaBaja { get; set; }
 }

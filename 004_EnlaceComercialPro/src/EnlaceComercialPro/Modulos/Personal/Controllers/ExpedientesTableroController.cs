@@ -1,5 +1,5 @@
 /*
- * Serves the staff dashboard and an employee summary card by reading through ExpedientesDatos. The
+ * Serves the staff dashboard and an employee summary card by reading through ExpedientesTableroService. The
  * connection string and company come from _cs, and the central database name comes from
  * configuration. Both actions treat a missing result source as the module being unavailable and
  * answer 503 through SinTabla. Unexpected exceptions are logged and answered with a generic 500.
@@ -38,14 +38,14 @@ public class ExpedientesTableroController : ControllerBase
     /// <summary>
     /// Computed anew from _config on every access rather than cached.
     /// </summary>
-    private string Central => ExpedientesDatos.BaseCentral(_config);
+    private string Central => _config.GetConnectionString("conSeguridad") ?? "";
 
     [HttpGet("tablero")]
     public async Task<IActionResult> Tablero()
     {
         try
         {
-            var row = await ExpedientesDatos.PanelAsync(_cs.GetConexionIBC(), Central, _cs.Empresa, DateTime.Today, _log);
+            var row = await Servicios.ExpedientesTableroService.TableroAsync(_cs.GetConexionIBC(), Central, _cs.Empresa, DateTime.Today, _log);
             // A null panel row means the module is unavailable, not that the data is empty, so it
             // gives 503.
             return row is null ? SinTabla() : Ok(row);
@@ -65,7 +65,7 @@ public class ExpedientesTableroController : ControllerBase
         if (id <= 0) return NotFound(new { mensaje = "Expediente no encontrado." });
         try
         {
-            var (existe, fila) = await ExpedientesDatos.FichaAsync(_cs.GetConexionIBC(), Central, _cs.Empresa, id, _log);
+            var (existe, fila) = await Servicios.ExpedientesTableroService.FichaAsync(_cs.GetConexionIBC(), Central, _cs.Empresa, id, _log);
             // existe false is answered as unavailable (503) before fila is looked at. existe true
             // with a null fila, such as an id not on file, gives 404.
             if (!existe) return SinTabla();

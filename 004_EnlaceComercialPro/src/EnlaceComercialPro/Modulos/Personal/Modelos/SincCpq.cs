@@ -28,6 +28,9 @@ namespace EnlaceComercialPro.Modulos.Personal.Modelos
         public decimal?  Sd              { get; set; }
         public decimal?  Sdi             { get; set; }
         public string?   Periodicidad    { get; set; }
+        // Compile-only: the snapshot's SELECT and INSERT text is not in the source.
+        public static string Columnas => "";
+        public static string Insert => "";
     }
 
     /// <summary>
@@ -77,6 +80,8 @@ namespace EnlaceComercialPro.Modulos.Personal.Modelos
         public DateTime? UltimaRevision { get; set; }
         public string? UltimoError      { get; set; }
         public DateTime? ActivadaEn     { get; set; }
+        // Compile-only: the config row's SELECT text is not in the source.
+        public static string Columnas => "";
     }
 
     /// <summary>

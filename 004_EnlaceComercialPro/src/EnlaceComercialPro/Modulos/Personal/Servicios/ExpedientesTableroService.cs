@@ -56,7 +56,7 @@ namespace EnlaceComercialPro.Modulos.Personal.Servicios {
                 lista = true,
                 esquema = new { s.Centros, s.Turnos, s.Codigo, s.Sinc },
                 app = conApp != null,
-                docsDe = ExpedienteReglas.TotalDocumentos,
+                docsDe = ExpedienteReglas.TotalRequeridos,
                 filas = filas.Select(f => new
                 {
                     id = f.Id, nombre = f.NombreCompleto, codigo = f.Codigo,

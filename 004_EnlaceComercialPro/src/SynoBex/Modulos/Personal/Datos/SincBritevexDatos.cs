@@ -16,6 +16,7 @@ using Dapper;
 using SynoBex.Modulos.Personal.Modelos;
 using SynoBex.Modulos.Personal.Servicios;
 using EnlaceComercialPro.Modulos.Personal.Modelos;
+using EnlaceComercialPro.Modulos.Personal.Servicios;
 
 namespace SynoBex.Modulos.Personal.Datos;
 
