@@ -185,7 +185,8 @@ public static class Arranque
         services.AddHttpClient<IWhatsAppService, WhatsAppService>();
         services.AddMarketingModule();
         EnlaceComercialPro.Services.ComercialPremium.ComercialPremiumServiceCollectionExtensions.AddComercialPremiumModule(services);
-        // The one registration of AddContabilidadModule whose classes are in the build yet.
+        // The registrations of AddContabilidadModule whose classes are in the build yet (OpinionSatAutoService is not).
+        services.AddHostedService<EnlaceComercialPro.Modulos.Contabilidad.Servicios.OpinionImssAutoService>();
         services.AddScoped<EnlaceComercialPro.Services.Contabilidad.IContabilidadEmpresaService, EnlaceComercialPro.Services.Contabilidad.ContabilidadEmpresaService>();
         // The registrations of AddAsistenciaModule whose classes are in the build yet: the clocks' watch and the face judgement.
         services.AddHostedService<EnlaceComercialPro.Modulos.Asistencia.Servicios.AsistenciaVigilanciaService>();

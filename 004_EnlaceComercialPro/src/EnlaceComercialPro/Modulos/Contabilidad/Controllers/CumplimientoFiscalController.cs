@@ -104,6 +104,7 @@ public class CumplimientoFiscalController : Controller
     /// <summary>Expediente mensual de la empresa (T1).</summary>
     [ModuloActivo("MOD_CUMPLIMIENTO", "MOD_CUMPLIMIENTO_GRP")]
     [HttpGet("/api/EnlaceComercialPro/expediente-mensual/{id}/{anio}/{mes}")]
+    [NonAction]
     public async Task<IActionResult> GetExpedienteMensual(int id, int anio, int mes)
     {
         try
@@ -126,6 +127,7 @@ public class CumplimientoFiscalController : Controller
     // SEGURIDAD: guardar documentos fiscales exige el token antiforgery (CSRF).
     [HttpPost("/api/EnlaceComercialPro/subir-documento-fiscal")]
     [ValidateAntiForgeryToken]
+    [NonAction]
     public async Task<IActionResult> SubirDocumentoFiscal(
         [FromForm] int idProvee, [FromForm] int anio, [FromForm] int mes,
         [FromForm] string tipo, IFormFile archivo)
@@ -211,6 +213,7 @@ public class CumplimientoFiscalController : Controller
     // ── Ver / descargar un documento (atado a la ruta del registro, no a GetFiles(*)) ──
     [ModuloActivo("MOD_CUMPLIMIENTO", "MOD_CUMPLIMIENTO_GRP")]
     [HttpGet("/api/EnlaceComercialPro/ver-archivo")]
+    [NonAction]
     public async Task<IActionResult> VerArchivo([FromQuery] int id)
     {
         // The record id is the only input. The file path comes from the stored record, never from
@@ -238,6 +241,7 @@ public class CumplimientoFiscalController : Controller
     [ModuloActivo("MOD_CUMPLIMIENTO", "MOD_CUMPLIMIENTO_GRP")]
     [HttpDelete("/api/EnlaceComercialPro/eliminar-documento-fiscal")]
     [ValidateAntiForgeryToken]
+    [NonAction]
     public async Task<IActionResult> EliminarDocumentoFiscal(int idProvee, int anio, int mes, string tipo, string? pin = null, string? motivo = null)
     {
         tipo = (tipo ?? "").Trim().ToUpperInvariant();
@@ -367,6 +371,7 @@ public class CumplimientoFiscalController : Controller
 
     [ModuloActivo("MOD_CUMPLIMIENTO", "MOD_CUMPLIMIENTO_GRP")]
     [HttpGet("/api/EnlaceComercialPro/cumplimiento-proveedores")]
+    [NonAction]
     public async Task<IActionResult> GetCumplimientoProveedores([FromQuery] int? anio = null, [FromQuery] int? mes = null)
     {
         // The year defaults to the current one and gets the same range check as the upload. A null
