@@ -442,10 +442,10 @@ public class CumplimientoFiscalController : Controller
         try
         {
             var connS = await ConnFiscalAsync();
-            var m = await ExpedienteFiscalServicio.LeerConfiguracionAsync(connS, new[] { "OpinionSat_Auto", "OpinionSat_UltimoIntento", "OpinionSat_UltimoResultado" });
+            var m = await ExpedienteFiscalServicio.LeerConfiguracionAsync(connS, new[] { "OpinionSat_Auto", ExpedienteFiscalServicio.CfgUltimoIntento, ExpedienteFiscalServicio.CfgUltimoResultado });
             // auto is true only when the stored value is exactly "1". Missing keys give false and
             // empty strings rather than an error.
-            return Ok(new { auto = m.TryGetValue("OpinionSat_Auto", out var a) && a == "1", ultimoIntento = m.TryGetValue("OpinionSat_UltimoIntento", out var f) ? f : "", ultimoResultado = m.TryGetValue("OpinionSat_UltimoResultado", out var e) ? e : "" });
+            return Ok(new { auto = m.TryGetValue("OpinionSat_Auto", out var a) && a == "1", ultimoIntento = m.TryGetValue(ExpedienteFiscalServicio.CfgUltimoIntento, out var f) ? f : "", ultimoResultado = m.TryGetValue(ExpedienteFiscalServicio.CfgUltimoResultado, out var e) ? e : "" });
         }
         catch (Exception ex)
         {
@@ -510,8 +510,8 @@ public class CumplimientoFiscalController : Controller
             var connS = await ConnFiscalAsync();
             // The IMSS keys mirror the SAT ones, and absent values get the same false or empty
             // defaults.
-            var m = await ExpedienteFiscalServicio.LeerConfiguracionAsync(connS, new[] { "OpinionImss_Auto", "OpinionImss_UltimoIntento", "OpinionImss_UltimoResultado" });
-            return Ok(new { auto = m.TryGetValue("OpinionImss_Auto", out var a) && a == "1", ultimoIntento = m.TryGetValue("OpinionImss_UltimoIntento", out var f) ? f : "", ultimoResultado = m.TryGetValue("OpinionImss_UltimoResultado", out var e) ? e : "" });
+            var m = await ExpedienteFiscalServicio.LeerConfiguracionAsync(connS, new[] { "OpinionImss_Auto", ExpedienteFiscalServicio.CfgImssUltimoIntento, ExpedienteFiscalServicio.CfgImssUltimoResultado });
+            return Ok(new { auto = m.TryGetValue("OpinionImss_Auto", out var a) && a == "1", ultimoIntento = m.TryGetValue(ExpedienteFiscalServicio.CfgImssUltimoIntento, out var f) ? f : "", ultimoResultado = m.TryGetValue(ExpedienteFiscalServicio.CfgImssUltimoResultado, out var e) ? e : "" });
         }
         catch (Exception ex)
         {
