@@ -192,92 +192,14 @@ public static class Arranque
         services.AddSingleton<EnlaceComercialPro.Modulos.Asistencia.Servicios.RostroServicio>();
         services.AddHostedService<EnlaceComercialPro.Modulos.Asistencia.Servicios.AsistenciaRostroService>();
         services.AddCrmPolicies();
-        // The registrations of AddCrmModule whose classes are in the build yet; services.AddCrmModule() replaces them once it builds.
-        services.AddSingleton<ICrmDbContext, CrmDbContext>();
-        services.AddScoped<EnlaceComercialPro.Modulos.Crm.Servicios.Outbox.IOutboxService, EnlaceComercialPro.Modulos.Crm.Servicios.Outbox.OutboxService>();
-        services.AddScoped<EnlaceComercialPro.Modulos.Crm.Servicios.Contactos.IContactosService, EnlaceComercialPro.Modulos.Crm.Servicios.Contactos.ContactosService>();
-        services.AddScoped<EnlaceComercialPro.Modulos.Crm.Servicios.Calendario.ICalendarioService, EnlaceComercialPro.Modulos.Crm.Servicios.Calendario.CalendarioService>();
-        services.AddScoped<EnlaceComercialPro.Modulos.Crm.Servicios.Api.IApiKeyService, EnlaceComercialPro.Modulos.Crm.Servicios.Api.ApiKeyService>();
-        services.AddScoped<EnlaceComercialPro.Modulos.Crm.Servicios.Cadencias.ICadenciaAdminService, EnlaceComercialPro.Modulos.Crm.Servicios.Cadencias.CadenciasService>();
-        services.AddScoped<EnlaceComercialPro.Modulos.Crm.Servicios.ClientesLorlerel.IClientesLorlerelService, EnlaceComercialPro.Modulos.Crm.Servicios.ClientesLorlerel.ClientesLorlerelService>();
-        AgregarCrm(services);
+        CrmSrv.CrmServiceCollectionExtensions.AddCrmModule(services);
+        services.AddHttpClient<IWhatsAppAIService, WhatsAppAIService>();
         services.AddComprasModule();
         // Of AddPersonalModule, what is in the build yet: the SUA validator, the hiring documents' AI reading, and where the HR pages' views stand.
         services.AddScoped<EnlaceComercialPro.Modulos.Personal.Servicios.AltaDocumentosServicio>();
         services.AddScoped<SynoBex.Modulos.Personal.Servicios.IValidadorSuaService, EnlaceComercialPro.Modulos.Personal.Servicios.ValidadorSuaService>();
         services.Configure<Microsoft.AspNetCore.Mvc.Razor.RazorViewEngineOptions>(o => o.ViewLocationExpanders.Add(new EnlaceComercialPro.Modulos.Personal.Servicios.PersonalViewLocationExpander()));
         EnlaceComercialPro.Modulos.Soporte.Servicios.SoporteServiceCollectionExtensions.AddSoporteModule(services);
-    }
-
-    /// <summary>More registrations of AddCrmModule whose classes are in the build (same lines).</summary>
-    private static void AgregarCrm(IServiceCollection services)
-    {
-        services.AddSingleton<CrmSrv.Auth.ISignedTokenService, CrmSrv.Auth.SignedTokenService>();
-        services.AddHostedService<CrmSrv.Outbox.OutboxDispatcherService>();
-        services.AddScoped<CrmSrv.Auth.SanitizeInputActionFilter>();
-        services.AddScoped<CrmSrv.Auth.AuditActionFilter>();
-        services.Configure<Microsoft.AspNetCore.Mvc.MvcOptions>(o =>
-        {
-            o.Filters.AddService<CrmSrv.Auth.SanitizeInputActionFilter>();
-            o.Filters.AddService<CrmSrv.Auth.AuditActionFilter>();
-        });
-        services.AddScoped<CrmSrv.Pipeline.ILeadScoringService, CrmSrv.Pipeline.LeadScoringService>();
-        services.AddScoped<CrmSrv.Pipeline.ILeadRoutingService, CrmSrv.Pipeline.LeadRoutingService>();
-        services.AddSingleton<CrmSrv.Pipeline.LeadScoringRecalculoCola>();
-        services.AddHostedService<CrmSrv.Pipeline.LeadScoringNightlyService>();
-        services.AddScoped<CrmSrv.Pipeline.IForecastService, CrmSrv.Pipeline.ForecastService>();
-        services.AddScoped<CrmSrv.Pipeline.IPipelineAvanzadoService, CrmSrv.Pipeline.PipelineAvanzadoService>();
-        services.AddScoped<CrmSrv.Pipeline.IPipelineIaService, CrmSrv.Pipeline.PipelineIaService>();
-        services.AddScoped<CrmSrv.Dedup.IProspectoDedupService, CrmSrv.Dedup.ProspectoDedupService>();
-        services.AddScoped<CrmSrv.Api.ApiKeyAuthFilter>();
-        services.AddScoped<CrmSrv.WhatsAppChat.IWhatsAppChatService, CrmSrv.WhatsAppChat.WhatsAppChatService>();
-        services.AddScoped<CrmSrv.WhatsAppChat.IWhatsAppPlantillasService, CrmSrv.WhatsAppChat.WhatsAppPlantillasService>();
-        services.AddScoped<CrmSrv.Automatizacion.IAutomationEngineService, CrmSrv.Automatizacion.AutomationEngineService>();
-        services.AddScoped<CrmSrv.Empresas.IEmpresasRepository, CrmSrv.Empresas.EmpresasRepository>();
-        services.AddScoped<CrmSrv.Empresas.IEmpresaFiscalService, CrmSrv.Empresas.EmpresaFiscalService>();
-        services.AddScoped<CrmSrv.Empresas.IEmpresaResolver, CrmSrv.Empresas.EmpresaResolver>();
-        services.AddScoped<CrmSrv.Cotizaciones.ICotizacionesRepository, CrmSrv.Cotizaciones.CotizacionesRepository>();
-        services.AddScoped<CrmSrv.Cotizaciones.ICotizacionesAvanzadoService, CrmSrv.Cotizaciones.CotizacionesAvanzadoService>();
-        services.AddScoped<CrmSrv.Cotizaciones.ICotizacionPdfService, CrmSrv.Cotizaciones.CotizacionPdfService>();
-        services.AddScoped<CrmSrv.Booking.IBookingRepository, CrmSrv.Booking.BookingRepository>();
-        services.AddScoped<CrmSrv.Booking.IBookingDisponibilidadService, CrmSrv.Booking.BookingDisponibilidadService>();
-        services.AddScoped<CrmSrv.Booking.IBookingNotificacionesService, CrmSrv.Booking.BookingNotificacionesService>();
-        services.AddHostedService<CrmSrv.Booking.BookingReminderService>();
-        services.AddHostedService<CrmSrv.Actividades.ActividadesAvisoService>();
-        services.AddScoped<CrmSrv.Actividades.IActividadesService, CrmSrv.Actividades.ActividadesService>();
-        services.AddScoped<CrmSrv.Configuracion.ICrmConfigService, CrmSrv.Configuracion.CrmConfigService>();
-        services.AddScoped<CrmSrv.Dashboard.IDashboardCrmService, CrmSrv.Dashboard.DashboardCrmService>();
-        services.AddScoped<CrmSrv.Reportes.IReportesCrmService, CrmSrv.Reportes.ReportesCrmService>();
-        services.AddScoped<CrmSrv.Reportes.IReportesAvanzadosService, CrmSrv.Reportes.ReportesAvanzadosService>();
-        services.AddHostedService<CrmSrv.Reportes.SnapshotsDiariosService>();
-        services.AddHostedService<CrmSrv.Cadencias.CadenciaProcessorService>();
-        services.AddScoped<CrmSrv.Pipeline.IPipelineRepository, CrmSrv.Pipeline.PipelineRepository>();
-        services.AddScoped<CrmSrv.Pipeline.IVinculacionClienteService, CrmSrv.Pipeline.VinculacionClienteService>();
-        services.AddScoped<CrmSrv.Pipeline.ILeadIntakeService, CrmSrv.Pipeline.LeadIntakeService>();
-        services.AddScoped<CrmSrv.Pipeline.IProspectoResolverService, CrmSrv.Pipeline.ProspectoResolverService>();
-        services.AddScoped<CrmSrv.Empresas.IEmpresaLinkBackfiller, CrmSrv.Empresas.EmpresaLinkBackfiller>();
-        services.AddScoped<CrmSrv.Empresas.IEmpresas360Service, CrmSrv.Empresas.Empresas360Service>();
-        services.AddScoped<CrmSrv.Empresas.IEmpresasSyncService, CrmSrv.Empresas.EmpresasSyncService>();
-        services.AddScoped<CrmSrv.WhatsAppWebhook.WhatsAppWebhookServicio>();
-        services.Configure<Microsoft.AspNetCore.Mvc.Razor.RazorViewEngineOptions>(opt => opt.ViewLocationExpanders.Add(new CrmSrv.CrmViewLocationExpander()));
-        services.AddScoped<IWhatsAppLeadCaptureService, WhatsAppLeadCaptureService>();
-        services.AddHttpClient<IWhatsAppAIService, WhatsAppAIService>();
-        services.AddSingleton(CrmSrv.Webhooks.WebhookSsrfGuard.Probe);
-        services.AddHttpClient(nameof(CrmSrv.Webhooks.WebhooksService)).ConfigurePrimaryHttpMessageHandler(() =>
-            new System.Net.Http.SocketsHttpHandler
-            {
-                AllowAutoRedirect = false,
-                UseProxy = false,
-                ConnectCallback = CrmSrv.Webhooks.WebhookSsrfGuard.GuardedConnect,
-            });
-        services.AddScoped<CrmSrv.Webhooks.IWebhooksService, CrmSrv.Webhooks.WebhooksService>();
-        services.AddHostedService<CrmSrv.Webhooks.WebhookDispatcherService>();
-        services.AddScoped<CrmSrv.Contratos.IContratosService, CrmSrv.Contratos.ContratosService>();
-        services.AddScoped<CrmSrv.Contratos.IContratoPdfService, CrmSrv.Contratos.ContratoPdfService>();
-        services.AddScoped<CrmSrv.Contratos.IContratoFirmaService, CrmSrv.Contratos.ContratoFirmaService>();
-        services.AddHostedService<CrmSrv.Contratos.VencimientosCrmService>();
-        services.AddScoped<CrmSrv.Panorama.IPanoramaCrmService, CrmSrv.Panorama.PanoramaCrmService>();
-        services.AddScoped<CrmSrv.Busqueda.IBusquedaGlobalService, CrmSrv.Busqueda.BusquedaGlobalService>();
     }
 
     public static void AgregarTareasSegundoPlano(IServiceCollection services)

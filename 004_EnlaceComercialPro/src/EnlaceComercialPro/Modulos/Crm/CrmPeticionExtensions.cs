@@ -34,6 +34,21 @@ public static class CrmPeticionExtensions
         return permisos.Split(',', StringSplitOptions.RemoveEmptyEntries | StringSplitOptions.TrimEntries).Contains(permiso);
     }
 
+    /// <summary>An administrator, or a user holding the permission.</summary>
+    public static bool CheckAdminOrPermiso(this ClaimsPrincipal u, string permiso)
+        => u is not null && (u.IsInRole("Admin") || u.IsInRole("Administrador") || u.TienePermiso(permiso));
+
+    /// <summary>The owner scope of the quotes: null with the view-all permission, else the user's name (the owner PuedeVerAsync compares).</summary>
+    public static string? DataScopeUser(this ClaimsPrincipal u)
+        => u.TienePermiso("CRM.Cotizaciones_VerTodas") ? null : (u?.Identity?.Name ?? "SISTEMA");
+
+    /// <summary>The company a public page works for: the request's active company.</summary>
+    public static string? GetEmpresaPublica(this HttpContext ctx) => ctx.EmpresaActivaCrm();
+
+    /// <summary>The public base URL links point at (PublicUrlHelper's rules).</summary>
+    public static string? GetPublicBaseUrl(this HttpRequest req, Microsoft.Extensions.Configuration.IConfiguration cfg)
+        => EnlaceComercialPro.Services.PublicUrlHelper.ResolveBaseUrl(req, cfg);
+
     /// <summary>The company the request works for, stamped on the records it creates.</summary>
     public static string? GetAppId(this HttpContext ctx) => ctx.EmpresaActivaCrm();
 

@@ -89,7 +89,7 @@ namespace EnlaceComercialPro.Modulos.Crm.Controllers
             // api/... endpoints below.
             ViewData["Title"] = "Configuración CRM";
             ViewBag.Modulo = "Crm";
-            return View("Index");
+            return View("~/Views/Crm/Configuracion/Index.cshtml");
         }
 
         #region Etapas

@@ -38,4 +38,6 @@ SELECT u.usuario FROM dbo.usuarios u
 JOIN dbo.usuarios_asignaciones ua ON ua.idusuario = u.id
 WHERE LOWER(u.usuario) = LOWER(@u) AND u.Estado = 1 AND ua.nombreposicion IN @roles;",
             new { u = usuario, roles = roles.ToArray() });
+
+    public static Task<string?> ObtenerRolPorSidSiGerenciaAsync(IDbConnection ecp, string sid, IEnumerable<string> roles) => ActivoConRolAsync(ecp, sid, roles);
 }

@@ -392,7 +392,7 @@ public class WebToLeadController : Controller
                 var cand = await dedup.BuscarDuplicadosAsync(new DedupQuery
                 {
                     Correo=correo, Telefono=telefono, Nombre=nombre, Empresa=empresa,
-                }, excluirId: null, soloAbiertos: null, empresaId: empLead ?? EmpresaDefault());
+                }, excluirId: null, soloDe: null, empresaOrigen: empLead ?? EmpresaDefault());
                 // The first candidate in the service's order with a score of at least 50 wins.
                 // With candidates scored 40 then 80, the 80 one is reused; with only 40, a new
                 // prospect is created.
@@ -452,7 +452,7 @@ public class WebToLeadController : Controller
         };
         // Not wrapped in a try, so a failure here fails the request; "WebToLead" is passed as the
         // responsible user of the insert.
-        var idProspecto = await _repo.GuardarAsync(dto, userResponsable: "WebToLead");
+        var idProspecto = await _repo.GuardarAsync(dto, usuario: "WebToLead");
 
         // Tags the new prospect with the link's company, or the registry default when the link has
         // none or an unknown one.
@@ -481,7 +481,7 @@ public class WebToLeadController : Controller
         await _scoring.CalcularYGuardarAsync(idProspecto);
         // probar is false, so the assignment is applied; a null or blank owner selects the
         // manager-alert branch below.
-        var ownerUser = await _routing.AsignarAutomaticamenteAsync(idProspecto, probar: false);
+        var ownerUser = await _routing.AsignarAutomaticamenteAsync(idProspecto, forzar: false);
 
         // The trigger is started without await; its payload passes the same id under both
         // idProspecto and campaignSlot, and an empty string when there is no owner.
@@ -521,7 +521,7 @@ public class WebToLeadController : Controller
                 // the prospect connection.
                 using var db = _db.OpenEcpConnection();
                 // Returns one user name per row; an empty result means nobody is alerted.
-                var admins = await db.QueryAsync<string>(Datos.UsuariosCrmDatos.RolesGerenciaLeads);
+                var admins = await Datos.UsuariosCrmDatos.ActivosConRolAsync(db, Datos.UsuariosCrmDatos.RolesGerenciaLeads);
                 // Each manager gets a priority "Alta" notification linking to the inbox; a query
                 // error stops all of them, and the catch swallows it.
                 foreach (var u in admins)

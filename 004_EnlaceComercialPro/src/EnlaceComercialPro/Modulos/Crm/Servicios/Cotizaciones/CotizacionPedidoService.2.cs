@@ -11,8 +11,6 @@ using System.Text.Json;
 using Dapper;
 using Microsoft.Data.SqlClient;
 using Microsoft.Extensions.Logging;
-using CrmEnlaceSuite.Data;
-using CrmEnlaceSuite.Servicios.Turnos;
 
 namespace EnlaceComercialPro.Modulos.Crm.Servicios.Cotizaciones;
 
@@ -33,7 +31,7 @@ public partial class CotizacionPedidoService : ICotizacionPedidoService
 {
 	public async Task<GenerarPedidoResult> GenerarPedidoDesdeCotizacionAsync(int idCotizacion, string usuario)
 	{
-		using var conn = _conexion.OpenConnection();
+		using var conn = _crm.OpenConnection();
 
 		// 1) Bloqueo de aplicacion por cotizacion.
 		var recursoBloqueo = $"CRM_GenerarPedidoCotizacion_{idCotizacion}";
@@ -52,7 +50,7 @@ public partial class CotizacionPedidoService : ICotizacionPedidoService
 
 		// Created only after the lock was granted, so this object never wraps a lock that another
 		// session holds.
-		using var bloqueo = new BloqueoAplicacion(conn, recursoBloqueo, _log);
+		using var bloqueo = new LiberadorLock(conn, recursoBloqueo, _log);
 
 		// 2) Cabecera + validaciones de estado.
 		var cotizacion = await conn.QueryFirstOrDefaultAsync<dynamic>(
@@ -107,7 +105,7 @@ public partial class CotizacionPedidoService : ICotizacionPedidoService
 			return new GenerarPedidoResult { Ok = false, NecesitaVincular = true,
 			    Error = "El cliente de la cotizacion no esta vinculado a una entidad de negocio." };
 
-		var administradora = _tenant.EmpresaActual;
+		var administradora = _company.EmpresaActual;
 		string? cuentaOperativa = null;
 		bool consultaOk = true;
 		try
@@ -168,7 +166,7 @@ public partial class CotizacionPedidoService : ICotizacionPedidoService
 				// the missing list.
 				if (codigo.Length == 0 && idProducto.HasValue && idProducto.Value > 0)
 				{
-					connIbc ??= new SqlConnection(_conexionIbc.GetConexionIBC());
+					connIbc ??= new SqlConnection(_company.ConnectionString);
 					codigo = (await connIbc.ExecuteScalarAsync<string>(
 						"SELECT TOP 1 Codigo FROM dbo.Productos WHERE Id = @pid",
 						new { pid = idProducto.Value }) ?? "").Trim();
@@ -235,7 +233,7 @@ public partial class CotizacionPedidoService : ICotizacionPedidoService
 
 		// 6) Alta del pedido en IBC.
 		int idPedido;
-		using (var connPedido = new SqlConnection(_conexionIbc.GetConexionIBC()))
+		using (var connPedido = new SqlConnection(_company.ConnectionString))
 		{
 			// An exception from order creation is not caught and propagates to the caller; no link
 			// has been written yet at that point.
@@ -287,7 +285,7 @@ public partial class CotizacionPedidoService : ICotizacionPedidoService
 		}
 
 		// 8) Empresa del pedido en la cotizacion (no fatal).
-		var empresa = _tenant.EmpresaActual;
+		var empresa = _company.EmpresaActual;
 		// Failure of this update is only logged; the result below still reports success because
 		// the order and its link are in place.
 		if (!string.IsNullOrWhiteSpace(empresa))

@@ -10,9 +10,6 @@
 using System;
 using System.Threading.Tasks;
 using Dapper;
-using EnlaceComercialPro.Modulos.Crm.Modelos.Cotizaciones;
-using EnlaceComercialPro.Modulos.Crm.Modelos.Cotizaciones.Documentos;
-using EnlaceComercialPro.Modulos.Crm.Paginacion;
 using Microsoft.Data.SqlClient;
 using Microsoft.Extensions.Logging;
 
@@ -27,7 +24,7 @@ namespace EnlaceComercialPro.Modulos.Crm.Servicios.Cotizaciones
             int? idPedido = null;
             string? empresaPedido = null;
 
-            using (var tcs = _context.OpenConnection())
+            using (var tcs = _crm.OpenConnection())
             {
                 try
                 {
@@ -70,7 +67,7 @@ namespace EnlaceComercialPro.Modulos.Crm.Servicios.Cotizaciones
             {
                 // This connection targets the order's company database, not the one opened through
                 // _context.
-                using var tc = new SqlConnection(_empresa.GetConnectionStringFor(empresaPedido));
+                using var tc = new SqlConnection(_company.GetConnectionStringFor(empresaPedido));
                 var rowFc = await tc.QueryFirstOrDefaultAsync<dynamic>(SqlFilaFactura, new { id = idPedido });
                 if (rowFc == null)
                 {
@@ -149,14 +146,14 @@ WHERE Clave = 'TablaFacturas';";
             }
             catch (Exception ex)
             {
-                _logger.LogError(ex, "Traza fiscal (respuesta al finalizar) Cotizacion={Id}, Pedido={PedidoId}", idCotizacion, idPedido);
+                _log.LogError(ex, "Traza fiscal (respuesta al finalizar) Cotizacion={Id}, Pedido={PedidoId}", idCotizacion, idPedido);
                 dto.Error = "No se pudo leer el estado de endosso o factura desde el pedido.";
             }
 
             // The database name is added only when the order lives in a company other than the
             // current one, compared case-insensitively.
             if (!string.IsNullOrEmpty(empresaPedido)
-                && !string.Equals(empresaPedido, _empresa.EmpresaActual, StringComparison.OrdinalIgnoreCase))
+                && !string.Equals(empresaPedido, _company.EmpresaActual, StringComparison.OrdinalIgnoreCase))
             {
                 dto.EstadoTexto = dto.EstadoTexto + " (base de datos: " + empresaPedido;
             }

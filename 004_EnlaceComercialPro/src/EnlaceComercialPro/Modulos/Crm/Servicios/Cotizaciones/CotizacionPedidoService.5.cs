@@ -5,9 +5,6 @@
  * partial results, so callers get either all messages or none.
  */
 using Dapper;
-using EnlaceSuite.Shared.Models.Cotizaciones;
-using EnlaceSuite.Shared.Models.Cotizaciones.Requests;
-using EnlaceComercialPro.Infraestructura.Interfaces;
 using Microsoft.Data.SqlClient;
 using Microsoft.Extensions.Logging;
 
@@ -20,7 +17,7 @@ namespace EnlaceComercialPro.Modulos.Crm.Servicios.Cotizaciones
             var resultados = new List<string>();
             try
             {
-                using var cnnCmp = new SqlConnection(_conexion.GetConexionIBC());
+                using var cnnCmp = new SqlConnection(_company.ConnectionString);
                 
                 foreach (dynamic p in partidas) 
                 {
@@ -77,7 +74,7 @@ namespace EnlaceComercialPro.Modulos.Crm.Servicios.Cotizaciones
             }
             catch (Exception ex)
             {
-                _logger.LogError(ex, "Error en SincronizarProductos");
+                _log.LogError(ex, "Error en SincronizarProductos");
 
                 // Replaces the list so that messages gathered before the failure are not returned.
                 resultados = new List<string>(); 
