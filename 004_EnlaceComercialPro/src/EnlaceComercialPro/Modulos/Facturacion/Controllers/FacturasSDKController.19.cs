@@ -6,14 +6,9 @@ using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.Data.SqlClient;
 using EnlaceComercialPro.Filters;
-using EnlaceComercialPro.Modulos.Licenciamiento.Services;
 
 namespace EnlaceComercialPro.Modulos.Facturacion.Controllers;
 
-[ApiController]
-[Route("api/facturas-sdk")]
-[Authorize(Policy = "Interno")]
-[RequiresModule("MOD_FACTURAS_SDK", "MOD_SDK_ERP", "MOD_COMERCIAL")]
 public partial class FacturasSDKController : ControllerBase
 {
     /// <summary>
