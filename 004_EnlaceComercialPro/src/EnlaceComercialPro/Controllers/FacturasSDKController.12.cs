@@ -221,27 +221,4 @@ public partial class FacturasSDKController : ControllerBase
         catch (Exception ex) { return StatusCode(500, new { success = false, message = ex.Message }); }
     }
 
-    [HttpGet("rastrear/{id}")]
-    public async Task<IActionResult> Rastrear(long id)
-    {
-        try
-        {
-            using var client = _bridgeFactory.Create();
-            client.Timeout = TimeSpan.FromSeconds(10);
-            var response = await client.GetAsync($"sdk/debug/id?id={id}");
-            var result = await response.Content.ReadAsStringAsync();
-            if (response.IsSuccessStatusCode) return Ok(System.Text.Json.JsonSerializer.Deserialize<object>(result));
-            return StatusCode((int)response.StatusCode, result);
-        }
-        catch (TaskCanceledException)
-        {
-            // The 10 s in this message must follow the Timeout set above.
-            return StatusCode(504, new { succeeded = false, message = "Bridge no respondió en 10s." });
-        }
-        catch (HttpRequestException ex)
-        {
-            return StatusCode(503, new { succeeded = false, message = "Bridge SDK no disponible.", error = ex.Message });
-        }
-        catch (Exception ex) { return StatusCode(500, new { succeeded = false, message = ex.Message }); }
-    }
 }

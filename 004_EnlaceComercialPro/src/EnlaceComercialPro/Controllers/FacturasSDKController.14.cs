@@ -109,12 +109,3 @@ public partial class FacturasSDKController : ControllerBase
         return v;
     }
 
-    public class EnviarEmailFacturaRequest
-    {
-        public int AccountId { get; set; }
-        public string To { get; set; } = "";
-        public string MensajePersonalizado { get; set; } = "";
-        public bool IncluirPdf { get; set; } = true;
-        public bool IncluirXml { get; set; } = true;
-    }
-}
