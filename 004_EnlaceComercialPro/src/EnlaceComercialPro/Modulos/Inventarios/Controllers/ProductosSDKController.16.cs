@@ -128,38 +128,3 @@ public partial class ProductosSDKController : ControllerBase
 
         return null;
     }
-
-    /// <summary>
-    /// Valida formato y existencia en catálogo de las claves SAT. Devuelve un mensaje de error o null.
-    /// </summary>
-    private static async Task<string> ValidarClavesSatCoreAsync(
-        string claveProdServ,
-        Func<string, Task<bool>> existeProdServ,
-        string claveUnidad,
-        Func<string, Task<bool>> existeUnidad)
-    {
-        // A null or blank key skips validation for that key.
-        var prodServ = (claveProdServ ?? "").Trim();
-        if (prodServ.Length > 0)
-        {
-            // The format check runs before the catalogue lookup: "0101" fails here, while
-            // "01010101" goes on to the existence check.
-            if (!Regex.IsMatch(prodServ, @"^\d{8}$"))
-                return "La clave de producto/servicio SAT debe tener 8 dígitos.";
-            if (!await existeProdServ(prodServ))
-                return "La clave de producto/servicio SAT '" + prodServ + "' no existe en el catálogo.";
-        }
-
-        var unidad = (claveUnidad ?? "").Trim();
-        if (unidad.Length > 0)
-        {
-            // There is no case conversion, so a lowercase key fails this pattern.
-            if (!Regex.IsMatch(unidad, @"^[A-Z0-9]{2,3}$"))
-                return "La clave de unidad SAT no tiene un formato válido.";
-            if (!await existeUnidad(unidad))
-                return "La clave de unidad SAT '" + unidad + "' no existe en el catálogo.";
-        }
-
-        return null;
-    }
-}
