@@ -42,6 +42,15 @@ public class HelpDeskTests
     }
 
     [Fact]
+    public async Task Fusionar_consigo_mismo_o_sin_destino_se_rechaza_sin_tocar_el_ticket()
+    {
+        var (c, _, extras) = Controlador();
+        Assert.IsType<BadRequestObjectResult>(await c.MergeTicket(7, new MergeTicketReq { IdTicketDestino = 7 }));
+        Assert.IsType<BadRequestObjectResult>(await c.MergeTicket(7, new MergeTicketReq { IdTicketDestino = 0 }));
+        Assert.Empty(extras.Llamadas);
+    }
+
+    [Fact]
     public async Task Dividir_sin_titulo_se_rechaza_sin_tocar_el_ticket()
     {
         var (c, _, extras) = Controlador();
