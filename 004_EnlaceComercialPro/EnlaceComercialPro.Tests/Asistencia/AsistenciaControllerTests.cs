@@ -122,4 +122,31 @@ public class AsistenciaControllerTests
         Assert.NotNull(r4.error);
         Assert.Null(r4.clave);
     }
+
+    [Fact]
+    public async Task Tabla_anual_de_un_anio_futuro_no_tiene_dias_reportables()
+    {
+        var r = Assert.IsType<BadRequestObjectResult>(await Controlador().Tabla(5, DateTime.Today.Year + 1, null));
+        Assert.Equal("No hay días reportables en ese año.", r.Value!.GetType().GetProperty("mensaje")!.GetValue(r.Value));
+    }
+
+    [Fact]
+    public async Task Trazabilidad_pide_ambas_fechas_en_orden_y_a_lo_mas_un_anio()
+    {
+        var c = Controlador();
+        var d = new DateTime(2026, 1, 1);
+        Assert.IsType<BadRequestObjectResult>(await c.TrazabilidadAsync(d, null, null));
+        Assert.IsType<BadRequestObjectResult>(await c.TrazabilidadAsync(d, d.AddDays(-1), null));
+        Assert.IsType<BadRequestObjectResult>(await c.TrazabilidadAsync(d, d.AddDays(366), null));
+    }
+
+    [Fact]
+    public async Task Acta_de_faltas_pide_desde_y_hasta()
+    {
+        var m = typeof(AsistenciaController).GetMethod("PrepararActaFaltasAsync", BindingFlags.NonPublic | BindingFlags.Instance)!;
+        var t = (Task<(IActionResult? Error, string? Documento, string? Nombre)>)m.Invoke(Controlador(), new object?[] { 5, null, DateTime.Today })!;
+        var r = await t;
+        Assert.IsType<BadRequestObjectResult>(r.Error);
+        Assert.Null(r.Documento);
+    }
 }

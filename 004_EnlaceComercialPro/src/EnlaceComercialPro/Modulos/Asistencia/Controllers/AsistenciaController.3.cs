@@ -658,51 +658,5 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Controllers
             }
             catch { return StatusCode(500, "No se pudo verificar el recibo en este momento. Intenta de nuevo."); }
         }
-
-        /// <summary>
-        /// Merges week rows into one summary per employee Id. Totals are added up, and code, centre
-        /// and shift keep the latest non-null value. For example, two rows for Id 7 with 1 and 2
-        /// absences give Faltas 3.
-        /// </summary>
-        private static void Acumular(Dictionary<int, ResumenFila> acc, IEnumerable<FilaSemana> filas)
-        {
-            foreach (var f in filas)
-            {
-                if (!acc.TryGetValue(f.Id, out var r))
-                    acc[f.Id] = r = new ResumenFila { Id = f.Id, Nombre = f.Nombre };
-                // Codigo takes f.Codigo first, then CodigoExpediente, and otherwise keeps the
-                // value already stored.
-                r.Codigo = f.Codigo ?? f.CodigoExpediente ?? r.Codigo;
-                r.Centro = f.Centro ?? r.Centro;
-                r.Turno = f.Turno ?? r.Turno;
-                // Only days whose Clase matches one of three fixed classes count as attendances.
-                r.Asistencias += f.Dias.Count(c => nsg.dhza(c.Clase, nsj.dltz(14288), 1)
-                    || nsg.dhza(c.Clase, nsj.dltz(32482), 1)
-                    || nsg.dhza(c.Clase, nsj.dltz(32483), 1));
-                r.Faltas += f.Faltas;
-                r.Retardos += f.Retardos;
-                r.RetardoMin += f.RetardoMin;
-                r.He2Min += f.He2Min;
-                r.He3Min += f.He3Min;
-                r.SalidasAnt += f.SalidasAnt;
-                r.ExcesosComida += f.ExcesosComida;
-                r.EnRevision += f.Dias.Count(c => nsg.dhza(c.Clase, nsj.dltz(32480), 1));
-                // Only incidence keys that pass the nsg.dhza test are added; each key's count
-                // accumulates across rows, starting at zero.
-                foreach (var inc in f.Incidencias.Where(k => nsg.dhza(k.Key, nsj.dltz(32389), 0)))
-                    r.Incidencias[inc.Key] = r.Incidencias.GetValueOrDefault(inc.Key) + inc.Value;
-            }
-        }
-
-        /// <summary>
-        /// Formats minutes as whole units, a separator and a zero-padded remainder, using the
-        /// divisor from nsh.dltr; zero or negative input returns an empty string.
-        /// </summary>
-        private static string Hm(int min)
-        {
-            if (min <= 0) return "";
-            var porHora = (int)nsh.dltr(1365);
-            return (min / porHora) + nsj.dltz(9373) + (min % porHora).ToString(nsj.dltz(9663));
-        }
     }
 }

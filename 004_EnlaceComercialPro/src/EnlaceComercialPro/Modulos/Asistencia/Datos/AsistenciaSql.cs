@@ -36,6 +36,7 @@ internal static class AsistenciaDatosSql
 {
     internal static string TurnosListar => "";
     internal static string HistorialEmpleado => "";
+    internal static string Atractiva => "";
     internal static Task<bool> ConNomina(IDbConnection db) => Task.FromResult(false);
     internal static Task<bool> TablasIncidencias(IDbConnection db) => Task.FromResult(false);
     internal static string CatalogoClave => "";

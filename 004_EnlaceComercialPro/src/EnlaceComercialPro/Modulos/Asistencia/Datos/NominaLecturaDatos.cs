@@ -140,6 +140,19 @@ public static class NominaLecturaDatos
                WHERE FechaInicio <= @d1 AND FechaFin >= @d0",
             new { d0, d1 });
 
+    /// <summary>Periodo de un tipo que incluye una fecha (el más reciente si hay varios).</summary>
+    public static Task<T?> PeriodoPorFechaAsync<T>(IDbConnection ndb, int idTipo, DateTime f) =>
+        ndb.QueryFirstOrDefaultAsync<T>(
+            $@"SELECT IDPeriodo, idtipoperiodo AS IDTipoPeriodo, Ejercicio, FechaInicio AS Ini, FechaFin AS Fin, TipoPeriodo AS Tipo
+               FROM {ModeloBritevex.T(ModeloBritevex.cpqPeriodosmov)}
+               WHERE idtipoperiodo = @t AND FechaInicio <= @f AND FechaFin >= @f
+               ORDER BY FechaInicio DESC LIMIT 1",
+            new { t = idTipo, f = f.Date });
+
+    /// <summary>Periodos que se traslapan con el rango: tipo, número, ejercicio, inicio y fin.</summary>
+    public static async Task<List<(string, int, int, DateTime, DateTime)>> PeriodosEnRangoAsync(IDbConnection ndb, DateTime d0, DateTime d1) =>
+        (await PeriodosDeRangoAsync(ndb, d0, d1)).Select(p => (p.Tipo, p.IDPeriodo, p.Ejercicio, p.FechaInicio, p.FechaFin)).ToList();
+
     /// <summary>Periodos de un tipo con su estatus. Con fecha, los que llegan hasta ese día;
     /// sin fecha, ordenados con el periodo en curso primero.</summary>
     public static async Task<List<T>> PeriodosParaListaAsync<T>(IDbConnection ndb, int idTipo, DateTime? fecha, DateTime hoy, int n)

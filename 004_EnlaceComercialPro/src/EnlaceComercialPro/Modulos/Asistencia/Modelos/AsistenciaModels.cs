@@ -118,6 +118,7 @@ public sealed class PlantillaRow
     public string Nombre { get; set; }
     public string? Departamento { get; set; }
     public int? CentroId { get; set; }
+    public int IdCentro => CentroId ?? 0;
     public string? Centro { get; set; }
     public string? Turno { get; set; }
     public TimeSpan? Ent { get; set; }

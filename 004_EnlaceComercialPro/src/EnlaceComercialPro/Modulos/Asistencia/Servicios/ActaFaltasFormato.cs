@@ -33,6 +33,8 @@ public static class ActaFaltasFormato
     // Locale fijo para los nombres de los días, nunca CurrentCulture.
     private static readonly CultureInfo es = new("es-MX");
 
+    public static string Generar(Datos d) => Html(d);
+
     public static string Html(Datos d)
     {
         // Time of day is dropped before removing duplicates, so 03/02/2025 08:00 and 03/02/2025

@@ -12,6 +12,7 @@ using Dapper;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.Data.SqlClient;
 using Microsoft.Extensions.Logging;
+using FiltroPeriodoAjuste = EnlaceComercialPro.Modulos.Asistencia.Controllers.AsistenciaController.PeriodoCierre;
 
 namespace EnlaceComercialPro.Modulos.Asistencia.Controllers;
 
