@@ -7,7 +7,6 @@
  * DbNameOk before any query uses them, and unexpected exceptions are logged with the UUID and
  * returned as a 500 with a generic message.
  */
-using EnlaceSuite.Shared.Dtos.Compras;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.Data.SqlClient;
 using Microsoft.Extensions.Logging;

@@ -13,24 +13,12 @@ using Microsoft.AspNetCore.Mvc;
 using Microsoft.Data.SqlClient;
 using EnlaceComercialPro.Filters;
 using EnlaceComercialPro.Services;
-using EnlaceComercialPro.Services.Ai;
-using EnlaceComercialPro.Services.Compliance;
 using EnlaceComercialPro.Services.Fiscal;
-using EnlaceComercialPro.Services.KitsLiga;
-using EnlaceComercialPro.Services.Marketplace;
-using EnlaceComercialPro.Services.MercadoLibre;
-using EnlaceComercialPro.Services.Payment;
-using EnlaceComercialPro.Shared.Payments;
 
 using EnlaceSuite.Shared;
 
 namespace EnlaceComercialPro.Modulos.Compras.Controllers;
 
-[Route("api/compras-flujo")]
-[ApiController]
-[Authorize(Policy = "Interno")]
-[RequiresModule("MOD_PROVEEDORES", "MOD_SDK_ERP", "MOD_COMERCIAL")]
-[RequiresPermission("ComprasFlujo.*")]
 public partial class ComprasFlujoController : ControllerBase
 {
     [HttpPost("aprobar")]

@@ -16,15 +16,10 @@ using Microsoft.AspNetCore.Mvc;
 using Microsoft.Data.SqlClient;
 using Microsoft.Extensions.Logging;
 using Microsoft.Extensions.Options;
-using EnlaceComercialPro.Modulos.Compras.Services;
+using EnlaceComercialPro.Modulos.Compras.Servicios;
 
 namespace EnlaceComercialPro.Modulos.Compras.Controllers;
 
-[ApiController]
-[Route("api/compras-flujo")]
-[Authorize(Policy = "Interno")]
-[RequiresModule("MOD_PROVEEDORES", new[] { "MOD_SDK_ERP", "MOD_COMERCIAL" })]
-[RequiresPermission("ComprasFlujo.*")]
 public partial class ComprasFlujoController : ControllerBase
 {
     /// <summary>

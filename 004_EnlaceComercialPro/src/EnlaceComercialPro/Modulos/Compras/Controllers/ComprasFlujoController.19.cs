@@ -7,7 +7,6 @@
  * any database work, and 404 is used when nothing matches. The list endpoints first check whether
  * the schema exists and pass that flag on, so a missing schema is logged rather than failing.
  */
-using ClosedXML.Excel;
 using Dapper;
 using EnlaceComercialPro.Filters;
 using EnlaceComercialPro.Modulos.Compras.Modelos;
@@ -21,11 +20,6 @@ using UglyToad.PdfPig;
 
 namespace EnlaceComercialPro.Modulos.Compras.Controllers
 {
-    [ApiController]
-    [Route("api/compras-flujo")]
-    [RequiresModule("MOD_PROVEEDORES", "MOD_SDK_ERP", "MOD_COMERCIAL")]
-    [Authorize(Policy = "Interno")]
-    [RequiresPermission("ComprasFlujo.*")]
     public partial class ComprasFlujoController : ControllerBase
     {
         [HttpPost("{id}/retorno-cxc")]

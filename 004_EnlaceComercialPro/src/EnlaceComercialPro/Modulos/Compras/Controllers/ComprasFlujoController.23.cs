@@ -11,7 +11,6 @@ using System.Data;
 using System.Linq;
 using System.Text.Json.Nodes;
 using Dapper;
-using EnlaceComercialPro.IntegracionServicios;
 using EnlaceComercialPro.Services;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
