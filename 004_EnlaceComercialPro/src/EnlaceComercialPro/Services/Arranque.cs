@@ -192,9 +192,7 @@ public static class Arranque
         services.AddHttpClient<IWhatsAppService, WhatsAppService>();
         services.AddMarketingModule();
         EnlaceComercialPro.Services.ComercialPremium.ComercialPremiumServiceCollectionExtensions.AddComercialPremiumModule(services);
-        // The registrations of AddContabilidadModule whose classes are in the build yet (OpinionSatAutoService is not).
-        services.AddHostedService<EnlaceComercialPro.Modulos.Contabilidad.Servicios.OpinionImssAutoService>();
-        services.AddScoped<EnlaceComercialPro.Services.Contabilidad.IContabilidadEmpresaService, EnlaceComercialPro.Services.Contabilidad.ContabilidadEmpresaService>();
+        SynoBex.Modulos.Contabilidad.ContabilidadServiceCollectionExtensions.AddContabilidadModule(services);
         // The registrations of AddAsistenciaModule whose classes are in the build yet: the clocks' watch and the face judgement.
         services.AddHostedService<EnlaceComercialPro.Modulos.Asistencia.Servicios.AsistenciaVigilanciaService>();
         services.AddSingleton<EnlaceComercialPro.Modulos.Asistencia.Servicios.RostroServicio>();
