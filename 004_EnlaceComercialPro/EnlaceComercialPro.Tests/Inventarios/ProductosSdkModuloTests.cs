@@ -60,6 +60,15 @@ public class ProductosSdkModuloTests
         Assert.Equal("DB_ERROR", Campo(r, "error"));
     }
 
+    [Fact]
+    public async Task LosDocumentosDelProductoSinBaseRespondenElErrorGenerico()
+    {
+        var r = Assert.IsType<ObjectResult>(await Controlador().GetDocumentosProducto(5, 0));
+        Assert.Equal(500, r.StatusCode);
+        Assert.Equal(false, Campo(r, "ok"));
+        Assert.Equal("Error interno al consultar los documentos del producto.", Campo(r, "error"));
+    }
+
     private sealed class SinConexion : IConnectionStringAccessor
     {
         public string GetConexionIBC() => "";

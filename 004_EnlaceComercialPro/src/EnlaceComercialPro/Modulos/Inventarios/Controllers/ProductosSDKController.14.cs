@@ -11,7 +11,7 @@ using System.Text.Json;
 using Dapper;
 using EnlaceComercialPro.Data;
 using EnlaceComercialPro.Modulos.Inventarios.Modelos;
-using EnlaceComercialPro.Modulos.Inventarios.Services;
+using EnlaceComercialPro.Modulos.Inventarios.Servicios;
 using EnlaceComercialPro.Models;
 using EnlaceComercialPro.Services;
 using EnlaceSuite.Shared.Models;
@@ -209,59 +209,6 @@ public partial class ProductosSDKController : ControllerBase
         catch (Exception ex)
         {
             _logger.LogError(ex, "Error en la vista previa del cambio masivo de características");
-            return StatusCode(StatusCodes.Status500InternalServerError,
-                new { ok = false, error = "Error interno." });
-        }
-    }
-
-    /// <summary>POST <c>/api/productos-sdk/masivo-caract/undo/{idLote}</c> — deshace
-    /// un lote de cambio masivo de características e informa cuántos productos se
-    /// restauraron y cuántos se omitieron.</summary>
-    [HttpPost("masivo-caract/undo/{idLote:int}")]
-    public async Task<IActionResult> UndoMasivoCaractAsync(int idLote)
-    {
-        // Non-positive ids are rejected before any database call.
-        if (idLote <= 0) return BadRequest(new { ok = false, error = "IdLote inválido." });
-
-        try
-        {
-            var usuario = User.Identity?.Name ?? "desconocido";
-
-            try
-            {
-                // The service reports the outcome, how many products it restored and how many the
-                // batch held.
-                var (resultado, restaurados, total) = await LotesCambioService.UndoLoteAsync(
-                    _connectionString, idLote, usuario);
-
-                if (resultado == ResultadoDeshacer.Ocupado)
-                    return StatusCode(StatusCodes.Status409Conflict, new { ok = false, error = "Hay un cambio masivo en curso; intenta de nuevo en unos momentos." });
-                if (resultado == ResultadoDeshacer.NoEncontrado)
-                    return NotFound(new { ok = false, error = "El lote no existe." });
-                if (resultado == ResultadoDeshacer.YaDeshecho)
-                    return StatusCode(StatusCodes.Status409Conflict, new { ok = false, error = "El lote ya fue deshecho." });
-
-                _logger.LogInformation(
-                    "Lote {IdLote} de características deshecho por {Usuario}: {Restaurados} de {Total} productos restaurados",
-                    idLote, usuario, restaurados, total);
-                // Skipped products are those that changed after the batch, for example 50 in the
-                // batch and 47 restored gives 3. The value is clamped at zero.
-                var omitidos = Math.Max(0, total - restaurados);
-                var mensaje = omitidos <= 0
-                    ? $"Se restauraron {restaurados} productos."
-                    : $"Se restauraron {restaurados} productos; {omitidos} se omitieron porque cambiaron después del lote.";
-                return Ok(new { ok = true, restaurados, omitidos, mensaje });
-            }
-            catch (Exception ex)
-            {
-                _logger.LogError(ex, "Error al deshacer el lote {IdLote}", idLote);
-                return StatusCode(StatusCodes.Status500InternalServerError,
-                    new { ok = false, error = "Error interno." });
-            }
-        }
-        catch (Exception ex)
-        {
-            _logger.LogError(ex, "Error al preparar el deshacer del lote {IdLote}", idLote);
             return StatusCode(StatusCodes.Status500InternalServerError,
                 new { ok = false, error = "Error interno." });
         }

@@ -10,8 +10,6 @@ using System.Data;
 using System.Text.RegularExpressions;
 using Dapper;
 using EnlaceComercialPro.Filters;
-using EnlaceComercialPro.Modulos.SDK;
-using EnlaceComercialPro.Support;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.Data.SqlClient;
@@ -128,3 +126,4 @@ public partial class ProductosSDKController : ControllerBase
 
         return null;
     }
+}

@@ -93,6 +93,35 @@ public partial class ProductosSDKController
         ValidarClavesSatCoreAsync(claveProdServ!, c => ProductosEdicionDatos.ClaveProdServExisteAsync(cs, c),
             claveUnidad!, c => ProductosEdicionDatos.ClaveUnidadExisteAsync(cs, c));
 
+    private static Task<string> ValidarClavesSatAsync(SqlConnection db, string? claveProdServ, string? claveUnidad, SqlTransaction tx) =>
+        ValidarClavesSatCoreAsync(claveProdServ!, c => ProductosEdicionDatos.ClaveProdServExisteAsync(db, c, tx),
+            claveUnidad!, c => ProductosEdicionDatos.ClaveUnidadExisteAsync(db, c, tx));
+
+    /// <summary>Documentos del producto (hasta limit) y conteo por estado (vivos, cancelados, borrados).</summary>
+    private static async Task<(List<dynamic> Items, Dictionary<string, int> Conteos)> ConsultarDocumentosProductoAsync(
+        string cs, long id, int limit, int almacen, List<int> almacenes)
+    {
+        using var db = new SqlConnection(cs);
+        var args = new { id, limit, almacen, almacenes };
+        var items = (await db.QueryAsync(ProductosSdkSql.DocumentosProducto, args)).ToList();
+        var conteos = (await db.QueryAsync<(string Estado, int Total)>(ProductosSdkSql.DocumentosProductoConteos, args))
+            .ToDictionary(c => c.Estado, c => c.Total);
+        return (items, conteos);
+    }
+
+    /// <summary>Aplica los campos a los productos del filtro; los que tienen existencias no cambian de costeo.</summary>
+    private static async Task<(int ConExistencia, int Omitidos)> EjecutarCambiosCaractAsync(SqlConnection db, SqlTransaction tx,
+        string where, object whereArgs, List<(string Campo, object Valor)> campos, bool ajustarCosteo)
+    {
+        var p = new DynamicParameters(whereArgs);
+        for (var i = 0; i < campos.Count; i++)
+            p.Add($"c{i}", campos[i].Valor);
+        var total = await db.ExecuteScalarAsync<int>(ProductosSdkSql.ContarCaract(where), p, tx);
+        var conExistencia = ajustarCosteo ? await db.ExecuteScalarAsync<int>(ProductosSdkSql.ConExistenciaCaract(where), p, tx) : 0;
+        var filas = await db.ExecuteAsync(ProductosSdkSql.CambiosCaract(where, campos.Select(c => c.Campo).ToArray(), ajustarCosteo), p, tx);
+        return (conExistencia, Math.Max(0, total - conExistencia - filas));
+    }
+
     private static async Task<IEnumerable<object>> ConsultarDatosSDKAsync(string cs, int conjunto)
     {
         using var db = new SqlConnection(cs);

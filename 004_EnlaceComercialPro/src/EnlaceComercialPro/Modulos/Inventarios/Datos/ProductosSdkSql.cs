@@ -1,6 +1,7 @@
 /*
  * Compile-only stand-in for the statements of the plug-in's catalogue reads (classes, departments,
- * child warehouses and the warehouses that use a product), read by ProductosSDKController.7.cs.
+ * child warehouses and the warehouses that use a product), read by ProductosSDKController.7.cs, and of
+ * a product's document list and the bulk characteristic write (ProductosSDKController.16.cs).
  * Their text and table names are not in the source: every member answers "", so these reads do
  * not run here.
  */
@@ -11,4 +12,9 @@ internal static class ProductosSdkSql
     internal static string DatosSdk(int conjunto) => "";
     internal static string AlmacenesHijos => "";
     internal static string DepositosAlcance => "";
+    internal static string DocumentosProducto => "";
+    internal static string DocumentosProductoConteos => "";
+    internal static string ContarCaract(string where) => "";
+    internal static string ConExistenciaCaract(string where) => "";
+    internal static string CambiosCaract(string where, string[] campos, bool ajustarCosteo) => "";
 }
