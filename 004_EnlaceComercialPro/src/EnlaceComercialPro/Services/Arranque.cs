@@ -143,6 +143,7 @@ public static class Arranque
         services.AddSingleton<NominaBasePortal>();
         services.AddSingleton<ActivadorComercial>();
         services.AddScoped<CentroEmpresasServicio>();
+        services.AddScoped<AyudaServicio>();
         services.AddScoped<EstadoSdkServicio>();
         services.Configure<Microsoft.AspNetCore.Mvc.Razor.RazorViewEngineOptions>(o => o.ViewLocationExpanders.Add(new PlataformaViewLocationExpander()));
         services.AddScoped<IPushService, PushService>();

@@ -19,6 +19,7 @@ namespace EnlaceComercialPro.Services;
 /// </summary>
 public static class PermisosCatalogo
 {
+    public const string Acceso = "Login.Acceso";
     /// <summary>
     /// The order here is the order of sections, subgroups and rows in the matrix, because ParaVista
     /// projects this list without sorting. Tokens are compared ordinally against the catalogue keys

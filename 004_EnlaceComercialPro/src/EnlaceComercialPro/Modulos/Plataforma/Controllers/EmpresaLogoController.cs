@@ -4,7 +4,7 @@
  * ILogoAssetService, so each lookup is scoped to whichever company the request resolves to. Logo
  * returns the stored bytes, or a redirect to the generic image when the lookup returns null.
  * Estado reports where the logo comes from and the public URL. Quitar deletes the company's own
- * logo and records who removed it.
+ * uploaded logo.
  */
 using EnlaceComercialPro.Services;
 using Microsoft.AspNetCore.Authorization;
@@ -37,10 +37,10 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
             // A null result means the company has no logo, so the browser is sent to the generic
             // image URL.
             if (l == null)
-                return Redirect(_logos.GenericoUrl());
+                return Redirect("/img/logo_empresa.png");
             Response.Headers["Cache-Control"] = "no-store";
             Response.Headers["Pragma"] = "no-cache";
-            return File(l.Value.Bytes, l.Value.MimeType);
+            return File(l.Value.bytes, l.Value.mime);
         }
 
         // ── Fase 8e: Configuración → Empresas → Logotipo ──
@@ -55,7 +55,7 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
             return Ok(new
             {
                 empresa = _empresa.EmpresaActual,
-                origen = l?.Origen ?? "",
+                origen = l?.huella ?? "",
                 url = _logos.EmpresaLogoUrl()
             });
         }
@@ -72,10 +72,8 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
                 return BadRequest(new { success = false, mensaje = "Sin empresa" });
             try
             {
-                // The acting user name goes to the service, falling back to "web" when the
-                // identity has no name.
-                await _logos.QuitarLogoEmpresaAsync(e, _empresa.ConnectionString,
-                    User?.Identity?.Name ?? "web");
+                System.IO.File.Delete(LogoAssetService.RutaLogoSubido(e));
+                _logos.Invalidar();
                 return Ok(new { success = true,
                     mensaje = "Logotipo quitado. Se usa el logo predeterminado." });
             }

@@ -57,11 +57,10 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
                 // When the table check returns false, the reply keeps the normal shape with empty
                 // totals and arrays, so the page can draw an empty report instead of handling an
                 // error.
-                if (!await IaUsoDatos.ExisteTablaAsync(cs))
-                    return Ok(new { ok = true, dias, total = IaUsoDatos.TotalesVacios(), porFeature = Array.Empty<object>(), porProveedor = Array.Empty<object>(), porDia = Array.Empty<object>(), recientes = Array.Empty<object>() });
+                if (!await IaUsoDatos.TablaExisteAsync(cs))
+                    return Ok(new { ok = true, dias, total = new { llamadas = 0, tokensEntrada = 0, tokensSalida = 0, tokensTotales = 0, costoUsd = 0m, errores = 0 }, porFeature = Array.Empty<object>(), porProveedor = Array.Empty<object>(), porDia = Array.Empty<object>(), recientes = Array.Empty<object>() });
 
-                var datos = new IaUsoDatos(cs);
-                var r = await datos.ResumenAsync(dias);
+                var r = await IaUsoDatos.ResumenAsync(cs, dias, 0);
                 return Ok(new { ok = true, dias, total = r.Total, porFeature = r.PorFeature, porProveedor = r.PorProveedor, porDia = r.PorDia, recientes = r.Recientes });
             }
             catch (Exception ex)

@@ -39,7 +39,7 @@ public static class ConfiguracionDatos
             // twice, once from each list.
             foreach (var m in ReglasConfiguracion.ModulosSemilla)
                 await RegistrarModuloAsync(db, m.K, m.N);
-            foreach (var m in ModuleDescriptor.All())
+            foreach (var m in ModuleCatalog.Seedeables)
                 await RegistrarModuloAsync(db, m.ConfigKey, m.Name);
             foreach (var p in ReglasConfiguracion.NombresReparables)
                 await db.ExecuteAsync(nsj.dltz(18347), new { K = p.Key, N = p.Value });

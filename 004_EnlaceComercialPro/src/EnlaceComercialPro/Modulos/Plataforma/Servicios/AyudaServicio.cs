@@ -1,8 +1,9 @@
 /*
  * Thin service that builds a new SqlConnection from the current company's connection string on
- * every call and hands it to AyudaDat. As a result, help topics are always read and written in
+ * every call and hands it to AyudaDatos. As a result, help topics are always read and written in
  * that company's database. No connection or state is shared between calls.
  */
+using EnlaceComercialPro.Modulos.Plataforma.Datos;
 using EnlaceComercialPro.Modulos.Plataforma.Modelos;
 using EnlaceComercialPro.Services;
 using Microsoft.Data.SqlClient;
@@ -17,17 +18,17 @@ public sealed class AyudaServicio
     // ---- sugerencias ----
     public async Task<List<AyudaTema>> TemasAsync(string clave)
     {
-        // `await using` disposes the connection once the awaited AyudaDat call completes, so each
+        // `await using` disposes the connection once the awaited AyudaDatos call completes, so each
         // request gets its own short-lived connection.
         await using var conn = new SqlConnection(_empresa.ConnectionString);
-        return await AyudaDat.LeerPorApartadoAsync(conn, clave);
+        return await AyudaDatos.TemasAsync(conn, clave);
     }
 
     // ---- admin ----
     public async Task<List<AyudaFila>> TodasAsync()
     {
         await using var conn = new SqlConnection(_empresa.ConnectionString);
-        return await AyudaDat.LeerTodasAsync(conn);
+        return await AyudaDatos.TodasAsync(conn);
     }
 
     /// <summary>
@@ -37,12 +38,12 @@ public sealed class AyudaServicio
     public async Task<bool> GuardarAsync(AyudaRequest req, string titulo, string contenido)
     {
         await using var conn = new SqlConnection(_empresa.ConnectionString);
-        return await AyudaDat.GuardarAsync(conn, req.Id, req.ClaveModulo, titulo, contenido, req.Orden, req.Activo);
+        return await AyudaDatos.GuardarAsync(conn, req.Id, req.ClaveModulo, titulo, contenido, req.Orden, req.Activo);
     }
 
     public async Task<bool> EliminarAsync(int id)
     {
         await using var conn = new SqlConnection(_empresa.ConnectionString);
-        return await AyudaDat.EliminarAsync(conn, id);
+        return await AyudaDatos.EliminarAsync(conn, id);
     }
 }

@@ -84,6 +84,9 @@ public static class IAgente
 {
     public static bool APremium(string? valor) =>
         string.Equals(valor, "1", StringComparison.Ordinal) || string.Equals(valor, "true", StringComparison.OrdinalIgnoreCase);
+
+    /// <summary>Valor "automatico" de una opcion: valor oculto cuyo texto no esta en el fuente (compile-only, "").</summary>
+    public const string EnAutomatico = "";
 }
 
 public static class CuentaPortal

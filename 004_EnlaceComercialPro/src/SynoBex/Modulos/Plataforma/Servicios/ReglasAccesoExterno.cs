@@ -5,6 +5,7 @@
  */
 using System.Security.Claims;
 using SynoBex.Services;
+using PermisosCatalogo = EnlaceComercialPro.Services.PermisosCatalogo;
 
 namespace EnlaceComercialPro.Modulos.Plataforma.Servicios;
 
