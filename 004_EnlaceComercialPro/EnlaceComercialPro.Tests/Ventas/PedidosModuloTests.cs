@@ -4,6 +4,7 @@ using EnlaceComercialPro.Modulos.Ventas.Controllers;
 using Microsoft.AspNetCore.Http;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.Extensions.Configuration;
+using Microsoft.Extensions.DependencyInjection;
 using Microsoft.Extensions.Logging.Abstractions;
 
 namespace EnlaceComercialPro.Tests.Ventas;
@@ -15,7 +16,11 @@ public class PedidosModuloTests
         {
             ControllerContext = new ControllerContext
             {
-                HttpContext = new DefaultHttpContext { User = new ClaimsPrincipal(new ClaimsIdentity(claims, "prueba")) }
+                HttpContext = new DefaultHttpContext
+                {
+                    User = new ClaimsPrincipal(new ClaimsIdentity(claims, "prueba")),
+                    RequestServices = new ServiceCollection().AddLogging().BuildServiceProvider()
+                }
             }
         };
 
@@ -79,5 +84,24 @@ public class PedidosModuloTests
         Assert.True(cuerpo.GetProperty("disponible").GetBoolean());
         Assert.True(cuerpo.GetProperty("soportaVision").GetBoolean());
         Assert.False(JsonSerializer.SerializeToElement(Assert.IsType<OkObjectResult>(Controlador(Personal).VisionStatus(new ConfigurationBuilder().Build())).Value).GetProperty("disponible").GetBoolean());
+    }
+
+    [Fact]
+    public async Task UnClienteNoVeSugerenciasNiBandejaDeOtroCliente()
+    {
+        var c = Controlador(new Claim("RolUsuario", "Cliente"), new Claim("ClienteId", "5"));
+        Assert.IsType<ForbidResult>(await c.GetSugerenciaPrecio(7));
+        Assert.IsType<ForbidResult>(await c.GetOrdenesPedido(7));
+        Assert.IsType<ForbidResult>(await c.RecalcularBlindajeOrdenes(7));
+        Assert.IsType<ForbidResult>(await c.GetRecomendacionesPedido(7));
+    }
+
+    [Fact]
+    public async Task SinBaseLaBandejaRespondeErrorConOkFalso()
+    {
+        var r = Assert.IsType<ObjectResult>(await Controlador(new Claim("RolUsuario", "Interno")).RecalcularBlindajeOrdenes(3));
+        Assert.Equal(500, r.StatusCode);
+        Assert.False(JsonSerializer.SerializeToElement(r.Value).GetProperty("ok").GetBoolean());
+        Assert.Equal(500, Assert.IsType<ObjectResult>(await Controlador(new Claim("RolUsuario", "Interno")).GetSugerenciaPrecio(3)).StatusCode);
     }
 }

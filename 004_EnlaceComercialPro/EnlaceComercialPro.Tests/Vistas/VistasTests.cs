@@ -117,6 +117,11 @@ public class VistasTests
     [InlineData("Plantillas", "Index", "/Views/Plantillas/Index.cshtml")]
     [InlineData("EnlaceComercialPro", "Empleados", "/Views/EnlaceComercialPro/Empleados.cshtml")]
     [InlineData("PersonalPage", "Empleados", "/Modulos/Personal/Views/Empleados.cshtml")]
+    [InlineData("PlataformaPage", "ConfiguracionComercial", "/Modulos/Plataforma/Views/ConfiguracionComercial.cshtml")]
+    [InlineData("PlataformaPage", "Integraciones", "/Modulos/Plataforma/Views/Integraciones.cshtml")]
+    [InlineData("PlataformaPage", "Respaldos", "/Views/EnlaceComercialPro/Respaldos.cshtml")]
+    [InlineData("PlataformaPage", "salud", "/Views/EnlaceComercialPro/salud.cshtml")]
+    [InlineData("PlataformaPage", "PremiumRequired", "/Views/Shared/PremiumRequired.cshtml")]
     public void VistaPorNombre_LaEncuentraElMotorDesdeSuControlador(string controlador, string vista, string ruta)
     {
         using var scope = PortalHost.Instancia.Fabrica.Services.CreateScope();
