@@ -4,6 +4,7 @@ using Dapper;
 using EnlaceComercialPro.Services;
 using Microsoft.AspNetCore.Authorization;
 using EnlaceComercialPro.Filters;
+using EnlaceComercialPro.Modulos.Inventarios.Modelos;
 using Microsoft.Data.SqlClient;
 using Microsoft.AspNetCore.Http;
 using Microsoft.AspNetCore.Mvc;
@@ -2195,45 +2196,7 @@ public partial class ProductosSDKController : ControllerBase
         public bool AvailableForSale { get; set; } = true;
     }
 
-    /// <summary>
-    /// Shared by ParseExcel, the preview response and the ejecutar body.
-    /// </summary>
-    public class ImportRow
-    {
-        public string? ProductDescription { get; set; }
-        public string? Category1 { get; set; }
-        public string? BarCode { get; set; }
-        public string? Unit { get; set; }
-        public decimal PriceList { get; set; }
-        public decimal CostPrice { get; set; }
-        public decimal PricePromo { get; set; }
-        public string? ClaveProdServ { get; set; }
-        public string? ClaveUnidad { get; set; }
-        public bool CanSaleNegative { get; set; }
-        public string ProductKey { get; set; } = "";
-        public string ProductName { get; set; } = "";
-        public int ProductTypeID { get; set; } = 1;
-        public bool AvailableForSale { get; set; } = true;
-    }
-
-    /// <summary>
-    /// Estado is "ok", "duplicado" or "error"; Fila is the sheet row number.
-    /// </summary>
-    public class ImportRowResult : ImportRow
-    {
-        public int Fila { get; set; }
-        public string? Mensaje { get; set; }
-        public string Estado { get; set; } = "";
-    }
-
-    public class ImportEjecutarReq
-    {
-        public List<ImportRow> Rows { get; set; } = new List<ImportRow>();
-        /// <summary>
-        /// An omitted SaltarDuplicados means skip, not abort.
-        /// </summary>
-        public bool SaltarDuplicados { get; set; } = true;
-    }
+    // ImportRow, ImportRowResult and ImportEjecutarReq stand in Modulos/Inventarios/Modelos/ImportSqlRow.cs (the fuller copies).
 
     public class ImpuestoBaseReq
     {
@@ -2304,17 +2267,6 @@ public partial class ProductosSDKController : ControllerBase
         public string Campo { get; set; } = "";
     }
 
-    public class MasivoCaractReq
-    {
-        /// <summary>
-        /// Reuses the price filter, so bulk characteristic edits follow the same WHERE rules,
-        /// including SoloDisponibles.
-        /// </summary>
-        public MasivoPreciosFiltro Filtro { get; set; } = new MasivoPreciosFiltro();
-        public List<CaractCambio> Cambios { get; set; } = new List<CaractCambio>();
-        public int LimitePreview { get; set; } = 20;
-    }
-
     public class MasivoPreciosFiltro
     {
         public string? Categoria { get; set; }
@@ -2324,22 +2276,6 @@ public partial class ProductosSDKController : ControllerBase
         /// Defaults to products available for sale only.
         /// </summary>
         public bool SoloDisponibles { get; set; } = true;
-    }
-
-    public class MasivoPreciosReq
-    {
-        public decimal Valor { get; set; }
-        public MasivoPreciosFiltro Filtro { get; set; } = new MasivoPreciosFiltro();
-        /// <summary>
-        /// With the defaults (PriceList, porcentaje) and Valor 0, prices stay unchanged: 100 * (1 +
-        /// 0/100.0) = 100.
-        /// </summary>
-        public string Campo { get; set; } = "PriceList";
-        public string Operacion { get; set; } = "porcentaje";
-        /// <summary>
-        /// Clamped to 1..100 where it is used.
-        /// </summary>
-        public int LimitePreview { get; set; } = 20;
     }
 
     public class MatrixConfigReq

@@ -24,6 +24,7 @@ public sealed class ImpuestosEmpresa
     public List<(long Id, string Texto, decimal Tasa)> Tipos { get; } = new();
     public HashSet<long> ConRetencion { get; } = new();
     public long? DefaultId { get; set; }
+    public string? Impuesto => Tipos.FirstOrDefault(t => t.Id == DefaultId).Texto;
 
     // Tasa pura de un NOMBRE CFDI ("I.V.A. (8.000000%)" → 8; "I.V.A. (exento)" → 0).
     public static decimal? TasaDeNombre(string nombre)

@@ -11,7 +11,6 @@ using EnlaceComercialPro.Filters;
 using EnlaceComercialPro.Modulos.Inventarios.Modelos;
 using EnlaceComercialPro.Modulos.Inventarios.Servicios;
 using EnlaceComercialPro.Services;
-using EnlaceSuite.Shared.Options;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.Data.SqlClient;
@@ -27,6 +26,7 @@ public partial class ProductosSDKController : ControllerBase
     /// Con actualizar=false solo inserta los que no existen.
     /// Con actualizar=true ademas actualiza los que existen.
     /// </summary>
+    [NonAction] // POST importar is served by the fuller spreadsheet import of ProductosSDKController.12.cs
     [HttpPost("importar")]
     public async Task<IActionResult> ImportarRegistroPro([FromBody] ImportEjecutarReq req)
     {
@@ -238,8 +238,8 @@ public partial class ProductosSDKController : ControllerBase
                     {
                         new BitacoraProductoCambio(
                             "importacion",
-                            antes: null,
-                            despues: $"nuevos: {insertados}, modificados: {actualizados}, sin cambios: {sinCambios}, " +
+                            anterior: null,
+                            nuevo: $"nuevos: {insertados}, modificados: {actualizados}, sin cambios: {sinCambios}, " +
                                      $"no importados: {saltados}; de {req.Rows.Count} filas: " +
                                      string.Join(", ", nuevosCodigos.Take(LimiteRespuesta)) +
                                      (nuevosCodigos.Count > LimiteRespuesta ? " y mas" : ""))

@@ -6,6 +6,8 @@
  * ok=true plus the data. Any exception is logged and returned as a 500 with ok=false and a fixed
  * message. The undo endpoint maps the service's ResultadoDeshacer to 404 or 409, and only on
  * success writes a bitacora entry through RegistrarBitacoraProductoAsync.
+ * The class attributes, the stock read ({id:long}, served by .7's {id}) and the change log
+ * ({id:long}/bitacora) repeated the built Controllers/ProductosSDKController.cs: they stand there only.
  */
 using System.Collections.Concurrent;
 using Microsoft.AspNetCore.Authorization;
@@ -15,6 +17,7 @@ using EnlaceComercialPro.Filters;
 using EnlaceComercialPro.Modulos.Inventarios.Modelos;
 using EnlaceComercialPro.Modulos.Inventarios.Services;
 using EnlaceSuite.Shared;
+using SynoBex.Modulos.Inventarios.Modelos;
 
 namespace EnlaceComercialPro.Modulos.Inventarios.Controllers;
 
@@ -22,11 +25,6 @@ namespace EnlaceComercialPro.Modulos.Inventarios.Controllers;
 /// Controller del modulo de productos del SDK del ERP. Lista productos con su
 /// stock operativo y permite deshacer lotes de importacion.
 /// </summary>
-[Route("api/productos-sdk")]
-[ApiController]
-[Authorize(Policy = "Interno")]
-[RequiresPermission("ProductosSDK")]
-[RequiresModule("MOD_PRODUCTOS_SDK", "MOD_SDK_ERP", "MOD_COMERCIAL")]
 public partial class ProductosSDKController : ControllerBase
 {
     // =========================================================================
@@ -121,62 +119,6 @@ public partial class ProductosSDKController : ControllerBase
     }
 
     // =========================================================================
-    // Existencias de producto
-    // =========================================================================
-
-    /// <summary>
-    /// Existencias de un producto SDK: disponibles y totales.
-    /// </summary>
-    [HttpGet("{id:long}")]
-    public async Task<IActionResult> Detalle(long id)
-    {
-        try
-        {
-            var (scopeId, almacenes) = await ScopeDepotsAsync();
-            // Both figures come from one service call and are returned together, scoped to the
-            // same depots.
-            var (disponibles, totales) = await ProductosSDKService.GetDetalleAsync(
-                _connectionString, id, scopeId, almacenes);
-            return Ok(new { ok = true, disponibles, totales });
-        }
-        catch (Exception ex)
-        {
-            _logger.LogError(ex, "Error obteniendo detalle producto SDK {Id}", id);
-            return StatusCode(StatusCodes.Status500InternalServerError,
-                new { ok = false, error = "Error al consultar el producto." });
-        }
-    }
-
-    // =========================================================================
-    // Bitacora de cambios de un producto
-    // =========================================================================
-
-    /// <summary>
-    /// Ultimos cambios registrados para un producto SDK.
-    /// limit se acota entre 1 y 500.
-    /// </summary>
-    [HttpGet("{id:long}/bitacora")]
-    public async Task<IActionResult> Bitacora(long id, [FromQuery] int limit = 50)
-    {
-        try
-        {
-            // Same bounds as the price history, so the change log never returns more than 500
-            // rows.
-            limit = Math.Clamp(limit, 1, 500);
-            var (scopeId, almacenes) = await ScopeDepotsAsync();
-            var items = await ProductosSDKService.GetBitacoraAsync(
-                _connectionString, id, limit, scopeId, almacenes);
-            return Ok(new { ok = true, items });
-        }
-        catch (Exception ex)
-        {
-            _logger.LogError(ex, "Error obteniendo bitacora producto SDK {Id}", id);
-            return StatusCode(StatusCodes.Status500InternalServerError,
-                new { ok = false, error = "Error al consultar la bitacora del producto." });
-        }
-    }
-
-    // =========================================================================
     // Rollback de un lote de importacion
     // =========================================================================
 
@@ -256,8 +198,8 @@ public partial class ProductosSDKController : ControllerBase
                     skuProducto: null,
                     idProducto: null,
                     cambios: [new BitacoraProductoCambio("Deshacer",
-                        OldValue: null,
-                        NewValue: $"Restaurados: {productosRevertidos}, omitidos: {omitidos}")],
+                        anterior: null,
+                        nuevo: $"Restaurados: {productosRevertidos}, omitidos: {omitidos}")],
                     idLoteImportacion: idLote);
 
                 // A message is chosen from the skipped count. With 0 skipped it says everything

@@ -17,6 +17,7 @@ using EnlaceComercialPro.Services;
 using EnlaceSuite.Shared.Models;
 
 using Microsoft.Data.SqlClient;
+using SynoBex.Modulos.Inventarios.Modelos;
 using Microsoft.AspNetCore.Http;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.Extensions.Caching.Memory;
@@ -125,7 +126,7 @@ public partial class ProductosSDKController : ControllerBase
                 // with the count. For example, Valor "Rojo" over 40 products is logged as "Rojo
                 // (40 productos)", linked to idLote.
                 await RegistrarBitacoraProductoAsync("CambioMasivoCaracteristicas", null, null,
-                    req.Cambios.Select(c => new BitacoraProductoCambio(c.Campo, null, $"{c.Valor} ({afectados} productos)")).ToList(),
+                    req.Cambios.Select(c => new BitacoraProductoCambio(c.Campo, null, $"{c.ValorTexto} ({afectados} productos)")).ToList(),
                     idLote);
                 return Ok(new { ok = true, mensaje = $"Se actualizaron {afectados} productos (lote {idLote}).", afectados, idLote });
             }
@@ -175,12 +176,12 @@ public partial class ProductosSDKController : ControllerBase
                 .Where(c => CamposCaract.ContainsKey(c.Campo))
                 .Select(c => c.Campo));
 
-            // The sample size defaults to 20 and is clamped to 1..100, so 0 becomes 1 and 500
+            // The sample size defaults to 50 (MasivoCaractReq) and is clamped to 1..100, so 0 becomes 1 and 500
             // becomes 100. Values are validated with a null transaction, since preview writes
             // nothing.
             var (aviso, total, muestra) = await ObtenerConjunto(
                 _connectionString, where, whereArgs, campos,
-                Math.Clamp(req.LimitePreview ?? 20, 1, 100),
+                Math.Clamp(req.LimitePreview, 1, 100),
                 connection => ValidarValoresCaractAsync(connection, null, req));
             // A non-null notice from ObtenerConjunto rejects the preview with a 400.
             if (aviso != null)

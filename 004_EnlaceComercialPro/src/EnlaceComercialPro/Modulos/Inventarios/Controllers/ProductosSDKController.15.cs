@@ -6,11 +6,13 @@
  * same filters and canonical string from its own request and passes the trimmed token to the
  * repository as a consume callback. The read endpoints first resolve the user's warehouse scope
  * into a level and an id list, then query the repository.
+ * Its ScopeDepotsAsync stands in ProductosSDKController.Ayudas.cs (read through SucursalesAutorizadas).
  */
 using System.Text.Json;
 using EnlaceComercialPro.Modulos.Inventarios.Modelos;
 using EnlaceComercialPro.Services;
 using EnlaceSuite.Shared.Logging;
+using SynoBex.Modulos.Inventarios.Modelos;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.Extensions.Caching.Memory;
 using Microsoft.Extensions.DependencyInjection;
@@ -225,16 +227,6 @@ namespace EnlaceComercialPro.Modulos.Inventarios.Controllers
                 return StatusCode(500,
                     new { ok = false, error = "Error consultando productos disponibles" });
             }
-        }
-
-        /// <summary>Bodegas del alcance del usuario: (0, vacía) si no hay alcance; (1, ids) si lo hay.</summary>
-        async Task<(int nivel, List<int> depositosIds)> ScopeDepotsAsync()
-        {
-            var cache = (IMemoryCache)HttpContext.RequestServices.GetService(typeof(IMemoryCache));
-            var bodegas = await ScopeResolver.ResolverBodegasAsync(User, _csAccessor, cache);
-            // Only a null result means "no scope". An empty non-null collection still yields level
-            // 1 with an empty id list.
-            return bodegas == null ? (0, new List<int>()) : (1, bodegas.ToList());
         }
     }
 }

@@ -52,7 +52,7 @@ namespace EnlaceComercialPro.Modulos.Inventarios.Controllers
         /// Matches BuscarProductosSdk except for the final argument passed to nsg.dkkp (0 here, 1
         /// there) and the log message. Both endpoints share the same limit rule and response shape.
         /// </summary>
-        [HttpGet(nsj.dltz(24007))]
+        [NonAction] // its route is in the hidden table nsj
         public async Task<IActionResult> GetPreciosGeneral(string q, int limit = 500)
         {
             try
@@ -77,7 +77,7 @@ namespace EnlaceComercialPro.Modulos.Inventarios.Controllers
             }
         }
 
-        [HttpGet(nsj.dltz(24011))]
+        [NonAction] // its route is in the hidden table nsj
         public async Task<IActionResult> BuscarProductosSdk(string q, int limit = 500)
         {
             try
@@ -95,7 +95,7 @@ namespace EnlaceComercialPro.Modulos.Inventarios.Controllers
             }
         }
 
-        [HttpGet(nsj.dltz(24012))]
+        [NonAction] // its route is in the hidden table nsj
         public async Task<IActionResult> BuscarCatalogo(string q, long? exclude = null)
         {
             try
@@ -116,7 +116,7 @@ namespace EnlaceComercialPro.Modulos.Inventarios.Controllers
             }
         }
 
-        [HttpGet(nsj.dltz(24014))]
+        [NonAction] // its route is in the hidden table nsj
         public async Task<IActionResult> GetProductoPreciosCatalogo(long productId)
         {
             try
@@ -140,7 +140,7 @@ namespace EnlaceComercialPro.Modulos.Inventarios.Controllers
             }
         }
 
-        [HttpGet(nsj.dltz(24016))]
+        [NonAction] // its route is in the hidden table nsj
         public async Task<IActionResult> GetClientesCatalogo()
         {
             try
@@ -157,7 +157,7 @@ namespace EnlaceComercialPro.Modulos.Inventarios.Controllers
             }
         }
 
-        [HttpPost(nsj.dltz(24018))]
+        [NonAction] // its route is in the hidden table nsj
         public async Task<IActionResult> SetPrecioGeneral([FromRoute] long id, [FromBody] PrecioGeneralReq req)
         {
             try

@@ -12,6 +12,7 @@ using EnlaceComercialPro.Modulos.Inventarios.Servicios;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.Data.SqlClient;
 using Microsoft.Extensions.Caching.Memory;
+using Microsoft.Extensions.DependencyInjection;
 using System.Text.RegularExpressions;
 using SynoBex.Modulos.Inventarios.Modelos;
 
@@ -35,6 +36,60 @@ public partial class ProductosSDKController
 
     private static HashSet<long> TiposProductoValidos => TiposProducto.Validos;
 
+    /// <summary>Key of the bulk-change preview tokens: one per process, like the cache the tickets live in.</summary>
+    private static readonly byte[] _masivoHmacKey = System.Security.Cryptography.RandomNumberGenerator.GetBytes(32);
+
+    private static string EscLikeSat(string s) => ProductosConsultasDatos.EscLike(s);
+
+    private static string NormalizarNombre(string? nombre) => ImportExcelReglas.NombreNormal(nombre ?? "");
+
+    /// <summary>Cache key prefix of the bulk-price preview tickets.</summary>
+    private const string CachePrefijo = "productos-sdk:masivo-precios:";
+
+    /// <summary>How long a bulk-change preview token stays valid (the source names no value).</summary>
+    private static readonly TimeSpan _masivoTokenTtl = TimeSpan.FromMinutes(10);
+
+    private static int ClampLimite(int valor, int minimo, int maximo) => Math.Clamp(valor, minimo, maximo);
+
+    /// <summary>Maximum length of text characteristic columns; their sizes are not in the source.</summary>
+    private static readonly Dictionary<string, int> LongitudMaxCaract = new(StringComparer.OrdinalIgnoreCase);
+
+    /// <summary>Whether the discontinued mirror columns (site and unit) exist on the table the bulk change writes.</summary>
+    private static async Task<(bool Cps, bool Cu)> ColumnasOpcionalesDisponiblesAsync(string cs)
+    {
+        using var db = new SqlConnection(cs);
+        var r = await db.QueryFirstAsync<(int Cps, int Cu)>(
+            "SELECT CASE WHEN COL_LENGTH('dbo.Ecp_Productos','DESCONTINUADO_CPS') IS NULL THEN 0 ELSE 1 END, CASE WHEN COL_LENGTH('dbo.Ecp_Productos','DESCONTINUADO_CU') IS NULL THEN 0 ELSE 1 END");
+        return (r.Cps == 1, r.Cu == 1);
+    }
+
+    private static Task<(string? Aviso, int Total, IEnumerable<dynamic>? Muestra)> ObtenerConjunto(string cs, string where, object whereArgs,
+        string campos, int limite, Func<SqlConnection, Task<string?>> validar) =>
+        ProductosMasivosDatos.PreviewCaractAsync(cs, where, whereArgs, campos, limite, validar);
+
+    /// <summary>The SAT keys a bulk characteristic change sets must have the right form and exist in the catalogue.</summary>
+    private static async Task<string?> ValidarValoresCaractAsync(SqlConnection db, SqlTransaction? tx, MasivoCaractReq req)
+    {
+        string? Valor(string campo) => req.Cambios?.FirstOrDefault(c => c != null && string.Equals(c.Campo, campo, StringComparison.OrdinalIgnoreCase))?.ValorTexto;
+        return await ValidarClavesSatCoreAsync(Valor("ClaveProdServ"), c => ProductosEdicionDatos.ClaveProdServExisteAsync(db, c, tx),
+            Valor("ClaveUnidad"), c => ProductosEdicionDatos.ClaveUnidadExisteAsync(db, c, tx));
+    }
+
+    /// <summary>Consumes the preview ticket of a bulk-price run: its total when the token exists and
+    /// belongs to the same request, else null. A token serves once.</summary>
+    private int? TryConsumirTokenMasivo(string token, string canon)
+    {
+        var cache = HttpContext.RequestServices.GetRequiredService<IMemoryCache>();
+        if (!cache.TryGetValue(CachePrefijo + token, out MasivoPreviewTicket? ticket) || ticket is null || ticket.Canon != canon)
+            return null;
+        cache.Remove(CachePrefijo + token);
+        return ticket.Total;
+    }
+
+    /// <summary>Columns a bulk characteristic change writes besides the requested ones (type → site-only sale, discontinued mirrors).</summary>
+    private static readonly HashSet<string> CamposCaractDerivados = new(StringComparer.OrdinalIgnoreCase)
+        { "SOLO_VENTA_SITE", "DESCONTINUADO_CPS", "DESCONTINUADO_CU" };
+
     private Task RegistrarBitacoraProductoAsync(string maestro, long? idMaestro, string? productKey,
         IEnumerable<BitacoraProductoCambio>? cambios) =>
         BitacoraProducto.RegistrarAsync(_connectionString, HttpContext, _logger, maestro, idMaestro, productKey, cambios);
@@ -42,6 +97,20 @@ public partial class ProductosSDKController
     private Task RegistrarBitacoraProductoAsync(string evento, long? productoId, string? productKey,
         IEnumerable<BitacoraProductoCambio>? cambios, long? lote = null) =>
         BitacoraProducto.RegistrarAsync(_connectionString, HttpContext, _logger, evento, productoId, productKey, cambios, lote);
+
+    private Task RegistrarBitacoraProductoAsync(string accion, string? skuProducto, long? idProducto,
+        IEnumerable<BitacoraProductoCambio> cambios, int idLoteImportacion) =>
+        RegistrarBitacoraProductoAsync(accion, idProducto, skuProducto, cambios, (long?)idLoteImportacion);
+
+    /// <summary>The log stamps its own time: the UTC ticks the import passes are not stored.</summary>
+    private Task RegistrarBitacoraProductoAsync(string accion, long? productId, string? productKey,
+        IEnumerable<BitacoraProductoCambio> cambios, object? tsUtcTicks) =>
+        RegistrarBitacoraProductoAsync(accion, productId, productKey, cambios, (long?)null);
+
+    /// <summary>Codes named in the JSON import's summary log entry, and products that get their own entry;
+    /// the source does not give these limits (0: none).</summary>
+    private const int LimiteRespuesta = 0;
+    private const int MaxProductosAfectados = 0;
 
     private Task RegistrarBitacoraProductoAsync(string accion, long? productId, string? productKey,
         BitacoraProductoCambio cambio) =>

@@ -1,7 +1,9 @@
 /*
  * Compile-only stand-in for the statements of the plug-in's catalogue reads (classes, departments,
  * child warehouses and the warehouses that use a product), read by ProductosSDKController.7.cs, and of
- * a product's document list and the bulk characteristic write (ProductosSDKController.16.cs).
+ * a product's document list and the bulk characteristic write (ProductosSDKController.16.cs), and of
+ * a product's price history (ProductosSDKService, for ProductosSDKController.13.cs), and the price
+ * lists, a product with its variants and its family (SdkProductosRepository, for ProductosSDKController.15.cs).
  * Their text and table names are not in the source: every member answers "", so these reads do
  * not run here.
  */
@@ -17,4 +19,10 @@ internal static class ProductosSdkSql
     internal static string ContarCaract(string where) => "";
     internal static string ConExistenciaCaract(string where) => "";
     internal static string CambiosCaract(string where, string[] campos, bool ajustarCosteo) => "";
+    internal static string HistorialPrecios => "";
+    internal static string ListasPrecios(int conjunto) => "";
+    internal static string ProductoPadre => "";
+    internal static string ProductoVariantes => "";
+    internal static string Familia(int conjunto) => "";
+    internal static string FamiliaDisponibles => "";
 }

@@ -15,6 +15,7 @@ namespace EnlaceComercialPro.Modulos.Inventarios.Modelos
     // ═══ Fila pura del Excel (sin estado) ═══
     public class ImportRow
     {
+        public const int MaxRows = ImportExcelLector.MaxFilas;
         /// <summary>
         /// Key and name start as empty strings, not null, so a row that never set them still reads
         /// as "" rather than null.
