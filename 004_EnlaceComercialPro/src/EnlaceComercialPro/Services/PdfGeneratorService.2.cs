@@ -17,6 +17,7 @@ public class PdfGeneratorService
 {
     private readonly string _htmlTemplatePath;
     private string? _logoPathOverride;
+    private IDictionary<string, string>? _extraTokens;
 
     public PdfGeneratorService(string templatePath)
     {
@@ -42,6 +43,16 @@ public class PdfGeneratorService
     /// </summary>
     public Task<string> GenerarFacturaHtmlAsync(string xmlContent)
     {
+        return BuildHtmlFromXmlAsync(xmlContent);
+    }
+
+    /// <summary>
+    /// Same, with literal token/value pairs applied to the raw template before the XML fields
+    /// (carried from the left-out PdfGeneratorService.cs; kept for later calls on this instance).
+    /// </summary>
+    public Task<string> GenerarFacturaHtmlAsync(string xmlContent, IDictionary<string, string>? extraTokens)
+    {
+        _extraTokens = extraTokens;
         return BuildHtmlFromXmlAsync(xmlContent);
     }
 
@@ -76,6 +87,9 @@ public class PdfGeneratorService
         // On .NET 8 this encoding name resolves only after CodePagesEncodingProvider is
         // registered. Otherwise GetEncoding throws.
         string htmlTemplate = await File.ReadAllTextAsync(_htmlTemplatePath, Encoding.GetEncoding("windows-1252"));
+        if (_extraTokens != null)
+            foreach (var t in _extraTokens)
+                htmlTemplate = htmlTemplate.Replace(t.Key, t.Value ?? "");
 
         // Logo override
         string logoBase64 = "";

@@ -15,6 +15,7 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
 {
     public partial class ContraReciboController : Controller
     {
+        [NonAction] // no route template in the source
         [HttpPost]
         public async Task<IActionResult> ActualizarContraRecibo(MaestroContraRecibo data)
         {

@@ -375,3 +375,22 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
         }
     }
 }
+
+namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
+{
+    public partial class ContraReciboController
+    {
+        // Dates handed to the counter-receipt's stored marks: ISO basic form, read the same by any SQL Server language.
+        private const string FormatoFechaSP = "yyyyMMdd";
+
+        // The counter-receipt save (.8) resolves each folio as the invoice validation of .10 does; the
+        // main piece's ResolverFacturaCRAsync (amounts of a generated invoice) is another look-up.
+        private async Task<FacturaCRResuelta> ResolverFacturaCRAsync(SqlConnection db, SqlTransaction t, string folio, long proveedor)
+        {
+            var r = await ValidarFacturaEnBDAsync(db, t, folio, proveedor);
+            return r.Error != null
+                ? new FacturaCRResuelta { Error = r.Error }
+                : new FacturaCRResuelta { DocumentID = r.DocumentID, EntradaAlmacenID = r.DocumentID, FolioBd = r.FolioBd, FolioCompleto = r.FolioCompleto };
+        }
+    }
+}

@@ -37,6 +37,7 @@ public partial class FinanzasController : Controller
     /// Re-genera la representación impresa del CFDI desde el XML timbrado.
     /// GET /Finanzas/Print?documentId= | ?operacionId= | ?folio=
     /// </summary>
+    [NonAction] // no route template in the source
     public async Task<IActionResult> Print(string? folio, long? documentId, long? operacionId,
         [FromServices] EnlaceComercialPro.Services.ILogoAssetService logos)
     {

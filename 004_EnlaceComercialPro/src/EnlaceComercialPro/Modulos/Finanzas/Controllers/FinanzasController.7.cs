@@ -25,6 +25,7 @@ public partial class FinanzasController : Controller
     /// <summary>
     /// Recibe un pago sin aplicar de un cliente, guarda el PDF adjunto y registra la captura.
     /// </summary>
+    [NonAction] // no route template in the source
     [HttpPost]
     public async Task<IActionResult> ReportarPagoSinAplicar([FromBody] PagoSinAplicarRequest req)
     {
@@ -113,6 +114,7 @@ public partial class FinanzasController : Controller
     /// <summary>
     /// Devuelve el estado de cuenta de un cliente en PDF.
     /// </summary>
+    [NonAction] // no route template in the source
     [HttpGet]
     public async Task<IActionResult> DescargarEstadoCuenta(int clienteId, string? inicio = null, string? fin = null, string? tipo = null, int? diasManual = null)
     {

@@ -64,12 +64,9 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
             }
         }
 
+        // The CFDI 4.0 rebuilt from the issued document (CpDocumentoEmitido); staff (the footer flag) may print a draft.
         private async Task<(string? Xml, Dictionary<string, string>? Tokens)> ReconstruirCfdiXmlDesdeBd(long documentId, bool incluirPieGeneradoPor = false)
-        {
-            await using var db = new SqlConnection(_connectionString);
-            var xml = await db.QueryFirstOrDefaultAsync<string?>(FinanzasControladoresSql.CfdiXmlDesdeBd, new { documentId, incluirPieGeneradoPor });
-            return (string.IsNullOrWhiteSpace(xml) ? null : xml, null);
-        }
+            => await ObtenerTagsDesdeDocumentoAsync(documentId, incluirPieGeneradoPor);
 
         private static Task PropagarPcpsCobroContratoConciliableAsync(SqlConnection cn, IDbTransaction tx, int idCierre)
             => cn.ExecuteAsync(FinanzasControladoresSql.PropagarPcpsCobroContratoConciliable, new { idCierre }, tx);
@@ -177,10 +174,12 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
         private static string LimpiarToken(string valor)
             => System.Text.RegularExpressions.Regex.Replace(new string((valor ?? "").Select(c => char.IsControl(c) ? ' ' : c).ToArray()), " {2,}", " ").Trim();
 
+        // Adds the reference's stored tokens to the dictionary (CpDocumentoEmitido: "the reference and
+        // issuer token helpers add their entries to the same dictionary"); the anti-fraud step writes.
         private static async Task AgregarTokensReferenciaAsync(SqlConnection cn, long solicitudId, Dictionary<string, string> tokens)
         {
-            foreach (var (clave, valor) in tokens)
-                await cn.ExecuteAsync(FinanzasControladoresSql.TokensReferencia, new { solicitudId, clave, valor });
+            foreach (var (clave, valor) in await cn.QueryAsync<(string Clave, string? Valor)>(FinanzasControladoresSql.TokensReferencia, new { solicitudId }))
+                tokens[clave] = valor ?? "";
         }
 
         private static async Task ActualizarTokensAntiFraudeAsync(SqlConnection cn, long solicitudId, long referenciaId,

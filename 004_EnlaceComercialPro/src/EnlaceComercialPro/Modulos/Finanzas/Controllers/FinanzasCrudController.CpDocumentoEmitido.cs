@@ -28,7 +28,6 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
     [Authorize(Policy = "Interno")]
     [RequiresPermission("ConsultarEstado.*", RolesAdicionales = "Finanzas")]
     [RequiresModule("MOD_FINANZAS", "MOD_FINANCIERO")]
-    [ApiController]
     public partial class FinanzasController : Controller
     {
         /// <summary>
@@ -36,6 +35,7 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
         /// cuando ya tiene UUID) y los tokens de plantilla del emisor y receptor.
         /// Sin UUID solo se arma si se permite el borrador.
         /// </summary>
+        [NonAction]
         public async Task<(string? TagsPlantilla, Dictionary<string, string> TagOrdenada)> ObtenerTagsDesdeDocumentoAsync(long documentId, bool permitirBorrador)
         {
             var tags = new Dictionary<string, string>();

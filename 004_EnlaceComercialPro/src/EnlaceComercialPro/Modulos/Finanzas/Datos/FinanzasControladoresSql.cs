@@ -1,7 +1,7 @@
 /*
  * Compile-only stand-in for the statements the ContraRecibo and Finanzas controller pieces read
  * through their data helpers (SolicitudPagoFacturas, SetupSchemaHelpers, ConciliacionSql, the
- * controllers' own look-ups). Their text is not in the source: every member answers "", so those
+ * controllers' own look-ups, ContraReciboRepository, XmlFacturaHelper, PlantillasCfdiService). Their text is not in the source: every member answers "", so those
  * look-ups do not run here (the database refuses an empty command and the action answers its error).
  */
 namespace EnlaceComercialPro.Modulos.Finanzas.Datos;
@@ -36,7 +36,6 @@ internal static class FinanzasControladoresSql
     internal static string HuerfanasConciliacion => "";
     internal static string PropagarPcpsCobroContratoConciliable => "";
     internal static string ResolverDocumentoConciliacion => "";
-    internal static string CfdiXmlDesdeBd => "";
     internal static string DistinctRutaDocumento => "";
     internal static string MovimientosFinanzas => "";
     internal static string EstadoCuentaFinanzas => "";
@@ -59,4 +58,22 @@ internal static class FinanzasControladoresSql
     internal static string TokensReferencia => "";
     internal static string TokensAntiFraude => "";
     internal static string CabeceraContraRecibo => "";
+    internal static string AgrupacionRegistradaCR => "";
+    internal static string OCTransaccAnteriorCR => "";
+    internal static string LimpiarConceptosPasivoConsumidoCR => "";
+    internal static string MarcarOCTransaccCR => "";
+    internal static string ReprogramarFacturasCR => "";
+    internal static string DiasCaducidadLiquidacion => "";
+    internal static string ProveedorLiquidado => "";
+    internal static string DocumentoEmitido => "";
+    internal static string EmisorDocumento => "";
+    internal static string ReceptorDocumento => "";
+    internal static string ClaveMoneda => "";
+    internal static string CondicionesPago => "";
+    internal static string ConceptosDocumento => "";
+    internal static string ImpuestosConceptos => "";
+    internal static string RepCabecera => "";
+    internal static string RepDocumentos => "";
+    internal static string DatosPagoRep => "";
+    internal static string PlantillaModulo => "";
 }

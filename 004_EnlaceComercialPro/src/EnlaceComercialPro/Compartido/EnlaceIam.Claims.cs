@@ -1,0 +1,11 @@
+/*
+ * EnlaceIam.Seguridad.Permisos.Claims, written from its caller (Finanzas Print, FinanzasController.5):
+ * the claim type of one granted permission. The login's claim names are hidden, so the value is
+ * chosen, as for the payroll claims in EnlaceSuite.Shared.
+ */
+namespace EnlaceIam.Seguridad.Permisos;
+
+public static class Claims
+{
+    public const string TipoPermiso = "permiso";
+}
