@@ -192,6 +192,7 @@ namespace EnlaceComercialPro.Services
         /// <summary>API key del bridge configurada (null si no hay).</summary>
         public string? ApiKey => new[] { _configuration.GetConnectionString("enlace_bridge_api_key"), _configuration["enlace_bridge_api_key"] }.FirstOrDefault(k => !string.IsNullOrWhiteSpace(k));
         public HttpClient CreateBridgeClient() => Create();
+        public HttpClient CreateTimbrarClient() => Create(TimeSpan.FromMinutes(5));
 
         /// <summary>URL del bridge resuelto para la sesión actual, útil para tests/diagnóstico.</summary>
         public string BaseUrl => ResolveCurrentEndpoint()?.BaseUrl ?? BridgePoolEmptySentinelUrl.TrimEnd('/');

@@ -27,6 +27,10 @@ public partial class CartaPorteController : ControllerBase
         /// null.
         /// </summary>
         public List<CpCrearDocMerc> Mercancias { get; set; } = new();
+        public long CpCartaPorteId { get; set; }
+        public List<long>? CpCartaPorteIds { get; set; }
+        public bool PagaPorConceptos { get; set; }
+        public List<EnlaceComercialPro.Modulos.Tms.Modelos.CpConceptoFlete> Conceptos { get; set; } = new();
     }
     public sealed class CpCrearDocMerc
     {
@@ -112,6 +116,11 @@ public partial class CartaPorteController : ControllerBase
         public string Nombre { get; set; } = "";
         public string Rfc { get; set; } = "";
         public CpUbicDomReq Domicilio { get; set; } = new();
+        public string Cp { get; set; } = "";
+        public string? EstadoCode { get; set; }
+        public string? MunicipioName { get; set; }
+        public string? LocalidadName { get; set; }
+        public string Colonia { get; set; } = "";
     }
 
     public sealed class CpUbicDomReq
@@ -133,6 +142,8 @@ public partial class CartaPorteController : ControllerBase
     public sealed class CpUbicBajaReq
     {
         public long Id { get; set; }
+        public string? Cp { get; set; }
+        public string? Colonia { get; set; }
     }
 
     /// <summary>

@@ -1,12 +1,7 @@
 /*
- * Piece of CartaPorteController that joins the other pieces while CartaPorteController.cs is out of
- * the build (its Lorlerel-generation services exist nowhere). The class attributes, constructor,
- * TienePermisoTms, TienePermiso, Corta, VehiculoSibuac, DomJson and AjustarTrasladoAsync are copies
- * of that file's: delete them here when it comes in. CrearFacturaFleteAsync joins CrearDoc's freight
- * branch to .5's Crear (the freight Carta Porte through the bridge) until that file's own version,
- * over the missing CfdiFleteService, comes in. The other members are missing from every
- * piece and are written from their callers over the module's data classes (CartaPorteDocumentoDatos,
- * CartaPorteDatos, CartaPorteCatalogosDatos, CartaPorteCatalogosSat).
+ * Piece of CartaPorteController with members missing from every piece, written from their callers
+ * over the module's data classes (CartaPorteDocumentoDatos, CartaPorteDatos,
+ * CartaPorteCatalogosDatos, CartaPorteCatalogosSat) and CartaPorteSql.
  */
 using System.Security.Claims;
 using Dapper;
@@ -22,90 +17,9 @@ using ClaimTypes = System.Security.Claims.ClaimTypes;
 
 namespace EnlaceComercialPro.Modulos.Tms.Controllers;
 
-[ApiController]
-[Route("api/cartaporte")]
-[Authorize(Policy = "Interno")]
-[RequiresModule(
-    "MOD_FACTURAS_SDK",
-    "MOD_SDK_ERP",
-    "MOD_COMERCIAL",
-    "MOD_TMS")]
-public partial class CartaPorteController : ControllerBase
+public partial class CartaPorteController
 {
-    private readonly BridgeHttpClientFactory _bridgeFactory;
-    private readonly ILogger<CartaPorteController> _logger;
-    public CartaPorteController(BridgeHttpClientFactory bridgeFactory, ILogger<CartaPorteController> logger)
-    { _bridgeFactory = bridgeFactory; _logger = logger; }
-
-    private bool TienePermisoTms()
-    {
-        var principal = User;
-        if (principal?.Identity == null || !principal.Identity.IsAuthenticated) return false;
-        var rol = principal.FindFirst(ClaimTypes.Role)?.Value ?? "";
-        if (RoleCatalog.EsAdministracion(rol) || RoleCatalog.Es(rol, RoleCatalog.Operador)
-            || RoleCatalog.Es(rol, RoleCatalog.Consultor)) return true;
-        var perms = (principal.FindFirst("permissions")?.Value ?? "")
-            .Split(',', StringSplitOptions.RemoveEmptyEntries | StringSplitOptions.TrimEntries);
-        return perms.Contains(Actions.Tms, StringComparer.OrdinalIgnoreCase);
-    }
-
-    private bool TienePermiso(string nombre)
-    {
-        var principal = User;
-        if (principal?.Identity == null || !principal.Identity.IsAuthenticated) return false;
-        var rol = principal.FindFirst(ClaimTypes.Role)?.Value ?? "";
-        if (RoleCatalog.EsAdministracion(rol) || RoleCatalog.Es(rol, RoleCatalog.Operador)
-            || RoleCatalog.Es(rol, RoleCatalog.Consultor)) return true;
-        return principal.HasClaim("Permission", nombre);
-    }
-
-    private static string Corta(string? s, int max)
-    {
-        s = (s ?? "").Trim().Replace(", QUERETARO", "", StringComparison.InvariantCulture);
-        return s.Length <= max ? s : s[..max];
-    }
-
-    private static int VehiculoSibuac(string config)
-    {
-        var c = (config ?? "").Trim().ToUpperInvariant();
-        if (c.StartsWith("L")) return 2;
-        var n = c.Where(char.IsDigit).Sum(ch => ch - '0');
-        if (n < 2 || n > 19) return 29;
-        return n + 7;
-    }
-
-    private static object DomJson(CpDomRow d)
-    {
-        return new
-        {
-            cp = d.Cp,
-            estadoCode = d.EstadoCode,
-            municipioCode = d.MunicipioCode,
-            coloniaCode = d.ColoniaCode,
-            localidadCode = d.LocalidadCode,
-            calle = d.Calle,
-            numeroExterior = d.NumeroExterior,
-            numeroInterior = d.NumeroInterior,
-            pais = d.Pais,
-        };
-    }
-
-    private async Task AjustarTrasladoAsync(SqlConnection db, long docId)
-    {
-        try
-        {
-            await db.ExecuteAsync(@"UPDATE c SET TIPOTRASLADO='01' FROM dbo.CP_CARTAPORTECOMPLEMENTO c
-                                     JOIN dbo.CP_CARTAPORTE p ON p.CP_CARTAPORTE_ID=c.CP_CARTAPORTE_ID
-                                     WHERE p.DOCUMENTOORIGENID=@d AND ISNULL(c.TIPOTRASLADO,'') IN ('02','03')",
-                new { d = docId });
-        }
-        catch { /* best-effort */ }
-    }
-
     // ── Documento origen, cliente y partidas (CrearDoc, Crear) ──
-
-    private Task<IActionResult> CrearFacturaFleteAsync(SqlConnection db, CpCrearDocReq req, CpSrcDocRow? src)
-        => Crear(req, src, db);
 
     private static async Task<CpSrcDocRow?> BuscarDocOrigenAsync(SqlConnection db, long id)
         => await CartaPorteDocumentoDatos.DocumentoOrigenAsync(db, id);
@@ -205,6 +119,12 @@ public partial class CartaPorteController : ControllerBase
 
     private static Task<CpCpRow?> ResolverCpCpAsync(SqlConnection db, string cp, string colonia)
         => CartaPorteCatalogosDatos.CodigoPostalAsync(db, cp, colonia);
+
+    // ── Ruta y tarifa ──
+
+    /// <summary>Nota de destinación de la ruta; null si no hay.</summary>
+    private static async Task<object?> ConsultarDestinacionAsync(SqlConnection db)
+        => await db.QueryFirstOrDefaultAsync(CartaPorteSql.Destinacion);
 
     /// <summary>Cotejo del domicilio y el RFC contra los catálogos SAT; lista vacía si pasa.</summary>
     private static Task<List<object>> AlertasCecoweAsync(SqlConnection db, CartaPorteCatalogosSat.Entrada entrada)

@@ -9,11 +9,11 @@
  * notice into one response, while the location catalogue actions upsert and deactivate rows.
  */
 using System.Security.Claims;
+using ClaimTypes = System.Security.Claims.ClaimTypes;
 using System.Text;
 using System.Text.Json;
 using Dapper;
 using EnlaceComercialPro.Filters;
-using EnlaceComercialPro.Handlers;
 using EnlaceComercialPro.Services;
 using EnlaceComercialPro.Modulos.Tms.Modelos;
 using EnlaceComercialPro.Modulos.Tms.Servicios;
@@ -52,6 +52,8 @@ public partial class CartaPorteController : ControllerBase
 
     // ───────────────────────────────────────────────────────────
     /// <summary>Catálogos SAT Carta Porte.</summary>
+    // GET catalogos is served by .3's ObtenerCatalogos (vehicles, locations, drivers).
+    [NonAction]
     [HttpGet("catalogos")]
     public async Task<IActionResult> Catalogos()
     {
@@ -504,27 +506,6 @@ public partial class CartaPorteController : ControllerBase
             _logger.LogError(ex, "[CFDISDK][FacturaFlete] Error");
             return StatusCode(500, new { Success = false, Message = ex.Message });
         }
-    }
-
-    /// <summary>Creador de SALIDAS (ERP 3000). POST al Bridge y devuelve (IDDOCUMENTO, código).</summary>
-    private async Task<(long id, string? err)> CrearEnBridgeAsync(object payload)
-    {
-        // Posts the payload to the bridge's document-creation endpoint. An id of 0 always means
-        // failure, and the second item gives the reason: the bridge's error property or raw body
-        // on a non-success status, a fixed message when idDocumento is missing, or the exception
-        // text. A body that is not JSON makes Parse throw; that lands in the catch and is logged
-        // as a warning.
-        try
-        {
-            using var cli = _bridgeFactory.CreateTimbrarClient();
-            var resp = await cli.PostAsync("api/documentos/crear",
-                new StringContent(JsonSerializer.Serialize(payload), Encoding.UTF8, "application/json"));
-            var json = await resp.Content.ReadAsStringAsync();
-            using var doc = JsonDocument.Parse(json);
-            if (!resp.IsSuccessStatusCode) return (0, doc.RootElement.TryGetProperty("error", out var e) ? e.GetString() : json);
-            return doc.RootElement.TryGetProperty("idDocumento", out var i) ? (i.GetInt64(), null) : (0, "Respuesta sin idDocumento");
-        }
-        catch (Exception ex) { _logger.LogWarning(ex, "[CPGenerar] Creador de salidas falló"); return (0, ex.Message); }
     }
 
     /// <summary>En el timbrado automático asegura TIPOTRASLADO=01 (traslado al destinatario) en los COMPLEMENTOS:

@@ -96,7 +96,7 @@ namespace EnlaceComercialPro.Modulos.Tms.Controllers
             public bool Aprobado { get; set; }
         }
 
-        public sealed class EstadoDto { public string Estado { get; set; } }
+        public sealed class EstadoDto { public string Estado { get; set; } public bool? Entregado { get; set; } public bool? Liquidado { get; set; } public bool CtxFinForzado { get; set; } }
 
         public sealed class CartaPorteDto
         {

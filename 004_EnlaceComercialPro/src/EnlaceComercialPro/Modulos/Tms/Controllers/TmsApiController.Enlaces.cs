@@ -3,7 +3,9 @@
  * (TmsApiController.cs, left out of the build): the services, the constructor, the session user,
  * the permission check and the two refusal answers, and the GET permisos action. The permission
  * check follows RequiresPermissionAttribute: administrative roles pass, otherwise the permission
- * must be in the session's comma-separated "permisos" claim.
+ * must be in the session's comma-separated "permisos" claim. Estado (POST viaje/{id}/estado, the
+ * older flags form of the trip state) is moved here from that copy, the one action no built piece
+ * served.
  */
 using System.Text.RegularExpressions;
 using EnlaceComercialPro.Modulos.Tms.Modelos;
@@ -113,6 +115,26 @@ public partial class TmsApiController
     private static class PermisosSistema
     {
         public const string TmsLiquidar = "TMS_Liquidar";
+    }
+
+    // POST /api/tms/viaje/{id}/estado {entregado?,liquidado?} — actualiza flags.
+    [HttpPost("viaje/{id:int}/estado")]
+    public async Task<IActionResult> Estado(int id, [FromBody] EstadoDto dto)
+    {
+        var r = await _tms.ActualizarEstadoAsync(id, dto.Entregado, dto.Liquidado, dto?.CtxFinForzado ?? false);
+        // forzado solicitado sin Finanzas → 403 (evaluada en el servicio).
+        if (r is EstadoSinPermisoLiquidar) return SinPermisoLiquidar();
+        // liquidado=true con bloqueo → devolver la liquidación autoritativa para mostrarla.
+        if (r is EstadoBloqueado eb)
+        {
+            var msg = eb.Motivo ?? "bloqueåliquidacion";
+            return Conflict(new { error = "BLOQUEO_LIQUIDACION", motivo = msg, operadorPorLiquidar = msg.StartsWith("OPERADOR_POR_LIQUIDAR"), liquidacion = eb.Liquidacion });
+        }
+        return r switch
+        {
+            EstadoOk => Ok(new { viajeId = id }),
+            _ => NotFound()
+        };
     }
 }
 

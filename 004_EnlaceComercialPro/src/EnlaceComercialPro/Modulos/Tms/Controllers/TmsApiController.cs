@@ -160,26 +160,6 @@ namespace EnlaceComercialPro.Modulos.Tms.Controllers
             };
         }
 
-        // POST /api/tms/viaje/{id}/estado {entregado?,liquidado?} — actualiza flags.
-        [HttpPost("viaje/{id:int}/estado")]
-        public async Task<IActionResult> Estado(int id, [FromBody] EstadoDto dto)
-        {
-            var r = await _tms.ActualizarEstadoAsync(id, dto.Entregado, dto.Liquidado, dto?.CtxFinForzado ?? false);
-            // forzado solicitado sin Finanzas → 403 (evaluada en el servicio).
-            if (r is EstadoSinPermisoLiquidar) return SinPermisoLiquidar();
-            // liquidado=true con bloqueo → devolver la liquidación autoritativa para mostrarla.
-            if (r is EstadoBloqueado eb)
-            {
-                var msg = eb.Motivo ?? "bloqueåliquidacion";
-                return Conflict(new { error = "BLOQUEO_LIQUIDACION", motivo = msg, operadorPorLiquidar = msg.StartsWith("OPERADOR_POR_LIQUIDAR"), liquidacion = eb.Liquidacion });
-            }
-            return r switch
-            {
-                EstadoOk => Ok(new { viajeId = id }),
-                _ => NotFound()
-            };
-        }
-
         // POST /api/tms/viaje/{id}/cartaporte — guarda guía/ISR y emite CFDI de traslado.
         [HttpPost("viaje/{id:int}/cartaporte")]
         public async Task<IActionResult> CartaPorte(int id, [FromBody] CartaPorteDto dto)

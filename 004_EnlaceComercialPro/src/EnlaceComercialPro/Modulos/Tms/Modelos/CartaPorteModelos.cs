@@ -130,6 +130,14 @@ public sealed class CpSrcDocRow
     public long BusinessEntityId { get; set; }
 
     public string Folio { get; set; }
+
+    public long CpCartaPorteId { get; set; }
+
+    public string? Ruta { get; set; }
+
+    public string? Moneda { get; set; }
+
+    public long ClienteBeid => BusinessEntityId;
 }
 
 public sealed class CpOrigRow

@@ -16,7 +16,7 @@ namespace EnlaceComercialPro.Modulos.Tms.Servicios;
 /// Cotización de fletes en el servidor: obtiene la ruta (distancia manual o consulta a Sibuac) y
 /// proyecta peaje, combustible, operador, viáticos, costo fijo, margen y total.
 /// </summary>
-public sealed class CotizadorFletesService : ICotizadorFletesService
+public sealed partial class CotizadorFletesService : ICotizadorFletesService
 {
     private readonly ITmsService           _tms;
     private readonly ISibuacCliente        _sibuac;

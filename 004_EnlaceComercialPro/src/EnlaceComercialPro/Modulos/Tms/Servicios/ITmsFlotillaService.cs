@@ -59,4 +59,6 @@ public interface ITmsFlotillaService
     /// Documentos que vencen dentro de <paramref name="dias"/> días.
     /// </summary>
     Task<List<TmsDocVence>> ListarDocsPorVencerAsync(int dias = 30);
+    Task<(bool Ok, string? Error)> GuardarVehiculoAsync(Microsoft.Data.SqlClient.SqlConnection cn,
+        EnlaceComercialPro.Modulos.Tms.Controllers.CartaPorteController.CpVehGuardarReq req);
 }

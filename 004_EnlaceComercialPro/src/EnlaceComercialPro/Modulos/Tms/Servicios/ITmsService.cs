@@ -63,6 +63,8 @@ public interface ITmsService
 
     // ── Estado ──
     Task ActualizarEstadoAsync(int viajeId, string estado);
+    /// <summary>Marca entregado/liquidado (forma de banderas); null si el viaje no existe.</summary>
+    Task<EstadoViajeResultado?> ActualizarEstadoAsync(int viajeId, bool? entregado, bool? liquidado, bool forzado);
 
     /// <summary>
     /// Cambia el estado del viaje. Devuelve (ok, mensaje).
@@ -153,4 +155,9 @@ public interface ITmsService
 
     // ── Dashboard ──
     Task<TmsDashboard> DashboardAsync();
+
+    // ── Ruta y tarifa de la Carta Porte ──
+    Task<string?> ObtenerCodigoAgrupacionAsync(Microsoft.Data.SqlClient.SqlConnection cn, string cpOrigen, string cpDestino, string[] colonias);
+    Task<HashSet<string>> ObtenerCpsAltaSierraAsync(Microsoft.Data.SqlClient.SqlConnection cn);
+    Task<decimal?> ObtenerKmRutaAsync(Microsoft.Data.SqlClient.SqlConnection cn, string cpOrigen, string cpDestino);
 }

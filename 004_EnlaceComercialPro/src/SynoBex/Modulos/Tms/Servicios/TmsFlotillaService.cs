@@ -17,7 +17,7 @@ using System.Text.RegularExpressions;
 
 namespace EnlaceComercialPro.Modulos.Tms.Servicios;
 
-public sealed class TmsFlotillaService : ITmsFlotillaService
+public sealed partial class TmsFlotillaService : ITmsFlotillaService
 {
     /// <summary>
     /// Supplies the connection string through GetConexionIBC; it is read again each time Conn is
