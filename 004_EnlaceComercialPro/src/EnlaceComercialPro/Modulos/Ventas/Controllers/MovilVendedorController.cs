@@ -47,29 +47,28 @@ namespace EnlaceComercialPro.Modulos.Ventas.Controllers
         }
 
         /// <summary>Rol del token.</summary>
-        private string Rol => User.FindFirst("Rol")?.Value ?? "";
+        private string Rol => User.FindFirst(System.Security.Claims.ClaimTypes.Role)?.Value ?? "";
 
         /// <summary>
-        /// Builds the per-request context from claims, called afresh by each endpoint. A missing or
-        /// unparseable ClienteId or UsuarioId becomes 0, COD_ALMACEN falls back to 1, and the sede
-        /// falls back to 1. For example, a token with COD_ALMACEN "x" yields almacen 1. The interno
-        /// flag here is computed from Rol alone.
+        /// Builds the per-request context from the token's claims, called afresh by each endpoint. A
+        /// missing or unparseable device or user id becomes 0 and SucursalId falls back to 1; the
+        /// company is the token's default one and the admin flag comes from Rol alone.
         /// </summary>
         private ContextoMovil Ctx()
         {
-            var ok = int.TryParse(User.FindFirst("ClienteId")?.Value, out var cid) ? cid : 0;
+            var ok = int.TryParse(User.FindFirst("EnrolledDeviceId")?.Value, out var cid) ? cid : 0;
             var cod = User.Identity?.Name ?? "";
-            var uid = int.TryParse(User.FindFirst("UsuarioId")?.Value, out var u) ? u : 0;
+            var uid = int.TryParse(User.FindFirst(System.Security.Claims.ClaimTypes.NameIdentifier)?.Value, out var u) ? u : 0;
             // Empty when nothing is stored under MovilIp, or when the stored value is not a
             // string.
             var ip  = HttpContext.Items.TryGetValue("MovilIp", out var v) ? (v as string ?? "") : "";
-            var al  = int.TryParse(User.FindFirst("COD_ALMACEN")?.Value, out var a) ? a : 1;
-            return new ContextoMovil(ok, cod, uid, ip, Seguridad.EsInternoDashboard(Rol), al, SesionHelpers.ObtenerSedeId(HttpContext, 1));
+            var al  = int.TryParse(User.FindFirst("SucursalId")?.Value, out var a) ? a : 1;
+            return new ContextoMovil(uid, cod, ok, User.FindFirst("EmpresaDefault")?.Value ?? "", MovilAuthDefaults.EsAdmin(Rol), al, ip);
         }
 
         /// <summary>¿El rol del token es interno del Dashboard?</summary>
         private bool EsInterno() =>
-            Seguridad.EsInternoDashboard(User.FindFirst("Rol")?.Value, User.FindFirst("InternoDashboard")?.Value ?? "");
+            Seguridad.EsInternoDashboard(Rol, User.FindFirst("EsInternoPerfil")?.Value ?? "");
 
         /// <summary>
         /// Logs the full exception under the operation name but returns only the given message, so

@@ -16,40 +16,8 @@ using Microsoft.Extensions.Caching.Memory;
 
 namespace EnlaceComercialPro.Modulos.Ventas.Controllers
 {
-    /// <summary>
-    /// API de Pedidos (Comercial).
-    /// </summary>
-    [Authorize]
-    [RequiresModule("MOD_PEDIDOS", "MOD_COMERCIAL")]
-    [Route("api/pedidos")]
-    [ApiController]
     public partial class PedidosController : ControllerBase
     {
-        /// <summary>
-        /// Sent unchanged with every image in ParseImagenPresupuesto, and the model's reply is then
-        /// parsed as JSON.
-        /// </summary>
-        private const string VISION_PROMPT_PRODUCTOS = @"Eres un asistente que extrae datos de productos/servicios desde facturas o tickets en imagen.
-Responde SOLO con un JSON: {""productos"":[{""nombre"":""texto"",""cantidad"":decimal,""precio"":decimal,""codigo"":""SKU o código""}]}.
-Incluye nombre (concepto/descripción), cantidad y precio unitario si aparecen; si no, usa 1 y el importe. Si no hay líneas de producto, responde {""productos"":[]}.";
-
-        /// <summary>
-        /// Picks a signature by substring of the lowercased content type, taking the first one that
-        /// matches, and compares the leading bytes against it. Input under 12 bytes fails, and so
-        /// does any other type: for example, image/bmp passes the image/ prefix check but is
-        /// rejected here.
-        /// </summary>
-        private static bool IsValidImageMagic(byte[] h, string ct)
-        {
-            if (h == null || h.Length < 12) return false;
-            if (ct.Contains("jpeg") || ct.Contains("jpg")) return h[0] == 0xFF && h[1] == 0xD8 && h[2] == 0xFF;
-            if (ct.Contains("png")) return h[0] == 0x89 && h[1] == 0x50 && h[2] == 0x4E && h[3] == 0x47 && h[4] == 0x0D && h[5] == 0x0A && h[6] == 0x1A && h[7] == 0x0A;
-            if (ct.Contains("gif")) return h[0] == 0x47 && h[1] == 0x49 && h[2] == 0x46 && h[3] == 0x38 && (h[4] == 0x37 || h[4] == 0x39) && h[5] == 0x61;
-            // Bytes 4 to 7 are not compared; only bytes 0 to 3 and 8 to 11 are checked.
-            if (ct.Contains("webp")) return h.Length >= 12 && h[0] == 0x52 && h[1] == 0x49 && h[2] == 0x46 && h[3] == 0x46 && h[8] == 0x57 && h[9] == 0x45 && h[10] == 0x42 && h[11] == 0x50;
-            return false;
-        }
-
         /// <summary>
         /// Best effort: a non-positive id does nothing, and any exception from the helper is logged
         /// as a warning and swallowed, so the caller's work still goes ahead.

@@ -4,6 +4,7 @@
 using System.Globalization;
 using System.Security.Cryptography;
 using System.Text;
+using System.Text.Json;
 using EnlaceComercialPro.Modulos.Ventas.Datos;
 using Microsoft.Data.SqlClient;
 
@@ -94,5 +95,168 @@ namespace EnlaceComercialPro.Modulos.Ventas.Controllers
         private static Task<List<long>> BuscarDocsHuerfanosAsync(SqlConnection db, long clienteId, int moduleId, long docBase,
             IReadOnlyDictionary<long, decimal> cantidadesPorProducto, long sourceDocId)
             => BuscarDocumentosConMismaFirmaAsync(db, cantidadesPorProducto, clienteId, moduleId, docBase, sourceDocId);
+            // Company-scoped access of staff: a UserEmpresaId claim, where the user has one, lists the
+        // companies it may act for (as the system settings check it); administrators and staff
+        // without the claim may act for any. External customers never pass.
+        private bool TieneAccesoEmpresa(long idEmpresa)
+        {
+            if (!EsInterno()) return false;
+            if (User.IsInRole("Administrador") || User.IsInRole("Admin")) return true;
+            var permitidas = User.FindFirst("UserEmpresaId")?.Value;
+            if (string.IsNullOrWhiteSpace(permitidas)) return true;
+            return permitidas.Split(',').Any(x => x.Trim() == idEmpresa.ToString(CultureInfo.InvariantCulture));
+        }
+
+        // A sub-company or "societe" of the group is checked like a company.
+        private bool PuedeAccederSubempresa(long idSubempresa) => TieneAccesoEmpresa(idSubempresa);
+
+        private bool PuedeAccederSociete(long idSociete) => TieneAccesoEmpresa(idSociete);
+
+        // An order assigned to an employee is open to staff only.
+        private bool PuedeAccederPedido(int idEmpleadoAsignado) => EsInterno();
+
+        private bool PuedeAccederCliente(int clienteId) => ClientePermitido(clienteId);
+
+        private bool PuedeVerCliente(long clienteId) => ClientePermitido(clienteId);
+
+        // The order with its kiosk (Abaco) link and company.
+        private static Task<dynamic?> ObtenerPedidoAsync(System.Data.IDbConnection db, int idPedido)
+            => Dapper.SqlMapper.QueryFirstOrDefaultAsync<dynamic?>(db, EnlaceComercialPro.Utilidades.Sql.PedidoAbaco, new { idPedido });
+
+        // The online order linked to the order takes the order's employee.
+        private static Task<int> SincronizarAsignacionEnlace(SqlConnection db, int idPedido, int idEmpleado)
+            => Dapper.SqlMapper.ExecuteAsync(db, EnlaceComercialPro.Utilidades.Sql.PedidoInternetReasignar, new { idPedido, idEmpleado });
+
+        // Cancels the order's document in the ERP through the bridge's documents API; a refusal
+        // keeps the bridge's status code and a message fit to show.
+        private async Task<(bool Ok, int HttpStatus, string Error)> DarDeBajaPedidoBritevexAsync(long documentId, long idEmpresa)
+        {
+            using var http = _bridgeFactory.Create(TimeSpan.FromSeconds(60));
+            using var contenido = new StringContent(System.Text.Json.JsonSerializer.Serialize(new { documentId, idEmpresa }), Encoding.UTF8, "application/json");
+            using var resp = await http.PostAsync("api/documentos/cancelar", contenido);
+            if (resp.IsSuccessStatusCode) return (true, (int)resp.StatusCode, "");
+            var cuerpo = await resp.Content.ReadAsStringAsync();
+            return (false, (int)resp.StatusCode, MensajeBridgeSeguro(cuerpo, "No se pudo dar de baja el documento.", "Baja de pedido en BriteVex"));
+        }
+            // Invoicing an order (facturar/{idPedido}) over the module's invoicing data class
+        // (PedidosFacturarDatos): the invoice document is CfdiDocId, the source document of an
+        // earlier attempt FacturaRelacionadaID.
+        private static Task<dynamic?> LeerPedidoFacturaAsync(SqlConnection db, int idPedido)
+            => Dapper.SqlMapper.QueryFirstOrDefaultAsync<dynamic?>(db, @"SELECT BusinessEntityID AS ClienteId, EstatusTExtra AS EstatusFactura, CfdiDocId AS DocumentIdFinal,
+       DetalleJSON AS ProductosJson, CAST(NULL AS nvarchar(200)) AS Titulo
+FROM NETSAT_Pedidos WITH (NOLOCK) WHERE PedidoID=@id", new { id = idPedido });
+
+        private static Task<int> TomarCandadoAsync(SqlConnection db, string recurso)
+            => EnlaceComercialPro.Modulos.Plataforma.Datos.CandadosSesion.AdquirirAsync(db, recurso);
+
+        private static Task<string?> LeerEstatusFacturaAsync(SqlConnection db, int idPedido)
+            => PedidosFacturarDatos.EstatusAsync(db, idPedido);
+
+        private static async Task<long?> LeerDocumentIdFinalAsync(SqlConnection db, int idPedido)
+        {
+            var fila = await PedidosFacturarDatos.PedidoReleidoAsync(db, idPedido);
+            return fila?.CfdiDocId == null ? null : Convert.ToInt64(fila.CfdiDocId);
+        }
+
+        private static Task<long?> LeerIntentoDocIdAsync(SqlConnection db, int idPedido)
+            => PedidosFacturarDatos.FacturaAsync(db, idPedido);
+
+        private static Task<int> GuardarIntentoDocIdAsync(SqlConnection db, int idPedido, long documentId)
+            => PedidosFacturarDatos.RellenarDocPedidoAsync(db, idPedido, documentId);
+
+        private static Task<int> VincularFacturaPedidoAsync(SqlConnection db, int idPedido, long documentId)
+            => PedidosFacturarDatos.AdoptarFacturaAsync(db, idPedido, documentId);
+
+        private static Task<long?> BuscarProductoIdAsync(SqlConnection db, string codigo)
+            => PedidosFacturarDatos.ProductoPorCodigoAsync(db, codigo);
+
+        private static Task<IEnumerable<(long IdOCodigo, decimal Ent)>> LeerCantidadesDocumentoAsync(SqlConnection db, long documentId)
+            => PedidosFacturarDatos.EntregadoPorProductoAsync(db, documentId);
+
+        private static Task<(string? Intento, long? Doc)> LeerIntentoFacturaAsync(SqlConnection db, int idPedido)
+            => PedidosFacturarDatos.IntentoAsync(db, idPedido);
+
+        private static Task<int> MarcarIntentoFacturaAsync(SqlConnection db, int idPedido)
+            => PedidosFacturarDatos.MarcarIntentoAsync(db, idPedido);
+
+        private static Task<int> GuardarFacturaPedidoAsync(SqlConnection db, int idPedido, long documentId, string productosJson, string parcial, bool limpiarIntento)
+            => PedidosFacturarDatos.MarcarFacturadoAsync(db, idPedido, documentId, productosJson, parcial, limpiarIntento);
+
+        private static Task<int> SincronizarDocLorlerelAsync(SqlConnection db, long documentId)
+            => Dapper.SqlMapper.ExecuteAsync(db, EnlaceComercialPro.Utilidades.Sql.PedidoSincronizarDocLorlerel, new { documentId });
+
+        // What is still to invoice per line: the quantity already on the source document is taken
+        // from the lines of its product in order, so 10 ordered with 6 invoiced leaves 4.
+        internal static (decimal[] Cantidades, bool Parcial) CalcularPendientesPorFacturar(
+            IReadOnlyList<(long ProductoId, decimal Cantidad)> lineas, IReadOnlyDictionary<long, decimal> yaFacturado)
+        {
+            var restante = new Dictionary<long, decimal>(yaFacturado);
+            var cantidades = new decimal[lineas.Count];
+            bool parcial = false;
+            for (int i = 0; i < lineas.Count; i++)
+            {
+                var (productoId, cantidad) = lineas[i];
+                var ya = restante.TryGetValue(productoId, out var r) && r > 0 ? r : 0m;
+                var usado = Math.Min(ya, cantidad);
+                cantidades[i] = cantidad - usado;
+                restante[productoId] = ya - usado;
+                if (usado > 0) parcial = true;
+            }
+            return (cantidades, parcial);
+        }
+
+        // A line field read under any of its names: the first present one; a number or other value
+        // is read as text, a missing field as "".
+        internal static string PropString(JsonElement linea, params string[] nombres)
+        {
+            if (linea.ValueKind != JsonValueKind.Object) return "";
+            foreach (var n in nombres)
+                if (linea.TryGetProperty(n, out var v) && v.ValueKind != JsonValueKind.Null)
+                    return v.ValueKind == JsonValueKind.String ? (v.GetString() ?? "").Trim() : v.ToString();
+            return "";
+        }
+
+        // A line number read under any of its names: a JSON number or a numeric text (invariant);
+        // missing or unreadable gives 0.
+        internal static decimal PropDecimal(JsonElement linea, params string[] nombres)
+        {
+            if (linea.ValueKind != JsonValueKind.Object) return 0m;
+            foreach (var n in nombres)
+            {
+                if (!linea.TryGetProperty(n, out var v)) continue;
+                if (v.ValueKind == JsonValueKind.Number && v.TryGetDecimal(out var d)) return d;
+                if (v.ValueKind == JsonValueKind.String && decimal.TryParse(v.GetString(), NumberStyles.Number, CultureInfo.InvariantCulture, out d)) return d;
+            }
+            return 0m;
+        }
+            // Taking a customer order (POST api/pedidos): the order's own statements in
+        // PedidoClienteDatos and PedidosDatos; the seller, message and notification statements are
+        // compile-only (Sql.Piezas.cs). The size limits are those the line editor applies.
+        private const int MaxPedidoJsonLength = 200000;
+        private const int MaxComentariosLength = 500;
+
+        private static Task<int?> TraducirReferenciaAProductIdAsync(SqlConnection db, string referencia)
+            => PedidoClienteDatos.ProductoALaVentaAsync(db, referencia);
+
+        private static Task<int> ObtenerVendedorAsignadoAsync(SqlConnection db, int businessEntityId)
+            => Dapper.SqlMapper.ExecuteScalarAsync<int>(db, EnlaceComercialPro.Utilidades.Sql.ClienteVendedorAsignado, new { businessEntityId });
+
+        private static Task<int> CrearMensajePedidoAsync(SqlConnection db, SqlTransaction tx, string nombre)
+            => Dapper.SqlMapper.ExecuteScalarAsync<int>(db, EnlaceComercialPro.Utilidades.Sql.PedidoMensajeCrear, new { nombre }, tx);
+
+        private static Task<int?> ProcesarPedidoClienteAsync(SqlConnection db, SqlTransaction tx, string usuario, int businessEntityId, string planta, string notas, string detalle)
+            => PedidoClienteDatos.PedidoIgualRecienteAsync(db, tx, usuario, businessEntityId, planta, notas, detalle);
+
+        private static Task<int> GenerarIdPedidoClienteAsync(SqlConnection db, SqlTransaction tx, int businessEntityId, string? planta, string? notas, string detalle, string usuario)
+            => PedidoClienteDatos.InsertarAsync(db, tx, businessEntityId, planta ?? "", notas ?? "", detalle, usuario);
+
+        private static Task<int> AsociarMensajeClienteAsync(SqlConnection db, int idPedido, SqlTransaction tx)
+            => Dapper.SqlMapper.ExecuteAsync(db, EnlaceComercialPro.Utilidades.Sql.PedidoMensajeAsociar, new { idPedido }, tx);
+
+        private static Task<Modelos.PedidoDocBriteVexnfo?> ObtenerInfoDocLorlerelAsync(SqlConnection db, long documentId)
+            => PedidosDatos.DocLorlerelAsync(db, documentId);
+
+        private static Task<int> EncolarNotificacionPedidoClienteAsync(SqlConnection db, int idPedido, long pedidoClienteId)
+            => Dapper.SqlMapper.ExecuteAsync(db, EnlaceComercialPro.Utilidades.Sql.PedidoClienteNotificacion, new { idPedido, pedidoClienteId });
     }
 }

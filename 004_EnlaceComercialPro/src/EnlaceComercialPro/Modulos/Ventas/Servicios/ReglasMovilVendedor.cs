@@ -14,7 +14,7 @@ using EnlaceComercialPro.Modulos.Ventas.Modelos;
 namespace EnlaceComercialPro.Modulos.Ventas.Servicios;
 
 /// <summary>Reglas puras de la superficie móvil web del vendedor, sin acceso a BD.</summary>
-public static class ReglasMovilVendedor
+public static partial class ReglasMovilVendedor
 {
     /// <summary>
     /// Pagina clamps requested pages into 1..PaginaMaxima, and Busqueda cuts search text at

@@ -14,6 +14,7 @@ public static partial class VentasServiceCollectionExtensions
         services.AddScoped<Modulos.Ventas.Servicios.IPedidosService, PedidosService>();
         services.AddScoped<EnlaceComercialPro.Services.IValroVanScraperService, EnlaceComercialPro.Services.ValroVanScraperService>();
         services.AddScoped<ResumenFiscalServicio>();
+        services.AddScoped<MovilVendedorServicio>();
         AgregarPendientes(services);
         return services;
     }
