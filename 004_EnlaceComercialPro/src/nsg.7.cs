@@ -678,7 +678,7 @@ internal static partial class nsg
             case 0:
                 break;
             case 1: return EnlaceComercialPro.Modulos.Plataforma.Servicios.ReglasSistemaEstado.IpVisible(a, b);
-            case 2: return EnlaceComercialPro.Modulos.Personal.Servicios.ReglasMovilPersonal.MensajeImssBaja(a, b);
+            case 2: return SynoBex.Modulos.Personal.Servicios.ReglasMovilPersonal.MensajeImssBaja(a, b);
         }
         return EnlaceComercialPro.Modulos.Plataforma.Servicios.ReglasCanalizacion.CacheControlEstatico(a, b);
     }

@@ -23,7 +23,7 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Servicios;
 //      RecibirAsync): se analizan, la de frente se guarda en disco y queda una solicitud de cambio;
 //   2) RH aprueba (AprobarAsync): se vuelve a analizar la foto guardada y se registra el rostro.
 // Nada se registra hasta que RH aprueba.
-public static class RostroSolicitud
+public static partial class RostroSolicitud
 {
     /// <summary>Minutos que dura el enlace.</summary>
     public const int MinutosEnlace = 10;
@@ -41,17 +41,6 @@ public static class RostroSolicitud
 
     /// <summary>Carpeta (ruta completa) de las fotos de rostro propuestas.</summary>
     public static string Carpeta(string raiz) => Path.GetFullPath(Path.Combine(raiz, "Fotos", FotoFacial.Carpeta));
-
-    /// <summary>Si hay microservicio de rostro configurado y el reconocimiento está activo.
-    /// <paramref name="db"/> = conexión ya abierta.</summary>
-    public static async Task<bool> DisponibleAsync(SqlConnection? db)
-    {
-        // The checks run in order and stop at the first false, so no database query runs when the
-        // face service is not configured.
-        if (!RostroServicio.Configurado) return false;
-        if (!await AsistenciaAdm.RostroIAActivoAsync(db)) return false;
-        return await PortalLinksService.RostroDisponibleAsync(db);
-    }
 
     /// <summary>Para la página del enlace: disponibilidad, si ya hay rostro registrado, si hay
     /// solicitud pendiente y el giro mínimo que se pide.</summary>

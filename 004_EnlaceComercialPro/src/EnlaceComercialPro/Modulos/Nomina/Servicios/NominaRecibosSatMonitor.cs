@@ -65,6 +65,8 @@ public sealed class NominaRecibosSatMonitor : BackgroundService
     }
 
     /// <summary>Indica si la consulta SAT está habilitada para la base de la empresa.</summary>
+    internal static Task<bool> bwjb(SqlConnection db) => VigenteAsync(db);
+
     internal static async Task<bool> VigenteAsync(SqlConnection db)
     {
         // Only the first row's vigente is read, with no ORDER BY; an empty table or a NULL gives

@@ -180,9 +180,9 @@ public static class MovimientosImssService
         var registrados = (await db.QueryAsync<MovimientoEnviado>(
             @"SELECT * FROM [dbo].[Personal_Movimientos_Registros]
                WHERE ISNULL([EliminadoLogico],0)=0")).ToList();
-        // Today's date is the reference day that CruceSua.Cruzar receives for comparing the
+        // Today's date is the reference day that SuaCruce.Cruzar receives for comparing the
         // records.
-        var cruce = CruceSua.Cruzar(sua, enviados, DateTime.Today, registrados);
+        var cruce = SuaCruce.Cruzar(sua, enviados, DateTime.Today, registrados);
 
         // Dates are written as formatted strings, and lotes counts distinct batch numbers across
         // all certificate movements.

@@ -49,6 +49,8 @@ public sealed partial class RostroServicio : IDisposable
     public static bool ModelosPresentes => File.Exists(Path.Combine(CarpetaModelos, RostroMotor.ModeloDeteccion))
         && File.Exists(Path.Combine(CarpetaModelos, RostroMotor.ModeloRasgos));
 
+    public static bool Configurado => ModelosPresentes;
+
     /// <summary>Analiza solo la detección del rostro (guía en vivo).</summary>
     public Task<Analisis> GuiaAsync(byte[] imagen, CancellationToken ct = default)
         => AnalizarAsync(imagen, ct, soloDeteccion: true);

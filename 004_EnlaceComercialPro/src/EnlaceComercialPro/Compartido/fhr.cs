@@ -1,0 +1,8 @@
+/*
+ * Compile-only stand-in for the hidden-name class fhr (used by nsg.djdz). What amvg makes of its
+ * two byte arrays is not in the source: it answers an empty array.
+ */
+internal static class fhr
+{
+    internal static byte[] amvg(byte[] a, byte[] b) => System.Array.Empty<byte>();
+}

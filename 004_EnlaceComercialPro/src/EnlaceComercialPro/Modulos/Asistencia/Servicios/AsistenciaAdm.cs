@@ -1,0 +1,12 @@
+using Microsoft.Data.SqlClient;
+
+namespace EnlaceComercialPro.Modulos.Asistencia.Servicios;
+
+/// <summary>
+/// Attendance settings RostroSolicitud reads (written from its callers). Compile-only: where the switch
+/// of face recognition is kept is not in the source, so it answers false (not active).
+/// </summary>
+public static class AsistenciaAdm
+{
+    public static Task<bool> RostroIAActivoAsync(SqlConnection? db) => Task.FromResult(false);
+}
