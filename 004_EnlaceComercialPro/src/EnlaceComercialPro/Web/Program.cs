@@ -111,7 +111,7 @@ namespace EnlaceComercialPro.Web {
         /// global names because its namespace is not imported, and any other value goes to
         /// ComprasRequisicionesDatos.PlantasAsync.
         /// </summary>
-        internal static Task<List<(int, string)>> CatalogoAsync(IDbConnection cn, int variante) => variante switch { 1 => RecetarioMenusDatos.PlantasAsync(cn), 2 => RecetarioMenusDatos.EncargadosAsync(cn), 3 => global::EnlaceComercialPro.Modulos.Asistencia.Datos.NominaLecturaDatos.CodigosEmpleadoAsync(cn), 4 => global::EnlaceComercialPro.Modulos.Asistencia.Datos.EncargadosDatos.TodosAsync(cn), 5 => global::EnlaceComercialPro.Modulos.Asistencia.Datos.PersonalDatos.CentrosActivosAsync(cn), _ => ComprasRequisicionesDatos.PlantasAsync(cn) };
+        internal static Task<List<(int, string)>> CatalogoAsync(IDbConnection cn, int variante) => variante switch { 1 => RecetarioMenusDatos.PlantasAsync(cn), 2 => RecetarioMenusDatos.EncargadosAsync(cn), 3 => global::EnlaceComercialPro.Modulos.Asistencia.Datos.NominaLecturaDatos.CodigosEmpleadoAsync(cn), 4 => global::EnlaceComercialPro.Modulos.Asistencia.Datos.EncargadosDatos.TodosAsync(cn), 5 => global::SynoBex.Modulos.Asistencia.Datos.PersonalDatos.CentrosActivosAsync(cn), _ => ComprasRequisicionesDatos.PlantasAsync(cn) };
         internal static Task<List<(int, int, int, int, decimal?)>> MenusPeriodoAsync(IDbConnection cn, DateTime desde, DateTime hasta, int variante) => ComprasRequisicionesDatos.MenusPeriodoAsync(cn, desde, hasta);
         internal static Task<List<(int, int, int)>> DetalleMenusAsync(IDbConnection cn, List<int> menuIds, int variante) => ComprasRequisicionesDatos.DetalleMenusAsync(cn, menuIds);
         /// <summary>
@@ -213,7 +213,7 @@ namespace EnlaceComercialPro.Web {
         internal static Task<List<PresupuestoConsumoFila>> ConsumoPorEjeAsync(IDbConnection cn, string ej, DateTime desde, DateTime hasta, int? plantaId, int variante) => ComprasPresupuestoDatos.ConsumoPorEjeAsync(cn, ej, desde, hasta, plantaId);
         internal static Task<List<PresupuestoCatalogoFila>> CatalogoEjeAsync(IDbConnection cn, string ej, int variante) => ComprasPresupuestoDatos.CatalogoEjeAsync(cn, ej);
         internal static Task<List<(int, decimal, string, string, DateTime)>> PresupuestosMesAsync(IDbConnection cn, string ej, int b, int c, int variante) => ComprasPresupuestoDatos.PresupuestosMesAsync(cn, ej, b, c);
-        internal static Task<string> NombreEjeAsync(IDbConnection cn, string ej, int variante) => ComprasPresupuestoDatos.NombreEjeAsync(cn, ej);
+        internal static Task<string> NombreEjeAsync(IDbConnection cn, string ej, int variante) => ComprasPresupuestoDatos.NombreEjeAsync(cn, ej, variante);
         internal static Task<List<object>> ProductosAsync(IDbConnection cn, string texto, long proveedorId, int variante) => ComprasCatalogosDatos.ProductosAsync(cn, texto, proveedorId);
         internal static Task<byte[]> XmlProveedorAsync(IDbConnection cn, long id, int variante) => ComprasProveedorCargaDatos.XmlAsync(cn, id);
         internal static Task<List<object>> ProveedoresAsync(IDbConnection cn, string texto, int c, int variante) => ComprasCatalogosDatos.ProveedoresAsync(cn, texto, c);

@@ -5,8 +5,6 @@
  */
 using Dapper;
 using EnlaceComercialPro.Filters;
-using EnlaceComercialPro.Modulos.SdkErp.Services;
-using EnlaceComercialPro.Utils;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.Data.SqlClient;
@@ -53,6 +51,7 @@ namespace EnlaceComercialPro.Modulos.Compras.Controllers
         /// <summary>
         /// Desautoriza un pago y registra el resultado en la bitácora.
         /// </summary>
+        [NonAction]
         public async Task<IActionResult> DesautorizarPago(JsonElement body)
         {
             var pagoId = JsonLong(body, "pago_general_id");

@@ -108,7 +108,7 @@ public partial class ComprasFlujoController
         // one entry is written with no order, invoice or amount.
         if (traza.MontosPorFactura.Count == 0)
         {
-            await RegistrarBitacoraAsync("", null, null, null, ok, ok ? null : error);
+            await RegistrarBitacoraAsync("", 0, 0, null, ok, ok ? null : error);
             return resultado;
         }
 

@@ -29,8 +29,8 @@ namespace EnlaceComercialPro.Modulos.Compras.Controllers
             // Estatus is taken only when the third item from InfoResultado is a JSON object with a
             // string "Estatus"; otherwise it is null and the log uses the fixed text, while e.g.
             // "Guardado" gives "Asignar planta a OC: Guardado".
-            var estatusGuardarRaw = infoGuardar.Item3.HasValue && infoGuardar.Item3.Value.ValueKind == JsonValueKind.Object
-                && infoGuardar.Item3.Value.TryGetProperty("Estatus", out var egRetx) && egRetx.ValueKind == JsonValueKind.String
+            var estatusGuardarRaw = infoGuardar.Item3.ValueKind == JsonValueKind.Object
+                && infoGuardar.Item3.TryGetProperty("Estatus", out var egRetx) && egRetx.ValueKind == JsonValueKind.String
                 ? egRetx.GetString() : null;
             await BitacoraDeResultadoAsync(
                 "proveedores.orden_compra.actualizar_oc.planta",

@@ -33,7 +33,7 @@ public partial class ComprasFlujoController : ControllerBase
         // true; otherwise null.
         await BitacoraDeResultadoAsync(nsj.dltz(30713), res, ocPromovida, carga,
             JsonDec(innerJson, nsj.dltz(24776)),
-            innerJson?.TryGetProperty(nsj.dltz(30714), out var autorizado) == true && autorizado.ValueKind == JsonValueKind.True ? nsj.dltz(30715) : null);
+            innerJson.ValueKind == JsonValueKind.Object && innerJson.TryGetProperty(nsj.dltz(30714), out var autorizado) && autorizado.ValueKind == JsonValueKind.True ? nsj.dltz(30715) : null);
 
         return res;
     }

@@ -20,6 +20,7 @@ namespace EnlaceComercialPro.Modulos.Compras.Controllers;
 
 public partial class ComprasFlujoController : ControllerBase
 {
+    [NonAction]
     public async Task<IActionResult> ReenviarOcAlBridge(JsonElement body)
     {
         var id = JsonLong(body, "", "");
@@ -31,6 +32,7 @@ public partial class ComprasFlujoController : ControllerBase
         return resultado;
     }
 
+    [NonAction]
     public async Task<IActionResult> ReenviarOcPorIdAlBridge(JsonElement body)
     {
         var id = JsonLong(body, "");
@@ -40,6 +42,7 @@ public partial class ComprasFlujoController : ControllerBase
         return resultado;
     }
 
+    [NonAction]
     public async Task<IActionResult> ReenviarPagoAlBridge(JsonElement body)
     {
         var pagoId = JsonLong(body, "");
@@ -53,30 +56,4 @@ public partial class ComprasFlujoController : ControllerBase
 
     // ─── Cuentas Por Pagar: vencimientos, tramos y aging ────────────────
 
-    /// <summary>
-    /// Un renglón de FacturasP con todas las INCIDENCIAS ya calculadas
-    /// (vencimiento real, autorización vigente, tramo y fecha de pago esperada).
-    /// </summary>
-    private static async Task<List<CxpFila>> CargarCxpAsync(SqlConnection db, DateTime corte)
-    {
-        var filas = await LeerFilasCxpAsync(db,
-            FolioSql("", ""), FolioSql("", ""), FolioSql("", ""), SaldoRealSql(""));
-        foreach (var f in filas)
-        {
-            // A row counts as authorized only when the state matches and a payment date exists.
-            bool autorizada = string.Equals(f.AutEstado, "", StringComparison.OrdinalIgnoreCase)
-                && f.AutFechaPago.HasValue;
-            DateTime? agenda = autorizada ? null : f.ProxAgenda;
-            // The due date falls back in order: term date, then the schedule (skipped when
-            // authorized), then document date.
-            f.Vence = (f.FechaPlazo ?? agenda ?? f.FechaDoc).Date;
-            // The null-forgiving operator holds because autorizada requires HasValue.
-            f.FechaPagoEsperada = (autorizada ? f.AutFechaPago!.Value : f.ProxAgenda ?? f.Vence).Date;
-            // For a cutoff on the 10th and a due date on the 3rd, this gives 7. It is negative
-            // when the row is not yet due.
-            f.DiasVencido = (corte.Date - f.Vence).Days;
-            f.Tramo = TramoDe(f.DiasVencido);
-        }
-        return filas;
-    }
 }

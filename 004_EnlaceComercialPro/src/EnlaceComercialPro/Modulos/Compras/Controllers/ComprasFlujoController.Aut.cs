@@ -25,7 +25,7 @@ public partial class ComprasFlujoController : ControllerBase
     /// la primera decisión queda registrada y el pago espera la autorización de un segundo usuario.
     /// Los conflictos de negocio se responden HTTP 200 con <c>{ ok: false, error }</c>.
     /// </summary>
-    [HttpPost]
+    [NonAction]
     public async Task<IActionResult> AutorizacionVale([FromBody] JsonElement body)
     {
         try

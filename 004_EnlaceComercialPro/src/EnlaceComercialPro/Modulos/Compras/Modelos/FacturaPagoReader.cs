@@ -26,6 +26,7 @@ namespace EnlaceComercialPro.Modulos.Compras.Modelos
         /// Starts as an empty string rather than null.
         /// </summary>
         public string Folio { get; set; } = "";
+        public long? IdReqAut { get; set; }
         public long ProvId { get; set; }
         public DateTime Fecha { get; set; }
     }

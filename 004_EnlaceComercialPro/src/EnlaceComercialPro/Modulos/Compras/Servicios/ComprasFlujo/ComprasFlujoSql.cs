@@ -13,6 +13,9 @@ internal static class ComprasFlujoSql
     internal static string RegistrarCfdiLedger => "";
     internal static string CrearDocumentoCfd => "";
     internal static string OcDeDocumento => "";
+    internal static string FlujoDeOc => "";
+    internal static string CantidadPlantaFlujo => "";
+    internal static string CantidadPlantaFlujoGuardar => "";
     internal static string SolicitudesListar => "";
     internal static string SolicitudComprobanteSat => "";
     internal static string SolicitudCotizador => "";
