@@ -6,10 +6,9 @@ using Dapper;
 using Microsoft.Data.SqlClient;
 using Microsoft.Extensions.Configuration;
 using EnlaceComercialPro.Models;
-using ProcessorFactura = EnlaceComercialPro.Services.FacturaProcessorService;
 using System.Text.Json;
 
-namespace EnlaceComercialPro.Controllers
+namespace EnlaceComercialPro.Modulos.Facturacion.Controllers
 {
     /// <summary>
     /// Ruta nueva: /api/facturas-sdk/*
@@ -116,6 +115,7 @@ namespace EnlaceComercialPro.Controllers
         /// Moves an invoice to another customer. Header, receivable, flow movements and fiscal data
         /// change together in one transaction or not at all.
         /// </summary>
+        [Authorize(Roles = "Admin,SuperAdmin,Administrador")]
         [HttpPost("actualizar-cliente-factura")]
         public async Task<IActionResult> ActualizarClienteFactura(long documentId, long? nuevoClienteId)
         {
@@ -228,6 +228,7 @@ namespace EnlaceComercialPro.Controllers
         /// Resends an invoice from incDocument to the Bridge. A Bridge rejection maps to 400 with
         /// its message, and any exception maps to 500.
         /// </summary>
+        [Authorize(Roles = "Admin,SuperAdmin,Administrador")]
         [HttpGet("reenviar-factura/{documentId}")]
         public async Task<IActionResult> ReenviarFacturaSDAsync(long documentId)
         {
@@ -260,7 +261,7 @@ namespace EnlaceComercialPro.Controllers
                 }
 
                 _logger.LogInformation("[{Cid}] Documento {DocId} encontrado: {Folio}", 
-                    ConnectionDetails.CorrelationId, documentId, doc.Folio);
+                    ConnectionDetails.CorrelationId, documentId, (object)doc.Folio);
 
                 // Usar smart fallback para construir registro Bridge
                 var registro = await AdminBasicoController.BuildBridgeRegistroWithFallbackAsync(conn, "incDocument", documentId);

@@ -15,19 +15,16 @@ using Microsoft.Extensions.Caching.Memory;
 using Microsoft.Extensions.Logging;
 using Microsoft.Extensions.Options;
 
-namespace EnlaceComercialPro.Controllers;
+namespace EnlaceComercialPro.Modulos.Facturacion.Controllers;
 
 /// <summary>
 /// Superficie API del SDK Enlace para el modulo Facturas SDK.
 /// </summary>
-[ApiController]
-[Route("api/facturas-sdk")]
-[Authorize(Roles = "Admin,SuperAdmin,Administrador")]
-[RequiresModule("MOD_FACTURAS_SDK", new string[] { "MOD_SDK_ERP", "MOD_COMERCIAL" })]
 public partial class FacturasSDKController : ControllerBase
 {
     // Requests above 30 MB (31,457,280 bytes) are rejected before binding; this also bounds the
     // in-memory copy below.
+    [Authorize(Roles = "Admin,SuperAdmin,Administrador")]
     [HttpPost("preview")]
     [RequestSizeLimit(30 * 1024 * 1024)]
     public async Task<IActionResult> Preview([FromForm] IFormFile archivo, [FromForm] string tipoSalida = "Factura", [FromForm] int centroCoste = 2)
@@ -54,6 +51,7 @@ public partial class FacturasSDKController : ControllerBase
         return Content(body, "application/json");
     }
 
+    [Authorize(Roles = "Admin,SuperAdmin,Administrador")]
     [HttpPost("importar-lote")]
     [RequestSizeLimit(30 * 1024 * 1024)]
     public async Task<IActionResult> ImportarLote([FromForm] IFormFileCollection archivos, [FromForm] string tipoSalida = "Factura", [FromForm] int centroCoste = 2, [FromForm] int? globalWorkerId = null, [FromForm] string? cuadreMetodo = null)
@@ -85,6 +83,7 @@ public partial class FacturasSDKController : ControllerBase
     }
 
     // A non-numeric id fails binding, and [ApiController] answers 400 before this method runs.
+    [Authorize(Roles = "Admin,SuperAdmin,Administrador")]
     [HttpGet("progreso/{id}")]
     public async Task<IActionResult> Progreso(long id)
     {

@@ -13,10 +13,11 @@ using System.Linq;
 using System.Text.Json;
 using System.Threading.Tasks;
 
-namespace EnlaceComercialPro.Controllers
+namespace EnlaceComercialPro.Modulos.Facturacion.Controllers
 {
     public partial class FacturasSDKController : ControllerBase
     {
+        [Authorize(Roles = "Admin,SuperAdmin,Administrador")]
         [HttpPost("contabilizar")]
         public async Task<IActionResult> Contabilizar([FromBody] JsonElement body)
         {

@@ -16,7 +16,7 @@ namespace EnlaceComercialPro.Services.Contabilidad;
 /// <summary>
 /// Utilidades compartidas para la generación automática de pólizas de venta.
 /// </summary>
-public static class ContabilidadPolizaHelpers
+public static partial class ContabilidadPolizaHelpers
 {
     /// <summary>
     /// Fallback used by NormalizarPrefijo when the supplied customers prefix is missing or

@@ -19,10 +19,6 @@ using Microsoft.Extensions.Logging;
 
 namespace EnlaceComercialPro.Modulos.Facturacion.Controllers
 {
-    [Route("api/facturas-sdk")]
-    [ApiController]
-    [Authorize(Policy = "Interno")]
-    [RequiresModule("MOD_FACTURAS_SDK", "MOD_SDK_ERP", "MOD_COMERCIAL")]
     public partial class FacturasSDKController : ControllerBase
     {
         // Copia al documento clonado los datos de cabecera, los datos fiscales del receptor

@@ -511,7 +511,7 @@ namespace EnlaceComercialPro.Modulos.Facturacion.Controllers
                     // exception, by contrast, leaves the loop at once and goes to the catch with
                     // the counts reached so far.
                     var rApi = await ResyncPolizaInternalAsync(connection, id, correlationId);
-                    if (rApi.success) integradasOk++; else integradasError++;
+                    if (((dynamic)rApi).ok == true) integradasOk++; else integradasError++;
                     // Every per-quote result is kept in processing order and returned as detalles.
                     resyncResults.Add(rApi);
                 }

@@ -9,14 +9,13 @@
  */
 using System.Security.Claims;
 using System.Text.Json;
-using EnlaceSuite.Shared.Http;
 using EnlaceComercialPro.Filters;
 using EnlaceComercialPro.Modulos.Facturacion.Datos;
 using EnlaceComercialPro.Modulos.Facturacion.Servicios;
 using EnlaceComercialPro.Modulos.Contabilidad.Servicios;
 using EnlaceComercialPro.Services;
 using EnlaceComercialPro.Services.Contabilidad;
-using EnlaceComercialPro.Services.PolizaDefinitionEngine;
+using static EnlaceComercialPro.Services.PolizaDefinitionEngine;
 using EnlaceSuite.Shared;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
@@ -50,7 +49,7 @@ public partial class FacturasSDKController : ControllerBase
 
         // The "emp_id" claim is preferred, and the name identifier claim is used only when emp_id
         // is absent.
-        var claimValue = User.FindFirst("emp_id")?.Value ?? User.FindFirst(ClaimTypes.NameIdentifier)?.Value;
+        var claimValue = User.FindFirst("emp_id")?.Value ?? User.FindFirst(System.Security.Claims.ClaimTypes.NameIdentifier)?.Value;
         // A missing, non-numeric, zero or negative value ends in 401 before the body is parsed or
         // the database is touched.
         if (!long.TryParse(claimValue, out var empId) || empId <= 0)
@@ -299,8 +298,8 @@ public partial class FacturasSDKController : ControllerBase
                             linea.Cuenta, linea.NombreCta, linea.Cuenta,
                             concepto,
                             linea.Debe, linea.Haber,
-                            (double)(linea.DebeME ?? 0m), (double)(linea.HaberME ?? 0m),
-                            linea.Moneda, (double)(linea.TipoCambio ?? 0m),
+                            (double)linea.DebeME, (double)linea.HaberME,
+                            linea.Moneda, (double)linea.TipoCambio,
                             meta.Diario, linea.CatalogID, segmento);
                         movimientos++;
 

@@ -6,17 +6,11 @@
  * disposes its own connection.
  */
 using Dapper;
-using EnlaceComercialPro.Extensions;
 using EnlaceComercialPro.Filters;
 using EnlaceComercialPro.Models;
-using EnlaceComercialPro.Models.SDK;
-using EnlaceComercialPro.Modulos.Bancos.Models;
-using EnlaceComercialPro.Modulos.Bancos.Services;
 using EnlaceComercialPro.Modulos.Contabilidad.Servicios;
-using EnlaceComercialPro.Modulos.Facturacion.Models;
-using EnlaceComercialPro.Modulos.Facturacion.Services;
+using EnlaceComercialPro.Modulos.Facturacion.Servicios;
 using EnlaceComercialPro.Services;
-using EnlaceSuite.Shared.Fiscal.CatalogosSAT;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.Data.SqlClient;
@@ -25,10 +19,6 @@ using System.Data;
 
 namespace EnlaceComercialPro.Modulos.Facturacion.Controllers;
 
-[ApiController]
-[Route("api/facturas-sdk")]
-[Authorize(Policy = "Interno")]
-[RequiresModule("MOD_FACTURAS_SDK", "MOD_SDK_ERP", "MOD_COMERCIAL")]
 public partial class FacturasSDKController : ControllerBase
 {
     /// <summary>Devuelve la póliza SDK de un documento junto con sus transacciones.</summary>

@@ -21,8 +21,9 @@ namespace EnlaceComercialPro.Modulos.Facturacion.Controllers
 {
     public partial class FacturasSDKController : ControllerBase
     {
+        [NonAction] // POST timbrar is served by .17
         [HttpPost("timbrar")]
-        public async Task<IActionResult> Timbrar([FromBody] JsonElement body)
+        public async Task<IActionResult> TimbrarCartaPorte([FromBody] JsonElement body)
         {
             SqlConnection? cn = null;
             string? lockToken = null;

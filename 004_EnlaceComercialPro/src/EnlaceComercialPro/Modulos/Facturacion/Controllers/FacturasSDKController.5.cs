@@ -9,14 +9,11 @@ using Dapper;
 using System.Globalization;
 using System.Security.Claims;
 using System.Text.Json;
-using EnlaceComercialPro.Modulos.Seguridad.Servicios;
 using EnlaceComercialPro.Services;
 using EnlaceComercialPro.Filters;
 using EnlaceComercialPro.Modulos.Facturacion.Modelos;
 using EnlaceComercialPro.Modulos.Facturacion.Servicios;
-using EnlaceComercialPro.Modulos.Facturacion.Servicios.Clientes;
-using EnlaceComercialPro.Modulos.Facturacion.Servicios.Csd;
-using EnlaceComercialPro.Modulos.Facturacion.Servicios.Reportes;
+using SynoBex.Modulos.Facturacion.Servicios;
 using MailKit;
 using MailKit.Net.Smtp;
 using MailKit.Security;
@@ -24,8 +21,6 @@ using Microsoft.AspNetCore.Mvc;
 using Microsoft.Data.SqlClient;
 using MimeKit;
 using UglyToad.PdfPig;
-using InternalIdentity = EnlaceComercialPro.Modulos.Usuarios.Modelos.InternalIdentity;
-using PasswordHasher = EnlaceComercialPro.Modulos.Seguridad.Servicios.PasswordHasher;
 
 namespace EnlaceComercialPro.Modulos.Facturacion.Controllers;
 
@@ -85,7 +80,7 @@ public partial class FacturasSDKController : ControllerBase
                 ? pmEl.EnumerateArray().Select(LeerPartidaEdicion).ToList()
                 : null);
 
-        var result = await FacturasEdicionServicio.EditarFacturaAsync(_connectionString, edicion, _logger);
+        var result = await FacturasEdicionServicio.ActualizarAsync(_connectionString, edicion, _logger);
         return StatusCode(result.Status, result.Cuerpo);
     }
 }

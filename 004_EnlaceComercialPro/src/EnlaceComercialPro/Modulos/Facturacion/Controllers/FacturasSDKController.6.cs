@@ -14,10 +14,6 @@ using System.Globalization;
 
 namespace EnlaceComercialPro.Modulos.Facturacion.Controllers;
 
-[Route("api/facturas-sdk")]
-[ApiController]
-[Authorize(Policy = "Interno")]
-[RequiresModule("MOD_FACTURAS_SDK", "MOD_SDK_ERP", "MOD_COMERCIAL")]
 public partial class FacturasSDKController : ControllerBase
 {
     // GetSDKInvoice: obtiene factura desde el SDK Sage usando RelatedService.

@@ -4,7 +4,6 @@
  * EmailTemplateService, FacturaElectronicaController(string), IBuzonOCService.DespacharSDKAsync, a request
  * with Destinatarios) that no copy in the repository has. It stays out of the build (see README).
  */
- */
 using System;
 using System.Text;
 using Dapper;

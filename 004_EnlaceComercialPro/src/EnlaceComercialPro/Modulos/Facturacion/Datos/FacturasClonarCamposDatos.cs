@@ -20,7 +20,7 @@ namespace EnlaceComercialPro.Modulos.Facturacion.Datos
     /// Acceso a datos del clonado de facturas: campos completos de PartidasDocumentoSat
     /// y cabecera de DocumentosSat/CFDsFacturacion.
     /// </summary>
-    public static class FacturasClonarCamposDatos
+    public static partial class FacturasClonarCamposDatos
     {
         /// <summary>Campos de cabecera a copiar desde una plantilla. Solo se rellenan los
         /// no-null para respetar el default cuando la plantilla no tiene valor.</summary>

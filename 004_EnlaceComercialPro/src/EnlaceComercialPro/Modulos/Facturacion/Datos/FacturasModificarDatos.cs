@@ -29,7 +29,7 @@ namespace EnlaceComercialPro.Modulos.Facturacion.Datos;
 /// Las columnas opcionales se detectan con <c>INFORMATION_SCHEMA.columns</c>
 /// antes de construir el UPDATE/INSERT dinámico.
 /// </remarks>
-public static class FacturasModificarDatos
+public static partial class FacturasModificarDatos
 {
     /// <summary>
     /// Consulta el estado fiscal CFD (<c>cfd_documents</c>) del documento.

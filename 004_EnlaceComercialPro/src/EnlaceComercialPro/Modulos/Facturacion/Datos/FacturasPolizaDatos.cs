@@ -13,7 +13,7 @@ using System.Data;
 
 namespace EnlaceComercialPro.Modulos.Facturacion.Datos;
 
-public static class FacturasPolizaDatos
+public static partial class FacturasPolizaDatos
 {
     /// <summary>
     /// Written as usuario_id on every header inserted by InsertarPolizaAsync.

@@ -13,7 +13,7 @@ namespace EnlaceComercialPro.Modulos.Facturacion.Datos;
 // Lecturas de Dapper para las pólizas de cobro; este archivo sólo recupera
 // los datos con la transacción dada.
 
-public static class PolizaCobroDatos
+public static partial class PolizaCobroDatos
 {
     /// <summary>
     /// Dapper fills this positional record by matching the query's column aliases to the

@@ -10,7 +10,7 @@
 using Microsoft.Data.SqlClient;
 using EnlaceComercialPro.Modulos.Facturacion.Datos;
 using EnlaceComercialPro.Services.Contabilidad;
-using EnlaceComercialPro.Services.PolizaDefinitionEngine;
+using static EnlaceComercialPro.Services.PolizaDefinitionEngine;
 
 namespace EnlaceComercialPro.Modulos.Facturacion.Servicios;
 

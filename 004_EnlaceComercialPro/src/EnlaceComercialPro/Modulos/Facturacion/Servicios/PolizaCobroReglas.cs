@@ -15,7 +15,7 @@ namespace EnlaceComercialPro.Modulos.Facturacion.Servicios;
 ///
 /// Es estático y sin dependencias para poder probarse sin base de datos.
 /// </summary>
-public static class PolizaCobroReglas
+public static partial class PolizaCobroReglas
 {
     /// <summary>Fuente del importe: el total del cobro.</summary>
     public const int FuenteTotal = 20;

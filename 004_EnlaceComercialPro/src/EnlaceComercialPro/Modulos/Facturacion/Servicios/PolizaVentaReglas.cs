@@ -24,7 +24,7 @@ namespace EnlaceComercialPro.Modulos.Facturacion.Servicios;
 ///
 /// Funciones estáticas sin efectos: probables sin BD.
 /// </summary>
-public static class PolizaVentaReglas
+public static partial class PolizaVentaReglas
 {
     /// <summary>
     /// Id de la definición de venta que se prefiere por omisión.

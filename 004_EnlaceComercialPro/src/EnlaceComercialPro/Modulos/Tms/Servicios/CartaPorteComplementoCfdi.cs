@@ -11,7 +11,7 @@ using Microsoft.Data.SqlClient;
 namespace EnlaceComercialPro.Modulos.Tms.Servicios;
 
 /// <summary>Complemento Carta Porte (definicion ECP) de los documentos CFDI.</summary>
-public static class CartaPorteComplementoCfdi
+public static partial class CartaPorteComplementoCfdi
 {
     public const string NombreDefinicion = "Carta Porte ECP";
 
