@@ -38,12 +38,6 @@ public class FacturasSDKNovenaOlaTests
         Assert.Equal(new List<(string, decimal)> { ("002 TRASLADO - 16% TASA", 100m), ("ISR", 10m) }, filas);
     }
 
-    [Fact]
-    public async Task Timbrar_un_borrador_rechaza_ids_no_positivos()
-    {
-        Assert.Equal("Documento inválido.", Campo(await Controlador().Timbrar(0L), "message"));
-    }
-
     [Theory]
     [InlineData("{}", "Body requiere 'accion'.")]
     [InlineData("{\"accion\":\"5\"}", "El parametro 'accion' debe ser un numero.")]

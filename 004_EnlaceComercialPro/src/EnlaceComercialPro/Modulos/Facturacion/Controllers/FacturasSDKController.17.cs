@@ -20,6 +20,7 @@ namespace EnlaceComercialPro.Modulos.Facturacion.Controllers;
 /// </summary>
 public partial class FacturasSDKController : ControllerBase
 {
+    [NonAction] // POST timbrar is served by the main part, which keeps stamping disabled and holds its permission checks
     [HttpPost("timbrar")]
     public async Task<IActionResult> Timbrar([FromBody] long documentId)
     {

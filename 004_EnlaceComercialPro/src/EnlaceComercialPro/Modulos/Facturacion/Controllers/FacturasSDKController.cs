@@ -662,7 +662,6 @@ namespace EnlaceComercialPro.Modulos.Facturacion.Controllers
             return Task.CompletedTask;
         }
 
-        [NonAction] // POST timbrar is served by the fuller action of .17, which stamps through the bridge
         [HttpPost("timbrar")]
         [Microsoft.AspNetCore.Mvc.ValidateAntiForgeryToken]
         [EnableRateLimiting("HeavyOpPolicy")]
