@@ -69,12 +69,12 @@ public class ImportFitAccionesTests
 
     [Fact]
     public async Task Afectar_NoSeIntentaSiLaNominaNoEsDeLaEmpresaSeleccionada()
-        => Assert.Equal(400, Estado(await new ImportFitController(new Empresa(true, false)).Afectar(7)));
+        => Assert.Equal(400, Estado(await ImportFitPrueba.Crear(new Empresa(true, false)).Afectar(7)));
 
     [Fact]
     public async Task AfectarYProcesar_RechazanUnPeriodoSinIdAntesDeAbrirLaBase()
     {
-        var c = new ImportFitController(new Empresa(true, true));
+        var c = ImportFitPrueba.Crear(new Empresa(true, true));
         Assert.Equal(400, Estado(await c.Afectar(0)));
         Assert.Equal(400, Estado(await c.ProcesarAsync(0)));
     }

@@ -7,7 +7,7 @@ using System.Data;
 
 namespace EnlaceComercialPro.Modulos.Asistencia.Datos;
 
-public static class NominaDatos
+public static partial class NominaDatos
 {
     public static Task<bool> ConNominaAsync(IDbConnection db) => AsistenciaDatosSql.ConNomina(db);
 }

@@ -7,6 +7,7 @@
  * logged and the two counts returned as JSON.
  */
 using Dapper;
+using EnlaceComercialPro.Modulos.Asistencia.Datos;
 using EnlaceComercialPro.Filters;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
@@ -16,6 +17,7 @@ namespace EnlaceComercialPro.Modulos.Nomina.Controllers;
 
 public partial class ImportFitController : Controller
 {
+    [NonAction]
     public async Task<IActionResult> PeriodoCierre(int idPeriodo)
     {
         await AsegurarTenantAsync();

@@ -19,7 +19,7 @@ public partial class ImportFitController : Controller
     /// and for each certificate its id, the payroll record id and whether it was newly created.
     /// </summary>
     private async Task<(HashSet<(int ExtRef, DateTime Fecha)> Existentes, List<string> Errores, List<(int Id, int NominaReg, bool Aplicado)>)> AplicarIncapacidadesAsync(
-        jpr c,
+        ImportacionFila c,
         SqlConnection db,
         SqlTransaction tx,
         Dictionary<string, int> empMap,
@@ -29,18 +29,18 @@ public partial class ImportFitController : Controller
         List<string> errores = new List<string>();
         List<(int Id, int NominaReg, bool Aplicado)> aplicados = new List<(int, int, bool)>();
         Dictionary<int, string> filas = FilasDelCierre(c.Resumen);
-        List<jps> incaps = new List<jps>();
+        List<AusenciaFila> incaps = new List<AusenciaFila>();
         // With no rows in the close, nothing is read and the loop is skipped, but the final query
         // still runs.
         if (filas.Count > 0)
         {
             using SqlConnection dbLectura = Ecp();
-            if (await nsg.dinu(dbLectura, (int)nsh.dltr(1291))) incaps = (await AsistenciaLecturaDatos.IncapacidadesConFolioAsync<jps>(dbLectura, TiposTarjeta, c.FechaInicio, c.FechaFin, filas.Keys.ToList())).ToList();
+            if (await nsg.dinu(dbLectura, (int)nsh.dltr(1291))) incaps = (await AsistenciaLecturaDatos.IncapacidadesConFolioAsync<AusenciaFila>(dbLectura, TiposTarjeta, c.FechaInicio, c.FechaFin, filas.Keys.ToList())).ToList();
         }
         // When several entries share a type name, the first id wins, so duplicates cannot make
         // ToDictionary throw.
         Dictionary<string, int> tiposFolio = (await nsg.djul(db, tx, 2)).GroupBy(x => x.Item2).ToDictionary(g => g.Key, g => g.First().Item1);
-        foreach (jps i in incaps)
+        foreach (AusenciaFila i in incaps)
         {
             // A certificate whose file, employee or type cannot be mapped is skipped without any
             // error entry.
@@ -105,7 +105,7 @@ public partial class ImportFitController : Controller
     /// <summary>
     /// Callers must check which item is null: a close means success, a result means stop.
     /// </summary>
-    private async Task<(jpr, IActionResult)> ValidarCierreAsync(int idCierre)
+    private async Task<(ImportacionFila, IActionResult)> ValidarCierreAsync(int idCierre)
     {
         await AsegurarTenantAsync();
         if (!T.Resolved)
@@ -114,7 +114,7 @@ public partial class ImportFitController : Controller
         }
         using SqlConnection db = Ecp();
         if (!await nsg.dinu(db, (int)nsh.dltr(1292))) return (null, NotFound(new { mensaje = nsj.dltz(23070) }));
-        jpr c = await LeerCierreAsync(db, idCierre);
+        ImportacionFila c = await LeerCierreAsync(db, idCierre);
         if (c == null) return (null, NotFound(new { mensaje = nsj.dltz(23071) }));
         if (nsg.dhza(c.Estado, nsj.dltz(6636), 0)) return (null, BadRequest(new { mensaje = nsj.dltz(23072) }));
         // The close's payroll database must match the tenant's, ignoring case, so a batch is never

@@ -18,10 +18,6 @@ namespace EnlaceComercialPro.Modulos.Nomina.Controllers;
 [RequiresPermission("Nomina.ImportarFit")]
 public partial class ImportFitController : Controller
 {
-    // GET /nomina/importar-fit
-    [HttpGet("")]
-    public IActionResult Index() => View("~/Modulos/Nomina/Views/ImportarFit/Index.cshtml");
-
     // ── Helpers de parseo ────────────────────────────────────────────────────
     static decimal? ToNullableDecimal(object? value)
         => value is null ? null : Convert.ToDecimal(value);

@@ -8,43 +8,30 @@
  */
 using System.Text.Json;
 using Dapper;
-using EnlaceComercialPro.Configuration;
 using EnlaceComercialPro.Modulos.Nomina.Datos;
 using EnlaceComercialPro.Filters;
-using EnlaceComercialPro.Providers;
+using EnlaceComercialPro.Services;
+using EnlaceComercialPro.Modulos.Plataforma.Servicios;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.Data.SqlClient;
 
 namespace EnlaceComercialPro.Modulos.Nomina.Controllers;
 
-[Authorize(Policy = "Interno")]
-[Route("nomina/importar-fit")]
-[RequiresModule("MOD_NOMINA", new string[] { "MOD_FACTURAS_SDK", "MOD_COMERCIAL", "MOD_PEDIDOS" })]
-[RequiresPermission(new string[] { "Nomina.ImportarFit" })]
 public partial class ImportFitController : Controller
 {
-    /// <summary>Movimiento ya traducido del .dat.</summary>
-    private record MovFit(string codigo, char tipo, int numero, decimal importe)
-    {
-        /// <summary>Codigo normalizado para cruzar con el .inc: "5  " == "5".</summary>
-        public string codigoNorm => (codigo ?? "").Trim();
-    }
-    /// <summary>Incidencia de empleado (.inc entidades) traducida a la forma que espera la vista.</summary>
-    private record IncFit(string codigo, string nombre, string convenio, DateTime? alta, DateTime? baja,
-        bool esVacacional, decimal diasV, decimal diasBaja, decimal diasLact, bool anualizar);
-
     /// <summary>La columna CPQ lleva "5 " (con blanco final): se compara siempre normalizado.</summary>
     private static string Norm(string? codigo) => (codigo ?? "").Trim();
 
     private readonly ILogger<ImportFitController> _logger;
     private readonly IWebHostEnvironment _env;
-    private readonly ConnectionProvider _connectionProvider;
-    private readonly EnlaceSuite.Shared.Integraciones.Sql.ISqlDialectProvider _dialect;
+    private readonly IConnectionStringAccessor _connectionProvider;
+    private readonly EnlaceSuite.Shared.Integraciones.Sql.ISqlDialectProvider? _dialect;
 
     public ImportFitController(ILogger<ImportFitController> logger, IWebHostEnvironment env,
-        ConnectionProvider connectionProvider, EnlaceSuite.Shared.Integraciones.Sql.ISqlDialectProvider dialect)
+        IConnectionStringAccessor connectionProvider, INominaCompanyContext tenant, EnlaceSuite.Shared.Integraciones.Sql.ISqlDialectProvider? dialect = null)
     {
+        _tenant = tenant;
         _logger = logger;
         _env = env;
         _connectionProvider = connectionProvider;
@@ -62,7 +49,7 @@ public partial class ImportFitController : Controller
         ViewBag.EnviosCpqPendientes = CpqRegistroDatos.LeerHistorial(12);
         ViewBag.ErCpq = erCpq;
         ViewBag.CpqFit = CpqRegistroDatos.LeerTablasFit();
-        return View();
+        return View("~/Modulos/Nomina/Views/ImportarFit/Index.cshtml");
     }
 
     /// <summary>Trae la lista de envios y descarga los pendientes.</summary>

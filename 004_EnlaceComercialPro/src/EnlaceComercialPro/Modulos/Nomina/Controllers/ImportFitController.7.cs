@@ -8,8 +8,6 @@
 using Dapper;
 using EnlaceComercialPro.Data;
 using EnlaceComercialPro.Filters;
-using EnlaceComercialPro.Modulos.Nomina.Services;
-using EnlaceComercialPro.Modulos.Usuarios;
 using EnlaceComercialPro.Security;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.Data.SqlClient;

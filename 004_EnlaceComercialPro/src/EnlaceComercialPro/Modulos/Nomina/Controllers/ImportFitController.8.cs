@@ -9,7 +9,7 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Threading.Tasks;
 using EnlaceComercialPro.Modulos.Nomina.Datos;
-using EnlaceComercialPro.Modulos.Nomina.Servicios.CierresCombinados;
+using static EnlaceComercialPro.Modulos.Nomina.Servicios.CierresCombinados;
 using Microsoft.AspNetCore.Mvc;
 
 namespace EnlaceComercialPro.Modulos.Nomina.Controllers
@@ -74,7 +74,7 @@ namespace EnlaceComercialPro.Modulos.Nomina.Controllers
         /// <summary>
         /// Returns incidences, payments, warnings and the number of combined closures.
         /// </summary>
-        private async Task<(List<IncFit>, List<MovFit>, List<string>, int)> CalcularFitAsync(CierreFit cierre)
+        private async Task<(List<IncFit>, List<MovFit>, List<string>, int)> CalcularFitAsync(ImportacionFila cierre)
         {
             using var cn = Ecp();
             var parametros = await NominaParametros.ListarAsync(cn);
@@ -92,8 +92,8 @@ namespace EnlaceComercialPro.Modulos.Nomina.Controllers
 
             // Sibling closures are matched on the closure's NominaDb, Ejercicio, PeriodoNumero and
             // IdTipoPeriodo.
-            var enviados = await AsistenciaLecturaDatos.CierresHermanosEnviadosAsync<CierreFit>(cn, cierre.Id, cierre.NominaDb, cierre.Ejercicio, cierre.PeriodoNumero, cierre.IdTipoPeriodo);
-            var resultado = CierresCombinados.Calcular(
+            var enviados = await AsistenciaLecturaDatos.CierresHermanosEnviadosAsync<ImportacionFila>(cn, cierre.Id, cierre.NominaDb, cierre.Ejercicio, cierre.PeriodoNumero, cierre.IdTipoPeriodo);
+            var resultado = Combinar(
                 ParteDe(cierre),
                 enviados.Select(ParteDe),
                 new Reglas(tipos, tipoPrincipal, Param("MINUTOS_TOLERANCIA", 0)));

@@ -7,7 +7,6 @@
  */
 using EnlaceComercialPro.Filters;
 using EnlaceComercialPro.Services;
-using EnlaceComercialPro.Tenancy;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.AspNetCore.Mvc.Filters;

@@ -1,7 +1,7 @@
 /*
  * What the ImportFitController pieces call and no piece defines, written from those calls: the
- * payroll company context (resolved on demand, see AsegurarTenantAsync), the payroll and
- * attendance connections, the log, and the period checks of Afectar, joined to PrenominaDatos
+ * payroll company context (injected through the constructor of .2, resolved on demand, see
+ * AsegurarTenantAsync), the payroll and attendance connections, the log, and the period checks of Afectar, joined to PrenominaDatos
  * where the query stands there. ParsePD, ParseDH, DecOf and Leer are carried over from the
  * SynoBex copy of this controller, which stays out of the build.
  */
@@ -22,8 +22,6 @@ public partial class ImportFitController : Controller
     private readonly INominaCompanyContext _tenant;
     private INominaCompanyContext? _tRef;
     private readonly List<string> _avisosFormulas = new();
-
-    public ImportFitController(INominaCompanyContext tenant) => _tenant = tenant;
 
     /// <summary>Contexto de empresa de nómina en uso: el preparado por AsegurarTenantAsync o el inyectado.</summary>
     private INominaCompanyContext T => _tRef ?? _tenant;

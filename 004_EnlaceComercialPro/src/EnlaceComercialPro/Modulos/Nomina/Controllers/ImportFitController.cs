@@ -43,11 +43,11 @@ public partial class ImportFitController : Controller
     /// <summary>
     /// As records these compare by value, so two movements with identical fields are equal.
     /// </summary>
-    public record MovFit(string codigo, int numero, char tipo, decimal importe);
+    public partial record MovFit(string codigo, int numero, char tipo, decimal importe);
     /// <summary>
     /// Unlike MovFit, each incident carries its own date.
     /// </summary>
-    public record IncFit(string codigo, string nombre, decimal valor, DateTime fecha);
+    public partial record IncFit(string codigo, string nombre, decimal valor, DateTime fecha);
 
     /// <summary>
     /// Ties a typed date range to one ExpedienteId; Folio may be absent.

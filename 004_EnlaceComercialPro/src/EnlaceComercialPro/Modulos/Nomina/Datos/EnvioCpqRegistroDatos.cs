@@ -29,7 +29,7 @@ namespace EnlaceComercialPro.Modulos.Nomina.Datos
     /// Identifica un registro por (IdEmpleado, Tabla, IdFila) y guarda su IdClave,
     /// su fecha y su importe.
     /// </summary>
-    public static class EnvioCpqRegistroDatos
+    public static partial class EnvioCpqRegistroDatos
     {
         /// <summary>
         /// El Prefijo de nómina de CPQ para el periodo, solo si en ese

@@ -24,7 +24,7 @@ namespace EnlaceComercialPro.Modulos.Nomina.Datos
     /// sobre <c>MovimientoFit</c>, <c>IncidenciaFit</c> y los acumulados del empleado,
     /// con respaldos y delta por periodo.
     /// </summary>
-    public static class PrenominaDatos
+    public static partial class PrenominaDatos
     {
         /// <summary>
         /// Empleados activos (no borrados) como "Nombre Apellido" con Id, para los

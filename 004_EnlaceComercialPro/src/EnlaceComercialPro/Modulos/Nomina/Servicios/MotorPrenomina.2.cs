@@ -7,7 +7,6 @@
 #pragma warning disable CS8618
 using System.Text.Json;
 using Dapper;
-using EnlaceComercialPro.Comun;
 using EnlaceComercialPro.Data;
 
 namespace EnlaceComercialPro.Modulos.Nomina.Servicios;

@@ -11,7 +11,7 @@ using System.Collections.Generic;
 using System.Globalization;
 using System.Linq;
 using System.Threading.Tasks;
-using QuareNo.Motor.Caracterizacion;
+using EnlaceComercialPro.Modulos.Nomina.Datos;
 using QuareNo.Motor.Datos;
 using QuareNo.Motor.Fiscal;
 

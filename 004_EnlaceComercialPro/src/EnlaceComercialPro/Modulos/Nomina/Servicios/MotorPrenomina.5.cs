@@ -3,10 +3,7 @@
  * type key is not 7. It then derives the month, the weekly working/rest-day split and the previous
  * period's id, returning false only when the period record is missing.
  */
-using EnlaceComercialPro.Modulos.Accesos.Modelos;
-using EnlaceComercialPro.Modulos.Accesos.Servicios;
 using EnlaceComercialPro.Modulos.Nomina.Servicios;
-using EnlaceComercialPro.Modulos.Nomina.Servicios.Prenomina;
 
 namespace EnlaceComercialPro.Modulos.Nomina.Servicios;
 

@@ -12,7 +12,6 @@ using System.Linq;
 using System.Threading.Tasks;
 using Dapper;
 using EnlaceComercialPro.Data;
-using EnlaceComercialPro.Models.Nomina;
 using EnlaceComercialPro.Modulos.Nomina.Servicios;
 using Microsoft.Data.SqlClient;
 

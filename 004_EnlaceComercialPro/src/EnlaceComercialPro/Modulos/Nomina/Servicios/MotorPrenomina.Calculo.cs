@@ -66,7 +66,7 @@ public sealed partial class MotorPrenomina
         decimal gravable = Math.Round(sd * diasPagados, 2) + Math.Round(sd * septimos, 2) + percepcionesGravadas;
         // The monthly subsidy adjustment applies on the period that closes the month.
         var isrPeriodo = isr.CalcularPeriodo(gravable, diasCotizados, fin.AddDays(1).Day == 1);
-        return new MotorNomina().CalcularRecibo(new ContextoCalculo
+        return new MotorNomina().CalcularRecibo(new QuareNo.Motor.Modelo.ContextoCalculo
         {
             SueldoDiario = sd,
             DiasPago = diasPagados,

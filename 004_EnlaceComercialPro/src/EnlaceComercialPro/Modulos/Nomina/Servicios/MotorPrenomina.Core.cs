@@ -3,7 +3,6 @@
  * through movements and receipts to totals, and forwards manual concept amounts to Prenomina.
  */
 using Microsoft.Data.SqlClient;
-using EnlaceComercialPro.Modulos.Adminsitracion.Servicios;
 
 namespace EnlaceComercialPro.Modulos.Nomina.Servicios;
 

@@ -14,7 +14,7 @@ namespace EnlaceComercialPro.Modulos.Nomina.Servicios;
 // PeriodoNomina — constantes, clases y helpers compartidos del módulo
 // Nomina.
 // ════════════════════════════════════════════════════════════════════
-public static class PeriodoNomina
+public static partial class PeriodoNomina
 {
     /// <summary>
     /// Carries only a message; AsegurarMutableAsync returns a state code rather than throwing this.

@@ -1,0 +1,10 @@
+/*
+ * Hidden constant table ValoresCifrados (caller: ImportFitController.11): its contents are not in
+ * the source. Compile-only: each member answers 0.
+ */
+namespace EnlaceComercialPro;
+
+internal static class ValoresCifrados
+{
+    internal static long Obtener(int id) => 0;
+}

@@ -1,0 +1,23 @@
+/*
+ * The names under which Importar (ImportFitController.6.cs) calls the steps the other pieces of
+ * this controller already do: the close's employee codes (FilasDelCierre), the payroll period of
+ * the close (VerificarPeriodoEditableAsync, .10), the close combined with its sent siblings
+ * (CalcularFitAsync, .8) and the incapacity cards of the close (AplicarIncapacidadesAsync, .12).
+ */
+using Microsoft.AspNetCore.Mvc;
+using Microsoft.Data.SqlClient;
+
+namespace EnlaceComercialPro.Modulos.Nomina.Controllers;
+
+public partial class ImportFitController : Controller
+{
+    private static List<string> CodigosDelCierre(string? resumen) => FilasDelCierre(resumen).Values.Distinct().ToList();
+
+    private Task<(int, string?)> PeriodoDeCierreAsync(SqlConnection cn, ImportacionFila cierre) => VerificarPeriodoEditableAsync(cierre, cn);
+
+    private Task<(List<IncFit>, List<MovFit>, List<string>, int)> CombinarConHermanosAsync(ImportacionFila cierre) => CalcularFitAsync(cierre);
+
+    private Task<(HashSet<(int ExtRef, DateTime Fecha)>, List<string>, List<(int Id, int NominaReg, bool Aplicado)>)> TarjetasIncapacidadAsync(
+        SqlConnection cn, SqlTransaction tx, ImportacionFila cierre, Dictionary<string, int> empMap, int idPeriodo) =>
+        AplicarIncapacidadesAsync(cierre, cn, tx, empMap, idPeriodo);
+}
