@@ -197,6 +197,13 @@ public partial class AsistenciaController
         while (usados.Contains($"T{n}")) n++;
         return (null, $"T{n}", null);
     }
+
+    /// <summary>The border municipality as the list compares it: accents dropped (the list's comparer folds case only).</summary>
+    private static string SinAcentos(string? s)
+    {
+        var d = (s ?? "").Trim().Normalize(NormalizationForm.FormD);
+        return new string(d.Where(c => System.Globalization.CharUnicodeInfo.GetUnicodeCategory(c) != System.Globalization.UnicodeCategory.NonSpacingMark).ToArray());
+    }
 }
 
 internal static class AsistenciaTextoExtensiones

@@ -1,0 +1,10 @@
+/*
+ * Phone helpers the attendance controller names, written from their callers: a mobile number in the
+ * form messages are sent to is its last ten digits (AsistenciaTexto.Diez); fewer digits answer null.
+ */
+namespace EnlaceComercialPro.Modulos.Asistencia.Servicios;
+
+public static class Telefonos
+{
+    public static string? NormalizarCelular(string? telefono) => AsistenciaTexto.Diez(telefono ?? "");
+}
