@@ -202,9 +202,7 @@ public static class Arranque
         CrmSrv.CrmServiceCollectionExtensions.AddCrmModule(services);
         services.AddHttpClient<IWhatsAppAIService, WhatsAppAIService>();
         services.AddComprasModule();
-        // Of AddPersonalModule, what is in the build yet: the SUA validator, the hiring documents' AI reading, and where the HR pages' views stand.
-        services.AddScoped<EnlaceComercialPro.Modulos.Personal.Servicios.AltaDocumentosServicio>();
-        services.AddScoped<SynoBex.Modulos.Personal.Servicios.IValidadorSuaService, EnlaceComercialPro.Modulos.Personal.Servicios.ValidadorSuaService>();
+        EnlaceComercialPro.Modulos.Personal.Servicios.PersonalServiceCollectionExtensions.AddPersonalModule(services);
         services.Configure<Microsoft.AspNetCore.Mvc.Razor.RazorViewEngineOptions>(o => o.ViewLocationExpanders.Add(new EnlaceComercialPro.Modulos.Personal.Servicios.PersonalViewLocationExpander()));
         EnlaceComercialPro.Modulos.Soporte.Servicios.SoporteServiceCollectionExtensions.AddSoporteModule(services);
     }

@@ -21,6 +21,10 @@ public static class FielDatos
     public static Task<(string? NumeroCert, string? Emisor, byte[]? LlaveCifrada)> PorRfcAsync(IDbConnection db, string rfc) =>
         db.QueryFirstOrDefaultAsync<(string?, string?, byte[]?)>("<SQL_FIEL_POR_RFC>", new { r = rfc });
 
+    /// <summary>Contraseña cifrada de la e.firma de un RFC; null si no hay.</summary>
+    public static Task<byte[]?> ClaveCifradaAsync(IDbConnection db, string rfc) =>
+        db.ExecuteScalarAsync<byte[]?>("<SQL_FIEL_CLAVE_POR_RFC>", new { r = rfc });
+
     /// <summary>Guarda la fila propia dentro de la transacción dada.</summary>
     public static async Task GuardarAsync(IDbConnection db, IDbTransaction tx, string rfc, byte[] certificado,
         byte[] llaveCifrada, byte[] claveCifrada, string numeroCert, string emisor)
