@@ -157,6 +157,7 @@ public static class Arranque
         services.AddScoped<ISystemMailRelay, SystemMailRelayService>();
         services.AddScoped<EnlaceComercialPro.Repositories.IDashboardRepository, EnlaceComercialPro.Repositories.DashboardRepository>();
         services.AddSingleton<EnlaceComercialPro.Services.Seguridad.ICloudflareBlockService, EnlaceComercialPro.Services.Seguridad.CloudflareBlockService>();
+        services.AddHostedService<EnlaceComercialPro.Services.Seguridad.CloudflareBlockCleanupService>();
         services.AddScoped<SqlBootstrapService>();
         services.AddScoped<CloudflareHostnameStore>();
         services.AddSingleton<SqlDiscoveryService>();
@@ -171,13 +172,17 @@ public static class Arranque
         services.AddScoped<EnlaceComercialPro.Services.Security.IResourceOwnershipGuard, EnlaceComercialPro.Services.Security.ResourceOwnershipGuard>();
         services.AddHttpClient<EmbeddingService>();
         services.AddScoped<EnlaceComercialPro.Modulos.Plataforma.Servicios.OAuthCorreoServicio>();
-        // The AI client of AddPlataformaModule, chosen by the configured provider.
-        services.AddScoped<IAIService>(sp => ReglasNucleoPlataforma.ProveedorIa(sp.GetRequiredService<IConfiguration>()["<clave-proveedor-ia>"]) switch
+        services.AddScoped<AccesoInternetServicio>();
+        services.AddScoped<EscritorioRemotoServicio>();
+        services.AddScoped<RespaldoOffsiteServicio>();
+        services.AddScoped<AccesoRemotoServicio>();
+        // The AI client of AddPlataformaModule, chosen by the configured provider and wrapped so its use is recorded.
+        services.AddScoped<IAIService>(sp => ActivatorUtilities.CreateInstance<ObservedAIService>(sp, (IAIService)(ReglasNucleoPlataforma.ProveedorIa(sp.GetRequiredService<IConfiguration>()["<clave-proveedor-ia>"]) switch
         {
             ReglasNucleoPlataforma.Ia.Gemini => ActivatorUtilities.CreateInstance<GeminiService>(sp),
             ReglasNucleoPlataforma.Ia.Claude => ActivatorUtilities.CreateInstance<ClaudeService>(sp),
             _ => ActivatorUtilities.CreateInstance<GroqService>(sp),
-        });
+        })));
     }
 
     /// <summary>AddCrmModule, AddVentasModule, ... : one line per module as it enters the build.</summary>

@@ -6,7 +6,7 @@
  * body.
  */
 using EnlaceComercialPro.Modulos.Plataforma.Servicios;
-using EnlaceComercialPro.Modulos.Plataforma.Servicios.PestanasFijas;
+using static EnlaceComercialPro.Modulos.Plataforma.Servicios.PestanasFijas;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.Data.SqlClient;

@@ -15,11 +15,12 @@ using EnlaceComercialPro.Modulos.Crm.Servicios;
 using EnlaceComercialPro.Modulos.Crm.Servicios.Auth;
 using EnlaceComercialPro.Modulos.Plataforma.Modelos;
 using EnlaceComercialPro.Services.EscritorioRemoto;
+using EnlaceComercialPro.Services.Crm;
 
 namespace EnlaceComercialPro.Modulos.Plataforma.Servicios;
 
 /// <summary>Escritorio remoto del ticket: crea, conecta, lista y termina las sesiones.</summary>
-public sealed class EscritorioRemotoServicio
+public sealed partial class EscritorioRemotoServicio
 {
     /// <summary>
     /// Signs the session tokens and validates download tokens.

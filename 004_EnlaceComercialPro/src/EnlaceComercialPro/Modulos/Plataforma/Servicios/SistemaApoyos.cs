@@ -98,6 +98,9 @@ public static class CuentaPortal
 public static class RolController
 {
     public const string RolMaestro = "Maestro";
+    public const string RolAdmin = "Admin";
+    public const string RolPortal = "Portal";
+    public const string RolVisualizador = "Visualizador";
 }
 
 

@@ -67,7 +67,7 @@ public static class PestanasFijas
     }
 
     public static string Serializar(Config c) => JsonSerializer.Serialize(
-        new { inicio = c.Inicio, p = c.Lista.Select(x => new { u = x.U, t = x.T, i = x.I }) });
+        new { Inicio = c.Inicio, Lista = c.Lista.Select(x => new { U = x.U, T = x.T, I = x.I }) });
 
     /// <summary>Lee el JSON de configuración. Tolerante: JSON vacío o inválido → inicio activo y sin pestañas fijas.</summary>
     public static Config Leer(string? json)

@@ -14,7 +14,7 @@ using System.IO;
 
 namespace EnlaceComercialPro.Modulos.Crm.Servicios.Auth;
 
-internal class SignedTokenService : ISignedTokenService
+internal partial class SignedTokenService : ISignedTokenService
 {
     private readonly byte[] _secretBytes;
 
