@@ -76,3 +76,68 @@ internal static class SqlEBOImpuestos
     internal static string Tipos => "";
     internal static string UltimaTimbrada => "";
 }
+
+/*
+ * Compile-only stand-in for the statements of the mail-entry steps of BuzonOCService's .3 and .10
+ * pieces (delete mark, CFDI values from the mail, linked order, approved entries handed to the ERP).
+ * Their contents are not in the source: every member answers "", so those steps do not run here.
+ */
+internal static class SqlEBOCorreo
+{
+    internal static string TablaCorreo => "";
+    internal static string AsegurarEliminacion => "";
+    internal static string MarcarEliminado => "";
+    internal static string CfdiBase => "";
+    internal static string CfdiExtras => "";
+    internal static string IdPedido => "";
+    internal static string AprobadosProcesados => "";
+}
+
+/*
+ * Compile-only stand-in for the statements of BuzonOCService's tax and ERP-entry steps (the tax
+ * applied to an entry; whether the ERP entry function exists and the customer code fields it
+ * gives). Their contents are not in the source: every member answers "", so those steps do not run here.
+ */
+internal static class SqlEBOErp
+{
+    internal static string ImpuestoOc => "";
+    internal static string ExisteFuncionIngreso => "";
+    internal static string CamposIngreso => "";
+}
+
+/*
+ * Compile-only stand-in for the statement that marks a historical PO as read when its full detail
+ * is opened (BuzonOCService.4). Its contents are not in the source: it answers "".
+ */
+internal static class SqlEBOVisor
+{
+    internal static string MarcarLeido => "";
+}
+
+/*
+ * Compile-only stand-in for the statements of BuzonOCService.12 (creating a sales order from a
+ * received XML PO: reading the XML header, inserting the order). Their contents are not in the
+ * source: every member answers "", so that step does not run here.
+ */
+internal static class SqlEBOPedido
+{
+    internal static string XmlHeader => "";
+    internal static string CrearPedido => "";
+}
+
+/*
+ * Compile-only stand-in for the statements of the bridge invoicing flow (BuzonOCService.7) that
+ * BuzonOCFacturaDatos does not hold (the entry as the flow reads it, its refresh, the mail's id and
+ * total, the invoice already issued for that mail, the total update and the undo of the mark).
+ * Their contents are not in the source: every member answers "".
+ */
+internal static class SqlEBOFacturar
+{
+    internal static string Particular => "";
+    internal static string ActualizarEntrante => "";
+    internal static string CorreoPorRegistro => "";
+    internal static string IngerirId => "";
+    internal static string FacturaPorCorreo => "";
+    internal static string ActualizarTotal => "";
+    internal static string RevertirMarca => "";
+}

@@ -30,6 +30,9 @@ namespace EnlaceComercialPro.Modulos.Ventas.Modelos;
   /// The balance is stored as given and is not derived from TotalFacturado in this class.
   /// </summary>
   public decimal Saldo { get; set; }
+  public long DocumentId { get; set; }
+  public string? Folio { get; set; }
+  public string? Serie { get; set; }
  }
 
  /* Resumen para la lista del buzón */
@@ -117,6 +120,12 @@ namespace EnlaceComercialPro.Modulos.Ventas.Modelos;
   /// </summary>
   public decimal CantidadFacturada { get; set; }
   public decimal Saldo { get; set; }
+  public string? ReqPartsNumber { get; set; }
+  public string? Sku { get; set; }
+  public string? Modelo { get; set; }
+  public string? Estado { get; set; }
+  public bool? HomologOk { get; set; }
+  public string? HomologNota { get; set; }
  }
 
  /* Saldo de una línea: cuánto de la cantidad ya quedó cubierto. */
@@ -152,6 +161,9 @@ namespace EnlaceComercialPro.Modulos.Ventas.Modelos;
   /// </summary>
   public string Accion { get; set; } = "";
   public string Detalle { get; set; }
+  public long Id { get; set; }
+  public int IdEntrante { get; set; }
+  public string? Estado { get; set; }
  }
 
  /* Una factura amarrada a la OC. */
@@ -180,4 +192,21 @@ namespace EnlaceComercialPro.Modulos.Ventas.Modelos;
   /// </summary>
   public bool Viva => !Eliminada && !Cancelada;
   public decimal Cobrado { get; set; }
+  public long Documento { get; set; }
+  public string? Factura { get; set; }
+  public DateTime? FacturaFecha { get; set; }
+  public string? SatStatus { get; set; }
+  public string? Razon { get; set; }
+  public int Tickets { get; set; }
+  public DateTime? FechaSalida { get; set; }
+  public bool Entregada { get; set; }
+  public DateTime? FechaEntrega { get; set; }
+  public string? Cfdis { get; set; }
+  public DateTime? FechaPago { get; set; }
+  public decimal ImportePago { get; set; }
+  public string? FormaPago { get; set; }
+  public string? FolioPago { get; set; }
+  public long? DocumentoPago { get; set; }
+  public DateTime? ReporteFecha { get; set; }
+  public long? DocumentoReporte { get; set; }
  }

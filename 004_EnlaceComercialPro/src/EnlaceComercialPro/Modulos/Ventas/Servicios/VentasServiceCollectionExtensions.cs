@@ -3,6 +3,7 @@
  * request.
  */
 using EnlaceComercialPro.Modulos.Ventas.Datos;
+using EnlaceComercialPro.Modulos.Ventas.Servicios.BuzonOC;
 
 namespace EnlaceComercialPro.Modulos.Ventas.Servicios;
 
@@ -15,10 +16,11 @@ public static partial class VentasServiceCollectionExtensions
         services.AddScoped<EnlaceComercialPro.Services.IValroVanScraperService, EnlaceComercialPro.Services.ValroVanScraperService>();
         services.AddScoped<ResumenFiscalServicio>();
         services.AddScoped<MovilVendedorServicio>();
-        AgregarPendientes(services);
+        services.AddScoped<IBuzonOCService, BuzonOCService>();
+        // The hosted service resolves this same singleton, so the background host and any code
+        // that injects the monitor share one instance.
+        services.AddSingleton<BuzonOCCorreoMonitor>();
+        services.AddHostedService(sp => sp.GetRequiredService<BuzonOCCorreoMonitor>());
         return services;
     }
-
-    /// <summary>The registrations whose classes are not in the build yet (VentasServiceCollectionExtensions.Pendientes.cs).</summary>
-    static partial void AgregarPendientes(IServiceCollection services);
 }

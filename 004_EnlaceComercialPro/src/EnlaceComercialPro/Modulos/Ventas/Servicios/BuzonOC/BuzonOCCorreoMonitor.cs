@@ -9,7 +9,6 @@
  */
 using EnlaceComercialPro.Helpers;
 using EnlaceComercialPro.Models;
-using EnlaceComercialPro.Modulos.Ventas.Controladores;
 using EnlaceComercialPro.Modulos.Ventas.Modelos;
 using EnlaceComercialPro.Services;
 

@@ -10,7 +10,6 @@
 using System.IO;
 using System.Security.Cryptography;
 using EnlaceComercialPro.Modulos.Ventas.Modelos;
-using EnlaceComercialPro.Modulos.Ventas.Servicios.Contrarecibos;
 using Microsoft.Data.SqlClient;
 using Microsoft.Extensions.Logging;
 

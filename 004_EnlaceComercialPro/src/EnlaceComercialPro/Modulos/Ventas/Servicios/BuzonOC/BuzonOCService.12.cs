@@ -6,8 +6,6 @@
  * disposing the transaction discards the work.
  */
 using System.Text.Json;
-using EnlaceComercialPro.Modulos.Ventas.Hubs;
-using EnlaceComercialPro.Modulos.Ventas.Services;
 using Microsoft.AspNetCore.SignalR;
 using Microsoft.Data.SqlClient;
 using Dapper;

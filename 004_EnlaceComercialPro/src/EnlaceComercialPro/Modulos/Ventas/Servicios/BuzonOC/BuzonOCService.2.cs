@@ -9,18 +9,8 @@
  * run on a connection the caller supplies, and join the caller's transaction when one is passed.
  */
 using System.Text.RegularExpressions;
-using EnlaceComercialPro.Infraestructura.Auditoria;
 using EnlaceComercialPro.Modulos.Administracion.Servicios;
 using EnlaceComercialPro.Modulos.Ventas.Modelos;
-using EnlaceComercialPro.Modulos.Ventas.Servicios.Comisiones;
-using EnlaceComercialPro.Modulos.Ventas.Servicios.Entregas;
-using EnlaceComercialPro.Modulos.Ventas.Servicios.Facturacion;
-using EnlaceComercialPro.Modulos.Ventas.Servicios.Inventario;
-using EnlaceComercialPro.Modulos.Ventas.Servicios.Notificaciones;
-using EnlaceComercialPro.Modulos.Ventas.Servicios.Pedidos;
-using EnlaceComercialPro.Modulos.Ventas.Servicios.Productos;
-using EnlaceComercialPro.Modulos.Ventas.Servicios.Soporte;
-using EnlaceComercialPro.Modulos.Ventas.Servicios.Usuarios;
 using Microsoft.Data.SqlClient;
 
 namespace EnlaceComercialPro.Modulos.Ventas.Servicios.BuzonOC;

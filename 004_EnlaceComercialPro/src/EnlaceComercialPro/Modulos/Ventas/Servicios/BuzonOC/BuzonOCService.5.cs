@@ -8,7 +8,6 @@ using Dapper;
 using Microsoft.Data.SqlClient;
 using Microsoft.Extensions.Logging;
 using Microsoft.Extensions.Options;
-using EnlaceComercialPro.Configuracion;
 using EnlaceComercialPro.Modulos.Ventas.Modelos;
 
 namespace EnlaceComercialPro.Modulos.Ventas.Servicios.BuzonOC

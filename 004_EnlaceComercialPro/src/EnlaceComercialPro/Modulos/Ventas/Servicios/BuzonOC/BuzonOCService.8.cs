@@ -102,7 +102,7 @@ public partial class BuzonOCService : IBuzonOCService
         // A tax set on the order that is not among the offered options gives (null, null), so
         // nothing is preselected; a match returns its id and its name between the label prefix and
         // suffix.
-        if (actual.IdImpuesto.HasValue && opciones.Any(o => o.Id == actual.IdImpuesto.Value))
+        if (actual.IdImpuesto.HasValue && opciones.Any(o => o.TaxTypeID == actual.IdImpuesto.Value))
             return (actual.IdImpuesto, EtiquetaImpuestoPrefijo + actual.Nombre + EtiquetaImpuestoSufijo);
 
         return (null, null);
@@ -133,10 +133,10 @@ public partial class BuzonOCService : IBuzonOCService
         // without any gets an empty list.
         return impuestos.Select(t => new BuzonImpuestoOpcion
         {
-            Id = t.Id,
+            TaxTypeID = t.Id,
             Nombre = t.Nombre,
-            Tasa = t.Tasa,
-            Retenciones = retenciones.Where(r => r.IdImpuesto == t.Id).Select(r => r.Nombre).ToList()
+            Traslado = t.Tasa ?? 0m,
+            Retenciones = retenciones.Where(r => r.IdImpuesto == t.Id).Select(r => new BuzonRetencion { Nombre = r.Nombre, Porcentaje = r.Tasa }).ToList()
         }).ToList();
     }
 

@@ -4,9 +4,7 @@
  * the repository suggests one of those options. The balance helper first asks whether an order
  * with stock is open, then passes that flag into the balance lookup.
  */
-using EnlaceComercialPro.Consultas;
 using EnlaceComercialPro.Modulos.Ventas.Modelos;
-using EnlaceComercialPro.Modulos.Ventas.Repositorios;
 using EnlaceComercialPro.Services.Extracto;
 using Microsoft.Data.SqlClient;
 
@@ -20,7 +18,7 @@ namespace EnlaceComercialPro.Modulos.Ventas.Servicios.BuzonOC
 {
     public partial class BuzonOCService : IBuzonOCService
     {
-        public async Task<(int TaxTypeID, string Nombre, string Fuente)> SugerirImpuestoAsync(
+        public static async Task<(int TaxTypeID, string Nombre, string Fuente)> SugerirImpuestoAsync(
             SqlConnection c, int beid, int? elegido = null, decimal? ivaOc = null)
         {
             var cat = await RepoBuzonOC.ListarOpcionesImpuestoAsync(c, ivaOc);

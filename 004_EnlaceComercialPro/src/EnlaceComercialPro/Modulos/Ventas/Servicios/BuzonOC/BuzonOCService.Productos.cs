@@ -6,7 +6,6 @@
  * earlier pass, are never overwritten.
  */
 using EnlaceComercialPro.Modulos.Ventas.Modelos;
-using EnlaceComercialPro.Modulos.Ventas.Repositorios;
 using EnlaceComercialPro.Services.Extracto;
 using EnlaceComercialPro.Services.Productos;
 using Microsoft.Data.SqlClient;

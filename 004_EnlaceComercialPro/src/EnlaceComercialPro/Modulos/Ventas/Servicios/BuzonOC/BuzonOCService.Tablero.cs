@@ -118,9 +118,9 @@ public partial class BuzonOCService
 			.GroupBy(e => (IdCliente: e.IdCliente, Cliente: e.Cliente ?? ""))
 			.Select(g => new BuzonTableroCliente
 			{
-				IdCliente = g.Key.IdCliente,
+				BusinessEntityID = g.Key.IdCliente,
 				Cliente = g.Key.Cliente,
-				Ocs = g.Count(),
+				Recibidas = g.Count(),
 				MontoOc = g.Sum(e => e.TotalOc ?? 0m),
 				PorRevisar = g.Count(e => string.Equals(e.Etapa, "Por buscar OC", StringComparison.OrdinalIgnoreCase)),
 				Parciales = g.Count(e => string.Equals(e.Etapa, "OC parcial sin SOC", StringComparison.OrdinalIgnoreCase)),

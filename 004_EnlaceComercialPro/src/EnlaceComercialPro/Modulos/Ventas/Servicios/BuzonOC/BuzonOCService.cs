@@ -263,9 +263,6 @@ namespace EnlaceComercialPro.Modulos.Ventas.Servicios.BuzonOC
         public Task<(byte[]? Pdf, string? Nombre)> ObtenerPdfAsync(int idEntrante) =>
             Dapper.Buzon.PdfAsync(_cs.GetConfiguracion(), idEntrante);
 
-        public Task<bool> RechazarAsync(int idEntrante, string motivo, string usuario) =>
-            Dapper.Buzon.RechazarAsync(_cs.GetConfiguracion(), idEntrante, motivo, usuario);
-
         public Task<(bool Ok, int? ClienteId, string? Mensaje)> VincularClienteAsync(int idEntrante, string usuario) =>
             Dapper.Buzon.VincularClienteAsync(_cs.GetConfiguracion(), idEntrante, usuario);
 

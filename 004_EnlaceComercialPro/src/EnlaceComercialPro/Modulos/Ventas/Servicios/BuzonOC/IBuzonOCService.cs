@@ -7,7 +7,7 @@ namespace EnlaceComercialPro.Modulos.Ventas.Servicios.BuzonOC
     /// y el demonio de correo) GUARDA el PDF en dbo.BuzonEntrante y lo deja
     /// PENDIENTE en el buzón.
     /// </summary>
-    public interface IBuzonOCService
+    public partial interface IBuzonOCService
     {
         /// <summary>Filtros con username/email ya unidos en SQL (mismo patrón de CatalogosService).
         /// Los controles del toolbar, parámetros del querySearch.</summary>

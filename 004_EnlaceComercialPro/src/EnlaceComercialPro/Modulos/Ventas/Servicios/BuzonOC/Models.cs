@@ -15,6 +15,11 @@ public class BuzonResultadoSubida
     public string? NumeroOC { get; set; }
     public bool Cuadra { get; set; }
     public string? Error { get; set; }
+    public string? Estado { get; set; }
+    public string? Mensaje { get; set; }
+    public bool DupSolicitado { get; set; }
+    public string? IaEstado { get; set; }
+    public string? ErrorIa { get; set; }
 }
 public class BuzonResultadoFactura
 {
@@ -59,6 +64,8 @@ public class BuzonTableroCliente
     public int? BusinessEntityID { get; set; }
     public string Cliente { get; set; } = "";
     public int Recibidas { get; set; }
+    public int PorRevisar { get; set; }
+    public int Parciales { get; set; }
     public decimal MontoOc { get; set; }
     public decimal Facturado { get; set; }
     public decimal Cobrado { get; set; }

@@ -55,4 +55,6 @@ public class OcExtraida
 
     /// <summary>Indica si los importes de la OC cuadran.</summary>
     public bool Cuadra { get; set; }
+    public bool TieneCanal { get; set; }
+    public string? OrigenDoto { get; set; }
 }
