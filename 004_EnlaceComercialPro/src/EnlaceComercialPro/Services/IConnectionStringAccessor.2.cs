@@ -7,5 +7,6 @@ namespace EnlaceComercialPro.Services
         /// ICompanyContext.
         /// </summary>
         string GetConexionZALSAZO() => GetConexionIBC();
+        string Current => GetConexionIBC();
     }
 }

@@ -20,10 +20,6 @@ using Microsoft.Extensions.Options;
 namespace EnlaceComercialPro.Modulos.Compras.Controllers;
 
 /// <summary>Recetario: recetas base por planta (categoría + sub-receta + insumos), plantilla y escandallo.</summary>
-[Route("api/recetario")]
-[ApiController]
-[Authorize(Policy = "Interno")]
-[EnlaceComercialPro.Filters.RequiresPermission("ComprasFlujo.Recetario")]
 public partial class RecetarioController : ControllerBase
 {
     /// <summary>
@@ -32,38 +28,6 @@ public partial class RecetarioController : ControllerBase
     /// </summary>
     static readonly string[] Tiempos = { "Desayuno", "Comida", "Cena" };
     #region DTOs
-    public sealed class InsumoReq
-    {
-        public int? InsumoId { get; set; }
-        public string? Nombre { get; set; }
-        public string? UnidadPrecio { get; set; }
-        public int? ProductoId { get; set; }
-        public decimal? FactorCompra { get; set; }
-        public bool CompraMenor { get; set; }
-    }
-    public sealed class EquivReq
-    {
-        public string? Unidad { get; set; }
-        public decimal Factor { get; set; }
-        /// <summary>
-        /// A body sent with Quitar true marks the named unit for removal rather than for saving a
-        /// factor.
-        /// </summary>
-        public bool Quitar { get; set; }
-    }
-    public sealed class CotReq
-    {
-        public string? Proveedor { get; set; }
-        public decimal Precio { get; set; }
-        public bool Preferida { get; set; }
-        /// <summary>
-        /// A quote body can carry the id of a quote to remove alongside the supplier and price
-        /// fields.
-        /// </summary>
-        public int? QuitarId { get; set; }
-    }
-    public sealed class SugerirReq { public List<int>? Ids { get; set; } }
-    public sealed class EncargadosReq { public int IdPlanta { get; set; } public List<string>? Usuarios { get; set; } }
     /// <summary>
     /// Dia, RecetaId and Porciones are not nullable, so an omitted field binds as 0.
     /// </summary>
@@ -83,26 +47,9 @@ public partial class RecetarioController : ControllerBase
         public string? Notas { get; set; }
         public List<MenuDetReq>? Detalle { get; set; }
     }
-    public sealed class DuplicarReq { public DateTime? FechaInicio { get; set; } public string? Nombre { get; set; } }
-    /// <summary>
-    /// Stock deduction is on by default, so a body of {} generates with deduction and a null
-    /// DepotId.
-    /// </summary>
-    public sealed class GenerarReq { public int? DepotId { get; set; } public bool DescontarExistencia { get; set; } = true; }
+    public sealed class DuplicarReq { public DateTime? FechaInicio { get; set; } public string? Nombre { get; set; }
+        public DateTime? FechaFin { get; set; } public int? Comensales { get; set; } public int? Dias { get; set; } public string? Observacion { get; set; } }
     public sealed class LineaReq { public int InsumoId { get; set; } public decimal Cantidad { get; set; } public string? Unidad { get; set; } }
-    public sealed class RecetaReq
-    {
-        public int? RecetaId { get; set; }
-        public string? Nombre { get; set; }
-        public string? Categoria { get; set; }
-        public string? Subcategoria { get; set; }
-        /// <summary>
-        /// Rendimiento binds as 0 when omitted.
-        /// </summary>
-        public int Rendimiento { get; set; }
-        public string? Notas { get; set; }
-        public List<LineaReq>? Lineas { get; set; }
-    }
     public sealed class ActivoReq { public bool Activo { get; set; } }
     #endregion
 }

@@ -26,6 +26,8 @@ using Microsoft.Extensions.Logging;
 using EnlaceComercialPro.Filters;
 using EnlaceComercialPro.Services;
 using EnlaceComercialPro.Modulos.Compras.Servicios.Recetario;
+using EnlaceComercialPro.Modulos.Compras.Servicios.Recetario.Conexiones;
+using SynoBex.Modulos.Compras.Servicios.Recetario;
 using EnlaceComercialPro.Modulos.Compras.Modelos;
 
 namespace EnlaceComercialPro.Modulos.Compras.Controllers
@@ -174,7 +176,8 @@ SELECT
             catch (Exception ex) { _log.LogError(ex, "Resumen recetario"); return StatusCode(500, new { ok = false, mensaje = MsgError }); }
         }
         // === Importador (fase ⌂ · decisión 2) ===
-        private static Dictionary<string, object?> Fila(object row) =>
+        private static Dictionary<string, object?> Fila(object row) => row is System.Data.IDataRecord rd
+            ? Enumerable.Range(0, rd.FieldCount).ToDictionary(i => rd.GetName(i), i => rd.IsDBNull(i) ? null : (object?)rd.GetValue(i), StringComparer.OrdinalIgnoreCase) :
             ((IDictionary<string, object?>)row).ToDictionary(
                 k => (k.Key ?? "").Trim(), v => (object?)v.Value,
                 StringComparer.OrdinalIgnoreCase);
