@@ -464,7 +464,7 @@ public class AsistenciaRegistroController : Controller
                 var rel = Path.Combine(ahora.ToString("yyyy-MM"), idReg.ToString() + ".jpg");
                 var ruta = Path.Combine(FotosAlmacen.Carpeta(_config, empresa), rel);
                 Directory.CreateDirectory(Path.GetDirectoryName(ruta));
-                await File.WriteAllBytesAsync(ruta, fotoBytes, default);
+                await System.IO.File.WriteAllBytesAsync(ruta, fotoBytes, default);
                 await Fotos.GuardarRutaAsync(db, idReg, rel);
             }
             catch (Exception ex) { _log.LogWarning(ex, "Asistencia: no se guardó la foto del registro {Id}", idReg); }

@@ -38,6 +38,9 @@ public static class RostroVerificacion
         catch { return false; }
     }
 
+    public static Task GuardarAsync(IDbConnection db, long checadaId, string? resultado, decimal? score) =>
+        Datos.ChecadasDatos.PonerRostroAsync(db, checadaId, resultado, score);
+
     /// <summary>Giro mínimo de cabeza entre las dos fotos, configurable y acotado.</summary>
     public static async Task<double> GiroMinAsync(IDbConnection db)
     {

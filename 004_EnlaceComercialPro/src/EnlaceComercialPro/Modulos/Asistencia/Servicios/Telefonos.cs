@@ -7,4 +7,7 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Servicios;
 public static class Telefonos
 {
     public static string? NormalizarCelular(string? telefono) => AsistenciaTexto.Diez(telefono ?? "");
+
+    /// <summary>El teléfono con solo sus últimos 4 dígitos a la vista; null si no hay.</summary>
+    public static string? Ocultar(string? telefono) => NormalizarCelular(telefono) is string d ? "******" + d[^4..] : null;
 }

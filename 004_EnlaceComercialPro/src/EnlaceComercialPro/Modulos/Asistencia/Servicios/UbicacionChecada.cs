@@ -15,7 +15,7 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Servicios;
 /// <summary>
 /// Geocerca de checada del colaborador: evaluación pura, sin EF ni HttpContext, para que sea determinista y se pruebe sin BD.
 /// </summary>
-public static class UbicacionChecada
+public static partial class UbicacionChecada
 {
     /// <summary>
     /// Per-employee validation codes; Normalizar and Texto map any unknown value to Empresa.

@@ -8,9 +8,10 @@
  * AsistenciaController bound to this employee. Errors return { ok = false, mensaje } with a status
  * code, and caught exceptions are logged and answered with 500.
  */
-using SynoBex.Filters;
+using EnlaceComercialPro.Filters;
 using EnlaceComercialPro.Modulos.Asistencia.Modelos;
-using SynoBex.Modulos.Plataforma.Servicios;
+using EnlaceComercialPro.Modulos.Plataforma.Servicios;
+using EnlaceComercialPro.Modulos.Asistencia.Controllers;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.Data.SqlClient;
