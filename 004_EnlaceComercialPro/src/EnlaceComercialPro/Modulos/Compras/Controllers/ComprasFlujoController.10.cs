@@ -11,8 +11,6 @@
 using EnlaceComercialPro.Filters;
 using EnlaceSuite.Shared;
 using System.Text.Json;
-using EnlaceComercialPro.Services.Bridge;
-using EnlaceSuite.Core.Lorlerel;
 using EnlaceComercialPro.Services;
 using Microsoft.Data.SqlClient;
 using Microsoft.AspNetCore.Authorization;

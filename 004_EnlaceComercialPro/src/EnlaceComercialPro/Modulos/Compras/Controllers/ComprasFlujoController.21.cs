@@ -30,9 +30,8 @@ public partial class ComprasFlujoController : ControllerBase
     // Body JSON: { accept, tipo_documento, factura_pdf_b64, id_proveedor, partidas[] }
     // partidas: una asignacion por concepto del CFDI (id_producto o producto_nuevo).
     // -----------------------------------------------------------------
-    [Route("procesar")]
-    [HttpPost]
-    public async Task<IActionResult> Procesar([FromBody] JsonElement body)
+    [NonAction]
+    public async Task<IActionResult> ProcesarCaptura([FromBody] JsonElement body)
     {
         // Declared outside both try blocks so the finally block can release the lock through this
         // same connection, because a lock with LockOwner 'Session' belongs to this connection's

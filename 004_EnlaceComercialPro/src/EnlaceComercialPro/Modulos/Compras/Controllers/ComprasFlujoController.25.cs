@@ -12,7 +12,6 @@ using System.Text;
 using System.Text.Json;
 using EnlaceComercialPro.Modulos.Compras.Servicios;
 using EnlaceComercialPro.Modulos.Compras.Modelos;
-using EnlaceComercialPro.Modulos.General.Servicios;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.Data.SqlClient;
 

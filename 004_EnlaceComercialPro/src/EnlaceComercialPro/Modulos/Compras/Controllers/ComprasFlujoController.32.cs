@@ -15,10 +15,6 @@ using System.Text.Json;
 using System.Threading.Tasks;
 using EnlaceComercialPro.Filters;
 using EnlaceComercialPro.Modulos.Compras.Modelos;
-using EnlaceComercialPro.Modulos.Compras.Modelos.OpenAI;
-using EnlaceComercialPro.Modulos.Compras.Modelos.VerBeToken;
-using EnlaceComercialPro.Modulos.Configuracion.Modelos;
-using EnlaceComercialPro.Modulos.Configuracion.Modelos.IA;
 using EnlaceComercialPro.Services;
 using Google.Apis.Calendar.v3;
 using Microsoft.AspNetCore.Authorization;
@@ -30,11 +26,6 @@ using UglyToad.PdfPig.Content;
 
 namespace EnlaceComercialPro.Modulos.Compras.Controllers
 {
-    [Route("api/compras-flujo")]
-    [ApiController]
-    [Authorize(Policy = "Interno")]
-    [RequiresModule("MOD_PROVEEDORES", "MOD_SDK_ERP", "MOD_COMERCIAL")]
-    [RequiresPermission("ComprasFlujo.*")]
     public partial class ComprasFlujoController : ControllerBase
     {
         /// <summary>
@@ -123,8 +114,8 @@ namespace EnlaceComercialPro.Modulos.Compras.Controllers
             }
         }
 
-        [HttpGet("buscar")]
-        public async Task<IActionResult> Buscar(string search)
+        [NonAction]
+        public async Task<IActionResult> BuscarRegistros(string search)
         {
             try
             {

@@ -27,11 +27,6 @@ namespace EnlaceComercialPro.Modulos.Compras.Controllers
     //   · GET    /api/compras-flujo/pendientes   ?estado=submit|all
     //   · POST   /api/compras-flujo/presupuestos/copiar   body: { eje, anioOrigen, mesOrigen, anioDestino, mesDestino, sobrescribir }
     // ═══════════════════════════════════════════════════════════════════
-    [Route("api/compras-flujo")]
-    [ApiController]
-    [Authorize(Policy = "Interno")]
-    [RequiresModule("MOD_PROVEEDORES", "MOD_SDK_ERP", "MOD_COMERCIAL")]
-    [RequiresPermission("ComprasFlujo.*")]
     public partial class ComprasFlujoController : ControllerBase
     {
         // ── PUT /api/compras-flujo/{presupuestoId}/submit ───────────────

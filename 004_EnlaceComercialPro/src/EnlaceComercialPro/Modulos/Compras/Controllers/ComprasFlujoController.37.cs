@@ -15,11 +15,6 @@ using EnlaceComercialPro.Modulos.Compras.Modelos;
 
 namespace EnlaceComercialPro.Modulos.Compras.Controllers;
 
-[ApiController]
-[Route("api/compras-flujo")]
-[Authorize(Policy = "Interno")]
-[RequiresModule("MOD_PROVEEDORES", "MOD_SDK_ERP", "MOD_COMERCIAL")]
-[RequiresPermission("ComprasFlujo.*")]
 public partial class ComprasFlujoController : ControllerBase
 {
     [HttpGet("presupuesto")]

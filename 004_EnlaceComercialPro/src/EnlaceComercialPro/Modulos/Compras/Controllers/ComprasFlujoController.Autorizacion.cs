@@ -105,7 +105,7 @@ public partial class ComprasFlujoController
     private static Task<int> VincularUuidDocumentoAsync(SqlConnection db, string uuid, long docId) =>
         db.ExecuteAsync(ComprasFlujoSql.DocumentoVincularUuid, new { uuid, docId });
 
-    private static CfdiPayload ParseCfdi(string xml) => C.ConstruirPayloadCompra(xml, 0, "");
+    private static CfdiPayload ParseCfdi(string xml) => C.ConstruirPayloadCompra(TextoXmlCfdi(xml), 0, "");
 
     private static Task<int> AjustarImportesCfdiAsync(SqlConnection db, long docId, CfdiPayload cfdi) =>
         db.ExecuteAsync(ComprasFlujoSql.DocumentoImportesCfdi, new { docId, total = cfdi.Total, moneda = cfdi.Moneda, uuid = cfdi.Uuid });

@@ -9,7 +9,7 @@ using Microsoft.Data.SqlClient;
 
 namespace EnlaceComercialPro.Modulos.Compras.Controllers;
 
-internal static class SqlHelper
+internal static partial class SqlHelper
 {
     internal static SqlConnection OpenConnection(string cs)
     {
