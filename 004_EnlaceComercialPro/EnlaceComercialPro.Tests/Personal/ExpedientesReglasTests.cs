@@ -1,6 +1,7 @@
 using EnlaceComercialPro.Modulos.Personal.Modelos;
 using EnlaceComercialPro.Modulos.Personal.Servicios;
 using SynoBex.Modulos.Personal.Servicios;
+using SolicitudCambioReglas = SynoBex.Modulos.Personal.Servicios.SolicitudCambioReglas;
 
 namespace EnlaceComercialPro.Tests.Personal;
 

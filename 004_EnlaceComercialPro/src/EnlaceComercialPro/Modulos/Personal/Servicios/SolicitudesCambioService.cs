@@ -34,7 +34,7 @@ namespace EnlaceComercialPro.Modulos.Personal.Servicios;
 ///
 /// El staff revisa, aprueba, rechaza o marca como capturadas las solicitudes.
 /// </summary>
-public static class SolicitudesCambioService
+public static partial class SolicitudesCambioService
 {
     /// <summary>
     /// Cuántos minutos dura un enlace enviado por WhatsApp.
