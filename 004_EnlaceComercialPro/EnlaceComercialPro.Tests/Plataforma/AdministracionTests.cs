@@ -2,6 +2,7 @@ using System.Net;
 using System.Security.Claims;
 using System.Text.Json;
 using ClaimTypes = System.Security.Claims.ClaimTypes;
+using BridgePoolAdminController = EnlaceComercialPro.Controllers.BridgePoolAdminController;
 using EnlaceComercialPro.Controllers;
 using EnlaceComercialPro.Controllers.Crm;
 using EnlaceComercialPro.Modulos.Plataforma.Controllers;

@@ -176,6 +176,12 @@ public static class Arranque
         services.AddScoped<EscritorioRemotoServicio>();
         services.AddScoped<RespaldoOffsiteServicio>();
         services.AddScoped<AccesoRemotoServicio>();
+        services.AddScoped<CambioEmpresaFisicoServicio>();
+        services.AddScoped<InicioServicio>();
+        services.AddScoped<ConfiguracionServicio>();
+        services.AddScoped<BridgePoolAdminServicio>();
+        services.AddScoped<ConfiguracionBritevexServicio>();
+        services.AddScoped<RespaldosServicio>();
         // The AI client of AddPlataformaModule, chosen by the configured provider and wrapped so its use is recorded.
         services.AddScoped<IAIService>(sp => ActivatorUtilities.CreateInstance<ObservedAIService>(sp, (IAIService)(ReglasNucleoPlataforma.ProveedorIa(sp.GetRequiredService<IConfiguration>()["<clave-proveedor-ia>"]) switch
         {

@@ -26,6 +26,7 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
         public BridgePoolAdminController(BridgePoolAdminServicio svc) { _svc = svc; }
 
         [HttpGet("pool")]
+        [NonAction]
         public async Task<IActionResult> GetPool()
         {
             var list = await _svc.PoolAsync(); return Ok(list);
@@ -38,6 +39,7 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
         }
 
         [HttpPost("reprovision-schema")]
+        [NonAction]
         [ValidateAntiForgeryToken]
         public async Task<IActionResult> ReprovisionSchema([FromBody] ReprovisionRequest req)
         {
@@ -45,6 +47,7 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
         }
 
         [HttpPost("add-empresa")]
+        [NonAction]
         [ValidateAntiForgeryToken]
         public async Task<IActionResult> AddEmpresa([FromBody] AddEmpresaRequest req)
         {
@@ -54,6 +57,7 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
         }
 
         [HttpPost("remove-empresa")]
+        [NonAction]
         [ValidateAntiForgeryToken]
         public async Task<IActionResult> RemoveEmpresa([FromBody] RemoveEmpresaRequest req)
         {

@@ -69,7 +69,7 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Servicios
                     .Select(p => p.DbName)
                     .ToHashSet(StringComparer.OrdinalIgnoreCase);
 
-                var empresas = await disc.ListarEmpresasAsync(incluirSistema: true);
+                var empresas = await disc.ListarEmpresasAsync(true);
                 var lista = empresas
                     .Where(e => !string.IsNullOrWhiteSpace(e.DbName))
                     .OrderBy(e => !string.IsNullOrWhiteSpace(e.DisplayName) ? e.DisplayName : e.DbName, StringComparer.CurrentCultureIgnoreCase)
@@ -110,7 +110,7 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Servicios
             // Fuente 3: SQL discovery activo (escaneo TCP/UDP real).
             try
             {
-                var dets = await _sqlDiscovery.DetectInstancesAsync(useCache: false);
+                var dets = await _sqlDiscovery.DetectInstancesAsync(false);
                 conns.AddRange(dets.Select(i => i.FullName));
             }
             catch { }
@@ -136,7 +136,7 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Servicios
             string credDesc;
             if (!string.IsNullOrWhiteSpace(req.SqlUser) && !string.IsNullOrWhiteSpace(req.SqlPassword))
             {
-                if (!ReglasBridgePoolAdmin.CredencialesSqlValidas(req.SqlUser, req.SqlPassword))
+                if (!ReglasBridgePoolAdmin.SonCredencialesValidas(req.SqlUser, req.SqlPassword))
                     return new { ok = false, error = "Usuario o contraseña SQL inválidos", correlationId = trace };
                 csb = new SqlConnectionStringBuilder
                 {
@@ -187,7 +187,7 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Servicios
                 return new { ok = false, error = "Error verificando las credenciales SQL", correlationId = trace };
             }
 
-            var instalacion = EcpSchemaInstaller.Install(csb.ConnectionString);
+            var instalacion = EcpSchemaInstaller.TryInstall(csb.ConnectionString);
             if (instalacion.Ok)
             {
                 _logger.LogInformation("[BridgePoolAdmin] [{Trace}] Esquema reaplicado en {Db}: {Scripts} scripts ({Creds})",
@@ -225,7 +225,7 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Servicios
                 var poolAgregar = _sp.GetService(typeof(BridgePoolRegistry)) as BridgePoolRegistry;
                 if (!(req != null && poolAgregar != null && poolAgregar.GetAll().Any(e => string.Equals(e.DbName, req.DbName, StringComparison.OrdinalIgnoreCase))))
                 {
-                    var motivoLicAdd = LicenseServiceFactory.Status?.NoPermiteActivar(
+                    var motivoLicAdd = (_sp.GetService(typeof(EnlaceComercialPro.Services.Maestra.CentroEmpresas)) as EnlaceComercialPro.Services.Maestra.CentroEmpresas)?.NoPermiteActivar(
                         "pool_limit", licenseSvcAdd?.GetCachedLicense(), "agregar la base opcional");
                     if (motivoLicAdd != null)
                         return new { ok = false, error = motivoLicAdd };

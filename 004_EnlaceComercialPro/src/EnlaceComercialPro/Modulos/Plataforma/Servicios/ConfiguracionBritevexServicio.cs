@@ -87,7 +87,7 @@ public sealed class ConfiguracionBritevexServicio
         // A missing setting becomes empty text. When ModulosProductoFinal finds no ids, the method
         // returns early without a second query.
         string valor = await conexion.ExecuteScalarAsync<string>(TextosConfiguracionBritevex.ConsultaModulosSdk) ?? "";
-        List<int> list = ReglasBritevexConfiguracion.ModulosProductoFinal(valor);
+        List<int> list = ReglasBritevexConfiguracion.ParsearModulosSdk(valor);
         if (list.Count == 0)
         {
             return new List<object>();
@@ -160,18 +160,18 @@ public sealed class ConfiguracionBritevexServicio
         ParametroEng? act = await RepositorioParametrosEng.ObtenerParametroAsync(conexion, req.ModuleParameterID);
         if (act == null)
         {
-            return new ResultadoParametroEng(Exito: false, TextosConfiguracionBritevex.MensajeParametroNoEncontrado);
+            return new ResultadoParametroEng(Ok: false, TextosConfiguracionBritevex.MensajeParametroNoEncontrado);
         }
         string clave = act.ParameterKey ?? "";
         if (ReglasBritevexConfiguracion.LlavesInternasEng.Contains(clave))
         {
-            return new ResultadoParametroEng(Exito: false, string.Format(TextosConfiguracionBritevex.MensajeLlaveInterna, clave));
+            return new ResultadoParametroEng(Ok: false, string.Format(TextosConfiguracionBritevex.MensajeLlaveInterna, clave));
         }
         // Zero affected rows is reported as not found. A null Valor is stored as empty text,
         // although the audit records req.Valor as sent.
         if (await RepositorioParametrosEng.ActualizarParametroAsync(conexion, req.ModuleParameterID, req.Valor ?? "", req.Oculto) == 0)
         {
-            return new ResultadoParametroEng(Exito: false, TextosConfiguracionBritevex.MensajeParametroNoEncontrado);
+            return new ResultadoParametroEng(Ok: false, TextosConfiguracionBritevex.MensajeParametroNoEncontrado);
         }
         // Unlike the module save, an audit failure here is not caught. It propagates after the
         // update has already been applied.
@@ -184,6 +184,6 @@ public sealed class ConfiguracionBritevexServicio
             oculto = act.Hide,
             ocultoNuevo = req.Oculto
         }));
-        return new ResultadoParametroEng(Exito: true);
+        return new ResultadoParametroEng(Ok: true);
     }
 }

@@ -7,6 +7,7 @@
 using System.Security.Claims;
 using Microsoft.Data.SqlClient;
 using EnlaceComercialPro.Services;
+using EnlaceComercialPro.Modulos.Plataforma.Datos;
 
 namespace EnlaceComercialPro.Modulos.Plataforma.Servicios;
 
@@ -31,9 +32,9 @@ public sealed class InicioServicio
         // With no user id the saved view is null, and only the role preference is read from the
         // shared connection.
         var vista = uid.HasValue
-            ? await SqlHelper.PreferenciaTextoAsync(cn, uid.Value)
+            ? await InicioDatos.TableroElegidoAsync(cn, uid.Value)
             : null;
-        var forma = await SqlHelper.PreferenciaRolAsync(cn, rol);
+        var forma = await InicioDatos.ModuloInicioPerfilAsync(cn, rol);
         return (vista, forma);
     }
 
@@ -42,8 +43,8 @@ public sealed class InicioServicio
     {
         // Only the first role claim is used, and a user with no role claim is looked up under an
         // empty role.
-        var (vista, forma) = await PreferenciasAsync(uid, u.FindFirst(ClaimTypes.Role)?.Value ?? "");
-        return TableroServicio.Resolver(u, vista, forma);
+        var (vista, forma) = await PreferenciasAsync(uid, u.FindFirst(System.Security.Claims.ClaimTypes.Role)?.Value ?? "");
+        return ReglasInicio.Resolver(u, vista, forma);
     }
 
     /// <summary>El usuario elige otra vista; la anterior queda recordada.</summary>
@@ -51,7 +52,7 @@ public sealed class InicioServicio
     {
         using (var cn = new SqlConnection(_maestra))
         {
-            await SqlHelper.GuardarPreferenciaTextoAsync(cn, uid, valor);
+            await InicioDatos.GuardarTableroAsync(cn, uid, valor);
         }
         return (await ResolverAsync(u, uid)).Item2;
     }

@@ -14,7 +14,7 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Servicios;
 /// 2) Forma del respaldo: datos en crudo, paquete BriteVex o ambos, para ir sin el agente.
 /// 3) El ajuste que se registra en la bitácora.
 /// Métodos puros: sin I/O ni reloj; la prueba es determinística.</summary>
-public static class ReglasRespaldos
+public static partial class ReglasRespaldos
 {
     /// <summary>Destino por omisión: bajo C:\Compac, que el puente robótico de BriteVex
     /// ya tiene autorizada (la sonda toca C:\Compac) y que se evita la raíz de la unidad
