@@ -16,7 +16,7 @@ namespace EnlaceComercialPro.Controllers;
 [Authorize(Roles = "Admin,SuperAdmin,Administrador")]
 [RequiresModule("MOD_PEDIDOS_SDK", fallbackModules: new[] { "MOD_SDK_ERP", "MOD_COMERCIAL" })]
 /// <summary>Controlador de pedidos sdk.</summary>
-public class PedidosSDKController : ControllerBase
+public partial class PedidosSDKController : ControllerBase
 {
     private readonly IConnectionStringAccessor _csAccessor;
     private readonly ILogger<PedidosSDKController> _logger;

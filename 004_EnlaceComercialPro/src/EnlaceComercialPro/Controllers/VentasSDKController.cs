@@ -14,7 +14,7 @@ namespace EnlaceComercialPro.Controllers;
 [Route("api/ventas-sdk")]
 [Authorize(Roles = "Admin,SuperAdmin,Administrador")]
 [EnlaceComercialPro.Filters.RequiresModule("MOD_VENTAS_SDK","MOD_SDK_ERP","MOD_COMERCIAL")]
-public class VentasSDKController : ControllerBase
+public partial class VentasSDKController : ControllerBase
 {
     private const int DOC_TYPE_VENTA = 2;
 

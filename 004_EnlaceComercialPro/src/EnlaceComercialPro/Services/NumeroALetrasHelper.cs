@@ -53,6 +53,8 @@ public static class NumeroALetrasHelper
         return $"{letra} {moneda} {centavos:00}/100 M.N.";
     }
 
+    public static string Convertir(decimal monto, string moneda) => ConvertirMoneda(monto, moneda);
+
     /// <summary>
     /// Convierte un monto a texto según el símbolo internacional de la moneda:
     /// MXN/vacío → pesos; USD, EUR y ZAR con su nombre; cualquier otro símbolo tal cual.

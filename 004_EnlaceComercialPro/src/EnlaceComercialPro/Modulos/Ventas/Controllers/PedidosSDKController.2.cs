@@ -16,7 +16,7 @@ using Microsoft.Data.SqlClient;
 using Microsoft.Extensions.Logging;
 using EnlaceComercialPro.Services;
 
-namespace EnlaceComercialPro.Modulos.Ventas.Controllers;
+namespace EnlaceComercialPro.Controllers;
 
 /// <summary>
 /// API para pedidos y facturas SDK.

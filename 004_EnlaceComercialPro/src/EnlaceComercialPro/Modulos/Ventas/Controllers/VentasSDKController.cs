@@ -13,7 +13,7 @@ using System.Net;
 using System.Text;
 using System.Text.RegularExpressions;
 
-namespace EnlaceComercialPro.Modulos.Ventas.Controllers;
+namespace EnlaceComercialPro.Controllers;
 
 public partial class VentasSDKController : ControllerBase
 {
