@@ -182,7 +182,7 @@ public partial class PedidosSDKController : Microsoft.AspNetCore.Mvc.ControllerB
             }
 
             // Bloque de líneas: se repite una fila por cada línea del pedido
-            var bodyMatch = new Regex(@"<body.*?</body>", RegexOptions.Singleline | RegexOptions.IgnoreCase).Match(sustituido);
+            var bodyMatch = new Regex(@"<body[^>]*>(.*?)</body>", RegexOptions.Singleline | RegexOptions.IgnoreCase).Match(sustituido);
             if (bodyMatch.Success)
             {
                 var sb = new StringBuilder();
