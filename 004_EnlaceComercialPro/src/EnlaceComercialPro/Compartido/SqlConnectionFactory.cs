@@ -8,10 +8,6 @@ namespace EnlaceComercialPro.Services;
 
 public static class SqlConnectionFactory
 {
-    public static async Task<SqlConnection> OpenAsync(string connectionString)
-    {
-        var cn = new SqlConnection(connectionString);
-        await cn.OpenAsync();
-        return cn;
-    }
+    public static Task<SqlConnection> OpenAsync(string connectionString)
+        => EnlaceComercialPro.Modulos.Inventarios.Datos.ProductosImportDatos.AbrirAsync(connectionString);
 }

@@ -57,7 +57,7 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
         /// </summary>
         private IActionResult ErrorInterno(Exception ex)
         {
-            Logger.Error(HttpContext, ex, "AccesoRemotoController", defaultMensaje: "Error interno");
+            HttpContext.RegistrarError(ex, "AccesoRemotoController", "Error interno");
             return StatusCode(StatusCodes.Status500InternalServerError, new { success = false, error = "Error interno" });
         }
 
@@ -91,7 +91,7 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
             }
             catch (Exception ex)
             {
-                Logger.Error(HttpContext, ex, "AccesoRemotoController", defaultMensaje: "Error al leer estado del tunnel");
+                HttpContext.RegistrarError(ex, "AccesoRemotoController", "Error al leer estado del tunnel");
                 // A failure still answers 200 with the same shape as an uninstalled, stopped
                 // service plus an error field, so the panel receives a state object instead of a
                 // 500.

@@ -213,7 +213,7 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Servicios
             try { using var cn = new Microsoft.Data.SqlClient.SqlConnection(Cadena);
                 // Reuses AntesPorClave with the support key. Any failure, including an empty
                 // connection string, returns "" instead of throwing.
-                return Comun.Utilidades.Telefonos.Digitos(await cn.ExecuteScalarAsync<string>(Comun.Modulos.Sql.ModulosConfiguracionSql.AntesPorClave, new { k = Comun.Modulos.Sql.ModulosConfiguracionSql.SoporteWhatsApp })); }
+                return Personal.Servicios.NominaVinculo.SoloDigitos(await cn.ExecuteScalarAsync<string>(Comun.Modulos.Sql.ModulosConfiguracionSql.AntesPorClave, new { k = Comun.Modulos.Sql.ModulosConfiguracionSql.SoporteWhatsApp })); }
             catch { return ""; }
         }
         public async Task<EnlaceComercialPro.Modulos.Plataforma.Modelos.ResultadoNumeroWhatsApp> GuardarNumeroWhatsAppAsync(string numeroCrudo, string usuario)
@@ -221,7 +221,7 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Servicios
             // null input is treated as empty, and an empty number means the stored number is
             // cleared.
             string display = (numeroCrudo ?? "").Trim();
-            string digitos = Comun.Utilidades.Telefonos.Digitos(display);
+            string digitos = Personal.Servicios.NominaVinculo.SoloDigitos(display);
             // Non-empty input must keep its full length through Digitos and hold 8 to 15 digits. A
             // 13-character all-digit entry passes, while 7 digits, or any separator that Digitos
             // drops, is rejected. Empty input skips this check.
@@ -247,7 +247,7 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Servicios
                             string en = await cnP.ExecuteScalarAsync<string>(Comun.Modulos.Sql.ModulosConfiguracionSql.AntesPorClave, new { k = Comun.Modulos.Sql.ModulosConfiguracionSql.SoporteWhatsApp }, commandTimeout: 5);
                             // The first company whose stored digits equal the new digits ends the
                             // call with a rejection naming that office, and nothing is saved.
-                            if (Comun.Utilidades.Telefonos.Digitos(en) == digitos)
+                            if (Personal.Servicios.NominaVinculo.SoloDigitos(en) == digitos)
                                 return new(false, digitos, $"Ese número ya lo tiene la oficina «{ep.DisplayName}». El soporte de Jarvis es de una sola planta — escribe el celular directo del responsable de Plataforma para saber atenderte por aquí.", false);
                         } catch (Exception ex) { log.LogWarning(ex, "check soporte puente en vivo falló para {emp}", ep.EmpresaId); }
                     }

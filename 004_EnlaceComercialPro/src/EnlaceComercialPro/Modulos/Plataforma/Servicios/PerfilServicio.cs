@@ -66,12 +66,8 @@ public static class PerfilServicio
                     UPDATE ECP_Configuracion SET Valor = @valor WHERE Clave = @clave
                 ELSE
                     INSERT INTO ECP_Configuracion (Clave, Valor) VALUES (@clave, @valor)", new { clave, valor });
-        await RegistrarBitacora(db, usuario, "AJUSTAR_RESPALDOS", detalle);
+        await Sql.BitacoraAsync(db, usuario, "AJUSTAR_RESPALDOS", detalle);
     }
-
-    public static Task RegistrarBitacora(SqlConnection db, string usuario, string accion, string detalle) =>
-        db.ExecuteAsync("INSERT INTO ECP_LogAuditoria (Usuario, Accion, Detalle) VALUES (@usuario, @accion, @detalle)",
-            new { usuario, accion, detalle });
 
     /// <summary>Starts the read-only test in the background; false while another one runs.</summary>
     public static bool IniciarRestauracionSoloLectura(string cadena, string ruta, string archivo, string usuario)
@@ -90,7 +86,7 @@ public static class PerfilServicio
             {
                 (accion, detalle) = ("PRUEBA_RESTAURACION_FALLO", $"Prueba de restauración fallida: {archivo}: {ex.Message}");
             }
-            try { await using var db = new SqlConnection(cadena); await RegistrarBitacora(db, usuario, accion, detalle); } catch { }
+            try { await using var db = new SqlConnection(cadena); await Sql.BitacoraAsync(db, usuario, accion, detalle); } catch { }
             finally { Interlocked.Exchange(ref _restaurando, 0); }
         });
         return true;

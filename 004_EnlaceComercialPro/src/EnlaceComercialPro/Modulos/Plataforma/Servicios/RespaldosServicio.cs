@@ -246,7 +246,7 @@ public sealed class RespaldosServicio
     }
 
     public async Task BitacoraAsync(string usuario, string accion, string detalle)
-    { using var db = new SqlConnection(_cs); await PerfilServicio.RegistrarBitacora(db, usuario, accion, detalle); }
+    { using var db = new SqlConnection(_cs); await Sql.BitacoraAsync(db, usuario, accion, detalle); }
 
     /// <summary>
     /// The destination is checked first, then file containment and existence, and the restore
