@@ -89,12 +89,12 @@ namespace EnlaceComercialPro.Modulos.Compras.Controllers
                     // A negative result means the lock was not obtained. The CFDI lock is taken
                     // before the order lock, so a failure on the order lock still leaves
                     // bloqueoCfdi set for release.
-                    if (await AdquirirBloqueoAplicacion(cnBloqueo, recursoCfdi) < 0)
+                    if (await AdquirirCandadoAsync(cnBloqueo, recursoCfdi) < 0)
                         return Conflict(new { ok = false, error = "Este CFDI ya se está capturando en otra sesión." });
                     bloqueoCfdi = recursoCfdi;
 
                     var recursoOc = $"captura-oc-{ocId}";
-                    if (await AdquirirBloqueoAplicacion(cnBloqueo, recursoOc) < 0)
+                    if (await AdquirirCandadoAsync(cnBloqueo, recursoOc) < 0)
                         return Conflict(new { ok = false, error = "Esta orden de compra ya se está capturando en otra sesión." });
                     bloqueoOc = recursoOc;
 
@@ -265,7 +265,7 @@ namespace EnlaceComercialPro.Modulos.Compras.Controllers
                     try
                     {
                         if (bloqueoOc != null)
-                            await LiberarBloqueoAplicacion(cnBloqueo, bloqueoOc);
+                            await LiberarCandadoAsync(cnBloqueo, bloqueoOc);
                     }
                     catch
                     {
@@ -274,7 +274,7 @@ namespace EnlaceComercialPro.Modulos.Compras.Controllers
                     try
                     {
                         if (bloqueoCfdi != null)
-                            await LiberarBloqueoAplicacion(cnBloqueo, bloqueoCfdi);
+                            await LiberarCandadoAsync(cnBloqueo, bloqueoCfdi);
                     }
                     catch
                     {

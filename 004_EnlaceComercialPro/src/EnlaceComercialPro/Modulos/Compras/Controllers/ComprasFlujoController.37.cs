@@ -41,7 +41,7 @@ public partial class ComprasFlujoController : ControllerBase
 
             // When the budget table is absent the reply is a 200 with ok=false, not an error
             // status.
-            if (!await EjecucionDao.ExisteTablaAsync(cn, "ComprasFlujoPresupuesto"))
+            if (!await EnlaceComercialPro.Modulos.Plataforma.Datos.EsquemaDatos.ExisteTablaAsync(cn, "ComprasFlujoPresupuesto"))
                 return Ok(new { ok = false, error = "El modulo Flujo de Compras no esta instalado en esta base." });
 
             var catalogo = await PresupuestosDao.ListarCatalogoAsync(cn, ejeN);

@@ -78,17 +78,6 @@ public partial class ComprasFlujoController : ControllerBase
     // ── .25 Captura/Manual ──
     private const int EstatusOcRecibida = 0;
 
-    /// <summary>Bloqueo exclusivo de sesión sin espera: 0 concedido, negativo si otra sesión lo tiene.</summary>
-    private static Task<int> AdquirirBloqueoAplicacion(SqlConnection cn, string recurso) =>
-        Dapper.SqlMapper.ExecuteScalarAsync<int>(cn,
-            "DECLARE @r int; EXEC @r = sp_getapplock @Resource = @Recurso, @LockMode = 'Exclusive', @LockOwner = 'Session', @LockTimeout = 0; SELECT @r;",
-            new { Recurso = recurso });
-
-    private static Task<int> LiberarBloqueoAplicacion(SqlConnection cn, string recurso) =>
-        Dapper.SqlMapper.ExecuteScalarAsync<int>(cn,
-            "DECLARE @r int; EXEC @r = sp_releaseapplock @Resource = @Recurso, @LockOwner = 'Session'; SELECT @r;",
-            new { Recurso = recurso });
-
     private static Task<long?> BuscarFacturaPorUuid(SqlConnection cn, string uuidMayus) =>
         ComprasCfdiRecibidoDatos.DocumentoAsignadoAsync(cn, uuidMayus);
 

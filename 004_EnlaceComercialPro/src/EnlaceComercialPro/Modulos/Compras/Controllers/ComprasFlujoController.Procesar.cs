@@ -43,9 +43,7 @@ public partial class ComprasFlujoController
 
     /// <summary>Candado exclusivo de sesión sin espera: &lt; 0 si otra sesión ya procesa el recurso.</summary>
     private static Task<int> AdquirirCandadoAsync(SqlConnection cn, string recurso) =>
-        Dapper.SqlMapper.ExecuteScalarAsync<int>(cn,
-            "DECLARE @r int; EXEC @r = sp_getapplock @Resource = @recurso, @LockMode = 'Exclusive', @LockOwner = 'Session', @LockTimeout = 0; SELECT @r;",
-            new { recurso });
+        EnlaceComercialPro.Modulos.Plataforma.Datos.CandadosSesion.AdquirirAsync(cn, recurso);
 
     private static Task<int> LiberarCandadoAsync(SqlConnection cn, string recurso) => ComprasAppLockDatos.LiberarAsync(cn, recurso);
 

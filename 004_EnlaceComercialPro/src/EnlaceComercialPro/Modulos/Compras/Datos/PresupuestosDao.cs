@@ -41,10 +41,3 @@ public static class PresupuestosDao
         IDbConnection cn, string eje, int anio, int mes)
         => ComprasPresupuestoDatos.PresupuestosMesAsync(cn, eje, anio, mes);
 }
-
-public static class EjecucionDao
-{
-    public static async Task<bool> ExisteTablaAsync(IDbConnection cn, string tabla)
-        => await cn.ExecuteScalarAsync<int>(
-               "SELECT CASE WHEN OBJECT_ID(@tabla, 'U') IS NOT NULL THEN 1 ELSE 0 END;", new { tabla }) == 1;
-}

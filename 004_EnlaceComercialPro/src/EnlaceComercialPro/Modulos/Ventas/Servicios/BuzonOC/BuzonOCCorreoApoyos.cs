@@ -59,7 +59,7 @@ internal static class AvisosTipos
 /// <summary>Catálogos SAT del desglose CFDI que se captura al facturar una OC.</summary>
 public static class CatalogosCfdi
 {
-    private static readonly Regex UsoRe = new("^(G0[1-3]|I0[1-8]|D(0[1-9]|10)|S01|CP01|CN01)$", RegexOptions.Compiled, TimeSpan.FromSeconds(1));
+    internal static readonly Regex UsoRe = new("^(G0[1-3]|I0[1-8]|D(0[1-9]|10)|S01|CP01|CN01)$", RegexOptions.Compiled, TimeSpan.FromSeconds(1));
     private static readonly Regex FormaRe = new("^(0[1-68]|1[2-578]|2[3-9]|3[01]|99)$", RegexOptions.Compiled, TimeSpan.FromSeconds(1));
 
     /// <summary>null si los tres valores son válidos; si no, el mensaje del primero que falla.</summary>

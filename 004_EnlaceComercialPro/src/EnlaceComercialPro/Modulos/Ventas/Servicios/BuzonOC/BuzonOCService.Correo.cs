@@ -18,7 +18,7 @@ namespace EnlaceComercialPro.Modulos.Ventas.Servicios.BuzonOC
         private IConnectionStringAccessor _adm => _cs;
         private IConnectionStringAccessor _conexiones => _cs;
 
-        private static readonly Regex UsoRe = new("^(G0[1-3]|I0[1-8]|D(0[1-9]|10)|S01|CP01|CN01)$", RegexOptions.Compiled, TimeSpan.FromSeconds(1));
+        private static Regex UsoRe => CatalogosCfdi.UsoRe;
 
         private static string? ValidarCfdi(string? metodo, string? forma, string? uso) => CatalogosCfdi.Validar(metodo, forma, uso);
 
