@@ -43,8 +43,8 @@ public class AsistenciaPinRostroEnlaceTests
         Assert.Equal(("mi-empresa", cod), AsistenciaEnlace.Partir("mi-empresa-" + cod));
         Assert.Null(AsistenciaEnlace.Partir("-" + cod));
         Assert.Null(AsistenciaEnlace.Partir("empresa-" + cod.ToUpperInvariant()));
-        Assert.Matches("^[0-9a-f]{64}$", EnlaceVisitas.Hash(cod));
-        Assert.NotEqual(cod, EnlaceVisitas.Hash(cod));
+        Assert.Matches("^[0-9a-f]{64}$", AsistenciaCalculo.Sha256Hex(cod));
+        Assert.NotEqual(cod, AsistenciaCalculo.Sha256Hex(cod));
     }
 
     [Fact]

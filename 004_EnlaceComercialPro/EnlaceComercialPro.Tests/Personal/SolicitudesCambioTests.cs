@@ -41,7 +41,7 @@ public class SolicitudesCambioTests
         var (nuevos, motivo) = SolicitudCambioReglas.ValoresNuevos(SolicitudCambioReglas.CapCuenta,
             new Dictionary<string, string?> { ["clabe"] = clabe[..9] + " " + clabe[9..] });
         Assert.Null(motivo);
-        Assert.Equal(SolicitudCambioReglas.SoloDigitos(clabe), nuevos!["cuenta"]);
+        Assert.Equal(NominaVinculo.SoloDigitos(clabe), nuevos!["cuenta"]);
         Assert.True(SolicitudCambioReglas.Campo(SolicitudCambioReglas.CapCuenta)!.PideComprobante);
         Assert.StartsWith(clabe[^4..] + " · CLABE de Banamex", SolicitudCambioReglas.ValorDeJson(SolicitudCambioReglas.CapCuenta, nuevos, false));
     }

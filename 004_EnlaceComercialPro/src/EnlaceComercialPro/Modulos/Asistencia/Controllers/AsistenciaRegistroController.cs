@@ -462,7 +462,7 @@ public class AsistenciaRegistroController : Controller
             try
             {
                 var rel = Path.Combine(ahora.ToString("yyyy-MM"), idReg.ToString() + ".jpg");
-                var ruta = Path.Combine(FotosAlmacen.Carpeta(_config, empresa), rel);
+                var ruta = Path.Combine(AsistenciaCalculo.RaizFotos(_config, empresa), rel);
                 Directory.CreateDirectory(Path.GetDirectoryName(ruta));
                 await System.IO.File.WriteAllBytesAsync(ruta, fotoBytes, default);
                 await Fotos.GuardarRutaAsync(db, idReg, rel);

@@ -58,7 +58,7 @@ public class AsistenciaRostroRegistroController : Controller
     /// <summary>Valida el enlace (es rostro, sin usar, vigente y activo).</summary>
     private async Task<((string Empresa, string ConStr, EnlaceChecada Enlace)? Datos, string? Mensaje)> EnlaceAsync(string? token)
     {
-        var r = await AsistenciaSeguridad.ValidarTokenAsync(HttpContext.RequestServices, token);
+        var r = await AsistenciaEnlace.ValidarAsync(HttpContext.RequestServices, token ?? "");
         // Links without EsRostro are refused with the generic message, even when their token is
         // otherwise valid.
         if (r is null || !r.Value.Item3.EsRostro) return (null, MsgNoValido);
@@ -191,7 +191,7 @@ public class AsistenciaRostroRegistroController : Controller
             var (empresa, conStr, e) = datos.Value;
             // The storage root for the company gets a trailing separator, so file names can be
             // appended to it directly.
-            var rutaFotos = AsistenciaSeguridad.Raiz(_config, empresa) + Path.DirectorySeparatorChar;
+            var rutaFotos = AsistenciaCalculo.RaizFotos(_config, empresa) + Path.DirectorySeparatorChar;
             // Verification and saving both happen in this call, keyed by the link Id and the file
             // id. The response flags reintentar exactly when verification fails.
             var (verificada, mensaje) = await AsistenciaSeguridad.VerificarFotoReferenciaAsync(conStr, rostro, rutaFotos, e.Id, e.ExpedienteId, fotoBs, fotoRefBs);

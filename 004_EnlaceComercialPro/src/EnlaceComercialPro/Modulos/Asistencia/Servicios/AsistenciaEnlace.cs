@@ -68,13 +68,13 @@ public static class AsistenciaEnlace
         var cod = RandomNumberGenerator.GetHexString(64, true);
         await db.ExecuteAsync(
             EnlaceComercialPro.Shared.Dapper.Sql.GaSql.XJA,
-            new { h = EnlaceVisitas.Hash(cod), exp = expedienteId, tipo, tel = Diez(telefono) != null ? telefono : null, min = Math.Clamp(minutos, 1, 365) });
+            new { h = AsistenciaCalculo.Sha256Hex(cod), exp = expedienteId, tipo, tel = Diez(telefono) != null ? telefono : null, min = Math.Clamp(minutos, 1, 365) });
         // Origin and creator are written in later updates keyed by the same hash, each only when
         // its check query returns true.
         if (origen != null && await db.ExecuteScalarAsync<bool>(EnlaceComercialPro.Shared.Dapper.Sql.GaSql.XJB))
-            await db.ExecuteAsync(EnlaceComercialPro.Shared.Dapper.Sql.GaSql.XJC, new { o = origen, h = EnlaceVisitas.Hash(cod) });
+            await db.ExecuteAsync(EnlaceComercialPro.Shared.Dapper.Sql.GaSql.XJC, new { o = origen, h = AsistenciaCalculo.Sha256Hex(cod) });
         if (!string.IsNullOrWhiteSpace(creadoPor) && await db.ExecuteScalarAsync<bool>(EnlaceComercialPro.Shared.Dapper.Sql.GaSql.XJD))
-            await db.ExecuteAsync(EnlaceComercialPro.Shared.Dapper.Sql.GaSql.XJE, new { c = creadoPor.Length > 255 ? creadoPor[..255] : creadoPor, h = EnlaceVisitas.Hash(cod) });
+            await db.ExecuteAsync(EnlaceComercialPro.Shared.Dapper.Sql.GaSql.XJE, new { c = creadoPor.Length > 255 ? creadoPor[..255] : creadoPor, h = AsistenciaCalculo.Sha256Hex(cod) });
         // Only the hash stays in the database, so this returned token is the sole copy of the
         // code.
         return empresa + "-" + cod;
@@ -105,7 +105,7 @@ public static class AsistenciaEnlace
         using var sql = new Microsoft.Data.SqlClient.SqlConnection(db);
         // A database without the link tables is treated as an unknown token, not as an error.
         if (!await TablasAsync(sql)) return null;
-        var l = await sql.QueryFirstOrDefaultAsync<EnlaceChecada>(EnlaceComercialPro.Shared.Dapper.Sql.GaSql.XJF, new { h = EnlaceVisitas.Hash(parte.Value.cod) });
+        var l = await sql.QueryFirstOrDefaultAsync<EnlaceChecada>(EnlaceComercialPro.Shared.Dapper.Sql.GaSql.XJF, new { h = AsistenciaCalculo.Sha256Hex(parte.Value.cod) });
         // The connection string is returned too, so callers can keep working in the same company
         // database.
         return l == null ? null : (parte.Value.empresa, db, l);

@@ -1,22 +1,17 @@
 /*
- * The link gate and the reference-face steps of the face registration by link
+ * The photo reader and the reference-face steps of the face registration by link
  * (AsistenciaRostroRegistroController), written from its calls and joined to the module's own code:
- * the token through AsistenciaEnlace, the file through Expedientes, the face record through
- * RostrosDatos/Rostros, the link through EnlacesDatos and the photo root through AsistenciaCalculo.
+ * the file through Expedientes, the face record through RostrosDatos/Rostros and the link through
+ * EnlacesDatos.
  */
 using EnlaceComercialPro.Modulos.Asistencia.Datos;
 using EnlaceComercialPro.Modulos.Asistencia.Modelos;
 using Microsoft.Data.SqlClient;
-using Microsoft.Extensions.Configuration;
 
 namespace EnlaceComercialPro.Modulos.Asistencia.Servicios;
 
 public static class AsistenciaSeguridad
 {
-    /// <summary>Empresa, cadena de conexión y enlace del token; null si no resuelve.</summary>
-    public static Task<(string, string, EnlaceChecada)?> ValidarTokenAsync(IServiceProvider sp, string? token) =>
-        AsistenciaEnlace.ValidarAsync(sp, token ?? "");
-
     /// <summary>Bytes de una foto en base64 (con o sin prefijo data URL) de hasta <paramref name="maxMb"/> MB; null si no sirve.</summary>
     public static byte[]? LeerBase64(string? texto, int maxMb)
     {
@@ -35,9 +30,6 @@ public static class AsistenciaSeguridad
         }
         catch (FormatException) { return null; }
     }
-
-    /// <summary>Raíz de las fotos de asistencia de la empresa.</summary>
-    public static string Raiz(IConfiguration config, string empresa) => AsistenciaCalculo.RaizFotos(config, empresa);
 
     /// <summary>
     /// Si el expediente existe, si ya tiene rostro registrado, si su foto de referencia espera

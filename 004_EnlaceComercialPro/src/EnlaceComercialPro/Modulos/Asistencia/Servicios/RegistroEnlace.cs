@@ -11,7 +11,6 @@ using System.Text;
 using Dapper;
 using EnlaceComercialPro.Modulos.Asistencia.Datos;
 using EnlaceComercialPro.Modulos.Asistencia.Modelos;
-using Microsoft.Extensions.Configuration;
 using SynoBex.Modulos.Asistencia.Datos;
 
 namespace EnlaceComercialPro.Modulos.Asistencia.Servicios;
@@ -108,11 +107,6 @@ public static class Fotos
     public static byte[]? Decodificar(string? foto) => AsistenciaSeguridad.LeerBase64(foto, 1);
 
     public static Task GuardarRutaAsync(IDbConnection db, long checadaId, string rel) => ChecadasDatos.PonerFotoAsync(db, checadaId, rel);
-}
-
-public static class FotosAlmacen
-{
-    public static string Carpeta(IConfiguration config, string empresa) => AsistenciaCalculo.RaizFotos(config, empresa);
 }
 
 public static class RostroConfig

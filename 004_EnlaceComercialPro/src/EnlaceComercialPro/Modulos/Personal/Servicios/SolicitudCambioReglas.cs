@@ -89,6 +89,4 @@ public static class SolicitudCambioReglas
 
     /// <summary>Teléfono a 10 dígitos, o null.</summary>
     public static string? NormalizarTelefono(string? telefono) => R.Diez(telefono);
-
-    public static string SoloDigitos(string? s) => new((s ?? "").Where(char.IsDigit).ToArray());
 }

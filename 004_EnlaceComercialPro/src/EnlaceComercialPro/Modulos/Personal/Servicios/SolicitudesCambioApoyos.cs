@@ -48,12 +48,6 @@ namespace EnlaceComercialPro.Modulos.Personal.Servicios
             => D.InsertarDocumentoAsync(db, expedienteId, tipo, descripcion, nombre, ruta, contentType, tamano, sha, usuario, tx);
     }
 
-    internal static class BitacoraService
-    {
-        public static Task RegistrarAsync(SqlConnection db, string usuario, string accion, string detalle, string? ip, SqlTransaction? tx)
-            => Bitacora.RegistrarAsync(db, usuario, accion, detalle, ip, tx);
-    }
-
     /// <summary>Reconoce el comprobante por sus primeros bytes: (extensión, tipo) o null.</summary>
     internal static class Comprobantes
     {

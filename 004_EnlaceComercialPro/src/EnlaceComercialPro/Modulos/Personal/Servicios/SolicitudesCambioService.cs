@@ -604,7 +604,7 @@ public static partial class SolicitudesCambioService
                 // operator's retyped value. The confirmation keeps only its digits, so "0123 4567"
                 // becomes "01234567", and must equal SoloDigitos of the proposed value.
                 var tecleado = new string((confirmacion ?? "").Where(char.IsDigit).ToArray());
-                if (tecleado != SolicitudCambioReglas.SoloDigitos(Valor("cuenta")))
+                if (tecleado != NominaVinculo.SoloDigitos(Valor("cuenta")))
                     return new Resultado(400, "La confirmación no coincide con el dato propuesto.");
             }
 
@@ -636,7 +636,7 @@ public static partial class SolicitudesCambioService
         }
 
         // Reached only after a successful commit, and written outside the transaction.
-        await BitacoraService.RegistrarAsync(db, usuario, "SolicitudAprobada",
+        await Bitacora.RegistrarAsync(db, usuario, "SolicitudAprobada",
             $"Expediente {expedienteId}, solicitud {id}: {campo}", null, null);
 
         // For fields marked DeBritevex, the message reminds the operator that the value still has
@@ -684,7 +684,7 @@ public static partial class SolicitudesCambioService
         // Runs only after a successful rejection, and deletes the waiting file only for face
         // photos; other proofs stay on disk.
         BorrarComprobante(s);
-        await BitacoraService.RegistrarAsync(db, usuario, "SolicitudRechazada",
+        await Bitacora.RegistrarAsync(db, usuario, "SolicitudRechazada",
             $"Expediente {expedienteId}, solicitud {id}: {s.Campo}", null, null);
 
         if (s.Campo == SolicitudCambioReglas.CapFotoRostro)
@@ -833,7 +833,7 @@ public static partial class SolicitudesCambioService
         // Deletes the waiting photo and logs the approval. It does not change the request's
         // status.
         BorrarComprobante(s);
-        await BitacoraService.RegistrarAsync(db, usuario, "SolicitudAprobada",
+        await Bitacora.RegistrarAsync(db, usuario, "SolicitudAprobada",
             $"Expediente {s.ExpedienteId}, solicitud {s.Id}: {s.Campo}", null, null);
         return new Resultado(200, "Foto de rostro aprobada.");
     }
