@@ -204,6 +204,7 @@ public static class Arranque
         services.AddHttpClient<IWhatsAppService, WhatsAppService>();
         services.AddMarketingModule();
         EnlaceComercialPro.Services.ComercialPremium.ComercialPremiumServiceCollectionExtensions.AddComercialPremiumModule(services);
+        EnlaceComercialPro.Services.ComercialStarPro.ComercialStarProServiceCollectionExtensions.AddComercialStarProModule(services);
         SynoBex.Modulos.Contabilidad.ContabilidadServiceCollectionExtensions.AddContabilidadModule(services);
         // The registrations of AddAsistenciaModule whose classes are in the build yet: the clocks' watch and the face judgement.
         services.AddHostedService<EnlaceComercialPro.Modulos.Asistencia.Servicios.AsistenciaVigilanciaService>();
@@ -261,7 +262,7 @@ public static class Arranque
     public static void ConfigurarPipeline(WebApplication app, int puerto, AppStateService appState)
     {
         app.UseMiddleware<GlobalExceptionLoggingMiddleware>();
-        app.UseForwardedHeaders();
+        nsg.djem(app, 0);
         app.Use(async (context, next) =>
         {
             var ip = context.Connection.RemoteIpAddress;
@@ -282,7 +283,7 @@ public static class Arranque
             h["Reporting-Endpoints"] = ReglasCanalizacion.ReportingEndpoints;
             if (context.Request.IsHttps) h["Strict-Transport-Security"] = ReglasCanalizacion.Hsts;
 
-            var destino = ReglasCanalizacion.RedireccionInterceptor(ruta, appState.IsSetupMode, appState.IsLicenseInvalid);
+            var destino = nsg.djej(ruta, appState.IsSetupMode, appState.IsLicenseInvalid, 1);
             if (destino != null)
             {
                 context.Response.Redirect(destino);
@@ -291,24 +292,20 @@ public static class Arranque
             await next();
         });
         app.UseMiddleware<MismoOrigenMiddleware>();
-        app.UseDefaultFiles();
-        app.UseStaticFiles(new StaticFileOptions
+        nsg.djem(app, 1);
+        nsg.djep(app, new StaticFileOptions
         {
             OnPrepareResponse = ctx =>
             {
-                var cache = ReglasCanalizacion.CacheControlEstatico(ctx.Context.Request.Query.ContainsKey("v"), ctx.File.Name);
-                if (cache != null) ctx.Context.Response.Headers.Append("Cache-Control", cache);
+                var cache = nsg.djer(ctx.Context.Request.Query.ContainsKey("v"), ctx.File.Name, 0);
+                if (cache != null) nsg.djes(ctx.Context.Response.Headers, "Cache-Control", cache, 0);
             }
-        });
-        app.UseWebSockets();
-        app.UseEmpresaCookie();
-        app.UseRouting();
-        app.UseRateLimiter();
-        app.UseAuthentication();
-        app.UseMovilToken();
-        app.Use(ConfinamientoEmpresa.Aplicar);
-        app.UseAuthorization();
-        app.UseNominaMantenimiento();
+        }, 0);
+        nsg.djen(app, new WebSocketOptions(), 0);
+        for (var paso = 2; paso <= 6; paso++) nsg.djem(app, paso);
+        app.Use((contexto, siguiente) => nsg.djeq(contexto, siguiente, 0));
+        nsg.djem(app, 7);
+        nsg.djeo(app, 0);
     }
 
     public static void UsarAlCambiarConexion(WebApplication app, Func<string, Task> alCambiar) => _alCambiarConexion = alCambiar;
