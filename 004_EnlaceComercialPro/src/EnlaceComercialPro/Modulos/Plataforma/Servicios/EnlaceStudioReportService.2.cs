@@ -147,12 +147,12 @@ public partial class EnlaceStudioReportService
         }
     }
 
-    private async Task<ReporteDefinicion?> ObtenerReportePorAppKeyAsync(string appKey)
+    private async Task<DefinicionReporte?> ObtenerReportePorAppKeyAsync(string appKey)
     {
         using var con = new SqlConnection(ConexionEnlaceStudioConfigurada());
         // Takes a single row even if several reports share the key; when there is none, it returns
         // null before the child queries run.
-        var reporte = await con.QueryFirstOrDefaultAsync<ReporteDefinicion>(
+        var reporte = await con.QueryFirstOrDefaultAsync<DefinicionReporte>(
             "SELECT TOP 1 * FROM dbo.EnlaceStudioReport WHERE AppKey = @appKey",
             new { appKey });
         if (reporte == null) return null;

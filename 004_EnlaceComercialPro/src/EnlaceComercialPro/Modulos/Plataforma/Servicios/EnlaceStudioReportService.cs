@@ -36,7 +36,7 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Servicios;
 /// </summary>
 public partial class EnlaceStudioReportService
 {
-    public class CatalogoFuente
+    public partial class CatalogoFuente
     {
         public string Fuente { get; set; } = "";
         public string Tipo { get; set; } = "";
@@ -47,7 +47,7 @@ public partial class EnlaceStudioReportService
         public string Origen { get; set; }
     }
 
-    public class EstadoCatalogo
+    public partial class EstadoCatalogo
     {
         public int Total { get; set; }
         public int ConDescripcion { get; set; }
@@ -99,7 +99,7 @@ public partial class EnlaceStudioReportService
         /// Defaults to 30000 ms and 10000 rows when the client omits these values.
         /// </summary>
         public int TimeoutMs { get; set; } = 30000;
-        public int MaxRows { get; set; } = 10000;
+        public int? MaxRows { get; set; } = 10000;
         public List<Parametro> Params { get; set; } = new();
         public List<Columna> Columns { get; set; } = new();
     }
@@ -139,7 +139,7 @@ public partial class EnlaceStudioReportService
         public List<Columna> Columns { get; set; } = new();
     }
 
-    public class ResultadoReporte
+    public partial class ResultadoReporte
     {
         public string Nombre { get; set; } = "";
         public bool Validado { get; set; }

@@ -8,7 +8,7 @@
 using System.Text.Json;
 using EnlaceComercialPro.Modulos.Plataforma.Modelos;
 using EnlaceComercialPro.Services;
-using static EnlaceStudioReportService;
+using static EnlaceComercialPro.Modulos.Plataforma.Servicios.EnlaceStudioReportService;
 
 namespace EnlaceComercialPro.Modulos.Plataforma.Servicios;
 

@@ -14,6 +14,7 @@ using EnlaceComercialPro.Models;
 using EnlaceComercialPro.Modulos.Plataforma.Servicios;
 using EnlaceComercialPro.Repositories;
 using SynoBex.Services;
+using EnlaceComercialPro.Services;
 using System;
 using System.Collections.Generic;
 using System.Linq;

@@ -8,13 +8,14 @@
  * escape bracketed names, hash text and convert raw parameter values. Each catalogue call creates
  * its own catalogue service from the injected accessor.
  */
-namespace SynoBex.Modulos.Plataforma.Servicios;
+namespace EnlaceComercialPro.Modulos.Plataforma.Servicios;
 
 using Microsoft.Data.SqlClient;
 using Microsoft.SqlServer.TransactSql.ScriptDom;
 using Microsoft.Extensions.Configuration;
 using Microsoft.Extensions.Logging;
 using SynoBex.Services;
+using EnlaceComercialPro.Services;
 using System.Collections.Concurrent;
 using System.Text;
 using System.Security.Cryptography;
@@ -343,7 +344,7 @@ public partial class EnlaceStudioReportService
 
     /// Acepta solo UN lote con UNA instrucción SELECT, sin procedimientos del
     /// sistema, sin palabras vetadas, sin escritura y solo sobre objetos permitidos.
-    public (bool, string) Validar(string sql)
+    public (bool Ok, string Mensaje) Validar(string sql)
     {
         if (string.IsNullOrWhiteSpace(sql)) return (false, "La consulta está vacía.");
         // The constructor flag turns on quoted identifiers, so double-quoted text is read as a
