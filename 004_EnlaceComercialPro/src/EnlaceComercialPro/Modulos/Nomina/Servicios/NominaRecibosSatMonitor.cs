@@ -28,7 +28,7 @@ namespace EnlaceComercialPro.Modulos.Nomina.Servicios;
 /// timbrados pendientes, por UUID, en todas las empresas con personal, y actualiza la
 /// columna <c>estatus_sat</c>.
 /// </summary>
-public sealed class NominaRecibosSatMonitor : BackgroundService
+public sealed partial class NominaRecibosSatMonitor : BackgroundService
 {
     /// <summary>
     /// The wait starts after a cycle finishes, so each run begins later by however long the

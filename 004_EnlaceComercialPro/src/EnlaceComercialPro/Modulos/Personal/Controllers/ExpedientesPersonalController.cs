@@ -32,7 +32,7 @@ namespace EnlaceComercialPro.Modulos.Personal.Controllers;
 [Authorize(Policy = "Interno")]
 [RequiresPermission("Nomina", "Empleados.Alta", "Empleados.Expedientes")]
 [RequierePersonal]
-public class ExpedientesPersonalController : ControllerBase
+public partial class ExpedientesPersonalController : ControllerBase
 {
     private readonly IPersonalConnectionAccessor _cs;
     /// <summary>
@@ -98,7 +98,7 @@ public class ExpedientesPersonalController : ControllerBase
 
     /// <summary>¿Existe el esquema del expediente en la base activa?</summary>
     private static Task<bool> TablaAsync(SqlConnection db) =>
-        db.TableExistsInLocationAsync("HRM_Expediente");
+        Datos.ExpedientesDatos.ExisteTablaAsync(db);
 
     /// <summary>
     /// 428 tells the client that the database lacks the expediente schema, which is different from

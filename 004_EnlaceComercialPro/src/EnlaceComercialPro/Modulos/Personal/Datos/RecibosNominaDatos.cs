@@ -19,7 +19,7 @@ namespace EnlaceComercialPro.Modulos.Personal.Datos;
 /// Los empleados se leen por CURP/RFC: son ajenos a este sistema y no tienen Id
 /// fijo.
 /// </summary>
-public static class RecibosNominaDatos
+public static partial class RecibosNominaDatos
 {
     /// <summary>
     /// CURP wins whenever it is given: with curp "X" and rfc "Y" only Curp = 'X' is tested, and the

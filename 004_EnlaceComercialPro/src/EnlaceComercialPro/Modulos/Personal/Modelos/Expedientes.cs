@@ -34,6 +34,7 @@ public sealed class ExpedienteDto
     public string? Estatus { get; set; }
     public DateTime? FechaBaja { get; set; }
     public string? Notas { get; set; }
+    public string? CodigoNomina { get; set; }
 }
 
 public sealed class ExpedienteFila

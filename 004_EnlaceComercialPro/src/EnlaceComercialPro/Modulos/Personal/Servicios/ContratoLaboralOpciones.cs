@@ -12,6 +12,7 @@ public sealed class ContratoLaboralOpciones
 {
     /// <summary>Tipo de contrato laboral.</summary>
     public string Tipo { get; set; } = "Tiempo determinado";
+    public const string Indefinido = "Tiempo indeterminado";
     public DateTime? FechaInicio { get; set; }
     public DateTime? FechaFin { get; set; }
     public string? Horario { get; set; }

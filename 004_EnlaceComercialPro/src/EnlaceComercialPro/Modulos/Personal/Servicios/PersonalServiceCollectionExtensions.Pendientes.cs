@@ -11,8 +11,6 @@ namespace EnlaceComercialPro.Modulos.Personal.Servicios
     {
         static partial void AgregarPendientes(IServiceCollection services)
         {
-            services.AddScoped<ExpedienteFormatosService>();
-            services.AddScoped<PaquetePlantaService>();
             services.AddHostedService<IdseEmisionAutoService>();
 
             services.AddHostedService<SincroniaPersonalService>();

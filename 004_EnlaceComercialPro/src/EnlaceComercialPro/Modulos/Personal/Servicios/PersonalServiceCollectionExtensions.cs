@@ -15,6 +15,8 @@ namespace EnlaceComercialPro.Modulos.Personal.Servicios
         {
             services.AddScoped<MovilPersonalServicio>();
             services.AddScoped<AltaDocumentosServicio>();
+            services.AddScoped<ExpedienteFormatosService>();
+            services.AddScoped<PaquetePlantaService>();
 
             // Consumers resolve the interface rather than ValidadorSuaService itself.
             services.AddScoped<IValidadorSuaService, ValidadorSuaService>();

@@ -31,6 +31,9 @@ namespace EnlaceComercialPro.Modulos.Personal.Servicios
 
     internal static class ExpedienteService
     {
+        /// <summary>Tipo documental del contrato en el expediente (ExpedientesPersonalController.TiposDocumento).</summary>
+        public const string TipoContrato = "CONTRATO";
+
         /// <summary>Raíz de los archivos del programa: Rutas:Archivos, o %ProgramData%/EnlaceComercialPro_Data.</summary>
         public static string RaizArchivos(IConfiguration config) =>
             config["Rutas:Archivos"] is { Length: > 0 } r ? r

@@ -5,9 +5,9 @@
  * using block. If the converter yields no bytes, the HTML itself is returned. Any exception
  * becomes a 502.
  */
-using SynoBex.Filters;
-using SynoBex.Modulos.Plataforma.Servicios;
-using SynoBex.Services;
+using EnlaceComercialPro.Filters;
+using EnlaceComercialPro.Modulos.Plataforma.Servicios;
+using EnlaceComercialPro.Services;
 using EnlaceSuite.Shared;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
