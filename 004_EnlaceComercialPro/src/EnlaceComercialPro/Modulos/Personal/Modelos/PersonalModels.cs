@@ -53,6 +53,7 @@ public class MovilBajaReq
     public DateTime? Fecha { get; set; }
     public string Causa { get; set; }
     public string Notas { get; set; }
+    public string Motivo { get => Causa; set => Causa = value; }
 }
 
 /// <summary>Descarga ZIP: TXT con datos del empleado por tipo de documento.</summary>

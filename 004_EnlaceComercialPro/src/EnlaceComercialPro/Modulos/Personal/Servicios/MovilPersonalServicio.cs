@@ -16,7 +16,7 @@ namespace EnlaceComercialPro.Modulos.Personal.Servicios;
 
 /// <summary>Fachada ligera y de solo lectura del módulo de Personal para el Portal Móvil.
 /// Abre su propia conexión a la BD de Personal de la sede en cada operación.</summary>
-public sealed class MovilPersonalServicio
+public sealed partial class MovilPersonalServicio
 {
     /// <summary>
     /// Supplies the connection string; each operation builds its own SqlConnection from it, so no

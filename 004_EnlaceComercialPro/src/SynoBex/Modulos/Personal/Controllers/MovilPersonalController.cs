@@ -17,11 +17,13 @@ using Microsoft.Extensions.Logging;
 
 namespace SynoBex.Modulos.Personal.Controllers;
 
-using SynoBex.Data.Models;
-using SynoBex.Filters;
-using SynoBex.Modulos.Plataforma.Servicios;
+using EnlaceComercialPro.Modulos.Personal.Modelos;
+using EnlaceComercialPro.Filters;
+using EnlaceComercialPro.Modulos.Plataforma.Servicios;
 using SynoBex.Modulos.Personal.Servicios;
-using SynoBex.Services;
+using EnlaceComercialPro.Services;
+using EnlaceComercialPro.Modulos.Personal.Controllers;
+using EnlaceComercialPro.Modulos.Personal.Servicios;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Http;
 using Microsoft.AspNetCore.Mvc;
