@@ -73,7 +73,7 @@ public class ExpedientesRecibosSatController : ControllerBase
             if (string.IsNullOrWhiteSpace(sujeto.nombre) && string.IsNullOrWhiteSpace(sujeto.curp))
                 return Ok(new { verificados = 0, pendientes = 0 });
 
-            var pendientes = (await RecibosNominaDatos.PorVerificarAsync<NominaRecibosSatMonitor.GrupoEmp>(cn, sujeto.nombre, sujeto.curp, Maximo)).ToList();
+            var pendientes = (await RecibosNominaDatos.PorVerificarAsync<NominaRecibosSatMonitor.GrupoEmp>(cn, sujeto.curp, null, Maximo)).ToList();
             using var http = _http.CreateClient("SatRecibos");
             // Each SAT request through this client waits at most 20 seconds.
             http.Timeout = TimeSpan.FromSeconds(20);
