@@ -23,34 +23,6 @@ using Microsoft.Extensions.Logging;
 internal static partial class AccesoModulos
 {
     /// <summary>
-    /// cn and tx are handed on as given, and nothing here opens, commits or disposes them, so
-    /// committing or rolling back stays with the caller after awaiting.
-    /// </summary>
-    internal static Task<int?> MatrizActivaCentroAsync(IDbConnection cn, IDbTransaction tx, int selector)
-        => EnlaceComercialPro.Modulos.Personal.Datos.CentrosDatos.MatrizActivaAsync(cn, tx);
-
-    /// <summary>
-    /// Arguments go across in the order clave, nombre, domicilio, usuario. All four are strings, so
-    /// swapping two at a call site still compiles but sends the wrong values.
-    /// </summary>
-    internal static Task<int> CrearCentroAsync(IDbConnection cn, IDbTransaction tx, string clave, string nombre, string domicilio, string usuario, int selector)
-        => EnlaceComercialPro.Modulos.Personal.Datos.CentrosDatos.CrearAsync(cn, tx, clave, nombre, domicilio, usuario);
-
-    /// <summary>
-    /// The target receives empleadoId, centroId, motivo, usuario, fecha and vigente in that order.
-    /// The two int ids share a type, so only position tells them apart.
-    /// </summary>
-    internal static Task<int> InsertarHistorialCentroAsync(IDbConnection cn, IDbTransaction tx, int empleadoId, int centroId, string motivo, string usuario, DateTime fecha, bool vigente, int selector)
-        => EnlaceComercialPro.Modulos.Personal.Datos.CentrosDatos.InsertarHistorialAsync(cn, tx, empleadoId, centroId, motivo, usuario, fecha, vigente);
-
-    /// <summary>
-    /// FilaBritevex is a type nested in the controller, and a null date from FechaDeFila comes back
-    /// unchanged.
-    /// </summary>
-    internal static DateTime? FechaDeFilaBritevex(EnlaceComercialPro.Modulos.Personal.Controllers.ExpedientesImportarBritevexController.FilaBritevex fila, int selector)
-        => EnlaceComercialPro.Modulos.Personal.Controllers.ExpedientesImportarBritevexController.FechaDeFila(fila);
-
-    /// <summary>
     /// dias, tolerancia, entrada and salida are not range-checked here, so any limits on them lie
     /// with TurnosAsignacionDatos.CrearAsync.
     /// </summary>
@@ -92,18 +64,6 @@ internal static partial class AccesoModulos
     /// </summary>
     internal static Task<(int, string, string)> DocumentoParaQuitarAsync(IDbConnection cn, int documentoId, int selector)
         => EnlaceComercialPro.Modulos.Personal.Datos.DocumentosDatos.ParaQuitarAsync(cn, documentoId);
-
-    /// <summary>
-    /// Both arms take the same ExpedienteDto and return a list of strings. Selector 1 uses
-    /// ReglasMovilPersonal.FaltanParaAlta, and every other value uses the controller's Normalizar.
-    /// A wrong selector silently yields the other routine's list, because the discard arm accepts
-    /// any number.
-    /// </summary>
-    internal static List<string> ListaDeExpediente(EnlaceComercialPro.Modulos.Personal.Modelos.ExpedienteDto expediente, int selector) => selector switch
-    {
-        1 => EnlaceComercialPro.Modulos.Personal.Servicios.ReglasMovilPersonal.FaltanParaAlta(expediente),
-        _ => EnlaceComercialPro.Modulos.Personal.Controllers.ExpedientesPersonalController.Normalizar(expediente),
-    };
 
     /// <summary>
     /// excluirId is nullable and is forwarded as given, null included, together with the caller's
@@ -176,44 +136,6 @@ internal static partial class AccesoModulos
         => EnlaceComercialPro.Modulos.Personal.Datos.ExpedientesDatos.ParaVincularAsync(cn);
 
     /// <summary>
-    /// Selector 1 reads through CfdiCadenaOriginal.Atributo, 2 through
-    /// ComprasFlujoController.AtributoTexto, 3 through AtributoNormalizado, 4 through
-    /// AtributoRecortado and 5 through PortalProveedorController.Atributo. Any other value uses
-    /// ExpedientesRecibosNominaController.Atributo. All six take the same element and name, so the
-    /// selector alone decides whose handling of a missing or empty attribute applies.
-    /// </summary>
-    internal static string LeerAtributo(XElement elemento, string nombre, int selector) => selector switch
-    {
-        1 => EnlaceComercialPro.Modulos.Finanzas.Servicios.CfdiCadenaOriginal.Atributo(elemento, nombre),
-        2 => EnlaceComercialPro.Modulos.Compras.Controllers.ComprasFlujoController.AtributoTexto(elemento, nombre),
-        3 => EnlaceComercialPro.Modulos.Compras.Controllers.ComprasFlujoController.AtributoNormalizado(elemento, nombre),
-        4 => EnlaceComercialPro.Modulos.Compras.Controllers.ComprasFlujoController.AtributoRecortado(elemento, nombre),
-        5 => EnlaceComercialPro.Modulos.Compras.Controllers.PortalProveedorController.Atributo(elemento, nombre),
-        _ => EnlaceComercialPro.Modulos.Personal.Controllers.ExpedientesRecibosNominaController.Atributo(elemento, nombre),
-    };
-
-    /// <summary>
-    /// Selector 1 reads through CompraDesdeCfdi.DecAttr, and every other value uses
-    /// ExpedientesRecibosNominaController.AtributoDecimal. What a missing or unparsable attribute
-    /// yields therefore depends on the arm that runs.
-    /// </summary>
-    internal static decimal LeerDecimal(XElement elemento, string nombre, int selector) => selector switch
-    {
-        1 => EnlaceComercialPro.Modulos.Contabilidad.Servicios.CompraDesdeCfdi.DecAttr(elemento, nombre),
-        _ => EnlaceComercialPro.Modulos.Personal.Controllers.ExpedientesRecibosNominaController.AtributoDecimal(elemento, nombre),
-    };
-
-    /// <summary>
-    /// Hijo returns one XElement and Hijos below returns a sequence, both from
-    /// ExpedientesRecibosNominaController. How a missing child is reported is decided there.
-    /// </summary>
-    internal static XElement Hijo(XElement elemento, string nombre, int selector)
-        => EnlaceComercialPro.Modulos.Personal.Controllers.ExpedientesRecibosNominaController.Hijo(elemento, nombre);
-
-    internal static IEnumerable<XElement> Hijos(XElement elemento, string nombre, int selector)
-        => EnlaceComercialPro.Modulos.Personal.Controllers.ExpedientesRecibosNominaController.Hijos(elemento, nombre);
-
-    /// <summary>
     /// Selector 1 calls MovimientosImssDatos.ArchivoAsync, 2 RepseInformativasDatos.AcuseAsync, 3
     /// SisubDatos.FolioYAcuseAsync, 4 PersonalDatos.FotoExpedienteAsync and 5
     /// PersonalDatos.FotoJpgPngAsync. Any other value calls ExpedientesDatos.CurpRfcAsync. The pair
@@ -224,8 +146,8 @@ internal static partial class AccesoModulos
         1 => EnlaceComercialPro.Modulos.Personal.Datos.MovimientosImssDatos.ArchivoAsync(cn, id),
         2 => EnlaceComercialPro.Modulos.Personal.Datos.RepseInformativasDatos.AcuseAsync(cn, id),
         3 => EnlaceComercialPro.Modulos.Personal.Datos.SisubDatos.FolioYAcuseAsync(cn, id),
-        4 => EnlaceComercialPro.Modulos.Asistencia.Datos.PersonalDatos.FotoExpedienteAsync(cn, id),
-        5 => EnlaceComercialPro.Modulos.Asistencia.Datos.PersonalDatos.FotoJpgPngAsync(cn, id),
+        4 => SynoBex.Modulos.Asistencia.Datos.PersonalDatos.FotoExpedienteAsync(cn, id),
+        5 => SynoBex.Modulos.Asistencia.Datos.PersonalDatos.FotoJpgPngAsync(cn, id),
         _ => EnlaceComercialPro.Modulos.Personal.Datos.ExpedientesDatos.CurpRfcAsync(cn, id),
     };
 
@@ -235,13 +157,6 @@ internal static partial class AccesoModulos
     /// </summary>
     internal static Task<IEnumerable<object>> RecibosDeEmpleadoAsync(IDbConnection cn, string rfc, string curp, bool todos, int selector)
         => EnlaceComercialPro.Modulos.Personal.Datos.RecibosNominaDatos.DeEmpleadoAsync(cn, rfc, curp, todos);
-
-    /// <summary>
-    /// This wrapper needs a concrete SqlConnection rather than IDbConnection. The token ct is
-    /// handed on, not replaced, so cancelling it reaches DescargarRecibosAsync.
-    /// </summary>
-    internal static Task<int> DescargarRecibosSatAsync(SqlConnection cn, HttpClient http, IEnumerable<EnlaceComercialPro.Modulos.Nomina.Servicios.NominaRecibosSatMonitor.ReciboPendiente> pendientes, int maximo, ILogger log, CancellationToken ct, int selector)
-        => EnlaceComercialPro.Modulos.Nomina.Servicios.NominaRecibosSatMonitor.DescargarRecibosAsync(cn, http, pendientes, maximo, log, ct);
 
     /// <summary>
     /// These service wrappers take a connection string and database name instead of an open
@@ -274,20 +189,20 @@ internal static partial class AccesoModulos
     /// driven with a fixed date.
     /// </summary>
     internal static string ValidarBajaMovil(EnlaceComercialPro.Modulos.Personal.Modelos.MovilBajaReq solicitud, DateTime hoy, int selector)
-        => EnlaceComercialPro.Modulos.Personal.Servicios.ReglasMovilPersonal.ValidarBaja(solicitud, hoy);
+        => SynoBex.Modulos.Personal.Servicios.ReglasMovilPersonal.ValidarBaja(solicitud, hoy);
 
     internal static string NotasConBaja(string notas, DateTime fecha, string motivo, string usuario, int selector)
-        => EnlaceComercialPro.Modulos.Personal.Servicios.ReglasMovilPersonal.NotasConBaja(notas, fecha, motivo, usuario);
+        => SynoBex.Modulos.Personal.Servicios.ReglasMovilPersonal.NotasConBaja(notas, fecha, motivo, usuario);
 
     /// <summary>
     /// origen is typed object, so the compiler accepts any argument, and which shapes can be read
     /// is decided by LeerBool.
     /// </summary>
     internal static bool LeerBool(object origen, string nombre, int selector)
-        => EnlaceComercialPro.Modulos.Personal.Servicios.ReglasMovilPersonal.LeerBool(origen, nombre);
+        => SynoBex.Modulos.Personal.Servicios.ReglasMovilPersonal.LeerBool(origen, nombre);
 
     internal static int? LeerIdExistente(object origen, int selector)
-        => EnlaceComercialPro.Modulos.Personal.Servicios.ReglasMovilPersonal.LeerIdExistente(origen);
+        => SynoBex.Modulos.Personal.Servicios.ReglasMovilPersonal.LeerIdExistente(origen);
 
     /// <summary>
     /// Selector 1 reads texto through ReglasMovilPersonal.DesdeRespuestaIa, and any other value
@@ -296,8 +211,8 @@ internal static partial class AccesoModulos
     /// </summary>
     internal static EnlaceComercialPro.Modulos.Personal.Modelos.DocumentoEmpleadoTexto DocumentoEmpleadoDesdeTexto(string texto, int selector) => selector switch
     {
-        1 => EnlaceComercialPro.Modulos.Personal.Servicios.ReglasMovilPersonal.DesdeRespuestaIa(texto),
-        _ => EnlaceComercialPro.Modulos.Personal.Servicios.ReglasMovilPersonal.Parsear(texto),
+        1 => SynoBex.Modulos.Personal.Servicios.ReglasMovilPersonal.DesdeRespuestaIa(texto),
+        _ => SynoBex.Modulos.Personal.Servicios.ReglasMovilPersonal.Parsear(texto),
     };
 
     /// <summary>
@@ -342,13 +257,6 @@ internal static partial class AccesoModulos
     internal static string RenglonMovimientoSua(string registroPatronal, string nss, string tipo, DateTime fecha, decimal salario, int selector)
         => EnlaceComercialPro.Modulos.Personal.Servicios.SuaImportFormato.RenglonMovimiento(registroPatronal, nss, tipo, fecha, salario);
 
-    /// <summary>
-    /// Arguments go in the order archivo, log, rfc, usuario, ct, pruebas, and the pruebas flag is
-    /// passed straight through. The six-part result is unnamed.
-    /// </summary>
-    internal static Task<(bool, bool, string, string, string, string)> PresentarDispmagAsync(string archivo, ILogger log, string rfc, string usuario, CancellationToken ct, bool pruebas, int selector)
-        => EnlaceComercialPro.Modulos.Personal.Servicios.IdseEmisionService.PresentarDispmagAsync(archivo, log, rfc, usuario, ct, pruebas);
-
     internal static string ArchivoDispmag(IEnumerable<SynoBex.Modulos.Personal.Servicios.MovimientoImss> movimientos, int selector)
         => EnlaceComercialPro.Modulos.Personal.Servicios.DispmagFormato.Archivo(movimientos);
 
@@ -363,9 +271,6 @@ internal static partial class AccesoModulos
     /// </summary>
     internal static Task<(string, string, byte[], DateTime?)> FielPropiaAsync(IDbConnection cn, int selector)
         => EnlaceComercialPro.Modulos.Personal.Datos.FielDatos.PropiaAsync(cn);
-
-    internal static DateTime? VigenciaCertificado(byte[] certificado, int selector)
-        => EnlaceComercialPro.Modulos.Personal.Controllers.MovimientosImssController.VigenciaCertificado(certificado);
 
     internal static Task<(string, string, byte[])> FielPorRfcAsync(IDbConnection cn, string rfc, int selector)
         => EnlaceComercialPro.Modulos.Personal.Datos.FielDatos.PorRfcAsync(cn, rfc);
@@ -396,20 +301,6 @@ internal static partial class AccesoModulos
     internal static Task GuardarFielAsync(IDbConnection cn, IDbTransaction tx, string rfc, byte[] certificado, byte[] llave, byte[] contrasena, string nombre, string usuario, int selector)
         => EnlaceComercialPro.Modulos.Personal.Datos.FielDatos.GuardarAsync(cn, tx, rfc, certificado, llave, contrasena, nombre, usuario);
 
-    /// <summary>
-    /// lote is a long, matching the long? carried by MovimientoParaPresentarAsync and
-    /// GuardarResultadoEnvioAsync.
-    /// </summary>
-    internal static Task<(bool, string, string)> AcuseLoteIdseAsync(string rfc, ILogger log, long lote, CancellationToken ct, int selector)
-        => EnlaceComercialPro.Modulos.Personal.Servicios.IdseEmisionService.AcuseLoteAsync(rfc, log, lote, ct);
-
-    /// <summary>
-    /// numero is not range-checked here. The four dates come back in the order
-    /// RepseController.Cuatrimestre returns them.
-    /// </summary>
-    internal static (DateTime, DateTime, DateTime, DateTime) Cuatrimestre(int anio, int numero, int selector)
-        => EnlaceComercialPro.Modulos.Personal.Controllers.RepseController.Cuatrimestre(anio, numero);
-
     internal static Task<IEnumerable<(long, string)>> InformativasConAcuseAsync(IDbConnection cn, int selector)
         => EnlaceComercialPro.Modulos.Personal.Datos.RepseInformativasDatos.ConAcuseAsync(cn);
 
@@ -428,28 +319,6 @@ internal static partial class AccesoModulos
     {
         1 => EnlaceComercialPro.Modulos.Compras.Datos.ComprasPrecioSubmitDatos.TomarLockAsync(cn, tx, id),
         _ => EnlaceComercialPro.Modulos.Personal.Datos.RepseInformativasDatos.ExisteAsync(cn, tx, id),
-    };
-
-    /// <summary>
-    /// datos is typed object and reaches RepseDatos.BorradorDelClienteAsync (selector 1) or
-    /// ContratoPorIcsoeIdAsync (any other value) unchecked. The nullable int is passed back as is.
-    /// </summary>
-    internal static Task<int?> ContratoRepseAsync(IDbConnection cn, IDbTransaction tx, object datos, int selector) => selector switch
-    {
-        1 => EnlaceComercialPro.Modulos.Personal.Datos.RepseDatos.BorradorDelClienteAsync(cn, tx, datos),
-        _ => EnlaceComercialPro.Modulos.Personal.Datos.RepseDatos.ContratoPorIcsoeIdAsync(cn, tx, datos),
-    };
-
-    /// <summary>
-    /// Selector 1 calls ReemplazarListaEnlaceAsync, and any other value calls
-    /// ReemplazarPresentadosAsync, each with the same contratoId and renglones. The Task carries no
-    /// result, so completion is the only signal, and an empty renglones is forwarded like any
-    /// other.
-    /// </summary>
-    internal static Task ReemplazarRenglonesRepseAsync(IDbConnection cn, IDbTransaction tx, int contratoId, IEnumerable<(string, string, string, decimal?, DateTime?)> renglones, int selector) => selector switch
-    {
-        1 => EnlaceComercialPro.Modulos.Personal.Datos.RepseDatos.ReemplazarListaEnlaceAsync(cn, tx, contratoId, renglones),
-        _ => EnlaceComercialPro.Modulos.Personal.Datos.RepseDatos.ReemplazarPresentadosAsync(cn, tx, contratoId, renglones),
     };
 
     /// <summary>
@@ -479,57 +348,10 @@ internal static partial class AccesoModulos
     internal static Task<(string, string)> GuardarEnExpedienteFiscalAsync(string cadenaConexion, string rfc, string tipo, int anio, int mes, int periodo, string nombre, byte[] contenido, string usuario, Func<string, Task<(string, string, DateTime?)>> leerVigencia, ILogger log, int selector)
         => EnlaceComercialPro.Modulos.Contabilidad.Servicios.ExpedienteFiscalServicio.GuardarEnExpedienteAsync(cadenaConexion, rfc, tipo, anio, mes, periodo, nombre, contenido, usuario, leerVigencia, log);
 
-    internal static (string, string, object) LeerYValidarAcuse(byte[] bytes, string nombre, int selector)
-        => EnlaceComercialPro.Modulos.Personal.Controllers.RepseController.LeerYValidarAcuse(bytes, nombre);
-
-    /// <summary>
-    /// This block body returns the controller's task directly, with no await, so it behaves like
-    /// the expression-bodied wrappers. d has the same static type, object, as the third part of
-    /// LeerYValidarAcuse's result.
-    /// </summary>
-    internal static Task<bool> GuardarAcuseAsistenteAsync(SqlConnection cn, object d, byte[] bytes, string nombre, string msg, int selector)
-    {
-        return EnlaceComercialPro.Modulos.Personal.Controllers.RepseController.GuardarAcuseAsistenteAsync(cn, d, bytes, nombre, msg);
-    }
-
-    /// <summary>
-    /// The row type in the returned list is exactly the one AplicarFoliosAsync below accepts, so
-    /// that list can be passed straight in.
-    /// </summary>
-    internal static (List<(int, int, string, DateTime, string, string)>, int, bool) ParsearTablaFolios(string texto, int selector)
-        => EnlaceComercialPro.Modulos.Personal.Controllers.RepseController.ParsearTablaFolios(texto);
-
-    /// <summary>
-    /// This wrapper takes a concrete SqlConnection and no transaction. The three ints and the
-    /// message list come back unchanged.
-    /// </summary>
-    internal static Task<(int, int, int, List<string>)> AplicarFoliosAsync(SqlConnection cn, List<(int, int, string, DateTime, string, string)> folios, string usuario, int selector)
-        => EnlaceComercialPro.Modulos.Personal.Controllers.RepseController.AplicarFoliosAsync(cn, folios, usuario);
-
     /// <summary>
     /// The returned list has the same element type as the meses argument of EvaluarRepse below.
     /// </summary>
     internal static List<string> MesesRepse(DateTime desde, DateTime hasta, int selector) => EnlaceComercialPro.Modulos.Personal.Servicios.RepseValidacion.Meses(desde, hasta);
-
-    /// <summary>
-    /// Selector 1 asks MotorPrenominaDatos.PeriodoAnteriorAsync, and any other value asks
-    /// RepseDatos.AnteriorPresentadoAsync. The same id, anio and numero go to both.
-    /// </summary>
-    internal static Task<int?> PeriodoAnteriorAsync(IDbConnection cn, int id, int anio, int numero, int selector) => selector switch
-    {
-        1 => EnlaceComercialPro.Modulos.Nomina.Datos.MotorPrenominaDatos.PeriodoAnteriorAsync(cn, id, anio, numero),
-        _ => EnlaceComercialPro.Modulos.Personal.Datos.RepseDatos.AnteriorPresentadoAsync(cn, id, anio, numero),
-    };
-
-    /// <summary>
-    /// These rows are pairs and DeclaradosRepseAsync yields triples, while EvaluarRepse takes
-    /// dictionaries. Callers therefore reshape both sequences before evaluating.
-    /// </summary>
-    internal static Task<IEnumerable<(string, string)>> PresentadosRepseAsync(IDbConnection cn, int contratoId, int selector)
-        => EnlaceComercialPro.Modulos.Personal.Datos.RepseDatos.PresentadosAsync(cn, contratoId);
-
-    internal static Task<IEnumerable<(string, decimal?, string)>> DeclaradosRepseAsync(IDbConnection cn, int contratoId, int selector)
-        => EnlaceComercialPro.Modulos.Personal.Datos.RepseDatos.DeclaradosAsync(cn, contratoId);
 
     /// <summary>
     /// Nine inputs go to RepseValidacion.Evaluar in the same order. dias maps each key to a
@@ -549,14 +371,4 @@ internal static partial class AccesoModulos
         int selector)
         => EnlaceComercialPro.Modulos.Personal.Servicios.RepseValidacion.Evaluar(personas, desde, hasta, corte, sua, dias, meses, presentados, declarados);
 
-    /// <summary>
-    /// Selector 1 returns ids from RepseDatos.BorradoresDelCuatrimestreAsync, and any other value
-    /// returns ids from CentrosDelCuatrimestreAsync, for the same anio and cuatrimestre. Both are
-    /// plain ints, so the result does not show which kind of id it holds.
-    /// </summary>
-    internal static Task<IEnumerable<int>> IdsDelCuatrimestreAsync(IDbConnection cn, int anio, int cuatrimestre, int selector) => selector switch
-    {
-        1 => EnlaceComercialPro.Modulos.Personal.Datos.RepseDatos.BorradoresDelCuatrimestreAsync(cn, anio, cuatrimestre),
-        _ => EnlaceComercialPro.Modulos.Personal.Datos.RepseDatos.CentrosDelCuatrimestreAsync(cn, anio, cuatrimestre),
-    };
 }

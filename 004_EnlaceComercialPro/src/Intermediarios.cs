@@ -64,15 +64,6 @@ internal static partial class Intermediarios
     }
 
     /// <summary>
-    /// Renders a studio report result as an HTML page under titulo and returns the markup as one
-    /// string.
-    /// </summary>
-    internal static string PaginaEstudio(EnlaceComercialPro.Modulos.Plataforma.Servicios.EnlaceStudioReportService.ResultadoReporte resultado, string titulo, int selector)
-    {
-        return EnlaceComercialPro.Modulos.Plataforma.Servicios.EstudioVistaHtml.Pagina(resultado, titulo);
-    }
-
-    /// <summary>
     /// Returns the empty AI usage total from the usage rules. It is typed as object, so callers get
     /// no compile-time shape for it.
     /// </summary>
@@ -273,15 +264,6 @@ internal static partial class Intermediarios
     }
 
     /// <summary>
-    /// Synchronizes the company logo over a SqlConnection the caller created and still owns,
-    /// writing its log output to logger.
-    /// </summary>
-    internal static System.Threading.Tasks.Task SincronizarLogoAsync(Microsoft.Data.SqlClient.SqlConnection conexion, Microsoft.Extensions.Logging.ILogger logger, int selector)
-    {
-        return EnlaceComercialPro.Modulos.Plataforma.Servicios.LogoEmpresaBritevex.SincronizarAsync(conexion, logger);
-    }
-
-    /// <summary>
     /// Returns the text the active-company rules produce for a change involving empresaId, esFisica
     /// and nombre.
     /// </summary>
@@ -309,30 +291,12 @@ internal static partial class Intermediarios
     }
 
     /// <summary>
-    /// Reads the worker quota from the license service through the quota rules. Null is a possible
-    /// result, so callers must handle it.
-    /// </summary>
-    internal static System.Nullable<int> CupoTrabajadores(EnlaceComercialPro.Services.ILicenseService licencia, int selector)
-    {
-        return EnlaceComercialPro.Modulos.Plataforma.Servicios.CupoLicencia.CupoTrabajadores(licencia);
-    }
-
-    /// <summary>
     /// Builds the permission entries shown in a view from the label map and the set of granted
     /// permissions.
     /// </summary>
     internal static System.Collections.Generic.List<object> PermisosParaVista(System.Collections.Generic.IDictionary<string, string> etiquetas, System.Collections.Generic.ISet<string> permisos, int selector)
     {
         return EnlaceComercialPro.Services.PermisosCatalogo.ParaVista(etiquetas, permisos);
-    }
-
-    /// <summary>
-    /// Returns the reason text the document intake rules give about the AI reading. It is based on
-    /// the enabled flag, the configured flag, whether the file is a PDF, and tipo.
-    /// </summary>
-    internal static string MotivoIaDocumento(bool habilitada, bool configurada, bool esPdf, string tipo, int selector)
-    {
-        return EnlaceComercialPro.Modulos.Personal.Servicios.ReglasDocumentoAlta.MotivoIa(habilitada, configurada, esPdf, tipo);
     }
 
     /// <summary>
@@ -362,43 +326,11 @@ internal static partial class Intermediarios
         return EnlaceComercialPro.Modulos.Personal.Servicios.LectorDocumentosPersonal.Interpretar(texto, totalPaginas);
     }
 
-    internal static EnlaceComercialPro.Modulos.Personal.Servicios.DocumentoLeido DocumentoPrincipal(System.Collections.Generic.IReadOnlyList<EnlaceComercialPro.Modulos.Personal.Servicios.DocumentoLeido> documentos, int selector)
-    {
-        // Picks the main document from a list, such as the one InterpretarDocumentos returns,
-        // through the intake rules.
-        return EnlaceComercialPro.Modulos.Personal.Servicios.ReglasDocumentoAlta.Principal(documentos);
-    }
-
-    internal static bool MismaFuncion(EnlaceComercialPro.Modulos.Personal.Servicios.AppTrabajadorService.Funcion izquierda, EnlaceComercialPro.Modulos.Personal.Servicios.AppTrabajadorService.Funcion derecha, int selector)
-    {
-        // True when both worker-app function values are equal under their type's == operator.
-        return izquierda == derecha;
-    }
-
-    internal static bool MismoResultado(EnlaceComercialPro.Modulos.Personal.Servicios.AppTrabajadorService.Resultado izquierda, EnlaceComercialPro.Modulos.Personal.Servicios.AppTrabajadorService.Resultado derecha, int selector)
-    {
-        // True when both worker-app result values are equal under their type's == operator.
-        return izquierda == derecha;
-    }
-
     internal static System.Threading.Tasks.Task<System.ValueTuple<int, string, bool>> UsuarioEmpleadoAsync(System.Data.IDbConnection conexion, string usuario, System.Data.IDbTransaction transaccion, int selector)
     {
         // Looks up the app user for a login inside transaccion. When a transaction is given it
         // must belong to conexion, or the provider rejects the command.
         return EnlaceComercialPro.Modulos.Plataforma.Datos.AppEmpleadoDatos.UsuarioAsync(conexion, usuario, transaccion);
-    }
-
-    internal static string Mensaje(int usados, int cupo, int selector)
-    {
-        // Formats a message from usados and cupo. Selector 1 uses the bank statement success text
-        // and any other value uses the worker-app quota text, with both numbers passed unchanged.
-        switch (selector)
-        {
-            case 1:
-                return EnlaceComercialPro.Modulos.Finanzas.Servicios.EstadoBancoReglas.MensajeExito(usados, cupo);
-            default:
-                return EnlaceComercialPro.Modulos.Personal.Servicios.AppTrabajadorService.MensajeCupo(usados, cupo);
-        }
     }
 
     internal static System.Threading.Tasks.Task<System.ValueTuple<string, int>> LigaEmpleadoAsync(System.Data.IDbConnection conexion, int expedienteId, System.Data.IDbTransaction transaccion, int selector)
@@ -429,12 +361,6 @@ internal static partial class Intermediarios
         }
     }
 
-    internal static System.Threading.Tasks.Task<System.Collections.Generic.Dictionary<string, bool>> FuncionesAppAsync(System.Data.IDbConnection conexion, int selector)
-    {
-        // Reads which worker-app functions are switched on, as a map from name to flag.
-        return EnlaceComercialPro.Modulos.Personal.Servicios.AppTrabajadorService.FuncionesAsync(conexion);
-    }
-
     internal static double ADouble(object valor, int selector)
     {
         switch (selector)
@@ -457,7 +383,7 @@ internal static partial class Intermediarios
             case 1:
                 return EnlaceComercialPro.Modulos.Contabilidad.Servicios.ClasificadorOpinionFiscal.ExtraerFechaEmision(texto);
             default:
-                return EnlaceComercialPro.Modulos.Personal.Servicios.CurpReglas.FechaNacimiento(texto);
+                return SynoBex.Modulos.Personal.Servicios.CurpReglas.FechaNacimiento(texto);
         }
     }
 
@@ -465,13 +391,7 @@ internal static partial class Intermediarios
     {
         // Returns the CURP error text for curp checked against nacimiento, which can be the date
         // ExtraerFecha returns under its default selector.
-        return EnlaceComercialPro.Modulos.Personal.Servicios.CurpReglas.Error(curp, nacimiento);
-    }
-
-    internal static char CaracterDispmag(string texto, int selector)
-    {
-        // Returns the single character the DISPMAG format rules pick for texto.
-        return EnlaceComercialPro.Modulos.Personal.Servicios.DispmagFormato.Caracter(texto);
+        return SynoBex.Modulos.Personal.Servicios.CurpReglas.Error(curp, nacimiento);
     }
 
     internal static long ParsearLong(string texto, System.IFormatProvider formato, int selector)
@@ -619,7 +539,7 @@ internal static partial class Intermediarios
     {
         // Reads the payroll sync configuration inside transaccion, which must belong to conexion
         // when given.
-        return EnlaceComercialPro.Modulos.Personal.Datos.SincBritevexDatos.ConfigAsync(conexion, transaccion);
+        return SynoBex.Modulos.Personal.Datos.SincBritevexDatos.ConfigAsync(conexion, transaccion);
     }
 
     internal static System.Collections.Generic.List<EnlaceComercialPro.Modulos.Personal.Modelos.HechoHistoria> HistoriaExpediente(EnlaceComercialPro.Modulos.Personal.Modelos.ExpedienteFila fila, System.Collections.Generic.IEnumerable<EnlaceComercialPro.Modulos.Personal.Modelos.PeriodoCentroExp> periodos, System.Collections.Generic.IEnumerable<EnlaceComercialPro.Modulos.Personal.Modelos.EventoSincExpediente> eventos, System.Collections.Generic.IEnumerable<EnlaceComercialPro.Modulos.Personal.Modelos.DocumentoHistoria> documentos, int selector)
@@ -655,13 +575,6 @@ internal static partial class Intermediarios
         return izquierda == derecha;
     }
 
-    internal static System.Threading.Tasks.Task<System.ValueTuple<bool, string, string, byte[], byte[], string>> LeerFielAsync(string conexion, Microsoft.Extensions.Logging.ILogger logger, int selector)
-    {
-        // Reads the FIEL data from the database as a flag, two strings, two byte arrays and a
-        // final string, logging through logger.
-        return EnlaceComercialPro.Modulos.Personal.Servicios.IdseEmisionService.LeerFielAsync(conexion, logger);
-    }
-
     internal static System.DateTimeOffset DesdeUnix(long valor, int selector)
     {
         // Converts valor from Unix time. Selector 1 reads seconds and any other value reads
@@ -683,54 +596,6 @@ internal static partial class Intermediarios
         return System.IO.File.WriteAllTextAsync(ruta, contenido, codificacion, cancelacion);
     }
 
-    internal static System.ValueTuple<string, System.Nullable<System.DateTime>, int[], System.Nullable<int>, System.Nullable<int>> InterpretarArchivoIdse(string texto, int selector)
-    {
-        // Parses the text of an IDSE file into a string, an optional date, an int array and two
-        // optional ints.
-        return EnlaceComercialPro.Modulos.Personal.Servicios.IdseEmisionService.InterpretarArchivo(texto);
-    }
-
-    internal static System.Func<string, string> ConexionFiel(int selector)
-    {
-        // Returns ConexionFiel itself as a delegate, not the result of calling it, so the caller
-        // invokes it later with a string.
-        return EnlaceComercialPro.Modulos.Personal.Servicios.IdseEmisionService.ConexionFiel;
-    }
-
-    internal static System.Threading.Tasks.Task<System.ValueTuple<bool, string, System.Collections.Generic.List<EnlaceComercialPro.Modulos.Personal.Servicios.EmisionIdseResultado>>> DescargarEmisionesAsync(string conexion, Microsoft.Extensions.Logging.ILogger logger, System.Threading.CancellationToken cancelacion, int selector)
-    {
-        // Downloads IDSE emissions and returns a flag, a message and the result list. That list is
-        // what GuardarEmisionesAsync and ResumirEmisiones take.
-        return EnlaceComercialPro.Modulos.Personal.Servicios.IdseEmisionService.DescargarAsync(conexion, logger, cancelacion);
-    }
-
-    internal static System.Threading.Tasks.Task GuardarEmisionesAsync(string conexion, string registroPatronal, string carpeta, System.Collections.Generic.List<EnlaceComercialPro.Modulos.Personal.Servicios.EmisionIdseResultado> resultados, string usuario, string origen, Microsoft.Extensions.Logging.ILogger logger, int selector)
-    {
-        // Saves downloaded emission results for registroPatronal under carpeta, recording usuario
-        // and origen.
-        return EnlaceComercialPro.Modulos.Personal.Servicios.IdseEmisionService.GuardarAsync(conexion, registroPatronal, carpeta, resultados, usuario, origen, logger);
-    }
-
-    internal static string ResumirEmisiones(System.Collections.Generic.List<EnlaceComercialPro.Modulos.Personal.Servicios.EmisionIdseResultado> resultados, int selector)
-    {
-        // Condenses an emission result list into one text.
-        return EnlaceComercialPro.Modulos.Personal.Servicios.IdseEmisionService.ResumirResultados(resultados);
-    }
-
-    internal static System.Threading.Tasks.Task<System.ValueTuple<bool, string, System.Collections.Generic.List<EnlaceComercialPro.Modulos.Personal.Servicios.LoteIdseResultado>, int, int>> DescargarLotesAsync(string conexion, Microsoft.Extensions.Logging.ILogger logger, int dias, System.Threading.CancellationToken cancelacion, int selector)
-    {
-        // Downloads IDSE batches, passing dias through. It returns a flag, a message, the batch
-        // list and two counts, and the list can go to GuardarLotesAsync.
-        return EnlaceComercialPro.Modulos.Personal.Servicios.IdseEmisionService.DescargarLotesAsync(conexion, logger, dias, cancelacion);
-    }
-
-    internal static System.Threading.Tasks.Task<int> GuardarLotesAsync(string conexion, string registroPatronal, string carpeta, System.Collections.Generic.List<EnlaceComercialPro.Modulos.Personal.Servicios.LoteIdseResultado> lotes, string usuario, int selector)
-    {
-        // Saves the batch list for registroPatronal under carpeta and returns the int the service
-        // reports.
-        return EnlaceComercialPro.Modulos.Personal.Servicios.IdseEmisionService.GuardarLotesAsync(conexion, registroPatronal, carpeta, lotes, usuario);
-    }
-
     internal static System.Threading.Tasks.Task<System.ValueTuple<int, int>> ConciliarMovimientosAsync(string conexion, int selector)
     {
         // Reconciles IMSS movements and returns the two counts the service reports.
@@ -742,20 +607,6 @@ internal static partial class Intermediarios
         // Crosses the SUA data and saves the outcome, returning a flag, a message, the cross
         // result and the SUA data read.
         return EnlaceComercialPro.Modulos.Personal.Servicios.MovimientosImssService.CruzarSuaYGuardarAsync(conexion, logger, usuario, cancelacion);
-    }
-
-    internal static System.Threading.Tasks.Task<System.ValueTuple<bool, string, int, int>> DescargarYGuardarLotesAsync(string conexion, string registroPatronal, string carpeta, string usuario, string origen, Microsoft.Extensions.Logging.ILogger logger, System.Threading.CancellationToken cancelacion, int selector)
-    {
-        // Downloads and saves batches in one call, taking the registro, folder and audit fields
-        // that DescargarLotesAsync and GuardarLotesAsync otherwise take separately.
-        return EnlaceComercialPro.Modulos.Personal.Servicios.IdseLotesTareas.DescargarYGuardarAsync(conexion, registroPatronal, carpeta, usuario, origen, logger, cancelacion);
-    }
-
-    internal static System.Threading.Tasks.Task<System.ValueTuple<bool, string, System.Collections.Generic.List<EnlaceComercialPro.Modulos.Personal.Servicios.EmisionIdseResultado>>> DescargarYGuardarEmisionesAsync(string conexion, string registroPatronal, string carpeta, string usuario, string origen, Microsoft.Extensions.Logging.ILogger logger, System.Threading.CancellationToken cancelacion, int selector)
-    {
-        // Downloads and saves emissions in one call, the combined form of DescargarEmisionesAsync
-        // followed by GuardarEmisionesAsync.
-        return EnlaceComercialPro.Modulos.Personal.Servicios.IdseEmisionTareas.DescargarYGuardarAsync(conexion, registroPatronal, carpeta, usuario, origen, logger, cancelacion);
     }
 
     internal static System.Runtime.CompilerServices.AsyncVoidMethodBuilder CrearConstructorAsyncVoid(int selector)

@@ -19,9 +19,9 @@ internal static partial class LlamadasModulos
     {
         switch (cual)
         {
-            case 1: return SynoBex.Modulos.Contabilidad.Datos.ReportesContablesDatos.CatalogoCuentasAsync(ce, dt);
-            case 2: return SynoBex.Modulos.Contabilidad.Datos.ReportesContablesDatos.NombresCuentasAsync(ce, dt);
-            default: return SynoBex.Modulos.Contabilidad.Datos.AuditoriaContableDatos.RastreoPorEjercicioAsync(ce, dt);
+            case 1: return EnlaceComercialPro.Modulos.Contabilidad.Datos.ReportesContablesDatos.CatalogoCuentasAsync(ce, dt);
+            case 2: return EnlaceComercialPro.Modulos.Contabilidad.Datos.ReportesContablesDatos.NombresCuentasAsync(ce, dt);
+            default: return EnlaceComercialPro.Modulos.Contabilidad.Datos.AuditoriaContableDatos.RastreoPorEjercicioAsync(ce, dt);
         }
     }
 
@@ -30,7 +30,7 @@ internal static partial class LlamadasModulos
     /// </summary>
     internal static System.Threading.Tasks.Task<System.Collections.Generic.List<object>> CuentasConTraspasoAlteradoAsync(string ce, string dt, int ejercicio, int cual)
     {
-        return SynoBex.Modulos.Contabilidad.Datos.AuditoriaContableDatos.CuentasConTraspasoAlteradoAsync(ce, dt, ejercicio);
+        return EnlaceComercialPro.Modulos.Contabilidad.Datos.AuditoriaContableDatos.CuentasConTraspasoAlteradoAsync(ce, dt, ejercicio);
     }
 
     /// <summary>
@@ -39,7 +39,7 @@ internal static partial class LlamadasModulos
     /// </summary>
     internal static System.Threading.Tasks.Task<System.Collections.Generic.List<object>> HistorialCuentaAsync(string ce, string dt, string cuenta, int cual)
     {
-        return SynoBex.Modulos.Contabilidad.Datos.AuditoriaContableDatos.HistorialCuentaAsync(ce, dt, cuenta);
+        return EnlaceComercialPro.Modulos.Contabilidad.Datos.AuditoriaContableDatos.HistorialCuentaAsync(ce, dt, cuenta);
     }
 
     /// <summary>
@@ -51,8 +51,8 @@ internal static partial class LlamadasModulos
     {
         switch (cual)
         {
-            case 1: return SynoBex.Modulos.Contabilidad.Datos.AuditoriaContableDatos.CfdisContabilizadosAsync(ce, dt, moduloAdd, activo);
-            default: return SynoBex.Modulos.Contabilidad.Datos.AuditoriaContableDatos.CanceladasConPolizaAsync(ce, dt, moduloAdd, activo);
+            case 1: return EnlaceComercialPro.Modulos.Contabilidad.Datos.AuditoriaContableDatos.CfdisContabilizadosAsync(ce, dt, moduloAdd, activo);
+            default: return EnlaceComercialPro.Modulos.Contabilidad.Datos.AuditoriaContableDatos.CanceladasConPolizaAsync(ce, dt, moduloAdd, activo);
         }
     }
 
@@ -62,7 +62,7 @@ internal static partial class LlamadasModulos
     /// </summary>
     internal static System.Threading.Tasks.Task<System.Collections.Generic.IDictionary<string, object>> CuentaAsync(string ce, string dt, string cuenta, int cual)
     {
-        return SynoBex.Modulos.Contabilidad.Datos.ReportesContablesDatos.CuentaAsync(ce, dt, cuenta);
+        return EnlaceComercialPro.Modulos.Contabilidad.Datos.ReportesContablesDatos.CuentaAsync(ce, dt, cuenta);
     }
 
     /// <summary>
@@ -71,7 +71,7 @@ internal static partial class LlamadasModulos
     /// </summary>
     internal static System.Threading.Tasks.Task<double> SaldoInicialCuentaAsync(string ce, string dt, int ejercicio, int cuentaId, int tipoSaldo, int cual)
     {
-        return SynoBex.Modulos.Contabilidad.Datos.ReportesContablesDatos.SaldoInicialCuentaAsync(ce, dt, ejercicio, cuentaId, tipoSaldo);
+        return EnlaceComercialPro.Modulos.Contabilidad.Datos.ReportesContablesDatos.SaldoInicialCuentaAsync(ce, dt, ejercicio, cuentaId, tipoSaldo);
     }
 
     /// <summary>
@@ -80,7 +80,7 @@ internal static partial class LlamadasModulos
     /// </summary>
     internal static System.Threading.Tasks.Task<System.Collections.Generic.List<object>> MovimientosCuentaAsync(string ce, string dt, int ejercicio, int mes, int mesHasta, int cualCuentas, int cual)
     {
-        return SynoBex.Modulos.Contabilidad.Datos.ReportesContablesDatos.MovimientosCuentaAsync(ce, dt, ejercicio, mes, mesHasta, cualCuentas);
+        return EnlaceComercialPro.Modulos.Contabilidad.Datos.ReportesContablesDatos.MovimientosCuentaAsync(ce, dt, ejercicio, mes, mesHasta, cualCuentas);
     }
 
     /// <summary>
@@ -89,7 +89,7 @@ internal static partial class LlamadasModulos
     /// </summary>
     internal static System.Threading.Tasks.Task<int> PolizasDelPortalAsync(string ce, string dt, int ejercicio, int ano, int mes, int cual)
     {
-        return SynoBex.Modulos.Contabilidad.Datos.ReportesContablesDatos.PolizasDelPortalAsync(ce, dt, ejercicio, ano, mes);
+        return EnlaceComercialPro.Modulos.Contabilidad.Datos.ReportesContablesDatos.PolizasDelPortalAsync(ce, dt, ejercicio, ano, mes);
     }
 
     /// <summary>
@@ -98,7 +98,7 @@ internal static partial class LlamadasModulos
     /// </summary>
     internal static System.Threading.Tasks.Task<System.ValueTuple<decimal, decimal>> CargosSaldosVsMovimientosAsync(string ce, string dt, int ejercicio, int mes, int mesHasta, int cualCuentas, int cual)
     {
-        return SynoBex.Modulos.Contabilidad.Datos.ReportesContablesDatos.CargosSaldosVsMovimientosAsync(ce, dt, ejercicio, mes, mesHasta, cualCuentas);
+        return EnlaceComercialPro.Modulos.Contabilidad.Datos.ReportesContablesDatos.CargosSaldosVsMovimientosAsync(ce, dt, ejercicio, mes, mesHasta, cualCuentas);
     }
 
     /// <summary>
@@ -107,7 +107,7 @@ internal static partial class LlamadasModulos
     /// </summary>
     internal static System.Threading.Tasks.Task<double> UtilidadEjercicioAsync(string ce, string dt, int ejercicio, int mes, int cual)
     {
-        return SynoBex.Modulos.Contabilidad.Datos.ReportesContablesDatos.UtilidadEjercicioAsync(ce, dt, ejercicio, mes);
+        return EnlaceComercialPro.Modulos.Contabilidad.Datos.ReportesContablesDatos.UtilidadEjercicioAsync(ce, dt, ejercicio, mes);
     }
 
     /// <summary>
@@ -116,7 +116,7 @@ internal static partial class LlamadasModulos
     /// </summary>
     internal static System.Threading.Tasks.Task<System.Collections.Generic.List<object>> BalanzaAsync(string ce, string dt, int ejercicio, int mes, int mesHasta, int cualCuentas, int cHasta, bool compactas, int cual)
     {
-        return SynoBex.Modulos.Contabilidad.Datos.ReportesContablesDatos.BalanzaAsync(ce, dt, ejercicio, mes, mesHasta, cualCuentas, cHasta, compactas);
+        return EnlaceComercialPro.Modulos.Contabilidad.Datos.ReportesContablesDatos.BalanzaAsync(ce, dt, ejercicio, mes, mesHasta, cualCuentas, cHasta, compactas);
     }
 
     /// <summary>
@@ -124,7 +124,7 @@ internal static partial class LlamadasModulos
     /// </summary>
     internal static System.Threading.Tasks.Task<System.Collections.Generic.List<int>> EjerciciosAsync(string ce, string dt, int cual)
     {
-        return SynoBex.Modulos.Contabilidad.Datos.ReportesContablesDatos.EjerciciosAsync(ce, dt);
+        return EnlaceComercialPro.Modulos.Contabilidad.Datos.ReportesContablesDatos.EjerciciosAsync(ce, dt);
     }
 
     /// <summary>
@@ -133,12 +133,12 @@ internal static partial class LlamadasModulos
     /// </summary>
     internal static System.Threading.Tasks.Task<int> CfdisDelEjercicioTotalAsync(string ce, string dt, string moduloAdd, int anio, int cual)
     {
-        return SynoBex.Modulos.Contabilidad.Datos.AuditoriaContableDatos.CfdisDelEjercicioTotalAsync(ce, dt, moduloAdd, anio);
+        return EnlaceComercialPro.Modulos.Contabilidad.Datos.AuditoriaContableDatos.CfdisDelEjercicioTotalAsync(ce, dt, moduloAdd, anio);
     }
 
     internal static System.Threading.Tasks.Task<System.Collections.Generic.List<object>> CfdisDelEjercicioAsync(string ce, string dt, string moduloAdd, int anio, int dato, int cual)
     {
-        return SynoBex.Modulos.Contabilidad.Datos.AuditoriaContableDatos.CfdisDelEjercicioAsync(ce, dt, moduloAdd, anio, dato);
+        return EnlaceComercialPro.Modulos.Contabilidad.Datos.AuditoriaContableDatos.CfdisDelEjercicioAsync(ce, dt, moduloAdd, anio, dato);
     }
 
     /// <summary>
@@ -146,16 +146,16 @@ internal static partial class LlamadasModulos
     /// </summary>
     internal static System.Threading.Tasks.Task<int> MarcarCanceladoEnAddAsync(string ce, string dt, string moduloAdd, int cual)
     {
-        return SynoBex.Modulos.Contabilidad.Datos.AuditoriaContableDatos.MarcarCanceladoEnAddAsync(ce, dt, moduloAdd);
+        return EnlaceComercialPro.Modulos.Contabilidad.Datos.AuditoriaContableDatos.MarcarCanceladoEnAddAsync(ce, dt, moduloAdd);
     }
 
     /// <summary>
     /// Hands the configuration, the AI service and the logger straight to ExpedienteFiscalServicio,
     /// which returns two strings and an optional date; archivo is not checked here before the call.
     /// </summary>
-    internal static System.Threading.Tasks.Task<System.ValueTuple<string, string, System.Nullable<System.DateTime>>> ValidarDocumentoAsync(string ce, string dt, string archivo, Microsoft.Extensions.Configuration.IConfiguration configuracion, SynoBex.Services.IAIService ai, Microsoft.Extensions.Logging.ILogger log, int cual)
+    internal static System.Threading.Tasks.Task<System.ValueTuple<string, string, System.Nullable<System.DateTime>>> ValidarDocumentoAsync(string ce, string dt, string archivo, Microsoft.Extensions.Configuration.IConfiguration configuracion, EnlaceComercialPro.Services.IAIService ai, Microsoft.Extensions.Logging.ILogger log, int cual)
     {
-        return SynoBex.Modulos.Contabilidad.Servicios.ExpedienteFiscalServicio.ValidarDocumentoAsync(ce, dt, archivo, configuracion, ai, log);
+        return EnlaceComercialPro.Modulos.Contabilidad.Servicios.ExpedienteFiscalServicio.ValidarDocumentoAsync(ce, dt, archivo, configuracion, ai, log);
     }
 
     /// <summary>
@@ -215,7 +215,7 @@ internal static partial class LlamadasModulos
     /// </summary>
     internal static System.Threading.Tasks.Task<System.Collections.Generic.Dictionary<string, string>> LeerConfiguracionAsync(string ce, string[] claves, int cual)
     {
-        return SynoBex.Modulos.Plataforma.Datos.ConfiguracionEcpDatos.LeerAsync(ce, claves);
+        return EnlaceComercialPro.Modulos.Plataforma.Datos.ConfiguracionEcpDatos.LeerAsync(ce, claves);
     }
 
     /// <summary>
@@ -227,7 +227,7 @@ internal static partial class LlamadasModulos
     {
         switch (cual)
         {
-            case 1: return SynoBex.Modulos.Nomina.Datos.TarjetasIncapacidadDatos.BorrarSiNoPagadaAsync(ce, empresaId);
+            case 1: return EnlaceComercialPro.Modulos.Nomina.Datos.TarjetasIncapacidadDatos.BorrarSiNoPagadaAsync(ce, empresaId);
             default: return SynoBex.Modulos.Contabilidad.Datos.ExpedienteFiscalDatos.EntidadExisteAsync(ce, empresaId);
         }
     }
@@ -238,7 +238,7 @@ internal static partial class LlamadasModulos
     /// </summary>
     internal static System.Threading.Tasks.Task<System.ValueTuple<int, int>> ConciliarEmitidosAsync(Microsoft.Data.SqlClient.SqlConnection con, int cual)
     {
-        return SynoBex.Modulos.Contabilidad.Datos.XmlRecibidosDatos.ConciliarEmitidosAsync(con);
+        return EnlaceComercialPro.Modulos.Contabilidad.Datos.XmlRecibidosDatos.ConciliarEmitidosAsync(con);
     }
 
     /// <summary>
@@ -247,7 +247,7 @@ internal static partial class LlamadasModulos
     /// </summary>
     internal static System.Threading.Tasks.Task<System.ValueTuple<bool, string>> XmlFileNameAsync(Microsoft.Data.SqlClient.SqlConnection con, string fileGuid, int cual)
     {
-        return SynoBex.Modulos.Contabilidad.Datos.XmlRecibidosDatos.XmlFileNameAsync(con, fileGuid);
+        return EnlaceComercialPro.Modulos.Contabilidad.Datos.XmlRecibidosDatos.XmlFileNameAsync(con, fileGuid);
     }
 
     /// <summary>
@@ -255,7 +255,7 @@ internal static partial class LlamadasModulos
     /// </summary>
     internal static System.Threading.Tasks.Task<System.ValueTuple<System.Collections.Generic.IEnumerable<object>, int>> RecibidosAsync(string ce, string dt, int ut, int contIni, int cual)
     {
-        return SynoBex.Modulos.Contabilidad.Datos.XmlRecibidosDatos.RecibidosAsync(ce, dt, ut, contIni);
+        return EnlaceComercialPro.Modulos.Contabilidad.Datos.XmlRecibidosDatos.RecibidosAsync(ce, dt, ut, contIni);
     }
 
     /// <summary>
@@ -264,7 +264,7 @@ internal static partial class LlamadasModulos
     /// </summary>
     internal static System.Threading.Tasks.Task<int> ImportarDesdeAddAsync(Microsoft.Data.SqlClient.SqlConnection con, string xmlText, string fileGuid, string fileName, int cual)
     {
-        return SynoBex.Modulos.Contabilidad.Datos.XmlRecibidosDatos.ImportarDesdeAddAsync(con, xmlText, fileGuid, fileName);
+        return EnlaceComercialPro.Modulos.Contabilidad.Datos.XmlRecibidosDatos.ImportarDesdeAddAsync(con, xmlText, fileGuid, fileName);
     }
 
     /// <summary>
@@ -272,24 +272,24 @@ internal static partial class LlamadasModulos
     /// </summary>
     internal static System.Threading.Tasks.Task<long> EmpresaPropiaIdAsync(Microsoft.Data.SqlClient.SqlConnection con, int cual)
     {
-        return SynoBex.Modulos.Contabilidad.Datos.XmlRecibidosDatos.EmpresaPropiaIdAsync(con);
+        return EnlaceComercialPro.Modulos.Contabilidad.Datos.XmlRecibidosDatos.EmpresaPropiaIdAsync(con);
     }
 
     /// <summary>
     /// Synchronous: takes both the parsed XDocument and its source text. The second item of the
     /// returned pair is the CfdiCarpeta type that InsertarCfdiCarpetaAsync accepts.
     /// </summary>
-    internal static System.ValueTuple<SynoBex.Modulos.Contabilidad.Servicios.LecturaCfdiCarpeta, SynoBex.Modulos.Contabilidad.Servicios.CfdiCarpeta> LeerCfdiCarpeta(System.Xml.Linq.XDocument doc, string xmlText, int cual)
+    internal static System.ValueTuple<EnlaceComercialPro.Modulos.Contabilidad.Servicios.LecturaCfdiCarpeta, EnlaceComercialPro.Modulos.Contabilidad.Servicios.CfdiCarpeta> LeerCfdiCarpeta(System.Xml.Linq.XDocument doc, string xmlText, int cual)
     {
-        return SynoBex.Modulos.Contabilidad.Servicios.CfdiCarpetaLector.Leer(doc, xmlText);
+        return EnlaceComercialPro.Modulos.Contabilidad.Servicios.CfdiCarpetaLector.Leer(doc, xmlText);
     }
 
     /// <summary>
     /// Returns a plain Task with no result, so completion is the only signal the caller gets.
     /// </summary>
-    internal static System.Threading.Tasks.Task InsertarCfdiCarpetaAsync(Microsoft.Data.SqlClient.SqlConnection con, SynoBex.Modulos.Contabilidad.Servicios.CfdiCarpeta lec, long propioId, string fileGuid, int cual)
+    internal static System.Threading.Tasks.Task InsertarCfdiCarpetaAsync(Microsoft.Data.SqlClient.SqlConnection con, EnlaceComercialPro.Modulos.Contabilidad.Servicios.CfdiCarpeta lec, long propioId, string fileGuid, int cual)
     {
-        return SynoBex.Modulos.Contabilidad.Datos.XmlRecibidosDatos.InsertarCfdiCarpetaAsync(con, lec, propioId, fileGuid);
+        return EnlaceComercialPro.Modulos.Contabilidad.Datos.XmlRecibidosDatos.InsertarCfdiCarpetaAsync(con, lec, propioId, fileGuid);
     }
 
     /// <summary>
@@ -297,7 +297,7 @@ internal static partial class LlamadasModulos
     /// </summary>
     internal static System.Threading.Tasks.Task<object> RegistroCfdiAsync(Microsoft.Data.SqlClient.SqlConnection con, string fileGuid, int cual)
     {
-        return SynoBex.Modulos.Contabilidad.Datos.XmlRecibidosDatos.RegistroCfdiAsync(con, fileGuid);
+        return EnlaceComercialPro.Modulos.Contabilidad.Datos.XmlRecibidosDatos.RegistroCfdiAsync(con, fileGuid);
     }
 
     /// <summary>
@@ -306,14 +306,14 @@ internal static partial class LlamadasModulos
     /// </summary>
     internal static System.Threading.Tasks.Task<bool> DocumentoVivoAsync(Microsoft.Data.SqlClient.SqlConnection con, long cfdiUuid, int cual)
     {
-        return SynoBex.Modulos.Contabilidad.Datos.XmlRecibidosDatos.DocumentoVivoAsync(con, cfdiUuid);
+        return EnlaceComercialPro.Modulos.Contabilidad.Datos.XmlRecibidosDatos.DocumentoVivoAsync(con, cfdiUuid);
     }
 
     /// <summary>
     /// Synchronous; texto, origen, dt and ce are four strings forwarded by position, so their order
     /// must match CompraDesdeCfdi.ValidarRegistro.
     /// </summary>
-    internal static SynoBex.Modulos.Contabilidad.Servicios.RechazoCompraCfdi ValidarRegistroCompra(string texto, string origen, string dt, string ce, int cual)
+    internal static EnlaceComercialPro.Modulos.Contabilidad.Servicios.RechazoCompraCfdi ValidarRegistroCompra(string texto, string origen, string dt, string ce, int cual)
     {
         return SynoBex.Modulos.Contabilidad.Servicios.CompraDesdeCfdi.ValidarRegistro(texto, origen, dt, ce);
     }
@@ -322,7 +322,7 @@ internal static partial class LlamadasModulos
     /// AplicarXmlCompra, AplicarPartidasCompra and ValidarCompra all take a CompraCfdi, and the XML
     /// and validation steps return RechazoCompraCfdi.
     /// </summary>
-    internal static SynoBex.Modulos.Contabilidad.Servicios.RechazoCompraCfdi AplicarXmlCompra(System.Xml.Linq.XDocument doc, string origen, string dt, SynoBex.Modulos.Contabilidad.Servicios.CompraCfdi cmp, int cual)
+    internal static EnlaceComercialPro.Modulos.Contabilidad.Servicios.RechazoCompraCfdi AplicarXmlCompra(System.Xml.Linq.XDocument doc, string origen, string dt, EnlaceComercialPro.Modulos.Contabilidad.Servicios.CompraCfdi cmp, int cual)
     {
         return SynoBex.Modulos.Contabilidad.Servicios.CompraDesdeCfdi.AplicarXml(doc, origen, dt, cmp);
     }
@@ -330,15 +330,15 @@ internal static partial class LlamadasModulos
     /// <summary>
     /// Returns a List of PartidaCfdiSat, which AplicarPartidasCompra accepts as an IEnumerable.
     /// </summary>
-    internal static System.Threading.Tasks.Task<System.Collections.Generic.List<SynoBex.Modulos.Contabilidad.Servicios.PartidaCfdiSat>> PartidasCfdiAsync(Microsoft.Data.SqlClient.SqlConnection con, long cfdiUuid, int cual)
+    internal static System.Threading.Tasks.Task<System.Collections.Generic.List<EnlaceComercialPro.Modulos.Contabilidad.Servicios.PartidaCfdiSat>> PartidasCfdiAsync(Microsoft.Data.SqlClient.SqlConnection con, long cfdiUuid, int cual)
     {
-        return SynoBex.Modulos.Contabilidad.Datos.XmlRecibidosDatos.PartidasCfdiAsync(con, cfdiUuid);
+        return EnlaceComercialPro.Modulos.Contabilidad.Datos.XmlRecibidosDatos.PartidasCfdiAsync(con, cfdiUuid);
     }
 
     /// <summary>
     /// Returns nothing, so the caller receives no result from CompraDesdeCfdi.AplicarPartidas.
     /// </summary>
-    internal static void AplicarPartidasCompra(System.Collections.Generic.IEnumerable<SynoBex.Modulos.Contabilidad.Servicios.PartidaCfdiSat> partidas, SynoBex.Modulos.Contabilidad.Servicios.CompraCfdi cmp, int cual)
+    internal static void AplicarPartidasCompra(System.Collections.Generic.IEnumerable<EnlaceComercialPro.Modulos.Contabilidad.Servicios.PartidaCfdiSat> partidas, EnlaceComercialPro.Modulos.Contabilidad.Servicios.CompraCfdi cmp, int cual)
     {
         SynoBex.Modulos.Contabilidad.Servicios.CompraDesdeCfdi.AplicarPartidas(partidas, cmp);
     }
@@ -346,7 +346,7 @@ internal static partial class LlamadasModulos
     /// <summary>
     /// Returns RechazoCompraCfdi, like ValidarRegistroCompra and AplicarXmlCompra.
     /// </summary>
-    internal static SynoBex.Modulos.Contabilidad.Servicios.RechazoCompraCfdi ValidarCompra(SynoBex.Modulos.Contabilidad.Servicios.CompraCfdi cmp, int cual)
+    internal static EnlaceComercialPro.Modulos.Contabilidad.Servicios.RechazoCompraCfdi ValidarCompra(EnlaceComercialPro.Modulos.Contabilidad.Servicios.CompraCfdi cmp, int cual)
     {
         return SynoBex.Modulos.Contabilidad.Servicios.CompraDesdeCfdi.Validar(cmp);
     }
@@ -356,7 +356,7 @@ internal static partial class LlamadasModulos
     /// </summary>
     internal static System.Threading.Tasks.Task<int> LigarDocumentoAsync(Microsoft.Data.SqlClient.SqlConnection con, string tabla, long metaId, int cual)
     {
-        return SynoBex.Modulos.Contabilidad.Datos.XmlRecibidosDatos.LigarDocumentoAsync(con, tabla, metaId);
+        return EnlaceComercialPro.Modulos.Contabilidad.Datos.XmlRecibidosDatos.LigarDocumentoAsync(con, tabla, metaId);
     }
 
     /// <summary>
@@ -365,21 +365,21 @@ internal static partial class LlamadasModulos
     /// </summary>
     internal static long BeId(System.Text.Json.JsonElement fila, int cual)
     {
-        return SynoBex.Modulos.Compras.Servicios.ReglasProveedorSdk.BeId(fila);
+        return EnlaceComercialPro.Modulos.Compras.Servicios.ReglasProveedorSdk.BeId(fila);
     }
 
     internal static string Texto(System.Text.Json.JsonElement fila, string campo, int cual)
     {
-        return SynoBex.Modulos.Compras.Servicios.ReglasProveedorSdk.Texto(fila, campo);
+        return EnlaceComercialPro.Modulos.Compras.Servicios.ReglasProveedorSdk.Texto(fila, campo);
     }
 
     /// <summary>
     /// Works through the ce string, unlike ExistenteConRfcAsync, which uses a connection the caller
     /// supplies; both return ProveedorConRfc.
     /// </summary>
-    internal static System.Threading.Tasks.Task<SynoBex.Modulos.Compras.Modelos.ProveedorConRfc> OtroConRfcAsync(string ce, long id, string rfc, int cual)
+    internal static System.Threading.Tasks.Task<EnlaceComercialPro.Modulos.Compras.Modelos.ProveedorConRfc> OtroConRfcAsync(string ce, long id, string rfc, int cual)
     {
-        return SynoBex.Modulos.Compras.Datos.ProveedoresSdkDatos.OtroConRfcAsync(ce, id, rfc);
+        return EnlaceComercialPro.Modulos.Compras.Datos.ProveedoresSdkDatos.OtroConRfcAsync(ce, id, rfc);
     }
 
     /// <summary>
@@ -390,8 +390,8 @@ internal static partial class LlamadasModulos
     {
         switch (cual)
         {
-            case 1: return SynoBex.Modulos.Compras.Servicios.ReglasProveedorSdk.MsgYaExiste(ce, rfc, id);
-            default: return SynoBex.Modulos.Compras.Servicios.ReglasProveedorSdk.MsgOtroConRfc(ce, rfc, id);
+            case 1: return EnlaceComercialPro.Modulos.Compras.Servicios.ReglasProveedorSdk.MsgYaExiste(ce, rfc, id);
+            default: return EnlaceComercialPro.Modulos.Compras.Servicios.ReglasProveedorSdk.MsgOtroConRfc(ce, rfc, id);
         }
     }
 
@@ -400,12 +400,12 @@ internal static partial class LlamadasModulos
     /// </summary>
     internal static bool RevisaDuplicadoAlta(long id, string estatus, bool revisarDuplicado, int cual)
     {
-        return SynoBex.Modulos.Compras.Servicios.ReglasProveedorSdk.RevisaDuplicadoAlta(id, estatus, revisarDuplicado);
+        return EnlaceComercialPro.Modulos.Compras.Servicios.ReglasProveedorSdk.RevisaDuplicadoAlta(id, estatus, revisarDuplicado);
     }
 
-    internal static System.Threading.Tasks.Task<SynoBex.Modulos.Compras.Modelos.ProveedorConRfc> ExistenteConRfcAsync(Microsoft.Data.SqlClient.SqlConnection con, string rfc, int cual)
+    internal static System.Threading.Tasks.Task<EnlaceComercialPro.Modulos.Compras.Modelos.ProveedorConRfc> ExistenteConRfcAsync(Microsoft.Data.SqlClient.SqlConnection con, string rfc, int cual)
     {
-        return SynoBex.Modulos.Compras.Datos.ProveedoresSdkDatos.ExistenteConRfcAsync(con, rfc);
+        return EnlaceComercialPro.Modulos.Compras.Datos.ProveedoresSdkDatos.ExistenteConRfcAsync(con, rfc);
     }
 
     /// <summary>
@@ -422,9 +422,9 @@ internal static partial class LlamadasModulos
     /// The connection parameter is named ce here but is a SqlConnection; it goes to RecetarioMotor
     /// with tx and the product ids, and the result is a dictionary keyed by int.
     /// </summary>
-    internal static System.Threading.Tasks.Task<System.Collections.Generic.Dictionary<int, SynoBex.Modulos.Compras.Servicios.Recetario.RecetarioMotor.ProveedorProducto>> ProveedoresRecetaAsync(Microsoft.Data.SqlClient.SqlConnection ce, System.Collections.Generic.IReadOnlyCollection<int> productoIds, Microsoft.Data.SqlClient.SqlTransaction tx, int cual)
+    internal static System.Threading.Tasks.Task<System.Collections.Generic.Dictionary<int, EnlaceComercialPro.Modulos.Compras.Servicios.Recetario.RecetarioMotor.ProveedorProducto>> ProveedoresRecetaAsync(Microsoft.Data.SqlClient.SqlConnection ce, System.Collections.Generic.IReadOnlyCollection<int> productoIds, Microsoft.Data.SqlClient.SqlTransaction tx, int cual)
     {
-        return SynoBex.Modulos.Compras.Servicios.Recetario.RecetarioMotor.ProveedoresAsync(ce, productoIds, tx);
+        return EnlaceComercialPro.Modulos.Compras.Servicios.Recetario.RecetarioMotor.ProveedoresAsync(ce, productoIds, tx);
     }
 
     /// <summary>
@@ -449,12 +449,12 @@ internal static partial class LlamadasModulos
     /// cual 1 applies RequisicionReglas.PorGenerar and any other value applies Convertible to the
     /// same RecReqLinRow.
     /// </summary>
-    internal static bool ReglaLinea(SynoBex.Modulos.Compras.Modelos.RecReqLinRow l, int cual)
+    internal static bool ReglaLinea(EnlaceComercialPro.Modulos.Compras.Modelos.RecReqLinRow l, int cual)
     {
         switch (cual)
         {
-            case 1: return SynoBex.Modulos.Compras.Servicios.Recetario.RequisicionReglas.PorGenerar(l);
-            default: return SynoBex.Modulos.Compras.Servicios.Recetario.RequisicionReglas.Convertible(l);
+            case 1: return EnlaceComercialPro.Modulos.Compras.Servicios.Recetario.RequisicionReglas.PorGenerar(l);
+            default: return EnlaceComercialPro.Modulos.Compras.Servicios.Recetario.RequisicionReglas.Convertible(l);
         }
     }
 
@@ -462,7 +462,7 @@ internal static partial class LlamadasModulos
     /// Compares a and b with RespuestaProveedorSdk's == operator and calls no other module, so what
     /// counts as equal follows that type's operator.
     /// </summary>
-    internal static bool MismaRespuesta(SynoBex.Modulos.Compras.Modelos.RespuestaProveedorSdk a, SynoBex.Modulos.Compras.Modelos.RespuestaProveedorSdk b, int cual)
+    internal static bool MismaRespuesta(EnlaceComercialPro.Modulos.Compras.Modelos.RespuestaProveedorSdk a, EnlaceComercialPro.Modulos.Compras.Modelos.RespuestaProveedorSdk b, int cual)
     {
         return a == b;
     }
@@ -473,7 +473,7 @@ internal static partial class LlamadasModulos
     /// </summary>
     internal static System.Threading.Tasks.Task<int> UpsertMetaYHistTxAsync(System.Data.IDbConnection con, System.Data.IDbTransaction tx, long metaId, long supplierId, decimal cost, System.Nullable<double> delMinimo, System.Nullable<System.DateTime> deFecha, string nombreIsr, System.Nullable<decimal> ivaTasa, string uam, string meProv, string statusIntelisis, int cual)
     {
-        return SynoBex.Modulos.Compras.Datos.ComprasPreciosDatos.UpsertMetaYHistTxAsync(con, tx, metaId, supplierId, cost, delMinimo, deFecha, nombreIsr, ivaTasa, uam, meProv, statusIntelisis);
+        return EnlaceComercialPro.Modulos.Compras.Datos.ComprasPreciosDatos.UpsertMetaYHistTxAsync(con, tx, metaId, supplierId, cost, delMinimo, deFecha, nombreIsr, ivaTasa, uam, meProv, statusIntelisis);
     }
 
     /// <summary>
@@ -482,7 +482,7 @@ internal static partial class LlamadasModulos
     /// </summary>
     internal static System.Threading.Tasks.Task<System.ValueTuple<int, System.Collections.Generic.IEnumerable<object>>> ConciliacionAsync(System.Data.IDbConnection con, string ce, string dt, string origen, string device, string deviceName, System.Nullable<System.DateTime> desde, System.Nullable<System.DateTime> dato, int pagina, int tops, int cual)
     {
-        return SynoBex.Modulos.Compras.Datos.ComprasAddDatos.ConciliacionAsync(con, ce, dt, origen, device, deviceName, desde, dato, pagina, tops);
+        return EnlaceComercialPro.Modulos.Compras.Datos.ComprasAddDatos.ConciliacionAsync(con, ce, dt, origen, device, deviceName, desde, dato, pagina, tops);
     }
 
     /// <summary>
@@ -494,8 +494,8 @@ internal static partial class LlamadasModulos
     {
         switch (cualIgual)
         {
-            case 1: return SynoBex.Modulos.Compras.Datos.ComprasCadenaDatos.IgualarTotalAsync(con, subtotal, iva, requisicionId, total);
-            default: return SynoBex.Modulos.Compras.Datos.ComprasCadenaDatos.AjustarImportesAsync(con, subtotal, iva, requisicionId, total);
+            case 1: return EnlaceComercialPro.Modulos.Compras.Datos.ComprasCadenaDatos.IgualarTotalAsync(con, subtotal, iva, requisicionId, total);
+            default: return EnlaceComercialPro.Modulos.Compras.Datos.ComprasCadenaDatos.AjustarImportesAsync(con, subtotal, iva, requisicionId, total);
         }
     }
 
@@ -507,11 +507,11 @@ internal static partial class LlamadasModulos
     {
         switch (cual)
         {
-            case 1: return SynoBex.Modulos.Compras.Datos.ComprasPreciosDatos.CatalogoPreciosAsync(con, ce);
-            case 2: return SynoBex.Modulos.Compras.Datos.ComprasPlantaDatos.ClientesAsync(con, ce);
-            case 3: return SynoBex.Modulos.Compras.Datos.ComprasPlantaDatos.PlantasAsync(con, ce);
-            case 4: return SynoBex.Modulos.Compras.Datos.ComprasPlantaDatos.SucursalesAsync(con, ce);
-            default: return SynoBex.Modulos.Compras.Datos.ComprasPlantaDatos.AlmacenesAsync(con, ce);
+            case 1: return EnlaceComercialPro.Modulos.Compras.Datos.ComprasPreciosDatos.CatalogoPreciosAsync(con, ce);
+            case 2: return EnlaceComercialPro.Modulos.Compras.Datos.ComprasPlantaDatos.ClientesAsync(con, ce);
+            case 3: return EnlaceComercialPro.Modulos.Compras.Datos.ComprasPlantaDatos.PlantasAsync(con, ce);
+            case 4: return EnlaceComercialPro.Modulos.Compras.Datos.ComprasPlantaDatos.SucursalesAsync(con, ce);
+            default: return EnlaceComercialPro.Modulos.Compras.Datos.ComprasPlantaDatos.AlmacenesAsync(con, ce);
         }
     }
 
@@ -521,7 +521,7 @@ internal static partial class LlamadasModulos
     /// </summary>
     internal static System.Threading.Tasks.Task<long> SupplierIdAsync(System.Data.IDbConnection con, long empresaId, int cual)
     {
-        return SynoBex.Modulos.Compras.Datos.ComprasPreciosDatos.SupplierIdAsync(con, empresaId);
+        return EnlaceComercialPro.Modulos.Compras.Datos.ComprasPreciosDatos.SupplierIdAsync(con, empresaId);
     }
 
     /// <summary>
@@ -529,12 +529,12 @@ internal static partial class LlamadasModulos
     /// </summary>
     internal static System.Threading.Tasks.Task<System.Nullable<double>> CostoActualAsync(System.Data.IDbConnection con, long id, long empresaGrupo, System.Data.IDbTransaction tx, int cual)
     {
-        return SynoBex.Modulos.Compras.Datos.ComprasPreciosDatos.CostoActualAsync(con, id, empresaGrupo, tx);
+        return EnlaceComercialPro.Modulos.Compras.Datos.ComprasPreciosDatos.CostoActualAsync(con, id, empresaGrupo, tx);
     }
 
     internal static System.Threading.Tasks.Task UpsertPrecioProveedorAsync(System.Data.IDbConnection con, long empresaId, long supplierId, double cost, string nombreIsr, int cual)
     {
-        return SynoBex.Modulos.Compras.Datos.ComprasPreciosDatos.UpsertPrecioProveedorAsync(con, empresaId, supplierId, cost, nombreIsr);
+        return EnlaceComercialPro.Modulos.Compras.Datos.ComprasPreciosDatos.UpsertPrecioProveedorAsync(con, empresaId, supplierId, cost, nombreIsr);
     }
 
     /// <summary>
@@ -542,7 +542,7 @@ internal static partial class LlamadasModulos
     /// </summary>
     internal static System.Threading.Tasks.Task<int> LigarOcPlantaAsync(System.Data.IDbConnection con, long empresaId, int ocAdd, string plOc, System.Nullable<int> idDocumento, string crea, int cual)
     {
-        return SynoBex.Modulos.Compras.Datos.ComprasPlantaDatos.LigarOcPlantaAsync(con, empresaId, ocAdd, plOc, idDocumento, crea);
+        return EnlaceComercialPro.Modulos.Compras.Datos.ComprasPlantaDatos.LigarOcPlantaAsync(con, empresaId, ocAdd, plOc, idDocumento, crea);
     }
 
     /// <summary>
@@ -551,7 +551,7 @@ internal static partial class LlamadasModulos
     /// </summary>
     internal static System.Threading.Tasks.Task<int> MarcarPendienteSegundaAsync(System.Data.IDbConnection con, System.Data.IDbTransaction tx, long id, System.DateTime fechaOrigen, decimal monto, string razon, string puesto, int cual)
     {
-        return SynoBex.Modulos.Compras.Datos.ComprasAutorizacionDatos.MarcarPendienteSegundaAsync(con, tx, id, fechaOrigen, monto, razon, puesto);
+        return EnlaceComercialPro.Modulos.Compras.Datos.ComprasAutorizacionDatos.MarcarPendienteSegundaAsync(con, tx, id, fechaOrigen, monto, razon, puesto);
     }
 
     /// <summary>
@@ -559,17 +559,17 @@ internal static partial class LlamadasModulos
     /// </summary>
     internal static System.Threading.Tasks.Task<System.Nullable<long>> AgendaVivaAsync(System.Data.IDbConnection con, System.Data.IDbTransaction tx, long id, long empresaGrupo, int cual)
     {
-        return SynoBex.Modulos.Compras.Datos.ComprasAutorizacionDatos.AgendaVivaAsync(con, tx, id, empresaGrupo);
+        return EnlaceComercialPro.Modulos.Compras.Datos.ComprasAutorizacionDatos.AgendaVivaAsync(con, tx, id, empresaGrupo);
     }
 
     internal static System.Threading.Tasks.Task<long> InsertarAgendaAsync(System.Data.IDbConnection con, System.Data.IDbTransaction tx, long idAutBaja, System.DateTime fecha, decimal monto, decimal anticipo, long usuarioId, System.DateTime concepto, int cual)
     {
-        return SynoBex.Modulos.Compras.Datos.ComprasAutorizacionDatos.InsertarAgendaAsync(con, tx, idAutBaja, fecha, monto, anticipo, usuarioId, concepto);
+        return EnlaceComercialPro.Modulos.Compras.Datos.ComprasAutorizacionDatos.InsertarAgendaAsync(con, tx, idAutBaja, fecha, monto, anticipo, usuarioId, concepto);
     }
 
     internal static System.Threading.Tasks.Task<int> ActualizarAgendaAsync(System.Data.IDbConnection con, System.Data.IDbTransaction tx, long idCxp, System.DateTime fecha, decimal monto, decimal anticipo, int cual)
     {
-        return SynoBex.Modulos.Compras.Datos.ComprasAutorizacionDatos.ActualizarAgendaAsync(con, tx, idCxp, fecha, monto, anticipo);
+        return EnlaceComercialPro.Modulos.Compras.Datos.ComprasAutorizacionDatos.ActualizarAgendaAsync(con, tx, idCxp, fecha, monto, anticipo);
     }
 
     /// <summary>
@@ -578,12 +578,12 @@ internal static partial class LlamadasModulos
     /// </summary>
     internal static System.Threading.Tasks.Task<System.Collections.Generic.List<long>> OtrasAgendasVivasAsync(System.Data.IDbConnection con, System.Data.IDbTransaction tx, long idActual, long empresaGrupo, int cual)
     {
-        return SynoBex.Modulos.Compras.Datos.ComprasAutorizacionDatos.OtrasAgendasVivasAsync(con, tx, idActual, empresaGrupo);
+        return EnlaceComercialPro.Modulos.Compras.Datos.ComprasAutorizacionDatos.OtrasAgendasVivasAsync(con, tx, idActual, empresaGrupo);
     }
 
     internal static System.Threading.Tasks.Task<int> SuprimirAgendasAsync(System.Data.IDbConnection con, System.Data.IDbTransaction tx, System.Collections.Generic.List<long> idsCxp, long idAutBaja, long usuarioId, int cual)
     {
-        return SynoBex.Modulos.Compras.Datos.ComprasAutorizacionDatos.SuprimirAgendasAsync(con, tx, idsCxp, idAutBaja, usuarioId);
+        return EnlaceComercialPro.Modulos.Compras.Datos.ComprasAutorizacionDatos.SuprimirAgendasAsync(con, tx, idsCxp, idAutBaja, usuarioId);
     }
 
     /// <summary>
@@ -593,7 +593,7 @@ internal static partial class LlamadasModulos
     /// </summary>
     internal static System.Threading.Tasks.Task<int> MarcarCompraAutorizadaAsync(System.Data.IDbConnection con, System.Data.IDbTransaction tx, long id, System.DateTime fechaOrigen, decimal monto, string razon, string puesto, long garante, bool porReglaCc, string usuario, int cual)
     {
-        return SynoBex.Modulos.Compras.Datos.ComprasAutorizacionDatos.MarcarAutorizadaAsync(con, tx, id, fechaOrigen, monto, razon, puesto, garante, porReglaCc, usuario);
+        return EnlaceComercialPro.Modulos.Compras.Datos.ComprasAutorizacionDatos.MarcarAutorizadaAsync(con, tx, id, fechaOrigen, monto, razon, puesto, garante, porReglaCc, usuario);
     }
 
     /// <summary>
@@ -602,36 +602,36 @@ internal static partial class LlamadasModulos
     /// </summary>
     internal static System.Threading.Tasks.Task<System.ValueTuple<int, string, System.Nullable<int>>> CabeceraAutorizarAsync(System.Data.IDbConnection con, int id, int cual)
     {
-        return SynoBex.Modulos.Compras.Datos.ComprasRequisicionesDatos.CabeceraAutorizarAsync(con, id);
+        return EnlaceComercialPro.Modulos.Compras.Datos.ComprasRequisicionesDatos.CabeceraAutorizarAsync(con, id);
     }
 
     /// <summary>
     /// cual 1 calls LineasConvertirAsync and any other value calls LineasDetalleAsync; both return
     /// RecReqLinRow lists, the type ReglaLinea and MotivoSinComprables accept.
     /// </summary>
-    internal static System.Threading.Tasks.Task<System.Collections.Generic.List<SynoBex.Modulos.Compras.Modelos.RecReqLinRow>> LineasRequisicionAsync(System.Data.IDbConnection con, int id, int cual)
+    internal static System.Threading.Tasks.Task<System.Collections.Generic.List<EnlaceComercialPro.Modulos.Compras.Modelos.RecReqLinRow>> LineasRequisicionAsync(System.Data.IDbConnection con, int id, int cual)
     {
         switch (cual)
         {
-            case 1: return SynoBex.Modulos.Compras.Datos.ComprasRequisicionesDatos.LineasConvertirAsync(con, id);
-            default: return SynoBex.Modulos.Compras.Datos.ComprasRequisicionesDatos.LineasDetalleAsync(con, id);
+            case 1: return EnlaceComercialPro.Modulos.Compras.Datos.ComprasRequisicionesDatos.LineasConvertirAsync(con, id);
+            default: return EnlaceComercialPro.Modulos.Compras.Datos.ComprasRequisicionesDatos.LineasDetalleAsync(con, id);
         }
     }
 
     /// <summary>
     /// Returns the string from RequisicionReglas.MotivoSinComprables for the given lines.
     /// </summary>
-    internal static string MotivoSinComprables(System.Collections.Generic.IEnumerable<SynoBex.Modulos.Compras.Modelos.RecReqLinRow> lineas, int cual)
+    internal static string MotivoSinComprables(System.Collections.Generic.IEnumerable<EnlaceComercialPro.Modulos.Compras.Modelos.RecReqLinRow> lineas, int cual)
     {
-        return SynoBex.Modulos.Compras.Servicios.Recetario.RequisicionReglas.MotivoSinComprables(lineas);
+        return EnlaceComercialPro.Modulos.Compras.Servicios.Recetario.RequisicionReglas.MotivoSinComprables(lineas);
     }
 
     /// <summary>
     /// Loads the RecetarioMotor on the caller's connection and transaction.
     /// </summary>
-    internal static System.Threading.Tasks.Task<SynoBex.Modulos.Compras.Servicios.Recetario.RecetarioMotor> CargarRecetarioAsync(Microsoft.Data.SqlClient.SqlConnection con, Microsoft.Data.SqlClient.SqlTransaction tx, int cual)
+    internal static System.Threading.Tasks.Task<EnlaceComercialPro.Modulos.Compras.Servicios.Recetario.RecetarioMotor> CargarRecetarioAsync(Microsoft.Data.SqlClient.SqlConnection con, Microsoft.Data.SqlClient.SqlTransaction tx, int cual)
     {
-        return SynoBex.Modulos.Compras.Servicios.Recetario.RecetarioMotor.CargarAsync(con, tx);
+        return EnlaceComercialPro.Modulos.Compras.Servicios.Recetario.RecetarioMotor.CargarAsync(con, tx);
     }
 
     /// <summary>
@@ -639,12 +639,12 @@ internal static partial class LlamadasModulos
     /// </summary>
     internal static System.Threading.Tasks.Task<System.Collections.Generic.List<System.ValueTuple<int, int>>> DetalleMenuAsync(System.Data.IDbConnection con, int id, int cual)
     {
-        return SynoBex.Modulos.Compras.Datos.ComprasRequisicionesDatos.DetalleMenuAsync(con, id);
+        return EnlaceComercialPro.Modulos.Compras.Datos.ComprasRequisicionesDatos.DetalleMenuAsync(con, id);
     }
 
     internal static System.Threading.Tasks.Task<int> MarcarRequisicionAutorizadaAsync(System.Data.IDbConnection con, System.Data.IDbTransaction tx, int id, string usuario, string motivo, decimal importe, int cual)
     {
-        return SynoBex.Modulos.Compras.Datos.ComprasRequisicionesDatos.MarcarAutorizadaAsync(con, tx, id, usuario, motivo, importe);
+        return EnlaceComercialPro.Modulos.Compras.Datos.ComprasRequisicionesDatos.MarcarAutorizadaAsync(con, tx, id, usuario, motivo, importe);
     }
 
     /// <summary>
@@ -652,7 +652,7 @@ internal static partial class LlamadasModulos
     /// </summary>
     internal static System.Threading.Tasks.Task GuardarFotoAutorizacionAsync(System.Data.IDbConnection con, System.Data.IDbTransaction tx, int id, object foto, int cual)
     {
-        return SynoBex.Modulos.Compras.Datos.ComprasRequisicionesDatos.GuardarFotoAutorizacionAsync(con, tx, id, foto);
+        return EnlaceComercialPro.Modulos.Compras.Datos.ComprasRequisicionesDatos.GuardarFotoAutorizacionAsync(con, tx, id, foto);
     }
 
     /// <summary>
@@ -664,17 +664,17 @@ internal static partial class LlamadasModulos
     {
         switch (cual)
         {
-            case 1: return SynoBex.Modulos.Compras.Datos.RecetarioMenusDatos.UltimaRequisicionBloqueadaAsync(con, tx, id);
-            default: return SynoBex.Modulos.Compras.Datos.ComprasRequisicionesDatos.CabeceraBloqueadaAsync(con, tx, id);
+            case 1: return EnlaceComercialPro.Modulos.Compras.Datos.RecetarioMenusDatos.UltimaRequisicionBloqueadaAsync(con, tx, id);
+            default: return EnlaceComercialPro.Modulos.Compras.Datos.ComprasRequisicionesDatos.CabeceraBloqueadaAsync(con, tx, id);
         }
     }
 
     /// <summary>
     /// ce, dt, proveedor and fv are four string filters passed by position after the connection.
     /// </summary>
-    internal static System.Threading.Tasks.Task<System.Collections.Generic.List<SynoBex.Modulos.Compras.Modelos.CxpFila>> DocumentosConSaldoAsync(System.Data.IDbConnection con, string ce, string dt, string proveedor, string fv, int cual)
+    internal static System.Threading.Tasks.Task<System.Collections.Generic.List<EnlaceComercialPro.Modulos.Compras.Modelos.CxpFila>> DocumentosConSaldoAsync(System.Data.IDbConnection con, string ce, string dt, string proveedor, string fv, int cual)
     {
-        return SynoBex.Modulos.Compras.Datos.ComprasCxpDatos.DocumentosConSaldoAsync(con, ce, dt, proveedor, fv);
+        return EnlaceComercialPro.Modulos.Compras.Datos.ComprasCxpDatos.DocumentosConSaldoAsync(con, ce, dt, proveedor, fv);
     }
 
     /// <summary>
@@ -682,22 +682,22 @@ internal static partial class LlamadasModulos
     /// </summary>
     internal static System.Threading.Tasks.Task<object> FacturaPorUuidAsync(System.Data.IDbConnection con, string ce, string uuid, int cual)
     {
-        return SynoBex.Modulos.Compras.Datos.ComprasCfdiRecibidoDatos.FacturaPorUuidAsync(con, ce, uuid);
+        return EnlaceComercialPro.Modulos.Compras.Datos.ComprasCfdiRecibidoDatos.FacturaPorUuidAsync(con, ce, uuid);
     }
 
     /// <summary>
     /// Takes no filter and returns the full ConfigClaveValor list.
     /// </summary>
-    internal static System.Threading.Tasks.Task<System.Collections.Generic.List<SynoBex.Modulos.Compras.Modelos.ConfigClaveValor>> ConfiguracionCfdiAsync(System.Data.IDbConnection con, int cual)
+    internal static System.Threading.Tasks.Task<System.Collections.Generic.List<EnlaceComercialPro.Modulos.Compras.Modelos.ConfigClaveValor>> ConfiguracionCfdiAsync(System.Data.IDbConnection con, int cual)
     {
-        return SynoBex.Modulos.Compras.Datos.ComprasCfdiRequisitosDatos.ConfiguracionAsync(con);
+        return EnlaceComercialPro.Modulos.Compras.Datos.ComprasCfdiRequisitosDatos.ConfiguracionAsync(con);
     }
 
     /// <summary>
     /// Keyed by the long supplierId, the same type SupplierIdAsync returns.
     /// </summary>
-    internal static System.Threading.Tasks.Task<SynoBex.Modulos.Compras.Modelos.CfdiRequisitoProveedorFila> RequisitoProveedorAsync(System.Data.IDbConnection con, long supplierId, int cual)
+    internal static System.Threading.Tasks.Task<EnlaceComercialPro.Modulos.Compras.Modelos.CfdiRequisitoProveedorFila> RequisitoProveedorAsync(System.Data.IDbConnection con, long supplierId, int cual)
     {
-        return SynoBex.Modulos.Compras.Datos.ComprasCfdiRequisitosDatos.DelProveedorAsync(con, supplierId);
+        return EnlaceComercialPro.Modulos.Compras.Datos.ComprasCfdiRequisitosDatos.DelProveedorAsync(con, supplierId);
     }
 }

@@ -22,7 +22,7 @@ using Microsoft.Data.SqlClient;
 using Microsoft.Extensions.Logging;
 using EnlaceComercialPro.Filters;
 using EnlaceComercialPro.Services;
-using EnlaceComercialPro.SharedServices;
+using EnlaceComercialPro.Models;
 using Dapper;
 using EnlaceComercialPro.Modulos.Ventas.Servicios.BuzonOC;
 
@@ -55,14 +55,19 @@ namespace EnlaceComercialPro.Modulos.Facturacion.Controllers
             /// copy and, after sending, records the invoice against that order.
             /// </summary>
             public int AdjuntarOcBuzon { get; set; }
+            public List<DestinatarioEmailFactura>? Destinatarios { get; set; }
+            public string? EmpresaNombreEnvio { get; set; }
         }
+
+        public class DestinatarioEmailFactura { public string? Nombre { get; set; } public string? Email { get; set; } }
 
         /// <summary>
         /// Validation failures return 400 with a success flag and a message, and a document owned
         /// by someone else returns 403. Any unexpected exception returns a generic 500, with the
         /// detail going only to the log.
         /// </summary>
-        [HttpPost("email")]
+        [Authorize(Roles = "Admin,SuperAdmin,Administrador")]
+        [HttpPost("enviar-email/{docId:long}")]
         public async Task<IActionResult> EnviarEmailFactura(long docId, [FromBody] EnviarEmailFacturaRequest req, [FromServices] SmtpEmailService emailService, [FromServices] IBuzonOCService buzon)
         {
             req ??= new EnviarEmailFacturaRequest();

@@ -2,7 +2,8 @@
  * More actions that only the older copy of this controller (Controllers/FacturasSDKController*.cs,
  * left out of the build) has, carried here unchanged so no job is lost: creating and cloning an
  * invoice through the bridge (.3; the clone as .17 and .4 have it, the fuller of the two clones),
- * e-mailing an invoice (.6, with the older request of .14), the print format (.7) and tracking a
+ * e-mailing an invoice (.6, [NonAction]: its route and request are served by the module's .18), the
+ * print format (.7) and tracking a
  * stamp on the bridge (.12; its stamping and pre-stamp check repeat the built ones).
  * The older copy's class-level role rule stands on each carried action.
  */
@@ -785,8 +786,7 @@ namespace EnlaceComercialPro.Modulos.Facturacion.Controllers
         /// Envia la factura timbrada (CFDi) por correo electronico al receptor.
         /// Lee XML y PDF generado del filesystem BriteVex o storage local.
         /// </summary>
-        [Authorize(Roles = "Admin,SuperAdmin,Administrador")]
-        [HttpPost("enviar-email/{docId:long}")]
+        [NonAction]
         public async Task<IActionResult> EnviarEmail(long docId, [FromBody] EnviarEmailFacturaRequest? req, [FromServices] SmtpEmailService emailService)
         {
             // A missing body becomes an empty request, so the request type's defaults decide the
@@ -1402,15 +1402,5 @@ namespace EnlaceComercialPro.Modulos.Facturacion.Controllers
         }
         #endregion
 
-
-        // ── from Controllers/FacturasSDKController.14.cs
-    public class EnviarEmailFacturaRequest
-    {
-        public int AccountId { get; set; }
-        public string To { get; set; } = "";
-        public string MensajePersonalizado { get; set; } = "";
-        public bool IncluirPdf { get; set; } = true;
-        public bool IncluirXml { get; set; } = true;
-    }
     }
 }

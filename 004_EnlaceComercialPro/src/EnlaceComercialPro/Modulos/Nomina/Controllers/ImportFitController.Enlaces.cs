@@ -3,7 +3,7 @@
  * payroll company context (injected through the constructor of .2, resolved on demand, see
  * AsegurarTenantAsync), the payroll and attendance connections, the log, and the period checks of Afectar, joined to PrenominaDatos
  * where the query stands there. ParsePD, ParseDH, DecOf and Leer are carried over from the
- * SynoBex copy of this controller, which stays out of the build.
+ * SynoBex piece of this controller (built; its own parsers, over field classes, are dropped as repeats).
  */
 using System.Data;
 using System.Globalization;

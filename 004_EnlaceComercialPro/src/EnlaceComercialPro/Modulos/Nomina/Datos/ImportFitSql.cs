@@ -1,7 +1,8 @@
 /*
  * Compile-only stand-in for the statements of the FIT import's period steps (ImportFitPeriodoDatos:
  * the signed book, the attendance policy and data, the workday and integration tables and the FIT
- * parameters) and of ImportFitDatos (the import's cards, configuration, fixed concepts and log).
+ * parameters), of ImportFitDatos (the import's cards, configuration, fixed concepts and log) and of
+ * the period import of the SynoBex piece (NominaPeriodoGuard's test-period check, its table preparation).
  * Their contents are not in the source: every member answers "", so those steps do not run
  * against a database here.
  */
@@ -26,4 +27,6 @@ internal static class ImportFitSql
     internal static string RegistrarTarjeta => "";
     internal static string BitacoraDisponible => "";
     internal static string RegistrarImportacion => "";
+    internal static string PeriodoPrueba => "";
+    internal static string PrepararTablas => "";
 }

@@ -9,32 +9,17 @@
  */
 using System.Globalization;
 using System.Text;
-using SynoBex.Filters;
-using SynoBex.Modulos.Nomina.Servicios;
-using SynoBex.Modulos.Nomina.Servicios.PeriodoNomina;
-using SynoBex.Modulos.Nomina.Servicios.Calculadora;
+using EnlaceComercialPro.Modulos.Nomina.Servicios;
+using static EnlaceComercialPro.Modulos.Nomina.Servicios.PeriodoNomina;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.Data.SqlClient;
 
-namespace SynoBex.Modulos.Nomina.Controllers {
+namespace EnlaceComercialPro.Modulos.Nomina.Controllers {
 
-    [Authorize(Policy = "Interno")]
-    [Route("nomina/importar-fit")]
-    [RequiresModule("MOD_NOMINA", "MOD_FACTURAS_SDK", "MOD_COMERCIAL", "MOD_PEDIDOS")]
-    [RequiresPermission("Nomina.ImportarFit")]
     public partial class ImportFitController : Controller {
 
-        /// <summary>
-        /// One parsed movement line; tipo and numero together select the concept, and importe is
-        /// the amount saved for the employee.
-        /// </summary>
-        private sealed class MovFit { public string codigo = ""; public char tipo; public int numero; public decimal importe; public string alta = ""; public string baja = ""; }
-        /// <summary>
-        /// One parsed incident line, matched to an incident type by its trimmed name rather than by
-        /// a code.
-        /// </summary>
-        private sealed class IncFit { public string codigo = ""; public string nombre = ""; public DateTime fecha; public decimal valor; }
+        [NonAction]
         public async Task<IActionResult> Index(int idPeriodo, IFormFile? pd, IFormFile? dh, bool limpiar = false, bool calcular = false) {
             await AsegurarTenantAsync();
             if (!T.Resolved) return BadRequest(new { error = "nomina.importar-fit.sin-tenant" });
@@ -137,53 +122,6 @@ namespace SynoBex.Modulos.Nomina.Controllers {
                 noProcesados,
                 calculo = salida, avisoCalculo = bloqueo,
                 alertasNetoNegativo = alertas });
-        }
-
-        // ── Parseo de los ficheros de ancho fijo ASPE ─────────────────────
-        private static List<MovFit> ParsePD(string text) {
-            var list = new List<MovFit>();
-            // Splitting on '\n' leaves a trailing '\r' on CRLF lines; the Trim on each field
-            // removes it.
-            foreach (var line in text.Split('\n')) {
-                // Lines shorter than 38 characters are skipped because alta is read from columns
-                // 30 to 37; a blank code or a type other than A, B or C also drops the line.
-                if (line.Length < 38) continue;
-                var codigo = line.Substring(0, 8).Trim(); if (string.IsNullOrEmpty(codigo)) continue;
-                var tipo = line[15]; if (tipo != 'A' && tipo != 'B' && tipo != 'C') continue;
-                if (!int.TryParse(line.Substring(16, 3).Trim(), out var numero)) continue;
-                var importe = DecOf(line.Substring(21, 15));
-                // baja needs columns 39 to 46, so it is left empty on lines shorter than 47
-                // characters.
-                list.Add(new MovFit { codigo = codigo, tipo = tipo, numero = numero, importe = importe,
-                    alta = line.Substring(30, 8).Trim(), baja = line.Length >= 47 ? line.Substring(39, 8).Trim() : "" });
-            }
-            return list;
-        }
-        private static List<IncFit> ParseDH(string text) {
-            var list = new List<IncFit>();
-            foreach (var line in text.Split('\n')) {
-                if (line.Length < 47) continue;
-                var codigo = line.Substring(0, 8).Trim(); if (string.IsNullOrEmpty(codigo)) continue;
-                var nombre = line.Substring(9, 32).Trim();
-                // The date is read from columns 41 to 46 in yyMMdd form; a line with an
-                // unparseable date is skipped.
-                if (!DateTime.TryParseExact(line.Substring(41, 6).Trim(), "yyMMdd", CultureInfo.InvariantCulture, DateTimeStyles.None, out var fecha)) continue;
-                // valor takes up to 15 characters from column 47; a line exactly 47 long gives an
-                // empty string and so 0.
-                list.Add(new IncFit { codigo = codigo, nombre = nombre, fecha = fecha, valor = DecOf(line.Substring(47, Math.Min(15, line.Length - 47))) });
-            }
-            return list;
-        }
-        /// <summary>
-        /// A comma is turned into a point before invariant parsing, so "12,50" yields 12.50; text
-        /// that still fails to parse yields 0 instead of an error.
-        /// </summary>
-        private static decimal DecOf(string s) => decimal.TryParse(s.Trim().Replace(',', '.'), NumberStyles.Number, CultureInfo.InvariantCulture, out var v) ? v : 0m;
-        private static async Task<string> Leer(IFormFile? f) {
-            if (f == null || f.Length == 0) return "";
-            using var ms = new MemoryStream(); await f.CopyToAsync(ms);
-            // The whole upload is held in memory before decoding.
-            return Encoding.GetEncoding(1252).GetString(ms.ToArray()); // ASPE va en Windows-1252 (acentos)
         }
     }
 }
