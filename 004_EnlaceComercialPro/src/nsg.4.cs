@@ -80,13 +80,6 @@ internal static partial class nsg
     internal static System.Diagnostics.Process dibw(int a) => a switch { 0 => System.Diagnostics.Process.GetCurrentProcess(), _ => System.Diagnostics.Process.GetCurrentProcess() };
 
     /// <summary>
-    /// Releases a monitor on the object; the calling thread must already own it through
-    /// Monitor.Enter or lock, or a SynchronizationLockException is thrown, and each Exit must match
-    /// one Enter.
-    /// </summary>
-    internal static void dibx(object a, int b) { switch (b) { case 0: System.Threading.Monitor.Exit(a); break; default: System.Threading.Monitor.Exit(a); break; } }
-
-    /// <summary>
     /// Selector 0 and unlisted values give the pointer size, 8 in a 64-bit process and 4 in a
     /// 32-bit one. Selector 3 varies with the calling thread and 4 with the machine, while the
     /// others return app values.
@@ -123,13 +116,6 @@ internal static partial class nsg
     internal static System.IO.DirectoryInfo dicd(string a, int b) => b switch { 0 => System.IO.Directory.CreateDirectory(a), _ => System.IO.Directory.CreateDirectory(a) };
 
     /// <summary>
-    /// Units by selector: 0 and unlisted are seconds, 1 minutes, 2 milliseconds, 3 hours and 4
-    /// days. For example, 90 with selector 1 is one hour thirty minutes, but with selector 0 only a
-    /// minute and a half.
-    /// </summary>
-    internal static System.TimeSpan dice(double a, int b) => b switch { 0 => System.TimeSpan.FromSeconds(a), 1 => System.TimeSpan.FromMinutes(a), 2 => System.TimeSpan.FromMilliseconds(a), 3 => System.TimeSpan.FromHours(a), 4 => System.TimeSpan.FromDays(a), _ => System.TimeSpan.FromSeconds(a) };
-
-    /// <summary>
     /// Encodings of the same bytes differ: for {0x0A, 0xFF}, selector 1 gives "Cv8=", 2 gives
     /// "0AFF" in uppercase with no separators, and 3 gives "0A-FF" with dashes. Selector 6 gives
     /// Base32 text, the remaining selectors pass the bytes to app routines, and unlisted values
@@ -137,26 +123,11 @@ internal static partial class nsg
     /// </summary>
     internal static string dicf(byte[] a, int b) => b switch { 0 => BytesTexto.Convertir(a), 1 => System.Convert.ToBase64String(a), 2 => System.Convert.ToHexString(a), 3 => System.BitConverter.ToString(a), 4 => EnlaceComercialPro.Services.LogoAssetService.MimeDe(a), 5 => EnlaceComercialPro.Modulos.Plataforma.Servicios.ReglasEscritorioRemoto.Base64Url(a), 6 => OtpNet.Base32Encoding.ToString(a), 7 => EnlaceComercialPro.Modulos.Personal.Servicios.ReglasDocumentoAlta.TipoImagenReal(a), 8 => EnlaceComercialPro.Modulos.Personal.Servicios.MovilPersonalServicio.TextoPdf(a), _ => BytesTexto.Convertir(a) };
 
-    internal static string dicg(System.Environment.SpecialFolder a, int b) => b switch { 0 => System.Environment.GetFolderPath(a), _ => System.Environment.GetFolderPath(a) };
-
     /// <summary>
     /// Reads the whole file as lines, detecting the encoding from any byte order mark; cancelling
     /// the token cancels the returned task.
     /// </summary>
     internal static System.Threading.Tasks.Task<string[]> dich(string a, System.Threading.CancellationToken b, int c) => c switch { 0 => System.IO.File.ReadAllLinesAsync(a, b), _ => System.IO.File.ReadAllLinesAsync(a, b) };
-
-    /// <summary>
-    /// Selector 3 is UTF-16 little-endian, not UTF-32. ASCII decodes every byte above 0x7F as '?',
-    /// while Latin1 maps each byte to exactly one character.
-    /// </summary>
-    internal static System.Text.Encoding dici(int a) => a switch { 0 => System.Text.Encoding.UTF8, 1 => System.Text.Encoding.Latin1, 2 => System.Text.Encoding.ASCII, 3 => System.Text.Encoding.Unicode, _ => System.Text.Encoding.UTF8 };
-
-    /// <summary>
-    /// Selector 1 moves, while 0 and any other value copy, so an unlisted number leaves the source
-    /// in place. The bool allows overwriting; without it an existing target makes the call throw
-    /// IOException.
-    /// </summary>
-    internal static void dicj(string a, string b, bool c, int d) { switch (d) { case 0: System.IO.File.Copy(a, b, c); break; case 1: System.IO.File.Move(a, b, c); break; default: System.IO.File.Copy(a, b, c); break; } }
 
     /// <summary>
     /// Task.Run with a function returning a Task unwraps the inner task, so the returned task ends
@@ -175,13 +146,6 @@ internal static partial class nsg
     /// entries.
     /// </summary>
     internal static Microsoft.Extensions.Primitives.StringValues dicm(string a, int b) => b switch { 0 => (Microsoft.Extensions.Primitives.StringValues)a, _ => (Microsoft.Extensions.Primitives.StringValues)a };
-
-    /// <summary>
-    /// Log levels: 0 and unlisted are Warning, 1 Information, 2 Debug, 3 Critical and 4 Error. This
-    /// numbering differs from the overload that also takes an exception, where Error is 3. The
-    /// object array fills the template's placeholders in order.
-    /// </summary>
-    internal static void dicn(Microsoft.Extensions.Logging.ILogger a, string b, object[] c, int d) { switch (d) { case 0: Microsoft.Extensions.Logging.LoggerExtensions.LogWarning(a, b, c); break; case 1: Microsoft.Extensions.Logging.LoggerExtensions.LogInformation(a, b, c); break; case 2: Microsoft.Extensions.Logging.LoggerExtensions.LogDebug(a, b, c); break; case 3: Microsoft.Extensions.Logging.LoggerExtensions.LogCritical(a, b, c); break; case 4: Microsoft.Extensions.Logging.LoggerExtensions.LogError(a, b, c); break; default: Microsoft.Extensions.Logging.LoggerExtensions.LogWarning(a, b, c); break; } }
 
     /// <summary>
     /// Selector 0 and unlisted values join the four strings with no separator, so "a" and "b" give
@@ -450,17 +414,7 @@ internal static partial class nsg
     /// </summary>
     internal static System.Diagnostics.Process diep(System.Diagnostics.ProcessStartInfo a, int b) => b switch { 0 => System.Diagnostics.Process.Start(a), _ => System.Diagnostics.Process.Start(a) };
 
-    /// <summary>
-    /// Selector 0 and unlisted values give Post, 1 Delete, 2 Get and 3 Put.
-    /// </summary>
-    internal static System.Net.Http.HttpMethod dieq(int a) => a switch { 0 => System.Net.Http.HttpMethod.Post, 1 => System.Net.Http.HttpMethod.Delete, 2 => System.Net.Http.HttpMethod.Get, 3 => System.Net.Http.HttpMethod.Put, _ => System.Net.Http.HttpMethod.Post };
-
     internal static System.Threading.Tasks.Task dier(System.TimeSpan a, int b) => b switch { 0 => System.Threading.Tasks.Task.Delay(a), _ => System.Threading.Tasks.Task.Delay(a) };
-
-    /// <summary>
-    /// The document rents pooled memory and must be disposed; malformed JSON throws JsonException.
-    /// </summary>
-    internal static System.Text.Json.JsonDocument dies(string a, System.Text.Json.JsonDocumentOptions b, int c) => c switch { 0 => System.Text.Json.JsonDocument.Parse(a, b), _ => System.Text.Json.JsonDocument.Parse(a, b) };
 
     /// <summary>
     /// Synchronous read that uses b unless the file starts with a byte order mark.

@@ -5,4 +5,5 @@
 internal static class nsh
 {
     internal static int dltr(int id) => 0;
+    internal static long dltr(long id) => 0;
 }

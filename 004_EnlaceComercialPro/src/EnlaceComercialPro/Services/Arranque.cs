@@ -205,10 +205,7 @@ public static class Arranque
         services.AddMarketingModule();
         EnlaceComercialPro.Services.ComercialPremium.ComercialPremiumServiceCollectionExtensions.AddComercialPremiumModule(services);
         SynoBex.Modulos.Contabilidad.ContabilidadServiceCollectionExtensions.AddContabilidadModule(services);
-        // The registrations of AddAsistenciaModule whose classes are in the build yet: the clocks' watch and the face judgement.
-        services.AddHostedService<EnlaceComercialPro.Modulos.Asistencia.Servicios.AsistenciaVigilanciaService>();
-        services.AddSingleton<EnlaceComercialPro.Modulos.Asistencia.Servicios.RostroServicio>();
-        services.AddHostedService<EnlaceComercialPro.Modulos.Asistencia.Servicios.AsistenciaRostroService>();
+        EnlaceComercialPro.Modulos.Asistencia.Servicios.AsistenciaServiceCollectionExtensions.AddAsistenciaModule(services);
         services.AddCrmPolicies();
         CrmSrv.CrmServiceCollectionExtensions.AddCrmModule(services);
         services.AddHttpClient<IWhatsAppAIService, WhatsAppAIService>();

@@ -17,6 +17,7 @@ using EnlaceComercialPro.Modulos.Asistencia.Datos;
 using EnlaceComercialPro.Modulos.Asistencia.Modelos;
 using EnlaceComercialPro.Modulos.Asistencia.Servicios;
 using EnlaceComercialPro.Modulos.Plataforma.Servicios;
+using SynoBex.Modulos.Asistencia.Datos;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.Extensions.Logging;
 namespace EnlaceComercialPro.Modulos.Asistencia.Controllers;

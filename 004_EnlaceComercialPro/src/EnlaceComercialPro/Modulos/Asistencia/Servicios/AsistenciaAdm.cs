@@ -9,4 +9,7 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Servicios;
 public static class AsistenciaAdm
 {
     public static Task<bool> RostroIAActivoAsync(SqlConnection? db) => Task.FromResult(false);
+
+    /// <summary>Giro mínimo de la prueba de movimiento; where a company sets its own is not in the source.</summary>
+    public static Task<double> RostroGiroMinimoAsync(SqlConnection? db) => Task.FromResult(RostroServicio.GiroMinimoPorDefecto);
 }

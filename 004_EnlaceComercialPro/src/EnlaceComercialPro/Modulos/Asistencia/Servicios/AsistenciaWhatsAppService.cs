@@ -24,7 +24,7 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Servicios;
 /// enlace a su horario o al fichaje. Los avisos salen por el relay si está en uso y, si no,
 /// por el servicio IA de WhatsApp de la compañía.
 /// </summary>
-public sealed class AsistenciaWhatsAppService : IAsistenciaWhatsApp, IAsistenciaAvisos
+public sealed partial class AsistenciaWhatsAppService : IAsistenciaWhatsApp, IAsistenciaAvisos
 {
     /// <summary>
     /// Upper bound in days for link lifetime: the schedule link always uses it, and the configured

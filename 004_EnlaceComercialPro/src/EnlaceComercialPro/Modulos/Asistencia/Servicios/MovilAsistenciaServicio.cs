@@ -85,7 +85,7 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Servicios
             {
                 // Disponible false yields null, so the client gets no face object either when it
                 // does not apply or when the read fails.
-                var estado = await RostroSolicitud.ObtenerEstadoAsync(db, expedienteId);
+                var estado = await RostroSolicitud.EstadoAsync(db, expedienteId);
                 return estado.Disponible
                     ? new { registrado = estado.Registrado, solicitud = estado.Solicitud, nota = estado.Nota }
                     : null;

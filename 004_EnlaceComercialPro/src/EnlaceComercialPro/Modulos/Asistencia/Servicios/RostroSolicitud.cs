@@ -11,7 +11,6 @@
 using System.Globalization;
 using System.Text.Json;
 using System.Text.Json.Nodes;
-using EnlaceComercialPro.Modulos.Admin.Servicios;
 using EnlaceComercialPro.Modulos.Personal.Modelos;
 using EnlaceComercialPro.Modulos.Personal.Servicios;
 using Microsoft.Data.SqlClient;
@@ -94,7 +93,7 @@ public static partial class RostroSolicitud
             return new Estado(false, false, null, null, null);
         bool registrado = await RhRostroFotos.ExisteAsync(db, expedienteId) != null;
         SolicitudCambioFila? sol = await SolicitudesCambioService
-            .UltimaSolicitudAsync(db, expedienteId);
+            .UltimaRostroAsync(db, expedienteId);
         // Only the "Pendiente" and "Fallida" states are shown; any other state of the latest
         // request becomes null, so the card shows no request.
         string? estado = sol?.Estado is "Pendiente" or "Fallida" ? sol.Estado : null;
@@ -168,7 +167,7 @@ public static partial class RostroSolicitud
                 parecidoRef = parecidoRef?.ToString("0.000", CultureInfo.InvariantCulture) ?? "",
                 distinta = distinta ? "si" : "no",
             });
-            int creada = await SolicitudesCambioService.CrearAsync(db, expedienteId, rutaFoto,
+            int creada = await SolicitudesCambioService.NuevaRostroAsync(db, expedienteId, rutaFoto,
                 haPrevia ? "Sustitución de foto" : "Alta de foto", valor, origen);
             // Zero means no request was created; the message reports an existing pending request,
             // and the orphan file is removed.
@@ -216,13 +215,13 @@ public static partial class RostroSolicitud
         // type, 400 for a bad path, 409 for a failed check.
         if (!await DisponibleAsync(db))
             return new(422, "No está configurado el reconocimiento facial en este despliegue.");
-        SolicitudCambioFila? sol = await SolicitudesCambioService.LeerAsync(db, expedienteId, id);
+        SolicitudCambioFila? sol = await SolicitudesCambioService.RostroPendienteAsync(db, expedienteId, id);
         if (sol is null)
             return new(404, "La solicitud ya ha sido procesada.");
-        // The type is taken from the employee's request summary; anything other than TipoRostro,
+        // The type is the request's own field; anything other than the face-photo field,
         // compared ignoring case, is rejected.
-        var (_, tipo, _, _) = await SolicitudesCambioService.ResumenAsync(db, expedienteId);
-        if (!string.Equals(tipo, SolicitudesCambioService.TipoRostro, StringComparison.OrdinalIgnoreCase))
+        string tipo = sol.Campo;
+        if (!string.Equals(tipo, SolicitudCambioReglas.CapFotoRostro, StringComparison.OrdinalIgnoreCase))
             return new(404, "Esta solicitud es de otra cosa (no es de rostro).");
 
         // GetFullPath resolves ".." before the prefix test. The trailing separator stops a sibling
@@ -242,7 +241,7 @@ public static partial class RostroSolicitud
         if (nota is not null)
             return new(409, "La foto propuesta ya no pasa la revisión: " + nota + ". Pide una foto nueva.");
 
-        Dictionary<string, string> valores = SolicitudesCambioService.LeerValores(sol.ValorNuevo);
+        Dictionary<string, string> valores = SolicitudesCambioService.Leer(sol.ValorNuevo);
         // The confirmation is demanded only when the key is "si"; a missing key is treated as not
         // different.
         if (valores.TryGetValue("distinta", out string? distinta) && distinta == "si")
@@ -258,7 +257,7 @@ public static partial class RostroSolicitud
 
         // Every check above leaves the request untouched. Claiming it here returns false when
         // another approver got there first, which gives the same 404 as a missing request.
-        if (!await SolicitudesCambioService.TomarAsync(db, sol, usuario))
+        if (!await SolicitudesCambioService.ReclamarRostroAsync(db, sol, usuario))
             return new(404, "La solicitud ya ha sido procesada.");
         try
         {
@@ -269,10 +268,10 @@ public static partial class RostroSolicitud
         {
             // If saving the face fails, the request is released so it can be approved again, and
             // the exception is rethrown.
-            await SolicitudesCambioService.LiberarAsync(db, sol);
+            await SolicitudesCambioService.ReabrirRostroAsync(db, sol);
             throw;
         }
         // The request is marked approved only after the face has been saved.
-        return await SolicitudesCambioService.MarcarAprobadaAsync(db, sol, usuario);
+        return await SolicitudesCambioService.RostroAprobadaAsync(db, sol, usuario);
     }
 }

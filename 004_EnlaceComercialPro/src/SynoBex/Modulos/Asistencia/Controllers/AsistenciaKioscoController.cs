@@ -12,6 +12,7 @@ using System.Globalization;
 using System.Text.RegularExpressions;
 using EnlaceComercialPro.Modulos.Asistencia.Modelos;
 using EnlaceComercialPro.Modulos.Asistencia.Servicios;
+using EnlaceComercialPro.Modulos.Plataforma.Servicios;
 using EnlaceComercialPro.Services;
 using SynoBex.Services;
 using Microsoft.AspNetCore.Authorization;
@@ -59,7 +60,7 @@ public class AsistenciaKioscoController : Controller
         // El kiosco defiende su API con token + dispositivo vinculado; la
         // página solo sirve el cascarón.
         Response.Headers["X-Robots-Tag"] = "noindex, nofollow";
-        return View("~/Pages/Asistencia/Kiosco.cshtml");
+        return View("Kiosco");
     }
 
     // /asistencia/kiosco/app = el mismo cascarón en modo APP (celular personal).
@@ -70,7 +71,7 @@ public class AsistenciaKioscoController : Controller
         Response.Headers["X-Robots-Tag"] = "noindex, nofollow";
         // Sin caché en el HTTP: el service worker decide qué se actualiza.
         Response.Headers["Cache-Control"] = "no-store";
-        return View("~/Pages/Asistencia/KioscoApp.cshtml");
+        return View("KioscoApp");
     }
 
     /// <summary>
@@ -544,7 +545,7 @@ public class AsistenciaKioscoController : Controller
                 var relativa = Path.Combine(cuando.ToString("yyyy-MM"), id.ToString() + ".jpg");
                 var ruta = Path.Combine(Q.RutaFotos(_config, emp), relativa);
                 Directory.CreateDirectory(Path.GetDirectoryName(ruta)!);
-                await File.WriteAllBytesAsync(ruta, foto);
+                await System.IO.File.WriteAllBytesAsync(ruta, foto);
                 await Q.GuardarFotoMarcajeAsync(db, id, relativa);
             }
             catch (Exception ex)
@@ -731,8 +732,8 @@ public class AsistenciaKioscoController : Controller
                                  .OrderByDescending(x => x.LastWriteTimeUtc).Skip(200).ToList())
                         viejo.Delete();
                     var nombre = DateTime.Now.ToString("yyyyMMdd-HHmmss") + "-" + motivo;
-                    await File.WriteAllBytesAsync(Path.Combine(dir, nombre + "-a.jpg"), fotoA);
-                    await File.WriteAllBytesAsync(Path.Combine(dir, nombre + "-b.jpg"), fotoB);
+                    await System.IO.File.WriteAllBytesAsync(Path.Combine(dir, nombre + "-a.jpg"), fotoA);
+                    await System.IO.File.WriteAllBytesAsync(Path.Combine(dir, nombre + "-b.jpg"), fotoB);
                 }
                 catch { }
             }
