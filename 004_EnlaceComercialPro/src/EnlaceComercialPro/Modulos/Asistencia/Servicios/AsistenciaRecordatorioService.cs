@@ -30,6 +30,9 @@ public sealed class AsistenciaRecordatorioService : BackgroundService
         {
             try
             {
+                // Keys older than yesterday can no longer match (each carries its day).
+                if (_enviados.Count > 0 && DateTime.Now.Hour == 0)
+                    _enviados.RemoveWhere(k => !k.EndsWith($"{DateTime.Now:yyyyMMdd}") && !k.EndsWith($"{DateTime.Now.AddDays(-1):yyyyMMdd}"));
                 using var scope = _sp.CreateScope();
                 var personal = scope.ServiceProvider.GetRequiredService<PersonalBases>();
                 foreach (var (empresa, conn) in personal.ConPersonal())
