@@ -208,10 +208,7 @@ public static class Arranque
         EnlaceComercialPro.Services.ComercialPremium.ComercialPremiumServiceCollectionExtensions.AddComercialPremiumModule(services);
         EnlaceComercialPro.Services.ComercialStarPro.ComercialStarProServiceCollectionExtensions.AddComercialStarProModule(services);
         SynoBex.Modulos.Contabilidad.ContabilidadServiceCollectionExtensions.AddContabilidadModule(services);
-        // The registrations of AddAsistenciaModule whose classes are in the build yet: the clocks' watch and the face judgement.
-        services.AddHostedService<EnlaceComercialPro.Modulos.Asistencia.Servicios.AsistenciaVigilanciaService>();
-        services.AddSingleton<EnlaceComercialPro.Modulos.Asistencia.Servicios.RostroServicio>();
-        services.AddHostedService<EnlaceComercialPro.Modulos.Asistencia.Servicios.AsistenciaRostroService>();
+        EnlaceComercialPro.Modulos.Asistencia.Servicios.AsistenciaServiceCollectionExtensions.AddAsistenciaModule(services);
         services.AddCrmPolicies();
         CrmSrv.CrmServiceCollectionExtensions.AddCrmModule(services);
         services.AddHttpClient<IWhatsAppAIService, WhatsAppAIService>();
