@@ -29,7 +29,7 @@ public class VistasTests
 
     public static IEnumerable<object[]> TodasLasVistas() => Portal.GetCustomAttributes<RazorCompiledItemAttribute>()
         .Where(a => a.Kind is "mvc.1.0.view" or "mvc.1.0.razor-page")
-        .Select(a => new object[] { a.Identifier });
+        .Select(a => new object[] { a.Identifier, a.Kind });
 
     private static ClaimsPrincipal Admin() => new(new ClaimsIdentity(new[]
     {
@@ -82,13 +82,13 @@ public class VistasTests
 
     [Theory]
     [MemberData(nameof(TodasLasVistas))]
-    public async Task Vista_SeEncuentraPorSuRutaYSeDibuja(string ruta)
+    public async Task Vista_SeEncuentraPorSuRutaYSeDibuja(string ruta, string tipo)
     {
         using var scope = PortalHost.Instancia.Fabrica.Services.CreateScope();
         var sp = scope.ServiceProvider;
         var nombre = Path.GetFileNameWithoutExtension(ruta);
         var esPagina = !nombre.StartsWith('_');
-        if (ruta.StartsWith("/Pages/") && esPagina)
+        if (tipo == "mvc.1.0.razor-page")
             Assert.Contains(sp.GetRequiredService<IActionDescriptorCollectionProvider>().ActionDescriptors.Items,
                 d => d is PageActionDescriptor p && p.RelativePath == ruta);
         var vista = sp.GetRequiredService<IRazorViewEngine>().GetView(null, ruta, isMainPage: esPagina);

@@ -60,7 +60,7 @@ public class AsistenciaKioscoController : Controller
         // El kiosco defiende su API con token + dispositivo vinculado; la
         // página solo sirve el cascarón.
         Response.Headers["X-Robots-Tag"] = "noindex, nofollow";
-        return View("Kiosco");
+        return View("~/Pages/Asistencia/Kiosco.cshtml");
     }
 
     // /asistencia/kiosco/app = el mismo cascarón en modo APP (celular personal).
@@ -71,7 +71,7 @@ public class AsistenciaKioscoController : Controller
         Response.Headers["X-Robots-Tag"] = "noindex, nofollow";
         // Sin caché en el HTTP: el service worker decide qué se actualiza.
         Response.Headers["Cache-Control"] = "no-store";
-        return View("KioscoApp");
+        return View("~/Pages/Asistencia/KioscoApp.cshtml");
     }
 
     /// <summary>
