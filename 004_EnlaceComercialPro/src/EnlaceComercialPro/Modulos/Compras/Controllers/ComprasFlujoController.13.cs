@@ -28,11 +28,6 @@ namespace EnlaceComercialPro.Modulos.Compras.Controllers;
 /// Flujo operativo de compras (Requisiciones de compra) y creación de la
 /// Orden de Compra por proveedor a partir de las líneas pendientes.
 /// </summary>
-[ApiController]
-[Route("api/compras-flujo")]
-[Authorize(Policy = "Interno")]
-[RequiresModule("MOD_PROVEEDORES", "MOD_SDK_ERP", "MOD_COMERCIAL")]
-[RequiresPermission("ComprasFlujo.*")]
 public partial class ComprasFlujoController : ControllerBase
 {
     /// <summary>

@@ -17,11 +17,6 @@ using System.Text.Json;
 
 namespace EnlaceComercialPro.Modulos.Compras.Controllers
 {
-    [ApiController]
-    [Authorize(Policy = "Interno")]
-    [RequiresModule("MOD_PROVEEDORES", "MOD_SDK_ERP", "MOD_COMERCIAL")]
-    [RequiresPermission("ComprasFlujo.*")]
-    [Route("api/compras-flujo")]
     public partial class ComprasFlujoController : ControllerBase
     {
         [HttpPost("{facId:long}/afectar-oc")]
@@ -56,6 +51,7 @@ namespace EnlaceComercialPro.Modulos.Compras.Controllers
             return r;
         }
 
+        [NonAction]
         [HttpGet("cxp")]
         public async Task<IActionResult> CxpGestion()
         {

@@ -20,7 +20,6 @@ using Microsoft.AspNetCore.Mvc;
 using Microsoft.Data.SqlClient;
 using Microsoft.Extensions.Logging;
 using static EnlaceComercialPro.Modulos.Compras.Servicios.ComprasFlujoServicio;
-using static EnlaceComercialPro.Modulos.Compras.Controllers.RequisicionesEspecialController;
 
 namespace EnlaceComercialPro.Modulos.Compras.Controllers
 {
@@ -28,11 +27,6 @@ namespace EnlaceComercialPro.Modulos.Compras.Controllers
     /// Proxy al comprasservice para el flujo de los pedidos de compra: reenvía la petición y
     /// devuelve el mismo JSON.
     /// </summary>
-    [ApiController]
-    [Route("api/compras-flujo")]
-    [Authorize(Policy = "Interno")]
-    [EnlaceComercialPro.Filters.RequiresModule("MOD_PROVEEDORES", "MOD_SDK_ERP", "MOD_COMERCIAL")]
-    [EnlaceComercialPro.Filters.RequiresPermission("ComprasFlujo.*")]
     public partial class ComprasFlujoController : ControllerBase
     {
         /// <summary>
@@ -184,6 +178,7 @@ namespace EnlaceComercialPro.Modulos.Compras.Controllers
             await TrazasHelpers.RegistrarOperacionAsync(db, submitId, operationType, usuario, tx);
         }
 
+        [NonAction]
         public async Task<IActionResult> OperacionConBitacora(JsonElement body)
         {
             var resultado = await ProxyAlBridge("", body, "");

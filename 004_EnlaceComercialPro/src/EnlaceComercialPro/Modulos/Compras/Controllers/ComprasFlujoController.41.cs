@@ -186,7 +186,7 @@ namespace EnlaceComercialPro.Modulos.Compras.Controllers
             var documentId = JsonLong(body, new[] { ComprasMsgs.CF_CampoDocumentId });
             var result = await ReprogramarPagoCore(body);
             // Only the third element of the tuple from InfoResultado is used.
-            var data = InfoResultado(result).Item3;
+            var data = (JsonElement?)InfoResultado(result).Item3;
             // A message is taken only when data is a JSON object whose message field is a string.
             // In every other case it stays null.
             string? mensaje = data.HasValue && data.Value.ValueKind == JsonValueKind.Object

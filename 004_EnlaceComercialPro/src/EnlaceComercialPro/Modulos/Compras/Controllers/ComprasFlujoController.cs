@@ -1141,38 +1141,4 @@ VALUES (@p,@s,@k,@c,@pr,@v,'PIEZA','Xml')", db))
         // leaves the route unchanged.
         return ruta.Contains('?') ? $"{ruta}&OpToken={Uri.EscapeDataString(token)}" : $"{ruta}?OpToken={Uri.EscapeDataString(token)}";
     }
-
-    /// <summary>Reenvía el cuerpo al bridge en la ruta indicada y devuelve su respuesta JSON tal cual
-    /// (502 si no es JSON válido, 503 si el bridge no responde).</summary>
-    private async Task<IActionResult> ProxyAlBridge(string ruta, JsonElement body, string etiqueta)
-    {
-        try
-        {
-            using var client = _bridgeFactory.CreateBridgeClient();
-
-            // The body is serialized back to JSON as received, and the client is disposed when the
-            // method ends.
-            var resp = await client.PostAsJsonAsync(ruta, body);
-            var cont = await resp.Content.ReadAsStringAsync();
-            JsonElement json;
-            // The reply must be JSON even on an error status. A reply that is not JSON becomes a
-            // 502 that includes the raw text.
-            try { json = JsonSerializer.Deserialize<JsonElement>(cont); }
-            catch { return StatusCode(502, new { ok = false, etapa = "bridge", mensaje = $"El bridge no devolvió JSON válido ({etiqueta}).\n{cont}" }); }
-
-            // A JSON error reply keeps the bridge's status code and body, so the client sees the
-            // bridge's own message.
-            if (!resp.IsSuccessStatusCode)
-                return StatusCode((int)resp.StatusCode, json);
-
-            return Ok(json);
-        }
-        catch (Exception ex)
-        {
-            // Network failures and timeouts land here as 503, with the label naming the operation
-            // that failed.
-            _logger.LogError(ex, "Proxy Compras falló en paso {Etapa}", etiqueta);
-            return StatusCode(503, new { ok = false, etapa = etiqueta, mensaje = "No pude llegar el bridge probado.", detalle = ex.Message });
-        }
-    }
 }

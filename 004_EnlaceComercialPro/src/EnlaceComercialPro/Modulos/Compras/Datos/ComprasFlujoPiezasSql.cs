@@ -1,6 +1,6 @@
 /*
  * Compile-only stand-in for the statements of ComprasFlujoController pieces brought in with the ninth wave
- * (the helper file ComprasFlujoController.PiezasB.cs) whose text is not in the source and whose tables
+ * (the helper file ComprasFlujoController.PiezasB.cs) and the tenth (pieces .13, .38, .40) whose text is not in the source and whose tables
  * can't be seen: every member answers "", so those reads do not run here.
  */
 namespace EnlaceComercialPro.Modulos.Compras;
@@ -21,4 +21,20 @@ internal static class ComprasFlujoPiezasSql
     internal static string MarcarCfdiAprobado => "";
     /// <summary>Estatus (@estatus: 1 factura, 2 nota de crédito) del proveedor @proveedorId.</summary>
     internal static string EstatusProveedor => "";
+    /// <summary>Cuenta los timbres guardados del documento @DocumentID (pieza .13).</summary>
+    internal static string ExisteTimbre => "";
+    /// <summary>Inserta el timbre (DocumentID, UUID, RFC, Serie, Folio, UsoCFDI, ... SelloCFD) (pieza .13).</summary>
+    internal static string InsertarTimbre => "";
+    /// <summary>Folio, total y vigencia (folio, total, vigente) de la OC @oc (pieza .40).</summary>
+    internal static string CabeceraOc => "";
+    /// <summary>Total facturado de las facturas @facs (pieza .40).</summary>
+    internal static string TotalFacturado => "";
+    /// <summary>Entradas, entradas en uso y salidas de almacén del envío @submitId (pieza .40).</summary>
+    internal static string ConteosAlmacen => "";
+    /// <summary>Registra la operación @tipo del envío @submitId por @usuario (pieza .40).</summary>
+    internal static string RegistrarOperacion => "";
+    /// <summary>Compras del proveedor @proveedorId que pueden generar CxP (@q opcional) (pieza .38).</summary>
+    internal static string ComprasOrdenFacturacion => "";
+    /// <summary>Recibos del proveedor @proveedorId que pueden generar CxP (@q opcional) (pieza .38).</summary>
+    internal static string RecibosOrdenFacturacion => "";
 }

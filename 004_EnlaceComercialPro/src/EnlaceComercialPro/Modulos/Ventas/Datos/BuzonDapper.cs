@@ -72,31 +72,6 @@ internal static class Buzon
         await tx.CommitAsync();
         return (true, cliente, null);
     }
-
-    /// <summary>
-    /// Flujo de factura: valida la entrada y el mapeo de cada renglón a un producto. La emisión del
-    /// CFDI (DesglosarImporte → EmitirYFacturarCFDi por el puente) no está en la fuente: sin ella la
-    /// entrada no se aprueba y el resultado lo dice.
-    /// </summary>
-    public static async Task<BuzonResultadoFactura> GenerarFacturaAsync(string cs, int idEntrante,
-        Func<int, Task> aprobar, bool precioConIva, Func<int, Task> recalcular, BuzonCfdi? cfdi,
-        IReadOnlyDictionary<int, int> productoPorLinea, IReadOnlyDictionary<int, string> descripcionPorLinea,
-        IReadOnlyDictionary<int, decimal>? cantidadPorLinea, int? taxTypeId, bool confirmarPrecios)
-    {
-        var r = new BuzonResultadoFactura();
-        await using var c = new SqlConnection(cs);
-        var e = await BuzonOCFacturaDatos.EntradaAsync(c, idEntrante);
-        if (e.Estado == null) { r.Error = "Entrada no encontrada"; return r; }
-        if (e.DocumentId is > 0) { r.Error = "La OC ya tiene factura."; r.DocumentId = e.DocumentId.Value; return r; }
-        if (e.BeId == null) { r.Error = "La OC no está vinculada a un cliente."; return r; }
-        var renglones = (await BuzonOCFacturaDatos.RenglonesAsync(c, idEntrante)).ToList();
-        if (renglones.Count == 0) { r.Error = "La OC no tiene renglones."; return r; }
-        var faltan = renglones.Where(l => !productoPorLinea.ContainsKey(l.Linea)).Select(l => l.Linea).ToList();
-        if (faltan.Count > 0) { r.Error = "Falta el producto de la(s) línea(s) " + string.Join(", ", faltan) + "."; return r; }
-        r.Error = "La emisión del CFDI por el puente no está disponible.";
-        await recalcular(idEntrante);
-        return r;
-    }
 }
 
 internal static class Documentos

@@ -9,7 +9,7 @@ using Microsoft.Data.SqlClient;
 
 namespace EnlaceComercialPro.Modulos.Compras.Controllers;
 
-internal static class ComprasFlujoRepository
+internal static partial class ComprasFlujoRepository
 {
     /// <summary>La base responde (abre la conexión si hace falta y ejecuta SELECT 1).</summary>
     internal static async Task<bool> PingAsync(SqlConnection conn)

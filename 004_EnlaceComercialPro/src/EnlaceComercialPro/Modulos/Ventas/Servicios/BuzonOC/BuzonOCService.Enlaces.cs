@@ -64,7 +64,7 @@ namespace EnlaceComercialPro.Modulos.Ventas.Servicios.BuzonOC
         }
 
         private Task<BuzonResultadoFactura> asju(int idEntrante, IReadOnlyDictionary<int, int> productoPorLinea, IReadOnlyDictionary<int, string>? descripcionPorLinea, string usuario, BuzonCfdi? cfdi, IReadOnlyDictionary<int, decimal>? cantidadPorLinea, int? taxTypeId, bool confirmarPrecios) =>
-            GenerarFacturaInternoAsync(idEntrante, productoPorLinea, descripcionPorLinea ?? new Dictionary<int, string>(), usuario, cfdi, cantidadPorLinea, taxTypeId, confirmarPrecios);
+            FacturarAsync(idEntrante, cantidadPorLinea!, descripcionPorLinea ?? new Dictionary<int, string>(), productoPorLinea, confirmarPrecios, usuario, cfdi!, taxTypeId);
 
         private Task askl(int idEntrante, string accion, string? detalle, string? usuario) =>
             RegistrarEventoAsync(idEntrante, accion, detalle, usuario);

@@ -357,39 +357,7 @@ namespace EnlaceComercialPro.Modulos.Ventas.Servicios.BuzonOC
         public Task<BuzonResultadoFactura> GenerarFacturaAsync(int idEntrante, IReadOnlyDictionary<int, int> productoPorLinea, IReadOnlyDictionary<int, string> descripcionPorLinea, string usuario, BuzonCfdi? cfdi = null,
             IReadOnlyDictionary<int, decimal>? cantidadPorLinea = null,
             int? taxTypeId = null, bool confirmarPrecios = false) =>
-            GenerarFacturaInternoAsync(idEntrante, productoPorLinea, descripcionPorLinea, usuario, cfdi, cantidadPorLinea,
-                taxTypeId, confirmarPrecios);
-
-        /// <summary>
-        /// Supplies Dapper.Buzon.GenerarFacturaAsync with two callbacks, each of which opens its
-        /// own connection from the same connection string, and passes the PrecioConIva setting
-        /// along with the screen mappings.
-        /// </summary>
-        private Task<BuzonResultadoFactura> GenerarFacturaInternoAsync(int idEntrante, IReadOnlyDictionary<int, int> productoPorLinea, IReadOnlyDictionary<int, string> descripcionPorLinea, string usuario, BuzonCfdi? cfdi,
-            IReadOnlyDictionary<int, decimal>? cantidadPorLinea,
-            int? taxTypeId = null, bool confirmarPrecios = false)
-        {
-            var cs = _cs.GetConfiguracion();
-            return Dapper.Buzon.GenerarFacturaAsync(cs, idEntrante,
-                async beid =>
-                {
-                    using var c = new SqlConnection(cs);
-                    // The Estado IN filter makes approval conditional: only entries that are
-                    // Pendiente, IaAmbigua, Incompleta or PendienteValidacion change to Aprobada,
-                    // and entries in any other state are left as they are.
-                    await c.ExecuteAsync(
-                        "UPDATE dbo.BuzonEntrante SET Estado = @a, ApprovedBy = @u, FechaAprobacion = GETDATE() WHERE BuzonEntranteID = @id " +
-                        "AND Estado IN (@p, @ia, @ip, @pv);",
-                        new { a = BuzonEstados.Aprobada, u = usuario, id = beid, p = BuzonEstados.Pendiente, ia = BuzonEstados.IaAmbigua, ip = BuzonEstados.Incompleta, pv = BuzonEstados.PendienteValidacion });
-                },
-                EnlaceSuite.Shared.Domain.Enums.BuzonOC.PrecioConIva,
-                async beid =>
-                {
-                    await using var c = new SqlConnection(cs);
-                    // Recalculates the entry state through BuzonSql on a separate connection.
-                    await BuzonSql.RecalcularEstadoAsync(c, beid);
-                },
-                cfdi, productoPorLinea, descripcionPorLinea, cantidadPorLinea, taxTypeId, confirmarPrecios);
-        }
+            FacturarAsync(idEntrante, productoPorLinea, descripcionPorLinea, usuario, cfdi!, cantidadPorLinea!,
+                taxTypeId, confirmarPrecios)!;
     }
 }

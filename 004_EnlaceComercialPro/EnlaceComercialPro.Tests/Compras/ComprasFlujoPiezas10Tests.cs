@@ -1,0 +1,62 @@
+using System.Text.Json;
+using EnlaceComercialPro.Modulos.Compras.Controllers;
+using EnlaceComercialPro.Services;
+using Microsoft.AspNetCore.Http;
+using Microsoft.AspNetCore.Mvc;
+using Microsoft.Extensions.Logging.Abstractions;
+
+namespace EnlaceComercialPro.Tests.Compras;
+
+// No SQL Server and no bridge here: the bridge factory is missing, so every forwarded call fails.
+public class ComprasFlujoPiezas10Tests
+{
+    private sealed class Cadena(string cs) : IConnectionStringAccessor
+    {
+        public string GetConexionIBC() => cs;
+    }
+
+    private static ComprasFlujoController Controlador() =>
+        new(new Cadena(""), null!, NullLogger<ComprasFlujoController>.Instance)
+        {
+            ControllerContext = new ControllerContext { HttpContext = new DefaultHttpContext() }
+        };
+
+    private static JsonElement Json(string s) => JsonDocument.Parse(s).RootElement.Clone();
+
+    private static string Cuerpo(IActionResult r) => JsonSerializer.Serialize(((ObjectResult)r).Value);
+
+    [Fact]
+    public async Task AfectarOcSinPlanta_SeReenviaAlBridge_YSuFallaEs502ConMensajeGenerico()
+    {
+        var r = await Controlador().AfectarOc(9, Json("""{"x":1}"""));
+
+        Assert.Equal(502, Assert.IsType<ObjectResult>(r).StatusCode);
+        Assert.Contains("No se pudo completar la operaci", Cuerpo(r));
+    }
+
+    [Fact]
+    public async Task ReprogramarPago_DevuelveElResultadoDelBridgeTalCual()
+    {
+        var r = await Controlador().ReprogramarPago(Json("""{"documentId":5}"""));
+
+        Assert.Equal(502, Assert.IsType<ObjectResult>(r).StatusCode);
+    }
+
+    [Fact]
+    public async Task GenerarOcDeRequisicion_SinBase_Responde500SinTomarElCandado()
+    {
+        var r = await Controlador().GenerarOrdenes(17);
+
+        Assert.Equal(500, Assert.IsType<ObjectResult>(r).StatusCode);
+        Assert.Contains("generar las \\u00F3rdenes de compra", Cuerpo(r));
+    }
+
+    [Fact]
+    public async Task DisponibleDelPresupuesto_SinBase_Responde500()
+    {
+        var r = await Controlador().DisponiblePresupuestoMes(100m, 1, 0);
+
+        Assert.Equal(500, Assert.IsType<ObjectResult>(r).StatusCode);
+        Assert.Contains("\"ok\":false", Cuerpo(r));
+    }
+}
