@@ -59,4 +59,20 @@ public class ComprasFlujoPiezas10Tests
         Assert.Equal(500, Assert.IsType<ObjectResult>(r).StatusCode);
         Assert.Contains("\"ok\":false", Cuerpo(r));
     }
+    [Fact]
+    public async Task BuscarXmlSatSinUuid_NoConsultaAlSat()
+    {
+        var r = await Controlador().BuscarXmlSat(new EnlaceComercialPro.Modulos.Compras.Modelos.BuscarXmlSatRequest { UuidFiscal = " " });
+
+        Assert.Contains("Falta UUID fiscal", Cuerpo(r));
+    }
+
+    [Fact]
+    public async Task DetalleDeCfdi_SinServicioSatConfigurado_DiceQueElSatNoRespondio()
+    {
+        var r = await Controlador().ObtenerCfdiDetalle("6f9619ff-8b86-d011-b42d-00c04fc964ff");
+
+        Assert.Contains("\"success\":false", Cuerpo(r));
+        Assert.Contains("SAT no respondi", Cuerpo(r));
+    }
 }

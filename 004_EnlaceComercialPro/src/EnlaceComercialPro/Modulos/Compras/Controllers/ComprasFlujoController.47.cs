@@ -31,11 +31,6 @@ namespace EnlaceComercialPro.Modulos.Compras.Controllers;
 /// - <c>proveedor_cfdi.Estatus</c> almacena en VARCHAR igual que el SDK ("Pendiente", "Aprobada", etc.).
 /// - <c>TipoPartida</c>: 0=Producto, 1=Servicio, 2=Gasto, 3=Inventario, 4=Flete.
 /// </summary>
-[ApiController]
-[Route("api/compras-flujo")]
-[Authorize(Policy = "Interno")]
-[RequiresModule("MOD_PROVEEDORES", "MOD_SDK_ERP", "MOD_COMERCIAL")]
-[RequiresPermission("ComprasFlujo.*")]
 public partial class ComprasFlujoController : ControllerBase
 {
     // =======================================================================

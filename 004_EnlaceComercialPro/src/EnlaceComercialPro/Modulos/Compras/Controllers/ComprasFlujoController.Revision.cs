@@ -76,7 +76,16 @@ internal sealed class CfdiParseado
         public decimal TasaIva { get; set; }
     }
 
-    public static implicit operator CfdiParseado(CfdiPayload p) => Leer(p.Xml);
+    private CfdiPayload? _payload;
+
+    public static implicit operator CfdiParseado(CfdiPayload p) { var c = Leer(p.Xml); c._payload = p; return c; }
+
+    /// <summary>Los datos fiscales que revisan las validaciones de admisión, leídos del mismo XML.</summary>
+    public static implicit operator CfdiDatos(CfdiParseado c)
+    {
+        if (c._payload is { } p) return (CfdiLeido)p;
+        return new CfdiDatos { Uuid = c.Uuid, RfcEmisor = c.RfcEmisor, TipoComprobante = c.TipoComprobante, Total = c.Total };
+    }
 
     internal static CfdiParseado Leer(string xml)
     {

@@ -1,6 +1,6 @@
 /*
  * Compile-only stand-in for the statements of ComprasFlujoController pieces brought in with the ninth wave
- * (the helper file ComprasFlujoController.PiezasB.cs) and the tenth (pieces .13, .38, .40) whose text is not in the source and whose tables
+ * (the helper file ComprasFlujoController.PiezasB.cs) and the tenth (pieces .13, .38, .40, .47) whose text is not in the source and whose tables
  * can't be seen: every member answers "", so those reads do not run here.
  */
 namespace EnlaceComercialPro.Modulos.Compras;
@@ -37,4 +37,8 @@ internal static class ComprasFlujoPiezasSql
     internal static string ComprasOrdenFacturacion => "";
     /// <summary>Recibos del proveedor @proveedorId que pueden generar CxP (@q opcional) (pieza .38).</summary>
     internal static string RecibosOrdenFacturacion => "";
+    /// <summary>UUIDs de las facturas @ids (pieza .47).</summary>
+    internal static string UuidsDeFacturas => "";
+    /// <summary>Usos del UUID @uuid en otros documentos, sin contar @docPropio ni @finOpPropio (pieza .47).</summary>
+    internal static string UsosUuid => "";
 }

@@ -1,0 +1,7 @@
+namespace EnlaceComercialPro.Modulos.Compras.Modelos;
+
+/// <summary>Cuerpo de POST api/compras-flujo/buscar-xml-sat (pieza .47).</summary>
+public sealed class BuscarXmlSatRequest
+{
+    public string? UuidFiscal { get; set; }
+}
