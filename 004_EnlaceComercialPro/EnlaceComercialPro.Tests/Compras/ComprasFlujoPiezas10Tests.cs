@@ -75,4 +75,12 @@ public class ComprasFlujoPiezas10Tests
         Assert.Contains("\"success\":false", Cuerpo(r));
         Assert.Contains("SAT no respondi", Cuerpo(r));
     }
+    [Fact]
+    public async Task IniciarAprobacionDeOc_SinBase_Responde500SinTransicion()
+    {
+        var r = await Controlador().IniciarAprobacionAsync(3);
+
+        Assert.Equal(500, Assert.IsType<ObjectResult>(r).StatusCode);
+        Assert.Contains("No se pudo iniciar la OC", Cuerpo(r));
+    }
 }

@@ -13,10 +13,7 @@ using Microsoft.AspNetCore.Mvc;
 using Microsoft.Data.SqlClient;
 using Microsoft.Extensions.Logging;
 using EnlaceComercialPro.Modulos.Compras.Servicios.Recetario;
-using BcCat = EnlaceComercialPro.Modulos.Compras.Servicios.ComprasBancaCat;
-using BcQry = EnlaceComercialPro.Modulos.Compras.Servicios.ComprasBancaQuery;
-using RecCalc = EnlaceComercialPro.Modulos.Compras.Servicios.Recetario.RecetarioCalculo;
-using RecQry = EnlaceComercialPro.Modulos.Compras.Servicios.Recetario.RecetarioQuery;
+using RecCalc = SynoBex.Modulos.Compras.Servicios.Recetario.RecetarioCalculo;
 
 namespace EnlaceComercialPro.Modulos.Compras.Controllers;
 

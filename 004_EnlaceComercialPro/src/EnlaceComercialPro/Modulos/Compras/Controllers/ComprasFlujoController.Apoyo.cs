@@ -295,7 +295,7 @@ public partial class ComprasFlujoController
         ComprasRequisicionesDatos.EsEncargadoAsync(cn, idPlanta, User?.Identity?.Name ?? "");
 
     /// <summary>(presupuesto del mes, gastado del mes) de la planta; null si la planta no tiene presupuesto este mes.</summary>
-    private static async Task<(decimal, decimal)?> PresupuestoPlantaAsync(SqlConnection cn, int idPlanta)
+    private static async Task<(decimal presupuestoMensual, decimal gastado)?> PresupuestoPlantaAsync(SqlConnection cn, int idPlanta)
     {
         var hoy = DateTime.Today;
         var ini = new DateTime(hoy.Year, hoy.Month, 1);

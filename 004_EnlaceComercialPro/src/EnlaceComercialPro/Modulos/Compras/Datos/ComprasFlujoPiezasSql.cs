@@ -1,6 +1,6 @@
 /*
  * Compile-only stand-in for the statements of ComprasFlujoController pieces brought in with the ninth wave
- * (the helper file ComprasFlujoController.PiezasB.cs) and the tenth (pieces .13, .38, .40, .47) whose text is not in the source and whose tables
+ * (the helper file ComprasFlujoController.PiezasB.cs) and the tenth (pieces .7, .13, .38, .40, .47) whose text is not in the source and whose tables
  * can't be seen: every member answers "", so those reads do not run here.
  */
 namespace EnlaceComercialPro.Modulos.Compras;
@@ -41,4 +41,20 @@ internal static class ComprasFlujoPiezasSql
     internal static string UuidsDeFacturas => "";
     /// <summary>Usos del UUID @uuid en otros documentos, sin contar @docPropio ni @finOpPropio (pieza .47).</summary>
     internal static string UsosUuid => "";
+    /// <summary>Planta de origen, folio de referencia y requisición (idPlantaOrigen, refFolio, idReq) de la OC @id (pieza .7).</summary>
+    internal static string CabeceraOcIniciar => "";
+    /// <summary>Total de la OC @id (pieza .7).</summary>
+    internal static string TotalOc => "";
+    /// <summary>Recetas y cantidades (IdReceta, Cantidad) de la requisición @idReq (pieza .7).</summary>
+    internal static string LineasExecutor => "";
+    /// <summary>Pasa la OC @id al estado de @accion por @usuario con su @costoEstimado; cuenta las filas (pieza .7).</summary>
+    internal static string TransicionOc => "";
+    /// <summary>Borra los movimientos de costo de la OC @id (pieza .7).</summary>
+    internal static string BorrarMovimientosOc => "";
+    /// <summary>Inserta un movimiento de costo (@idReceta, @cantidad, @costo) de la OC @id (pieza .7).</summary>
+    internal static string InsertarMovimientoOc => "";
+    /// <summary>Cuenta las columnas de enlace OC–requisiciones (pieza .7).</summary>
+    internal static string ColumnasOdcReqs => "";
+    /// <summary>Estados de las órdenes hijas de la OC @ocId (pieza .7).</summary>
+    internal static string EstadosOdcReq => "";
 }
