@@ -1,7 +1,7 @@
 /*
  * Dapper.Buzon and Dapper.Documentos: the PO inbox steps that BuzonOCService's main piece delegates
  * to by those names, written from its calls as joins to the Ventas data classes that hold each step
- * (BuzonOCDatos, BuzonOCRevisionDatos, BuzonOCFacturaDatos, BuzonOCEnvioDatos).
+ * (BuzonOCDatos, BuzonOCRevisionDatos, BuzonOCLigarDatos, BuzonOCEnvioDatos).
  */
 using System.Data;
 using EnlaceComercialPro.Modulos.Ventas.Datos;
