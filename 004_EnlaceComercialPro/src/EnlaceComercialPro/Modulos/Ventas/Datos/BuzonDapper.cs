@@ -1,7 +1,7 @@
 /*
  * Dapper.Buzon and Dapper.Documentos: the PO inbox steps that BuzonOCService's main piece delegates
  * to by those names, written from its calls as joins to the Ventas data classes that hold each step
- * (BuzonOCDatos, BuzonOCRevisionDatos, BuzonOCFacturaDatos, BuzonOCEnvioDatos).
+ * (BuzonOCDatos, BuzonOCRevisionDatos, BuzonOCLigarDatos, BuzonOCEnvioDatos).
  */
 using System.Data;
 using EnlaceComercialPro.Modulos.Ventas.Datos;
@@ -71,31 +71,6 @@ internal static class Buzon
         await BuzonOCDatos.VincularClienteAsync(c, tx, cliente, null, usuario, idEntrante);
         await tx.CommitAsync();
         return (true, cliente, null);
-    }
-
-    /// <summary>
-    /// Flujo de factura: valida la entrada y el mapeo de cada renglón a un producto. La emisión del
-    /// CFDI (DesglosarImporte → EmitirYFacturarCFDi por el puente) no está en la fuente: sin ella la
-    /// entrada no se aprueba y el resultado lo dice.
-    /// </summary>
-    public static async Task<BuzonResultadoFactura> GenerarFacturaAsync(string cs, int idEntrante,
-        Func<int, Task> aprobar, bool precioConIva, Func<int, Task> recalcular, BuzonCfdi? cfdi,
-        IReadOnlyDictionary<int, int> productoPorLinea, IReadOnlyDictionary<int, string> descripcionPorLinea,
-        IReadOnlyDictionary<int, decimal>? cantidadPorLinea, int? taxTypeId, bool confirmarPrecios)
-    {
-        var r = new BuzonResultadoFactura();
-        await using var c = new SqlConnection(cs);
-        var e = await BuzonOCFacturaDatos.EntradaAsync(c, idEntrante);
-        if (e.Estado == null) { r.Error = "Entrada no encontrada"; return r; }
-        if (e.DocumentId is > 0) { r.Error = "La OC ya tiene factura."; r.DocumentId = e.DocumentId.Value; return r; }
-        if (e.BeId == null) { r.Error = "La OC no está vinculada a un cliente."; return r; }
-        var renglones = (await BuzonOCFacturaDatos.RenglonesAsync(c, idEntrante)).ToList();
-        if (renglones.Count == 0) { r.Error = "La OC no tiene renglones."; return r; }
-        var faltan = renglones.Where(l => !productoPorLinea.ContainsKey(l.Linea)).Select(l => l.Linea).ToList();
-        if (faltan.Count > 0) { r.Error = "Falta el producto de la(s) línea(s) " + string.Join(", ", faltan) + "."; return r; }
-        r.Error = "La emisión del CFDI por el puente no está disponible.";
-        await recalcular(idEntrante);
-        return r;
     }
 }
 
