@@ -1,6 +1,7 @@
 /*
  * One IMSS movement read from a sent constancia (alta, baja, modificación), by NSS. Written from its
- * callers (PrestacionesService, ConciliacionImss, SuaCruce, ReglasMovilPersonal, SincroniaPersonal).
+ * callers (PrestacionesService, ConciliacionImss, SuaCruce, ReglasMovilPersonal, SincroniaPersonal), and
+ * a movement of a downloaded IDSE batch (ConstanciasIdseDb, ExpedientesMovimientosImssController).
  */
 namespace EnlaceComercialPro.Modulos.Personal.Servicios;
 
@@ -17,4 +18,10 @@ public sealed class MovimientoConstancia
     public string? ErrorImss { get; set; }
     public string? Nombre { get; set; }
     public string? CausaBaja { get; set; }
+    public int LoteId { get; set; }
+    public string? Folio { get; set; }
+    public string? Umf { get; set; }
+    public string? TipoSalario { get; set; }
+    public string? TipoTrabajador { get; set; }
+    public string? DatoImss { get; set; }
 }

@@ -73,7 +73,7 @@ public class ValidadorSuaController : ControllerBase
             // The scraper gets the session connection, the storage root (empty when Storage:Root
             // is unset), the slug, the user name or "sistema", a module tag, the logger and the
             // request's abort token, so a closed browser tab can cancel the portal run.
-            var (ok, mensaje, emisiones) = await ScraperEmisionIdse.RunAsync(_cs.GetConexionIBC(), _config["Storage:Root"] ?? "", SlugEmpresa(), User.Identity?.Name ?? "sistema", "ValidadorSua", _log, HttpContext.RequestAborted);
+            var (ok, mensaje, emisiones) = await IdseEmisionTareas.DescargarYGuardarAsync(_cs.GetConexionIBC(), _config["Storage:Root"] ?? "", SlugEmpresa(), User.Identity?.Name ?? "sistema", "ValidadorSua", _log, HttpContext.RequestAborted);
             // A failed run still answers 200 with success false and the scraper's own message,
             // plus whatever emissions it returned, each flattened to its id, registro, period,
             // both balances and its error.
@@ -149,7 +149,7 @@ public class ValidadorSuaController : ControllerBase
     {
         try
         {
-            // The connection string is kept because SuaDatosDb takes the string itself, while the
+            // The connection string is kept because LeerSuaAsync takes the string itself, while the
             // emission lookup and the audit row use the open SqlConnection.
             var conexionIbc = _cs.GetConexionIBC();
             using var con = new SqlConnection(conexionIbc);
@@ -164,7 +164,7 @@ public class ValidadorSuaController : ControllerBase
 
             // SUA data is read from the same session database; a failed load answers 200 with the
             // loader's message plus a period, or a default text when it gave none.
-            var (ok, error, datos) = await SuaDatosDb.CargarAsync(conexionIbc, _log, true, HttpContext.RequestAborted);
+            var (ok, error, datos) = await MovimientosImssService.LeerSuaAsync(conexionIbc, _log, true, HttpContext.RequestAborted);
             if (!ok || datos == null) return Ok(new { error = (error ?? "No fue posible leer los datos de SUA") + "." });
             // The emission's registro, trimmed, must be a case-insensitive prefix of SUA's
             // registro. A null registro becomes an empty string, and an empty prefix matches any
@@ -177,7 +177,7 @@ public class ValidadorSuaController : ControllerBase
             // comparison and the audit run.
             await using (var fs = System.IO.File.OpenRead(ruta))
             {
-                em = EmisionImss.Parse(fs, Path.GetFileName(ruta));
+                em = EmisionImssParser.Parse(fs, Path.GetFileName(ruta));
             }
             // The comparison takes the stored emission's year and month, not values from SUA, as
             // the period to check.
@@ -188,7 +188,7 @@ public class ValidadorSuaController : ControllerBase
                 // The audit text records the period and the sum of ConDiferencias across all
                 // sections. For example, sections with 2 and 0 workers with differences log
                 // "diferencias: 2".
-                await BitacoraDb.GuardarAsync(con, User.Identity?.Name, "ValidadorSua.EmisionVsSua",
+                await Bitacora.RegistrarAsync(con, User.Identity?.Name, "ValidadorSua.EmisionVsSua",
                     $"Periodo {anio}-{mes:00}; diferencias: {resultado.Secciones.Sum(s => s.ConDiferencias)}.",
                     HttpContext?.Connection?.RemoteIpAddress?.ToString(), null);
             }
@@ -241,7 +241,7 @@ public class ValidadorSuaController : ControllerBase
         {
             // The scraper's tuple is passed through unchanged: a success flag, a message, and the
             // counts of new and pending items.
-            var (success, mensaje, nuevos, pendientes) = await ScraperConstanciasIdse.RunAsync(_cs.GetConexionIBC(), _config["Storage:Root"] ?? "", SlugEmpresa(), User.Identity?.Name ?? "sistema", "ValidadorSua", _log, HttpContext.RequestAborted);
+            var (success, mensaje, nuevos, pendientes) = await IdseLotesTareas.DescargarYGuardarAsync(_cs.GetConexionIBC(), _config["Storage:Root"] ?? "", SlugEmpresa(), User.Identity?.Name ?? "sistema", "ValidadorSua", _log, HttpContext.RequestAborted);
             return Ok(new { success, mensaje, nuevos, pendientes });
         }
         catch (Exception ex)
@@ -386,7 +386,7 @@ public class ValidadorSuaController : ControllerBase
             await EmisionIdseDb.GuardarConfigAsync(sqlConnection, "IDSE_EMISION_AUTO", auto ? "1" : "0");
             // The audit row records "on" or "off"; if it fails, the setting is already saved and
             // the response still reports success.
-            try { await BitacoraDb.GuardarAsync(sqlConnection, User.Identity?.Name, "ValidadorSua.AutoRefresh", auto ? "on" : "off", HttpContext?.Connection?.RemoteIpAddress?.ToString(), null); } catch { }
+            try { await Bitacora.RegistrarAsync(sqlConnection, User.Identity?.Name, "ValidadorSua.AutoRefresh", auto ? "on" : "off", HttpContext?.Connection?.RemoteIpAddress?.ToString(), null); } catch { }
             return Ok(new { success = true, auto });
         }
         catch (Exception ex)
