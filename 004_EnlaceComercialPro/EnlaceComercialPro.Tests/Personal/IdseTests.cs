@@ -49,4 +49,13 @@ public class IdseTests
         }
         finally { if (Directory.Exists(raiz)) Directory.Delete(raiz, true); }
     }
+
+    [Fact]
+    public void Descarga_automatica_solo_con_auto_y_un_dia_desde_el_ultimo_intento()
+    {
+        var ahora = new DateTime(2026, 3, 10, 9, 0, 0);
+        Assert.False(IdseEmisionAutoService.Toca("0", null, ahora));
+        Assert.False(IdseEmisionAutoService.Toca("1", "2026-03-10 07:00", ahora));
+        Assert.True(IdseEmisionAutoService.Toca("1", "2026-03-09 08:59", ahora));
+    }
 }

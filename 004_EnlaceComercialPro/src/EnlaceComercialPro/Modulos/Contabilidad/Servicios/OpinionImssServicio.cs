@@ -1,9 +1,7 @@
 /*
  * The IMSS compliance opinion of the company whose e.firma the connection's database keeps. Written
  * from its caller (ExpedienteFiscalServicio). The query itself is ImssBuzonService's (it signs in to
- * the IMSS mailbox with the e.firma and answers the PDF with its header fields), which is not in the
- * build yet; until it is, the call answers the failure its caller records, and the line to put in
- * its place is `=> ImssBuzonService.ObtenerOpinionAsync(connectionString, logger, ct);`.
+ * the IMSS mailbox with the e.firma and answers the PDF with its header fields).
  */
 using SynoBex.Modulos.Personal.Servicios;
 
@@ -13,5 +11,5 @@ public static class OpinionImssServicio
 {
     public static Task<(bool ok, string? error, OpinionImssResultado? res)> ObtenerOpinionImssAsync(
         string connectionString, ILogger logger, CancellationToken ct)
-        => Task.FromResult<(bool, string?, OpinionImssResultado?)>((false, "La consulta del Buzón IMSS no está disponible en esta instalación.", null));
+        => ImssBuzonService.ObtenerOpinionAsync(connectionString, logger, ct);
 }

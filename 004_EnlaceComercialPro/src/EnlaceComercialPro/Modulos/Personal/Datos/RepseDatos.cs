@@ -9,9 +9,6 @@
  */
 using System.Data;
 using Dapper;
-using EnlaceComercialPro.Core.Vincular;
-using static EnlaceComercialPro.Shared.Bi.Comunes;
-using static EnlaceComercialPro.Modulos.Personal.Dominio.ReglasRepse;
 
 namespace EnlaceComercialPro.Modulos.Personal.Datos;
 

@@ -1,5 +1,5 @@
 /*
- * The e.firma reader IcsoeService calls, written from its calls: the tenant's own certificate
+ * The e.firma reader IcsoeService (and ImssBuzonCrud) calls, written from its calls: the tenant's own certificate
  * row (FielDatos) with the key and password that FielPatron.Cifrar protected. The protection is
  * Windows DPAPI, so off Windows the reader answers that the e.firma cannot be opened here.
  */
@@ -13,7 +13,7 @@ namespace EnlaceComercialPro.Modulos.Personal.Servicios
 {
     public static partial class IcsoeService
     {
-        private static async Task<(bool Ok, string? Mensaje, string? Rfc, byte[] Certificado, byte[] Llave, string? Password)>
+        internal static async Task<(bool Ok, string? Mensaje, string? Rfc, byte[] Certificado, byte[] Llave, string? Password)>
             LeerCredencialAsync(string connectionString, ILogger? log)
         {
             await using var db = new SqlConnection(connectionString);
