@@ -13,6 +13,7 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Net.Http;
 using System.Threading.Tasks;
+using SynoBex.Data.Sql;
 using EnlaceComercialPro.Filters;
 using EnlaceComercialPro.Modulos.Personal.Datos;
 using EnlaceComercialPro.Modulos.Plataforma.Servicios;
@@ -81,7 +82,7 @@ public class CentrosTrabajoController : ControllerBase
             // Runs before listing so the counts reflect synchronised assignments; with no
             // expediente id the synchronisation is not limited to one employee.
             await SincronizarAsync(db);
-            var centros = (await CentrosDatos.ListarAsync<dynamic>(db)).ToList();
+            var centros = (await CentrosDatos.ListaAsync(db)).ToList();
             // Counts of active and terminated employees with no site; null counts are reported as
             // zero.
             var (activos, bajas) = await CentrosDatos.SinCentroAsync(db);
@@ -106,8 +107,8 @@ public class CentrosTrabajoController : ControllerBase
             if (estatus is not (PeriodosSql.Activo or PeriodosSql.Baja)) estatus = null;
             // Con fecha: la plantilla del centro vigente en ese día, según los periodos registrados.
             if (fecha.HasValue && id > 0 && await PeriodosAsync(db))
-                return Ok(await PeriodosDatos.PlantillaVigenteEnEstatusAsync<dynamic>(db, id, fecha.Value.Date));
-            return Ok(await CentrosDatos.EmpleadosAsync<dynamic>(db, id, estatus));
+                return Ok(await CentrosDatos.PersonalEnFechaAsync(db, id, fecha.Value.Date));
+            return Ok(await CentrosDatos.PersonalAsync(db, id, estatus));
         }
         catch (Exception ex) { _log.LogError(ex, "Error al listar empleados del centro {Id}", id); return StatusCode(500, new { mensaje = MsgError }); }
     }
@@ -122,7 +123,7 @@ public class CentrosTrabajoController : ControllerBase
         {
             q = Limpio(q, 120);
             using var db = new SqlConnection(_cs.GetConexionIBC());
-            return Ok(await EtiquetasSql.PosiblesAsync(db, q));
+            return Ok(await ComercialClientesDatos.BuscarAsync(db, q));
         }
         catch (Exception ex) { _log.LogError(ex, "Error al consultar clientes"); return StatusCode(500, new { mensaje = MsgError }); }
     }
@@ -137,7 +138,7 @@ public class CentrosTrabajoController : ControllerBase
         {
             using var db = Db(); await db.OpenAsync();
             if (!await TablaAsync(db)) return SinTabla();
-            return Ok(await CentrosDatos.HistorialAsync<dynamic>(db, expedienteId));
+            return Ok(await CentrosDatos.HistorialAsync(db, expedienteId));
         }
         catch (Exception ex) { _log.LogError(ex, "Error al consultar historial del expediente {Id}", expedienteId); return StatusCode(500, new { mensaje = MsgError }); }
     }
@@ -178,14 +179,14 @@ public class CentrosTrabajoController : ControllerBase
             if (d.ClienteId is > 0)
             {
                 using var dbCat = new SqlConnection(_cs.GetConexionIBC());
-                cliente = await EtiquetasSql.NombrePorClienteIdAsync(dbCat, d.ClienteId.Value);
+                cliente = await ComercialClientesDatos.NombreAsync(dbCat, d.ClienteId.Value);
                 if (cliente == null) return BadRequest(new { mensaje = "El cliente seleccionado no existe." });
             }
             using var db = Db(); await db.OpenAsync();
             if (!await TablaAsync(db)) return SinTabla();
             // Passing d.Id excludes the site being edited, so saving a site under its own name is
             // not a duplicate.
-            if (await CentrosDatos.NombreExisteAsync(db, nombre, d.Id))
+            if (await CentrosDatos.NombreOcupadoAsync(db, nombre, d.Id))
                 return BadRequest(new { mensaje = "Ya existe un centro de trabajo con ese nombre." });
             // Coordinates are rounded to six decimals before being stored.
             var datos = new
@@ -228,11 +229,11 @@ public class CentrosTrabajoController : ControllerBase
             using var db = Db(); await db.OpenAsync();
             if (!await TablaAsync(db)) return SinTabla();
             // Employees currently assigned block the deletion.
-            if (await CentrosDatos.EnUsoAsync(db, id) > 0)
+            if (await CentrosDatos.ContarPersonalAsync(db, id) > 0)
                 return BadRequest(new { mensaje = "No se puede eliminar: hay empleados asignados a este centro. Desactívalo en lugar de eliminarlo." });
             // Past assignments in the period history also block it, which keeps those periods from
             // pointing at a missing site.
-            if (await PeriodosAsync(db) && await PeriodosDatos.CentroConPeriodosAsync(db, id))
+            if (await PeriodosAsync(db) && await PeriodosDatos.CentroUsadoAsync(db, id))
                 return BadRequest(new { mensaje = "No se puede eliminar: el centro aparece en la historia de periodos de empleados. Desactívalo en lugar de eliminarlo." });
             var n = await CentrosDatos.EliminarAsync(db, id);
             return n != 0 ? Ok(new { ok = true, mensaje = "Centro de trabajo eliminado." }) : NotFound(new { mensaje = "El centro de trabajo no existe." });
@@ -277,7 +278,7 @@ public class CentrosTrabajoController : ControllerBase
     {
         // A null result from the limiter is treated as an empty search and rejected before any
         // outside call.
-        var consulta = Sanitizacion.LimiteTexto(q, 300);
+        var consulta = Limpio(q, 300);
         if (consulta == null)
             return BadRequest(new { mensaje = "Escribe la dirección que quieres ubicar." });
         try
@@ -307,16 +308,16 @@ public class CentrosTrabajoController : ControllerBase
     // =====================================================================
 
     private static Task<bool> PeriodosAsync(System.Data.IDbConnection db, System.Data.IDbTransaction tx = null)
-        => PeriodosDatos.RequierePeriodosAsync(db, tx);
+        => PeriodosDatos.ExisteTablaAsync(db, tx);
 
     /// <summary>Bloqueo de aplicación dentro de la transacción para que dos capturas no muevan periodos a la vez.</summary>
     private static async Task<bool> BloqueoAsync(System.Data.IDbConnection db, System.Data.IDbTransaction tx)
         => await DbSql.BloqueoAplicacionAsync(db, tx, "rrhh_periodos", 10000) >= 0;
 
     /// <summary>¿Se puede modificar el historial de la línea de tiempo?</summary>
-    private bool PuedeEditarPeriodos() => PermisosCatalogo.EsAdmin(User)
-        || User.IsInRole(PermisosCatalogo.EmpleadosCentrosEditar)
-        || User.IsInRole(PermisosCatalogo.EmpleadosPrestacionesEditar);
+    private bool PuedeEditarPeriodos() => NominaAcceso.EsAdmin(User)
+        || User.IsInRole("Empleados.Centros")
+        || User.IsInRole("Empleados.Prestaciones");
 
     /// <summary>
     /// Does nothing when the period table is absent; the optional transaction lets callers
@@ -325,7 +326,7 @@ public class CentrosTrabajoController : ControllerBase
     private async Task SincronizarAsync(System.Data.IDbConnection db, int? expedienteId = null, System.Data.IDbTransaction tx = null)
     {
         if (await PeriodosAsync(db, tx))
-            await CentrosDatos.SincronizarExpedienteActualAsync(db, expedienteId, tx);
+            await PeriodosDatos.SincronizarAsync(db, expedienteId, tx);
     }
 
     /// <summary>
@@ -436,7 +437,7 @@ public class CentrosTrabajoController : ControllerBase
             // request is refused with 423 instead of waiting.
             if (!await BloqueoAsync(db, tx))
                 return StatusCode(423, new { mensaje = "Otro usuario está modificando periodos en este momento. Intenta de nuevo." });
-            if (centro.HasValue && !await CentrosDatos.ExisteAsync(db, tx, centro.Value)) return BadRequest(new { mensaje = "El centro de trabajo seleccionado no existe." });
+            if (centro.HasValue && !await CentrosDatos.ExisteActivoAsync(db, tx, centro.Value)) return BadRequest(new { mensaje = "El centro de trabajo seleccionado no existe." });
             // Synchronises each employee inside the transaction so the rows read next reflect it.
             if (conPeriodos)
                 foreach (var id in expedientes)
@@ -453,7 +454,7 @@ public class CentrosTrabajoController : ControllerBase
                     if (conPeriodos) await MoverPeriodoAsync(db, tx, e, centro, fecha, motivo);
                     // Moves the record after the period change, in the same transaction, so both
                     // stay consistent or roll back together.
-                    await CentrosDatos.MoverAsync(db, tx, e.Id, e.CentroTrabajoId, centro, Usuario, motivo, fecha);
+                    await CentrosDatos.CambiarCentroAsync(db, tx, e.Id, e.CentroTrabajoId, centro, Usuario, motivo, fecha);
                     movidos++;
                 }
             }
@@ -485,7 +486,7 @@ public class CentrosTrabajoController : ControllerBase
             // Empleado dado de baja: solo se corrige el centro de su último periodo.
             var ultimo = periodos.LastOrDefault();
             if (ultimo != null && centro.HasValue)
-                await PeriodosDatos.CambiarCentroAsync(db, tx, ultimo.Id, centro.Value, usuario);
+                await PeriodosDatos.CambiarPlantaAsync(db, tx, ultimo.Id, centro.Value, usuario);
             return;
         }
 
@@ -521,7 +522,7 @@ public class CentrosTrabajoController : ControllerBase
                         await PeriodosDatos.ReabrirAsync(db, tx, previo.Id, usuario);
                 }
                 else
-                    await PeriodosDatos.ReemplazarCentroAsync(db, tx, vigente.Id, centro.Value, motivo, usuario);
+                    await PeriodosDatos.CorregirAbiertoAsync(db, tx, vigente.Id, centro.Value, motivo, usuario);
                 return;
             }
             // The current period ends the day before the move. Example: open since 10 January,
@@ -539,7 +540,7 @@ public class CentrosTrabajoController : ControllerBase
 
         // A move to no site only closes or removes periods; it opens nothing.
         if (centro.HasValue)
-            await PeriodosDatos.AbrirAsync(db, tx, e.Id, centro.Value, fecha, motivo, usuario);
+            await PeriodosDatos.AbrirMovimientoAsync(db, tx, e.Id, centro.Value, fecha, motivo, usuario);
     }
 
     /// <summary>Línea de tiempo de un empleado: sus datos, todos los periodos registrados y el catálogo de centros.</summary>
@@ -560,8 +561,8 @@ public class CentrosTrabajoController : ControllerBase
             await SincronizarAsync(db, expedienteId);
             var ex = await PeriodosDatos.ExpedienteAsync<ExpedienteFila>(db, expedienteId, null);
             if (ex == null) return NotFound(new { mensaje = "El empleado no existe." });
-            var periodos = await PeriodosDatos.HistorialAsync<dynamic>(db, expedienteId);
-            var centros = await PeriodosDatos.CentrosAsync<dynamic>(db);
+            var periodos = await PeriodosDatos.ListaAsync(db, expedienteId);
+            var centros = await CentrosDatos.ActivosAsync(db);
             // puedeEditar only tells the client whether to enable editing; the write endpoints
             // carry their own permission attributes.
             return Ok(new
@@ -635,14 +636,14 @@ public class CentrosTrabajoController : ControllerBase
                 return BadRequest(new { mensaje = "Un periodo cerrado ya anterior debe tener fecha fin capturada." });
             // An open end is compared as if it ran to Infinito; d.Id is passed so the period being
             // edited does not clash with itself.
-            if (await PeriodosDatos.SeEmpalmaAsync(db, tx, d.ExpedienteId, d.Id, inicio, fin ?? Infinito, Infinito))
+            if (await PeriodosDatos.SeEncimanAsync(db, tx, d.ExpedienteId, d.Id, inicio, fin ?? Infinito, Infinito))
                 return BadRequest(new { mensaje = "El periodo se empalma con otro periodo del empleado." });
 
             var usuario = Usuario;
             if (actual != null)
                 await PeriodosDatos.ActualizarAsync(db, tx, actual.Id, d.CentroId, inicio, fin, motivo, usuario);
             else
-                await PeriodosDatos.InsertarAsync(db, tx, d.ExpedienteId, d.CentroId, inicio, fin, motivo, usuario);
+                await PeriodosDatos.InsertarManualAsync(db, tx, d.ExpedienteId, d.CentroId, inicio, fin, motivo, usuario);
             // After the change the open period may point at a different site than the employee
             // record, so the record is realigned in the same transaction.
             await AlinearCentroActualAsync(db, tx, e, motivo);
@@ -668,7 +669,7 @@ public class CentrosTrabajoController : ControllerBase
             if (!await BloqueoAsync(db, tx))
                 return StatusCode(423, new { mensaje = "Otro usuario está modificando periodos en este momento. Intenta de nuevo." });
             // An expedienteId of zero means the period id was not found.
-            var (expedienteId, fin) = await PeriodosDatos.PorIdAsync(db, tx, id);
+            var (expedienteId, fin) = await PeriodosDatos.ParaEliminarAsync(db, tx, id);
             if (expedienteId == 0) return NotFound(new { mensaje = "El periodo no existe." });
             // A period whose employee cannot be read raises an exception, which ends in the
             // generic 500 handler without a commit.
@@ -700,7 +701,7 @@ public class CentrosTrabajoController : ControllerBase
         // no move date. The user's motivo is appended to the fixed adjustment text when there is
         // one.
         if (vigente.HasValue && vigente != e.CentroTrabajoId)
-            await CentrosDatos.MoverAsync(db, tx, e.Id, e.CentroTrabajoId, vigente, Usuario,
+            await CentrosDatos.CambiarCentroAsync(db, tx, e.Id, e.CentroTrabajoId, vigente, Usuario,
                 "Ajuste por corrección de periodos" + (motivo != null ? ": " + motivo : ""), null);
     }
 
