@@ -182,6 +182,7 @@ public static class Arranque
         services.AddScoped<BridgePoolAdminServicio>();
         services.AddScoped<ConfiguracionBritevexServicio>();
         services.AddScoped<RespaldosServicio>();
+        services.AddScoped<GestionUsuariosServicio>();
         // The AI client of AddPlataformaModule, chosen by the configured provider and wrapped so its use is recorded.
         services.AddScoped<IAIService>(sp => ActivatorUtilities.CreateInstance<ObservedAIService>(sp, (IAIService)(ReglasNucleoPlataforma.ProveedorIa(sp.GetRequiredService<IConfiguration>()["<clave-proveedor-ia>"]) switch
         {

@@ -17,7 +17,7 @@ namespace EnlaceComercialPro.Services;
 /// Si se retoca el orden o se añaden páginas, hay que retocarlo también aquí y
 /// en los tokens que usan las páginas.
 /// </summary>
-public static class PermisosCatalogo
+public static partial class PermisosCatalogo
 {
     public const string Acceso = "Login.Acceso";
     /// <summary>

@@ -15,4 +15,6 @@ public sealed record ResultadoUsuarios(bool Ok, string Mensaje, int Codigo = 200
 
     /// <summary>Cuenta que se acepta por la vía del trabajador.</summary>
     public static ResultadoUsuarios DeTrabajador() => new(false, "", 202, Trabajador: true);
+
+    public static ResultadoUsuarios TrabajadorNomina() => DeTrabajador();
 }

@@ -18,6 +18,7 @@ using Microsoft.Data.SqlClient;
 using Microsoft.Extensions.Configuration;
 using Microsoft.Extensions.DependencyInjection;
 using Microsoft.Extensions.Logging;
+using TablerosInicio = EnlaceComercialPro.Services.TablerosCatalogo;
 
 namespace EnlaceComercialPro.Modulos.Plataforma.Servicios;
 
@@ -589,7 +590,7 @@ public sealed class GestionUsuariosServicio
 
         // Any internal-only permission in a client profile yields an error that lists them, such
         // as "...no puede llevar permisos internos: p1, p2.".
-        var internos = PermisosCatalogo.SoloInternos(permisos);
+        var internos = PermisosCatalogo.SoloInternosDe(permisos);
         if (internos.Count > 0)
             return ($"El perfil '{rol}' es de cliente y no puede llevar permisos internos: {string.Join(", ", internos)}.",
                 empresasAutorizadas ?? "", empresaDefault ?? "");
