@@ -21,5 +21,4 @@ public class GestionUsuariosTests
         Assert.False(r.Ok);
         Assert.Equal("Elija el empleado al que pertenece la cuenta.", r.Mensaje);
     }
-
 }

@@ -45,7 +45,7 @@ public static class LogoEmpresaBritevex
             using var fs = new System.IO.FileStream(ruta, System.IO.FileMode.Open, System.IO.FileAccess.Read,
                 System.IO.FileShare.ReadWrite);
             var n = fs.Read(b);
-            return EsImagenSeguraPolicy.CompatibleTipoYContenido(System.IO.Path.GetExtension(ruta), tam, b[..n]);
+            return ReglasEmpresaActiva.EsImagenPermitida(System.IO.Path.GetExtension(ruta), tam, b[..n]);
         }
         catch { return false; }
     }

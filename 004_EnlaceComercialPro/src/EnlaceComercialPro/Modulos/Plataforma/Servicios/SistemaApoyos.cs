@@ -134,6 +134,18 @@ public static class Constants
     {
         public const string AppVersion = "AppVersion";
     }
+
+    /// <summary>Carpetas y archivos de los logotipos, los mismos que LogoAssetService y el logo general usan.</summary>
+    public static class FolderNames
+    {
+        public const string WebRoot = "wwwroot";
+        public const string Imagenes = "img";
+        public const string LogoLocalFile = "logo_empresa.png";
+        public const string DataRoot = "EnlaceComercialPro";
+        public const string StorageRoot = "Logos";
+        public static string Logos => EnlaceComercialPro.Services.LogoAssetService.CarpetaLogos;
+        public static string RutaLogoEmpresa(string empresa) => EnlaceComercialPro.Services.LogoAssetService.RutaLogoSubido(empresa);
+    }
 }
 
 /// <summary>Empresa de nomina y su base del portal, cuando el equipo las separa.</summary>
