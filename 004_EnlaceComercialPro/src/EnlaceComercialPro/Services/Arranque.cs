@@ -183,6 +183,10 @@ public static class Arranque
         services.AddScoped<ConfiguracionBritevexServicio>();
         services.AddScoped<RespaldosServicio>();
         services.AddScoped<GestionUsuariosServicio>();
+        services.AddSingleton<EnlaceComercialPro.Services.Seguridad.ISessionKillService, EnlaceComercialPro.Services.Seguridad.SessionKillService>();
+        services.AddScoped<ModuleToggleService>();
+        services.AddHostedService<NotificacionesLimpiezaService>();
+        services.AddHostedService<RelojServidorService>();
         // The AI client of AddPlataformaModule, chosen by the configured provider and wrapped so its use is recorded.
         services.AddScoped<IAIService>(sp => ActivatorUtilities.CreateInstance<ObservedAIService>(sp, (IAIService)(ReglasNucleoPlataforma.ProveedorIa(sp.GetRequiredService<IConfiguration>()["<clave-proveedor-ia>"]) switch
         {
