@@ -3,6 +3,7 @@ using System.Security.Claims;
 using System.Text.Json;
 using ClaimTypes = System.Security.Claims.ClaimTypes;
 using BridgePoolAdminController = EnlaceComercialPro.Controllers.BridgePoolAdminController;
+using ConfiguracionController = EnlaceComercialPro.Controllers.ConfiguracionController;
 using EnlaceComercialPro.Controllers;
 using EnlaceComercialPro.Controllers.Crm;
 using EnlaceComercialPro.Modulos.Plataforma.Controllers;

@@ -29,6 +29,7 @@ public static class RestoreDrillService
     private static readonly object _sync = new();
     private static DrillJob? _job;
     public static DrillJob? JobActual { get { lock (_sync) return _job; } }
+    public static DrillJob? Estado => JobActual;
 
     public sealed class DrillResult
     {

@@ -25,6 +25,7 @@ public class ScheduledBackupService : BackgroundService
     {
         _logger = logger;
         _serviceProvider = serviceProvider;
+        EnlaceComercialPro.Modulos.Plataforma.Servicios.RespaldoAutomaticoBackgroundService.ProveedorRaiz = serviceProvider;
     }
 
     protected override async Task ExecuteAsync(CancellationToken stoppingToken)

@@ -66,6 +66,7 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
             ex is Microsoft.Data.SqlClient.SqlException sql && sql.Number == 208;
 
         // Ayuda de campos (ayuda documentada por módulo + campo).
+        [NonAction]
         [HttpGet("ayuda/{claveModulo}")]
         public async Task<IActionResult> ObtenerAyuda(string claveModulo)
         {
@@ -91,6 +92,7 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
 
         // Administración de la ayuda de campos.
         [Authorize(Roles = RolesAyudaAdmin)]
+        [NonAction]
         [HttpGet("ayuda-admin")]
         public async Task<IActionResult> ObtenerAyudaAdmin()
         {
@@ -118,6 +120,7 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
         /// Only after all of these pass is the database touched.
         /// </summary>
         [Authorize(Roles = RolesAyudaAdmin)]
+        [NonAction]
         [HttpPost("ayuda-guardar")]
         [ValidateAntiForgeryToken]
         public async Task<IActionResult> GuardarAyuda([FromBody] AyudaRequest req)
@@ -156,6 +159,7 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
         }
 
         [Authorize(Roles = RolesAyudaAdmin)]
+        [NonAction]
         [HttpPost("ayuda-eliminar")]
         [ValidateAntiForgeryToken]
         public async Task<IActionResult> EliminarAyuda([FromBody] AyudaRequest req)
@@ -181,6 +185,7 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
 
         // ── Respaldos automáticos ──
         [EnlaceComercialPro.Filters.ModuloActivo("MOD_RESPALDOS", "MOD_RESPALDOS_GRP")]
+        [NonAction]
         [HttpGet("backup-settings")]
         [Authorize(Roles = RolesRespaldo)]
         public async Task<IActionResult> GetBackupSettings()
@@ -204,6 +209,7 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
         /// shape are the same as GetBackupSettings.
         /// </summary>
         [EnlaceComercialPro.Filters.ModuloActivo("MOD_RESPALDOS", "MOD_RESPALDOS_GRP")]
+        [NonAction]
         [HttpGet("backup-history")]
         [Authorize(Roles = RolesRespaldo)]
         public async Task<IActionResult> GetBackupHistory()
@@ -319,6 +325,7 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
         /// here, and the rest of the validation is left to GuardarPoliticaAsync.
         /// </summary>
         [EnlaceComercialPro.Filters.ModuloActivo("MOD_RESPALDOS", "MOD_RESPALDOS_GRP")]
+        [NonAction]
         [HttpPost("backup-settings")]
         [Authorize(Roles = RolesRespaldo)]
         [ValidateAntiForgeryToken]
@@ -360,6 +367,7 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
         }
 
         [EnlaceComercialPro.Filters.ModuloActivo("MOD_RESPALDOS", "MOD_RESPALDOS_GRP")]
+        [NonAction]
         [HttpPost("force-backup")]
         [Authorize(Roles = RolesRespaldo)]
         [ValidateAntiForgeryToken]
@@ -415,6 +423,7 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
         }
 
         [EnlaceComercialPro.Filters.ModuloActivo("MOD_RESPALDOS", "MOD_RESPALDOS_GRP")]
+        [NonAction]
         [HttpGet("backup-files")]
         [Authorize(Roles = RolesRespaldo)]
         public async Task<IActionResult> GetBackupFiles()
@@ -433,6 +442,7 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
         }
 
         [EnlaceComercialPro.Filters.ModuloActivo("MOD_RESPALDOS", "MOD_RESPALDOS_GRP")]
+        [NonAction]
         [HttpGet("descargar-respaldo")]
         [Authorize(Roles = RolesRespaldo)]
         public async Task<IActionResult> DescargarRespaldo([FromQuery] string? archivo)
@@ -482,6 +492,7 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
         /// A missing connection string and a failed read both give 200 with an empty list, so the
         /// panel shows an empty catalogue instead of an error.
         /// </summary>
+        [NonAction]
         [HttpGet("catalogo-contabilidad")]
         [Authorize(Roles = RolesRespaldo)]
         public async Task<IActionResult> GetCatalogoContabilidad()
@@ -504,6 +515,7 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
         }
 
         // ── Parámetros eng_ParametrosMsj (panel de Configuración, solo lectura) ────
+        [NonAction]
         [HttpGet("britevex/eng-parameters")]
         [Authorize(Roles = RolesRespaldo)]
         public async Task<IActionResult> GetEngParameters(
@@ -515,7 +527,7 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
                 return Ok(new { total = 0, truncado = false, registros = Array.Empty<object>() });
 
             // Sin criterio de búsqueda devuelve vacío.
-            if (!ReglasBritevexConfiguracion.ConsultaConCriterio(search, moduleId, idsCsv))
+            if (!ReglasBritevexConfiguracion.BusquedaSuficiente(search, moduleId, idsCsv))
                 return Ok(new { total = 0, truncado = false, registros = Array.Empty<object>(),
                     mensaje = "Escriba una clave de módulo o un texto en el filtro para consultar" });
 
@@ -546,7 +558,7 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
                 return Ok(new
                 {
                     total = lista.Count,
-                    truncado = lista.Count == BriteVexConfiguracionServicio.EngMaxRegistros,
+                    truncado = lista.Count == ReglasBritevexConfiguracion.TopParametros,
                     registros = lista
                 });
             }
@@ -564,6 +576,7 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
         /// pipeline. A missing connection string gives an empty list.
         /// </summary>
         [Authorize(Roles = "Admin,SuperAdmin,Administrador")]
+        [NonAction]
         [HttpGet("britevex/modulos-list")]
         public async Task<IActionResult> GetModulosBritevexList()
         {
@@ -573,6 +586,7 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
         }
 
         [Authorize(Roles = "Admin,SuperAdmin,Administrador")]
+        [NonAction]
         [HttpGet("todos-modulos-britevex")]
         public async Task<IActionResult> GetTodosModulosBritevex()
         {
@@ -627,6 +641,7 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
         /// <summary>
         /// Catálogo de módulos que pinta el gestor de módulos.
         /// </summary>
+        [NonAction]
         [HttpGet("modulos-config")]
         public async Task<IActionResult> GetModulosConfig()
         {
@@ -638,6 +653,7 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
         /// <summary>
         /// Guarda la configuración de un módulo del gestor.
         /// </summary>
+        [NonAction]
         [HttpPost("modulos-config")]
         [Authorize(Roles = "Admin,SuperAdmin,Administrador")]
         [ValidateAntiForgeryToken]
@@ -699,6 +715,7 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
         }
 
         // ── Módulos SDK ──
+        [NonAction]
         [HttpGet("modulos-sdk-activos")]
         public async Task<IActionResult> GetModulosSdkActivos()
         {
@@ -715,6 +732,7 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
             }
         }
 
+        [NonAction]
         [HttpGet("almacenes-activos")]
         public async Task<IActionResult> GetAlmacenesActivos()
         {
@@ -738,6 +756,7 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
         private ILogger? LogCfg =>
             HttpContext?.RequestServices.GetService(typeof(ILogger<ConfiguracionController>)) as ILogger;
 
+        [NonAction]
         [HttpPost("guardar-modulos-sdk")]
         [Authorize(Roles = "Admin,SuperAdmin,Administrador")]
         [ValidateAntiForgeryToken]
@@ -766,6 +785,7 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
         }
 
         // ── Parámetros eng_ParametrosMsj (msj_ParametrosActualizar) ──
+        [NonAction]
         [HttpPost("britevex/eng-parameters/update")]
         [Authorize(Roles = RolesRespaldo)]
         [ValidateAntiForgeryToken]
@@ -792,6 +812,7 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
 
         // ── Credenciales API ───────────────────────────────────
 
+        [NonAction]
         [HttpGet("credenciales")]
         [Authorize(Roles = "Admin,SuperAdmin,Administrador")]
         public IActionResult GetCredenciales([FromServices] IConfiguration config)
@@ -801,6 +822,7 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
             return Ok(ServicioCredencialesOperativo.LeerEstado(config));
         }
 
+        [NonAction]
         [HttpPost("credenciales")]
         [Authorize(Roles = "Admin,SuperAdmin,Administrador")]
         [ValidateAntiForgeryToken]
@@ -845,8 +867,7 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
             {
                 // A new token is generated, stored and logged, and then returned in this one
                 // response. GetCredenciales does not include it.
-                string nuevo = ServicioCredencialesOperativo.GenerarTokenIngestionSeguro();
-                await ServicioCredencialesOperativo.GuardarTokenIngestionAlmacenAsync(nuevo);
+                string nuevo = await CredencialesIntegracion.RotarIngestTokenAsync();
 
                 await _configuracion.BitacoraOpcionalAsync(
                     UsuarioOSistema, "CONFIG_INGEST_TOKEN", "Token de ingesta rotado");
@@ -963,7 +984,7 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
 
                     // The returned url is the versioned panel logo path from LogoAssetService, not
                     // a path built from the upload.
-                    return Ok(new { ok = true, msg = "Logo del panel actualizado", url = LogoAssetService.RutaLogoPanelConVersion });
+                    return Ok(new { ok = true, msg = "Logo del panel actualizado", url = logos?.EmpresaLogoUrl() });
                 }
 
                 // Resto de alcances: logo del cliente (LOGO_URL de cfg_config).

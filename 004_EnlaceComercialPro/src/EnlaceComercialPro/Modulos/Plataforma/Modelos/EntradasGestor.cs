@@ -63,6 +63,8 @@ public sealed record ResultadoNumeroWhatsApp(bool Ok, string? Numero, string? Er
 /// and the two Facturama flags stay null instead, and readers must tell these cases apart.
 /// </summary>
 public class CredencialesRequest {
+    public static bool EsSecretoNuevo(string v) => EnlaceComercialPro.Modulos.Plataforma.Servicios.ReglasConfiguracion.EsValorNuevo(v);
+    public bool HasMercadoPagoSettings() => EnlaceComercialPro.Modulos.Plataforma.Servicios.ReglasConfiguracion.TocaMercadoPago(this);
     public string WhatsAppToken { get; set; } = "";
     public string WhatsAppPhoneId { get; set; } = "";
     public string WhatsAppWabaId { get; set; } = "";
