@@ -4,6 +4,7 @@ using System.Text.Json;
 using ClaimTypes = System.Security.Claims.ClaimTypes;
 using BridgePoolAdminController = EnlaceComercialPro.Controllers.BridgePoolAdminController;
 using ConfiguracionController = EnlaceComercialPro.Controllers.ConfiguracionController;
+using UsuariosController = EnlaceComercialPro.Controllers.UsuariosController;
 using EnlaceComercialPro.Controllers;
 using EnlaceComercialPro.Controllers.Crm;
 using EnlaceComercialPro.Modulos.Plataforma.Controllers;

@@ -69,12 +69,13 @@ public class UsuariosController : Controller
     private ActorUsuarios Actor =>
         new(User.Identity?.Name ?? "", User.IsInRole("SuperAdmin"), HttpContext.Connection.RemoteIpAddress?.ToString() ?? "");
 
+    [NonAction]
     [HttpGet("")]
     public async Task<IActionResult> Index()
     {
         // Everything in ViewBag except companies, dashboards and license data comes from this one
         // result.
-        UsuariosPantalla pantalla = await _usuarios.PantallaAsync(_companyContext.ConnectionString);
+        UsuariosPantalla pantalla = await _usuarios.PantallaAsync(_companyContext.ConnectionString, PortalUsuariosRepositorio.RolTrabajador);
         // CuentasTrabajadorAsync catches its own failure, so a failed count leaves null instead of
         // breaking the page.
         await CuentasTrabajadorAsync();
@@ -91,11 +92,11 @@ public class UsuariosController : Controller
             .Select(e => new EmpresaOpcion { Id = e.EmpresaId, Nombre = e.DisplayName })
             .ToList();
         // Assignment lists may come back null; empty arrays spare the view a null test.
-        ViewBag.AsignacionesEmpresas = pantalla.AsignacionesEmpresas ?? Array.Empty<object>();
+        ViewBag.AsignacionesEmpresas = (object?)pantalla.AsignacionesEmpresas ?? Array.Empty<object>();
         ViewBag.EmpresasNomina = pantalla.EmpresasNomina;
-        ViewBag.AsignacionesNomina = pantalla.AsignacionesNomina ?? Array.Empty<object>();
+        ViewBag.AsignacionesNomina = (object?)pantalla.AsignacionesNomina ?? Array.Empty<object>();
         ViewBag.EmpresasContab = pantalla.EmpresasContab;
-        ViewBag.AsignacionesContab = pantalla.AsignacionesContab ?? Array.Empty<object>();
+        ViewBag.AsignacionesContab = (object?)pantalla.AsignacionesContab ?? Array.Empty<object>();
 
         LicenseInfo license = _licenseService.GetCachedLicense();
 
@@ -115,6 +116,7 @@ public class UsuariosController : Controller
     /// Guarda (crea o actualiza) un usuario del panel mediante
     /// <see cref="GestionUsuariosServicio.GuardarAsync"/>.
     /// </summary>
+    [NonAction]
     [HttpPost("guardar")]
     [ValidateAntiForgeryToken]
     public async Task<IActionResult> Guardar(
@@ -160,6 +162,7 @@ public class UsuariosController : Controller
     private string? CampoDelFormulario(string nombre) =>
         Request.HasFormContentType && Request.Form.TryGetValue(nombre, out var valor) ? valor.ToString() : null;
 
+    [NonAction]
     [HttpPost("estado")]
     [ValidateAntiForgeryToken]
     public async Task<IActionResult> CambiarEstado([FromForm] int idUsuario, [FromForm] bool activo)
@@ -172,6 +175,7 @@ public class UsuariosController : Controller
         return resultado.Ok ? Ok(new { success = true }) : StatusCode(resultado.Codigo, new { success = false, message = resultado.Mensaje });
     }
 
+    [NonAction]
     [HttpPost("reset-2fa")]
     [ValidateAntiForgeryToken]
     public async Task<IActionResult> Restablecer2FA([FromForm] int idUsuario)
@@ -181,6 +185,7 @@ public class UsuariosController : Controller
         return resultado.Ok ? Ok(new { success = true, message = resultado.Mensaje }) : StatusCode(resultado.Codigo, new { success = false, message = resultado.Mensaje });
     }
 
+    [NonAction]
     [HttpPost("eliminar")]
     [ValidateAntiForgeryToken]
     public async Task<IActionResult> Eliminar([FromForm] int idUsuario)
@@ -198,6 +203,7 @@ public class UsuariosController : Controller
         return JsonORedireccion(resultado);
     }
 
+    [NonAction]
     [HttpGet("api/sesiones")]
     public IActionResult GetSesiones()
     {
@@ -233,6 +239,7 @@ public class UsuariosController : Controller
         });
     }
 
+    [NonAction]
     [HttpPost("api/cerrar-sesion")]
     [ValidateAntiForgeryToken]
     public async Task<IActionResult> CerrarSesion([FromBody] CerrarSesionRequest? req)
