@@ -2,7 +2,9 @@
  * Role names, list helpers and the data calls of GestionUsuariosServicio, written from its callers.
  * The calls on a connection join the existing data classes: GestionUsuariosDatos (accounts and
  * their assignments), PerfilesDatos (profile catalogue) and ContabAcceso (accounting assignments).
- * The role, superuser, plan and base-profile names are chosen (the source names none).
+ * The role, superuser and base-profile names are chosen (the source names none); the name of the
+ * plan without a user limit is not in the source, so it is held as "" and the seat limit applies to
+ * every named plan.
  */
 using EnlaceComercialPro.Modulos.Plataforma.Datos;
 using EnlaceComercialPro.Modulos.Plataforma.Modelos;
@@ -23,7 +25,7 @@ public static class PortalUsuariosRepositorio
     public const string RolAdministrador = "Administrador";
     public const string UsuarioSuperadmin = "admin";
     public const string PerfilPersonalizado = "Personalizado";
-    public const string PlanSinLimiteUsuarios = SynoBex.Services.LicenseService.PlanPro;
+    public const string PlanSinLimiteUsuarios = "";
 
     private const int MaxElementosResumen = 10;
 
