@@ -130,7 +130,7 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Controllers
         /// </summary>
         private async Task<(CierreFirma? Cierre, Semana? Semana, IActionResult? Error)> CierreParaFirmaAsync(SqlConnection db, int id)
         {
-            var cierre = await CierresDatos.ParaFirmaAsync<CierreFirma>(db, id);
+            var cierre = await CierresDatos.EnvioAsync<CierreFirma>(db, id);
             if (cierre == null) return (null, null, NotFound());
             // Only the exact state "Cerrado" passes.
             if (cierre.Estado != "Cerrado")

@@ -179,7 +179,7 @@ public partial class AsistenciaController : ControllerBase
         if (!await TablaAsync(cn) || !await TablasIncidenciasAsync(cn)) return SinTabla();
         // Only the count matters: seven listed employees pass and eight or more are refused with
         // 403. The list is capped at 2000 rows.
-        var lista = await _empleadoApp.ListarAsync(cn, Usuario, 2000);
+        var lista = await EmpleadosEncargado.ListarAsync(cn, Usuario, 2000);
         if (lista.Count >= 8)
             return StatusCode(StatusCodes.Status403Forbidden,
                 new { ok = false, mensaje = $"Tu usuario supervisa {8} o más personas: el módulo Asistencia requiere nómina de personal para resultados confiables." });

@@ -12,7 +12,7 @@ using Dapper;
 namespace EnlaceComercialPro.Modulos.Asistencia.Datos;
 
 /// <summary>Cierres de periodo de asistencia.</summary>
-public static class CierresDatos
+public static partial class CierresDatos
 {
     /// <summary>
     /// CerradoEnRangoAsync and VigenteAsync call this first and return false or null instead of
