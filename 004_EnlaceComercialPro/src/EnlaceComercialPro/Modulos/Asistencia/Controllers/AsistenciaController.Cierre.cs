@@ -93,3 +93,13 @@ public partial class AsistenciaController
                 FROM PAC1.dbo.ADMUSUARIOS WHERE CveUsr IN @usuarios",
             new { usuarios })).ToList();
 }
+
+public partial class AsistenciaController
+{
+    public sealed partial class FilaSemana
+    {
+        [System.Text.Json.Serialization.JsonIgnore] public int ExpedienteId => Id;
+    }
+
+    private static Task<bool> TablaFirmaAsync(IDbConnection db) => FirmasDatos.TablaAsync(db);
+}
