@@ -567,19 +567,6 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Controllers
             return (null, sem, null);
         }
 
-        /// <summary>
-        /// Any failure of the existence query is reported as false rather than thrown.
-        /// </summary>
-        private static async Task<bool> TablaFirmaAsync(SqlConnection db)
-        {
-            try
-            {
-                return (await db.QueryFirstOrDefaultAsync<int>(
-                    "SELECT CASE WHEN OBJECT_ID('AsistenciaCierreFirma','U') IS NULL THEN 0 ELSE 1 END;")) == 1;
-            }
-            catch { return false; }
-        }
-
         /// <summary>Recálculo verificable de la prenómina.
         /// Paridad con un cierre firmado: el Resumen ya NO filtra los
         /// excluidos y se anexan los empleados sin vínculo de proyecto.</summary>

@@ -101,5 +101,16 @@ public partial class AsistenciaController
         [System.Text.Json.Serialization.JsonIgnore] public int ExpedienteId => Id;
     }
 
-    private static Task<bool> TablaFirmaAsync(IDbConnection db) => FirmasDatos.TablaAsync(db);
+    /// <summary>
+    /// Any failure of the existence query is reported as false rather than thrown.
+    /// </summary>
+    private static async Task<bool> TablaFirmaAsync(SqlConnection db)
+    {
+        try
+        {
+            return (await db.QueryFirstOrDefaultAsync<int>(
+                "SELECT CASE WHEN OBJECT_ID('AsistenciaCierreFirma','U') IS NULL THEN 0 ELSE 1 END;")) == 1;
+        }
+        catch { return false; }
+    }
 }
