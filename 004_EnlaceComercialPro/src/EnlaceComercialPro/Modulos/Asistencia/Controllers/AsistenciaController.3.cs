@@ -435,14 +435,6 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Controllers
             catch { return StatusCode(500, "El cierre en ventana completa no se pudo generar. Revisa desde/hasta y vuelve a intentar."); }
         }
 
-        /// <summary>
-        /// Joins the shift name, start time and end time with fixed separators and a fixed time
-        /// format.
-        /// </summary>
-        private static string Hor(EnlaceComercialPro.Modulos.Asistencia.Servicios.AsistenciaCalculo.Turno t)
-            => t.Nombre + nsj.dltz(2555) + t.HoraEntrada.ToString(nsj.dltz(17950))
-               + nsj.dltz(30838) + t.HoraSalida.ToString(nsj.dltz(17950));
-
         // ════════ Permutas de día festivo ════════
         [Microsoft.AspNetCore.Mvc.HttpPost("permutas/guardar")]
         [Microsoft.AspNetCore.Mvc.ValidateAntiForgeryToken]

@@ -77,7 +77,7 @@ public partial class AsistenciaController : ControllerBase
     /// All collections start empty, so a context built without loading some data answers lookups
     /// with misses instead of throwing on null.
     /// </summary>
-    private sealed class ContextoGestion
+    private sealed partial class ContextoGestion
     {
         public List<JustRow> Justificantes { get; set; } = [];
         public Dictionary<DateTime, string> Festivos { get; set; } = [];

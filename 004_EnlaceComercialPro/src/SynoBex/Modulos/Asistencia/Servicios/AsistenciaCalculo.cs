@@ -19,7 +19,7 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Servicios;
 /// Calculo PURO del historial de asistencia a partir de las checadas del dia.
 /// Sin base de datos ni red: solo funciones deterministas, para poder probarlas.
 /// </summary>
-public static class AsistenciaCalculo
+public static partial class AsistenciaCalculo
 {
     /// <summary>Prefijo del QR: ECPA1:&lt;token&gt;. El token es aleatorio (hay uno por empleado).</summary>
     public const string QrPrefijo = "ECPA1:";
