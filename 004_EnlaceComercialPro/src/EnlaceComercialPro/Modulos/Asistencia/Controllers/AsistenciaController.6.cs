@@ -106,7 +106,7 @@ public partial class AsistenciaController : ControllerBase
     /// As a positional record, two instances with equal Fecha, TA and TB compare equal by value,
     /// with TA and TB compared by Turno's own equality.
     /// </summary>
-    internal sealed record nfz(DateTime Fecha, AsistenciaCalculo.Turno TA, AsistenciaCalculo.Turno TB);
+    internal sealed record DiaPermuta(DateTime Fecha, AsistenciaCalculo.Turno TA, AsistenciaCalculo.Turno TB);
 
     public sealed class PermutaDto
     {

@@ -47,9 +47,6 @@ public partial class AsistenciaController
         return ctx;
     }
 
-    /// <summary>Un día de la permuta: los turnos que A y B tienen ese día.</summary>
-    internal sealed record DiaPermuta(DateTime Fecha, AsistenciaCalculo.Turno TA, AsistenciaCalculo.Turno TB);
-
     private static class Sql
     {
         public static bool Eq(string? a, string b) => string.Equals(a?.Trim(), b, StringComparison.OrdinalIgnoreCase);
