@@ -50,4 +50,13 @@ public class AsistenciaDiaTests
     {
         Assert.Contains("inicio", Mensaje(await Controlador().Permutar(new() { ExpedienteA = 1, ExpedienteB = 2 })));
     }
+
+    [Fact]
+    public async Task Turnos_desde_excel_piden_filas_con_turno_y_una_vigencia_desde_hoy()
+    {
+        var c = Controlador();
+        var fila = new AsistenciaController.TurnoXlFila { ExpedienteId = 4, TurnoId = 2 };
+        Assert.IsType<BadRequestObjectResult>(await c.AplicarExcelTurnos(new() { Filas = new() { new() { ExpedienteId = 4 } } }));
+        Assert.Contains("anterior a hoy", Mensaje(await c.AplicarExcelTurnos(new() { Filas = new() { fila }, Desde = DateTime.Today.AddDays(-1) })));
+    }
 }
