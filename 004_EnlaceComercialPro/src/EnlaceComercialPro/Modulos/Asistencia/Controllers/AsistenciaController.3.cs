@@ -435,14 +435,6 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Controllers
             catch { return StatusCode(500, "El cierre en ventana completa no se pudo generar. Revisa desde/hasta y vuelve a intentar."); }
         }
 
-        /// <summary>
-        /// Joins the shift name, start time and end time with fixed separators and a fixed time
-        /// format.
-        /// </summary>
-        private static string Hor(EnlaceComercialPro.Modulos.Asistencia.Servicios.AsistenciaCalculo.Turno t)
-            => t.Nombre + nsj.dltz(2555) + t.HoraEntrada.ToString(nsj.dltz(17950))
-               + nsj.dltz(30838) + t.HoraSalida.ToString(nsj.dltz(17950));
-
         // ════════ Permutas de día festivo ════════
         [Microsoft.AspNetCore.Mvc.HttpPost("permutas/guardar")]
         [Microsoft.AspNetCore.Mvc.ValidateAntiForgeryToken]
@@ -565,19 +557,6 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Controllers
             if (sem is null) return (null, sem, NotFound("Periodo no encontrado"));
             if (sem.Anulado) return (null, sem, Mal("Periodo anulado"));
             return (null, sem, null);
-        }
-
-        /// <summary>
-        /// Any failure of the existence query is reported as false rather than thrown.
-        /// </summary>
-        private static async Task<bool> TablaFirmaAsync(SqlConnection db)
-        {
-            try
-            {
-                return (await db.QueryFirstOrDefaultAsync<int>(
-                    "SELECT CASE WHEN OBJECT_ID('AsistenciaCierreFirma','U') IS NULL THEN 0 ELSE 1 END;")) == 1;
-            }
-            catch { return false; }
         }
 
         /// <summary>Recálculo verificable de la prenómina.
