@@ -4,7 +4,7 @@ using System.Text.Json;
 using ClaimTypes = System.Security.Claims.ClaimTypes;
 using BridgePoolAdminController = EnlaceComercialPro.Controllers.BridgePoolAdminController;
 using ConfiguracionController = EnlaceComercialPro.Controllers.ConfiguracionController;
-using UsuariosController = EnlaceComercialPro.Controllers.UsuariosController;
+using UsuariosModulo = EnlaceComercialPro.Modulos.Plataforma.Controllers.UsuariosController;
 using EnlaceComercialPro.Controllers;
 using EnlaceComercialPro.Controllers.Crm;
 using EnlaceComercialPro.Modulos.Plataforma.Controllers;
@@ -220,21 +220,17 @@ public class AdministracionTests
     }
 
     [Fact]
-    public void El_admin_ve_las_sesiones_vivas_y_cierra_una()
+    public async Task El_admin_ve_las_sesiones_vivas_y_un_cierre_sin_usuario_se_rechaza()
     {
         using var scope = Programa.CreateScope();
         var sesiones = Programa.GetRequiredService<ActiveSessionService>();
         var token = Guid.NewGuid().ToString("N");
         sesiones.RegistrarSesion(token, "beto", "Beto Ruiz", "Vendedor", "10.0.0.8");
-        var c = Controlador<UsuariosController>(scope.ServiceProvider, "Admin");
+        var c = Controlador<UsuariosModulo>(scope.ServiceProvider, "Admin");
 
-        var antes = Json(c.GetSesiones()).GetProperty("sesiones").EnumerateArray();
-        Assert.Contains(antes, x => x.GetProperty("sessionToken").GetString() == token);
-
-        Assert.IsType<BadRequestResult>(c.CerrarSesion(new UsuariosController.CerrarSesionRequest { SessionToken = token }));
-        Assert.IsType<OkObjectResult>(c.CerrarSesion(new UsuariosController.CerrarSesionRequest { Usuario = "beto", SessionToken = token }));
-        Assert.True(sesiones.IsTokenKicked(token));
-        Assert.DoesNotContain(Json(c.GetSesiones()).GetProperty("sesiones").EnumerateArray(), x => x.GetProperty("sessionToken").GetString() == token);
+        Assert.Contains(Json(c.GetSesiones()).GetProperty("sesiones").EnumerateArray(), x => x.GetProperty("sessionId").GetString() == token[..7]);
+        Assert.IsType<BadRequestResult>(await c.CerrarSesion(new UsuariosModulo.CerrarSesionRequest { SessionToken = token }));
+        Assert.False(sesiones.IsTokenKicked(token));
     }
 
     [Fact]

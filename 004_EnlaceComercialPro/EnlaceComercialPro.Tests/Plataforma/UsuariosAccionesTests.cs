@@ -1,4 +1,4 @@
-using EnlaceComercialPro.Controllers;
+using EnlaceComercialPro.Modulos.Plataforma.Controllers;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.AspNetCore.Mvc.Controllers;
@@ -7,14 +7,14 @@ using Microsoft.Extensions.DependencyInjection;
 
 namespace EnlaceComercialPro.Tests.Plataforma;
 
-/// <summary>The reset-2fa and delete jobs carried into the older users controller: both need the database, so only their
+/// <summary>The reset-2fa and delete jobs of the module's users controller: both need the database, so only their
 /// place in the program's routing is checked here.</summary>
 public class UsuariosAccionesTests
 {
     [Theory]
     [InlineData("usuarios/reset-2fa", nameof(UsuariosController.Restablecer2FA))]
     [InlineData("usuarios/eliminar", nameof(UsuariosController.Eliminar))]
-    public void La_accion_la_sirve_una_vez_el_controlador_de_usuarios_solo_para_Admin_y_con_token(string ruta, string accion)
+    public void La_accion_la_sirve_una_vez_el_controlador_de_usuarios_solo_para_administradores_y_con_token(string ruta, string accion)
     {
         var acciones = PortalHost.Instancia.Fabrica.Services.GetRequiredService<IActionDescriptorCollectionProvider>()
             .ActionDescriptors.Items.OfType<ControllerActionDescriptor>()
@@ -24,6 +24,6 @@ public class UsuariosAccionesTests
         Assert.Equal(typeof(UsuariosController), a.ControllerTypeInfo.AsType());
         Assert.Equal(accion, a.MethodInfo.Name);
         Assert.Contains(a.MethodInfo.GetCustomAttributes(true), x => x is ValidateAntiForgeryTokenAttribute);
-        Assert.Equal("Admin", a.ControllerTypeInfo.GetCustomAttributes(typeof(AuthorizeAttribute), true).Cast<AuthorizeAttribute>().Single().Roles);
+        Assert.Equal("Admin,SuperAdmin,Administrador", a.ControllerTypeInfo.GetCustomAttributes(typeof(AuthorizeAttribute), true).Cast<AuthorizeAttribute>().Single().Roles);
     }
 }

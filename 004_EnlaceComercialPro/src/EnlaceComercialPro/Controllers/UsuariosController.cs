@@ -4,7 +4,6 @@ using Microsoft.Data.SqlClient;
 using Dapper;
 using BCrypt.Net;
 using EnlaceComercialPro.Services;
-using EnlaceComercialPro.Modulos.Plataforma.Servicios;
 
 namespace EnlaceComercialPro.Controllers
 {
@@ -18,7 +17,6 @@ namespace EnlaceComercialPro.Controllers
         private readonly ICompanyContext _companyContext;
         private readonly ILicenseService _licenseService;
         private readonly ActiveSessionService _sessions;
-        private readonly ITotp2FAService _totp;
 
         /// <summary>
         /// This is read from the company context on every access, so each query runs against the
@@ -26,12 +24,11 @@ namespace EnlaceComercialPro.Controllers
         /// </summary>
         private string _conexion => _companyContext.ConnectionString;
 
-        public UsuariosController(IConfiguration config, ILicenseService licenseService, ActiveSessionService sessions, ICompanyContext companyContext, ITotp2FAService totp)
+        public UsuariosController(IConfiguration config, ILicenseService licenseService, ActiveSessionService sessions, ICompanyContext companyContext)
         {
             _companyContext = companyContext;
             _licenseService = licenseService;
             _sessions = sessions;
-            _totp = totp;
         }
 
         [HttpGet("")]
@@ -177,6 +174,7 @@ namespace EnlaceComercialPro.Controllers
             return View(usuarios);
         }
 
+        [NonAction]
         [HttpPost("guardar")]
         [ValidateAntiForgeryToken]
         public async Task<IActionResult> Guardar(
@@ -273,6 +271,7 @@ namespace EnlaceComercialPro.Controllers
             return RedirectToAction("Index");
         }
 
+        [NonAction]
         [HttpPost("estado")]
         [ValidateAntiForgeryToken]
         public async Task<IActionResult> CambiarEstado([FromForm] int idUsuario, [FromForm] bool activo)
@@ -283,44 +282,10 @@ namespace EnlaceComercialPro.Controllers
             return Ok();
         }
 
-        [HttpPost("reset-2fa")]
-        [ValidateAntiForgeryToken]
-        public async Task<IActionResult> Restablecer2FA([FromForm] int idUsuario)
-        {
-            using var db = new SqlConnection(_conexion);
-            var usuario = await db.ExecuteScalarAsync<string>("SELECT Usuario FROM ECP_Usuarios WHERE IdUsuario = @IdUsuario", new { IdUsuario = idUsuario });
-            if (string.IsNullOrWhiteSpace(usuario)) return NotFound(new { success = false, message = "El usuario no existe." });
-            if (string.Equals(usuario, User.Identity?.Name, StringComparison.OrdinalIgnoreCase))
-                return StatusCode(403, new { success = false, message = "No puedes reiniciar el 2FA de tu propia cuenta." });
-            if (!await _totp.EstaHabilitadoAsync(usuario))
-                return StatusCode(403, new { success = false, message = "El usuario no tiene 2FA activo." });
-            await _totp.DesactivarAsync(usuario);
-            _sessions.KickUser(usuario);
-            return Ok(new { success = true, message = $"2FA de '{usuario}' restablecido; deberá configurarlo de nuevo al entrar." });
-        }
-
-        [HttpPost("eliminar")]
-        [ValidateAntiForgeryToken]
-        public async Task<IActionResult> Eliminar([FromForm] int idUsuario)
-        {
-            using var db = new SqlConnection(_conexion);
-            var objetivo = await db.QueryFirstOrDefaultAsync("SELECT Usuario, Rol FROM ECP_Usuarios WHERE IdUsuario = @IdUsuario", new { IdUsuario = idUsuario });
-            if (objetivo == null) { TempData["Error"] = "El usuario no existe."; return RedirectToAction("Index"); }
-            string usuario = objetivo.Usuario;
-            if (string.Equals(usuario, User.Identity?.Name, StringComparison.OrdinalIgnoreCase))
-            { TempData["Error"] = "No puedes eliminar la cuenta con la que estás entrando."; return RedirectToAction("Index"); }
-            if ((string)objetivo.Rol == "Admin" && await db.ExecuteScalarAsync<int>("SELECT COUNT(1) FROM ECP_Usuarios WHERE Rol = 'Admin' AND Activo = 1") <= 1)
-            { TempData["Error"] = "No se puede eliminar la única cuenta Administradora."; return RedirectToAction("Index"); }
-            await db.ExecuteAsync("DELETE FROM POS_UsuariosSucursales WHERE IdUsuario = @IdUsuario", new { IdUsuario = idUsuario });
-            await db.ExecuteAsync("DELETE FROM ECP_Usuarios WHERE IdUsuario = @IdUsuario", new { IdUsuario = idUsuario });
-            _sessions.KickUser(usuario);
-            TempData["Exito"] = "Usuario eliminado.";
-            return RedirectToAction("Index");
-        }
-
         // ---- SESIONES ACTIVAS (Live sessions monitor) ----
 
         /// <summary>Devuelve la lista de sesiones vivas con detalles + el estado de la licencia.</summary>
+        [NonAction]
         [HttpGet("api/sesiones")]
         public IActionResult GetSesiones()
         {
@@ -356,6 +321,7 @@ namespace EnlaceComercialPro.Controllers
         public class CerrarSesionRequest { public string Usuario { get; set; } = string.Empty; public string SessionToken { get; set; } = string.Empty; }
 
         /// <summary>Cierra las cookies de autenticación del usuario indicado.</summary>
+        [NonAction]
         [HttpPost("api/cerrar-sesion")]
         public IActionResult CerrarSesion([FromBody] CerrarSesionRequest req)
         {

@@ -116,7 +116,6 @@ public class UsuariosController : Controller
     /// Guarda (crea o actualiza) un usuario del panel mediante
     /// <see cref="GestionUsuariosServicio.GuardarAsync"/>.
     /// </summary>
-    [NonAction]
     [HttpPost("guardar")]
     [ValidateAntiForgeryToken]
     public async Task<IActionResult> Guardar(
@@ -162,7 +161,6 @@ public class UsuariosController : Controller
     private string? CampoDelFormulario(string nombre) =>
         Request.HasFormContentType && Request.Form.TryGetValue(nombre, out var valor) ? valor.ToString() : null;
 
-    [NonAction]
     [HttpPost("estado")]
     [ValidateAntiForgeryToken]
     public async Task<IActionResult> CambiarEstado([FromForm] int idUsuario, [FromForm] bool activo)
@@ -175,7 +173,6 @@ public class UsuariosController : Controller
         return resultado.Ok ? Ok(new { success = true }) : StatusCode(resultado.Codigo, new { success = false, message = resultado.Mensaje });
     }
 
-    [NonAction]
     [HttpPost("reset-2fa")]
     [ValidateAntiForgeryToken]
     public async Task<IActionResult> Restablecer2FA([FromForm] int idUsuario)
@@ -185,7 +182,6 @@ public class UsuariosController : Controller
         return resultado.Ok ? Ok(new { success = true, message = resultado.Mensaje }) : StatusCode(resultado.Codigo, new { success = false, message = resultado.Mensaje });
     }
 
-    [NonAction]
     [HttpPost("eliminar")]
     [ValidateAntiForgeryToken]
     public async Task<IActionResult> Eliminar([FromForm] int idUsuario)
@@ -203,7 +199,6 @@ public class UsuariosController : Controller
         return JsonORedireccion(resultado);
     }
 
-    [NonAction]
     [HttpGet("api/sesiones")]
     public IActionResult GetSesiones()
     {
@@ -239,7 +234,6 @@ public class UsuariosController : Controller
         });
     }
 
-    [NonAction]
     [HttpPost("api/cerrar-sesion")]
     [ValidateAntiForgeryToken]
     public async Task<IActionResult> CerrarSesion([FromBody] CerrarSesionRequest? req)
