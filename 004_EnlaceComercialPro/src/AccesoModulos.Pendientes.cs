@@ -45,61 +45,21 @@ internal static partial class AccesoModulos
         => EnlaceComercialPro.Modulos.Personal.Datos.CentrosDatos.InsertarHistorialAsync(cn, tx, empleadoId, centroId, motivo, usuario, fecha, vigente);
 
     /// <summary>
-    /// Both arms take the same ExpedienteDto and return a list of strings. Selector 1 uses
-    /// ReglasMovilPersonal.FaltanParaAlta, and every other value uses the controller's Normalizar.
-    /// A wrong selector silently yields the other routine's list, because the discard arm accepts
-    /// any number.
-    /// </summary>
-    internal static List<string> ListaDeExpediente(EnlaceComercialPro.Modulos.Personal.Modelos.ExpedienteDto expediente, int selector) => selector switch
-    {
-        1 => SynoBex.Modulos.Personal.Servicios.ReglasMovilPersonal.FaltanParaAlta(expediente),
-        _ => EnlaceComercialPro.Modulos.Personal.Controllers.ExpedientesPersonalController.Normalizar(expediente),
-    };
-
-    /// <summary>
-    /// Selector 1 reads through CfdiCadenaOriginal.Atributo, 2 through
+    /// Selector 1 reads through CfdiCadenaOriginal.Valor, 2 through
     /// ComprasFlujoController.AtributoTexto, 3 through AtributoNormalizado, 4 through
     /// AtributoRecortado and 5 through PortalProveedorController.Atributo. Any other value uses
-    /// ExpedientesRecibosNominaController.Atributo. All six take the same element and name, so the
+    /// ExpedientesRecibosNominaController.Attr. All six take the same element and name, so the
     /// selector alone decides whose handling of a missing or empty attribute applies.
     /// </summary>
     internal static string LeerAtributo(XElement elemento, string nombre, int selector) => selector switch
     {
-        1 => EnlaceComercialPro.Modulos.Finanzas.Servicios.CfdiCadenaOriginal.Atributo(elemento, nombre),
+        1 => EnlaceComercialPro.Modulos.Finanzas.Servicios.CfdiCadenaOriginal.Valor(elemento, nombre),
         2 => EnlaceComercialPro.Modulos.Compras.Controllers.ComprasFlujoController.AtributoTexto(elemento, nombre),
         3 => EnlaceComercialPro.Modulos.Compras.Controllers.ComprasFlujoController.AtributoNormalizado(elemento, nombre),
         4 => EnlaceComercialPro.Modulos.Compras.Controllers.ComprasFlujoController.AtributoRecortado(elemento, nombre),
         5 => EnlaceComercialPro.Modulos.Compras.Controllers.PortalProveedorController.Atributo(elemento, nombre),
-        _ => EnlaceComercialPro.Modulos.Personal.Controllers.ExpedientesRecibosNominaController.Atributo(elemento, nombre),
+        _ => EnlaceComercialPro.Modulos.Personal.Controllers.ExpedientesRecibosNominaController.Attr(elemento, nombre),
     };
-
-    /// <summary>
-    /// Selector 1 reads through CompraDesdeCfdi.DecAttr, and every other value uses
-    /// ExpedientesRecibosNominaController.AtributoDecimal. What a missing or unparsable attribute
-    /// yields therefore depends on the arm that runs.
-    /// </summary>
-    internal static decimal LeerDecimal(XElement elemento, string nombre, int selector) => selector switch
-    {
-        1 => SynoBex.Modulos.Contabilidad.Servicios.CompraDesdeCfdi.DecAttr(elemento, nombre),
-        _ => EnlaceComercialPro.Modulos.Personal.Controllers.ExpedientesRecibosNominaController.AtributoDecimal(elemento, nombre),
-    };
-
-    /// <summary>
-    /// Hijo returns one XElement and Hijos below returns a sequence, both from
-    /// ExpedientesRecibosNominaController. How a missing child is reported is decided there.
-    /// </summary>
-    internal static XElement Hijo(XElement elemento, string nombre, int selector)
-        => EnlaceComercialPro.Modulos.Personal.Controllers.ExpedientesRecibosNominaController.Hijo(elemento, nombre);
-
-    internal static IEnumerable<XElement> Hijos(XElement elemento, string nombre, int selector)
-        => EnlaceComercialPro.Modulos.Personal.Controllers.ExpedientesRecibosNominaController.Hijos(elemento, nombre);
-
-    /// <summary>
-    /// This wrapper needs a concrete SqlConnection rather than IDbConnection. The token ct is
-    /// handed on, not replaced, so cancelling it reaches DescargarRecibosAsync.
-    /// </summary>
-    internal static Task<int> DescargarRecibosSatAsync(SqlConnection cn, HttpClient http, IEnumerable<EnlaceComercialPro.Modulos.Nomina.Servicios.NominaRecibosSatMonitor.ReciboPendiente> pendientes, int maximo, ILogger log, CancellationToken ct, int selector)
-        => EnlaceComercialPro.Modulos.Nomina.Servicios.NominaRecibosSatMonitor.DescargarRecibosAsync(cn, http, pendientes, maximo, log, ct);
 
     /// <summary>
     /// Arguments go in the order archivo, log, rfc, usuario, ct, pruebas, and the pruebas flag is

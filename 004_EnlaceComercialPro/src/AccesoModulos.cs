@@ -66,6 +66,18 @@ internal static partial class AccesoModulos
         => EnlaceComercialPro.Modulos.Personal.Datos.DocumentosDatos.ParaQuitarAsync(cn, documentoId);
 
     /// <summary>
+    /// Both arms take the same ExpedienteDto and return a list of strings. Selector 1 uses
+    /// ReglasMovilPersonal.FaltanParaAlta, and every other value uses the controller's Normalizar.
+    /// A wrong selector silently yields the other routine's list, because the discard arm accepts
+    /// any number.
+    /// </summary>
+    internal static List<string> ListaDeExpediente(EnlaceComercialPro.Modulos.Personal.Modelos.ExpedienteDto expediente, int selector) => selector switch
+    {
+        1 => SynoBex.Modulos.Personal.Servicios.ReglasMovilPersonal.FaltanParaAlta(expediente),
+        _ => EnlaceComercialPro.Modulos.Personal.Controllers.ExpedientesPersonalController.Normalizar(expediente),
+    };
+
+    /// <summary>
     /// excluirId is nullable and is forwarded as given, null included, together with the caller's
     /// transaction.
     /// </summary>
@@ -136,6 +148,27 @@ internal static partial class AccesoModulos
         => EnlaceComercialPro.Modulos.Personal.Datos.ExpedientesDatos.ParaVincularAsync(cn);
 
     /// <summary>
+    /// Selector 1 reads through CompraDesdeCfdi.DecAttr, and every other value uses
+    /// ExpedientesRecibosNominaController.Dec. What a missing or unparsable attribute
+    /// yields therefore depends on the arm that runs.
+    /// </summary>
+    internal static decimal LeerDecimal(XElement elemento, string nombre, int selector) => selector switch
+    {
+        1 => SynoBex.Modulos.Contabilidad.Servicios.CompraDesdeCfdi.DecAttr(elemento, nombre),
+        _ => EnlaceComercialPro.Modulos.Personal.Controllers.ExpedientesRecibosNominaController.Dec(elemento, nombre),
+    };
+
+    /// <summary>
+    /// Hijo returns one XElement and Hijos below returns a sequence, both from
+    /// ExpedientesRecibosNominaController. How a missing child is reported is decided there.
+    /// </summary>
+    internal static XElement Hijo(XElement elemento, string nombre, int selector)
+        => EnlaceComercialPro.Modulos.Personal.Controllers.ExpedientesRecibosNominaController.E(elemento, nombre);
+
+    internal static IEnumerable<XElement> Hijos(XElement elemento, string nombre, int selector)
+        => EnlaceComercialPro.Modulos.Personal.Controllers.ExpedientesRecibosNominaController.Es(elemento, nombre);
+
+    /// <summary>
     /// Selector 1 calls MovimientosImssDatos.ArchivoAsync, 2 RepseInformativasDatos.AcuseAsync, 3
     /// SisubDatos.FolioYAcuseAsync, 4 PersonalDatos.FotoExpedienteAsync and 5
     /// PersonalDatos.FotoJpgPngAsync. Any other value calls ExpedientesDatos.CurpRfcAsync. The pair
@@ -157,6 +190,13 @@ internal static partial class AccesoModulos
     /// </summary>
     internal static Task<IEnumerable<object>> RecibosDeEmpleadoAsync(IDbConnection cn, string rfc, string curp, bool todos, int selector)
         => EnlaceComercialPro.Modulos.Personal.Datos.RecibosNominaDatos.DeEmpleadoAsync(cn, rfc, curp, todos);
+
+    /// <summary>
+    /// This wrapper needs a concrete SqlConnection rather than IDbConnection. The token ct is
+    /// handed on, not replaced, so cancelling it reaches DescargarRecibosAsync.
+    /// </summary>
+    internal static Task<int> DescargarRecibosSatAsync(SqlConnection cn, HttpClient http, IEnumerable<EnlaceComercialPro.Modulos.Nomina.Servicios.NominaRecibosSatMonitor.ReciboPendiente> pendientes, int maximo, ILogger log, CancellationToken ct, int selector)
+        => EnlaceComercialPro.Modulos.Nomina.Servicios.NominaRecibosSatMonitor.DescargarRecibosAsync(cn, http, pendientes, maximo, log, ct);
 
     /// <summary>
     /// These service wrappers take a connection string and database name instead of an open

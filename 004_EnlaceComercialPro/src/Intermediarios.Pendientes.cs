@@ -4,15 +4,6 @@
  */
 internal static partial class Intermediarios
 {
-    /// <summary>
-    /// Renders a studio report result as an HTML page under titulo and returns the markup as one
-    /// string.
-    /// </summary>
-    internal static string PaginaEstudio(EnlaceComercialPro.Modulos.Plataforma.Servicios.EnlaceStudioReportService.ResultadoReporte resultado, string titulo, int selector)
-    {
-        return EnlaceComercialPro.Modulos.Plataforma.Servicios.EstudioVistaHtml.Pagina(resultado, titulo);
-    }
-
     internal static bool MismaFuncion(EnlaceComercialPro.Modulos.Personal.Servicios.AppTrabajadorService.Funcion izquierda, EnlaceComercialPro.Modulos.Personal.Servicios.AppTrabajadorService.Funcion derecha, int selector)
     {
         // True when both worker-app function values are equal under their type's == operator.
@@ -34,31 +25,6 @@ internal static partial class Intermediarios
         return EnlaceComercialPro.Modulos.Plataforma.Servicios.LogoEmpresaBritevex.SincronizarAsync(conexion, logger);
     }
 
-    /// <summary>
-    /// Reads the worker quota from the license service through the quota rules. Null is a possible
-    /// result, so callers must handle it.
-    /// </summary>
-    internal static System.Nullable<int> CupoTrabajadores(EnlaceComercialPro.Services.ILicenseService licencia, int selector)
-    {
-        return EnlaceComercialPro.Modulos.Plataforma.Servicios.CupoLicencia.CupoTrabajadores(licencia);
-    }
-
-    /// <summary>
-    /// Returns the reason text the document intake rules give about the AI reading. It is based on
-    /// the enabled flag, the configured flag, whether the file is a PDF, and tipo.
-    /// </summary>
-    internal static string MotivoIaDocumento(bool habilitada, bool configurada, bool esPdf, string tipo, int selector)
-    {
-        return EnlaceComercialPro.Modulos.Personal.Servicios.ReglasDocumentoAlta.MotivoIa(habilitada, configurada, esPdf, tipo);
-    }
-
-    internal static EnlaceComercialPro.Modulos.Personal.Servicios.DocumentoLeido DocumentoPrincipal(System.Collections.Generic.IReadOnlyList<EnlaceComercialPro.Modulos.Personal.Servicios.DocumentoLeido> documentos, int selector)
-    {
-        // Picks the main document from a list, such as the one InterpretarDocumentos returns,
-        // through the intake rules.
-        return EnlaceComercialPro.Modulos.Personal.Servicios.ReglasDocumentoAlta.Principal(documentos);
-    }
-
     internal static string Mensaje(int usados, int cupo, int selector)
     {
         // Formats a message from usados and cupo. Selector 1 uses the bank statement success text
@@ -76,12 +42,6 @@ internal static partial class Intermediarios
     {
         // Reads which worker-app functions are switched on, as a map from name to flag.
         return EnlaceComercialPro.Modulos.Personal.Servicios.AppTrabajadorService.FuncionesAsync(conexion);
-    }
-
-    internal static char CaracterDispmag(string texto, int selector)
-    {
-        // Returns the single character the DISPMAG format rules pick for texto.
-        return EnlaceComercialPro.Modulos.Personal.Servicios.DispmagFormato.Caracter(texto);
     }
 
     internal static System.Threading.Tasks.Task<System.ValueTuple<bool, string, string, byte[], byte[], string>> LeerFielAsync(string conexion, Microsoft.Extensions.Logging.ILogger logger, int selector)

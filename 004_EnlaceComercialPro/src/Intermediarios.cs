@@ -64,6 +64,15 @@ internal static partial class Intermediarios
     }
 
     /// <summary>
+    /// Renders a studio report result as an HTML page under titulo and returns the markup as one
+    /// string.
+    /// </summary>
+    internal static string PaginaEstudio(EnlaceComercialPro.Modulos.Plataforma.Servicios.EnlaceStudioReportService.ResultadoReporte resultado, string titulo, int selector)
+    {
+        return EnlaceComercialPro.Modulos.Plataforma.Servicios.EstudioVistaHtml.Pagina(resultado, titulo);
+    }
+
+    /// <summary>
     /// Returns the empty AI usage total from the usage rules. It is typed as object, so callers get
     /// no compile-time shape for it.
     /// </summary>
@@ -291,12 +300,30 @@ internal static partial class Intermediarios
     }
 
     /// <summary>
+    /// Reads the worker quota from the license service through the quota rules. Null is a possible
+    /// result, so callers must handle it.
+    /// </summary>
+    internal static System.Nullable<int> CupoTrabajadores(EnlaceComercialPro.Services.ILicenseService licencia, int selector)
+    {
+        return EnlaceComercialPro.Modulos.Plataforma.Servicios.CupoLicencia.CupoTrabajadores(licencia);
+    }
+
+    /// <summary>
     /// Builds the permission entries shown in a view from the label map and the set of granted
     /// permissions.
     /// </summary>
     internal static System.Collections.Generic.List<object> PermisosParaVista(System.Collections.Generic.IDictionary<string, string> etiquetas, System.Collections.Generic.ISet<string> permisos, int selector)
     {
         return EnlaceComercialPro.Services.PermisosCatalogo.ParaVista(etiquetas, permisos);
+    }
+
+    /// <summary>
+    /// Returns the reason text the document intake rules give about the AI reading. It is based on
+    /// the enabled flag, the configured flag, whether the file is a PDF, and tipo.
+    /// </summary>
+    internal static string MotivoIaDocumento(bool habilitada, bool configurada, bool esPdf, string tipo, int selector)
+    {
+        return EnlaceComercialPro.Modulos.Personal.ReglasDocumentoAlta.MotivoIa(habilitada, configurada, esPdf, tipo);
     }
 
     /// <summary>
@@ -324,6 +351,13 @@ internal static partial class Intermediarios
     internal static System.Collections.Generic.List<EnlaceComercialPro.Modulos.Personal.Servicios.DocumentoLeido> InterpretarDocumentos(string texto, int totalPaginas, int selector)
     {
         return EnlaceComercialPro.Modulos.Personal.Servicios.LectorDocumentosPersonal.Interpretar(texto, totalPaginas);
+    }
+
+    internal static EnlaceComercialPro.Modulos.Personal.Servicios.DocumentoLeido DocumentoPrincipal(System.Collections.Generic.IReadOnlyList<EnlaceComercialPro.Modulos.Personal.Servicios.DocumentoLeido> documentos, int selector)
+    {
+        // Picks the main document from a list, such as the one InterpretarDocumentos returns,
+        // through the intake rules.
+        return EnlaceComercialPro.Modulos.Personal.ReglasDocumentoAlta.Principal(documentos);
     }
 
     internal static System.Threading.Tasks.Task<System.ValueTuple<int, string, bool>> UsuarioEmpleadoAsync(System.Data.IDbConnection conexion, string usuario, System.Data.IDbTransaction transaccion, int selector)
@@ -392,6 +426,12 @@ internal static partial class Intermediarios
         // Returns the CURP error text for curp checked against nacimiento, which can be the date
         // ExtraerFecha returns under its default selector.
         return SynoBex.Modulos.Personal.Servicios.CurpReglas.Error(curp, nacimiento);
+    }
+
+    internal static char CaracterDispmag(string texto, int selector)
+    {
+        // Returns the single character the DISPMAG format rules pick for texto.
+        return EnlaceComercialPro.Modulos.Personal.Servicios.DispmagFormato.Caracter(texto);
     }
 
     internal static long ParsearLong(string texto, System.IFormatProvider formato, int selector)

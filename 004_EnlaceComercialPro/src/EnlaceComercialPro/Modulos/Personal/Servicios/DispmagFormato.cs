@@ -17,7 +17,7 @@ namespace EnlaceComercialPro.Modulos.Personal.Servicios;
 /// Armado y validación del magnético IMSS de afiliación y movimientos de trabajadores (DISPMAG).
 /// Registro de longitud fija de 168 posiciones, una guía por archivo.
 /// </summary>
-public static class DispmagFormato
+public static partial class DispmagFormato
 {
     /// <summary>
     /// Every detail and closing row must be exactly this many characters; Renglon throws and

@@ -23,6 +23,17 @@ public static class CupoLicencia
             : null;
     }
 
+    /// <summary>
+    /// Worker-app seats of the licence: none (0) when the licence is not valid, null when a valid
+    /// licence sets no limit.
+    /// </summary>
+    public static int? CupoTrabajadores(this ILicenseService licencia)
+    {
+        var info = licencia.GetCachedLicense();
+        if (info == null || !info.IsValid) return 0;
+        return info.MaxWorkers > 0 ? info.MaxWorkers : null;
+    }
+
     /// <summary>Driver-app accounts are portal users too, so they take a user seat.</summary>
     public static Task<string?> ValidarCupoAppChoferAsync(this ILicenseService licencia)
         => licencia.ValidarCupoUsuarioAsync();
