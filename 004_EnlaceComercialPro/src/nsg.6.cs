@@ -22,6 +22,8 @@ using EnlaceComercialPro.Modulos.Soporte.Datos;
 using EnlaceComercialPro.Modulos.Tms.Datos;
 using EnlaceComercialPro.Modulos.Tms.Modelos;
 using EnlaceComercialPro.Modulos.Tms.Servicios;
+using SynoBex.Modulos.Asistencia.Datos;
+using SynoBex.Modulos.Personal.Datos;
 
 internal static partial class nsg
 {

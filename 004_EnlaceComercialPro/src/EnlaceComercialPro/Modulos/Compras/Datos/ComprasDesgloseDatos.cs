@@ -8,7 +8,7 @@ using Dapper;
 
 namespace EnlaceComercialPro.Modulos.Compras.Datos;
 
-public static class ComprasDesgloseDatos
+public static partial class ComprasDesgloseDatos
 {
     public static async Task<(List<object>, List<object>, List<object>, List<object>, List<object>, object)> DesgloseOcAsync(
         IDbConnection db, long ocId, string nomOpc)

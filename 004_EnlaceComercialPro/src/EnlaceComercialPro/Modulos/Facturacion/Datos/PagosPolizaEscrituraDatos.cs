@@ -4,7 +4,7 @@ namespace EnlaceComercialPro.Modulos.Facturacion.Datos;
 /// Writing of payment journal entries (written from its callers): the application-lock resource that
 /// serializes the sync of one entry, in the form of the module's other lock resources.
 /// </summary>
-public static class PagosPolizaEscrituraDatos
+public static partial class PagosPolizaEscrituraDatos
 {
     public static string RecursoSincronizar(long polizaId) => $"PolizaSync:{polizaId}";
 }

@@ -9,7 +9,7 @@ using Microsoft.Extensions.Configuration;
 
 namespace EnlaceComercialPro.Modulos.Plataforma.Servicios;
 
-public static class DispositivoConfianza
+public static partial class DispositivoConfianza
 {
     public static int Dias(IConfiguration cfg) => int.TryParse(cfg["LoginSeguridad:DiasRecordar"], out var d) && d > 0 ? d : 0;
 

@@ -10,7 +10,7 @@ using EnlaceComercialPro.Modulos.Plataforma.Modelos;
 
 namespace EnlaceComercialPro.Modulos.Plataforma.Servicios;
 
-public static class EstadosOAuth
+public static partial class EstadosOAuth
 {
     public const int MinutosVida = 10;
 
