@@ -11,7 +11,7 @@ namespace EnlaceComercialPro.Modulos.Facturacion.Datos;
 /// table that is not in the source: PagosPolizaEscrituraSql is a compile-only stand-in (""), so that
 /// step does not run here.
 /// </summary>
-public static class PagosPolizaEscrituraDatos
+public static partial class PagosPolizaEscrituraDatos
 {
     public static string RecursoSincronizar(long polizaId) => $"PolizaSync:{polizaId}";
 
