@@ -6,6 +6,7 @@ using EnlaceComercialPro.Modulos.Plataforma.Servicios;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.AspNetCore.RateLimiting;
+using SynoBex.Modulos.Personal.Datos;
 
 namespace EnlaceComercialPro.Modulos.Personal.Controllers;
 
@@ -241,7 +242,7 @@ public class SincBritevexController(IPersonalConnectionAccessor cs, ILogger<Sinc
 
         try
         {
-            var (ok, mensaje) = await SincBritevexMotor.DecidirAsync(
+            var (ok, mensaje) = await SincBritevexMotor.ResolverAsync(
                 cs.GetConexionIBC(), cs.Empresa, id, d.Accion, Usuario);
 
             return ok ? Ok(new { ok = true, mensaje }) : BadRequest(new { mensaje });

@@ -61,7 +61,7 @@ namespace EnlaceComercialPro.Modulos.Personal.Modelos
         public bool Activo => string.Equals(Estatus, nsj.dltz(12995), StringComparison.OrdinalIgnoreCase);
     }
 
-    public sealed class ConfigSincBritevex
+    public sealed partial class ConfigSincBritevex
     {
         /// <summary>
         /// Activa defaults to false, while the action switches below default to true.

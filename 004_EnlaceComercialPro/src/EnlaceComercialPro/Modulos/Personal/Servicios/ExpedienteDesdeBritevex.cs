@@ -13,7 +13,7 @@ namespace EnlaceComercialPro.Modulos.Personal.Servicios;
 /// Construye la fila del expediente (<c>BenefEmpleados</c>) a partir del empleado de BriteVex Nóminas
 /// y la foto que se conserva del trabajador. No escribe nada ni habla con la base de datos.
 /// </summary>
-public static class ExpedienteDesdeBritevex
+public static partial class ExpedienteDesdeBritevex
 {
     /// <summary>Texto recortado y truncado a <paramref name="max"/> caracteres; vacío devuelve null.</summary>
     public static string T(string? s, int max)

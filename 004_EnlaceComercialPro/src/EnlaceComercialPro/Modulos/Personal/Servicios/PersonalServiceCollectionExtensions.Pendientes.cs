@@ -14,8 +14,6 @@ namespace EnlaceComercialPro.Modulos.Personal.Servicios
             services.AddHostedService<IdseEmisionAutoService>();
 
             services.AddHostedService<SincroniaPersonalService>();
-
-            services.AddHostedService<SincBritevexService>();
         }
     }
 }

@@ -21,6 +21,8 @@ namespace EnlaceComercialPro.Modulos.Personal.Servicios
             // Consumers resolve the interface rather than ValidadorSuaService itself.
             services.AddScoped<IValidadorSuaService, ValidadorSuaService>();
 
+            services.AddHostedService<SincBritevexService>();
+
             AgregarPendientes(services);
             return services;
         }

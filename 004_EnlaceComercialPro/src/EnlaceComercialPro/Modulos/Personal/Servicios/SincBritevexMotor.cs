@@ -14,6 +14,7 @@ using EnlaceComercialPro.Modulos.Personal.Modelos;
 using Microsoft.Data.SqlClient;
 
 using SynoBex.Modulos.Personal.Datos;
+using TipoAccionSinc = SynoBex.Modulos.Personal.Modelos.TipoAccionSinc;
 
 namespace EnlaceComercialPro.Modulos.Personal.Servicios
 {
@@ -178,7 +179,7 @@ namespace EnlaceComercialPro.Modulos.Personal.Servicios
             var abiertas = await SincBritevexDatos.DecisionesAbiertasAsync(db, tx);
             var cerradas = await SincBritevexDatos.DecisionesCerradasAsync(db, tx);
             var expedientes = (await SincBritevexDatos.ExpedientesSincAsync(db, tx)).ToList();
-            var plan = PlanSinc.Armar(fotos, empleados, expedientes, config, abiertas, cerradas, DateTime.Today);
+            var plan = SincBritevexPlan.Planear(fotos, empleados, expedientes, config, abiertas, cerradas, DateTime.Today);
 
             // A pause reason stops the run before any action. Snapshots are not rewritten and the
             // run is not marked, so the next run compares against the same old cut.

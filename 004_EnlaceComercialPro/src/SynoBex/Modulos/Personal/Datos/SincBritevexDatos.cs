@@ -24,7 +24,7 @@ namespace SynoBex.Modulos.Personal.Datos;
 /// T-13 SINC: acceso a datos de la sincronización BriteVex→EnlaceGH. Las escrituras
 /// reciben la transacción de la corrida (lote transaccional).
 /// </summary>
-public static class SincBritevexDatos
+public static partial class SincBritevexDatos
 {
     /// <summary>¿Existen las tablas?</summary>
     public static async Task<bool> ListasAsync(IDbConnection db)
