@@ -9,7 +9,7 @@
 using EnlaceComercialPro.Filters;
 using EnlaceComercialPro.Models;
 using EnlaceComercialPro.Modulos.Personal.Datos;
-using EnlaceComercialPro.Modulos.Personal.Models;
+using EnlaceComercialPro.Modulos.Personal.Modelos;
 using EnlaceComercialPro.Modulos.Personal.Servicios;
 using EnlaceComercialPro.Modulos.Plataforma.Datos;
 using EnlaceComercialPro.Modulos.Plataforma.Servicios;

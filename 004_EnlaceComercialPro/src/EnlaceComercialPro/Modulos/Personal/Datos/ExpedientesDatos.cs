@@ -18,7 +18,7 @@ namespace EnlaceComercialPro.Modulos.Personal.Datos;
 /// Datos de empleados internos. La tabla guarda los campos que importan para
 /// plantilla, IMSS y reporte.
 /// </summary>
-public static class ExpedientesDatos
+public static partial class ExpedientesDatos
 {
     /// <summary>
     /// Crea la tabla si no existe y regresa si quedó creada.

@@ -8,7 +8,7 @@ using Dapper;
 
 namespace EnlaceComercialPro.Modulos.Personal.Datos
 {
-    public static class NominaBritevexDatos
+    public static partial class NominaBritevexDatos
     {
         /// <summary>
         /// TOP 1 1 yields 1 when at least one column matches and null otherwise, so a missing table
