@@ -294,8 +294,8 @@ public class ExpedientesAppTrabajadorController : ControllerBase
 
         // Cached session entries for the device and the account are invalidated only after the
         // removal has succeeded.
-        AppSesionCache.InvalidarDispositivo(dispositivoId);
-        AppSesionCache.InvalidarUsuario(cuenta.IdUsuario);
+        EnlaceComercialPro.Services.Movil.MovilAuthCache.InvalidarDispositivo(dispositivoId);
+        EnlaceComercialPro.Services.Movil.MovilAuthCache.InvalidarUsuario(cuenta.IdUsuario);
 
         await AuditarAsync(central, "expediente.app.celular.v3",
             $"Quitó el celular {dispositivoId} al trabajador {id}, empresa {Empresa}");

@@ -15,7 +15,7 @@ internal static class Roles
     internal const string AdminEmpresa = "Supervisor";
 }
 
-internal static class Permisos
+internal static partial class Permisos
 {
     internal const string Catalogo = "";
 }

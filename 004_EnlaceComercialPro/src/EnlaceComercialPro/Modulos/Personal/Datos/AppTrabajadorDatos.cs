@@ -12,7 +12,7 @@ using Dapper;
 
 namespace EnlaceComercialPro.Modulos.Personal.Datos;
 
-public static class AppTrabajadorDatos
+public static partial class AppTrabajadorDatos
 {
     /// <summary>
     /// Row shape for ExpedientesAsync; Dapper fills each property from the SQL column alias of the

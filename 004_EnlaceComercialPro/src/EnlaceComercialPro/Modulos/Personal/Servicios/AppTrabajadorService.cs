@@ -15,7 +15,7 @@ using Microsoft.Data.SqlClient;
 
 namespace EnlaceComercialPro.Modulos.Personal.Servicios;
 
-public static class AppTrabajadorService
+public static partial class AppTrabajadorService
 {
     public const int MaxLote = 100;
 
@@ -63,7 +63,7 @@ public static class AppTrabajadorService
     {
         foreach (var f in Funciones)
             if (valores.TryGetValue(f.Clave, out var on))
-                await ConfiguracionDatos.SetGlobalAsync(db, ClaveConfig(f.Clave), on ? "1" : "0");
+                await AppTrabajadorDatos.GuardarConfigAsync(db, ClaveConfig(f.Clave), on ? "1" : "0");
     }
 
     /// <summary>
