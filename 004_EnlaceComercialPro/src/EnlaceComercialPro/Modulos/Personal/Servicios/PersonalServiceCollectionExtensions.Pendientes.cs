@@ -11,8 +11,6 @@ namespace EnlaceComercialPro.Modulos.Personal.Servicios
     {
         static partial void AgregarPendientes(IServiceCollection services)
         {
-            services.AddHostedService<IdseEmisionAutoService>();
-
             services.AddHostedService<SincroniaPersonalService>();
         }
     }

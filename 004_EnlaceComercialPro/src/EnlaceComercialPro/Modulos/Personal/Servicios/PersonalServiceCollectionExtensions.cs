@@ -20,6 +20,7 @@ namespace EnlaceComercialPro.Modulos.Personal.Servicios
 
             // Consumers resolve the interface rather than ValidadorSuaService itself.
             services.AddScoped<IValidadorSuaService, ValidadorSuaService>();
+            services.AddHostedService<IdseEmisionAutoService>();
 
             services.AddHostedService<SincBritevexService>();
 
