@@ -100,17 +100,8 @@ public partial class AsistenciaController
         => ValidarPermutaAsync(db, idA, idB, desde, hasta, excluirPermuta);
 
     /// <summary>Candado de aplicación de la transacción (sp_getapplock): negativo si no se obtuvo.</summary>
-    private static async Task<int> CandadoPermutaAsync(IDbConnection db, IDbTransaction tx, string recurso, int esperaMs)
-    {
-        var p = new DynamicParameters();
-        p.Add("@Resource", recurso);
-        p.Add("@LockMode", "Exclusive");
-        p.Add("@LockOwner", "Transaction");
-        p.Add("@LockTimeout", esperaMs);
-        p.Add("@r", dbType: DbType.Int32, direction: ParameterDirection.ReturnValue);
-        await db.ExecuteAsync("sp_getapplock", p, tx, commandType: CommandType.StoredProcedure);
-        return p.Get<int>("@r");
-    }
+    private static Task<int> CandadoPermutaAsync(IDbConnection db, IDbTransaction tx, string recurso, int esperaMs)
+        => EnlaceComercialPro.Modulos.Plataforma.Datos.CandadosDatos.TomarAsync(db, tx, recurso, esperaMs);
 
     private static Task<bool> PermutaTraslapadaAsync(IDbConnection db, IDbTransaction tx, int a, int b, DateTime desde, DateTime hasta)
         => PermutasDatos.HayChoqueAsync(db, tx, a, b, desde, hasta);

@@ -13,15 +13,6 @@ public static class DbSql
     public static async Task<bool> TableExistsAsync(IDbConnection db, string tabla) =>
         await db.ExecuteScalarAsync<int?>("SELECT CASE WHEN OBJECT_ID(@tabla,'U') IS NULL THEN 0 ELSE 1 END", new { tabla }) == 1;
 
-    public static async Task<int> BloqueoAplicacionAsync(IDbConnection db, IDbTransaction tx, string recurso, int esperaMs)
-    {
-        var p = new DynamicParameters();
-        p.Add("@Resource", recurso);
-        p.Add("@LockMode", "Exclusive");
-        p.Add("@LockOwner", "Transaction");
-        p.Add("@LockTimeout", esperaMs);
-        p.Add("@r", dbType: DbType.Int32, direction: ParameterDirection.ReturnValue);
-        await db.ExecuteAsync("sp_getapplock", p, tx, commandType: CommandType.StoredProcedure);
-        return p.Get<int>("@r");
-    }
+    public static Task<int> BloqueoAplicacionAsync(IDbConnection db, IDbTransaction tx, string recurso, int esperaMs) =>
+        EnlaceComercialPro.Modulos.Plataforma.Datos.CandadosDatos.TomarAsync(db, tx, recurso, esperaMs);
 }

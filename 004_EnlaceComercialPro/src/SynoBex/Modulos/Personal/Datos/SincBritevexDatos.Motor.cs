@@ -41,10 +41,7 @@ public static partial class SincBritevexDatos
 
     /// <summary>sp_getapplock sobre la transacción: un valor negativo es que no se obtuvo.</summary>
     public static Task<int> TryTomarCandadoAsync(IDbConnection db, IDbTransaction tx, string recurso, int esperaMs)
-        => db.ExecuteScalarAsync<int>(
-            "DECLARE @r int; EXEC @r = sp_getapplock @Resource = @recurso, @LockMode = 'Exclusive', " +
-            "@LockOwner = 'Transaction', @LockTimeout = @esperaMs; SELECT @r;",
-            new { recurso, esperaMs }, tx);
+        => EnlaceComercialPro.Modulos.Plataforma.Datos.CandadosDatos.TomarAsync(db, tx, recurso, esperaMs);
 
     public static Task<Dictionary<string, FotoEmpleadoCpq>> FotosAsync(IDbConnection db, IDbTransaction tx) => FotoAsync(db, tx);
 
