@@ -4,6 +4,7 @@ using System.Text.Json;
 using ClaimTypes = System.Security.Claims.ClaimTypes;
 using BridgePoolAdminController = EnlaceComercialPro.Controllers.BridgePoolAdminController;
 using ConfiguracionController = EnlaceComercialPro.Controllers.ConfiguracionController;
+using ConfiguracionModulo = EnlaceComercialPro.Modulos.Plataforma.Controllers.ConfiguracionController;
 using UsuariosModulo = EnlaceComercialPro.Modulos.Plataforma.Controllers.UsuariosController;
 using EnlaceComercialPro.Controllers;
 using EnlaceComercialPro.Controllers.Crm;
@@ -196,17 +197,17 @@ public class AdministracionTests
     }
 
     [Fact]
-    public async Task Los_respaldos_solo_se_descargan_por_un_Admin_y_sin_base_la_politica_informa_el_error()
+    public async Task Solo_se_descargan_respaldos_bck_o_Par_y_la_politica_pide_la_hora()
     {
         using var scope = Programa.CreateScope();
+        var c = Controlador<ConfiguracionModulo>(scope.ServiceProvider, "Admin");
 
-        var superAdmin = Controlador<ConfiguracionController>(scope.ServiceProvider, "SuperAdmin");
-        Assert.IsType<BadRequestObjectResult>(await superAdmin.DescargarRespaldo(" "));
-        Assert.IsType<UnauthorizedObjectResult>(await superAdmin.DescargarRespaldo("Backup_Ecp.bak"));
+        Assert.IsType<BadRequestObjectResult>(await c.DescargarRespaldo(" "));
+        var ajeno = await c.DescargarRespaldo("..\\..\\Backup_Ecp.bak");
+        Assert.Equal("Solo se permiten descargar archivos de respaldo (.bck o .Par)", Json(Assert.IsType<BadRequestObjectResult>(ajeno)).GetProperty("msg").GetString());
 
-        var politica = (ObjectResult)await Controlador<ConfiguracionController>(scope.ServiceProvider, "Admin").GetBackupSettings();
-        Assert.Equal(500, politica.StatusCode);
-        Assert.StartsWith("Error al leer config de respaldos", Json(politica).GetProperty("message").GetString());
+        var politica = await c.UpdateBackupSettings(new EnlaceComercialPro.Modulos.Plataforma.Modelos.BackupSettingsRequest { Time = null });
+        Assert.StartsWith("La hora debe tener formato", Json(Assert.IsType<BadRequestObjectResult>(politica)).GetProperty("msg").GetString());
     }
 
     [Fact]

@@ -33,6 +33,24 @@ public class ConfiguracionModuloTests
     [InlineData("api/configuracion/modulos-dev")]
     [InlineData("api/configuracion/rotar-ingest-token")]
     [InlineData("api/configuracion/whatsapp-numero-empresa")]
+    [InlineData("api/configuracion/ayuda/{claveModulo}")]
+    [InlineData("api/configuracion/ayuda-admin")]
+    [InlineData("api/configuracion/ayuda-guardar")]
+    [InlineData("api/configuracion/ayuda-eliminar")]
+    [InlineData("api/configuracion/backup-settings")]
+    [InlineData("api/configuracion/backup-history")]
+    [InlineData("api/configuracion/force-backup")]
+    [InlineData("api/configuracion/backup-files")]
+    [InlineData("api/configuracion/descargar-respaldo")]
+    [InlineData("api/configuracion/catalogo-contabilidad")]
+    [InlineData("api/configuracion/britevex/eng-parameters")]
+    [InlineData("api/configuracion/britevex/modulos-list")]
+    [InlineData("api/configuracion/todos-modulos-britevex")]
+    [InlineData("api/configuracion/modulos-sdk-activos")]
+    [InlineData("api/configuracion/almacenes-activos")]
+    [InlineData("api/configuracion/guardar-modulos-sdk")]
+    [InlineData("api/configuracion/britevex/eng-parameters/update")]
+    [InlineData("api/configuracion/credenciales")]
     public void La_ruta_la_sirve_el_controlador_del_modulo(string ruta)
     {
         var acciones = PortalHost.Instancia.Fabrica.Services.GetRequiredService<IActionDescriptorCollectionProvider>()
@@ -43,6 +61,22 @@ public class ConfiguracionModuloTests
         Assert.All(acciones, a => Assert.Equal(typeof(ConfiguracionModulo), a.ControllerTypeInfo.AsType()));
         Assert.Equal(acciones.Count, acciones.Select(a => a.ActionConstraints?.OfType<Microsoft.AspNetCore.Mvc.ActionConstraints.HttpMethodActionConstraint>()
             .SelectMany(m => m.HttpMethods).Single()).Distinct().Count());
+    }
+
+    [Theory]
+    [InlineData("api/configuracion/modulos-config", typeof(EnlaceComercialPro.Controllers.ConfiguracionController))]
+    [InlineData("api/admin/bridge-pool/pool", typeof(EnlaceComercialPro.Controllers.BridgePoolAdminController))]
+    [InlineData("api/admin/bridge-pool/add-empresa", typeof(EnlaceComercialPro.Modulos.Plataforma.Controllers.BridgePoolAdminController))]
+    [InlineData("api/admin/bridge-pool/remove-empresa", typeof(EnlaceComercialPro.Modulos.Plataforma.Controllers.BridgePoolAdminController))]
+    [InlineData("api/admin/bridge-pool/reprovision-schema", typeof(EnlaceComercialPro.Modulos.Plataforma.Controllers.BridgePoolAdminController))]
+    public void La_ruta_la_sirve_una_sola_copia(string ruta, Type copia)
+    {
+        var acciones = PortalHost.Instancia.Fabrica.Services.GetRequiredService<IActionDescriptorCollectionProvider>()
+            .ActionDescriptors.Items.OfType<ControllerActionDescriptor>()
+            .Where(a => string.Equals(a.AttributeRouteInfo?.Template, ruta, StringComparison.OrdinalIgnoreCase)).ToList();
+
+        Assert.NotEmpty(acciones);
+        Assert.All(acciones, a => Assert.Equal(copia, a.ControllerTypeInfo.AsType()));
     }
 
     [Fact]

@@ -151,6 +151,7 @@ public class BridgePoolAdminController : ControllerBase
     ///
     /// Pre-req: dbName DEBE estar en el pool.
     /// </summary>
+    [NonAction]
     [HttpPost("reprovision-schema")]
     public async Task<IActionResult> ReprovisionSchema([FromBody] ReprovisionRequest req)
     {
@@ -331,6 +332,7 @@ public class BridgePoolAdminController : ControllerBase
     ///  6. Si pool falla → DeleteAsync del service (rollback)
     ///  7. Provisionar schema ECP_* y arrancar el service
     /// </summary>
+    [NonAction]
     [HttpPost("add-empresa")]
     public async Task<IActionResult> AddEmpresa([FromBody] AddEmpresaRequest req)
     {
@@ -612,6 +614,7 @@ public class BridgePoolAdminController : ControllerBase
     ///   2. Stop + delete del service ECP_Bridge_&lt;DbName&gt; — best-effort
     ///   3. Borrar state dir (state/{DbName}/) — best-effort
     /// </summary>
+    [NonAction]
     [HttpPost("remove-empresa")]
     public async Task<IActionResult> RemoveEmpresa([FromBody] RemoveEmpresaRequest req)
     {

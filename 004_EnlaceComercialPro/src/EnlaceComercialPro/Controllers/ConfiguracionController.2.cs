@@ -13,6 +13,7 @@ public partial class ConfiguracionController : ControllerBase
     /// buscador = contiene (>=3 caracteres); excluirSchemaInterno excluye el
     /// andamiaje genérico (PrimaryKey/TableName/FieldID/...) que no son parámetros de negocio.
     /// </summary>
+    [NonAction]
     [HttpGet("britevex/eng-parameters")]
     public async Task<IActionResult> GetEngParameters(string? search = null, int? moduleId = null, bool excluirSchemaInterno = true, string? idsCsv = null)
     {
@@ -112,6 +113,7 @@ public partial class ConfiguracionController : ControllerBase
     /// Lista los módulos BriteVex disponibles en la base de datos (engModule)
     /// con el número de parámetros de cada uno.
     /// </summary>
+    [NonAction]
     [HttpGet("britevex/modulos-list")]
     public async Task<IActionResult> GetModulosBritevexList()
     {
@@ -140,6 +142,7 @@ public partial class ConfiguracionController : ControllerBase
     /// Obtiene todos los módulos BriteVex con sus tipos de documento.
     /// Útil para poblar dropdowns de módulo en formularios.
     /// </summary>
+    [NonAction]
     [HttpGet("todos-modulos-britevex")]
     public async Task<IActionResult> GetTodosModulosBritevex()
     {

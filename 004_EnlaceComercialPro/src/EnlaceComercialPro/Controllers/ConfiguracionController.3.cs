@@ -14,6 +14,7 @@ namespace EnlaceComercialPro.Controllers
 {
     public partial class ConfiguracionController : ControllerBase
     {
+        [NonAction]
         [HttpGet("modulos-sdk-activos")]
         public async Task<IActionResult> GetModulosSdkActivos()
         {
@@ -87,6 +88,7 @@ namespace EnlaceComercialPro.Controllers
             }
         }
 
+        [NonAction]
         [HttpGet("almacenes-activos")]
         public async Task<IActionResult> GetAlmacenesActivos()
         {
@@ -109,6 +111,7 @@ namespace EnlaceComercialPro.Controllers
             }
         }
 
+        [NonAction]
         [HttpPost("guardar-modulos-sdk")]
         [Authorize(Roles = "Admin,SuperAdmin,Administrador")]
         public async Task<IActionResult> GuardarModulosSdk([FromBody] GuardarSdkRequest req)
@@ -142,6 +145,7 @@ namespace EnlaceComercialPro.Controllers
             }
         }
 
+        [NonAction]
         [HttpPost("britevex/eng-parameters/update")]
         [Authorize(Roles = "Admin,SuperAdmin,Administrador")]
         public async Task<IActionResult> UpdateEngParameter([FromBody] EngParamRequest req)
@@ -211,6 +215,7 @@ namespace EnlaceComercialPro.Controllers
             return Path.Combine(folder, "appsettings.Persistent.json");
         }
 
+        [NonAction]
         [HttpGet("credenciales")]
         public IActionResult GetCredenciales([FromServices] Microsoft.Extensions.Configuration.IConfiguration config)
         {

@@ -18,6 +18,7 @@ namespace EnlaceComercialPro.Controllers
         /// Merges only the supplied settings into the persistent JSON file and keeps every other
         /// key already there. Blank strings never clear a stored value.
         /// </summary>
+        [NonAction]
         [HttpPost("credenciales")]
         [Authorize(Roles = "Admin,SuperAdmin,Administrador")]
         public async Task<IActionResult> GuardarCredenciales([FromBody] CredencialesRequest req)

@@ -10,6 +10,7 @@ namespace EnlaceComercialPro.Controllers
 {
     public partial class ConfiguracionController : ControllerBase
     {
+        [NonAction]
         [HttpPost("ayuda-guardar")]
         [Authorize(Roles = "Admin,SuperAdmin,Administrador")]
         public async Task<IActionResult> GuardarAyuda([FromBody] AyudaRequest req)
@@ -49,6 +50,7 @@ namespace EnlaceComercialPro.Controllers
             } catch (Exception e) { return StatusCode(500, new { success = false, error = e.Message }); }
         }
 
+        [NonAction]
         [HttpPost("ayuda-eliminar")]
         [Authorize(Roles = "Admin,SuperAdmin,Administrador")]
         public async Task<IActionResult> EliminarAyuda([FromBody] AyudaRequest req)

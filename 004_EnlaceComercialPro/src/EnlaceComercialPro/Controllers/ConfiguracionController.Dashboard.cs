@@ -13,6 +13,7 @@ public partial class ConfiguracionController
     // ==========================================
     // GESTIÓN DE RESPALDOS (BACKUP)
     // ==========================================
+    [NonAction]
     [HttpGet("backup-history")]
     public async Task<IActionResult> GetBackupHistory()
     {
@@ -32,6 +33,7 @@ public partial class ConfiguracionController
             return StatusCode(500, new { ok = false, msg = "Error leyendo historial: " + ex.Message });
         }
     }
+    [NonAction]
     [HttpPost("backup-settings")]
     [Microsoft.AspNetCore.Authorization.Authorize(Roles = "Admin,SuperAdmin,Administrador")]
     public async Task<IActionResult> UpdateBackupSettings([FromBody] BackupSettingsRequest req)
@@ -95,6 +97,7 @@ public partial class ConfiguracionController
         }
     }
 
+    [NonAction]
     [HttpPost("force-backup")]
     [Microsoft.AspNetCore.Authorization.Authorize(Roles = "Admin,SuperAdmin,Administrador")]
     public IActionResult ForceBackup([FromServices] IServiceProvider serviceProvider)
@@ -115,6 +118,7 @@ public partial class ConfiguracionController
         return Ok(new { ok = true, msg = "Respaldo manual iniciado. Toma unos segundos en completarse." });
     }
 
+    [NonAction]
     [HttpGet("backup-files")]
     public async Task<IActionResult> GetBackupFiles()
     {
@@ -150,6 +154,7 @@ public partial class ConfiguracionController
             return StatusCode(500, new { ok = false, msg = "Error leyendo archivos: " + ex.Message });
         }
     }
+    [NonAction]
     [HttpGet("descargar-respaldo")]
     [Microsoft.AspNetCore.Authorization.Authorize(Roles = "Admin,SuperAdmin,Administrador")]
     public async Task<IActionResult> DescargarRespaldo([FromQuery] string archivo)
@@ -200,6 +205,7 @@ public partial class ConfiguracionController
         }
     }
 
+    [NonAction]
     [HttpGet("catalogo-contabilidad")]
     public async Task<IActionResult> GetCatalogoContabilidad()
     {
@@ -234,6 +240,7 @@ public partial class ConfiguracionController
     // ==========================================
     // SISTEMA DE AYUDA CONTEXTUAL
     // ==========================================
+    [NonAction]
     [HttpGet("ayuda/{claveModulo}")]
     public async Task<IActionResult> ObtenerAyuda(string claveModulo)
     {
@@ -381,6 +388,7 @@ public partial class ConfiguracionController
         }
     }
     
+    [NonAction]
     [HttpGet("ayuda-admin")]
     public async Task<IActionResult> ObtenerAyudaAdmin()
     {

@@ -39,7 +39,6 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
         }
 
         [HttpPost("reprovision-schema")]
-        [NonAction]
         [ValidateAntiForgeryToken]
         public async Task<IActionResult> ReprovisionSchema([FromBody] ReprovisionRequest req)
         {
@@ -47,7 +46,6 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
         }
 
         [HttpPost("add-empresa")]
-        [NonAction]
         [ValidateAntiForgeryToken]
         public async Task<IActionResult> AddEmpresa([FromBody] AddEmpresaRequest req)
         {
@@ -57,7 +55,6 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
         }
 
         [HttpPost("remove-empresa")]
-        [NonAction]
         [ValidateAntiForgeryToken]
         public async Task<IActionResult> RemoveEmpresa([FromBody] RemoveEmpresaRequest req)
         {

@@ -66,7 +66,6 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
             ex is Microsoft.Data.SqlClient.SqlException sql && sql.Number == 208;
 
         // Ayuda de campos (ayuda documentada por módulo + campo).
-        [NonAction]
         [HttpGet("ayuda/{claveModulo}")]
         public async Task<IActionResult> ObtenerAyuda(string claveModulo)
         {
@@ -92,7 +91,6 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
 
         // Administración de la ayuda de campos.
         [Authorize(Roles = RolesAyudaAdmin)]
-        [NonAction]
         [HttpGet("ayuda-admin")]
         public async Task<IActionResult> ObtenerAyudaAdmin()
         {
@@ -120,7 +118,6 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
         /// Only after all of these pass is the database touched.
         /// </summary>
         [Authorize(Roles = RolesAyudaAdmin)]
-        [NonAction]
         [HttpPost("ayuda-guardar")]
         [ValidateAntiForgeryToken]
         public async Task<IActionResult> GuardarAyuda([FromBody] AyudaRequest req)
@@ -159,7 +156,6 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
         }
 
         [Authorize(Roles = RolesAyudaAdmin)]
-        [NonAction]
         [HttpPost("ayuda-eliminar")]
         [ValidateAntiForgeryToken]
         public async Task<IActionResult> EliminarAyuda([FromBody] AyudaRequest req)
@@ -185,7 +181,6 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
 
         // ── Respaldos automáticos ──
         [EnlaceComercialPro.Filters.ModuloActivo("MOD_RESPALDOS", "MOD_RESPALDOS_GRP")]
-        [NonAction]
         [HttpGet("backup-settings")]
         [Authorize(Roles = RolesRespaldo)]
         public async Task<IActionResult> GetBackupSettings()
@@ -209,7 +204,6 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
         /// shape are the same as GetBackupSettings.
         /// </summary>
         [EnlaceComercialPro.Filters.ModuloActivo("MOD_RESPALDOS", "MOD_RESPALDOS_GRP")]
-        [NonAction]
         [HttpGet("backup-history")]
         [Authorize(Roles = RolesRespaldo)]
         public async Task<IActionResult> GetBackupHistory()
@@ -325,7 +319,6 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
         /// here, and the rest of the validation is left to GuardarPoliticaAsync.
         /// </summary>
         [EnlaceComercialPro.Filters.ModuloActivo("MOD_RESPALDOS", "MOD_RESPALDOS_GRP")]
-        [NonAction]
         [HttpPost("backup-settings")]
         [Authorize(Roles = RolesRespaldo)]
         [ValidateAntiForgeryToken]
@@ -367,7 +360,6 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
         }
 
         [EnlaceComercialPro.Filters.ModuloActivo("MOD_RESPALDOS", "MOD_RESPALDOS_GRP")]
-        [NonAction]
         [HttpPost("force-backup")]
         [Authorize(Roles = RolesRespaldo)]
         [ValidateAntiForgeryToken]
@@ -423,7 +415,6 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
         }
 
         [EnlaceComercialPro.Filters.ModuloActivo("MOD_RESPALDOS", "MOD_RESPALDOS_GRP")]
-        [NonAction]
         [HttpGet("backup-files")]
         [Authorize(Roles = RolesRespaldo)]
         public async Task<IActionResult> GetBackupFiles()
@@ -442,7 +433,6 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
         }
 
         [EnlaceComercialPro.Filters.ModuloActivo("MOD_RESPALDOS", "MOD_RESPALDOS_GRP")]
-        [NonAction]
         [HttpGet("descargar-respaldo")]
         [Authorize(Roles = RolesRespaldo)]
         public async Task<IActionResult> DescargarRespaldo([FromQuery] string? archivo)
@@ -492,7 +482,6 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
         /// A missing connection string and a failed read both give 200 with an empty list, so the
         /// panel shows an empty catalogue instead of an error.
         /// </summary>
-        [NonAction]
         [HttpGet("catalogo-contabilidad")]
         [Authorize(Roles = RolesRespaldo)]
         public async Task<IActionResult> GetCatalogoContabilidad()
@@ -515,7 +504,6 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
         }
 
         // ── Parámetros eng_ParametrosMsj (panel de Configuración, solo lectura) ────
-        [NonAction]
         [HttpGet("britevex/eng-parameters")]
         [Authorize(Roles = RolesRespaldo)]
         public async Task<IActionResult> GetEngParameters(
@@ -576,7 +564,6 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
         /// pipeline. A missing connection string gives an empty list.
         /// </summary>
         [Authorize(Roles = "Admin,SuperAdmin,Administrador")]
-        [NonAction]
         [HttpGet("britevex/modulos-list")]
         public async Task<IActionResult> GetModulosBritevexList()
         {
@@ -586,7 +573,6 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
         }
 
         [Authorize(Roles = "Admin,SuperAdmin,Administrador")]
-        [NonAction]
         [HttpGet("todos-modulos-britevex")]
         public async Task<IActionResult> GetTodosModulosBritevex()
         {
@@ -715,7 +701,6 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
         }
 
         // ── Módulos SDK ──
-        [NonAction]
         [HttpGet("modulos-sdk-activos")]
         public async Task<IActionResult> GetModulosSdkActivos()
         {
@@ -732,7 +717,6 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
             }
         }
 
-        [NonAction]
         [HttpGet("almacenes-activos")]
         public async Task<IActionResult> GetAlmacenesActivos()
         {
@@ -756,7 +740,6 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
         private ILogger? LogCfg =>
             HttpContext?.RequestServices.GetService(typeof(ILogger<ConfiguracionController>)) as ILogger;
 
-        [NonAction]
         [HttpPost("guardar-modulos-sdk")]
         [Authorize(Roles = "Admin,SuperAdmin,Administrador")]
         [ValidateAntiForgeryToken]
@@ -785,7 +768,6 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
         }
 
         // ── Parámetros eng_ParametrosMsj (msj_ParametrosActualizar) ──
-        [NonAction]
         [HttpPost("britevex/eng-parameters/update")]
         [Authorize(Roles = RolesRespaldo)]
         [ValidateAntiForgeryToken]
@@ -812,7 +794,6 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
 
         // ── Credenciales API ───────────────────────────────────
 
-        [NonAction]
         [HttpGet("credenciales")]
         [Authorize(Roles = "Admin,SuperAdmin,Administrador")]
         public IActionResult GetCredenciales([FromServices] IConfiguration config)
@@ -822,7 +803,6 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
             return Ok(ServicioCredencialesOperativo.LeerEstado(config));
         }
 
-        [NonAction]
         [HttpPost("credenciales")]
         [Authorize(Roles = "Admin,SuperAdmin,Administrador")]
         [ValidateAntiForgeryToken]

@@ -1,8 +1,8 @@
 /*
  * Statements and texts of ConfiguracionBritevexServicio, written from its callers over the tables the
  * source's own SQL uses for the same data (the older ConfiguracionController: engModuleParameter,
- * engModule, vwLBSModuleDocumentTypeName, orgDepot, ECP_Configuracion key MODULOS_SDK_PERMITIDOS).
- * The accounts list names no table in any file: compile-only "". Messages are worded from their names.
+ * engModule, vwLBSModuleDocumentTypeName, orgDepot, engrefAccountingCatalog, ECP_Configuracion key
+ * MODULOS_SDK_PERMITIDOS). Messages are worded from their names.
  */
 namespace EnlaceComercialPro.Modulos.Plataforma.Servicios;
 
@@ -34,7 +34,12 @@ SELECT ModuleID AS moduleId, DocumentTypeName AS documentTypeName, ModuleName AS
 FROM vwLBSModuleDocumentTypeName WITH(NOLOCK)
 ORDER BY ModuleName, DocumentTypeName";
 
-    public const string ConsultaCuentasAfectables = "";
+    // Postable accounts only (Type = 1).
+    public const string ConsultaCuentasAfectables = @"
+SELECT AccountingCatalogID AS Id, AliasAccountNumber AS Alias, AccountName AS Nombre
+FROM engrefAccountingCatalog WITH(NOLOCK)
+WHERE DeletedOn IS NULL AND Type = 1
+ORDER BY AliasAccountNumber";
 
     public const string ConsultaModulosSdk = "SELECT Valor FROM ECP_Configuracion WHERE Clave = 'MODULOS_SDK_PERMITIDOS'";
 
