@@ -23,6 +23,34 @@ using Microsoft.Extensions.Logging;
 internal static partial class AccesoModulos
 {
     /// <summary>
+    /// cn and tx are handed on as given, and nothing here opens, commits or disposes them, so
+    /// committing or rolling back stays with the caller after awaiting.
+    /// </summary>
+    internal static Task<int?> MatrizActivaCentroAsync(IDbConnection cn, IDbTransaction tx, int selector)
+        => EnlaceComercialPro.Modulos.Personal.Datos.CentrosDatos.MatrizActivaAsync(cn, tx);
+
+    /// <summary>
+    /// Arguments go across in the order clave, nombre, domicilio, usuario. All four are strings, so
+    /// swapping two at a call site still compiles but sends the wrong values.
+    /// </summary>
+    internal static Task<int> CrearCentroAsync(IDbConnection cn, IDbTransaction tx, string clave, string nombre, string domicilio, string usuario, int selector)
+        => EnlaceComercialPro.Modulos.Personal.Datos.CentrosDatos.CrearAsync(cn, tx, clave, nombre, domicilio, usuario);
+
+    /// <summary>
+    /// The target receives empleadoId, centroId, motivo, usuario, fecha and vigente in that order.
+    /// The two int ids share a type, so only position tells them apart.
+    /// </summary>
+    internal static Task<int> InsertarHistorialCentroAsync(IDbConnection cn, IDbTransaction tx, int empleadoId, int centroId, string motivo, string usuario, DateTime fecha, bool vigente, int selector)
+        => EnlaceComercialPro.Modulos.Personal.Datos.CentrosDatos.InsertarHistorialAsync(cn, tx, empleadoId, centroId, motivo, usuario, fecha, vigente);
+
+    /// <summary>
+    /// ExpedienteLigado is a type nested in the controller, and a null date from FechaBajaLiga comes back
+    /// unchanged.
+    /// </summary>
+    internal static DateTime? FechaDeFilaBritevex(EnlaceComercialPro.Modulos.Personal.Controllers.ExpedientesImportarBritevexController.ExpedienteLigado fila, int selector)
+        => EnlaceComercialPro.Modulos.Personal.Controllers.ExpedientesImportarBritevexController.FechaBajaLiga(fila);
+
+    /// <summary>
     /// dias, tolerancia, entrada and salida are not range-checked here, so any limits on them lie
     /// with TurnosAsignacionDatos.CrearAsync.
     /// </summary>
@@ -146,6 +174,23 @@ internal static partial class AccesoModulos
 
     internal static Task<IEnumerable<(int, string, string, string, string, string, string)>> ExpedientesParaVincularAsync(IDbConnection cn, int selector)
         => EnlaceComercialPro.Modulos.Personal.Datos.ExpedientesDatos.ParaVincularAsync(cn);
+
+    /// <summary>
+    /// Selector 1 reads through CfdiCadenaOriginal.Valor, 2 through
+    /// ComprasFlujoController.LeerAtributo, 3 through LeerAtributoNodo, 4 through
+    /// LeerAtributoXml and 5 through PortalProveedorController.ObtenerAtributoStr. Any other value uses
+    /// ExpedientesRecibosNominaController.Attr. All six take the same element and name, so the
+    /// selector alone decides whose handling of a missing or empty attribute applies.
+    /// </summary>
+    internal static string LeerAtributo(XElement elemento, string nombre, int selector) => selector switch
+    {
+        1 => EnlaceComercialPro.Modulos.Finanzas.Servicios.CfdiCadenaOriginal.Valor(elemento, nombre),
+        2 => EnlaceComercialPro.Modulos.Compras.Controllers.ComprasFlujoController.LeerAtributo(elemento, nombre),
+        3 => EnlaceComercialPro.Modulos.Compras.Controllers.ComprasFlujoController.LeerAtributoNodo(elemento, nombre),
+        4 => EnlaceComercialPro.Modulos.Compras.Controllers.ComprasFlujoController.LeerAtributoXml(elemento, nombre),
+        5 => EnlaceComercialPro.Modulos.Compras.Controllers.PortalProveedorController.ObtenerAtributoStr(elemento, nombre),
+        _ => EnlaceComercialPro.Modulos.Personal.Controllers.ExpedientesRecibosNominaController.Attr(elemento, nombre),
+    };
 
     /// <summary>
     /// Selector 1 reads through CompraDesdeCfdi.DecAttr, and every other value uses
@@ -297,6 +342,13 @@ internal static partial class AccesoModulos
     internal static string RenglonMovimientoSua(string registroPatronal, string nss, string tipo, DateTime fecha, decimal salario, int selector)
         => EnlaceComercialPro.Modulos.Personal.Servicios.SuaImportFormato.RenglonMovimiento(registroPatronal, nss, tipo, fecha, salario);
 
+    /// <summary>
+    /// Arguments go in the order archivo, log, rfc, usuario, ct, pruebas, and the pruebas flag is
+    /// passed straight through. The six-part result is unnamed.
+    /// </summary>
+    internal static Task<(bool, bool, string, string, string, string)> PresentarDispmagAsync(string archivo, ILogger log, string rfc, string usuario, CancellationToken ct, bool pruebas, int selector)
+        => EnlaceComercialPro.Modulos.Personal.Servicios.IdseEmisionService.PresentarDispmagAsync(archivo, log, rfc, usuario, ct, pruebas);
+
     internal static string ArchivoDispmag(IEnumerable<SynoBex.Modulos.Personal.Servicios.MovimientoImss> movimientos, int selector)
         => EnlaceComercialPro.Modulos.Personal.Servicios.DispmagFormato.Archivo(movimientos);
 
@@ -341,6 +393,13 @@ internal static partial class AccesoModulos
     internal static Task GuardarFielAsync(IDbConnection cn, IDbTransaction tx, string rfc, byte[] certificado, byte[] llave, byte[] contrasena, string nombre, string usuario, int selector)
         => EnlaceComercialPro.Modulos.Personal.Datos.FielDatos.GuardarAsync(cn, tx, rfc, certificado, llave, contrasena, nombre, usuario);
 
+    /// <summary>
+    /// lote is a long, matching the long? carried by MovimientoParaPresentarAsync and
+    /// GuardarResultadoEnvioAsync.
+    /// </summary>
+    internal static Task<(bool, string, string)> AcuseLoteIdseAsync(string rfc, ILogger log, long lote, CancellationToken ct, int selector)
+        => EnlaceComercialPro.Modulos.Personal.Servicios.IdseEmisionService.AcuseLoteAsync(rfc, log, lote, ct);
+
     internal static Task<IEnumerable<(long, string)>> InformativasConAcuseAsync(IDbConnection cn, int selector)
         => EnlaceComercialPro.Modulos.Personal.Datos.RepseInformativasDatos.ConAcuseAsync(cn);
 
@@ -359,6 +418,28 @@ internal static partial class AccesoModulos
     {
         1 => EnlaceComercialPro.Modulos.Compras.Datos.ComprasPrecioSubmitDatos.TomarLockAsync(cn, tx, id),
         _ => EnlaceComercialPro.Modulos.Personal.Datos.RepseInformativasDatos.ExisteAsync(cn, tx, id),
+    };
+
+    /// <summary>
+    /// datos is typed object and reaches RepseDatos.BorradorDelClienteAsync (selector 1) or
+    /// ContratoPorIcsoeIdAsync (any other value) unchecked. The nullable int is passed back as is.
+    /// </summary>
+    internal static Task<int?> ContratoRepseAsync(IDbConnection cn, IDbTransaction tx, object datos, int selector) => selector switch
+    {
+        1 => EnlaceComercialPro.Modulos.Personal.Datos.RepseDatos.BorradorDelClienteAsync(cn, tx, datos),
+        _ => EnlaceComercialPro.Modulos.Personal.Datos.RepseDatos.ContratoPorIcsoeIdAsync(cn, tx, datos),
+    };
+
+    /// <summary>
+    /// Selector 1 calls ReemplazarListaEnlaceAsync, and any other value calls
+    /// ReemplazarPresentadosAsync, each with the same contratoId and renglones. The Task carries no
+    /// result, so completion is the only signal, and an empty renglones is forwarded like any
+    /// other.
+    /// </summary>
+    internal static Task ReemplazarRenglonesRepseAsync(IDbConnection cn, IDbTransaction tx, int contratoId, IEnumerable<(string, string, string, decimal?, DateTime?)> renglones, int selector) => selector switch
+    {
+        1 => EnlaceComercialPro.Modulos.Personal.Datos.RepseDatos.ReemplazarListaEnlaceAsync(cn, tx, contratoId, renglones),
+        _ => EnlaceComercialPro.Modulos.Personal.Datos.RepseDatos.ReemplazarPresentadosAsync(cn, tx, contratoId, renglones),
     };
 
     /// <summary>
@@ -394,6 +475,26 @@ internal static partial class AccesoModulos
     internal static List<string> MesesRepse(DateTime desde, DateTime hasta, int selector) => EnlaceComercialPro.Modulos.Personal.Servicios.RepseValidacion.Meses(desde, hasta);
 
     /// <summary>
+    /// Selector 1 asks MotorPrenominaDatos.PeriodoAnteriorAsync, and any other value asks
+    /// RepseDatos.AnteriorPresentadoAsync. The same id, anio and numero go to both.
+    /// </summary>
+    internal static Task<int?> PeriodoAnteriorAsync(IDbConnection cn, int id, int anio, int numero, int selector) => selector switch
+    {
+        1 => EnlaceComercialPro.Modulos.Nomina.Datos.MotorPrenominaDatos.PeriodoAnteriorAsync(cn, id, anio, numero),
+        _ => EnlaceComercialPro.Modulos.Personal.Datos.RepseDatos.AnteriorPresentadoAsync(cn, id, anio, numero),
+    };
+
+    /// <summary>
+    /// These rows are pairs and DeclaradosRepseAsync yields triples, while EvaluarRepse takes
+    /// dictionaries. Callers therefore reshape both sequences before evaluating.
+    /// </summary>
+    internal static Task<IEnumerable<(string, string)>> PresentadosRepseAsync(IDbConnection cn, int contratoId, int selector)
+        => EnlaceComercialPro.Modulos.Personal.Datos.RepseDatos.PresentadosAsync(cn, contratoId);
+
+    internal static Task<IEnumerable<(string, decimal?, string)>> DeclaradosRepseAsync(IDbConnection cn, int contratoId, int selector)
+        => EnlaceComercialPro.Modulos.Personal.Datos.RepseDatos.DeclaradosAsync(cn, contratoId);
+
+    /// <summary>
     /// Nine inputs go to RepseValidacion.Evaluar in the same order. dias maps each key to a
     /// dictionary of double pairs. All collections are typed as read-only interfaces, so this
     /// signature offers no way to modify them.
@@ -411,4 +512,14 @@ internal static partial class AccesoModulos
         int selector)
         => EnlaceComercialPro.Modulos.Personal.Servicios.RepseValidacion.Evaluar(personas, desde, hasta, corte, sua, dias, meses, presentados, declarados);
 
+    /// <summary>
+    /// Selector 1 returns ids from RepseDatos.BorradoresDelCuatrimestreAsync, and any other value
+    /// returns ids from CentrosDelCuatrimestreAsync, for the same anio and cuatrimestre. Both are
+    /// plain ints, so the result does not show which kind of id it holds.
+    /// </summary>
+    internal static Task<IEnumerable<int>> IdsDelCuatrimestreAsync(IDbConnection cn, int anio, int cuatrimestre, int selector) => selector switch
+    {
+        1 => EnlaceComercialPro.Modulos.Personal.Datos.RepseDatos.BorradoresDelCuatrimestreAsync(cn, anio, cuatrimestre),
+        _ => EnlaceComercialPro.Modulos.Personal.Datos.RepseDatos.CentrosDelCuatrimestreAsync(cn, anio, cuatrimestre),
+    };
 }

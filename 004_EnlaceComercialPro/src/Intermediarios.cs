@@ -273,6 +273,15 @@ internal static partial class Intermediarios
     }
 
     /// <summary>
+    /// Synchronizes the company logo over a SqlConnection the caller created and still owns,
+    /// writing its log output to logger.
+    /// </summary>
+    internal static System.Threading.Tasks.Task SincronizarLogoAsync(Microsoft.Data.SqlClient.SqlConnection conexion, Microsoft.Extensions.Logging.ILogger logger, int selector)
+    {
+        return EnlaceComercialPro.Modulos.Plataforma.Servicios.LogoEmpresaBritevex.SincronizarAsync(conexion, logger);
+    }
+
+    /// <summary>
     /// Returns the text the active-company rules produce for a change involving empresaId, esFisica
     /// and nombre.
     /// </summary>
@@ -360,11 +369,36 @@ internal static partial class Intermediarios
         return EnlaceComercialPro.Modulos.Personal.ReglasDocumentoAlta.Principal(documentos);
     }
 
+    internal static bool MismaFuncion(EnlaceComercialPro.Modulos.Personal.Servicios.AppTrabajadorService.Funcion izquierda, EnlaceComercialPro.Modulos.Personal.Servicios.AppTrabajadorService.Funcion derecha, int selector)
+    {
+        // True when both worker-app function values are equal under their type's == operator.
+        return izquierda == derecha;
+    }
+
+    internal static bool MismoResultado(EnlaceComercialPro.Modulos.Personal.Servicios.AppTrabajadorService.Resultado izquierda, EnlaceComercialPro.Modulos.Personal.Servicios.AppTrabajadorService.Resultado derecha, int selector)
+    {
+        // True when both worker-app result values are equal under their type's == operator.
+        return izquierda == derecha;
+    }
+
     internal static System.Threading.Tasks.Task<System.ValueTuple<int, string, bool>> UsuarioEmpleadoAsync(System.Data.IDbConnection conexion, string usuario, System.Data.IDbTransaction transaccion, int selector)
     {
         // Looks up the app user for a login inside transaccion. When a transaction is given it
         // must belong to conexion, or the provider rejects the command.
         return EnlaceComercialPro.Modulos.Plataforma.Datos.AppEmpleadoDatos.UsuarioAsync(conexion, usuario, transaccion);
+    }
+
+    internal static string Mensaje(int usados, int cupo, int selector)
+    {
+        // Formats a message from usados and cupo. Selector 1 uses the bank statement success text
+        // and any other value uses the worker-app quota text, with both numbers passed unchanged.
+        switch (selector)
+        {
+            case 1:
+                return EnlaceComercialPro.Modulos.Finanzas.Servicios.EstadoBancoReglas.MensajeExito(usados, cupo);
+            default:
+                return EnlaceComercialPro.Modulos.Personal.Servicios.AppTrabajadorService.MensajeCupo(usados, cupo);
+        }
     }
 
     internal static System.Threading.Tasks.Task<System.ValueTuple<string, int>> LigaEmpleadoAsync(System.Data.IDbConnection conexion, int expedienteId, System.Data.IDbTransaction transaccion, int selector)
@@ -393,6 +427,12 @@ internal static partial class Intermediarios
             default:
                 return EnlaceComercialPro.Modulos.Personal.Datos.AppTrabajadorDatos.ConfigAsync(conexion);
         }
+    }
+
+    internal static System.Threading.Tasks.Task<System.Collections.Generic.Dictionary<string, bool>> FuncionesAppAsync(System.Data.IDbConnection conexion, int selector)
+    {
+        // Reads which worker-app functions are switched on, as a map from name to flag.
+        return EnlaceComercialPro.Modulos.Personal.Servicios.AppTrabajadorService.FuncionesAsync(conexion);
     }
 
     internal static double ADouble(object valor, int selector)
@@ -615,6 +655,13 @@ internal static partial class Intermediarios
         return izquierda == derecha;
     }
 
+    internal static System.Threading.Tasks.Task<System.ValueTuple<bool, string, string, byte[], byte[], string>> LeerFielAsync(string conexion, Microsoft.Extensions.Logging.ILogger logger, int selector)
+    {
+        // Reads the FIEL data from the database as a flag, two strings, two byte arrays and a
+        // final string, logging through logger.
+        return EnlaceComercialPro.Modulos.Personal.Servicios.IdseEmisionService.LeerFielAsync(conexion, logger);
+    }
+
     internal static System.DateTimeOffset DesdeUnix(long valor, int selector)
     {
         // Converts valor from Unix time. Selector 1 reads seconds and any other value reads
@@ -636,6 +683,40 @@ internal static partial class Intermediarios
         return System.IO.File.WriteAllTextAsync(ruta, contenido, codificacion, cancelacion);
     }
 
+    internal static System.Threading.Tasks.Task<System.ValueTuple<bool, string, System.Collections.Generic.List<EnlaceComercialPro.Modulos.Personal.Servicios.EmisionIdseResultado>>> DescargarEmisionesAsync(string conexion, Microsoft.Extensions.Logging.ILogger logger, System.Threading.CancellationToken cancelacion, int selector)
+    {
+        // Downloads IDSE emissions and returns a flag, a message and the result list. That list is
+        // what GuardarEmisionesAsync and ResumirEmisiones take.
+        return EnlaceComercialPro.Modulos.Personal.Servicios.IdseEmisionService.DescargarAsync(conexion, logger, cancelacion);
+    }
+
+    internal static System.Threading.Tasks.Task GuardarEmisionesAsync(string conexion, string registroPatronal, string carpeta, System.Collections.Generic.List<EnlaceComercialPro.Modulos.Personal.Servicios.EmisionIdseResultado> resultados, string usuario, string origen, Microsoft.Extensions.Logging.ILogger logger, int selector)
+    {
+        // Saves downloaded emission results for registroPatronal under carpeta, recording usuario
+        // and origen.
+        return EnlaceComercialPro.Modulos.Personal.Servicios.IdseEmisionService.GuardarAsync(conexion, registroPatronal, carpeta, resultados, usuario, origen, logger);
+    }
+
+    internal static string ResumirEmisiones(System.Collections.Generic.List<EnlaceComercialPro.Modulos.Personal.Servicios.EmisionIdseResultado> resultados, int selector)
+    {
+        // Condenses an emission result list into one text.
+        return EnlaceComercialPro.Modulos.Personal.Servicios.IdseEmisionService.ResumirResultados(resultados);
+    }
+
+    internal static System.Threading.Tasks.Task<System.ValueTuple<bool, string, System.Collections.Generic.List<EnlaceComercialPro.Modulos.Personal.Servicios.LoteIdseResultado>, int, int>> DescargarLotesAsync(string conexion, Microsoft.Extensions.Logging.ILogger logger, int dias, System.Threading.CancellationToken cancelacion, int selector)
+    {
+        // Downloads IDSE batches, passing dias through. It returns a flag, a message, the batch
+        // list and two counts, and the list can go to GuardarLotesAsync.
+        return EnlaceComercialPro.Modulos.Personal.Servicios.IdseEmisionService.DescargarLotesAsync(conexion, logger, dias, cancelacion);
+    }
+
+    internal static System.Threading.Tasks.Task<int> GuardarLotesAsync(string conexion, string registroPatronal, string carpeta, System.Collections.Generic.List<EnlaceComercialPro.Modulos.Personal.Servicios.LoteIdseResultado> lotes, string usuario, int selector)
+    {
+        // Saves the batch list for registroPatronal under carpeta and returns the int the service
+        // reports.
+        return EnlaceComercialPro.Modulos.Personal.Servicios.IdseEmisionService.GuardarLotesAsync(conexion, registroPatronal, carpeta, lotes, usuario);
+    }
+
     internal static System.Threading.Tasks.Task<System.ValueTuple<int, int>> ConciliarMovimientosAsync(string conexion, int selector)
     {
         // Reconciles IMSS movements and returns the two counts the service reports.
@@ -647,6 +728,20 @@ internal static partial class Intermediarios
         // Crosses the SUA data and saves the outcome, returning a flag, a message, the cross
         // result and the SUA data read.
         return EnlaceComercialPro.Modulos.Personal.Servicios.MovimientosImssService.CruzarSuaYGuardarAsync(conexion, logger, usuario, cancelacion);
+    }
+
+    internal static System.Threading.Tasks.Task<System.ValueTuple<bool, string, int, int>> DescargarYGuardarLotesAsync(string conexion, string registroPatronal, string carpeta, string usuario, string origen, Microsoft.Extensions.Logging.ILogger logger, System.Threading.CancellationToken cancelacion, int selector)
+    {
+        // Downloads and saves batches in one call, taking the registro, folder and audit fields
+        // that DescargarLotesAsync and GuardarLotesAsync otherwise take separately.
+        return EnlaceComercialPro.Modulos.Personal.Servicios.IdseLotesTareas.DescargarYGuardarAsync(conexion, registroPatronal, carpeta, usuario, origen, logger, cancelacion);
+    }
+
+    internal static System.Threading.Tasks.Task<System.ValueTuple<bool, string, System.Collections.Generic.List<EnlaceComercialPro.Modulos.Personal.Servicios.EmisionIdseResultado>>> DescargarYGuardarEmisionesAsync(string conexion, string registroPatronal, string carpeta, string usuario, string origen, Microsoft.Extensions.Logging.ILogger logger, System.Threading.CancellationToken cancelacion, int selector)
+    {
+        // Downloads and saves emissions in one call, the combined form of DescargarEmisionesAsync
+        // followed by GuardarEmisionesAsync.
+        return EnlaceComercialPro.Modulos.Personal.Servicios.IdseEmisionTareas.DescargarYGuardarAsync(conexion, registroPatronal, carpeta, usuario, origen, logger, cancelacion);
     }
 
     internal static System.Runtime.CompilerServices.AsyncVoidMethodBuilder CrearConstructorAsyncVoid(int selector)
