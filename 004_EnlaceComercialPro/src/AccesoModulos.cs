@@ -400,6 +400,13 @@ internal static partial class AccesoModulos
     internal static Task<(bool, string, string)> AcuseLoteIdseAsync(string rfc, ILogger log, long lote, CancellationToken ct, int selector)
         => EnlaceComercialPro.Modulos.Personal.Servicios.IdseEmisionService.AcuseLoteAsync(rfc, log, lote, ct);
 
+    /// <summary>
+    /// numero is not range-checked here. The four dates come back in the order
+    /// RepseController.Cuatrimestre returns them.
+    /// </summary>
+    internal static (DateTime, DateTime, DateTime, DateTime) Cuatrimestre(int anio, int numero, int selector)
+        => EnlaceComercialPro.Modulos.Personal.Controllers.RepseController.Cuatrimestre(anio, numero);
+
     internal static Task<IEnumerable<(long, string)>> InformativasConAcuseAsync(IDbConnection cn, int selector)
         => EnlaceComercialPro.Modulos.Personal.Datos.RepseInformativasDatos.ConAcuseAsync(cn);
 
@@ -468,6 +475,20 @@ internal static partial class AccesoModulos
     /// </summary>
     internal static Task<(string, string)> GuardarEnExpedienteFiscalAsync(string cadenaConexion, string rfc, string tipo, int anio, int mes, int periodo, string nombre, byte[] contenido, string usuario, Func<string, Task<(string, string, DateTime?)>> leerVigencia, ILogger log, int selector)
         => EnlaceComercialPro.Modulos.Contabilidad.Servicios.ExpedienteFiscalServicio.GuardarEnExpedienteAsync(cadenaConexion, rfc, tipo, anio, mes, periodo, nombre, contenido, usuario, leerVigencia, log);
+
+    /// <summary>
+    /// The row type in the returned list is exactly the one AplicarFoliosAsync below accepts, so
+    /// that list can be passed straight in.
+    /// </summary>
+    internal static (List<(int, int, string, DateTime, string, string)>, int, bool) ParsearTablaFolios(string texto, int selector)
+        => EnlaceComercialPro.Modulos.Personal.Controllers.RepseController.ParsearTablaFolios(texto);
+
+    /// <summary>
+    /// This wrapper takes a concrete SqlConnection and no transaction. The three ints and the
+    /// message list come back unchanged.
+    /// </summary>
+    internal static Task<(int, int, int, List<string>)> AplicarFoliosAsync(SqlConnection cn, List<(int, int, string, DateTime, string, string)> folios, string usuario, int selector)
+        => EnlaceComercialPro.Modulos.Personal.Controllers.RepseController.AplicarFoliosAsync(cn, folios, usuario);
 
     /// <summary>
     /// The returned list has the same element type as the meses argument of EvaluarRepse below.
