@@ -37,11 +37,11 @@ internal static partial class AccesoModulos
         => EnlaceComercialPro.Modulos.Personal.Datos.CentrosDatos.CrearAsync(cn, tx, clave, nombre, domicilio, usuario);
 
     /// <summary>
-    /// The target receives empleadoId, centroId, motivo, usuario, fecha and vigente in that order.
+    /// The target receives empleadoId, centroId, usuario, motivo, fecha and vigente in that order.
     /// The two int ids share a type, so only position tells them apart.
     /// </summary>
     internal static Task<int> InsertarHistorialCentroAsync(IDbConnection cn, IDbTransaction tx, int empleadoId, int centroId, string motivo, string usuario, DateTime fecha, bool vigente, int selector)
-        => EnlaceComercialPro.Modulos.Personal.Datos.CentrosDatos.InsertarHistorialAsync(cn, tx, empleadoId, centroId, motivo, usuario, fecha, vigente);
+        => EnlaceComercialPro.Modulos.Personal.Datos.CentrosDatos.InsertarHistorialAsync(cn, tx, empleadoId, centroId, usuario, motivo, fecha, vigente);
 
     /// <summary>
     /// ExpedienteLigado is a type nested in the controller, and a null date from FechaBajaLiga comes back
