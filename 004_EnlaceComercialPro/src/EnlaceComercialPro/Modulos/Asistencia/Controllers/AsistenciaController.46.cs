@@ -66,7 +66,7 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Controllers
             if (permutaId == 0) return (StatusCodes.Status404NotFound, "Permuta no encontrada");
             // Only the state "Pendiente" can go on, so a repeated request for a resolved swap gets
             // a 400.
-            if (estado != "Pendiente")
+            if (!string.Equals(estado, "Pendiente", StringComparison.OrdinalIgnoreCase))
                 return (StatusCodes.Status400BadRequest, "Esta permuta ya fue resuelta");
             // The context covers both swap dates and is checked before the approve/reject branch.
             // Because of this, a rejection is also blocked with 409 once the days are no longer

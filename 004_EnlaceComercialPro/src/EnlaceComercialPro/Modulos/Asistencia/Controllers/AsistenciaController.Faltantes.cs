@@ -138,9 +138,6 @@ public partial class AsistenciaController
     /// <summary>Hora guardada como texto ("08:00:00") en su forma hh:mm.</summary>
     private static string? Hhmm(string? hora) => hora is { Length: > 5 } ? hora[..5] : hora;
 
-    /// <summary>Tablas de incidencias listas (compile-only check: AsistenciaDatosSql.TablasIncidencias).</summary>
-    private static Task<bool> TablasIncidenciasAsync(SqlConnection db) => AsistenciaDatosSql.TablasIncidencias(db);
-
     /// <summary>Catálogo de claves de la nómina (tipo 5 agrupaciones, 4 departamentos).</summary>
     private static class CatalogoClave
     {

@@ -122,7 +122,7 @@ public partial class AsistenciaController : ControllerBase
             var tipos = await CfgManualAsync(db);
             // Requests are limited to the last 90 days, counted from the server's date rather than
             // the centre's.
-            var lista = await EmpleadoAppDatos.SolicitudesPorEmpleadoAsync(db, _empleadoApp,
+            var lista = await EmpleadoAppDatos.SolicitudesAsync(db, _empleadoApp,
                 Usuario, DateTime.Today.AddDays(-90));
             return Ok(new
             {
