@@ -28,12 +28,12 @@ internal static partial class nsg
     /// bool has no null.
     /// </summary>
     internal static global::System.Threading.Tasks.Task<int> dlpn(global::System.Data.IDbConnection conexion, int id, string? nombre, int? centroId, bool activo, string usuario, int variante)
-    { return global::EnlaceComercialPro.Modulos.Asistencia.Datos.DispositivosDatos.ActualizarAsync(conexion, id, nombre, centroId, activo, usuario); }
+    { return global::SynoBex.Modulos.Asistencia.Datos.DispositivosDatos.ActualizarAsync(conexion, id, nombre, centroId, activo, usuario); }
     /// <summary>
     /// token is passed through exactly as received; this method neither creates nor checks it.
     /// </summary>
     internal static global::System.Threading.Tasks.Task<int> dlpo(global::System.Data.IDbConnection conexion, string nombre, int? centroId, string token, string usuario, int variante)
-    { return global::EnlaceComercialPro.Modulos.Asistencia.Datos.DispositivosDatos.InsertarAsync(conexion, nombre, centroId, token, usuario); }
+    { return global::SynoBex.Modulos.Asistencia.Datos.DispositivosDatos.InsertarAsync(conexion, nombre, centroId, token, usuario); }
     /// <summary>
     /// The same List instance reaches the target, empty or not, together with rol. The int result
     /// is whatever the target returns.
@@ -94,29 +94,29 @@ internal static partial class nsg
     /// IdDepartamento possibly null.
     /// </summary>
     internal static global::System.Threading.Tasks.Task<global::System.Collections.Generic.List<(int Id, string Codigo, string Nombre, int? IdDepartamento)>> dlpy(global::System.Data.IDbConnection conexion, int variante)
-    { return global::EnlaceComercialPro.Modulos.Asistencia.Datos.TurnosDatos.RotativosAsync(conexion); }
+    { return global::SynoBex.Modulos.Asistencia.Datos.TurnosDatos.RotativosAsync(conexion); }
     /// <summary>
     /// Returns AsistenciaCalculo.Turno, the same type dlsl and dlsc produce and dlsf and dlsj
     /// consume, so results can feed those calls directly.
     /// </summary>
     internal static global::System.Threading.Tasks.Task<global::System.Collections.Generic.List<global::EnlaceComercialPro.Modulos.Asistencia.Servicios.AsistenciaCalculo.Turno>> dlpz(global::System.Data.IDbConnection conexion, global::System.Collections.Generic.List<int> ids, int variante)
-    { return global::EnlaceComercialPro.Modulos.Asistencia.Datos.TurnosDatos.PorIdsAsync(conexion, ids); }
+    { return global::SynoBex.Modulos.Asistencia.Datos.TurnosDatos.PorIdsAsync(conexion, ids); }
     /// <summary>
     /// centroId is a plain int here, unlike the nullable centroId taken by dlsc and dlql.
     /// </summary>
     internal static global::System.Threading.Tasks.Task<bool> dlqa(global::System.Data.IDbConnection conexion, int id, string nombre, int centroId, int variante)
-    { return global::EnlaceComercialPro.Modulos.Asistencia.Datos.TurnosDatos.NombreRepetidoAsync(conexion, id, nombre, centroId); }
+    { return global::SynoBex.Modulos.Asistencia.Datos.TurnosDatos.NombreRepetidoAsync(conexion, id, nombre, centroId); }
     /// <summary>
     /// The update path takes id separately from turno and returns an int. The insert in dlqc takes
     /// only turno and returns a Task with no value.
     /// </summary>
-    internal static global::System.Threading.Tasks.Task<int> dlqb(global::System.Data.IDbConnection conexion, int id, global::EnlaceComercialPro.Modulos.Asistencia.Datos.TurnosDatos.TurnoGuardar turno, int variante)
-    { return global::EnlaceComercialPro.Modulos.Asistencia.Datos.TurnosDatos.ActualizarAsync(conexion, id, turno); }
+    internal static global::System.Threading.Tasks.Task<int> dlqb(global::System.Data.IDbConnection conexion, int id, global::SynoBex.Modulos.Asistencia.Datos.TurnosDatos.TurnoGuardar turno, int variante)
+    { return global::SynoBex.Modulos.Asistencia.Datos.TurnosDatos.ActualizarAsync(conexion, id, turno); }
     /// <summary>
     /// Sends the same TurnoGuardar shape as dlqb, but with no id.
     /// </summary>
-    internal static global::System.Threading.Tasks.Task dlqc(global::System.Data.IDbConnection conexion, global::EnlaceComercialPro.Modulos.Asistencia.Datos.TurnosDatos.TurnoGuardar turno, int variante)
-    { return global::EnlaceComercialPro.Modulos.Asistencia.Datos.TurnosDatos.InsertarAsync(conexion, turno); }
+    internal static global::System.Threading.Tasks.Task dlqc(global::System.Data.IDbConnection conexion, global::SynoBex.Modulos.Asistencia.Datos.TurnosDatos.TurnoGuardar turno, int variante)
+    { return global::SynoBex.Modulos.Asistencia.Datos.TurnosDatos.InsertarAsync(conexion, turno); }
     /// <summary>
     /// Yields an IEnumerable rather than a List, so callers needing Count or indexing must
     /// materialize it. Aplicado, Codigo, Nombre, TipoPeriodo and Cambio may be null; Mot and FAct
@@ -134,12 +134,12 @@ internal static partial class nsg
     /// Returns a value tuple, which itself cannot be null; FechaIngreso is its only nullable field.
     /// </summary>
     internal static global::System.Threading.Tasks.Task<(string NombreCompleto, string Puesto, global::System.DateTime? FechaIngreso)> dlqf(global::System.Data.IDbConnection conexion, int empleadoId, int variante)
-    { return global::EnlaceComercialPro.Modulos.Asistencia.Datos.PersonalDatos.NombrePuestoIngresoAsync(conexion, empleadoId); }
+    { return global::SynoBex.Modulos.Asistencia.Datos.PersonalDatos.NombrePuestoIngresoAsync(conexion, empleadoId); }
     /// <summary>
     /// dia keeps any time component and is passed untruncated, together with tipo.
     /// </summary>
     internal static global::System.Threading.Tasks.Task<bool> dlqg(global::System.Data.IDbConnection conexion, int empleadoId, global::System.DateTime dia, string tipo, int variante)
-    { return global::EnlaceComercialPro.Modulos.Asistencia.Datos.EmpleadoAppDatos.TieneTipoEnDiaAsync(conexion, empleadoId, dia, tipo); }
+    { return global::SynoBex.Modulos.Asistencia.Datos.EmpleadoAppDatos.TieneTipoEnDiaAsync(conexion, empleadoId, dia, tipo); }
     /// <summary>
     /// Vacacion and Incapacidad come back as ints per Codigo, each paired with its own Desde and
     /// Hasta.
@@ -157,7 +157,7 @@ internal static partial class nsg
     /// through as is.
     /// </summary>
     internal static global::System.Threading.Tasks.Task<global::System.Collections.Generic.List<global::EnlaceComercialPro.Modulos.Asistencia.Modelos.EmpPerm>> dlqj(global::System.Data.IDbConnection conexion, int[] ids, int variante)
-    { return global::EnlaceComercialPro.Modulos.Asistencia.Datos.PersonalDatos.ParaPermutaAsync(conexion, ids); }
+    { return global::SynoBex.Modulos.Asistencia.Datos.PersonalDatos.ParaPermutaAsync(conexion, ids); }
     /// <summary>
     /// Unlike dlpw, this takes no transaction and returns an (Id, Motivo) tuple instead of a bool.
     /// excluirId may be null.
@@ -168,7 +168,7 @@ internal static partial class nsg
     /// centroId may be null, and is passed as null in that case.
     /// </summary>
     internal static global::System.Threading.Tasks.Task<global::System.Collections.Generic.List<global::EnlaceComercialPro.Modulos.Asistencia.Modelos.PlantillaRow>> dlql(global::System.Data.IDbConnection conexion, int? centroId, int variante)
-    { return global::EnlaceComercialPro.Modulos.Asistencia.Datos.PersonalDatos.PlantillaTurnosAsync(conexion, centroId); }
+    { return global::SynoBex.Modulos.Asistencia.Datos.PersonalDatos.PlantillaTurnosAsync(conexion, centroId); }
     /// <summary>
     /// checadaId is a long, matching the long checada ids in dlqt, dlqu, dlqv and dlsi. The string
     /// result may be null.
@@ -180,13 +180,13 @@ internal static partial class nsg
     /// the caller.
     /// </summary>
     internal static global::System.Threading.Tasks.Task<global::System.Collections.Generic.List<(int IdN, string Nombre, string Codigo, int EsTurno, string? Fecha)>> dlqn(global::System.Data.IDbConnection conexion, global::System.DateTime desde, global::System.DateTime hasta, int variante)
-    { return global::EnlaceComercialPro.Modulos.Asistencia.Datos.PersonalDatos.DelAnioAsync(conexion, desde, hasta); }
+    { return global::SynoBex.Modulos.Asistencia.Datos.PersonalDatos.DelAnioAsync(conexion, desde, hasta); }
     /// <summary>
     /// Returns a non-null IdTurno with nullable Cent and Depto. dlri instead returns nullable Turno
     /// and Centro and no department, so choose by which fields must be present.
     /// </summary>
     internal static global::System.Threading.Tasks.Task<(int IdTurno, int? Cent, int? Depto)> dlqo(global::System.Data.IDbConnection conexion, int empleadoId, int variante)
-    { return global::EnlaceComercialPro.Modulos.Asistencia.Datos.PersonalDatos.IdTurnoYCentroAsync(conexion, empleadoId); }
+    { return global::SynoBex.Modulos.Asistencia.Datos.PersonalDatos.IdTurnoYCentroAsync(conexion, empleadoId); }
     /// <summary>
     /// Yields the AsistenciaCalculo.Checada type for one employee between desde and hasta, as an
     /// IEnumerable.
@@ -282,7 +282,7 @@ internal static partial class nsg
     /// first and false for the second.
     /// </summary>
     internal static global::System.Threading.Tasks.Task<global::System.Collections.Generic.Dictionary<int, int?>> dlrf(global::System.Data.IDbConnection conexion, global::System.Collections.Generic.List<int> empleadoIds, int variante)
-    { return global::EnlaceComercialPro.Modulos.Asistencia.Datos.PersonalDatos.CentrosDeAsync(conexion, empleadoIds); }
+    { return global::SynoBex.Modulos.Asistencia.Datos.PersonalDatos.CentrosDeAsync(conexion, empleadoIds); }
     /// <summary>
     /// Takes only empleadoId, fecha and usuario; dlrh adds tipo and motivo for the same empleadoId
     /// and fecha pair.
@@ -298,18 +298,18 @@ internal static partial class nsg
     /// Both fields may be null; see dlqo for the variant with a non-null turno id.
     /// </summary>
     internal static global::System.Threading.Tasks.Task<(int? Turno, int? Centro)> dlri(global::System.Data.IDbConnection conexion, int empleadoId, int variante)
-    { return global::EnlaceComercialPro.Modulos.Asistencia.Datos.PersonalDatos.TurnoYCentroAsync(conexion, empleadoId); }
+    { return global::SynoBex.Modulos.Asistencia.Datos.PersonalDatos.TurnoYCentroAsync(conexion, empleadoId); }
     /// <summary>
     /// cantidad reaches the target as given; this method does not bound it.
     /// </summary>
     internal static global::System.Threading.Tasks.Task<global::System.Collections.Generic.IEnumerable<(string Codigo, global::System.DateTime Fecha)>> dlrj(global::System.Data.IDbConnection conexion, int dispositivoId, int cantidad, int variante)
-    { return global::EnlaceComercialPro.Modulos.Asistencia.Datos.DispositivosDatos.SalidasAsync(conexion, dispositivoId, cantidad); }
+    { return global::SynoBex.Modulos.Asistencia.Datos.DispositivosDatos.SalidasAsync(conexion, dispositivoId, cantidad); }
     /// <summary>
     /// codigo and desde are passed with empleadoId; the result is a List of
     /// EmpleadoAppDatos.Solicitud.
     /// </summary>
-    internal static global::System.Threading.Tasks.Task<global::System.Collections.Generic.List<global::EnlaceComercialPro.Modulos.Asistencia.Datos.EmpleadoAppDatos.Solicitud>> dlrk(global::System.Data.IDbConnection conexion, int empleadoId, string codigo, global::System.DateTime desde, int variante)
-    { return global::EnlaceComercialPro.Modulos.Asistencia.Datos.EmpleadoAppDatos.SolicitudesAsync(conexion, empleadoId, codigo, desde); }
+    internal static global::System.Threading.Tasks.Task<global::System.Collections.Generic.List<global::SynoBex.Modulos.Asistencia.Datos.EmpleadoAppDatos.Solicitud>> dlrk(global::System.Data.IDbConnection conexion, int empleadoId, string codigo, global::System.DateTime desde, int variante)
+    { return global::SynoBex.Modulos.Asistencia.Datos.EmpleadoAppDatos.SolicitudesAsync(conexion, empleadoId, codigo, desde); }
     /// <summary>
     /// This is the only method here that requires a SqlConnection rather than an IDbConnection. Its
     /// target is a static method on AsistenciaController, and the result is keyed by string.
@@ -320,32 +320,32 @@ internal static partial class nsg
     /// Takes no filter; IdRefCentro and IdTurno may be null in each row.
     /// </summary>
     internal static global::System.Threading.Tasks.Task<global::System.Collections.Generic.List<(int Id, int? IdRefCentro, string NombreCompleto, int? IdTurno)>> dlrm(global::System.Data.IDbConnection conexion, int variante)
-    { return global::EnlaceComercialPro.Modulos.Asistencia.Datos.PersonalDatos.ActivosConCentroYTurnoAsync(conexion); }
+    { return global::SynoBex.Modulos.Asistencia.Datos.PersonalDatos.ActivosConCentroYTurnoAsync(conexion); }
     /// <summary>
     /// Matches by nombre alone, returning every (Id, IdRefCentro) pair the target finds.
     /// </summary>
     internal static global::System.Threading.Tasks.Task<global::System.Collections.Generic.List<(int Id, int IdRefCentro)>> dlrn(global::System.Data.IDbConnection conexion, string nombre, int variante)
-    { return global::EnlaceComercialPro.Modulos.Asistencia.Datos.TurnosDatos.ConNombreEnCentrosAsync(conexion, nombre); }
+    { return global::SynoBex.Modulos.Asistencia.Datos.TurnosDatos.ConNombreEnCentrosAsync(conexion, nombre); }
     /// <summary>
     /// transaccion comes after centroId here. It must belong to conexion.
     /// </summary>
     internal static global::System.Threading.Tasks.Task<global::System.Collections.Generic.List<global::EnlaceComercialPro.Modulos.Asistencia.Modelos.TurnoCentroRow>> dlro(global::System.Data.IDbConnection conexion, int centroId, global::System.Data.IDbTransaction transaccion, int variante)
-    { return global::EnlaceComercialPro.Modulos.Asistencia.Datos.TurnosDatos.DelCentroAsync(conexion, centroId, transaccion); }
+    { return global::SynoBex.Modulos.Asistencia.Datos.TurnosDatos.DelCentroAsync(conexion, centroId, transaccion); }
     /// <summary>
     /// Takes a non-null centroId, unlike the nullable one in dlql.
     /// </summary>
     internal static global::System.Threading.Tasks.Task<global::System.Collections.Generic.List<global::EnlaceComercialPro.Modulos.Asistencia.Modelos.EmpDepto>> dlrp(global::System.Data.IDbConnection conexion, int centroId, int variante)
-    { return global::EnlaceComercialPro.Modulos.Asistencia.Datos.PersonalDatos.DeCentroConCodigoAsync(conexion, centroId); }
+    { return global::SynoBex.Modulos.Asistencia.Datos.PersonalDatos.DeCentroConCodigoAsync(conexion, centroId); }
     /// <summary>
     /// Takes no arguments beyond the connection.
     /// </summary>
     internal static global::System.Threading.Tasks.Task<global::System.Collections.Generic.List<global::EnlaceComercialPro.Modulos.Asistencia.Modelos.EmpXl>> dlrq(global::System.Data.IDbConnection conexion, int variante)
-    { return global::EnlaceComercialPro.Modulos.Asistencia.Datos.PersonalDatos.ParaExcelAsync(conexion); }
+    { return global::SynoBex.Modulos.Asistencia.Datos.PersonalDatos.ParaExcelAsync(conexion); }
     /// <summary>
     /// Returns the same TurnoCentroRow type as dlro, but with no centro filter and no transaction.
     /// </summary>
     internal static global::System.Threading.Tasks.Task<global::System.Collections.Generic.List<global::EnlaceComercialPro.Modulos.Asistencia.Modelos.TurnoCentroRow>> dlrr(global::System.Data.IDbConnection conexion, int variante)
-    { return global::EnlaceComercialPro.Modulos.Asistencia.Datos.TurnosDatos.ActivosConCentroAsync(conexion); }
+    { return global::SynoBex.Modulos.Asistencia.Datos.TurnosDatos.ActivosConCentroAsync(conexion); }
     /// <summary>
     /// Ord comes back with each Nombre, so ordering can be applied on it.
     /// </summary>
@@ -379,12 +379,12 @@ internal static partial class nsg
     /// EmpleadoChecador that dlsa also returns.
     /// </summary>
     internal static global::System.Threading.Tasks.Task<global::EnlaceComercialPro.Modulos.Asistencia.Modelos.EmpleadoChecador?> dlrx(global::System.Data.IDbConnection conexion, string clave, int variante)
-    { return variante == 1 ? global::EnlaceComercialPro.Modulos.Asistencia.Datos.PersonalDatos.ChecadorPorPinHashAsync(conexion, clave) : global::EnlaceComercialPro.Modulos.Asistencia.Datos.PersonalDatos.ChecadorPorGafeteAsync(conexion, clave); }
+    { return variante == 1 ? global::SynoBex.Modulos.Asistencia.Datos.PersonalDatos.ChecadorPorPinHashAsync(conexion, clave) : global::SynoBex.Modulos.Asistencia.Datos.PersonalDatos.ChecadorPorGafeteAsync(conexion, clave); }
     /// <summary>
     /// A null result differs from any date, so callers must handle it before comparing times.
     /// </summary>
     internal static global::System.Threading.Tasks.Task<global::System.DateTime?> dlry(global::System.Data.IDbConnection conexion, int dispositivoId, int variante)
-    { return global::EnlaceComercialPro.Modulos.Asistencia.Datos.DispositivosDatos.PinBloqueoHastaAsync(conexion, dispositivoId); }
+    { return global::SynoBex.Modulos.Asistencia.Datos.DispositivosDatos.PinBloqueoHastaAsync(conexion, dispositivoId); }
     /// <summary>
     /// Dims arrives as a raw byte array per EmpleadoId. centroId may be null.
     /// </summary>
@@ -394,24 +394,24 @@ internal static partial class nsg
     /// Returns the same nullable EmpleadoChecador as dlrx, looked up by id.
     /// </summary>
     internal static global::System.Threading.Tasks.Task<global::EnlaceComercialPro.Modulos.Asistencia.Modelos.EmpleadoChecador?> dlsa(global::System.Data.IDbConnection conexion, int empleadoId, int variante)
-    { return global::EnlaceComercialPro.Modulos.Asistencia.Datos.PersonalDatos.ChecadorPorIdAsync(conexion, empleadoId); }
+    { return global::SynoBex.Modulos.Asistencia.Datos.PersonalDatos.ChecadorPorIdAsync(conexion, empleadoId); }
     /// <summary>
     /// version, bateria and desfase may each be null, and are sent as null when absent.
     /// </summary>
     internal static global::System.Threading.Tasks.Task dlsb(global::System.Data.IDbConnection conexion, int dispositivoId, string? version, int? bateria, int? desfase, int variante)
-    { return global::EnlaceComercialPro.Modulos.Asistencia.Datos.DispositivosDatos.RelojAsync(conexion, dispositivoId, version, bateria, desfase); }
+    { return global::SynoBex.Modulos.Asistencia.Datos.DispositivosDatos.RelojAsync(conexion, dispositivoId, version, bateria, desfase); }
     /// <summary>
     /// variante picks the lookup. When it is 1, the call goes to PrimeroDelCentroAsync; any other
     /// value goes to PrimeroDelCentroOSinCentroAsync. centroId may be null in both cases.
     /// </summary>
     internal static global::System.Threading.Tasks.Task<global::EnlaceComercialPro.Modulos.Asistencia.Servicios.AsistenciaCalculo.Turno?> dlsc(global::System.Data.IDbConnection conexion, int? centroId, int variante)
-    { return variante == 1 ? global::EnlaceComercialPro.Modulos.Asistencia.Datos.TurnosDatos.PrimeroDelCentroAsync(conexion, centroId) : global::EnlaceComercialPro.Modulos.Asistencia.Datos.TurnosDatos.PrimeroDelCentroOSinCentroAsync(conexion, centroId); }
+    { return variante == 1 ? global::SynoBex.Modulos.Asistencia.Datos.TurnosDatos.PrimeroDelCentroAsync(conexion, centroId) : global::SynoBex.Modulos.Asistencia.Datos.TurnosDatos.PrimeroDelCentroOSinCentroAsync(conexion, centroId); }
     /// <summary>
     /// Runs synchronously. The result is typed only as object, and umbral passes through as a
     /// double.
     /// </summary>
     internal static object dlsd(global::EnlaceComercialPro.Modulos.Asistencia.Servicios.RostroServicio.Analisis analisis, double umbral, int variante)
-    { return global::EnlaceComercialPro.Modulos.Asistencia.Controllers.AsistenciaKioscoController.RespuestaGuia(analisis, umbral); }
+    { return global::SynoBex.Modulos.Asistencia.Controllers.AsistenciaKioscoController.RespuestaGuia(analisis, umbral); }
     /// <summary>
     /// Rows carry a long Id, a Fecha and a nullable Raw.
     /// </summary>
@@ -454,12 +454,12 @@ internal static partial class nsg
     /// Returns the nullable Turno type shared with dlsc and dlpz.
     /// </summary>
     internal static global::System.Threading.Tasks.Task<global::EnlaceComercialPro.Modulos.Asistencia.Servicios.AsistenciaCalculo.Turno?> dlsl(global::System.Data.IDbConnection conexion, int turnoId, int variante)
-    { return global::EnlaceComercialPro.Modulos.Asistencia.Datos.TurnosDatos.ActivoPorIdAsync(conexion, turnoId); }
+    { return global::SynoBex.Modulos.Asistencia.Datos.TurnosDatos.ActivoPorIdAsync(conexion, turnoId); }
     /// <summary>
     /// A null result means the target returned no DispositivoKiosco for the token.
     /// </summary>
     internal static global::System.Threading.Tasks.Task<global::EnlaceComercialPro.Modulos.Asistencia.Modelos.DispositivoKiosco?> dlsm(global::System.Data.IDbConnection conexion, string token, int variante)
-    { return global::EnlaceComercialPro.Modulos.Asistencia.Datos.DispositivosDatos.ActivoPorTokenAsync(conexion, token); }
+    { return global::SynoBex.Modulos.Asistencia.Datos.DispositivosDatos.ActivoPorTokenAsync(conexion, token); }
     /// <summary>
     /// Takes an IServiceProvider instead of a connection. The tuple result is nullable as a whole,
     /// so check HasValue before reading Tramo, NombreCompleto or Modo.

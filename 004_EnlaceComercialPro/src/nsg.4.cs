@@ -27,7 +27,7 @@ internal static partial class nsg
     /// returns one more without touching the caller's variable. Any selector outside 0 to 13
     /// negates, so 7 with selector 14 yields -7.
     /// </summary>
-    internal static decimal dibn(decimal a, int b) => b switch { 0 => a, 1 => System.Math.Truncate(a), 2 => System.Math.Floor(a), 3 => System.Math.Round(a), 4 => System.Math.Abs(a), 5 => System.Convert.ToDecimal(a), 6 => System.Math.Ceiling(a), 7 => EnlaceComercialPro.Modulos.Tms.Servicios.TmsService.TasaIvaValida(a), 8 => QuareNo.Motor.Fiscal.HorasExtraCalculator.HmmADecimal(a), 9 => ++a, 10 => EnlaceComercialPro.Modulos.Nomina.Servicios.PeriodoNomina.bwpg(a), 11 => EnlaceComercialPro.Modulos.Nomina.Servicios.MotorPrenomina.bvqb(a), 12 => EnlaceComercialPro.Modulos.Facturacion.Servicios.FacturasEdicionReglas.TasaProductoComoFraccion(a), 13 => EnlaceComercialPro.Modulos.Crm.Controllers.CotizacionesController.crkg(a), _ => -a };
+    internal static decimal dibn(decimal a, int b) => b switch { 0 => a, 1 => System.Math.Truncate(a), 2 => System.Math.Floor(a), 3 => System.Math.Round(a), 4 => System.Math.Abs(a), 5 => System.Convert.ToDecimal(a), 6 => System.Math.Ceiling(a), 7 => EnlaceComercialPro.Modulos.Tms.Servicios.TmsService.TasaIvaValida(a), 8 => QuareNo.Motor.Fiscal.HorasExtraCalculator.HmmADecimal(a), 9 => ++a, 10 => EnlaceComercialPro.Modulos.Nomina.Servicios.PeriodoNomina.Redondear(a), 11 => EnlaceComercialPro.Modulos.Nomina.Servicios.MotorPrenomina.HorasMinutosADecimal(a), 12 => SynoBex.Modulos.Facturacion.Servicios.FacturasEdicionReglas.TasaProductoComoFraccion(a), 13 => EnlaceComercialPro.Modulos.Crm.Controllers.CotizacionesController.FraccionDescuento(a), _ => -a };
 
     /// <summary>
     /// Uses the type's own operators; selector 0 and any unlisted value test inequality and only 1
@@ -72,7 +72,7 @@ internal static partial class nsg
     /// DepuradorSonda, and 6 reports whether the process runs on Windows. The rest return app
     /// flags, and any value past 9 repeats arm 0.
     /// </summary>
-    internal static bool dibv(int a) => a switch { 0 => DepuradorSonda.Detectar(), 1 => System.Diagnostics.Debugger.IsAttached, 2 => System.Diagnostics.Debugger.IsLogging(), 3 => DepuradorSonda.DetectarAlterno(), 4 => EnlaceComercialPro.Services.PlaywrightSupport.DriverPresente, 5 => RespaldoEstado.IsBackingUp, 6 => System.OperatingSystem.IsWindows(), 7 => RespaldoEstado.LastBackupFailed, 8 => EnlaceComercialPro.Services.EvidenciasVault.HayVariasEmpresasEnBoveda(), 9 => EnlaceComercialPro.Modulos.Asistencia.Servicios.RostroServicio.ModelosPresentes, _ => DepuradorSonda.Detectar() };
+    internal static bool dibv(int a) => a switch { 0 => DepuradorSonda.Detectar(), 1 => System.Diagnostics.Debugger.IsAttached, 2 => System.Diagnostics.Debugger.IsLogging(), 3 => DepuradorSonda.DetectarAlterno(), 4 => EnlaceComercialPro.Services.PlaywrightSupport.DriverPresente, 5 => EnlaceComercialPro.Services.ScheduledBackupService.IsBackingUp, 6 => System.OperatingSystem.IsWindows(), 7 => EnlaceComercialPro.Services.ScheduledBackupService.LastBackupFailed, 8 => EnlaceComercialPro.Services.EvidenciasVault.HayVariasEmpresasEnBoveda(), 9 => EnlaceComercialPro.Modulos.Asistencia.Servicios.RostroServicio.ModelosPresentes, _ => DepuradorSonda.Detectar() };
 
     /// <summary>
     /// The Process wraps an OS handle that the caller should dispose when done.
@@ -84,7 +84,7 @@ internal static partial class nsg
     /// 32-bit one. Selector 3 varies with the calling thread and 4 with the machine, while the
     /// others return app values.
     /// </summary>
-    internal static int diby(int a) => a switch { 0 => System.IntPtr.Size, 1 => MaestraReglas.ExpectedToken, 2 => LicenciaReglas.TtlSegundos, 3 => System.Environment.CurrentManagedThreadId, 4 => System.Environment.ProcessorCount, 5 => ContrasenaReglas.MinutosVida, 6 => ContrasenaReglas.MaxFallos, 7 => ContrasenaReglas.MinutosVentanaCuenta, 8 => EnlaceComercialPro.Modulos.Personal.Servicios.ExpedienteReglas.TotalRequeridos, 9 => EnlaceComercialPro.Modulos.Crm.Servicios.CrmCache.TtlMetadataMinutos, 10 => EnlaceComercialPro.Modulos.Crm.Servicios.CrmCache.TtlCatalogoMinutos, _ => System.IntPtr.Size };
+    internal static int diby(int a) => a switch { 0 => System.IntPtr.Size, 1 => MaestraReglas.ExpectedToken, 2 => EnlaceComercialPro.Modulos.Plataforma.Servicios.LicenciaReglas.TtlSegundos, 3 => System.Environment.CurrentManagedThreadId, 4 => System.Environment.ProcessorCount, 5 => NoncesLoginPendientes.MinutosVida, 6 => NoncesLoginPendientes.MaxFallos, 7 => NoncesLoginPendientes.MinutosVentanaCuenta, 8 => EnlaceComercialPro.Modulos.Personal.Servicios.ExpedienteReglas.TotalRequeridos, 9 => EnlaceComercialPro.Modulos.Crm.Servicios.CrmCache.TtlMetadataMinutos, 10 => EnlaceComercialPro.Modulos.Crm.Servicios.CrmCache.TtlCatalogoMinutos, _ => System.IntPtr.Size };
 
     /// <summary>
     /// Reads 8 bytes from index b in the machine's byte order, little-endian on x86 and x64, and
@@ -121,7 +121,7 @@ internal static partial class nsg
     /// Base32 text, the remaining selectors pass the bytes to app routines, and unlisted values
     /// fall back to arm 0.
     /// </summary>
-    internal static string dicf(byte[] a, int b) => b switch { 0 => BytesTexto.Convertir(a), 1 => System.Convert.ToBase64String(a), 2 => System.Convert.ToHexString(a), 3 => System.BitConverter.ToString(a), 4 => EnlaceComercialPro.Services.LogoAssetService.MimeDe(a), 5 => EnlaceComercialPro.Modulos.Plataforma.Servicios.ReglasEscritorioRemoto.Base64Url(a), 6 => OtpNet.Base32Encoding.ToString(a), 7 => EnlaceComercialPro.Modulos.Personal.Servicios.ReglasDocumentoAlta.TipoImagenReal(a), 8 => EnlaceComercialPro.Modulos.Personal.Servicios.MovilPersonalServicio.TextoPdf(a), _ => BytesTexto.Convertir(a) };
+    internal static string dicf(byte[] a, int b) => b switch { 0 => BytesTexto.Convertir(a), 1 => System.Convert.ToBase64String(a), 2 => System.Convert.ToHexString(a), 3 => System.BitConverter.ToString(a), 4 => EnlaceComercialPro.Services.LogoAssetService.MimeDe(a), 5 => EnlaceComercialPro.Modulos.Plataforma.Servicios.ReglasEscritorioRemoto.Base64Url(a), 6 => OtpNet.Base32Encoding.ToString(a), 7 => EnlaceComercialPro.Modulos.Personal.ReglasDocumentoAlta.TipoImagenReal(a), 8 => EnlaceComercialPro.Modulos.Personal.Servicios.MovilPersonalServicio.TextoPdf(a), _ => BytesTexto.Convertir(a) };
 
     /// <summary>
     /// Reads the whole file as lines, detecting the encoding from any byte order mark; cancelling
@@ -226,7 +226,7 @@ internal static partial class nsg
     /// for 1, hex for 2 (which needs an even length) and Base32 for 3. Bad Base64 or hex throws
     /// FormatException, and a missing file throws FileNotFoundException.
     /// </summary>
-    internal static byte[] didc(string a, int b) => b switch { 0 => System.Convert.FromBase64String(a), 1 => System.IO.File.ReadAllBytes(a), 2 => System.Convert.FromHexString(a), 3 => OtpNet.Base32Encoding.ToBytes(a), 4 => EnlaceComercialPro.Modulos.Asistencia.Controllers.AsistenciaKioscoController.CuadroGuia(a), 5 => EnlaceComercialPro.Modulos.Asistencia.Servicios.RostroVerificacion.Jpeg(a), _ => System.Convert.FromBase64String(a) };
+    internal static byte[] didc(string a, int b) => b switch { 0 => System.Convert.FromBase64String(a), 1 => System.IO.File.ReadAllBytes(a), 2 => System.Convert.FromHexString(a), 3 => OtpNet.Base32Encoding.ToBytes(a), 4 => SynoBex.Modulos.Asistencia.Controllers.AsistenciaKioscoController.CuadroGuia(a), 5 => EnlaceComercialPro.Modulos.Asistencia.Servicios.RostroVerificacion.Jpeg(a), _ => System.Convert.FromBase64String(a) };
 
     /// <summary>
     /// Selector 1 zeroes the span in a way the JIT will not optimise away, while 0 and unlisted

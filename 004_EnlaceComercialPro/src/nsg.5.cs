@@ -14,10 +14,10 @@ internal static partial class nsg
         3 => EnlaceComercialPro.Modulos.Plataforma.Servicios.ReglasSeguridadPortal.SegundosEspera429(text),
         4 => hyb.bjzp(text),
         5 => EnlaceComercialPro.Modulos.Plataforma.Servicios.ReglasMonitoreoSeguridad.Umbral(text),
-        6 => EnlaceComercialPro.Modulos.Personal.Servicios.CurpReglas.DigitoVerificador(text),
+        6 => SynoBex.Modulos.Personal.Servicios.CurpReglas.DigitoVerificador(text),
         7 => EnlaceComercialPro.Modulos.Personal.Servicios.DispmagFormato.DigitoNss(text),
-        8 => EnlaceComercialPro.Modulos.Personal.Servicios.SincroniaPersonal.bqcy(text),
-        9 => EnlaceComercialPro.Modulos.Crm.Servicios.Empresas.EmpresasRepository.cmey(text),
+        8 => SynoBex.Modulos.Personal.Servicios.SincroniaPersonal.Prioridad(text),
+        9 => EnlaceComercialPro.Modulos.Crm.Servicios.Empresas.EmpresasRepository.OrdenSeveridad(text),
         _ => int.Parse(text),
     };
 
@@ -452,7 +452,7 @@ internal static partial class nsg
     internal static bool dikw(int value, int selector)
     => selector switch {
         1 => EnlaceComercialPro.Modulos.Plataforma.Servicios.ReglasCanalizacion.EsRechazoApiReportable(value),
-        _ => EnlaceComercialPro.Services.Movil.MovilAuthCache.aqyb(value),
+        _ => EnlaceComercialPro.Services.Movil.MovilAuthCache.ShouldUpdateLastUse(value),
     };
 
     /// <summary>
@@ -468,7 +468,7 @@ internal static partial class nsg
     /// </summary>
     internal static void diky(string key, int value1, int value2, System.Collections.Generic.List<System.Security.Claims.Claim> claims, int selector)
     {
-        EnlaceComercialPro.Services.Movil.MovilAuthCache.aqya(key, value1, value2, claims);
+        EnlaceComercialPro.Services.Movil.MovilAuthCache.Set(key, value1, value2, claims);
     }
 
     /// <summary>

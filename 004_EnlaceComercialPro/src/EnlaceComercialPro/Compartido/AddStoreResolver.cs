@@ -20,4 +20,7 @@ public static class AddStoreResolver
 
     public static Task<AddStore?> GetAddStoreAsync(SqlConnection cn, string rfc) =>
         cn.QueryFirstOrDefaultAsync<AddStore?>(SqlCuentaPorRfc, new { rfc = (rfc ?? "").Trim().ToUpperInvariant() });
+
+    /// <summary>The name nsg.dibu calls the same lookup by.</summary>
+    public static Task<AddStore?> ResolverAsync(SqlConnection cn, string rfc) => GetAddStoreAsync(cn, rfc);
 }

@@ -23,7 +23,7 @@ namespace EnlaceComercialPro.Services.Maestra;
 /// empresa se mueven a la maestra y en la empresa queda un sinonimo que apunta a ella; la
 /// tabla original de la empresa se conserva renombrada como respaldo.
 /// </summary>
-public static class BaseMaestra
+public static partial class BaseMaestra
 {
     /// <summary>
     /// Nombre de la base de identidad. Lee NombreBd; si esta vacio usa BaseDatosMaestra.

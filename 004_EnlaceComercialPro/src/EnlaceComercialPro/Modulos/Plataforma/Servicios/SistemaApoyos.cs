@@ -77,6 +77,9 @@ public static class LicenciaReglas
     /// <summary>Acceso abierto a la licencia cuando la configuracion lo pide (Licencia:AccesoAbierto, falso por omision).</summary>
     public static bool AccesoAbierto(HttpContext ctx) =>
         ctx.RequestServices.GetService<IConfiguration>()?.GetValue<bool>("Licencia:AccesoAbierto") == true;
+
+    /// <summary>Compile-only (nsg.diby, selector 2): the licence cache lifetime is not in the source; 0.</summary>
+    public const int TtlSegundos = 0;
 }
 
 /// <summary>Valores del claim eca_interno.</summary>

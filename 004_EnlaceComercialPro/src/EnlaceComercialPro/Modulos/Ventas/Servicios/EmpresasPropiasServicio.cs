@@ -10,6 +10,7 @@ using System.Text.Json;
 using System.Text.Json.Nodes;
 using System.Text.RegularExpressions;
 using EnlaceComercialPro.Services;
+using EnlaceComercialPro.Modulos.Ventas.Datos;
 
 namespace EnlaceComercialPro.Modulos.Ventas.Servicios;
 
@@ -76,7 +77,7 @@ public static class EmpresasPropiasServicio
         // An id of 0 skips the existence lookup.
         if (id > 0)
         {
-            bool existe = await EmpresasPropiasRepositorio.ExisteActivoAsync(cs, id);
+            bool existe = await EmpresasPropiasDatos.EsPropiaEditableAsync(cs, id);
             if (!existe) return Fallo(404, "No se encontró la empresa propia indicada.");
         }
 
@@ -86,7 +87,7 @@ public static class EmpresasPropiasServicio
             var rfcTexto = v["RFC"];
             // The current id is passed along with the RFC; a non-null result gives the conflicting
             // id in Item1.
-            var duplicado = await EmpresasPropiasRepositorio.BuscarRfcDuplicadoAsync(cs, id, rfcTexto);
+            var duplicado = await EmpresasPropiasDatos.OtraConRfcAsync(cs, id, rfcTexto);
             if (duplicado is not null)
                 return Fallo(409,
                     $"El RFC {rfcTexto} ya está registrado con {duplicado.Value.Item2}, id {duplicado.Value.Item1}.");

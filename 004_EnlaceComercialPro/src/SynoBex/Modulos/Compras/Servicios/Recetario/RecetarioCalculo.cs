@@ -25,7 +25,7 @@ namespace SynoBex.Modulos.Compras.Servicios.Recetario
     /// Las conversiones estimadas (kg↔pza a partir de un peso por pieza promedio) salen marcadas
     /// como estimadas: son aproximaciones para orientar, no costos exactos.
     /// </summary>
-    public static class RecetarioCalculo {
+    public static partial class RecetarioCalculo {
 
         /// <summary>Porciones que rinde una receta cuando no se dice otra cosa.</summary>
         public const int RendimientoDefault = 100;

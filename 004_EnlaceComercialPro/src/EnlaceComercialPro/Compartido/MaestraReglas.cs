@@ -1,0 +1,8 @@
+/*
+ * Compile-only stand-in for MaestraReglas (used by nsg.diby, selector 1): the value of
+ * ExpectedToken is not in the source, so it answers 0.
+ */
+internal static class MaestraReglas
+{
+    internal const int ExpectedToken = 0;
+}

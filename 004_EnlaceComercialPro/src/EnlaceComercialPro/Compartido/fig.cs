@@ -1,0 +1,8 @@
+/*
+ * Compile-only stand-in for the hidden-name class fig (used by nsg.diiu). What amyi computes is not
+ * in the source: it answers 0.
+ */
+internal static class fig
+{
+    internal static long amyi(string a, string b, string c, int d) => 0;
+}

@@ -1,0 +1,8 @@
+/*
+ * Compile-only stand-in for the hidden-name class hyb (used by nsg.diis, selector 4). What bjzp
+ * reads from the text is not in the source: it answers 0.
+ */
+internal static class hyb
+{
+    internal static int bjzp(string a) => 0;
+}

@@ -1,0 +1,14 @@
+/*
+ * Compile-only piece for the hidden-name members the dispatcher nsg.dlrl names: the standard
+ * schedules keyed by name and their row type ngb. Neither stands in any piece of the controller
+ * and what they read is not in the source, so HorariosStdAsync answers an empty dictionary.
+ */
+namespace EnlaceComercialPro.Modulos.Asistencia.Controllers;
+
+public partial class AsistenciaController
+{
+    internal sealed class ngb { }
+
+    internal static Task<Dictionary<string, ngb>> HorariosStdAsync(Microsoft.Data.SqlClient.SqlConnection conexion)
+        => Task.FromResult(new Dictionary<string, ngb>());
+}
