@@ -10,7 +10,6 @@ using System.IO.Compression;
 using System.Text;
 using EnlaceComercialPro.Modulos.Personal.Servicios;
 using EnlaceComercialPro.Modulos.Plataforma.Servicios;
-using EnlaceComercialPro.Modulos.Plataforma.Models;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.Data.SqlClient;
 using Microsoft.Extensions.Configuration;

@@ -7,9 +7,6 @@
  * rather than the status code.
  */
 using EnlaceComercialPro.Filters;
-using EnlaceComercialPro.Infraestructura;
-using EnlaceComercialPro.Modulos.Facturas.Datos;
-using EnlaceComercialPro.Modulos.Facturas.Servicios;
 using EnlaceComercialPro.Modulos.Personal.Datos;
 using EnlaceComercialPro.Modulos.Personal.Servicios;
 using EnlaceComercialPro.Modulos.Plataforma.Servicios;

@@ -9,7 +9,7 @@
  */
 using EnlaceComercialPro.Modulos.Plataforma.Servicios;
 using EnlaceComercialPro.Modulos.Personal.Servicios;
-using EnlaceComercialPro.Modulos.Personal.Servicios.FielPatron;
+using static EnlaceComercialPro.Modulos.Personal.Servicios.FielPatron;
 using EnlaceComercialPro.Filters;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;

@@ -10,8 +10,6 @@ using Dapper;
 using EnlaceComercialPro.Filters;
 using EnlaceComercialPro.Models;
 using EnlaceComercialPro.Modulos.Personal.Servicios;
-using EnlaceComercialPro.Modulos.Sistema.Servicios;
-using EnlaceSuite.Shared.Contratos;
 using EnlaceComercialPro.Modulos.Plataforma.Servicios;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;

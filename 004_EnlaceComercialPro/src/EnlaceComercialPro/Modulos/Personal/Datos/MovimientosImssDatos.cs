@@ -12,7 +12,7 @@ using Dapper;
 
 namespace EnlaceComercialPro.Modulos.Personal.Datos
 {
-    public static class MovimientosImssDatos
+    public static partial class MovimientosImssDatos
     {
         /// <summary>
         /// Column list shared by every query that maps to the caller's T; Dapper matches these

@@ -5,24 +5,18 @@
  * to nsg.dkad, returning whatever rows come back. The nested classes define the DTO, row and
  * summary shapes.
  */
-using SynoBex.Filters;
-using SynoBex.Modulos.Plataforma.Servicios;
+using EnlaceComercialPro.Filters;
+using EnlaceComercialPro.Modulos.Plataforma.Servicios;
 
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.Extensions.Logging;
 
-namespace SynoBex.Modulos.Personal.Controllers;
+namespace EnlaceComercialPro.Modulos.Personal.Controllers;
 
 /// <summary>
 /// API de los movimientos IMSS.
 /// </summary>
-[Route("api/movimientos-imss")]
-[ApiController]
-[Authorize(Policy = "Interno")]
-[RequiresModule("MOD_SUA", "MOD_FACTURAS_SDK", "MOD_COMERCIAL", "MOD_PEDIDOS")]
-[RequiresPermission("ValidadorSua.Movimientos", "Empleados.Alta", "Empleados.Expedientes")]
-[RequierePersonal]
 public partial class MovimientosImssController : ControllerBase
 {
     public sealed partial class MovimientoDto
