@@ -44,4 +44,22 @@ public class AsistenciaPiezasCTests
         Assert.IsType<BadRequestObjectResult>(await c.CapturarDescanso(new AsistenciaController.DescansoDto { Modo = "patron", Patron = "000001" }, 5));
         Assert.IsType<BadRequestObjectResult>(await c.CapturarDescanso(new AsistenciaController.DescansoDto { Modo = "multiple" }, 5));
     }
+
+    [Fact]
+    public async Task Config_del_checador_pide_claves_de_horas_de_una_letra_antes_de_ir_a_la_nomina()
+    {
+        var r = Assert.IsType<BadRequestObjectResult>(await Controlador().GuardarConfigChecador(
+            new AsistenciaController.CfgCierreDto { PrimaDomPct = 0, SalAntClave = "ab", ExcComClave = "" }));
+        Assert.Contains("letra", r.Value!.GetType().GetProperty("mensaje")!.GetValue(r.Value) as string);
+        Assert.IsType<BadRequestObjectResult>(await Controlador().GuardarConfigChecador(
+            new AsistenciaController.CfgCierreDto { PrimaDomPct = 0, SalAntClave = "1" }));
+    }
+
+    [Fact]
+    public async Task Config_manual_rechaza_modos_desconocidos_y_dias_fuera_de_rango()
+    {
+        var c = Controlador();
+        Assert.IsType<BadRequestObjectResult>(await c.GuardarConfigManual(new AsistenciaController.CfgManualDto { Autoriza = "Nadie", Quien = "R1", Dias = 5 }));
+        Assert.IsType<BadRequestObjectResult>(await c.GuardarConfigManual(new AsistenciaController.CfgManualDto { Autoriza = "Central", Quien = "R1", Dias = 0 }));
+    }
 }
