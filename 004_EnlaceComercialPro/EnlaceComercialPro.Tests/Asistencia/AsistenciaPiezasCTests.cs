@@ -13,7 +13,7 @@ namespace EnlaceComercialPro.Tests.Asistencia;
 public class AsistenciaPiezasCTests
 {
     private static AsistenciaController Controlador(string empresa = "DEMO") =>
-        new(null!, null!, new PersonalFijo(empresa, "Demo", "Server=127.0.0.1,1;Database=demo"),
+        new(null!, null!, new PersonalFijo(empresa, "Demo", "Server=127.0.0.1,1;Database=demo;Connect Timeout=1"),
             new ConfigurationBuilder().Build(), NullLogger<AsistenciaController>.Instance)
         {
             ControllerContext = new ControllerContext { HttpContext = new DefaultHttpContext() },
@@ -61,5 +61,13 @@ public class AsistenciaPiezasCTests
         var c = Controlador();
         Assert.IsType<BadRequestObjectResult>(await c.GuardarConfigManual(new AsistenciaController.CfgManualDto { Autoriza = "Nadie", Quien = "R1", Dias = 5 }));
         Assert.IsType<BadRequestObjectResult>(await c.GuardarConfigManual(new AsistenciaController.CfgManualDto { Autoriza = "Central", Quien = "R1", Dias = 0 }));
+    }
+
+    [Fact]
+    public async Task Estado_del_puente_de_turnos_sin_base_responde_500_con_su_mensaje()
+    {
+        var r = Assert.IsType<ObjectResult>(await Controlador().EstadoTurnos());
+        Assert.Equal(500, r.StatusCode);
+        Assert.Contains("turnos", r.Value!.GetType().GetProperty("mensaje")!.GetValue(r.Value) as string);
     }
 }

@@ -3,7 +3,8 @@
  * from its calls and joined to the module's data classes: the rest pattern is written by
  * PersonalEscrituraDatos, devices by DispositivosDatos (the token is stored as the kiosk's
  * AsistenciaCalculo.Sha256Hex, so the kiosk finds it), supervisors by EncargadosDatos and the user
- * check by UsuariosDatos. The three rest modes' names are chosen (the source shows none).
+ * check by UsuariosDatos. The 0/1 rest pattern is stored as the T/L pattern RolDescanso reads. The
+ * three rest modes' names are chosen (the source shows none).
  */
 using System.Data;
 using System.Security.Cryptography;
@@ -38,10 +39,13 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Controllers
         private static async Task<DateTime> FechaLtAsync(IDbConnection db, int? centroId) => (await RelojAsistencia.AhoraAsync(db, centroId)).Date;
 
         private static Task<int> DescansoCapturarAsync(IDbConnection db, IDbTransaction tx, int expedienteId, string? patron, DateTime? inicio, DateTime desde, string usuario)
-            => PersonalEscrituraDatos.PonerDescansoDesdeAsync(db, tx, expedienteId, patron!, inicio, desde, usuario);
+            => PersonalEscrituraDatos.PonerDescansoDesdeAsync(db, tx, expedienteId, Rol(patron)!, inicio, desde, usuario);
 
         private static Task<int> DescansoDirectoAsync(IDbConnection db, int expedienteId, string? patron, DateTime? inicio, string usuario)
-            => PersonalEscrituraDatos.PonerDescansoAsync(db, expedienteId, patron!, inicio, usuario);
+            => PersonalEscrituraDatos.PonerDescansoAsync(db, expedienteId, Rol(patron)!, inicio, usuario);
+
+        /// <summary>El patrón 0/1 de la captura (1 = descanso) en la forma que lee <see cref="RolDescanso"/>: 'T' labora, 'L' descanso.</summary>
+        private static string? Rol(string? patron) => patron?.Replace('0', 'T').Replace('1', 'L');
 
         private bool EsMatriz(string? empresa) => string.Equals(empresa?.Trim(), CentroMatriz, StringComparison.OrdinalIgnoreCase);
 

@@ -40,6 +40,9 @@ public sealed class EmpCpqTurno
     public int? IdTurnoCpq { get; set; }
     public string? EstadoCpq { get; set; }
     public DateTime? FechaIngreso { get; set; }
+    public int IDEmpleado { get; set; }
+    public string? CVEJornada { get; set; }
+    public int? IDPeriodicidad { get; set; }
 }
 
 public sealed class TurnoCpq
@@ -48,6 +51,10 @@ public sealed class TurnoCpq
     public string Nombre { get; set; }
     public decimal? Horas { get; set; }
     public string? Jornada { get; set; }
+    public string? CVEJornada { get; set; }
+    public int? IDPeriodicidad { get; set; }
+    public string? Entrada { get; set; }
+    public string? Salida { get; set; }
 }
 
 /// <summary>
