@@ -46,13 +46,6 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Controllers
         /// <summary>ExpedienteId es la PK del empleado (int). NO se usa la clave numérica del Excel.</summary>
         public record PersonaTurnoDto(int ExpedienteId, int Turno);
 
-        /// <summary>
-        /// Keeps the text before the first hyphen, trimmed, so "Ventas - Norte" and "Ventas" fall
-        /// into the same group; null becomes an empty string.
-        /// </summary>
-        private static string DeptoDe(string? depto)
-            => (depto ?? "").Split('-')[0].Trim();
-
         /// <summary>Como POST /turnos, pero por centro: crea lo nuevo y cambia de turno al personal de cada departamento.</summary>
         /// <remarks>
         /// Los TurnoHorario de este centro que no lleguen no se borran (puede haber personal ligado).

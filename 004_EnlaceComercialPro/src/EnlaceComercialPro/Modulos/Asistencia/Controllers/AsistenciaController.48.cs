@@ -60,7 +60,7 @@ public partial class AsistenciaController : ControllerBase
                 {
                     id = t.Id, nombre = t.Nombre,
                     entrada = t.HoraEntrada.ToString(@"hh\:mm"), salida = t.HoraSalida.ToString(@"hh\:mm"),
-                    comida = t.ComidaMin, dias = t.Dias, fijo = t.Fijo, rotativo = t.Rotacion != 1
+                    comida = t.ComidaMin, dias = t.Dias, fijo = t.Fijo, rotativo = (t.Rotacion ?? "1") != "1"
                 }),
                 deptos = porDepto,
                 empleados = emps.Select(e => new { id = e.Id, nombre = e.Nombre, codigo = e.Codigo,
