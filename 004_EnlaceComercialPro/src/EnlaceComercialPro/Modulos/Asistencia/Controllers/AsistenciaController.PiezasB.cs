@@ -31,3 +31,13 @@ public partial class AsistenciaController
     private static Task<List<TurnoCentroRow>> TurnosDelCentroAsync(IDbConnection db, int centroId)
         => TurnosDelCentroAsync(db, centroId, null);
 }
+
+public partial class AsistenciaController
+{
+    private const string PeriodoCerradoMsg = "Nómina cerrada en los días seleccionados";
+
+    private sealed partial class ContextoGestion
+    {
+        public bool CentroPermitido(int? centroId) => Gestiona(centroId);
+    }
+}

@@ -19,7 +19,7 @@ public static class MSTSConstantesModulo
 }
 
 /// <summary>Lecturas de la pantalla de asistencia de la app.</summary>
-public static class AsistenciaData
+public static partial class AsistenciaData
 {
     public const string FuncionChecar = "checar";
     public const string FuncionConsulta = "consulta";
