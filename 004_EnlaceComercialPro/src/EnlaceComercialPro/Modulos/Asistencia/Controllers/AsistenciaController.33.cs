@@ -114,7 +114,7 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Controllers
                 using var cn = Db();
                 // A CentroId of zero or less is treated as no centre: it skips this check and is
                 // stored as null.
-                if (d.CentroId is > 0 && !await CentroValidoAsync(cn, d.CentroId.Value)) return BadRequest(new { error = "Centro de trabajo inválido." });
+                if (d.CentroId is > 0 && await CentroValidoAsync(cn, d.CentroId.Value) is not null) return BadRequest(new { error = "Centro de trabajo inválido." });
                 string? token = null;
                 int id;
                 // When editing, a token is created only if NuevoToken is set. Otherwise a null
@@ -168,7 +168,7 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Controllers
                 var lista = usuarios.Distinct(StringComparer.OrdinalIgnoreCase).Take(50).ToList();
                 using var cn = Db();
                 await cn.OpenAsync();
-                if (!await CentroValidoAsync(cn, d.CentroId)) return NotFound(new { error = "No se encontró el centro de trabajo." });
+                if (await CentroValidoAsync(cn, d.CentroId) is not null) return NotFound(new { error = "No se encontró el centro de trabajo." });
                 // An empty list skips validation and saves no supervisors, which the reply
                 // describes as approval by HR.
                 if (lista.Count > 0)

@@ -58,6 +58,7 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Controllers
         /// Núcleo de la resolución de una permuta. Devuelve el código HTTP y el mensaje.
         /// Al rechazar solo marca la solicitud; al aprobar planifica el intercambio y,
         /// dentro de una transacción, marca la solicitud y guarda los días permutados.
+        [NonAction]
         public async Task<(int status, string msg)> ResolverPermutaAsync(SqlConnection db, int id, bool aprobar, string? nota)
         {
             var (permutaId, solicitanteId, destinoId, fechaSolicitante, fechaDestino, centroId, estado) =

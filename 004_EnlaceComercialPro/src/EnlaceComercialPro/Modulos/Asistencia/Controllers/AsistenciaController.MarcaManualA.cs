@@ -34,9 +34,6 @@ public partial class AsistenciaController
     private static string MotivoConBaja(string motivo, string aviso)
         => Limpio($"{motivo} (sobre baja: {aviso})", 500) ?? motivo;
 
-    private IActionResult SemanaCerrada()
-        => StatusCode(409, new { mensaje = "La semana ya está cerrada; no se puede modificar." });
-
     private static Task InsertarManualAsync(IDbConnection db, int expedienteId, DateTime cuando, string tipo, int? centroId,
         string? estado, string? motivo, string usuario, IDbTransaction? tx)
         => ChecadasDatos.InsertarManualAsync(db, expedienteId, cuando, tipo, centroId, estado, motivo, usuario, tx);

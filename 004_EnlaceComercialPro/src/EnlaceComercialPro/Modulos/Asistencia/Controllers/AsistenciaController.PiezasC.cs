@@ -49,8 +49,6 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Controllers
 
         private bool EsMatriz(string? empresa) => string.Equals(empresa?.Trim(), CentroMatriz, StringComparison.OrdinalIgnoreCase);
 
-        private static Task<bool> CentroValidoAsync(IDbConnection db, int centroId) => PersonalDatos.CentroExisteAsync(db, centroId);
-
         /// <summary>Token aleatorio de letras y dígitos (lo que acepta el kiosco).</summary>
         private static string Nuevo(int largo) => RandomNumberGenerator.GetString(AlfabetoToken, largo);
 
