@@ -119,83 +119,11 @@ public static class Arranque
     /// <summary>Lo que el arranque usa del nucleo de Plataforma (mismas lineas que AddPlataformaNucleo).</summary>
     public static void AgregarModulosPlataforma(IServiceCollection services)
     {
-        services.AddHttpContextAccessor();
-        services.AddScoped<ICompanyContext, CompanyContext>();
-        services.AddSingleton<EnlaceComercialPro.Services.Maestra.CentroEmpresas>();
-        services.AddHostedService<EnlaceComercialPro.Services.Maestra.ActualizadorEmpresasService>();
-        services.AddSingleton<ILicenseService, SynoBex.Services.LicenseService>();
-        services.AddSingleton<AppStateService>();
-        services.AddSingleton<BridgePoolRegistry>();
-        services.AddSingleton<NominaConnection>();
-        services.AddSingleton<INominaEmpresaCatalog, NominaEmpresaCatalog>();
-        services.AddSingleton<PersonalBases>();
-        services.AddScoped<INominaCompanyContext, NominaCompanyContext>();
-        services.AddScoped<IPersonalContext, PersonalContext>();
-        services.AddScoped<IPersonalConnectionAccessor, PersonalConnectionAccessor>();
-        services.AddSingleton<EnlaceComercialPro.Modulos.Plataforma.Datos.NominaSchemaProvisioner>();
-        services.AddScoped<IAccesoAppChofer, AccesoAppChofer>();
-        services.AddScoped<ITotp2FAService, Totp2FAService>();
-        services.AddSingleton<ActiveSessionService>();
-        services.AddSingleton<IEmpresaDiscoveryService, EmpresaDiscoveryService>();
-        services.AddScoped<CuentaServicio>();
-        services.AddScoped<MovilLoginServicio>();
-        services.AddScoped<MovilAdminServicio>();
-        services.AddSingleton<NominaBasePortal>();
-        services.AddSingleton<ActivadorComercial>();
-        services.AddScoped<CentroEmpresasServicio>();
-        services.AddScoped<AyudaServicio>();
-        services.AddScoped<EstadoSdkServicio>();
+        services.AddPlataformaModule();
+        services.AddPlataformaNucleo();
         services.Configure<Microsoft.AspNetCore.Mvc.Razor.RazorViewEngineOptions>(o => o.ViewLocationExpanders.Add(new PlataformaViewLocationExpander()));
-        services.AddScoped<IPushService, PushService>();
-        services.AddScoped<INotificacionesService, NotificacionesService>();
-        services.AddScoped<LicenciaEstadoServicio>();
-        services.AddScoped<SistemaEstadoServicio>();
-        services.AddSingleton<EnlaceComercialPro.Modulos.Plataforma.Datos.IConexionMaestra, EnlaceComercialPro.Modulos.Plataforma.Datos.ConexionMaestra>();
-        services.AddScoped<EnlaceSuite.Shared.Services.ISuiteContextProvider, EcpSuiteContextProvider>();
-        // The shared services of AddPlataformaModule that are in the build (same lines).
-        services.AddScoped<IEmisorFiscalService, EmisorFiscalService>();
-        services.AddScoped<ISystemMailRelay, SystemMailRelayService>();
-        services.AddScoped<EnlaceComercialPro.Repositories.IDashboardRepository, EnlaceComercialPro.Repositories.DashboardRepository>();
-        services.AddSingleton<EnlaceComercialPro.Services.Seguridad.ICloudflareBlockService, EnlaceComercialPro.Services.Seguridad.CloudflareBlockService>();
-        services.AddHostedService<EnlaceComercialPro.Services.Seguridad.CloudflareBlockCleanupService>();
-        services.AddScoped<SqlBootstrapService>();
-        services.AddScoped<CloudflareHostnameStore>();
-        services.AddSingleton<SqlDiscoveryService>();
-        services.AddSingleton<BritevexEnumerator>();
-        services.AddSingleton<BridgeServiceManager>();
-        services.AddSingleton<StateFileSeeder>();
-        services.AddSingleton<BridgePoolStore>();
-        services.AddSingleton<SchemaCacheService>();
-        services.AddSingleton<EnlaceComercialPro.Services.EscritorioRemoto.ITurnIceProvider, EnlaceComercialPro.Services.EscritorioRemoto.TurnIceProvider>();
-        services.AddSingleton<EnlaceComercialPro.Shield.ISecurityReputationStore, EnlaceComercialPro.Shield.AlmacenReputacionSeguridad>();
         services.AddScoped<IDashboardService, DashboardService>();
-        services.AddScoped<EnlaceComercialPro.Services.Security.IResourceOwnershipGuard, EnlaceComercialPro.Services.Security.ResourceOwnershipGuard>();
         services.AddHttpClient<EmbeddingService>();
-        services.AddScoped<EnlaceComercialPro.Modulos.Plataforma.Servicios.OAuthCorreoServicio>();
-        services.AddScoped<AccesoInternetServicio>();
-        services.AddScoped<EscritorioRemotoServicio>();
-        services.AddScoped<RespaldoOffsiteServicio>();
-        services.AddScoped<AccesoRemotoServicio>();
-        services.AddScoped<CambioEmpresaFisicoServicio>();
-        services.AddScoped<InicioServicio>();
-        services.AddScoped<ConfiguracionServicio>();
-        services.AddScoped<BridgePoolAdminServicio>();
-        services.AddScoped<ConfiguracionBritevexServicio>();
-        services.AddScoped<RespaldosServicio>();
-        services.AddScoped<EnlaceStudioReportService>();
-        services.AddScoped<EstudioIaServicio>();
-        services.AddScoped<GestionUsuariosServicio>();
-        services.AddSingleton<EnlaceComercialPro.Services.Seguridad.ISessionKillService, EnlaceComercialPro.Services.Seguridad.SessionKillService>();
-        services.AddScoped<ModuleToggleService>();
-        services.AddHostedService<NotificacionesLimpiezaService>();
-        services.AddHostedService<RelojServidorService>();
-        // The AI client of AddPlataformaModule, chosen by the configured provider and wrapped so its use is recorded.
-        services.AddScoped<IAIService>(sp => ActivatorUtilities.CreateInstance<ObservedAIService>(sp, (IAIService)(ReglasNucleoPlataforma.ProveedorIa(sp.GetRequiredService<IConfiguration>()["<clave-proveedor-ia>"]) switch
-        {
-            ReglasNucleoPlataforma.Ia.Gemini => ActivatorUtilities.CreateInstance<GeminiService>(sp),
-            ReglasNucleoPlataforma.Ia.Claude => ActivatorUtilities.CreateInstance<ClaudeService>(sp),
-            _ => ActivatorUtilities.CreateInstance<GroqService>(sp),
-        })));
     }
 
     /// <summary>AddCrmModule, AddVentasModule, ... : one line per module as it enters the build.</summary>

@@ -24,7 +24,7 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Servicios;
 /// <summary>
 /// Registro de dependencias del módulo Plataforma.
 /// </summary>
-public static class PlataformaServiceCollectionExtensions
+public static partial class PlataformaServiceCollectionExtensions
 {
     /// <summary>
     /// Only adds descriptors, and nothing is built until the container resolves a type. The order
@@ -145,7 +145,7 @@ public static class PlataformaServiceCollectionExtensions
         // and wraps it, so every consumer of IAIService receives an ObservedAIService.
         services.AddScoped<IAIService>(sp =>
         {
-            var proveedor = ReglasNucleoPlataforma.ResolverIa(
+            var proveedor = ReglasNucleoPlataforma.ProveedorIa(
                 sp.GetRequiredService<IConfiguration>()["<clave-proveedor-ia>"]);
 
             // Gemini and Claude are chosen only when ResolverIa returns them; any other result
@@ -184,12 +184,10 @@ public static class PlataformaServiceCollectionExtensions
             new SqlConnection(
                 sp.GetRequiredService<IConfiguration>().GetConnectionString("<cadena-conexion>") ?? ""));
 
-        services.AddHostedService<TareaFondoNucleoA>();
-        services.AddHostedService<TareaFondoNucleoB>();
-        services.AddHostedService<TareaFondoNucleoC>();
-        services.AddHostedService<TareaFondoNucleoD>();
-        services.AddHostedService<TareaFondoNucleoE>();
+        AgregarPendientes(services);
 
         return services;
     }
+
+    static partial void AgregarPendientes(IServiceCollection services);
 }
