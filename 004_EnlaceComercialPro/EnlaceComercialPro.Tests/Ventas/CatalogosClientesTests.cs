@@ -28,7 +28,7 @@ public class CatalogosClientesTests
     public void ClientesEmpresasYFacturarCotizacionLosSirveCatalogos_YLoRepetidoSusMódulos()
     {
         Assert.Equal("CatalogosController", ControladorDe("GET", "api/EnlaceComercialPro/clientes-sdk/lista"));
-        Assert.Equal("CatalogosController", ControladorDe("POST", "api/EnlaceComercialPro/empresas-sdk/guardar"));
+        Assert.Equal("EmpresasPropiasController", ControladorDe("POST", "api/EnlaceComercialPro/empresas-sdk/guardar"));
         Assert.Equal("CatalogosController", ControladorDe("POST", "api/EnlaceComercialPro/crm/cotizacion/{idCotizacion}/facturar"));
         Assert.Equal("CatalogosInventariosController", ControladorDe("POST", "api/EnlaceComercialPro/tipos-cliente/guardar"));
         Assert.Equal("ProveedoresSdkController", ControladorDe("GET", "api/EnlaceComercialPro/proveedores-sdk/lista"));

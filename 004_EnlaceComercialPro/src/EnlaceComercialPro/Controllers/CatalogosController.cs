@@ -115,6 +115,7 @@ public class CatalogosController : Controller
         return View("~/Views/EnlaceComercialPro/ClientesSDK.cshtml");
     }
 
+    [NonAction]
     [HttpGet("empresas-sdk")]
     public IActionResult EmpresasSDK()
     {
@@ -249,6 +250,7 @@ public class CatalogosController : Controller
         }
     }
 
+    [NonAction]
     [HttpGet("empresas-sdk/lista")]
     public async Task<IActionResult> GetEmpresasSDK()
     {
@@ -755,6 +757,7 @@ public class CatalogosController : Controller
         public string? Motivo { get; set; }
     }
 
+    [NonAction]
     [HttpPost("empresas-sdk/guardar")]
     public async Task<IActionResult> GuardarEmpresaSDK([FromBody] System.Text.Json.JsonElement data)
     {

@@ -6,6 +6,7 @@ namespace EnlaceComercialPro.Controllers
     [ApiController]
     public class CotizacionesSDKViewController : Controller
     {
+        [NonAction]
         [HttpGet("")]
         public IActionResult Index()
         {

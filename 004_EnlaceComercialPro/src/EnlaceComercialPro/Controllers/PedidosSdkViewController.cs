@@ -9,6 +9,7 @@ namespace EnlaceComercialPro.Controllers
     [ApiController]
     public class PedidosSDKViewController : Controller
     {
+        [NonAction]
         [HttpGet("")]
         public IActionResult Index()
         {

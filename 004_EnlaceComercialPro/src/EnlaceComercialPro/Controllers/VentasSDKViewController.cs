@@ -6,6 +6,7 @@ namespace EnlaceComercialPro.Controllers;
 [ApiController]
 public class VentasSDKViewController : Controller
 {
+    [NonAction]
     [HttpGet("")]
     public IActionResult Index()
     {

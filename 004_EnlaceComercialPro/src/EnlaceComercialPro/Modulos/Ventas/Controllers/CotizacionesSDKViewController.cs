@@ -16,5 +16,5 @@ namespace EnlaceComercialPro.Modulos.Ventas.Controllers;
 public class CotizacionesSDKViewController : Controller
 {
     [HttpGet("")]
-    public IActionResult Index() => View("~/Modulos/Ventas/Views/CotizacionesSDK/Index.cshtml");
+    public IActionResult Index() => View("~/Views/EnlaceComercialPro/CotizacionesSDK.cshtml");
 }

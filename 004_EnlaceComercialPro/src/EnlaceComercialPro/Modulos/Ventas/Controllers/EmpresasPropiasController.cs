@@ -63,7 +63,7 @@ public class EmpresasPropiasController : Controller
     {
         ViewData["Accion"]     = "Empresas SDK";
         ViewData["Controller"] = "Ventas";
-        return View("~/Modulos/Ventas/Views/EmpresasPropias/EmpresasSDK.cshtml");
+        return View("~/Views/EnlaceComercialPro/EmpresasSDK.cshtml");
     }
 
     /// <summary>

@@ -45,6 +45,6 @@ public class PedidosSDKViewController : Controller
     public IActionResult Index()
     {
         // With no view name given, MVC looks up the view by the action name, Index.
-        return View();
+        return View("~/Views/EnlaceComercialPro/PedidosSDK.cshtml");
     }
 }

@@ -32,6 +32,6 @@ public class VentasSDKViewController : Controller
     public IActionResult Index()
     {
         // With no name given, MVC resolves the view named after the action, Index.
-        return View();
+        return View("~/Views/EnlaceComercialPro/VentasSDK.cshtml");
     }
 }

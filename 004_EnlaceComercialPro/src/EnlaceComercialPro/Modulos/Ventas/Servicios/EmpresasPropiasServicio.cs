@@ -13,7 +13,7 @@ using EnlaceComercialPro.Services;
 
 namespace EnlaceComercialPro.Modulos.Ventas.Servicios;
 
-public static class EmpresasPropiasServicio
+public static partial class EmpresasPropiasServicio
 {
     // ── Preparar ──────────────────────────────────────────────────────────
 
