@@ -42,6 +42,7 @@ namespace EnlaceComercialPro.Controllers
             _logger = logger;
         }
 
+        [NonAction]
         [HttpGet("listar")]
         public async Task<IActionResult> Listar(
             int page = 1, int size = 50,
@@ -120,6 +121,7 @@ namespace EnlaceComercialPro.Controllers
             }
         }
 
+        [NonAction]
         [HttpGet("detalle/{id:long}")]
         public async Task<IActionResult> Detalle(long id)
         {
@@ -151,6 +153,7 @@ namespace EnlaceComercialPro.Controllers
             }
         }
 
+        [NonAction]
         [HttpGet("clientes-filter")]
         public async Task<IActionResult> ClientesFilter(string? q)
         {
@@ -172,6 +175,7 @@ namespace EnlaceComercialPro.Controllers
             }
         }
 
+        [NonAction]
         [HttpGet("pdf/{id:long}")]
         public async Task<IActionResult> Pdf(long id)
         {
