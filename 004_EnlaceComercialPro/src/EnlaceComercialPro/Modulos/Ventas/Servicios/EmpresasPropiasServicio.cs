@@ -14,7 +14,7 @@ using EnlaceComercialPro.Modulos.Ventas.Datos;
 
 namespace EnlaceComercialPro.Modulos.Ventas.Servicios;
 
-public static class EmpresasPropiasServicio
+public static partial class EmpresasPropiasServicio
 {
     // ── Preparar ──────────────────────────────────────────────────────────
 
