@@ -10,7 +10,7 @@ namespace EnlaceComercialPro.Modulos.Ventas.Servicios;
 
 public static partial class EmpresasPropiasServicio
 {
-    public static Task<IEnumerable<dynamic>> ListarAsync(string cs) => EmpresasPropiasRepositorio.ListarAsync(cs);
+    public static Task<IEnumerable<dynamic>> ListarAsync(string cs) => EnlaceComercialPro.Modulos.Ventas.Datos.EmpresasPropiasDatos.ListarAsync(cs);
 
     public static Task<Resultado> GuardarAsync(string cs, JsonElement data) => PrepararAsync(cs, data);
 }
