@@ -47,11 +47,7 @@ public static class PortalUsuariosRepositorio
 
     /// <summary>Lista separada por comas: sin blancos ni repetidos, en orden alfabético.</summary>
     public static string NormalizarLista(string? lista) =>
-        string.Join(",", (lista ?? "").Split(',')
-            .Select(x => x.Trim())
-            .Where(x => x.Length > 0)
-            .Distinct(StringComparer.OrdinalIgnoreCase)
-            .OrderBy(x => x, StringComparer.OrdinalIgnoreCase));
+        PermisosAsignables.Ordenada(PermisosAsignables.Normalizar(lista ?? ""));
 
     /// <summary>Acorta una lista larga para la bitácora: los primeros elementos y cuántos faltan.</summary>
     public static string Resumir(string? lista)
