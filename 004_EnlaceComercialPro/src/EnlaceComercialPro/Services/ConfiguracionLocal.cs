@@ -11,7 +11,11 @@ public static class ConfiguracionLocal
         try
         {
             Directory.CreateDirectory(Path.GetDirectoryName(ruta)!);
-            if (!File.Exists(ruta)) File.WriteAllText(ruta, "{}");
+            if (File.Exists(ruta)) return;
+            // Written beside it and moved in, so a host starting at the same time never reads a half-written file.
+            var temporal = ruta + "." + Guid.NewGuid().ToString("N") + ".tmp";
+            File.WriteAllText(temporal, "{}");
+            try { File.Move(temporal, ruta); } catch (IOException) { File.Delete(temporal); }
         }
         catch (Exception ex) { Console.WriteLine($"[CONFIG] {ruta}: {ex.Message}"); }
     }
