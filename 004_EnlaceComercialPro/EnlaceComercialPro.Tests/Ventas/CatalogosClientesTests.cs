@@ -1,4 +1,3 @@
-using System.Text.Json;
 using EnlaceComercialPro.Controllers;
 using Microsoft.AspNetCore.Http;
 using Microsoft.AspNetCore.Mvc;
@@ -25,36 +24,13 @@ public class CatalogosClientesTests
         .SingleOrDefault();
 
     [Fact]
-    public void ClientesEmpresasYFacturarCotizacionLosSirveCatalogos_YLoRepetidoSusMódulos()
+    public void FacturarCotizacionLoSirveCatalogos_YLoRepetidoSusMódulos()
     {
-        Assert.Equal("CatalogosController", ControladorDe("GET", "api/EnlaceComercialPro/clientes-sdk/lista"));
+        Assert.Equal("ClientesSdkController", ControladorDe("GET", "api/EnlaceComercialPro/clientes-sdk/lista"));
         Assert.Equal("EmpresasPropiasController", ControladorDe("POST", "api/EnlaceComercialPro/empresas-sdk/guardar"));
         Assert.Equal("CatalogosController", ControladorDe("POST", "api/EnlaceComercialPro/crm/cotizacion/{idCotizacion}/facturar"));
         Assert.Equal("CatalogosInventariosController", ControladorDe("POST", "api/EnlaceComercialPro/tipos-cliente/guardar"));
         Assert.Equal("ProveedoresSdkController", ControladorDe("GET", "api/EnlaceComercialPro/proveedores-sdk/lista"));
-    }
-
-    [Fact]
-    public void LaValidacionDeRfcDelCatalogoDeClientesNoGuardaNada()
-    {
-        var ok = Assert.IsType<OkObjectResult>(Controlador(PortalHost.Instancia.Fabrica.Services)
-            .ValidarRfc(new CatalogosController.ValidarRfcRequest { Rfc = "abc-010101-9a3" }));
-        var json = JsonSerializer.Serialize(ok.Value);
-
-        Assert.Contains("\"esValido\":true", json);
-        Assert.Contains("\"tipoPersona\":\"Persona Moral\"", json);
-    }
-
-    [Fact]
-    public async Task UnClienteConRfcInvalidoOSinIdSeRechazaAntesDelPuente()
-    {
-        var c = Controlador(PortalHost.Instancia.Fabrica.Services);
-        var malo = JsonDocument.Parse("""{"rfc":"ABC0101019A4","OfficialName":"ACME"}""").RootElement;
-
-        var r = Assert.IsType<BadRequestObjectResult>(await c.GuardarClienteSDK(malo));
-        Assert.Contains("homoclave", JsonSerializer.Serialize(r.Value));
-        Assert.IsType<BadRequestObjectResult>(await c.BloquearCliente(new CatalogosController.BloqueoClienteRequest()));
-        Assert.IsType<BadRequestObjectResult>(await c.DesbloquearCliente(null!));
     }
 
     [Fact]

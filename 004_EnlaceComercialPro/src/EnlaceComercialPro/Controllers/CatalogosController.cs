@@ -107,6 +107,7 @@ public class CatalogosController : Controller
         }
     }
 
+    [NonAction]
     [HttpGet("clientes-sdk")]
     public IActionResult ClientesSDK()
     {
@@ -193,6 +194,7 @@ public class CatalogosController : Controller
         }
     }
 
+    [NonAction]
     [HttpGet("clientes-sdk/lista")]
     public async Task<IActionResult> GetClientesSDK()
     {
@@ -298,6 +300,7 @@ public class CatalogosController : Controller
         }
     }
 
+    [NonAction]
     [HttpGet("clientes-sdk/catalogos")]
     public async Task<IActionResult> GetCatalogosCliente()
     {
@@ -351,6 +354,7 @@ public class CatalogosController : Controller
         }
     }
 
+    [NonAction]
     [HttpPost("clientes-sdk/guardar")]
     public async Task<IActionResult> GuardarClienteSDK([FromBody] System.Text.Json.JsonElement data)
     {
@@ -401,6 +405,7 @@ public class CatalogosController : Controller
     /// Endpoint ligero para validar un RFC sin guardar nada.
     /// Útil para feedback en vivo en formularios (Crear Cliente, Importar CSF).
     /// </summary>
+    [NonAction]
     [HttpPost("clientes-sdk/validar-rfc")]
     public IActionResult ValidarRfc([FromBody] ValidarRfcRequest req)
     {
@@ -422,6 +427,7 @@ public class CatalogosController : Controller
     /// Devuelve los datos del emisor en la empresa donde salió el match, para
     /// pre-llenar el formulario "Crear Cliente" desde el botón "Importar CSF".
     /// </summary>
+    [NonAction]
     [HttpGet("clientes-sdk/buscar-por-rfc")]
     public async Task<IActionResult> BuscarPorRfc([FromQuery] string rfc)
     {
@@ -581,6 +587,7 @@ public class CatalogosController : Controller
     /// <summary>
     /// Bloquea un cliente: marca orgCustomer.BlackListStatusID = 1.
     /// </summary>
+    [NonAction]
     [HttpPost("clientes-sdk/bloquear")]
     public async Task<IActionResult> BloquearCliente([FromBody] BloqueoClienteRequest req)
     {
@@ -629,6 +636,7 @@ public class CatalogosController : Controller
     /// <summary>
     /// Desbloquea un cliente: BlackListStatusID = 0.
     /// </summary>
+    [NonAction]
     [HttpPost("clientes-sdk/desbloquear")]
     public async Task<IActionResult> DesbloquearCliente([FromBody] BloqueoClienteRequest req)
     {
@@ -674,6 +682,7 @@ public class CatalogosController : Controller
     /// Útil para corregir datos antiguos importados de SAT/otros sistemas.
     /// Solo Admin/SuperAdmin.
     /// </summary>
+    [NonAction]
     [HttpPost("clientes-sdk/recalcular-tipo-persona")]
     [Authorize(Roles = "Admin,SuperAdmin,Administrador")]
     public async Task<IActionResult> RecalcularTipoPersona([FromQuery] bool dryRun = true)
@@ -867,6 +876,7 @@ public class CatalogosController : Controller
         }
     }
 
+    [NonAction]
     [HttpPost("clientes-sdk/procesar-csf")]
     public async Task<IActionResult> ProcesarCSF(IFormFile file)
     {

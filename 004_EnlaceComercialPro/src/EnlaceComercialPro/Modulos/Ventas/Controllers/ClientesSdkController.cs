@@ -8,6 +8,7 @@
  * and mined with regexes plus two word-splitting helpers to build a prefill payload.
  */
 using EnlaceComercialPro.Filters;
+using EnlaceComercialPro.Modulos.Ventas.Datos;
 using EnlaceComercialPro.Services;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
@@ -72,7 +73,7 @@ public class ClientesSdkController : Controller
         // loaded in this action.
         ViewData["Title"] = "Clientes SDK";
         ViewData["ActivePage"] = "ClientesSDK";
-        return View("Modulos/ClientesSDK");
+        return View("~/Views/EnlaceComercialPro/ClientesSDK.cshtml");
     }
 
     [Authorize(Policy = "Interno")]
@@ -369,7 +370,7 @@ public class ClientesSdkController : Controller
                     // The resource name is cliente-rfc: followed by the normalised RFC, so
                     // concurrent creates for the same RFC contend for the same lock. A negative
                     // result is answered with 409.
-                    int lockResult = await SdkDatabaseHelper.AdquirirLockAsync(lockConn, "cliente-rfc:" + rfcNormalizado);
+                    int lockResult = await ClientesSdkDatos.CandadoAltaAsync(lockConn, "cliente-rfc:" + rfcNormalizado);
                     if (lockResult < 0)
                         return Conflict(new { success = false, message = "Ya existe un cliente con este RFC." });
                     recursoLock = "cliente-rfc:" + rfcNormalizado;
@@ -462,7 +463,7 @@ public class ClientesSdkController : Controller
                 {
                     try
                     {
-                        await SdkDatabaseHelper.LiberarLockAsync(lockConn, recursoLock);
+                        await ClientesSdkDatos.LiberarCandadoAsync(lockConn, recursoLock);
                     }
                     catch (Exception ex)
                     {
@@ -1215,7 +1216,7 @@ public class ClientesSdkController : Controller
         {
             // Inactive companies are included, the current one is removed, and entries with the
             // same database name, compared case-insensitively, collapse to the first.
-            var empresas = (await _discovery.ListarEmpresasAsync(soloActivas: false, ct: HttpContext.RequestAborted))
+            var empresas = (await _discovery.ListarEmpresasAsync(forceRefresh: false, ct: HttpContext.RequestAborted))
                 .Where(e => !string.Equals(e.DbName, activeDb, StringComparison.OrdinalIgnoreCase))
                 .GroupBy(e => e.DbName, StringComparer.OrdinalIgnoreCase)
                 .Select(g => g.First())
@@ -1269,7 +1270,7 @@ public class ClientesSdkController : Controller
         // company.
         try
         {
-            using var conn = SqlTenantConnectionFactory.Build(_connectionString, emp.DbName);
+            using var conn = ClientesSdkDatos.ConexionEmpresa(_connectionString, emp.DbName);
             await conn.OpenAsync(ct);
 
             var row = await SdkDatabaseHelper.BuscarClientePorRfcAsync(conn, rfc);
