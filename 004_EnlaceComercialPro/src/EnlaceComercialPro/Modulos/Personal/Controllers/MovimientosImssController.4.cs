@@ -17,6 +17,7 @@ using Microsoft.Data.SqlClient;
 using Microsoft.Extensions.Logging;
 
 using EnlaceComercialPro.Modulos.Personal.Servicios;
+using SynoBex.Modulos.Personal.Servicios;
 
 namespace EnlaceComercialPro.Modulos.Personal.Controllers;
 
