@@ -3,7 +3,7 @@
  * and joined to what the module already has: the duplicate check, insert and update of
  * MovimientosImssDatos (the capture's date goes in as FechaMovimiento and a saved or edited movement
  * is 'Pendiente'; that table has no columns for the notes, RFC, postal code, occupation or guía, so
- * those are not kept), the movements of the downloaded IDSE batches (ConstanciasIdseDb), the
+ * those are not kept), the movements of the sent constancias (MovimientosImssService), the
  * five-business-day deadline (DispmagFormato.VencePlazo), the module's audit (Bitacora) and the acuse
  * path of a file row.
  */
@@ -22,8 +22,8 @@ public partial class MovimientosImssController
             MovimientosImssDatos.DuplicadoAsync(db, nss, tipo, fecha, id);
     }
 
-    private static Task<IEnumerable<MovimientoConstancia>> listarMovsImssAsync(SqlConnection db) =>
-        ConstanciasIdseDb.MovimientosAsync(db);
+    private static Task<List<MovimientoConstancia>> listarMovsImssAsync(SqlConnection db) =>
+        MovimientosImssService.MovimientosDeConstanciasAsync(db);
 
     private static DateTime Ymd(DateTime fecha) => DispmagFormato.VencePlazo(fecha);
 
