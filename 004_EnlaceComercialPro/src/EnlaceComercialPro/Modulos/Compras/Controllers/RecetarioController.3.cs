@@ -1,9 +1,9 @@
 /*
  * Validates a request to add or remove a product's unit equivalence, then checks the table and the
- * product's base unit before writing through Equivalencias. Every rejection returns before any
+ * product's base unit before writing through RecetarioDatos. Every rejection returns before any
  * write, and any exception becomes a logged 500.
  */
-using EnlaceComercialPro.Data;
+using EnlaceComercialPro.Modulos.Compras.Datos;
 using EnlaceComercialPro.Filters;
 using EnlaceComercialPro.Services;
 using Microsoft.AspNetCore.Authorization;
@@ -11,17 +11,13 @@ using Microsoft.AspNetCore.Mvc;
 
 namespace EnlaceComercialPro.Modulos.Compras.Controllers;
 
-[ApiController]
-[Route("api/recetario")]
-[Authorize(Policy = "Interno")]
-[RequiresPermission("ComprasFlujo.Recetario")]
 public partial class RecetarioController : ControllerBase
 {
-    public record EquivReq(string Unidad, decimal Factor, bool Quitar);
+    public record EquivUnidadReq(string Unidad, decimal Factor, bool Quitar);
 
     // POST /api/recetario/{id:int}/equivalencia — agrega o quita una equivalencia de unidad del producto.
     [HttpPost("{id:int}/equivalencia")]
-    public async Task<IActionResult> Equivalencia(int id, [FromBody] EquivReq? req)
+    public async Task<IActionResult> Equivalencia(int id, [FromBody] EquivUnidadReq? req)
     {
         // Trimming and upper-casing first means " kg " becomes "KG", which fails the
         // three-character check; a missing body or unit yields null.
@@ -41,7 +37,7 @@ public partial class RecetarioController : ControllerBase
                 return SinTabla();
 
             // La unidad base del producto no puede tener equivalencia consigo misma.
-            var unidadBase = await Equivalencias.UnidadBaseAsync(cn, id);
+            var unidadBase = await RecetarioDatos.UnidadBaseAsync(cn, id);
             // A null base unit is treated as the product not existing.
             if (unidadBase == null)
                 return NotFound(new { mensaje = "no_encontrado" });
@@ -49,9 +45,9 @@ public partial class RecetarioController : ControllerBase
                 return BadRequest(new { mensaje = "no_manufacturado" });
 
             if (req.Quitar)
-                await Equivalencias.QuitarAsync(cn, id, unidad);
+                await RecetarioDatos.QuitarEquivalenciaAsync(cn, id, unidad);
             else
-                await Equivalencias.SetAsync(cn, id, unidad, Decimales.Redondear(req.Factor, 6), Usuario, 0);
+                await RecetarioDatos.ConfirmarEquivalenciaAsync(cn, id, unidad, Math.Round(req.Factor, 6, MidpointRounding.AwayFromZero), Usuario);
 
             return Ok(new { ok = true });
         }

@@ -23,7 +23,7 @@ namespace EnlaceComercialPro.Modulos.Compras.Datos;
 /// however, needs the caller to open the connection first and pass the same connection and
 /// transaction to every grouped method.
 /// </summary>
-public static class RecetarioDatos
+public static partial class RecetarioDatos
 {
     /// <summary>Conexión a la DB de los insumos.</summary>
     public static Microsoft.Data.SqlClient.SqlConnection Conexion(IConnectionStringAccessor cs) =>
