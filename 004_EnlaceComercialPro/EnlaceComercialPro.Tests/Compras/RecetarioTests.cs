@@ -59,6 +59,17 @@ public class RecetarioTests
         Assert.Equal("La receta debe tener al menos un ingrediente.", Mensaje(r));
     }
 
+    // POST api/recetario/{id}/equivalencia (piece .3): packaging-unit equivalence of an insumo.
+    [Fact]
+    public async Task EquivalenciaUnidad_valida_unidad_de_tres_letras_y_factor_solo_al_agregar()
+    {
+        Assert.Equal("unidad_invalida", Mensaje(await Controlador().Equivalencia(7, new RecetarioController.EquivUnidadReq(" kg ", 2m, false))));
+        Assert.Equal("factor_invalido", Mensaje(await Controlador().Equivalencia(7, new RecetarioController.EquivUnidadReq("cja", 0m, false))));
+        // Removing takes any factor, so the request reaches the database, which is not there.
+        var quitar = await Controlador().Equivalencia(7, new RecetarioController.EquivUnidadReq("cja", 0m, true));
+        Assert.Equal(500, Assert.IsAssignableFrom<ObjectResult>(quitar).StatusCode);
+    }
+
     [Fact]
     public void Agrupar_une_lineas_por_receta_y_valida_su_categoria()
     {
