@@ -181,7 +181,7 @@ public class AdministracionTests
         var r = Json(c.GetEmpresaPool(scope.ServiceProvider.GetRequiredService<BridgePoolRegistry>()));
 
         Assert.True(r.GetProperty("success").GetBoolean());
-        Assert.Equal(JsonValueKind.Array, r.GetProperty("pool").ValueKind);
+        Assert.Equal(JsonValueKind.Array, r.GetProperty("empresas").ValueKind);
     }
 
     [Fact]

@@ -7,6 +7,7 @@
  * endpoint clears the discovery cache before listing again. A separate endpoint reads a banner
  * message from the active company's database.
  */
+using EnlaceComercialPro.Middleware;
 using EnlaceComercialPro.Modulos.Plataforma.Modelos;
 using EnlaceComercialPro.Modulos.Plataforma.Servicios;
 using EnlaceComercialPro.Services;
@@ -96,7 +97,7 @@ public class SystemController : ControllerBase
     public IActionResult GetEmpresaPool([FromServices] BridgePoolRegistry registry)
     {
         // The current company is used only to set the isCurrent flag on each entry.
-        var current = HttpContext.GetEmpresaActual();
+        var current = HttpContext.GetTenantId();
 
         var todas = registry.GetAll();
         // The claim is split on commas and trimmed, so "A, B" becomes ["A","B"]. A missing claim
@@ -228,7 +229,7 @@ public class SystemController : ControllerBase
             // exactly one entry. For example, an empty current company with GetAll().Count == 1
             // logs a warning and continues. With 0 or 2 entries, the same case returns 400
             // EMPRESA_HEADER_REQUIRED.
-            var empresaRequerida = HttpContext.GetEmpresaActual();
+            var empresaRequerida = HttpContext.GetTenantId();
 
             if (string.IsNullOrWhiteSpace(empresaRequerida) && registry.GetAll().Count == 1)
             {

@@ -102,7 +102,7 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Servicios
                 };
                 // The file is written before the pool is changed, so it records the switch even if
                 // registration fails afterwards.
-                await Intranet.Lib.EmpresasDatabaseBootstrap.EscribirArchivoAsync(
+                await ArchivoAtomico.EscribirAsync(
                     ruta,
                     JsonSerializer.Serialize(resultado, new JsonSerializerOptions { WriteIndented = true }),
                     null);
