@@ -27,7 +27,7 @@ namespace EnlaceComercialPro.Controllers.Crm;
 /// </summary>
 [Route("Account")]
 [AllowAnonymous] // los endpoints aqui se acceden antes de signin (PreAuth en TempData)
-public class AccountTotpController : Controller
+public partial class AccountTotpController : Controller
 {
     private const string TempKeyUser = "preAuthUserName";
     private const string TempKeyClaims = "preAuthClaims";
