@@ -6,6 +6,7 @@ using BridgePoolAdminController = EnlaceComercialPro.Controllers.BridgePoolAdmin
 using ConfiguracionController = EnlaceComercialPro.Controllers.ConfiguracionController;
 using ConfiguracionModulo = EnlaceComercialPro.Modulos.Plataforma.Controllers.ConfiguracionController;
 using UsuariosModulo = EnlaceComercialPro.Modulos.Plataforma.Controllers.UsuariosController;
+using SystemController = EnlaceComercialPro.Modulos.Plataforma.Controllers.SystemController;
 using EnlaceComercialPro.Controllers;
 using EnlaceComercialPro.Controllers.Crm;
 using EnlaceComercialPro.Modulos.Plataforma.Controllers;

@@ -11,6 +11,8 @@ using EnlaceComercialPro.Services;
 
 namespace EnlaceComercialPro.Controllers;
 
+// The module copy (Modulos/Plataforma/Controllers/SystemController) serves these routes.
+[NonController]
 [Route("api/system")]
 [ApiController]
 [Authorize(Roles = "Admin,SuperAdmin,Administrador")]
