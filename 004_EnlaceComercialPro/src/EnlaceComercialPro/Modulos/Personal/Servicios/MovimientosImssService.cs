@@ -22,7 +22,7 @@ namespace EnlaceComercialPro.Modulos.Personal.Servicios;
 /// enviadas y el archivo del SUA; contrasta ambos, guarda el resultado del cruce
 /// y concilia los registros activos contra las constancias enviadas.
 /// </summary>
-public static class MovimientosImssService
+public static partial class MovimientosImssService
 {
     // ====== Claves de configuración IMSS (tabla key/value INT_CONFIG) ======
     internal const string CfgRpDefault = "IMSS_REGISTRO_PATRONAL";
