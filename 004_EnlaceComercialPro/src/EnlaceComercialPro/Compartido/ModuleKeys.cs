@@ -6,7 +6,7 @@
  */
 namespace EnlaceComercialPro.Modulos.Administracion;
 
-public static class ModuleKeys
+public static partial class ModuleKeys
 {
     public const string RegionGcs = "";
     public const string RolesSubdir = "";

@@ -30,31 +30,6 @@ public partial class MovimientosImssController : ControllerBase
     private bool EsEmpresaActual(NominaEmpresa x) =>
         string.Equals(x.Db, _cs.Empresa, StringComparison.OrdinalIgnoreCase);
 
-    /// <summary>Configuración actual del módulo SUA en esta empresa: RP/Guía/UMF y ruta del archivo.</summary>
-    [HttpGet("config")]
-    public async Task<IActionResult> GetConfig()
-    {
-        // A caller without administration rights gets 403 before any configuration is read. Every
-        // endpoint below starts with this same check.
-        if (!PuedeAdministrar()) return Forbid();
-        try
-        {
-            // Returns null when the module has no configuration, and each property below then
-            // falls back to false or 0.
-            var cma = await NominaEmpresaModuloConfigService.ObtenerAsync(_cs.ControlConnectionString, ModuleKeys.Sua);      // .sua.{ruta,rp,guia,umf}
-            return Ok(new { sua = new
-            {
-                configurado = cma?.TryGetBlob("DispmagRuta") is not null,
-                ruta = EnlaceComercialPro.Modulos.Facturacion.CambioAltaBajaModuleController.LeerRutaSegura(cma?.TryGetBlob("DispmagRuta")),
-                rp = cma?.Blob("DispmagRegistroPatronal")?.GetValueOrDefault(0) ?? 0,
-                guia = cma?.Blob("DispmagGuia")?.GetValueOrDefault(0) ?? 0,
-                umf = cma?.Blob("DispmagUMF")?.GetValueOrDefault(0) ?? 0,
-                exportarAnsi = string.Equals(cma?.Blob("DispmagExportarAnsi")?.GetValueOrDefault(0).ToString(), "1")
-            }, suaRhf = (await EnlaceComercialPro.Modulos.RecursosHumanos.Servicios.RhfFielService.ObtenerAsync(_cs.Empresa))?.TryGetBlob("RhfSuaCertB64") is not null });
-        }
-        catch (Exception ex) { _log.LogError(ex, "[MovimientosImss.GetConfig] error"); return StatusCode(500, new { message = MsgError }); }
-    }
-
     /// <summary>Guarda RP/Guía/UMF (FormData).</summary>
     [HttpPost("config")]
     [ValidateAntiForgeryToken]
@@ -219,7 +194,7 @@ public partial class MovimientosImssController : ControllerBase
             // Only a receipt with non-empty text is stored. Storing it here lets the history and
             // download endpoints find it afterwards.
             if (res.Acuse is { } ens && !string.IsNullOrEmpty(ens.Texto))   // el ensayo también devuelve acuse → histórico y monitor lo listan después
-                await GuardarAcuseAsync(db, id, ens.Lote, ens.Texto);
+                await GuardarAcuseAsync(new SqlConnection(db), id, ens.Lote, ens.Texto);
             // Zero movements with no errors is reported as an empty file with a separate flag
             // instead of as a test result.
             if (res.Total == 0 && res.Errores.Count == 0) return Ok(new { message = $"El archivo {res.Archivo} no tiene movimientos SUA (vacío: solo se valida la hora).", sinMovimientos = true });
