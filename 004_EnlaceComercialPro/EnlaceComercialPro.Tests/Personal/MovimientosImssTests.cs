@@ -9,14 +9,14 @@ namespace EnlaceComercialPro.Tests.Personal;
 
 public class MovimientosImssTests
 {
-    private sealed class SinBase : IPersonalConnectionAccessor
+    internal sealed class SinBase : IPersonalConnectionAccessor
     {
         public string Empresa => "EMP01";
         public string Slug => "emp01";
         public string GetConexionIBC() => throw new InvalidOperationException("no debe abrir la base");
     }
 
-    private static MovimientosImssController Controlador(string rol) =>
+    internal static MovimientosImssController Controlador(string rol) =>
         new(new SinBase(), null!, NullLogger<MovimientosImssController>.Instance)
         {
             ControllerContext = new ControllerContext
