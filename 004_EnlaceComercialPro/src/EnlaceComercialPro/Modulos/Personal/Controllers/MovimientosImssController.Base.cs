@@ -98,9 +98,9 @@ public partial class MovimientosImssController : ControllerBase
     }
 
     /// <summary>Raíz de almacenamiento de las DISPMAG: <c>DispmagStorage:{RegionGcs}:{slug}</c> (por entorno; default <c>App_Data/Dispmag/{slug}/</c>).</summary>
-    private string RaizDispmag() => Path.Combine(
+    private string RaizDispmag() => Path.GetFullPath(Path.Combine(
         _config[$"DispmagStorage:{EnlaceComercialPro.Modulos.Administracion.ModuleKeys.RegionGcs}:{SlugEmpresa()}"]
-        ?? "App_Data/Dispmag/" + SlugEmpresa(), EnlaceComercialPro.Modulos.Administracion.ModuleKeys.RolesSubdir);
+        ?? "App_Data/Dispmag/" + SlugEmpresa(), EnlaceComercialPro.Modulos.Administracion.ModuleKeys.RolesSubdir));
 
     // Lets CruceSua skip the stored procedure entirely when the history tables are not present in
     // the connected database.
