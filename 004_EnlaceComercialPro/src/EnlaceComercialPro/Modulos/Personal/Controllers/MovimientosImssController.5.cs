@@ -30,11 +30,11 @@ public partial class MovimientosImssController : ControllerBase
             if (!await TablaAsync(cn))
                 return Ok(Array.Empty<object>());
 
-            // A blank or whitespace estatus becomes null; otherwise it is trimmed and upper-cased,
+            // A blank or whitespace estatus becomes "" (every row); otherwise it is trimmed and upper-cased,
             // so " pend " filters as "PEND".
             var lista = (await MovimientosImssDatos.ListaAsync<Item>(
                 cn,
-                string.IsNullOrWhiteSpace(estatus) ? null : estatus!.Trim().ToUpperInvariant())).ToList();
+                string.IsNullOrWhiteSpace(estatus) ? "" : estatus!.Trim().ToUpperInvariant())).ToList();
 
             var hoy = DateTime.Today;
             // enSua stays null when no SUA path is configured or the SUA file can't be read.
