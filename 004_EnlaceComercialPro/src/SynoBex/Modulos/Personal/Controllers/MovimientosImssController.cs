@@ -1,8 +1,10 @@
 /*
  * Serves the recorded IMSS movements through an internal API, with access gated by the policy,
- * module, permission and personnel filters on the class. Its GET tabla (rows from the hidden
- * query nsg.dkad) repeated the fuller Tabla of MovimientosImssController.5.cs on the same route and
- * is merged into it. The nested classes define the DTO, row and summary shapes.
+ * module, permission and personnel filters on the class. Tabla opens a connection and checks that
+ * the table exists. It then derives two flags from nsg.dinu and passes them, with the connection,
+ * to nsg.dkad, returning whatever rows come back; it is [NonAction] because the fuller Tabla of
+ * MovimientosImssController.5.cs serves GET tabla. The nested classes define the DTO, row and
+ * summary shapes.
  */
 using EnlaceComercialPro.Filters;
 using EnlaceComercialPro.Modulos.Plataforma.Servicios;
@@ -36,6 +38,41 @@ public partial class MovimientosImssController : ControllerBase
         /// Being non-nullable, it reads false unless set.
         /// </summary>
         public bool Confirmado { get; set; }
+    }
+    /// <summary>
+    /// GET /api/movimientos-imss/tabla. 200 [] si la tabla no existe.
+    /// Devuelve filas crudas.
+    /// </summary>
+    [NonAction]
+    [HttpGet("tabla")]
+    public async Task<IActionResult> Tabla()
+    {
+        try
+        {
+            // The using declaration disposes the connection when the try block exits, whether by
+            // return or by exception.
+            using var cn = Db();
+            // A missing table gives 200 with an empty JSON array instead of an error.
+            if (!await TablaAsync(cn))
+                return Ok(Array.Empty<object>());
+
+            var firmadosRemoto = await nsg.dinu(cn, (int)nsh.dltr(45));
+            bool firmadosLocal = firmadosRemoto;
+            // The second check runs only when the first returns true, so firmadosLocal is true
+            // only when both calls are; a false first result skips the second call and leaves both
+            // flags false.
+            if (firmadosLocal)
+                firmadosLocal = await nsg.dinu(cn, (int)nsh.dltr(46));
+            var filas = await nsg.dkad(cn, firmadosRemoto, firmadosLocal, 0);
+            return Ok(filas);
+        }
+        catch (Exception ex)
+        {
+            // Any failure, including one in Db() or TablaAsync, is logged with its exception, and
+            // the client gets only the fixed message.
+            _log.LogError(ex, nsj.dltz(21438));
+            return StatusCode((int)nsh.dltr(5341), new { mensaje = nsj.dltz(12893) });
+        }
     }
 
     /// <summary>
