@@ -57,7 +57,7 @@ internal static partial class nsg {
             // Selectors 13, 16, 19 and 20 all reach IaModelos, each through a different member.
             // They are separate routines even though they share a class, so the selector alone
             // decides which one runs.
-            case 13: return EnlaceComercialPro.Modulos.Plataforma.Servicios.IaModelos.Claude(a);
+            case 13: return EnlaceComercialPro.Services.IaModelos.Claude(a);
             // Puts a backslash before regex metacharacters and white space so the text matches
             // literally: "1.5*2" becomes "1\.5\*2", and a space becomes "\ ". A null input throws
             // ArgumentNullException.
@@ -65,11 +65,11 @@ internal static partial class nsg {
             // Strips both the directory and the last extension only: "C:\docs\recibo.v2.pdf" gives
             // "recibo.v2". A null input gives null.
             case 15: return System.IO.Path.GetFileNameWithoutExtension(a);
-            case 16: return EnlaceComercialPro.Modulos.Plataforma.Servicios.IaModelos.Embedding(a);
-            case 17: return EnlaceComercialPro.Modulos.Plataforma.Servicios.IaUsoBase.EmpresaDe(a);
-            case 18: return EnlaceComercialPro.Services.EmisorFiscalService.anuh(a);
-            case 19: return EnlaceComercialPro.Modulos.Plataforma.Servicios.IaModelos.Gemini(a);
-            case 20: return EnlaceComercialPro.Modulos.Plataforma.Servicios.IaModelos.Groq(a);
+            case 16: return EnlaceComercialPro.Services.IaModelos.Embedding(a);
+            case 17: return EnlaceComercialPro.Services.IaUsoBase.EmpresaDe(a);
+            case 18: return EnlaceComercialPro.Services.EmisorFiscalService.Limpiar(a);
+            case 19: return EnlaceComercialPro.Services.IaModelos.Gemini(a);
+            case 20: return EnlaceComercialPro.Services.IaModelos.Groq(a);
             // Selectors 21 and 22 both go to LogoAssetService, through NombreSeguro and
             // RutaLogoSubido, while selector 131 goes to LogoEmpresaPropia. These are three
             // distinct routines, so pick by number, not by the word they share.
@@ -86,7 +86,7 @@ internal static partial class nsg {
             case 26: return fpl.aplq(a);
             // Selector 27 reaches PlaywrightSupport and selector 28 reaches PublicUrlHelper. Both
             // forward a and nothing else.
-            case 27: return EnlaceComercialPro.Services.PlaywrightSupport.aotu(a);
+            case 27: return EnlaceComercialPro.Services.PlaywrightSupport.BundlePlaywrightDir(a);
             case 28: return EnlaceComercialPro.Services.PublicUrlHelper.apbf(a);
             // Drops the last path segment: "C:\data\in\a.csv" gives "C:\data\in". A root such as
             // "C:\" or a null input gives null, and a bare name with no separator gives an empty
@@ -128,11 +128,12 @@ internal static partial class nsg {
             case 42: return EnlaceComercialPro.Modulos.Ventas.Servicios.ReglasMovilVendedor.EscLike(a);
             case 43: return EnlaceComercialPro.Modulos.Ventas.Servicios.ReglasMovilVendedor.NotasFinal(a);
             case 44: return EnlaceComercialPro.Modulos.Ventas.Servicios.ReglasResumenFiscal.CodigoRegimen(a);
-            case 45: return EnlaceComercialPro.Modulos.Ventas.Servicios.BuzonOC.BuzonOCCorreoMonitor.asfe(a);
+            case 45: return EnlaceComercialPro.Modulos.Ventas.Servicios.BuzonOC.BuzonOCCorreoMonitor.Sanitizar(a);
             // NombreBase is reached three times, through VentasDatos (46), TmsDatos (62) and
             // FacturacionDatos (241). Each number maps to its own class's member only.
             case 46: return EnlaceComercialPro.Modulos.Ventas.Datos.VentasDatos.NombreBase(a);
-            case 47: return EnlaceComercialPro.Modulos.Ventas.Servicios.BuzonOC.BuzonOCService.Normalizar(a);
+            // BuzonOCService.Normalizar is private and is ProductoSugeridor.Limpiar, so the arm calls that.
+            case 47: return EnlaceComercialPro.Services.Productos.ProductoSugeridor.Limpiar(a);
             case 48: return EnlaceComercialPro.Modulos.Ventas.Servicios.BuzonOC.BuzonOCService.asjw(a);
             // Selectors 49, 51, 230 and 231 all reach FinanzasSql, and 50 reaches
             // CarteraMovilDatos. The string each returns for a is passed back without change.
@@ -150,7 +151,7 @@ internal static partial class nsg {
             case 60: return EnlaceComercialPro.Modulos.Ventas.Servicios.ReglasPantallasVentas.TituloGenerar(a);
             case 61: return EnlaceComercialPro.Modulos.Ventas.Servicios.ReglasPantallasVentas.NombreProspecto(a);
             case 62: return EnlaceComercialPro.Modulos.Tms.Datos.TmsDatos.NombreBase(a);
-            case 63: return EnlaceComercialPro.Modulos.Tms.Servicios.TmsChoferGastoService.axdx(a);
+            case 63: return EnlaceComercialPro.Modulos.Tms.Servicios.TmsChoferGastoService.DeducirConcepto(a);
             case 64: return EnlaceComercialPro.Modulos.Tms.Datos.TmsDatos.ConexionSinBase(a);
             case 65: return EnlaceComercialPro.Modulos.Tms.Servicios.TmsFlotillaService.NormalizarLugar(a);
             case 66: return EnlaceComercialPro.Modulos.Tms.Servicios.TmsService.NormalizarEstado(a);
@@ -169,9 +170,9 @@ internal static partial class nsg {
             // the numbering. Changing one of them leaves the other three pointing where they did.
             case 78: return EnlaceComercialPro.Modulos.Crm.Servicios.Auth.CrmTenantScope.SqlPorIdProspecto(a);
             case 79: return EnlaceComercialPro.Modulos.Crm.Servicios.Auth.CrmTenantScope.SqlPorIdEmpresa(a);
-            case 80: return EnlaceComercialPro.Modulos.Soporte.Servicios.Polizas.PolizaPdfService.basr(a);
-            case 81: return EnlaceComercialPro.Modulos.Soporte.Servicios.Licencias.LicenciasRepository.bbfu(a);
-            case 82: return EnlaceComercialPro.Modulos.Soporte.Servicios.Licencias.LicenciasRepository.bbft(a);
+            case 80: return EnlaceComercialPro.Modulos.Soporte.Servicios.Polizas.PolizaPdfService.Esc(a);
+            case 81: return EnlaceComercialPro.Modulos.Soporte.Servicios.Licencias.LicenciasRepository.NormalizarEstatus(a);
+            case 82: return EnlaceComercialPro.Modulos.Soporte.Servicios.Licencias.LicenciasRepository.SerieNormalizadaGlobal(a);
             case 83: return EnlaceComercialPro.Modulos.Soporte.Servicios.Kb.KbService.Slugify(a);
             // Selectors 84, 210, 211 and 253 reach sanitizing-named members of four classes. This
             // switch treats them as unrelated routines: each number runs one of them and nothing
@@ -179,12 +180,12 @@ internal static partial class nsg {
             case 84: return EnlaceComercialPro.Modulos.Soporte.Servicios.Kb.KbService.SanitizarHtml(a);
             case 85: return EnlaceComercialPro.Modulos.Soporte.Servicios.Kb.KbService.NormalizarIcono(a);
             case 86: return EnlaceComercialPro.Modulos.Crm.Servicios.Auth.CrmTenantScope.SqlProspecto(a);
-            case 87: return EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Resumen.HelpDeskResumenService.bdbm(a);
+            case 87: return EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Resumen.HelpDeskResumenService.Html(a);
             // Turns entities back into characters: "&lt;b&gt; &amp; &#233;" becomes "<b> & é".
             // Unknown entities stay as written, and a null input gives null.
             case 88: return System.Net.WebUtility.HtmlDecode(a);
-            case 89: return EnlaceComercialPro.Modulos.Soporte.Controllers.CotizadorBritevexController.bfda(a);
-            case 90: return EnlaceComercialPro.Modulos.Integraciones.Servicios.BritevexMarketplaceLicenciaService.cdin(a);
+            case 89: return EnlaceComercialPro.Modulos.Soporte.Controllers.CotizadorBritevexController.Sanitizar(a);
+            case 90: return EnlaceComercialPro.Modulos.Integraciones.Servicios.BritevexMarketplaceLicenciaService.Ultimos4(a);
             case 91: return EnlaceComercialPro.Modulos.Soporte.Controllers.PolizasController.bgck(a);
             case 92: return EnlaceComercialPro.Modulos.Soporte.Controllers.PolizasController.bgcn(a);
             case 93: return EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.TicketEstados.ClaseCliente(a);
@@ -216,7 +217,8 @@ internal static partial class nsg {
             case 112: return EnlaceComercialPro.Modulos.Plataforma.Servicios.ConexionMovil.Limpiar(a);
             case 113: return EnlaceComercialPro.Modulos.Plataforma.Servicios.ReglasBritevexConfiguracion.MensajeLlaveInterna(a);
             case 114: return EnlaceComercialPro.Modulos.Plataforma.Servicios.GestorModulosCatalogo.FamiliaDe(a);
-            case 115: return EnlaceComercialPro.Modulos.Plataforma.Servicios.CorreoBienvenidaSetup.bhtg(a);
+            // bhtg is the local function S of CorreoBienvenidaSetup.Armar, which can't be called from here: its body.
+            case 115: return System.Net.WebUtility.HtmlEncode(a ?? "");
             case 116: return EnlaceComercialPro.Modulos.Plataforma.Servicios.CredencialesIntegracion.Enmascarar(a);
             case 117: return EnlaceComercialPro.Modulos.Plataforma.Servicios.DispositivoConfianza.HuellaPassword(a);
             case 118: return EnlaceComercialPro.Modulos.Plataforma.Servicios.ReglasCuenta.PermisosPorOmision(a);
@@ -225,7 +227,7 @@ internal static partial class nsg {
             case 121: return EnlaceComercialPro.Modulos.Plataforma.Servicios.ReglasEscritorioRemoto.SidDeAgente(a);
             case 122: return EnlaceComercialPro.Services.EscritorioRemoto.RoomRegistry.DuenoDe(a);
             case 123: return EnlaceComercialPro.Modulos.Plataforma.Servicios.ReglasEstudio.LimpiarSql(a);
-            case 124: return EnlaceComercialPro.Modulos.Plataforma.Servicios.GestionUsuariosServicio.biqm(a);
+            case 124: return EnlaceComercialPro.Modulos.Plataforma.Servicios.GestionUsuariosServicio.ResumenParaAuditoria(a);
             case 125: return EnlaceComercialPro.Modulos.Plataforma.Servicios.PermisosAsignables.Ordenada(a);
             case 126: return EnlaceComercialPro.Modulos.Plataforma.Servicios.ReglasAccesoExterno.PermisosCliente(a);
             case 127: return EnlaceComercialPro.Modulos.Plataforma.Servicios.PermisosAsignables.Normalizar(a);
@@ -233,7 +235,7 @@ internal static partial class nsg {
             case 129: return EnlaceComercialPro.Modulos.Plataforma.Servicios.ReglasHostPortal.DestinoMarca(a);
             // Selectors 130 and 168 both end in a member named Login, on IdentidadConexionSql and
             // ReglasSqlBootstrap. Each number reaches its own member.
-            case 130: return EnlaceComercialPro.Modulos.Plataforma.Servicios.IdentidadConexionSql.Login(a);
+            case 130: return EnlaceComercialPro.Services.IdentidadConexionSql.Login(a);
             case 131: return EnlaceComercialPro.Modulos.Plataforma.Servicios.LogoEmpresaPropia.DetalleQuitado(a);
             case 132: return EnlaceComercialPro.Modulos.Plataforma.Servicios.ReglasMovilAdmin.MensajeAgente(a);
             case 133: return EnlaceComercialPro.Services.Movil.MovilAuthDefaults.UsuarioEmpleado(a);
@@ -299,20 +301,21 @@ internal static partial class nsg {
             // (188) and SisubCalculo (192). Nothing here makes them equivalent.
             case 185: return EnlaceComercialPro.Modulos.Personal.Servicios.NominaVinculo.SoloDigitos(a);
             case 186: return EnlaceComercialPro.Modulos.Personal.Servicios.PaquetePlantaService.NombreMes(a);
-            case 187: return EnlaceComercialPro.Modulos.Personal.Servicios.ReglasMovilPersonal.TipoDe(a);
+            case 187: return SynoBex.Modulos.Personal.Servicios.ReglasMovilPersonal.TipoDe(a);
             case 188: return EnlaceComercialPro.Modulos.Personal.Servicios.RepseValidacion.SoloDigitos(a);
             case 189: return EnlaceComercialPro.Modulos.Personal.Servicios.RepseValidacion.ClaveNss(a);
-            case 190: return EnlaceComercialPro.Modulos.Personal.Servicios.SincroniaPersonal.Norm(a);
-            case 191: return EnlaceComercialPro.Modulos.Personal.Servicios.SincroniaPersonalService.CarpetaEntrada(a);
+            case 190: return SynoBex.Modulos.Personal.Servicios.SincroniaPersonal.Norm(a);
+            // SincroniaPersonalService.CarpetaEntrada: that class is out of the build (README), so the arm answers "" until it comes in.
+            case 191: return "";
             case 192: return EnlaceComercialPro.Modulos.Personal.Servicios.SisubCalculo.SoloDigitos(a);
             // A member named Diez is reached through SolicitudCambioReglas (193), AsistenciaTexto
             // (277) and AsistenciaEnlace (278). Like every repeated name here, each is a separate
             // route.
-            case 193: return EnlaceComercialPro.Modulos.Personal.Servicios.SolicitudCambioReglas.Diez(a);
-            case 194: return EnlaceComercialPro.Modulos.Personal.Servicios.SolicitudCambioReglas.Banco(a);
-            case 195: return EnlaceComercialPro.Modulos.Personal.Servicios.SolicitudCambioReglas.Ultimos4(a);
-            case 196: return EnlaceComercialPro.Modulos.Personal.Servicios.SolicitudCambioReglas.bqms(a);
-            case 197: return EnlaceComercialPro.Modulos.Personal.Servicios.SolicitudCambioReglas.Nombre(a);
+            case 193: return SynoBex.Modulos.Personal.Servicios.SolicitudCambioReglas.Diez(a);
+            case 194: return SynoBex.Modulos.Personal.Servicios.SolicitudCambioReglas.Banco(a);
+            case 195: return SynoBex.Modulos.Personal.Servicios.SolicitudCambioReglas.Ultimos4(a);
+            case 196: return SynoBex.Modulos.Personal.Servicios.SolicitudCambioReglas.TextoParaComparar(a);
+            case 197: return SynoBex.Modulos.Personal.Servicios.SolicitudCambioReglas.Nombre(a);
             case 198: return EnlaceComercialPro.Modulos.Personal.Servicios.SuaLector.ValidarCarpeta(a);
             case 199: return EnlaceComercialPro.Modulos.Personal.Servicios.SuaVsEmision.TipoDescuentoSua(a);
             // Selectors 200 and 201 reach brvh and brvg on RecibosNominaDatos. Both forward a and
@@ -320,13 +323,13 @@ internal static partial class nsg {
             case 200: return EnlaceComercialPro.Modulos.Personal.Datos.RecibosNominaDatos.brvh(a);
             case 201: return EnlaceComercialPro.Modulos.Personal.Datos.RecibosNominaDatos.brvg(a);
             case 202: return EnlaceComercialPro.Modulos.Plataforma.Servicios.Geocodificador.Limpiar(a);
-            case 203: return EnlaceComercialPro.Modulos.Personal.Servicios.ReglasMovilPersonal.MensajeAltaError(a);
-            case 204: return EnlaceComercialPro.Modulos.Personal.Servicios.ReglasMovilPersonal.MensajeAltaOk(a);
-            case 205: return EnlaceComercialPro.Modulos.Personal.Servicios.ReglasMovilPersonal.ErrorRespuestaIa(a);
+            case 203: return SynoBex.Modulos.Personal.Servicios.ReglasMovilPersonal.MensajeAltaError(a);
+            case 204: return SynoBex.Modulos.Personal.Servicios.ReglasMovilPersonal.MensajeAltaOk(a);
+            case 205: return SynoBex.Modulos.Personal.Servicios.ReglasMovilPersonal.ErrorRespuestaIa(a);
             case 206: return EnlaceComercialPro.Modulos.Personal.Controllers.RepseController.btwv(a);
-            case 207: return EnlaceComercialPro.Modulos.Nomina.Servicios.CfdiNominaRepresentacionImpresa.bvhe(a);
+            case 207: return EnlaceComercialPro.Modulos.Nomina.Servicios.CfdiNominaRepresentacionImpresa.SoloAlfanumerico(a);
             case 208: return EnlaceComercialPro.Modulos.Nomina.Controllers.PrestacionesController.byuv(a);
-            case 209: return EnlaceComercialPro.Modulos.Marketing.Servicios.LandingPageService.bzha(a);
+            case 209: return EnlaceComercialPro.Modulos.Marketing.Servicios.LandingPageService.ValidarUrlGracias(a);
             case 210: return EnlaceComercialPro.Modulos.Marketing.Servicios.LandingPageService.SanitizarHtmlPublico(a);
             case 211: return EnlaceComercialPro.Modulos.Marketing.Servicios.LandingPageService.SanitizarCssPublico(a);
             case 212: return EnlaceComercialPro.Modulos.Inventarios.Servicios.ImportExcelCeldas.ClaveProdServDeCelda(a);
@@ -334,32 +337,33 @@ internal static partial class nsg {
             case 214: return EnlaceComercialPro.Modulos.Inventarios.Servicios.ReglasProductosAyudas.PromptClaveSat(a);
             case 215: return EnlaceComercialPro.Modulos.Inventarios.Servicios.ReglasProductosAyudas.LimpiarRespuestaIa(a);
             case 216: return EnlaceComercialPro.Modulos.Inventarios.Datos.ProductosConsultasDatos.EscLike(a);
-            case 217: return EnlaceComercialPro.Modulos.Inventarios.Datos.ProductosImportDatos.cbrq(a);
+            case 217: return EnlaceComercialPro.Modulos.Inventarios.Datos.ProductosImportDatos.Limpiar(a);
             case 218: return EnlaceComercialPro.Modulos.Inventarios.Datos.ProductosMasivosDatos.CampoPrecio(a);
             case 219: return EnlaceComercialPro.Modulos.Inventarios.Servicios.ReglasCatalogoProductos.PatronBusqueda(a);
             case 220: return EnlaceComercialPro.Modulos.Inventarios.Servicios.ReglasProductosAyudas.CodigoValido(a);
             case 221: return EnlaceComercialPro.Modulos.Inventarios.Servicios.ReglasProductosAyudas.ProductoValido(a);
             case 222: return EnlaceComercialPro.Modulos.Inventarios.Datos.ProductosMasivosDatos.BaseDeDatos(a);
             case 223: return EnlaceComercialPro.Modulos.Inventarios.Servicios.ImportExcelReglas.NombreNormal(a);
-            case 224: return EnlaceComercialPro.Modulos.Finanzas.Servicios.CfdiCadenaOriginal.cdrn(a);
-            case 225: return EnlaceComercialPro.Modulos.Finanzas.Servicios.ReglasContraReciboCorreo.MsgTipoNoPermitido(a);
-            case 226: return EnlaceComercialPro.Modulos.Finanzas.Servicios.ReglasContraReciboCorreo.MsgNoCoincide(a);
-            case 227: return EnlaceComercialPro.Modulos.Finanzas.Servicios.ReglasContraReciboFormato.LlavePlanta(a);
-            case 228: return EnlaceComercialPro.Modulos.Finanzas.Servicios.MercadoPago.MpCobroService.cehe(a);
+            case 224: return EnlaceComercialPro.Modulos.Finanzas.Servicios.CfdiCadenaOriginal.Norm(a);
+            case 225: return SynoBex.Modulos.Finanzas.Servicios.ReglasContraReciboCorreo.MsgTipoNoPermitido(a);
+            case 226: return SynoBex.Modulos.Finanzas.Servicios.ReglasContraReciboCorreo.MsgNoCoincide(a);
+            case 227: return SynoBex.Modulos.Finanzas.Servicios.ReglasContraReciboFormato.LlavePlanta(a);
+            case 228: return EnlaceComercialPro.Modulos.Finanzas.Servicios.MercadoPago.MpCobroService.cfg(a);
             case 229: return EnlaceComercialPro.Modulos.Finanzas.Servicios.MercadoPago.MpRegistroCobro.FormaPorMetodo(a);
             case 230: return EnlaceComercialPro.Modulos.Finanzas.Datos.FinanzasSql.TotalExigibleFactura(a);
             case 231: return EnlaceComercialPro.Modulos.Finanzas.Datos.FinanzasSql.PagosVivosFactura(a);
             case 232: return EnlaceComercialPro.Modulos.Finanzas.Servicios.ComprobantePagoPdf.Limpiar(a);
-            case 233: return EnlaceComercialPro.Modulos.Finanzas.Servicios.ReglasContraReciboCorreo.ErrorDestino(a);
-            case 234: return EnlaceComercialPro.Modulos.Finanzas.Controllers.FinanzasController.cfjo(a);
-            case 235: return EnlaceComercialPro.Modulos.Finanzas.Controllers.FinanzasController.cfjp(a);
-            case 236: return EnlaceComercialPro.Modulos.Finanzas.Controllers.FinanzasController.cfjr(a);
-            case 237: return EnlaceComercialPro.Modulos.Finanzas.Controllers.FinanzasController.cfjn(a);
-            case 238: return EnlaceComercialPro.Modulos.Finanzas.Controllers.FinanzasController.cfjq(a);
+            case 233: return SynoBex.Modulos.Finanzas.Servicios.ReglasContraReciboCorreo.ErrorDestino(a);
+            case 234: return EnlaceComercialPro.Modulos.Finanzas.Controllers.FinanzasController.NormalizarRfc(a);
+            case 235: return EnlaceComercialPro.Modulos.Finanzas.Controllers.FinanzasController.NormalizarNombre(a);
+            case 236: return EnlaceComercialPro.Modulos.Finanzas.Controllers.FinanzasController.InferirEstatusGlobal(a);
+            case 237: return EnlaceComercialPro.Modulos.Finanzas.Controllers.FinanzasController.LimpiarNombreArchivo(a);
+            case 238: return EnlaceComercialPro.Modulos.Finanzas.Controllers.FinanzasController.LimpiarYExtraerNombreCliente(a);
             case 239: return EnlaceComercialPro.Modulos.Facturacion.Servicios.RepXmlReconstruido.FechaIso(a);
             case 240: return EnlaceComercialPro.Modulos.Facturacion.Servicios.RepXmlReconstruido.Codigo(a);
             case 241: return EnlaceComercialPro.Modulos.Facturacion.Datos.FacturacionDatos.NombreBase(a);
-            case 242: return EnlaceComercialPro.Modulos.Facturacion.Controllers.PagosSDKController.cjgw(a);
+            // PagosSDKController.cjgw: the module copy is out of the build and the built older copy holds no such rule; compile-only.
+            case 242: return "";
             case 243: return EnlaceComercialPro.Modulos.Crm.Servicios.CrmJson.Camel(a);
             case 244: return EnlaceComercialPro.Modulos.Crm.Servicios.WhatsAppChat.WhatsAppChatService.TelCanonico(a);
             case 245: return EnlaceComercialPro.Modulos.Crm.Servicios.Empresas.SitioWebSaneo.Limpiar(a);
@@ -373,26 +377,27 @@ internal static partial class nsg {
             case 253: return EnlaceComercialPro.Modulos.Crm.Servicios.Auth.SanitizeInputActionFilter.Sanitize(a);
             case 254: return EnlaceComercialPro.Modulos.Contabilidad.Servicios.CodigoCuentaContabilidad.SinSeparadores(a);
             case 255: return EnlaceComercialPro.Modulos.Contabilidad.Servicios.ExpedienteFiscalServicio.ExtraerTextoPdf(a);
-            case 256: return EnlaceComercialPro.Modulos.Personal.Servicios.ImssBuzonService.Estatus(a);
+            case 256: return SynoBex.Modulos.Personal.Servicios.ImssBuzonService.Estatus(a);
             case 257: return EnlaceComercialPro.Modulos.Contabilidad.Servicios.ExpedienteFiscalServicio.RaizBoveda(a);
             case 258: return EnlaceComercialPro.Modulos.Contabilidad.Servicios.ClasificadorOpinionFiscal.EtiquetaEstatus(a);
             case 259: return EnlaceComercialPro.Modulos.Contabilidad.Servicios.FiscalContable.Slug(a);
             case 260: return EnlaceComercialPro.Modulos.Contabilidad.Datos.AddExploradorDatos.ConexionAdd(a);
             case 261: return EnlaceComercialPro.Modulos.Contabilidad.Datos.ReportesContablesDatos.ConexionInstancia(a);
             case 262: return EnlaceComercialPro.Modulos.Compras.Servicios.OcEnlacePublico.Hash(a);
-            case 263: return EnlaceComercialPro.Modulos.Compras.Servicios.OrdenCompraPdfService.cvho(a);
+            case 263: return EnlaceComercialPro.Modulos.Compras.Servicios.OrdenCompraPdfService.Esc(a);
             case 264: return EnlaceComercialPro.Modulos.Compras.Servicios.ReglasProveedorSdk.MsgRfcInvalido(a);
             case 265: return EnlaceComercialPro.Modulos.Compras.Servicios.ReglasProveedorSdk.Normalizar(a);
             case 266: return EnlaceComercialPro.Modulos.Compras.Servicios.ReglasProveedorSdk.Candado(a);
             case 267: return EnlaceComercialPro.Modulos.Compras.Servicios.ReglasProveedorSdk.ParaLog(a);
-            case 268: return EnlaceComercialPro.Modulos.Compras.Servicios.Recetario.RecetarioCalculo.Clave(a);
-            case 269: return EnlaceComercialPro.Modulos.Compras.Servicios.Recetario.RecetarioCalculo.Unidad(a);
-            case 270: return EnlaceComercialPro.Modulos.Compras.Datos.ComprasListadosDatos.cwby(a);
-            case 271: return EnlaceComercialPro.Modulos.Compras.Datos.ComprasListadosDatos.cwbz(a);
+            case 268: return SynoBex.Modulos.Compras.Servicios.Recetario.RecetarioCalculo.Clave(a);
+            case 269: return SynoBex.Modulos.Compras.Servicios.Recetario.RecetarioCalculo.Unidad(a);
+            // ComprasListadosDatos.cwby/cwbz: the class holds no string rule they could be; compile-only.
+            case 270: return "";
+            case 271: return "";
             case 272: return EnlaceComercialPro.Services.AddContenido.AXml(a);
-            case 273: return EnlaceComercialPro.Modulos.Compras.Controllers.ComprasFlujoController.cwnp(a);
-            case 274: return EnlaceComercialPro.Modulos.Compras.Controllers.ComprasFlujoController.cwns(a);
-            case 275: return EnlaceComercialPro.Modulos.Asistencia.Servicios.ActaFaltasFormato.daft(a);
+            case 273: return EnlaceComercialPro.Modulos.Compras.Controllers.ComprasFlujoController.NormalizarTexto(a);
+            case 274: return EnlaceComercialPro.Modulos.Compras.Controllers.ComprasFlujoController.PrimerSegmento(a);
+            case 275: return EnlaceComercialPro.Modulos.Asistencia.Servicios.ActaFaltasFormato.Esc(a);
             case 276: return EnlaceComercialPro.Modulos.Asistencia.Servicios.AsistenciaCalculo.SlugEmpresa(a);
             case 277: return EnlaceComercialPro.Modulos.Asistencia.Servicios.AsistenciaTexto.Diez(a);
             case 278: return EnlaceComercialPro.Modulos.Asistencia.Servicios.AsistenciaEnlace.Diez(a);
@@ -415,7 +420,7 @@ internal static partial class nsg {
             case 290: return EnlaceComercialPro.Modulos.Plataforma.Servicios.ZonasHorarias.Nombre(a);
             // UbicacionChecada is reached here through 299 and earlier through 288, through Texto
             // and Normalizar. They are two distinct members of one class.
-            case 291: return EnlaceComercialPro.Modulos.Asistencia.Servicios.WhatsAppRelayClient.dbkg(a);
+            case 291: return EnlaceComercialPro.Modulos.Asistencia.Servicios.WhatsAppRelayClient.NormalizarUrlPublica(a);
             case 292: return EnlaceComercialPro.Modulos.Asistencia.Servicios.FitFormato.E(a);
             case 293: return EnlaceComercialPro.Modulos.Asistencia.Controllers.AsistenciaController.dcnn(a);
             case 294: return EnlaceComercialPro.Modulos.Asistencia.Controllers.AsistenciaController.dcnq(a);

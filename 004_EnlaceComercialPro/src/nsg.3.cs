@@ -61,7 +61,7 @@ internal static partial class nsg
             3 => a >= b,
             4 => a != b,
             5 => a == b,
-            6 => EnlaceComercialPro.Modulos.Plataforma.Servicios.ReglasLicenciaEstado.RequiereValidar(a, b),
+            6 => EnlaceComercialPro.Modulos.Licencia.Servicios.ReglasLicenciaEstado.RequiereValidar(a, b),
             _ => a <= b,
         };
     /// <summary>
@@ -86,7 +86,8 @@ internal static partial class nsg
         {
             1 => System.IO.Path.Combine(a, b, c),
             2 => System.Text.RegularExpressions.Regex.Replace(a, b, c),
-            3 => EnlaceComercialPro.Modulos.Ventas.Servicios.BuzonOC.BuzonOCService.ValidarCfdi(a, b, c),
+            // BuzonOCService.ValidarCfdi is private and is CatalogosCfdi.Validar, so the arm calls that.
+            3 => EnlaceComercialPro.Modulos.Ventas.Servicios.BuzonOC.CatalogosCfdi.Validar(a, b, c),
             4 => EnlaceComercialPro.Modulos.Soporte.Servicios.ReglasExtensionCotizador.UrlPublica(a, b, c),
             5 => EnlaceComercialPro.Modulos.Soporte.Servicios.ReglasExtensionCotizador.UpdatesXml(a, b, c),
             6 => EnlaceComercialPro.Modulos.Plataforma.Servicios.ReglasConfiguracion.DetalleCambioModulo(a, b, c),
@@ -196,7 +197,7 @@ internal static partial class nsg
             3 => a / b,
             4 => System.Math.Min(a, b),
             5 => System.Math.Max(a, b),
-            6 => EnlaceComercialPro.Modulos.Compras.Servicios.Recetario.RecetarioCalculo.CantidadCompra(a, b),
+            6 => SynoBex.Modulos.Compras.Servicios.Recetario.RecetarioCalculo.CantidadCompra(a, b),
             _ => a * b,
         };
 
@@ -336,8 +337,8 @@ internal static partial class nsg
             2 => System.IO.Directory.GetDirectories(a),
             3 => EnlaceComercialPro.Services.Productos.ProductoSugeridor.Tokens(a),
             4 => EnlaceComercialPro.Modulos.Plataforma.Servicios.ReglasHostPortal.HostnamesDeEntorno(a),
-            5 => EnlaceComercialPro.Modulos.Plataforma.Servicios.ReglasLicenciaEstado.FuncionesAfectadas(a),
-            6 => EnlaceComercialPro.Modulos.Plataforma.Servicios.PermisosAsignables.bjuj(a),
+            5 => EnlaceComercialPro.Modulos.Licencia.Servicios.ReglasLicenciaEstado.FuncionesAfectadas(a),
+            6 => EnlaceComercialPro.Modulos.Plataforma.Servicios.PermisosAsignables.Conjunto(a),
             7 => EnlaceComercialPro.Modulos.Personal.Servicios.SincBritevexMotor.Opciones(a),
             8 => System.IO.File.ReadAllLines(a),
             _ => EnlaceComercialPro.Modulos.Plataforma.Servicios.ZonasHorarias.IanaDe(a),
@@ -404,7 +405,7 @@ internal static partial class nsg
             12 => EnlaceComercialPro.Services.PlaywrightSupport.BaseDir,
             13 => EnlaceComercialPro.Services.PlaywrightSupport.CarpetaDriver,
             14 => EnlaceComercialPro.Services.RutasDocumentos.RutaPredeterminada,
-            15 => fot.LastBackupStatus,
+            15 => EnlaceComercialPro.Services.ScheduledBackupService.LastBackupStatus,
             16 => System.Environment.UserDomainName,
             17 => System.Environment.SystemDirectory,
             18 => System.IO.Directory.GetCurrentDirectory(),
@@ -433,13 +434,13 @@ internal static partial class nsg
             1 => System.Convert.ToString(a),
             2 => EnlaceComercialPro.Modulos.Personal.Servicios.SuaTexto.NormNss(a),
             3 => EnlaceComercialPro.Modulos.Personal.Servicios.SuaTexto.NormTxt(a),
-            4 => EnlaceComercialPro.Modulos.Personal.Servicios.ReglasMovilPersonal.LeerAvisos(a),
-            5 => EnlaceComercialPro.Modulos.Personal.Servicios.ReglasMovilPersonal.LeerMensaje(a),
+            4 => SynoBex.Modulos.Personal.Servicios.ReglasMovilPersonal.LeerAvisos(a),
+            5 => SynoBex.Modulos.Personal.Servicios.ReglasMovilPersonal.LeerMensaje(a),
             6 => EnlaceComercialPro.Modulos.Inventarios.Controllers.BitacoraProducto.Fmt(a),
             7 => EnlaceComercialPro.Modulos.Facturacion.Controllers.FacturasSDKController.chpe(a),
             8 => EnlaceComercialPro.Modulos.Facturacion.Controllers.FacturasSDKController.chpb(a),
-            9 => EnlaceComercialPro.Modulos.Contabilidad.Servicios.CompraDesdeCfdi.Str(a),
-            10 => EnlaceComercialPro.Modulos.Compras.Controllers.ComprasFlujoController.cwnm(a),
+            9 => SynoBex.Modulos.Contabilidad.Servicios.CompraDesdeCfdi.Str(a),
+            10 => EnlaceComercialPro.Modulos.Compras.Controllers.ComprasFlujoController.CeldaSegura(a),
             _ => AspNetCoreGeneratedDocument.Modulos_Plataforma_Views_Usuarios_Index.akgb(a),
         };
 
@@ -593,7 +594,7 @@ internal static partial class nsg
             9 => EnlaceComercialPro.Modulos.Asistencia.Servicios.AsistenciaCalculo.NuevoToken(a),
             10 => EnlaceComercialPro.Modulos.Inventarios.Servicios.ReglasCatalogoProductos.ClaveUnidadPorOmision(a),
             11 => EnlaceComercialPro.Modulos.Inventarios.Servicios.ReglasCatalogoProductos.UnidadPorOmision(a),
-            12 => EnlaceComercialPro.Modulos.Asistencia.Servicios.ActaFaltasFormato.dafu(a),
+            12 => EnlaceComercialPro.Modulos.Asistencia.Servicios.ActaFaltasFormato.Blanco(a),
             13 => EnlaceComercialPro.Modulos.Asistencia.Controllers.AsistenciaController.nfq.dcnx(a),
             _ => AspNetCoreGeneratedDocument.Modulos_Soporte_Views_Kb_Publico.alba(a),
         };

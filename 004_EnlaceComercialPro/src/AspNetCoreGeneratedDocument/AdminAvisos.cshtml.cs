@@ -39,7 +39,7 @@ namespace AspNetCoreGeneratedDocument
     /// </summary>
     [global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemMetadataAttribute("Identifier", "/Modulos/Plataforma/Views/AdminAvisos.cshtml")]
     [global::System.Runtime.CompilerServices.CreateNewOnMetadataUpdateAttribute]
-    internal sealed class Modulos_Plataforma_Views_AdminAvisos : global::Microsoft.AspNetCore.Mvc.Razor.RazorPage<IEnumerable<EnlaceComercialPro.Models.Aviso>>
+    internal sealed partial class Modulos_Plataforma_Views_AdminAvisos : global::Microsoft.AspNetCore.Mvc.Razor.RazorPage<IEnumerable<EnlaceComercialPro.Models.Aviso>>
     {
         /// <summary>
         /// Shared, immutable attribute instances reused on every render: rel for the stylesheet

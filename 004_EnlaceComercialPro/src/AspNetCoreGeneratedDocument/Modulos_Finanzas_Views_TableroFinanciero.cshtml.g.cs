@@ -12,7 +12,7 @@ namespace AspNetCoreGeneratedDocument
 
     [global::Microsoft.AspNetCore.Razor.Hosting.RazorCompiledItemMetadata("Identifier", "/Modulos/Finanzas/Views/TableroFinanciero.cshtml")]
     [global::System.Runtime.CompilerServices.CreateNewOnMetadataUpdate]
-    internal sealed class Modulos_Finanzas_Views_TableroFinanciero : global::Microsoft.AspNetCore.Mvc.Razor.RazorPage<dynamic>
+    internal sealed partial class Modulos_Finanzas_Views_TableroFinanciero : global::Microsoft.AspNetCore.Mvc.Razor.RazorPage<dynamic>
     {
         private static readonly global::Microsoft.AspNetCore.Razor.TagHelpers.TagHelperAttribute __tagHelperAttribute_0 = new global::Microsoft.AspNetCore.Razor.TagHelpers.TagHelperAttribute(nsj.dltz(2492), new global::Microsoft.AspNetCore.Html.HtmlString(nsj.dltz(2493)), global::Microsoft.AspNetCore.Razor.TagHelpers.HtmlAttributeValueStyle.DoubleQuotes);
         private static readonly global::Microsoft.AspNetCore.Razor.TagHelpers.TagHelperAttribute __tagHelperAttribute_1 = new global::Microsoft.AspNetCore.Razor.TagHelpers.TagHelperAttribute(nsj.dltz(2494), nsj.dltz(4825), global::Microsoft.AspNetCore.Razor.TagHelpers.HtmlAttributeValueStyle.DoubleQuotes);

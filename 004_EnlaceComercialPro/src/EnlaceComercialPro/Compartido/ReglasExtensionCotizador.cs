@@ -7,4 +7,15 @@ namespace EnlaceComercialPro.Modulos.Soporte.Servicios;
 public static class ReglasExtensionCotizador
 {
     public static string ScriptInstalacion(string a, string b, string c, string d) => "";
+
+    // nsg.DispatchString selectors 76 and 77 and nsg.dhzq selectors 4 and 5: the extension's
+    // served secret, PowerShell literal, public URL and updates manifest are not in the source
+    // either, so these answer "" too.
+    public static string SecretoDeServido(string a) => "";
+
+    public static string PsLit(string a) => "";
+
+    public static string UrlPublica(string a, string b, string c) => "";
+
+    public static string UpdatesXml(string a, string b, string c) => "";
 }

@@ -5,4 +5,7 @@
 internal static class fig
 {
     internal static long amyi(string a, string b, string c, int d) => 0;
+
+    // nsg.DispatchString selector 32: what amyk makes of the text is not in the source either; it answers "".
+    internal static string amyk(string a) => "";
 }

@@ -5,4 +5,9 @@
 internal static class fpl
 {
     internal static bool apls(string? a) => false;
+
+    // nsg.DispatchString selectors 12 and 26: what aplr and aplq make of the text is not in the source; they answer "".
+    internal static string aplr(string a) => "";
+
+    internal static string aplq(string a) => "";
 }

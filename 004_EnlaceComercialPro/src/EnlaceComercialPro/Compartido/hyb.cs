@@ -5,4 +5,7 @@
 internal static class hyb
 {
     internal static int bjzp(string a) => 0;
+
+    // nsg.DispatchString selector 156: what bjzn makes of the text is not in the source; it answers "".
+    internal static string bjzn(string a) => "";
 }

@@ -27,7 +27,7 @@ namespace EnlaceComercialPro.Services;
 ///    de hosts permitidos. Soporta `*.dominio.com` para subdominios y `*` para
 ///    permitir todos (no recomendado).
 /// </summary>
-public static class PublicUrlHelper
+public static partial class PublicUrlHelper
 {
     /// <summary>
     /// Devuelve la URL pública base (sin barra final).

@@ -27,7 +27,7 @@ namespace EnlaceComercialPro.Modulos.Nomina.Controllers;
 [RequiresPermission("Nomina", "Empleados.Prestaciones")]
 // PUNTO 49 — la ruta cuelga de MOD_RRHH_GRP (raíz ES/EF) + MOD_EMPLEADOS (origen).
 [ModuloActivo("MOD_EMPLEADOS", "MOD_RRHH_GRP")]
-public class PrestacionesController : ControllerBase
+public partial class PrestacionesController : ControllerBase
 {
     private readonly PrestacionesService _svc;
     private readonly ILogger<PrestacionesController> _log;

@@ -8,7 +8,7 @@ using Microsoft.Extensions.Logging;
 
 namespace EnlaceComercialPro.Modulos.Personal.Servicios;
 
-public static class IdseEmisionService
+public static partial class IdseEmisionService
 {
     public static async Task<(bool Ok, string? Mensaje, string? Rfc, byte[] Certificado, byte[] Llave, string? Password)> LeerFielAsync(
         string connectionString, ILogger log) =>

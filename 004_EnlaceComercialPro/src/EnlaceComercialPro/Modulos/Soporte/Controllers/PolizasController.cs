@@ -36,7 +36,7 @@ namespace EnlaceComercialPro.Modulos.Soporte.Controllers
     [Route("Crm/Polizas")]
     [ModuloActivo("MOD_CRM")]
     [RequiresPermission("CrmHelpDesk.Polizas")]
-    public class PolizasController : Controller
+    public partial class PolizasController : Controller
     {
         /// <summary>
         /// Repository for loading, listing, saving and deleting contracts, and for resolving a

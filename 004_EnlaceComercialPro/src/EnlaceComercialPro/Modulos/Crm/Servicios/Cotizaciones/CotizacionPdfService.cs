@@ -22,7 +22,7 @@ using EnlaceComercialPro.Services;
 namespace EnlaceComercialPro.Modulos.Crm.Servicios.Cotizaciones
 {
     /// <summary>Implementación de <see cref="ICotizacionPdfService"/> (plantilla Scriban + Chromium, entrega PDF).</summary>
-    public class CotizacionPdfService : ICotizacionPdfService
+    public partial class CotizacionPdfService : ICotizacionPdfService
     {
         /// <summary>Color de marca por defecto, usado si la config no indica otro válido.</summary>
         public const string ColorPredeterminado = "#1e3a8a";

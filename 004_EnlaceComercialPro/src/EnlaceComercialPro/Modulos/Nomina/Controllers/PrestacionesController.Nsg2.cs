@@ -1,0 +1,13 @@
+/*
+ * The hidden-name members the dispatchers nsg.DispatchString (selector 208) and nsg.dibj (selector
+ * 1) name on PrestacionesController, written from those calls: each is the controller's only
+ * helper of its shape, Trunc (text) and FechaIso (nullable date).
+ */
+namespace EnlaceComercialPro.Modulos.Nomina.Controllers;
+
+public partial class PrestacionesController
+{
+    internal static string byuv(string? s) => Trunc(s);
+
+    internal static string byuw(DateTime? d) => FechaIso(d);
+}

@@ -1,0 +1,11 @@
+/*
+ * The hidden-name member the dispatcher nsg.DispatchString (selector 75) names on TmsApiController,
+ * written from that call: it is the controller's only text-to-text helper, SoloDigitos.
+ */
+namespace EnlaceComercialPro.Modulos.Tms.Controllers
+{
+    public partial class TmsApiController
+    {
+        internal static string azxw(string t) => SoloDigitos(t);
+    }
+}
