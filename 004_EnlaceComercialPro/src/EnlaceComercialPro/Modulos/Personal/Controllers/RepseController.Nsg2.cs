@@ -1,8 +1,9 @@
 /*
  * Members of RepseController that the dispatcher nsg.DispatchString (selector 206) and
- * AccesoModulos name, written from those calls. btwv is the controller's only text-to-text helper,
- * Plano. The SISUB acknowledgement reader and saver: the acknowledgement's PDF layout and where it
- * is kept are not in the source, so they are compile-only (nothing read, nothing saved).
+ * AccesoModulos name, written from those calls, all compile-only. The first commit holds no
+ * RepseController, so nothing shows what the text rule btwv does (Plano, the one text helper here,
+ * was written for the pasted folio list): it answers "". The SISUB acknowledgement's PDF layout and
+ * where it is kept are not in the source, so the reader and saver read and save nothing.
  */
 using Microsoft.Data.SqlClient;
 
@@ -10,7 +11,7 @@ namespace EnlaceComercialPro.Modulos.Personal.Controllers;
 
 public partial class RepseController
 {
-    internal static string btwv(string s) => Plano(s);
+    internal static string btwv(string s) => "";
 
     internal static (string, string, object) LeerYValidarAcuse(byte[] bytes, string nombre) => ("", "", null!);
 
