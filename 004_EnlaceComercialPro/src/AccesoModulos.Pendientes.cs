@@ -17,7 +17,7 @@ using Microsoft.Extensions.Logging;
 internal static partial class AccesoModulos
 {
     internal static DateTime? VigenciaCertificado(byte[] certificado, int selector)
-        => EnlaceComercialPro.Modulos.Personal.Controllers.MovimientosImssController.VigenciaCertificado(certificado);
+        => EnlaceComercialPro.Modulos.Personal.Controllers.MovimientosImssController.ExtraerVigenciaCert(certificado);
 
     internal static (string, string, object) LeerYValidarAcuse(byte[] bytes, string nombre, int selector)
         => EnlaceComercialPro.Modulos.Personal.Controllers.RepseController.LeerYValidarAcuse(bytes, nombre);
