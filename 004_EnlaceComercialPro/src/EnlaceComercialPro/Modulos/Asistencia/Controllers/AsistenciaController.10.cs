@@ -34,12 +34,12 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Controllers {
             try {
                 // When falla is not null it is returned unchanged, and html and nombre are not
                 // used.
-                var (falla, html, nombre) = await ArmarActaAsync(id, desde, hasta);
+                var (falla, html, nombre) = await PrepararActaFaltasAsync(id, desde, hasta);
                 if (falla != null)
                     return falla;
                 // When PdfActaAsync returns null, the same HTML is sent as the response body
                 // instead of as a file download.
-                var pdf = await PdfActaAsync(html); if (pdf != null)
+                var pdf = await PdfAsync(html); if (pdf != null)
                     return File(pdf, "application/pdf", NombreActa(nombre!, id));
                 return Content(html!, "text/html; charset=utf-8");
             } catch (Exception ex) {
@@ -92,7 +92,7 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Controllers {
         }
         // Antepone a los justificantes del contexto las incidencias de nómina del rango
         // cuyo tipo es un justificante conocido.
-        private async Task InsertarArtefactosIncidenciasAsync(DateTime desde, DateTime hasta, SqlConnection db, ContextoActa ctx) {
+        private async Task InsertarArtefactosIncidenciasAsync(DateTime desde, DateTime hasta, SqlConnection db, ContextoGestion ctx) {
             // Any failure is logged and swallowed. Because the insert is the last step,
             // ctx.Justificantes is then left unchanged.
             try {
@@ -105,8 +105,8 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Controllers {
                 var cruds = await CrudsCons.Calificables(dbNomina, desde.Date, hasta.Date.AddDays(2));
                 if (cruds.Count == 0)
                     return;
-                var idx = await Empleados.ResolverIndices(dbNomina);
-                var claves = await Empleados.ClavesExpediente(dbNomina);
+                var idx = await Servicios.Empleados.ResolverIndices(dbNomina);
+                var claves = await Servicios.Empleados.ClavesExpediente(dbNomina);
                 // When several entries share an Item2 key, the first one's Item1 is kept. Keys
                 // compare ordinally, so case matters.
                 var mapeo = claves.GroupBy(x => x.Item2, StringComparer.Ordinal)
@@ -121,7 +121,7 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Controllers {
                 foreach (var v in vinculos) {
                     // Rows that ResolverExp cannot resolve, or whose result has no payroll
                     // mapping, are skipped.
-                    var (id, _) = Empleados.ResolverExp(idx, v.Num, v.Emp, v.Nif, v.Tel);
+                    var (id, _) = Servicios.Empleados.ResolverExp(idx, v.Num, v.Emp, v.Nif, v.Tel);
                     if (id != null && mapeo.TryGetValue(id, out var expId))
                         ctIdx.TryAdd(expId, (v.Id, v.Ct));
                 }
@@ -150,7 +150,7 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Controllers {
                 return null;
             if (RhCompleto() || !await TablasIncidenciasAsync(db))
                 return null;
-            return await Plataforma.Servicios.Helpers.PlataformaAuditoria.CentrosDelUsuarioAsync(db, Usuario);
+            return await Datos.EncargadosDatos.CentrosDeAsync(db, Usuario);
         }
     }
 }

@@ -45,7 +45,7 @@ public static class AsistenciaAiIntentParser
 }
 
 /// <summary>Ajustes de la empresa (tabla Config del módulo).</summary>
-public static class ConfigEmpresa
+public static partial class ConfigEmpresa
 {
     public static Task<string> LeerAsync(IDbConnection db, string clave) => AsistenciaEnlace.ConfigAsync(db, clave);
 }

@@ -9,7 +9,7 @@ using System;
 
 namespace EnlaceComercialPro.Modulos.Asistencia.Servicios;
 
-public static class VerificadorHora
+public static partial class VerificadorHora
 {
     public sealed record Reporte(
         string Tableta,

@@ -51,7 +51,7 @@ public partial class AsistenciaController : ControllerBase
             if (forzar || !reloj.RevisadoUtc.HasValue)
                 reloj = await RelojServidor.RevisarAsync(HttpContext.RequestAborted);
 
-            var mapa = await RelojAsistencia.CargarMapaAsync(conn);
+            var mapa = await RelojAsistencia.MapaAsync(conn);
             var relojes = (await RelojesAsync(conn)).ToList();
             // Both instants are taken once so every center and the overall verdict are judged
             // against the same moment.
@@ -102,7 +102,7 @@ public partial class AsistenciaController : ControllerBase
                     fuente = reloj.Fuente,
                     error = reloj.Error,
                     revisado = reloj.RevisadoUtc?.ToLocalTime().ToString("yyyy-MM-dd HH:mm:ss"),
-                    tolerancia = VerificadorHora.ToleranciaSeg
+                    tolerancia = RelojServidor.ToleranciaSeg
                 },
                 centros,
                 todosLosCentros = general == null ? null : new
@@ -122,9 +122,9 @@ public partial class AsistenciaController : ControllerBase
     }
 
     // Opciones del cálculo: festivos, justificantes, decisiones, horas extra, encargados y umbrales de HE.
-    private async Task<CalcularOpciones> CargarOpcionesAsync(IDbConnection db, DateTime desde, DateTime hasta)
+    private async Task<ContextoGestion> CargarOpcionesAsync(IDbConnection db, DateTime desde, DateTime hasta)
     {
-        var opciones = new CalcularOpciones
+        var opciones = new ContextoGestion
         {
             Admin = User.EsAdmin(),
             Rh = RhCompleto(),
@@ -133,7 +133,7 @@ public partial class AsistenciaController : ControllerBase
         // Every calendar year the range touches is covered, so a range from late one year into the
         // next loads both years' built-in holidays.
         for (int anio = desde.Year; anio <= hasta.Year; anio++)
-        foreach (var kv in SynoBex.Modulos.Asistencia.Procesador.AsistCalc.FestivosAnio(anio))
+        foreach (var kv in AsistenciaCalculo.FestivosLey(anio))
             opciones.Festivos[kv.Key] = kv.Value;
 
         // Without the incidence tables the options carry only built-in holidays and default
@@ -165,7 +165,7 @@ public partial class AsistenciaController : ControllerBase
     }
 
     // Da de alta un horario vigente para el centro y regresa su Id.
-    private async Task<int> InsertarHorarioAsync(IDbConnection db, string nombre, int centroId, HorarioNuevo h, IDbTransaction tx)
+    private async Task<int> InsertarHorarioAsync(IDbConnection db, string nombre, int centroId, HorarioXl h, IDbTransaction tx)
     {
         // The same constant is stored as BrazoSeg for every schedule inserted here.
         const int SAL = 18;
