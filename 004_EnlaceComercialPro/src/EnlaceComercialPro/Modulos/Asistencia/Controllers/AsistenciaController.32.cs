@@ -33,7 +33,7 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Controllers
                 return BadRequest(new { mensaje = "Datos incorrectos. Revisa la tolerancia." });
             // Only switching the camera on needs the extra permission; switching it off is allowed
             // to anyone who passes the class-level attributes.
-            if (d.Activo && !PermisosFuncionesService.Tiene(Usuario, PermUso))
+            if (d.Activo && !EnlaceComercialPro.Helpers.PermisoClaims.TienePermiso(User, PermUso))
                 return BadRequest(new { mensaje = "No tienes permiso para activar la cámara." });
             try
             {
