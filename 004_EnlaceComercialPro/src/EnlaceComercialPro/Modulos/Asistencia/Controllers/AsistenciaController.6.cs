@@ -160,7 +160,7 @@ public partial class AsistenciaController : ControllerBase
     /// Counts and minute totals such as RetardoMin, He2Min and He3Min are plain ints with no unit
     /// conversion.
     /// </summary>
-    public sealed class ResumenFila
+    public sealed partial class ResumenFila
     {
         public int Id { get; set; }
         public string Nombre { get; set; } = "";

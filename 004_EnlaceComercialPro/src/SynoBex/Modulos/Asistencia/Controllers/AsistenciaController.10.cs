@@ -136,7 +136,7 @@ public partial class AsistenciaController : ControllerBase
                 incidencias = claves.Select(k => new
                 {
                     clave = k,
-                    nombre = SynoBex.Modulos.Asistencia.Servicios.AsistenciaCalculo.TiposJustificante
+                    nombre = AsistenciaCalculo.TiposJustificante
                         .GetValueOrDefault(k, k),
                 }),
             });
@@ -170,7 +170,7 @@ public partial class AsistenciaController : ControllerBase
             await cn.OpenAsync();
             if (!await TablasIncidenciasAsync(cn)) return SinTabla();
             // Only the date part of Fecha is passed on.
-            var (r, msg) = await ResolverHorasExtraAsync(cn, d.ExpedienteId, d.Fecha.Value.Date,
+            var (r, msg) = await AutorizarHoraExtraAsync(cn, d.ExpedienteId, d.Fecha.Value.Date,
                 d.Autorizar, d.Minutos, d.Nota);
             // Status codes 200, 409 and 404 from the resolver are passed through, and any other
             // code becomes a 400 carrying the resolver's message.
