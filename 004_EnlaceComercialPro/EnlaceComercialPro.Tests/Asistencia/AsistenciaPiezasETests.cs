@@ -10,7 +10,8 @@ namespace EnlaceComercialPro.Tests.Asistencia;
 /// <summary>
 /// The parts brought in with PiezasE: the absence record and relay activation (.10), the camera,
 /// location and authorised-zone settings (.32), the time endpoint (SynoBex .7), the range export and
-/// the overtime decision (SynoBex .10). Each is taken to a refusal or error path before the database.
+/// the overtime decision (SynoBex .10) and the batch review of clock-ins (SynoBex .11). Each is taken
+/// to a refusal or error path before the database.
 /// </summary>
 public class AsistenciaPiezasETests
 {
@@ -82,5 +83,14 @@ public class AsistenciaPiezasETests
         var r = Assert.IsType<ObjectResult>(await c.RegistrarHorasExtra(
             new AsistenciaController.HoraExtraDto { ExpedienteId = 3, Fecha = new DateTime(2026, 12, 1), Autorizar = true, Minutos = 60 }));
         Assert.Equal(502, r.StatusCode);
+    }
+
+    [Fact]
+    public async Task Revision_en_lote_descarta_ids_no_positivos_y_sin_base_responde_500()
+    {
+        var c = Controlador();
+        Assert.Contains("No se recibieron", Rechazo(await c.RevisarLote(new AsistenciaController.RevisarLoteDto { Ids = new long[] { 0, -4 } })));
+        var r = Assert.IsType<ObjectResult>(await c.RevisarLote(new AsistenciaController.RevisarLoteDto { Ids = new long[] { 9, 9 }, Aceptar = true }));
+        Assert.Equal(500, r.StatusCode);
     }
 }

@@ -11,7 +11,7 @@ using EnlaceComercialPro.Modulos.Asistencia.Servicios;
 
 namespace EnlaceComercialPro.Modulos.Asistencia.Datos;
 
-public static class AsistenciaDatos
+public static partial class AsistenciaDatos
 {
     public static async Task<List<(int Id, string Nombre, string? Rotacion, int? CentroId)>> TurnosListarAsync(IDbConnection db)
         => (await db.QueryAsync<(int Id, string Nombre, string? Rotacion, int? CentroId)>(AsistenciaDatosSql.TurnosListar)).ToList();

@@ -12,6 +12,7 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Threading.Tasks;
 using SynoBex.Modulos.Asistencia.Datos;
+using EnlaceComercialPro.Modulos.Asistencia.Datos;
 using EnlaceComercialPro.Modulos.Nomina.Datos;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.Data.SqlClient;
@@ -72,7 +73,7 @@ public partial class AsistenciaController : ControllerBase
     {
         try
         {
-            var envio = await CierresDatos.EnvioAsync<EnvioCierreFila>(cn, cierreId);
+            var envio = await CierresDatos.EnvioAsync<ResultadoEnvio>(cn, cierreId);
             // A missing send row, period id or result text returns null, the same signal as a
             // failure.
             if (envio?.IdPer is not int idPer || string.IsNullOrWhiteSpace(envio.EnvRes))
@@ -88,7 +89,7 @@ public partial class AsistenciaController : ControllerBase
             var conceptosPd = ConceptosDePD(envio.PD);
             using var npd = new SqlConnection(nominaCs);
             await npd.OpenAsync();
-            bool? firma = await AsistenciaQuincenasDatos.FirmaVigenteAsync(npd, idPer);
+            bool? firma = await NominaLecturaDatos.PeriodoAfectadoAsync(npd, idPer);
             // A null signature means payroll has no such period, so it is reported as missing with
             // current counts of zero.
             if (firma == null)
@@ -100,15 +101,15 @@ public partial class AsistenciaController : ControllerBase
             // With no matching concept ids, incHoy, pagHoy and impHoy stay zero.
             var ids = codigos.Count == 0
                 ? new List<int>()
-                : await ConceptosNominaDatos.ListarIdsPorCodigosAsync(npd, codigos.ToList());
+                : await NominaLecturaDatos.IdsPorCodigosAsync(npd, codigos.ToList());
             if (ids.Count > 0)
             {
-                incHoy = await FaltasDatos.FaltasVigentes(npd, idPer, ids, firma.Value);
+                incHoy = await NominaLecturaDatos.IncidenciasEnviadasAsync(npd, idPer, ids, firma.Value);
                 if (conceptosPd.Count > 0)
                 {
-                    var idsPd = await ConceptosNominaDatos.ListarIdsPorConceptosAsync(npd, conceptosPd.ToList());
+                    var idsPd = await NominaLecturaDatos.IdsPercepcionesAsync(npd, conceptosPd.ToList());
                     if (idsPd.Count > 0)
-                        (pagHoy, impHoy) = await PdDatos.PeriodoDescuentosFaltasAsync(npd, idPer, ids, idsPd, firma.Value);
+                        (pagHoy, impHoy) = await NominaLecturaDatos.MovimientosEnviadosAsync(npd, idPer, ids, idsPd, firma.Value);
                 }
             }
             // The 0.05 tolerance absorbs rounding. With impEsp 100.00, impHoy 99.96 passes (100.01
