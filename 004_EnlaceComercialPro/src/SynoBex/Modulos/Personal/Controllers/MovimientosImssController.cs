@@ -2,7 +2,8 @@
  * Serves the recorded IMSS movements through an internal API, with access gated by the policy,
  * module, permission and personnel filters on the class. Tabla opens a connection and checks that
  * the table exists. It then derives two flags from nsg.dinu and passes them, with the connection,
- * to nsg.dkad, returning whatever rows come back. The nested classes define the DTO, row and
+ * to nsg.dkad, returning whatever rows come back; it is [NonAction] because the fuller Tabla of
+ * MovimientosImssController.5.cs serves GET tabla. The nested classes define the DTO, row and
  * summary shapes.
  */
 using EnlaceComercialPro.Filters;
@@ -38,11 +39,11 @@ public partial class MovimientosImssController : ControllerBase
         /// </summary>
         public bool Confirmado { get; set; }
     }
-
     /// <summary>
     /// GET /api/movimientos-imss/tabla. 200 [] si la tabla no existe.
     /// Devuelve filas crudas.
     /// </summary>
+    [NonAction]
     [HttpGet("tabla")]
     public async Task<IActionResult> Tabla()
     {
