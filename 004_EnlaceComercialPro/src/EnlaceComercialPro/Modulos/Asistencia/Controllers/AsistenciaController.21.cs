@@ -42,7 +42,7 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Controllers
                 // The connection points at the payroll company's own database, while db stays on
                 // the attendance side; both are handed to the role-status query.
                 using var cn = new SqlConnection(nomina.ConnectionString);
-                var roles = await NominaRolesConcepto.EstadoRolesAsync(db, cn);
+                var roles = await NominaRolesConcepto.EstadoAsync(db, cn);
                 // Both validation keys are fetched in one call; an absent key comes back as the
                 // default (null) in the response.
                 var valores = await CfgValoresAsync(db, new[] { CfgRolesValidadoEl, CfgRolesValidadoPor });

@@ -1,0 +1,40 @@
+using EnlaceComercialPro.Modulos.Asistencia.Controllers;
+using Microsoft.AspNetCore.Http;
+using Microsoft.AspNetCore.Mvc;
+using Microsoft.Extensions.Configuration;
+using Microsoft.Extensions.Logging.Abstractions;
+using EnlaceComercialPro.Modulos.Plataforma.Servicios;
+
+namespace EnlaceComercialPro.Tests.Asistencia;
+
+/// <summary>Parts .18 (closing a period) and .21 (settings readers) of the attendance controller.</summary>
+public class AsistenciaPiezasDTests
+{
+    private static AsistenciaController Controlador() =>
+        new(null!, null!, new PersonalFijo("DEMO", "Demo", "Server=127.0.0.1,1;Database=demo;Connect Timeout=2"),
+            new ConfigurationBuilder().Build(), NullLogger<AsistenciaController>.Instance)
+        {
+            ControllerContext = new ControllerContext { HttpContext = new DefaultHttpContext() },
+        };
+
+    private static string? Mensaje(object? o) => o?.GetType().GetProperty("mensaje")?.GetValue(o) as string;
+
+    [Fact]
+    public async Task Cerrar_periodo_sin_fecha_se_rechaza_antes_de_abrir_la_base()
+    {
+        var c = Controlador();
+        Assert.Equal("Indica la fecha.", Mensaje(Assert.IsType<BadRequestObjectResult>(await c.Cerrar(null!)).Value));
+        Assert.Equal("Indica la fecha.", Mensaje(Assert.IsType<BadRequestObjectResult>(await c.Cerrar(new AsistenciaController.CerrarDto { Centro = 3 })).Value));
+    }
+
+    [Fact]
+    public async Task Configuracion_de_alertas_y_de_captura_manual_sin_base_responden_500_generico()
+    {
+        var c = Controlador();
+        var alertas = Assert.IsType<ObjectResult>(await c.AlertasGet());
+        var manual = Assert.IsType<ObjectResult>(await c.ConfigManualGet());
+        Assert.Equal(500, alertas.StatusCode);
+        Assert.Equal(500, manual.StatusCode);
+        Assert.Equal("Error interno.", Mensaje(manual.Value));
+    }
+}
