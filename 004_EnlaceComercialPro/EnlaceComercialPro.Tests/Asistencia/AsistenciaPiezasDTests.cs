@@ -7,7 +7,7 @@ using EnlaceComercialPro.Modulos.Plataforma.Servicios;
 
 namespace EnlaceComercialPro.Tests.Asistencia;
 
-/// <summary>Parts .18 (closing a period) and .21 (settings readers) of the attendance controller.</summary>
+/// <summary>Parts .18 (closing a period), .21 (settings readers) and .23 (justifying a day, relay off, expediente detail) of the attendance controller.</summary>
 public class AsistenciaPiezasDTests
 {
     private static AsistenciaController Controlador() =>
@@ -36,5 +36,32 @@ public class AsistenciaPiezasDTests
         Assert.Equal(500, alertas.StatusCode);
         Assert.Equal(500, manual.StatusCode);
         Assert.Equal("Error interno.", Mensaje(manual.Value));
+    }
+
+    [Fact]
+    public async Task Justificar_un_dia_pide_expediente_fecha_y_decision_valida_y_no_acepta_dias_futuros()
+    {
+        var c = Controlador();
+        var hoy = DateTime.Today;
+        Assert.IsType<BadRequestObjectResult>(await c.AgregarJustificante(null!));
+        Assert.IsType<BadRequestObjectResult>(await c.AgregarJustificante(new AsistenciaController.ChecoJustDto { ExpedienteId = 0, Fecha = hoy, Decision = "JUSTIFICAR" }));
+        Assert.IsType<BadRequestObjectResult>(await c.AgregarJustificante(new AsistenciaController.ChecoJustDto { ExpedienteId = 5, Fecha = hoy, Decision = "PAGAR" }));
+        var futuro = Assert.IsType<BadRequestObjectResult>(await c.AgregarJustificante(new AsistenciaController.ChecoJustDto { ExpedienteId = 5, Fecha = hoy.AddDays(1), Decision = " sin_pago " }));
+        Assert.Equal("No se justifica un día futuro.", Mensaje(futuro.Value));
+    }
+
+    [Fact]
+    public async Task Apagar_el_relay_de_WhatsApp_solo_lo_hace_el_administrador_de_asistencia()
+    {
+        var r = Assert.IsType<ObjectResult>(await Controlador().DesactivarWhatsApp());
+        Assert.Equal(403, r.StatusCode);
+    }
+
+    [Fact]
+    public async Task Detalle_de_expediente_sin_base_responde_500()
+    {
+        var r = Assert.IsType<ObjectResult>(await Controlador().DetalleExpediente(7));
+        Assert.Equal(500, r.StatusCode);
+        Assert.Equal("No se pudo completar la operación.", Mensaje(r.Value));
     }
 }

@@ -45,10 +45,10 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Controllers
                 await using var cn = Db();
                 await cn.OpenAsync();
                 // Without the Fondo table the request stops here with the SinTabla response.
-                if (!await AsistenciaCalculo.TablaExisteAsync(cn)) return SinTabla();
+                if (!await TablaExisteAsync(cn)) return SinTabla();
                 // A code of 0 means the expediente was not found; idFondo drives the working-day
                 // and closed-week checks below.
-                var (iCodigo, idFondo) = await AsistenciaCalculo.CodigoPorExpedienteAsync(cn, d.ExpedienteId);
+                var (iCodigo, idFondo) = await ExpedienteEmpleadoAsync(cn, d.ExpedienteId);
                 if (iCodigo == 0) return NotFound(new { mensaje = "Expediente no encontrado." });
                 // Scope is checked against the resolved code, not the incoming expediente id.
                 if (await FueraDeAlcanceAsync(cn, iCodigo)) return Forbid();
@@ -66,9 +66,9 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Controllers
                 // A null result means the day has no open absence or incident: reopening still
                 // proceeds, but JUSTIFICAR and SIN_PAGO need its Tipo and are refused.
                 var just = diaCtx.Justificantes.Find(j => j.Fecha == dDia);
-                if (d2 == "") await AsistenciaCalculo.QuitarJustificanteAsync(cn, iCodigo, dDia);
+                if (d2 == "") await Datos.JustificantesDatos.QuitarDecisionAsync(cn, iCodigo, dDia);
                 else if (just is null) return BadRequest(new { mensaje = "La ausencia de este día ya se checó: no se puede reabrir a Justificar/Sin pago." });
-                else await AsistenciaCalculo.GuardarJustificanteAsync(cn, iCodigo, dDia, d2, just.Tipo, Usuario);
+                else await Datos.JustificantesDatos.GuardarDecisionAsync(cn, iCodigo, dDia, d2, just.Tipo, Usuario);
 
                 // solo registra y devuelve la decisión — el pago lo recalcula Nóminas.
                 _log.LogInformation("Asistencia · justificante exp {E} {F}: {D} por {U}", iCodigo, dDia, d2 == "" ? "reabierto" : d2, Usuario);
@@ -117,7 +117,7 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Controllers
                 await using var cn = Db();
                 await cn.OpenAsync();
                 // Sin la tabla del Fondo no hay detalle disponible.
-                if (!await AsistenciaCalculo.TablaExisteAsync(cn)) return Ok(new { disponible = false });
+                if (!await TablaExisteAsync(cn)) return Ok(new { disponible = false });
                 if (await FueraDeAlcanceAsync(cn, expedienteId)) return Forbid();
                 // Besides the code, returns the shift keys and the expediente's own rest pattern
                 // and its start date.
@@ -126,7 +126,7 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Controllers
                 var hoy = DateTime.Now.Date;
                 var turno = await AsistenciaCalculo.TurnoAsync(cn, iFc, hcFc);
                 // Resolves the shift over the next 30 days from today.
-                var t = await AsistenciaCalculo.TurnoEnPeriodoAsync(cn, turno, expedienteId, hoy, hoy.AddDays(30));
+                var t = await AsistenciaDescanso.AplicarAsync(cn, turno, expedienteId, hoy, hoy.AddDays(30));
                 var rolSolo = new RolDescanso { Patron = rpat, Inicio = rich };
                 // días con cambio temporal — un día bajo un turno temporal no es día sucio.
                 var cambios = await AsistenciaCalculo.TurnosTemporalesAsync(cn, expedienteId, hoy.AddDays(100));

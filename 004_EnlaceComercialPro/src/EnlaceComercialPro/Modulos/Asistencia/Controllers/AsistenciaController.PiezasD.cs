@@ -1,11 +1,13 @@
 /*
- * Members of the attendance controller that parts .21 (settings readers) calls and that stand in
+ * Members of the attendance controller that part .21 (settings readers) calls and that stand in
  * none of its parts, written from their callers. The settings are the Clave/Valor rows of
  * ECP_AsistConfig (AsistConfigDatos); their keys are the ones part .30 writes, which stand only in
  * the hidden string table, so they are compile-only and answer "". The counts are the module's own
- * employee-file readers (SynoBex PersonalDatos).
+ * employee-file readers (SynoBex PersonalDatos). For part .23: the working-day test of the day context
+ * and the payroll incidences step, which is part .10's.
  */
 using System.Data;
+using Microsoft.Data.SqlClient;
 using EnlaceComercialPro.Modulos.Asistencia.Datos;
 
 namespace EnlaceComercialPro.Modulos.Asistencia.Controllers;
@@ -48,4 +50,23 @@ public partial class AsistenciaController
     private static Task<int> ContarConPinAsync(IDbConnection db) => SynoBex.Modulos.Asistencia.Datos.PersonalDatos.ActivosConPinAsync(db);
 
     private static Task<int> ContarActivosAsync(IDbConnection db) => SynoBex.Modulos.Asistencia.Datos.PersonalDatos.ActivosAsync(db);
+}
+
+public partial class AsistenciaController
+{
+    private sealed partial class ContextoGestion
+    {
+        /// <summary>
+        /// El día del contexto se labora: no es festivo (de ley o de la empresa). El festivo rige
+        /// para todos los centros, así que el centro no lo cambia.
+        /// </summary>
+        public bool EsLaborable(int? centroId) => Festivos.Count == 0;
+    }
+
+    /// <summary>
+    /// Antepone a los justificantes del contexto las incidencias de la nómina (Comercial) del rango
+    /// cuyo tipo es un justificante conocido (Id -1): el paso de la parte .10.
+    /// </summary>
+    private Task AgregarDeBritevexAsync(SqlConnection db, ContextoGestion ctx, DateTime desde, DateTime hasta)
+        => InsertarArtefactosIncidenciasAsync(desde, hasta, db, ctx);
 }

@@ -4,7 +4,7 @@
  */
 namespace EnlaceComercialPro.Modulos.Asistencia.Modelos;
 
-public sealed class JustRow
+public sealed partial class JustRow
 {
     public int Id { get; set; }
     public int ExpedienteId { get; set; }
