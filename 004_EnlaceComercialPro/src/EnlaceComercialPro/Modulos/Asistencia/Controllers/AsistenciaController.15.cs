@@ -39,7 +39,7 @@ public partial class AsistenciaController : ControllerBase
         // Exclusions are stored as keys built by RelojAsistencia.Clave from employee, date and
         // concept, so the local Excluida helper can rebuild the same key for each day and concept.
         foreach (var (cEx, pFin, tEx) in await RelojAsistencia.ExcluidasAsync(db, lunes, dom))
-            s.Excluidas.Add(RelojAsistencia.Clave(cEx, pFin, tEx));
+            s.Excluidas.Add(RelojAsistencia.ClaveExclusion(cEx, pFin, tEx));
         if (cierre && dom >= hoy)
             s.Bloqueos.Add($"El período llega hasta el {dom:yyyy-MM-dd}: la asistencia se puede cerrar a partir del {dom.AddDays(1):yyyy-MM-dd}.");
         // Each assignment tuple carries the employee id (Item1), the work center id (Item2), the
@@ -71,7 +71,7 @@ public partial class AsistenciaController : ControllerBase
         // Days before techoTurno are shown as outside attendance control. The configured
         // asistencia_inicio date wins; otherwise the date of the first recorded punch is used. If
         // neither exists, no day is cut off.
-        if (DateTime.TryParse(await RelojAsistencia.LeerConfigAsync(db, "asistencia_inicio"), out var fInicio))
+        if (DateTime.TryParse(await RelojAsistencia.ObtenerValorAsync(db, "asistencia_inicio"), out var fInicio))
             techoTurno = fInicio.Date;
         else
             techoTurno = (await RelojAsistencia.PrimeraChecadaAsync(db))?.Date;
@@ -89,7 +89,7 @@ public partial class AsistenciaController : ControllerBase
                 s.NominaDb = nomina.Db;
                 using (var cn = new SqlConnection(nomina.ConnectionString))
                 {
-                    indice = await IndiceNomina.CargarAsync(cn);
+                    indice = await NominaVinculo.CargarAsync(cn);
                     foreach (var (clave, desc) in await RelojAsistencia.ConceptosAsync(cn))
                         s.Descripciones.TryAdd(clave.ToUpperInvariant(), desc);
                     foreach (var cpt in await RelojAsistencia.PercepcionesAsync(cn))
@@ -152,7 +152,7 @@ public partial class AsistenciaController : ControllerBase
             var fila = new FilaSemana { Id = e.Id, Nombre = e.NombreCompleto ?? "", Puesto = e.Puesto, SalarioDiario = e.SalarioDiario ?? 0m, CodigoExpediente = e.CodigoNomina };
             // Resolver receives the expediente code and the identity fields and returns the
             // payroll code plus an optional warning text.
-            var (codigo, _, avisoCod) = indice.Resolver(e.CodigoNomina, e.Nss, e.Curp, e.Rfc);
+            var (codigo, _, avisoCod) = NominaVinculo.Resolver(indice, e.CodigoNomina, e.Nss, e.Curp, e.Rfc);
             fila.Codigo = codigo;
             // When closing, an employee whose payroll period type differs from the week's period
             // gets no row at all: they are counted in maq and skipped.
@@ -170,7 +170,7 @@ public partial class AsistenciaController : ControllerBase
             int donDia = 0, donPend = 0;
             for (var d = lunes; d <= dom; d = d.AddDays(1))
             {
-                bool Excluida(string clave) => s.Excluidas.Contains(RelojAsistencia.Clave(e.Id, d, clave));
+                bool Excluida(string clave) => s.Excluidas.Contains(RelojAsistencia.ClaveExclusion(e.Id, d, clave));
 
                 // The overtime running total restarts whenever the loop reaches a Monday.
                 if (d.DayOfWeek == DayOfWeek.Monday) donDia = 0;

@@ -70,3 +70,30 @@ public partial class AsistenciaController
     private Task AgregarDeBritevexAsync(SqlConnection db, ContextoGestion ctx, DateTime desde, DateTime hasta)
         => InsertarArtefactosIncidenciasAsync(desde, hasta, db, ctx);
 }
+
+public partial class AsistenciaController
+{
+    private sealed partial class ContextoGestion
+    {
+        /// <summary>
+        /// Cómo lee la semana un justificante en un día con checadas, según la decisión guardada del
+        /// día: Sin pago → "incidencia" (el día se lee sin justificar), Justificar → "omitir" (se
+        /// queda justificado); sin decisión, null (por revisar).
+        /// </summary>
+        public string? VerJustificacion(int expedienteId, DateTime fecha) => DecisionDe(expedienteId, fecha) switch
+        {
+            "SIN_PAGO" => "incidencia",
+            "JUSTIFICAR" => "omitir",
+            _ => null,
+        };
+    }
+}
+
+internal static class CfgCierreReglas
+{
+    /// <summary>El concepto hace perder el bono de asistencia.</summary>
+    public static bool QuitaAsistencia(this AsistenciaController.CfgCierre c, string concepto) => c.AsisPierde.Contains(concepto);
+
+    /// <summary>El concepto hace perder la despensa.</summary>
+    public static bool QuitaDespensa(this AsistenciaController.CfgCierre c, string concepto) => c.DespPierde.Contains(concepto);
+}
