@@ -4,8 +4,11 @@
  * AsistenciaCierre row of the module's CierresDatos (overlap check, insert, period type); the lock is
  * the application lock of SynoBex DbSql, as the work-centre periods take it. The Confi readers take
  * the rows of one prefix and key them by the name after it (the callers look them up by the
- * CfgCierre/CfgManual property names). The layouts of the files a close hands to payroll (DH, PD)
- * are not in the source: GenerarArchivos is compile-only and answers no file.
+ * CfgCierre/CfgManual property names). What a close writes into the files it hands to payroll is
+ * not in the source: the payroll import reads fixed-width PD and DH files (ImportFitController), but
+ * its DH line carries no incidence key, and which files a close splits its incidences into, and how
+ * its own reader (AsistenciaController.2) finds the concept in a PD line, do not match that layout.
+ * GenerarArchivos is compile-only and answers no file.
  */
 using System.Data;
 using System.Globalization;
@@ -42,7 +45,7 @@ public partial class AsistenciaController
 
     /// <summary>
     /// Archivos del cierre para la nómina: el de incidencias (DH), el de percepciones/deducciones (PD)
-    /// y cuántos hay. Sus formatos no están en la fuente (compile-only: ningún archivo).
+    /// y cuántos hay. Lo que lleva cada uno no está en la fuente (compile-only: ningún archivo).
     /// </summary>
     private static (string Dh, string Pd, int Archivos) GenerarArchivos(Semana sem) => ("", "", 0);
 
