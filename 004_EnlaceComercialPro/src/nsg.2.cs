@@ -217,8 +217,8 @@ internal static partial class nsg {
             case 112: return EnlaceComercialPro.Modulos.Plataforma.Servicios.ConexionMovil.Limpiar(a);
             case 113: return EnlaceComercialPro.Modulos.Plataforma.Servicios.ReglasBritevexConfiguracion.MensajeLlaveInterna(a);
             case 114: return EnlaceComercialPro.Modulos.Plataforma.Servicios.GestorModulosCatalogo.FamiliaDe(a);
-            // bhtg is the local function S of CorreoBienvenidaSetup.Armar, which can't be called from here: its body.
-            case 115: return System.Net.WebUtility.HtmlEncode(a ?? "");
+            // CorreoBienvenidaSetup.bhtg: the hidden-name helper's rule is not in the source; compile-only.
+            case 115: return "";
             case 116: return EnlaceComercialPro.Modulos.Plataforma.Servicios.CredencialesIntegracion.Enmascarar(a);
             case 117: return EnlaceComercialPro.Modulos.Plataforma.Servicios.DispositivoConfianza.HuellaPassword(a);
             case 118: return EnlaceComercialPro.Modulos.Plataforma.Servicios.ReglasCuenta.PermisosPorOmision(a);

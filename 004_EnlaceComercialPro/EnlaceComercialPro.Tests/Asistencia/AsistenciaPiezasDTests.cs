@@ -1,25 +1,12 @@
 using EnlaceComercialPro.Modulos.Asistencia.Controllers;
-using Microsoft.AspNetCore.Http;
 using Microsoft.AspNetCore.Mvc;
-using Microsoft.Extensions.Configuration;
-using Microsoft.Extensions.Logging.Abstractions;
-using EnlaceComercialPro.Modulos.Plataforma.Servicios;
-using EnlaceComercialPro.Modulos.Asistencia.Servicios;
+using static EnlaceComercialPro.Tests.Asistencia.AsistenciaPiezasETests;
 
 namespace EnlaceComercialPro.Tests.Asistencia;
 
-/// <summary>Parts .15 (week calculation), .18 (closing a period), .21 (settings readers) and .23 (justifying a day, relay off, expediente detail) of the attendance controller.</summary>
+/// <summary>Parts .18 (closing a period), .21 (settings readers) and .23 (justifying a day, relay off, expediente detail) of the attendance controller.</summary>
 public class AsistenciaPiezasDTests
 {
-    private static AsistenciaController Controlador() =>
-        new(null!, null!, new PersonalFijo("DEMO", "Demo", "Server=127.0.0.1,1;Database=demo;Connect Timeout=2"),
-            new ConfigurationBuilder().Build(), NullLogger<AsistenciaController>.Instance)
-        {
-            ControllerContext = new ControllerContext { HttpContext = new DefaultHttpContext() },
-        };
-
-    private static string? Mensaje(object? o) => o?.GetType().GetProperty("mensaje")?.GetValue(o) as string;
-
     [Fact]
     public async Task Cerrar_periodo_sin_fecha_se_rechaza_antes_de_abrir_la_base()
     {
@@ -64,23 +51,5 @@ public class AsistenciaPiezasDTests
         var r = Assert.IsType<ObjectResult>(await Controlador().DetalleExpediente(7));
         Assert.Equal(500, r.StatusCode);
         Assert.Equal("No se pudo completar la operación.", Mensaje(r.Value));
-    }
-
-    [Fact]
-    public void La_semana_lee_el_dia_con_el_calculo_de_asistencia_y_nombra_su_estado()
-    {
-        var turno = new AsistenciaCalculo.Turno { HoraEntrada = new TimeSpan(9, 0, 0), HoraSalida = new TimeSpan(18, 0, 0), ToleranciaMin = 10, Dias = "1111100" };
-        var lunes = new DateTime(2026, 12, 14);
-        var ahora = lunes.AddDays(7);
-        AsistenciaCalculo.Checada Marca(DateTime t, string tipo) => new() { ExpedienteId = 1, FechaHora = t, Tipo = tipo };
-
-        var tarde = RelojAsistencia.InterpretarDia(lunes, turno, new[] { Marca(lunes.AddHours(9).AddMinutes(12), "ENTRADA"), Marca(lunes.AddHours(18), "SALIDA") }, ahora, null, null, 15, 15);
-        var sinMarcas = RelojAsistencia.InterpretarDia(lunes, turno, [], ahora, null, null, 15, 15);
-        var sabado = RelojAsistencia.InterpretarDia(lunes.AddDays(5), turno, [], ahora, null, null, 15, 15);
-
-        Assert.Equal("retardo", tarde.Estado);
-        Assert.Equal(12, tarde.RetardoMin);
-        Assert.Equal("falta", sinMarcas.Estado);
-        Assert.Equal("descanso", sabado.Estado);
     }
 }

@@ -15,14 +15,14 @@ namespace EnlaceComercialPro.Tests.Asistencia;
 /// </summary>
 public class AsistenciaPiezasETests
 {
-    private static AsistenciaController Controlador() =>
+    internal static AsistenciaController Controlador() =>
         new(null!, null!, new PersonalFijo("DEMO", "Demo", "Server=127.0.0.1,1;Database=demo;Connect Timeout=2"),
             new ConfigurationBuilder().Build(), NullLogger<AsistenciaController>.Instance)
         {
             ControllerContext = new ControllerContext { HttpContext = new DefaultHttpContext() },
         };
 
-    private static string? Mensaje(object? valor) => valor?.GetType().GetProperty("mensaje")?.GetValue(valor) as string;
+    internal static string? Mensaje(object? valor) => valor?.GetType().GetProperty("mensaje")?.GetValue(valor) as string;
 
     private static string? Rechazo(IActionResult r) => Mensaje(Assert.IsType<BadRequestObjectResult>(r).Value);
 

@@ -9,18 +9,12 @@ using Microsoft.Extensions.DependencyInjection;
 using Microsoft.Extensions.Logging;
 using Microsoft.Extensions.Logging.Abstractions;
 using SynoBex.Modulos.Personal.Controllers;
+using static EnlaceComercialPro.Tests.Personal.MovimientosImssTests;
 
 namespace EnlaceComercialPro.Tests.Personal;
 
 public class MovimientosImssCapturaTests
 {
-    private sealed class SinBase : IPersonalConnectionAccessor
-    {
-        public string Empresa => "EMP01";
-        public string Slug => "emp01";
-        public string GetConexionIBC() => throw new InvalidOperationException("no debe abrir la base");
-    }
-
     private static DefaultHttpContext Contexto(string rol) => new()
     {
         User = new ClaimsPrincipal(new ClaimsIdentity(new[] { new Claim(EnlaceComercialPro.Services.ClaimTypes.Role, rol) }, "test")),

@@ -64,6 +64,25 @@ public partial class MovimientosImssController : ControllerBase
     // DISPMAG: GENERAR → listado de archivos → descargar → movimientos → ensayo IDSE (Playwright)
     // ---------------------------------------------------------------------
 
+    /// <summary>DTO cerrado del formulario de captura de movimientos.</summary>
+    public sealed partial class MovimientoDto
+    {
+        /// <summary>
+        /// Every property is nullable so that a partially filled form still binds, and missing
+        /// values are left for later code to reject or default.
+        /// </summary>
+        public int? Id { get; set; }
+        public string? TipoMovimiento { get; set; }
+        public string? Nss { get; set; }
+        public string? ApellidoPaterno { get; set; }
+        public string? ApellidoMaterno { get; set; }
+        public string? Nombre { get; set; }
+        public string? Curp { get; set; }
+        public decimal? Sbc { get; set; }
+        public int? TipoTrabajador { get; set; }
+        public int? TipoSalario { get; set; }
+        public int? Jornada { get; set; }
+    }
 
     /// <summary>Genera la DISPMAG: <c>tipo</c> = DIA/SEM/QNA u <c>OPERACION</c>. Valida antes de escribir el archivo; reemplaza el DISPMAG del mismo bloque.</summary>
     [HttpPost("dispmag")]

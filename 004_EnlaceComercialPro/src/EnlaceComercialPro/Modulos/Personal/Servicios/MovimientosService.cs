@@ -388,9 +388,7 @@ public static class NominaEmpresaModuloConfigService
             if (valor is null)
                 await db.ExecuteAsync("DELETE FROM dbo.INT_CONFIG WHERE cfg_key = @k", new { k }, tx);
             else
-                await db.ExecuteAsync(@"UPDATE dbo.INT_CONFIG SET cfg_value = @v WHERE cfg_key = @k;
-                    IF @@ROWCOUNT = 0 INSERT INTO dbo.INT_CONFIG (cfg_key, cfg_value) VALUES (@k, @v);",
-                    new { k, v = Convert.ToBase64String(Bytes(valor)) }, tx);
+                await IntConfig.GuardarAsync(db, k, Convert.ToBase64String(Bytes(valor)), tx);
         }
         await Bitacora.RegistrarAsync(db, usuario, "ConfigModulo", $"{empresa}/{area}: {string.Join(", ", valores.Keys.Select(c => modulo + "." + c))}", ip, tx);
         await tx.CommitAsync();

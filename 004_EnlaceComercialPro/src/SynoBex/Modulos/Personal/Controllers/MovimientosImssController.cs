@@ -39,6 +39,7 @@ public partial class MovimientosImssController : ControllerBase
         /// </summary>
         public bool Confirmado { get; set; }
     }
+
     /// <summary>
     /// GET /api/movimientos-imss/tabla. 200 [] si la tabla no existe.
     /// Devuelve filas crudas.
