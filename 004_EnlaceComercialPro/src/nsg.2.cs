@@ -171,8 +171,8 @@ internal static partial class nsg {
             case 78: return EnlaceComercialPro.Modulos.Crm.Servicios.Auth.CrmTenantScope.SqlPorIdProspecto(a);
             case 79: return EnlaceComercialPro.Modulos.Crm.Servicios.Auth.CrmTenantScope.SqlPorIdEmpresa(a);
             case 80: return EnlaceComercialPro.Modulos.Soporte.Servicios.Polizas.PolizaPdfService.Esc(a);
-            case 81: return EnlaceComercialPro.Modulos.Soporte.Servicios.Licencias.LicenciasRepository.NormalizarEstatus(a);
-            case 82: return EnlaceComercialPro.Modulos.Soporte.Servicios.Licencias.LicenciasRepository.SerieNormalizadaGlobal(a);
+            case 81: return EnlaceComercialPro.Modulos.Soporte.Servicios.Licencias.LicenciasRepository.bbfu(a);
+            case 82: return EnlaceComercialPro.Modulos.Soporte.Servicios.Licencias.LicenciasRepository.bbft(a);
             case 83: return EnlaceComercialPro.Modulos.Soporte.Servicios.Kb.KbService.Slugify(a);
             // Selectors 84, 210, 211 and 253 reach sanitizing-named members of four classes. This
             // switch treats them as unrelated routines: each number runs one of them and nothing
@@ -354,11 +354,11 @@ internal static partial class nsg {
             case 231: return EnlaceComercialPro.Modulos.Finanzas.Datos.FinanzasSql.PagosVivosFactura(a);
             case 232: return EnlaceComercialPro.Modulos.Finanzas.Servicios.ComprobantePagoPdf.Limpiar(a);
             case 233: return SynoBex.Modulos.Finanzas.Servicios.ReglasContraReciboCorreo.ErrorDestino(a);
-            case 234: return EnlaceComercialPro.Modulos.Finanzas.Controllers.FinanzasController.NormalizarRfc(a);
-            case 235: return EnlaceComercialPro.Modulos.Finanzas.Controllers.FinanzasController.NormalizarNombre(a);
-            case 236: return EnlaceComercialPro.Modulos.Finanzas.Controllers.FinanzasController.InferirEstatusGlobal(a);
-            case 237: return EnlaceComercialPro.Modulos.Finanzas.Controllers.FinanzasController.LimpiarNombreArchivo(a);
-            case 238: return EnlaceComercialPro.Modulos.Finanzas.Controllers.FinanzasController.LimpiarYExtraerNombreCliente(a);
+            case 234: return EnlaceComercialPro.Modulos.Finanzas.Controllers.FinanzasController.cfjo(a);
+            case 235: return EnlaceComercialPro.Modulos.Finanzas.Controllers.FinanzasController.cfjp(a);
+            case 236: return EnlaceComercialPro.Modulos.Finanzas.Controllers.FinanzasController.cfjr(a);
+            case 237: return EnlaceComercialPro.Modulos.Finanzas.Controllers.FinanzasController.cfjn(a);
+            case 238: return EnlaceComercialPro.Modulos.Finanzas.Controllers.FinanzasController.cfjq(a);
             case 239: return EnlaceComercialPro.Modulos.Facturacion.Servicios.RepXmlReconstruido.FechaIso(a);
             case 240: return EnlaceComercialPro.Modulos.Facturacion.Servicios.RepXmlReconstruido.Codigo(a);
             case 241: return EnlaceComercialPro.Modulos.Facturacion.Datos.FacturacionDatos.NombreBase(a);

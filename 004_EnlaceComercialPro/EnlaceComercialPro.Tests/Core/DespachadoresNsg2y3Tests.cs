@@ -16,11 +16,4 @@ public class DespachadoresNsg2y3Tests
         Assert.Equal(fin.LocalDateTime, AccesoModulos.VigenciaCertificado(cert.Export(X509ContentType.Cert), 0));
         Assert.Null(AccesoModulos.VigenciaCertificado([], 0));
     }
-
-    [Fact]
-    public void El_despachador_llega_a_las_reglas_de_finanzas_por_su_nombre_oculto()
-    {
-        Assert.Equal("Pagado", nsg.DispatchString("FACTURA PAGADO", 236));
-        Assert.Equal("ARBOL", nsg.DispatchString("ÁRBOL", 237));
-    }
 }

@@ -16,7 +16,7 @@ using EnlaceComercialPro.Services.Crm;
 namespace EnlaceComercialPro.Modulos.Soporte.Servicios.Licencias;
 using Licencia = EnlaceComercialPro.Modulos.Soporte.Modelos.Licencia;
 
-public class LicenciasRepository : ILicenciasRepository
+public partial class LicenciasRepository : ILicenciasRepository
 {
     /// <summary>
     /// Only source of connections; every public method opens its own from it and disposes it with
