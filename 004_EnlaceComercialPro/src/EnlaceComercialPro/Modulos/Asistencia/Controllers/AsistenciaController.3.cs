@@ -166,6 +166,7 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Controllers
         /// caller is an admin, for the session tenant.
         /// </summary>
         [HttpGet("config-manual")]
+        [NonAction]
         public async Task<IActionResult> ConfigManual()
         {
             var connStr = await _clientes.GetConnectionStringAsync(_tenant.ClientSlug);
@@ -187,7 +188,7 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Controllers
         [HttpPost("config-manual")]
         [ValidateAntiForgeryToken]
         [RequiresPermission("Nomina", "Empleados.AsistenciaConfig")]
-        public async Task<IActionResult> GuardarConfigManual([FromBody] CfgManualDto d)
+        public async Task<IActionResult> GuardarConfigManualParam([FromBody] CfgManualDto d)
         {
             // NOTA importante: ModifManualAllow/MinutosEdicion NO se juntan aquí;
             // controlan el acceso de EDITAR la instancia y siguen siendo
@@ -356,39 +357,9 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Controllers
             return Ok(await PermutaServicio.ListarAsync(desde, hasta, ParseEstado));
         }
 
-        /// <summary>
-        /// Loads both employees' plans (passing excluirPermuta through) and simulates the swap over
-        /// the range. It returns an error, or the days; the employees come back even when the
-        /// simulation fails.
-        /// </summary>
-        private async Task<(string? err, List<PlanDia>? dias, EmpPerm? a, EmpPerm? b)>
-            PlanPermutaAsync(SqlConnection db, int idA, int idB, DateTime desde, DateTime hasta,
-                             int? excluirPermuta = null)
-        {
-            var planes = await CargarPlanesPermutaAsync(db, idA, idB,
-                desde, hasta, excluirPermuta);
-            // A failed load returns the loader's error, or a default message when it gives none,
-            // and null for everything else.
-            if (!planes.Ok) return (planes.Error ?? "No se pudieron cargar los encabezados de jornada.", null, null, null);
-            var (dias, err) = PermutaServicio.SimularPlan(desde, hasta,
-                planes.PlanesPrincipal, planes.PlanesAlterno);
-            // Days are returned only when the simulation reports no error, so a caller that sees a
-            // non-null err never gets a partial plan.
-            return (err, err is null ? dias : null, planes.A, planes.B);
-        }
-
-        /// <summary>
-        /// Replaces the stored days of a swap. The tuple order is date, B's shift id, A's shift id,
-        /// and tx may be null to write outside a transaction.
-        /// </summary>
-        private static Task GuardarDiasPermutaAsync(SqlConnection db, IDbTransaction? tx,
-            int permutaId, EmpPerm a, EmpPerm b, List<PlanDia> dias)
-        {
-            return PermutaServicio.ReemplazarDiasAsync(db, tx, permutaId, a.Id, b.Id,
-                dias.Select(x => (x.Fecha, x.TB.Id, x.TA.Id)));
-        }
 
         [Microsoft.AspNetCore.Mvc.HttpPost("permutas/resolver")]
+        [NonAction]
         [Microsoft.AspNetCore.Mvc.ValidateAntiForgeryToken]
         [RequiresPermission("Nomina", "Empleados.Asistencia")]
         public async Task<IActionResult> ResolverPermuta(
@@ -416,19 +387,6 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Controllers
         }
 
 
-        // ════════ FIRMAS del periodo de cierre (captura / lista / verificar) ════════
-        private async Task<(CierreFila? row, Semana? sem, IActionResult? err)> CierreParaFirmaAsync(SqlConnection db, int id)
-        {
-            // Opens the connection only when the caller has not already done so, so this can take
-            // either a fresh or an open connection.
-            if (db.State != ConnectionState.Open) await db.OpenAsync();
-            var sem = await Semana.LeerAsync(db, id);
-            // A missing period gives 404 and a voided (Anulado) one gives 400; in both cases the
-            // week is still returned alongside the error.
-            if (sem is null) return (null, sem, NotFound("Periodo no encontrado"));
-            if (sem.Anulado) return (null, sem, Mal("Periodo anulado"));
-            return (null, sem, null);
-        }
 
         /// <summary>Recálculo verificable de la prenómina.
         /// Paridad con un cierre firmado: el Resumen ya NO filtra los

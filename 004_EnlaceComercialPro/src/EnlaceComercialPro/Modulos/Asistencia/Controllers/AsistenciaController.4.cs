@@ -73,7 +73,7 @@ public partial class AsistenciaController : ControllerBase
         [JsonIgnore] public List<(string, decimal, DateTime)> Lineas { get; set; } = new();
     }
 
-    public sealed class Semana
+    public sealed partial class Semana
     {
         /// <summary>
         /// Both dates are strings that default to empty rather than null.

@@ -28,14 +28,14 @@ public partial class AsistenciaController : ControllerBase
     /// Usuarios stays null when the field is absent, so null and an empty list are two distinct
     /// states.
     /// </summary>
-    public sealed class EncargadosDto
+    public sealed partial class EncargadosDto
     {
         public int CentroId { get; set; }
         public List<string>? Usuarios { get; set; }
     }
 
     /// <summary>Configuracion del asistente de incidencias manuales.</summary>
-    public sealed class CfgManual
+    public sealed partial class CfgManual
     {
         /// <summary>Quien AUTORIZA ("Coordinador o supervisor" o "Coordinador").</summary>
         public string Autoriza { get; set; } = "Coordinador o supervisor";
@@ -58,7 +58,7 @@ public partial class AsistenciaController : ControllerBase
     /// CfgManual's 365 and true initializers, so a System.Text.Json payload that omits them keeps
     /// those values.
     /// </summary>
-    public sealed class CfgManualDto
+    public sealed partial class CfgManualDto
     {
         public string? Autoriza { get; set; }
         public string? Quien { get; set; }
@@ -108,7 +108,7 @@ public partial class AsistenciaController : ControllerBase
     /// </summary>
     internal sealed record DiaPermuta(DateTime Fecha, AsistenciaCalculo.Turno TA, AsistenciaCalculo.Turno TB);
 
-    public sealed class PermutaDto
+    public sealed partial class PermutaDto
     {
         public int ExpedienteA { get; set; }
         public int ExpedienteB { get; set; }

@@ -19,7 +19,7 @@ namespace EnlaceComercialPro.Modulos.Nomina.Controllers;
 [Route("nomina")]
 [RequiresModule("MOD_NOMINA", "MOD_FACTURAS_SDK", "MOD_COMERCIAL", "MOD_PEDIDOS")]
 [RequiresPermission("Nomina.*")]
-public class NominaController : Controller
+public partial class NominaController : Controller
 {
     private readonly INominaEmpresaCatalog _catalog;
     private readonly INominaCompanyContext _tenant;
