@@ -16,7 +16,6 @@ using EnlaceComercialPro.Modulos.Plataforma.Servicios;
 using EnlaceComercialPro.Services;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.Data.SqlClient;
-using SynoBex.Modulos.Asistencia.Datos;
 
 namespace EnlaceComercialPro.Modulos.Asistencia.Controllers;
 
@@ -65,7 +64,7 @@ public partial class AsistenciaController
     {
         await using var db = Db();
         await db.OpenAsync();
-        return (await PersonalDatos.ParaPermutaAsync(db, new[] { id })).FirstOrDefault();
+        return (await ObtenerEmpPermAsync(db, new[] { id })).FirstOrDefault();
     }
 
     /// <summary>Compile-only: the technical-destination rule of the payroll settings is not in the source.</summary>
