@@ -16,7 +16,7 @@ public partial class AsistenciaController : ControllerBase
 {
     // POST /api/rrhh/asistencia/cambiar-turno: aplica el turno a todos los empleados
     // en UNA SOLA transacción y devuelve los contadores del resultado.
-    public record TurnoEstandarDto(
+    public record TurnoEstandarPiezaDto(
         string? Zona,
         string? Entrada,
         string? Salida,

@@ -18,6 +18,7 @@ using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.Data.SqlClient;
 using Microsoft.Extensions.Logging;
+using TurnoNuevo = EnlaceComercialPro.Modulos.Asistencia.Controllers.AsistenciaController.NuevoTurnoDto;
 
 namespace EnlaceComercialPro.Modulos.Asistencia.Controllers
 {
@@ -27,24 +28,24 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Controllers
         /// CentroId selects the work center and Desde is the effective date, today when null. When
         /// SoloRevisar is true the method returns the preview and writes nothing.
         /// </summary>
-        public record TurnosDeptoDto(int CentroId, DateTime? Desde, string? Motivo, bool SoloRevisar, List<DeptoTurnosDto>? Deptos);
+        public record TurnosDeptoPiezaDto(int CentroId, DateTime? Desde, string? Motivo, bool SoloRevisar, List<DeptoTurnosDto>? Deptos);
 
         /// <summary>
         /// Para un departamento: sus turnos nuevos del Excel (horarios exactos y ordenados)
         /// y quiénes caen en cada uno.
         /// </summary>
-        public record DeptoTurnosDto(string Departamento, List<TurnoDeptoDto>? Turnos, List<PersonaTurnoDto>? Personas);
+        public record DeptoTurnosPiezaDto(string Departamento, List<TurnoDeptoDto>? Turnos, List<PersonaTurnoDto>? Personas);
 
         /// <summary>
         /// Entrada and Salida are parsed by NominaRepo.ParseHora, and Comida is in minutes from 0
         /// to 90, defaulting to 30 when null. Dias goes through NormalizarDias, and a blank value
         /// means every day.
         /// </summary>
-        public record TurnoDeptoDto(
+        public record TurnoDeptoPiezaDto(
             string? Nombre, string? Entrada, string? Salida, int? Comida, string? Dias);
 
         /// <summary>ExpedienteId es la PK del empleado (int). NO se usa la clave numérica del Excel.</summary>
-        public record PersonaTurnoDto(int ExpedienteId, int Turno);
+        public record PersonaTurnoPiezaDto(int ExpedienteId, int Turno);
 
         /// <summary>Como POST /turnos, pero por centro: crea lo nuevo y cambia de turno al personal de cada departamento.</summary>
         /// <remarks>

@@ -19,7 +19,7 @@ public partial class AsistenciaController
     private const int AppLockTimeout = 5000;
 
     /// <summary>Horario de un turno nuevo pedido en una fila de importación.</summary>
-    internal sealed class NuevoTurnoDto
+    internal sealed partial class NuevoTurnoDto
     {
         public string? Nombre { get; set; }
         public TimeSpan Ent { get; set; }
