@@ -107,11 +107,16 @@ public partial class AsistenciaController
     {
         public static TimeSpan? ParseHora(string? hora) => Ts(hora);
 
-        /// <summary>Días como el catálogo los guarda: 7 dígitos 0/1 de lunes a domingo; null si no lo son.</summary>
+        /// <summary>
+        /// Días como el catálogo los guarda: 7 dígitos 0/1 de lunes a domingo. Acepta esa forma o
+        /// las letras de los días ("L,M,X,J,V"); null si no es ninguna de las dos.
+        /// </summary>
         public static string? NormalizarDias(string? dias)
         {
-            var d = (dias ?? "").Trim();
-            return Regex.IsMatch(d, "^[01]{7}$") ? d : null;
+            var d = Regex.Replace((dias ?? "").ToUpperInvariant(), @"[\s,;]", "");
+            if (Regex.IsMatch(d, "^[01]{7}$")) return d;
+            if (d.Length == 0 || !Regex.IsMatch(d, "^[LMXJVSD]+$")) return null;
+            return string.Concat("LMXJVSD".Select(c => d.Contains(c) ? '1' : '0'));
         }
 
         /// <summary>Empleados activos del centro con su departamento, turno y fecha de ingreso.</summary>
