@@ -339,10 +339,10 @@ public partial class AsistenciaController : ControllerBase
                 {
                     fecha = x.f.ToString("yyyy-MM-dd"), dia = x.d,
                     clase, texto = txt,
-                    entrada = dia.Entrada?.ToString(@"hh\:mm"),
-                    comida = dia.Comida?.ToString(@"hh\:mm"),
-                    regreso = dia.RegresoComida?.ToString(@"hh\:mm"),
-                    salida = dia.Salida?.ToString(@"hh\:mm"),
+                    entrada = dia.Entrada?.ToString(@"HH\:mm"),
+                    comida = dia.Comida?.ToString(@"HH\:mm"),
+                    regreso = dia.Regreso?.ToString(@"HH\:mm"),
+                    salida = dia.Salida?.ToString(@"HH\:mm"),
                     horas = Math.Round(AsistenciaCalculo.MinDia(dia) / 60m, 1),
                     heMin = dia.ExtraMin,
                     hePendienteMin = AsistenciaCalculo.MinPendienteDia(dia)
@@ -689,14 +689,14 @@ public partial class AsistenciaController : ControllerBase
                     ProyHeFech = FaltasAcumuladas.ProyHeFech(semOfs),
                     dias = dias.Select(d => new
                     {
-                        fecha = d.Fecha.ToString("yyyy-MM-dd"), dia = d.Dia,
+                        fecha = d.Fecha.ToString("yyyy-MM-dd"), dia = DiaCorto(d.Fecha),
                         clase = d.IncBaja && d.ExtraMin >= 0 ? "falta" : d.Clase,
                         estado = d.Estado, observacion = d.Observa,
                         incN = d.IncN, srclen = d.SrcLen, icon = d.Icon,
-                        entrada = d.Entrada?.ToString(@"hh\:mm"),
-                        comida = d.Comida?.ToString(@"hh\:mm"),
-                        regreso = d.RegresoComida?.ToString(@"hh\:mm"),
-                        salida = d.Salida?.ToString(@"hh\:mm"),
+                        entrada = d.Entrada?.ToString(@"HH\:mm"),
+                        comida = d.Comida?.ToString(@"HH\:mm"),
+                        regreso = d.Regreso?.ToString(@"HH\:mm"),
+                        salida = d.Salida?.ToString(@"HH\:mm"),
                         horas = Math.Round(AsistenciaCalculo.MinDia(d) / 60m, 1),
                         heMin = d.ExtraMin,
                         hePendienteMin = AsistenciaCalculo.MinPendienteDia(d)
@@ -853,7 +853,7 @@ public partial class AsistenciaController : ControllerBase
         }
         // The start dates of the created movements, as yyyy-MM-dd, identify the successors; a null
         // list counts as empty.
-        var fechasCreadas = (lista ?? []).Select(x => x.inicio.ToString("yyyy-MM-dd")).ToList();
+        var fechasCreadas = (lista ?? []).Select(x => (string)x.inicio.ToString("yyyy-MM-dd")).ToList();
         // Sub-cycles are copied only when engloba captured at least one.
         if (engloba && subciclos is { Count: > 0 })
             await CopiarSubciclosSuc2Modal(con, tx, empId, subciclos, fechasCreadas);

@@ -5,7 +5,7 @@
 namespace EnlaceComercialPro.Modulos.Asistencia.Modelos;
 
 // Fila mínima de empleado del día (sólo lo que el flujo en vivo necesita).
-public sealed class EmpDia
+public sealed partial class EmpDia
 {
     public int Id { get; set; }
     public string Nombre { get; set; }

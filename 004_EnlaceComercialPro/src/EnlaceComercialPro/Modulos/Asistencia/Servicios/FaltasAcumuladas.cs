@@ -15,7 +15,7 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Servicios;
 /// la LFT (terminación por causas imputables al trabajador). Cuenta los d&#237;as
 /// de falta sin duplicados y ordenados cronol&#243;gicamente.
 /// </summary>
-public static class FaltasAcumuladas
+public static partial class FaltasAcumuladas
 {
     public const int VentanaDias = 30;
     public const int Causal      = 4;   // tres faltas + 1 = cuatro

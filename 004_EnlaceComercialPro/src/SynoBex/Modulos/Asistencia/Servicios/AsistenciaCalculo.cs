@@ -307,7 +307,7 @@ public static partial class AsistenciaCalculo
     /// Result for one day: Estado is the state code and Texto the message; the minute fields are 0
     /// and the times null when they do not apply.
     /// </summary>
-    public sealed class Dia
+    public sealed partial class Dia
     {
         public string Estado { get; set; } = "";
         public string Texto { get; set; } = "";
