@@ -60,10 +60,14 @@ namespace EnlaceComercialPro.Modulos.Nomina.Servicios
 
         /// <summary>Ajustes guardados de los expedientes de la malla (desde la fecha dada, si la hay).</summary>
         public static async Task<List<AsistenciaNomina.AjusteDia>> LeerAjustesAsync(SqlConnection con, IEnumerable<int> malla, DateTime? desde)
-            => (await con.QueryAsync<AsistenciaNomina.AjusteDia>(
+        {
+            // Una base sin la tabla de ajustes no tiene ajustes que repartir.
+            if (await con.ExecuteScalarAsync<int>("SELECT CASE WHEN OBJECT_ID('dbo.asist_ajustes') IS NULL THEN 0 ELSE 1 END") != 1) return [];
+            return (await con.QueryAsync<AsistenciaNomina.AjusteDia>(
                 @"SELECT ExpedienteId, CAST(Fecha AS DATE) AS Fecha, Clase, Etiqueta FROM asist_ajustes
                   WHERE ExpedienteId IN @ids AND (@desde IS NULL OR Fecha >= @desde)",
                 new { ids = malla.ToArray(), desde })).ToList();
+        }
     }
 
     /// <summary>Reparto de los ajustes de la cuadrilla afectada.</summary>
