@@ -3,7 +3,7 @@
  * lacks, written from those calls: the scheme pair, the live week loader, the incidence counts, the
  * closed-fortnight board, the centre list, the week's overtime records, the text formats and the
  * weekly net of a day. The boards open their connections through AsistenciaCalculo.AbrirAsync, so
- * the controller hands the company's attendance connection to it before each action.
+ * the controller hands it the way to the company's attendance connection, resolved only when opened.
  */
 using EnlaceComercialPro.Modulos.Asistencia.Datos;
 using EnlaceComercialPro.Modulos.Asistencia.Modelos;
@@ -18,7 +18,7 @@ public partial class AsistenciaController : IAsyncActionFilter
 {
     Task IAsyncActionFilter.OnActionExecutionAsync(ActionExecutingContext context, ActionExecutionDelegate next)
     {
-        AsistenciaCalculo.Cs = _personal?.Resuelta == true ? _personal.ConnectionString : null;
+        AsistenciaCalculo.UsarConexion(() => _personal?.Resuelta == true ? _personal.ConnectionString : null);
         return next();
     }
 

@@ -19,10 +19,13 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Servicios;
 
 public static partial class AsistenciaCalculo
 {
-    private static readonly AsyncLocal<string?> _cs = new();
+    private static readonly AsyncLocal<Func<string?>?> _cs = new();
 
     /// <summary>Cadena de conexión de la base de asistencia de la petición en curso.</summary>
-    public static string? Cs { get => _cs.Value; set => _cs.Value = value; }
+    public static string? Cs { get => _cs.Value?.Invoke(); set => _cs.Value = () => value; }
+
+    /// <summary>La conexión de la petición se resuelve solo cuando un tablero abre la base.</summary>
+    public static void UsarConexion(Func<string?> cs) => _cs.Value = cs;
 
     /// <summary>Abre la base de asistencia de la empresa de la petición.</summary>
     public static async Task<SqlConnection> AbrirAsync()
@@ -36,7 +39,7 @@ public static partial class AsistenciaCalculo
     public static string? PassFiltro() => null;
 
     /// <summary>Lunes de la semana de la fecha.</summary>
-    public static DateTime LunesDe(DateTime f) => f.Date.AddDays(-(((int)f.DayOfWeek + 6) % 7));
+    public static DateTime LunesDe(DateTime f) => ReglasMovilAsistencia.LunesDe(f);
 
     /// <summary>Días que faltan para llegar al lunes (0 si ya es lunes).</summary>
     public static int LunesOffset(DateTime f) => (8 - (int)f.DayOfWeek) % 7;

@@ -62,7 +62,7 @@ namespace EnlaceComercialPro.Modulos.Nomina.Servicios
         public static async Task<List<AsistenciaNomina.AjusteDia>> LeerAjustesAsync(SqlConnection con, IEnumerable<int> malla, DateTime? desde)
         {
             // Una base sin la tabla de ajustes no tiene ajustes que repartir.
-            if (await con.ExecuteScalarAsync<int>("SELECT CASE WHEN OBJECT_ID('dbo.asist_ajustes') IS NULL THEN 0 ELSE 1 END") != 1) return [];
+            if (!await EnlaceComercialPro.Modulos.Plataforma.Datos.EsquemaDatos.ExisteObjetoAsync(con, "dbo.asist_ajustes")) return [];
             return (await con.QueryAsync<AsistenciaNomina.AjusteDia>(
                 @"SELECT ExpedienteId, CAST(Fecha AS DATE) AS Fecha, Clase, Etiqueta FROM asist_ajustes
                   WHERE ExpedienteId IN @ids AND (@desde IS NULL OR Fecha >= @desde)",

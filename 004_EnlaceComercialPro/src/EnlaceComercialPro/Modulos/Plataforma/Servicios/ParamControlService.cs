@@ -34,7 +34,7 @@ internal static class ParamControlService
     public static async Task GuardarAsync(HttpContext ctx, IDbConnection db, string seccion, string json, string tipo,
         string clave, string preguntas, string preguntasParamKey)
     {
-        var raw = await db.QueryFirstOrDefaultAsync<string>("SELECT RegionalAutoJson FROM NominaConfig WHERE Id=1;");
+        var raw = await EnlaceComercialPro.Modulos.Nomina.Servicios.NominaReglasApply.RaModulo(db);
         JsonObject raiz;
         try { raiz = JsonNode.Parse(string.IsNullOrWhiteSpace(raw) ? "{}" : raw) as JsonObject ?? new JsonObject(); }
         catch (JsonException) { raiz = new JsonObject(); }
