@@ -14,6 +14,7 @@ using System.Text.RegularExpressions;
 using Dapper;
 using EnlaceComercialPro.Modulos.Asistencia.Datos;
 using EnlaceComercialPro.Modulos.Asistencia.Modelos;
+using EnlaceComercialPro.Modulos.Asistencia.Servicios;
 using EnlaceComercialPro.Modulos.Personal.Servicios;
 using EnlaceComercialPro.Modulos.Plataforma.Datos;
 using Microsoft.Data.SqlClient;
@@ -120,12 +121,8 @@ public partial class AsistenciaController
         }
 
         /// <summary>Empleados activos del centro con su departamento, turno y fecha de ingreso.</summary>
-        public static async Task<List<EmpDepto>> EmpleadosPorDeptoAsync(IDbConnection db, int centroId, IDbTransaction? tx = null) =>
-            (await db.QueryAsync<EmpDepto>(
-                @"SELECT e.Id, e.NombreCompleto AS Nombre, e.Codigo, d.Nombre AS Departamento, e.TurnoId, e.IngresoFecha AS FechaIngreso
-                  FROM ECP_EmpleadoExpediente e LEFT JOIN ECP_DepartamentoTrabajo d ON d.Id = e.DepartamentoId
-                  WHERE e.CentroTrabajoId = @c AND e.Estatus = 'ACTIVO'",
-                new { c = centroId }, tx)).ToList();
+        public static Task<List<EmpDepto>> EmpleadosPorDeptoAsync(IDbConnection db, int centroId, IDbTransaction? tx = null)
+            => AsistenciaPermisos.EmpleadosDeCentro(db, centroId, tx);
 
         /// <summary>Asistencia de hoy cerrada en algún centro (el mismo aviso que pasa la asignación masiva).</summary>
         public static Task<bool> SoloNuevosAsync(IDbConnection db) => NominaEdicionService.EsNominaCerradaExactaAsync(db, 0);

@@ -1,6 +1,6 @@
 /*
  * Readers of a work centre for the attendance screens, written from their callers
- * (AsistenciaController.48): the centre's name and its active employees with department and shift.
+ * (AsistenciaController.48, .13): the centre's name and its active employees with department, shift and hire date.
  */
 using System.Data;
 using Dapper;
@@ -18,10 +18,10 @@ public static class AsistenciaPermisos
     public static Task<string?> EmpArea(IDbConnection db, int centroId, string permiso) =>
         PersonalDatos.NombreCentroAsync(db, centroId);
 
-    public static async Task<List<EmpDepto>> EmpleadosDeCentro(IDbConnection db, int centroId) =>
+    public static async Task<List<EmpDepto>> EmpleadosDeCentro(IDbConnection db, int centroId, IDbTransaction? tx = null) =>
         (await db.QueryAsync<EmpDepto>(
-            @"SELECT e.Id, e.NombreCompleto AS Nombre, e.Codigo, d.Nombre AS Departamento, e.TurnoId
+            @"SELECT e.Id, e.NombreCompleto AS Nombre, e.Codigo, d.Nombre AS Departamento, e.TurnoId, e.IngresoFecha AS FechaIngreso
               FROM ECP_EmpleadoExpediente e LEFT JOIN ECP_DepartamentoTrabajo d ON d.Id = e.DepartamentoId
               WHERE e.CentroTrabajoId = @c AND e.Estatus = 'ACTIVO' ORDER BY e.NombreCompleto",
-            new { c = centroId })).ToList();
+            new { c = centroId }, tx)).ToList();
 }
