@@ -82,6 +82,7 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Servicios
     /// <summary>Nómina opcional del empleado para los movimientos de ciclo.</summary>
     public static class VacacionesStore
     {
+        /// <summary>Compile-only: the employee's payroll opt-in store is not in the source (none opted in).</summary>
         public static Task<bool> NominaOptInEmpleadoAsync(SqlConnection con, SqlTransaction tx, int empId)
             => Task.FromResult(false);
 
