@@ -1,3 +1,4 @@
+using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Http;
 using Microsoft.AspNetCore.Mvc.ApplicationParts;
 using Microsoft.AspNetCore.Mvc.Controllers;
@@ -31,5 +32,20 @@ public class ContenedorTests
                 .Select(b => $"{g.Key}: {a.DisplayName} | {b.DisplayName}")))
             .ToList();
         Assert.True(repetidas.Count == 0, string.Join(Environment.NewLine, repetidas));
+    }
+
+    [Fact]
+    public async Task CadaPoliticaQueNombraUnaRuta_EstaRegistrada()
+    {
+        var servicios = PortalHost.Instancia.Fabrica.Services;
+        var proveedor = servicios.GetRequiredService<IAuthorizationPolicyProvider>();
+        var nombres = servicios.GetServices<EndpointDataSource>().SelectMany(d => d.Endpoints)
+            .SelectMany(e => e.Metadata.OfType<IAuthorizeData>()).Select(a => a.Policy).OfType<string>().Distinct();
+
+        var faltan = new List<string>();
+        foreach (var nombre in nombres)
+            if (await proveedor.GetPolicyAsync(nombre) == null) faltan.Add(nombre);
+
+        Assert.True(faltan.Count == 0, string.Join(", ", faltan));
     }
 }

@@ -112,6 +112,18 @@ public class VistasTests
         }
     }
 
+    [Fact]
+    public async Task PaginaDeProductos_SeDibujaConSuScript()
+    {
+        using var scope = PortalHost.Instancia.Fabrica.Services.CreateScope();
+        var sp = scope.ServiceProvider;
+        var vista = sp.GetRequiredService<IRazorViewEngine>().GetView(null, "/Modulos/Inventarios/Views/Productos.cshtml", isMainPage: true);
+
+        var html = await Dibujar(sp, vista.View, null);
+
+        Assert.Contains("src=\"\" nonce=\"n0nce\"", html);
+    }
+
     [Theory]
     [InlineData("SeguridadPanel", "Monitoreo", "/Views/SeguridadPanel/Monitoreo.cshtml")]
     [InlineData("Plantillas", "Index", "/Views/Plantillas/Index.cshtml")]

@@ -69,6 +69,8 @@ public static class Arranque
     {
         RegistroMvcPortal.AgregarMvc(services, null!);
         services.AddRazorPages();
+        // HttpContext.Session (ContraRecibo, ProductosSDK) keeps its values in memory.
+        services.AddDistributedMemoryCache().AddSession();
         SeguridadPortalRegistro.AgregarLimitesPeticiones(services);
     }
 
@@ -237,6 +239,7 @@ public static class Arranque
         for (var paso = 2; paso <= 6; paso++) nsg.djem(app, paso);
         app.Use((contexto, siguiente) => nsg.djeq(contexto, siguiente, 0));
         nsg.djem(app, 7);
+        app.UseSession();
         nsg.djeo(app, 0);
     }
 

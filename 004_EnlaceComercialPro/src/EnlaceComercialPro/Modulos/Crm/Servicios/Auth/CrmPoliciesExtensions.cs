@@ -2,7 +2,8 @@
  * Registers the CRM authorization policies. Every policy requires an authenticated user plus an
  * assertion built from two helpers: a role match on the principal, or a permission name found in
  * the comma-separated "Permisos" claim. A policy passes if either side matches, except
- * EditarTodos, which accepts roles only. Controllers refer to policies by the CrmPolicies
+ * EditarTodos, which accepts roles only, and the help desk and system policies, which take roles
+ * (the help desk's read and write also a user with no role claim at all). Controllers refer to policies by the CrmPolicies
  * constants, so AddCrmPolicies must be called at startup for those names to resolve.
  */
 using System.Security.Claims;
@@ -100,9 +101,38 @@ internal static class CrmPoliciesExtensions
                     || PermisoInList(ctx.User, CrmPermisos.ModuloCrm)
                     || PermisoInList(ctx.User, CrmPermisos.Administracion)));
 
-            // Policies the controllers name with no rule of their own take the rule of VerConfiguracion and of Read.
+            // Lectura HelpDesk: todos los roles CRM + usuarios sin rol Crm.* (compat legacy).
+            opt.AddPolicy(CrmPolicies.HelpDeskRead, p => p
+                .RequireAuthenticatedUser()
+                .RequireAssertion(ctx =>
+                    RolInList(ctx.User, "Admin", "SuperAdmin", "Gerente", "Soporte", "Vendedor")
+                    || NoTieneRol(ctx.User)));
+
+            // Escritura HelpDesk: Soporte y superiores (Crear/Editar tickets).
+            opt.AddPolicy(CrmPolicies.HelpDeskWrite, p => p
+                .RequireAuthenticatedUser()
+                .RequireAssertion(ctx =>
+                    RolInList(ctx.User, "Admin", "SuperAdmin", "Gerente", "Soporte")
+                    || NoTieneRol(ctx.User)));
+
+            // Administración HelpDesk (ajustes priority/status, perfiles, promociones): Admin/Gerente.
+            opt.AddPolicy(CrmPolicies.HelpDeskAdmin, p => p
+                .RequireAuthenticatedUser()
+                .RequireAssertion(ctx =>
+                    RolInList(ctx.User, "Admin", "SuperAdmin", "Gerente")));
+
+            // Sistema/Admin: identidad, permisos, tienda, empresa, usuarios. Solo Admin/SuperAdmin.
+            opt.AddPolicy(CrmPolicies.SistemaAdmin, p => p
+                .RequireAuthenticatedUser()
+                .RequireAssertion(ctx =>
+                    RolInList(ctx.User, "Admin", "SuperAdmin")));
+
+            // Policies the controllers name with no rule of their own take the rule of VerConfiguracion, of Read
+            // and of the help desk's read and write.
             opt.AddPolicy(CrmPolicies.ConfiguracionRead, opt.GetPolicy(CrmPolicies.VerConfiguracion)!);
             opt.AddPolicy(CrmPolicies.ClientesLorlerel, opt.GetPolicy(CrmPolicies.Read)!);
+            opt.AddPolicy(CrmPolicies.LicenciasRead, opt.GetPolicy(CrmPolicies.HelpDeskRead)!);
+            opt.AddPolicy(CrmPolicies.LicenciasWrite, opt.GetPolicy(CrmPolicies.HelpDeskWrite)!);
         });
 
         // Returning the collection lets this call be chained with other service registrations.
@@ -121,6 +151,9 @@ internal static class CrmPoliciesExtensions
         }
         return false;
     }
+
+    /// <summary>True si el usuario no tiene ningún claim de rol — modo legacy.</summary>
+    private static bool NoTieneRol(ClaimsPrincipal user) => !user.FindAll(ClaimTypes.Role).Any();
 
     /// <summary>
     /// Only the first "Permisos" claim is read, so permissions held in a second claim of that type
