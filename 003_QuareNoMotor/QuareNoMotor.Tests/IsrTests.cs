@@ -42,13 +42,28 @@ public class IsrTests
         // Sin ingreso no hay ISR ni subsidio aplicado.
         Assert.Equal(new ResultadoIsr(0m, 0m, 0m), Isr.CalcularPeriodo(0m, 15m, finMes: true));
         Assert.Equal(0m, Isr.CalcularD41(1500m, 0m));
-        // 20000 / 15 × 30.4 = 40533.33 → 5447.02 + 5613.11 × 23.52 % = 6767.22; × 15 / 30.4 = 3339.09.
-        var r = Isr.CalcularPeriodo(20000m, 15m, finMes: true);
-        Assert.Equal(3339.09m, r.Isr);
+        // 5000 / 15 × 30.4 = 10133.33 → 371.84 + 3801.27 × 10.88 % = 785.42; × 15 / 30.4 = 387.54; menos 267.83.
+        var r = Isr.CalcularPeriodo(5000m, 15m, finMes: true);
+        Assert.Equal(387.54m, r.Isr);
         Assert.Equal(267.83m, r.Subsidio);
-        Assert.Equal(0m, r.IsrNeto);
+        Assert.Equal(119.71m, r.IsrNeto);
         // Un subsidio mensual propio cambia el prorrateo: 300 / 30 × 15 = 150.
-        Assert.Equal(150m, new IsrCalculator(TablaIsr.Mensual2026(), 300m).CalcularPeriodo(20000m, 15m, true).Subsidio);
+        Assert.Equal(150m, new IsrCalculator(TablaIsr.Mensual2026(), 300m).CalcularPeriodo(5000m, 15m, true).Subsidio);
+    }
+
+    [Fact]
+    public void Subsidio_SoloHastaElTope_YSeRestaDelIsr()
+    {
+        // 40000 / 30 × 30.4 = 40533.33 → 6767.22; × 30 / 30.4 = 6678.18. Sobre el tope de 11492.67: sin subsidio.
+        Assert.Equal(new ResultadoIsr(6678.18m, 0m, 6678.18m), Isr.CalcularPeriodo(40000m, 30m, finMes: true));
+        // Semana de 10000: 10000 / 7 × 30.4 = 43428.57 → 5447.02 + 8508.35 × 23.52 % = 7448.18; × 7 / 30.4 = 1715.04.
+        Assert.Equal(new ResultadoIsr(1715.04m, 0m, 1715.04m), Isr.CalcularPeriodo(10000m, 7m, finMes: true));
+        // 6000 → 6080 → 14.32 + 5333.95 × 6.40 % = 355.69; × 30 / 30.4 = 351.01, menos 351.01 de subsidio.
+        Assert.Equal(new ResultadoIsr(351.01m, 351.01m, 0m), Isr.CalcularPeriodo(6000m, 30m, finMes: true));
+        // 11000 → 11146.67, bajo el tope: 893.63 + 18.66 × 16 % = 896.62 → 884.82, menos 535.65.
+        Assert.Equal(new ResultadoIsr(884.82m, 535.65m, 349.17m), Isr.CalcularPeriodo(11000m, 30m, finMes: true));
+        // 11400 → 11552, sobre el tope: 893.63 + 423.99 × 16 % = 961.47 → 948.82, sin subsidio.
+        Assert.Equal(new ResultadoIsr(948.82m, 0m, 948.82m), Isr.CalcularPeriodo(11400m, 30m, finMes: true));
     }
 
     [Fact]

@@ -1,9 +1,9 @@
 /*
  * Computes income tax withheld for a pay period. It scales the period's taxable amount to a month
  * with the 30.4 factor, applies the injected TablaIsr tariff, and scales the tax back to the
- * period's days. CalcularPeriodo builds on CalcularD41 and, for month-end periods, adds a subsidy
- * prorated from the monthly amount over 30 days. Instance state is set once in the constructor and
- * only read afterwards.
+ * period's days. CalcularPeriodo builds on CalcularD41 and, for month-end periods whose monthly
+ * income is within the cap, subtracts a subsidy prorated from the monthly amount over 30 days.
+ * Instance state is set once in the constructor and only read afterwards.
  */
 namespace QuareNo.Motor.Fiscal;
 
@@ -17,10 +17,9 @@ namespace QuareNo.Motor.Fiscal;
 ///   <item><c>D23 = D21 × Factor</c> (ISR mensualizado).</item>
 ///   <item><c>D31 = tabla.Calcular(D23)</c> (ISR mensual financiero).</item>
 ///   <item><c>D41 = D31 × DiasPeriodo / Factor</c> (ISR del periodo sin subsidio).</item>
-///   <item><c>D43 = SubsidioMensual / 30 × DiasPeriodo</c> si <c>FinMes</c>, en otro caso 0.</item>
+///   <item><c>D43 = SubsidioMensual / 30 × DiasPeriodo</c> si <c>FinMes</c> y <c>D23 &lt;= TopeSubsidio</c>, en otro caso 0.</item>
 ///   <item><c>D46 = MIN(D41, D43)</c> (Cálculo del subsidio a aplicar).</item>
-///   <item><c>D47 = D41 + D43</c> (ISR financiero variable mensual).</item>
-///   <item><c>D49 = IF((D41-D46-D47) &lt; 0 OR Gravable &lt;= 0, 0, D41 - D46)</c>.</item>
+///   <item><c>D49 = IF(Gravable &lt;= 0, 0, D41 - D46)</c>.</item>
 /// </list>
 /// </remarks>
 public sealed class IsrCalculator
@@ -62,21 +61,21 @@ public sealed class IsrCalculator
     }
 
     /// <summary>
-    /// Calcula el bloque completo del ISR con sus partidas D41/D43/D46/D47/D49.
+    /// Calcula el bloque completo del ISR con sus partidas D41/D43/D46/D49.
     /// </summary>
     public ResultadoIsr CalcularPeriodo(decimal gravablePeriodo, decimal diasPeriodo, bool finMes)
     {
         decimal d41 = CalcularD41(gravablePeriodo, diasPeriodo);
         // With the default 535.65 and 15 days, this is 17.855 × 15 = 267.825, rounded to 267.83;
-        // periods that do not end a month get none.
-        decimal d43 = finMes && diasPeriodo > 0m
+        // periods that do not end a month, or whose income brought to a month (D23) is above the
+        // cap, get none.
+        decimal d43 = finMes && diasPeriodo > 0m && gravablePeriodo / diasPeriodo * Factor <= topeSubsidio
             ? Round2((subsidioMensual / 30m) * diasPeriodo)
             : 0m;
         // The applied subsidy never exceeds the tax: with a tax of 200 and 267.83 available, 200
         // is applied.
         decimal d46 = Math.Min(d41, d43);
-        decimal d47 = d41 + d43;
-        decimal d49 = (d41 - d46 - d47) < 0m || gravablePeriodo <= 0m
+        decimal d49 = gravablePeriodo <= 0m
             ? 0m
             : Round2(d41 - d46);
 
