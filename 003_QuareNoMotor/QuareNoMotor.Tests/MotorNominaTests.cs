@@ -38,6 +38,23 @@ public class MotorNominaTests
     }
 
     [Fact]
+    public void Subsidio_NoSaleDelPagoDelTrabajador()
+    {
+        // Semana de 315.04 diarios (6 + 1 séptimo = 2205.28) que cierra el mes: 315.04 × 30.4 = 9577.22 →
+        // 371.84 + 3245.16 × 10.88 % = 724.91; × 7 / 30.4 = ISR 166.92; subsidio 535.65 / 30 × 7 = 124.99.
+        var isr = new IsrCalculator(TablaIsr.Mensual2026()).CalcularPeriodo(2205.28m, 7m, finMes: true);
+        var r = new MotorNomina().CalcularRecibo(Semana with
+        {
+            SueldoDiario = 315.04m, DiasPago = 6m, Isr = isr.Isr, Subsidio = isr.Subsidio, Infonavit = null, AhorroInformativo = 0m,
+        });
+        Assert.Equal((166.92m, -124.99m), (Linea(r, "D", Conceptos.D2_Isr), Linea(r, "D", Conceptos.P14_Subsidio)));
+        // Neto: 2205.28 − 53.76 IMSS − (166.92 − 124.99) = 2109.59.
+        Assert.Equal(2109.59m, r.Neto);
+        // El simulador toma por ISR el mismo 41.93.
+        Assert.Equal(41.93m, new SimuladorAjustes(new IsrCalculator(TablaIsr.Mensual2026())).Aplicar(2205.28m, 7m, true, r.Neto, 0m, 0m, 0m).IsrDeducAntes);
+    }
+
+    [Fact]
     public void Infonavit_LegadoPorcentaje_YCesantiaPorFecha()
     {
         // Sin crédito, el % literal: 600 × 7 / 60 = 70. Con fecha, la cesantía sale de la tabla 2023-02 (3.024 %).

@@ -1,8 +1,8 @@
 /*
  * Builds one employee's pay receipt from a ContextoCalculo in a single pass. It adds base pay,
- * worker IMSS contributions, the caller's precomputed ISR and subsidy, then at most one Infonavit
- * line, optional savings and the employer contributions. Net is computed and added last. The two
- * calculators are created once per engine and reused on every call.
+ * worker IMSS contributions, the caller's precomputed ISR and subsidy (negated), then at most one
+ * Infonavit line, optional savings and the employer contributions. Net is computed and added last.
+ * The two calculators are created once per engine and reused on every call.
  */
 using QuareNo.Motor.Fiscal;
 using QuareNo.Motor.Modelo;
@@ -59,7 +59,9 @@ public sealed class MotorNomina
         recibo.Deduccion((int)ConceptoCfdi.ISR, Conceptos.D2_Isr, c.Isr, tipoSat: true);
 
         // ── Subsidio ──
-        recibo.Deduccion(32, Conceptos.P14_Subsidio, c.Subsidio, tipoSat: true);
+        // The ISR line is the gross tax; the applied subsidy goes in as a negative deduction, so
+        // net loses only ISR less subsidy: 166.92 − 124.99 = 41.93.
+        recibo.Deduccion(32, Conceptos.P14_Subsidio, -c.Subsidio, tipoSat: true);
 
         // ── Infonavit ──
         if (c.Infonavit is { } cred)

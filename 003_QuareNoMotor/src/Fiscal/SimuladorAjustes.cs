@@ -41,9 +41,9 @@ public sealed class SimuladorAjustes
         var antes = isr.CalcularPeriodo(gravableActual, diasPeriodo, finMes);
         var despues = isr.CalcularPeriodo(gravableDespues, diasPeriodo, finMes);
 
-        // Tax is the rounded sum of Isr and Subsidio as CalcularPeriodo returns them.
-        decimal netoIsrAntes = R(antes.Isr + antes.Subsidio);
-        decimal netoIsrDespues = R(despues.Isr + despues.Subsidio);
+        // Tax is Isr less the applied Subsidio as CalcularPeriodo returns them.
+        decimal netoIsrAntes = R(antes.Isr - antes.Subsidio);
+        decimal netoIsrDespues = R(despues.Isr - despues.Subsidio);
         decimal deltaIsr = R(netoIsrDespues - netoIsrAntes);
 
         // ΔNeto = ΔPercepción − ΔDeducción − ΔISR. El ISN se proyecta sobre la ΔGravable.

@@ -1,7 +1,7 @@
 /*
  * Holds the immutable inputs for one receipt calculation. Fields marked required must be set when
- * the record is created. ISR and subsidy arrive already computed, and the engine copies them onto
- * the receipt unchanged.
+ * the record is created. ISR (gross) and the applied subsidy arrive already computed; the engine
+ * copies the ISR onto the receipt and posts the subsidy negated, as a deduction that lowers it.
  */
 using QuareNo.Motor.Fiscal;
 
