@@ -60,6 +60,14 @@ public class FiniquitoTests
     }
 
     [Fact]
+    public void Vacaciones_TablaLft()
+    {
+        Assert.Equal(new[] { 12m, 14m, 20m, 22m }, new[] { 1, 2, 5, 10 }.Select(FiniquitoCalculator.DiasVacacionesLft));
+        // 2 años cumplidos y 364 días del tercero: 16 × 364 / 365 = 15.96, más los 14 del segundo año.
+        Assert.Equal((15.96m, 29.96m), (FiniquitoCalculator.VacacionesProporcionalesLft(Ingreso, Baja), FiniquitoCalculator.VacacionesDevengadasLft(Ingreso, Baja)));
+    }
+
+    [Fact]
     public void BajaAntesDelIngreso_YNetoNegativo()
     {
         var r = Calc.Calcular(300m, 0m, Baja, Ingreso, false, 15m, 0m, 0m, otrosDescuentos: 100m);

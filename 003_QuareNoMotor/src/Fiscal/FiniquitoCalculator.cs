@@ -398,9 +398,10 @@ public sealed class FiniquitoCalculator
     }
 
     /// <summary>
-    /// Days equal years plus one, never below 1; e.g. 0 gives 1 and 4 gives 5.
+    /// Days of the LFT table (<see cref="VacacionesLft.Dias"/>): 12, 14, 20 and 22 for 1, 2, 5
+    /// and 10 years.
     /// </summary>
-    public static decimal DiasVacacionesLft(int aniosCompletos) => Math.Max(1, aniosCompletos + 1);
+    public static decimal DiasVacacionesLft(int aniosCompletos) => VacacionesLft.Dias(aniosCompletos);
 
     public static decimal VacacionesProporcionalesLft(DateTime fechaIngreso, DateTime fechaFiniquito)
     {
@@ -409,7 +410,8 @@ public sealed class FiniquitoCalculator
         DateTime inicio = fechaIngreso.AddYears(años);
         decimal diasExtra = Math.Clamp((decimal)(fechaFiniquito - inicio).TotalDays, 0m, 365m);
         // The entitlement of the year in progress is prorated over the days since the last
-        // anniversary. Example: 2 full years and 100 days gives 3 + 1 = 4 days × 100/365 = 1.10.
+        // anniversary. Example: 2 full years and 100 days gives the third year's 16 days ×
+        // 100/365 = 4.38.
         return Math.Round(DiasVacacionesLft(años + 1) * diasExtra / 365m, 2, MidpointRounding.AwayFromZero);
     }
 
@@ -418,7 +420,7 @@ public sealed class FiniquitoCalculator
         if (fechaFiniquito < fechaIngreso) return 0m;
         int años = modTiempos.DatediffY(fechaIngreso, fechaFiniquito);
         // A full year's quota is added only after at least one anniversary. With 2 years and 100
-        // days: 3 + 1.10 = 4.10.
+        // days: 14 + 4.38 = 18.38.
         decimal cuotaCompleta = años >= 1 ? DiasVacacionesLft(años) : 0m;
         decimal proporcional = VacacionesProporcionalesLft(fechaIngreso, fechaFiniquito);
         return Math.Round(cuotaCompleta + proporcional, 2, MidpointRounding.AwayFromZero);
