@@ -9,9 +9,9 @@ public class MotorPrenominaTests
     private static readonly IsrCalculator Isr = new(TablaIsr.Mensual2026());
     private static readonly DateTime Domingo = new(2026, 3, 8);
 
-    private static QuareNo.Motor.Modelo.Recibo Semana(decimal faltas, decimal gravadoExtra) =>
+    private static QuareNo.Motor.Modelo.Recibo Semana(decimal faltas, decimal gravadoExtra, decimal cuotaInfonavit = 0m) =>
         MotorPrenomina.CalcularRecibo(Isr, TasasImss.LssReforma(DateOnly.FromDateTime(Domingo)), Domingo, 117.31m, 0.005m,
-            400m, 418.63m, 5m - faltas, 2, 7m, faltas, 0m, gravadoExtra, null);
+            400m, 418.63m, 5m - faltas, 2, 7m, faltas, 0m, gravadoExtra, cuotaInfonavit);
 
     [Fact]
     public void UnaSemana_PagaSueldoYSeptimosYRetieneElIsrDeSuBase()
@@ -29,6 +29,15 @@ public class MotorPrenominaTests
         Assert.Equal(1600m, Semana(1m, 0m).Conceptos.Single(c => c.Tipo == "P" && c.Numero == 1).Importe);
         decimal IsrDe(QuareNo.Motor.Modelo.Recibo r) => r.Conceptos.Single(c => c.Tipo == "D" && c.Numero == (int)QuareNo.Motor.Modelo.ConceptoCfdi.ISR).Importe;
         Assert.True(IsrDe(Semana(0m, 500m)) > IsrDe(Semana(0m, 0m)));
+    }
+
+    [Fact]
+    public void LaCuotaFijaInfonavitDelEmpleadoSeDescuentaPorLosDiasCotizados()
+    {
+        // Cuota 1200: 1200 × 2 / 60 × 7 días = 280, que baja el neto en lo mismo.
+        var r = Semana(0m, 0m, 1200m);
+        Assert.Equal(280m, r.Conceptos.Single(c => c.Tipo == "D" && c.Numero == (int)QuareNo.Motor.Modelo.ConceptoCfdi.InfonavitCuotaFija).Importe);
+        Assert.Equal(Semana(0m, 0m).Neto - 280m, r.Neto);
     }
 }
 

@@ -2,10 +2,11 @@
  * The bodies MotorPrenomina.cs declares and no piece supplies, written from their callers
  * (ImportFitController: CalcularAsync returns employees, employees with incidents, earnings and
  * net, plus the pending list). A period is loaded through MotorPrenominaDatos, the concept
- * catalogue through PrenominaDatos and the fiscal tables through 003's EcpFiscalLoader; each
- * employee's receipt is computed by 003's MotorNomina (ISR by IsrCalculator, IMSS, Infonavit)
- * and written to nomina.CalcDet in one transaction. The statement that reads the period's
- * employees and the one that keeps their salaries are not in the source (MotorPrenominaSql).
+ * catalogue through PrenominaDatos, the fixed-fee Infonavit credits through MotorPrenominaDatos and
+ * the fiscal tables through 003's EcpFiscalLoader; each employee's receipt is computed by 003's
+ * MotorNomina (ISR by IsrCalculator, IMSS, Infonavit) and written to nomina.CalcDet in one
+ * transaction. The statement that reads the period's employees and the one that keeps their
+ * salaries are not in the source (MotorPrenominaSql).
  */
 using Dapper;
 using EnlaceComercialPro.Modulos.Nomina.Datos;
@@ -57,11 +58,12 @@ public sealed partial class MotorPrenomina
 
     /// <summary>
     /// Recibo de un empleado por 003: sueldo de los días pagados y séptimos, IMSS obrero y patronal,
-    /// ISR/subsidio de la base gravable del periodo e Infonavit si hay crédito.
+    /// ISR/subsidio de la base gravable del periodo e Infonavit si el empleado tiene crédito de
+    /// cuota fija.
     /// </summary>
     internal static Recibo CalcularRecibo(IsrCalculator isr, TasasImss tasas, DateTime fin, decimal uma, decimal primaRiesgo,
         decimal sd, decimal sbc, decimal diasPagados, int septimos, decimal diasCotizados, decimal faltas, decimal incapacidades,
-        decimal percepcionesGravadas, CreditoInfonavit? infonavit)
+        decimal percepcionesGravadas, decimal cuotaInfonavit)
     {
         decimal gravable = Math.Round(sd * diasPagados, 2) + Math.Round(sd * septimos, 2) + percepcionesGravadas;
         // The monthly subsidy adjustment applies on the period that closes the month.
@@ -79,7 +81,7 @@ public sealed partial class MotorPrenomina
             PrimaRiesgo = primaRiesgo,
             TasasImss = tasas,
             TasaIsn = 0m,
-            Infonavit = infonavit,
+            Infonavit = cuotaInfonavit > 0m ? new CreditoInfonavit(ModoInfonavit.CuotaFija, cuotaInfonavit, diasCotizados) : null,
             FechaPeriodo = DateOnly.FromDateTime(fin),
             Isr = isrPeriodo.Isr,
             Subsidio = isrPeriodo.Subsidio,
@@ -89,6 +91,7 @@ public sealed partial class MotorPrenomina
     private sealed partial class CalculoPeriodo
     {
         private decimal _primaRiesgo;
+        private readonly Dictionary<int, decimal> _cuotaInfonavit = new();
 
         internal partial async Task<bool> CargarAsync()
         {
@@ -129,6 +132,8 @@ public sealed partial class MotorPrenomina
             _tasas = TasasImss.LssReforma(DateOnly.FromDateTime(_fechaFin));
             _imss = new ImssCalculator();
             _infonavit = new InfonavitCalculator();
+            foreach (var (idEmpleado, cuota) in await MotorPrenominaDatos.CreditosCuotaFijaAsync(_db, _fechaFin))
+                _cuotaInfonavit[idEmpleado] = (decimal)cuota;
             var (aguinaldo, vacaciones, prima) = NominaSbc.DiasPrestacionesPorAntiguedad(1);
             _factorIntegracion = NominaSbc.FactorIntegracion(aguinaldo, vacaciones, prima);
             // IMSS minimum risk premium (RIMSS art. 72) when the company has none.
@@ -221,7 +226,7 @@ public sealed partial class MotorPrenomina
                     ? HorasExtraCalculator.Calcular(inc, sd, HorasJornada, smg, _uma, Math.Max(1m, naturales / DiasSemana))
                     : default;
                 var recibo = CalcularRecibo(_isr, _tasas, _fechaFin, _uma, _primaRiesgo, sd, sbc, diasPagados, septimos,
-                    naturales, faltas, 0m, he.Gravado, null);
+                    naturales, faltas, 0m, he.Gravado, _cuotaInfonavit.GetValueOrDefault(id));
                 if (he.Total > 0m)
                     recibo.Conceptos.Add(new ConceptoCalculado("P", 4, "Horas extra", he.Total, true));
 
