@@ -171,7 +171,7 @@ namespace WELROFEN.XEngineNETWrapper
         {
             // Every call to Cell(row, column) re-resolves the same cell, so the order of the style
             // assignments below does not matter among themselves.
-            worksheet.Cell(row, column).Value = value;
+            worksheet.Cell(row, column).Value = this.GetCellValue(System.Convert.ToString(value));
             worksheet.Cell(row, column).Style.Font.Bold = isBold;
             // A false flag does not keep an existing border here. It sets that edge to None,
             // wiping any border an earlier range or an earlier Cell entry for the same position
@@ -214,6 +214,21 @@ namespace WELROFEN.XEngineNETWrapper
             {
                 worksheet.Cell(row, column).Style.Alignment.Horizontal = (ClosedXML.Excel.XLAlignmentHorizontalValues)horizontalAlignment.Value;
             }
+        }
+
+        /// <summary>
+        /// Reads a number, a time, a date or true/false out of the text, as ClosedXML 0.95 did when a cell was given
+        /// text; later versions keep text as text.
+        /// </summary>
+        /// <param name="text">Value as the definition gives it.</param>
+        /// <returns>The cell value.</returns>
+        private ClosedXML.Excel.XLCellValue GetCellValue(string text)
+        {
+            if (double.TryParse(text, System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture, out double number)) return number;
+            if (System.TimeSpan.TryParse(text, out System.TimeSpan time)) return time;
+            if (System.DateTime.TryParse(text, out System.DateTime date)) return date;
+            if (bool.TryParse(text, out bool flag)) return flag;
+            return text;
         }
 
         /// <summary>
