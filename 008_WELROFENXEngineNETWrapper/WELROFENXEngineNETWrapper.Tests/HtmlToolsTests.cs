@@ -43,6 +43,21 @@ namespace WELROFEN.XEngineNETWrapper.Tests
         }
 
         [Fact]
+        public void ConvertHtmlToPdf_DrawsSpanishAccentsAndTheEuroSign()
+        {
+            using (var files = new TestFiles())
+            {
+                var input = files.Write("recibo.html", "<html><body><p>Papelería Núñez, 1,234.50 €</p></body></html>");
+                var output = Path.Combine(files.Folder, "recibo.pdf");
+
+                Assert.True(new HtmlTools().ConvertHtmlToPdf(input, output, out var error), error);
+
+                using (var pdf = PdfDocument.Open(output))
+                    Assert.Contains("Papelería Núñez, 1,234.50 €", pdf.GetPage(1).Text);
+            }
+        }
+
+        [Fact]
         public void ConvertHtmlToPdf_MissingConverterReportsError()
         {
             var ok = new HtmlTools().ConvertHtmlToPdf("/no/existe/wkhtmltopdf", "in.html", "out.pdf", out var error);

@@ -1,5 +1,7 @@
 // Stand-in for WebSupergoo.ABCpdf9.Doc (commercial, not served). It lays out the text of an HTML page
-// (no styles, no images) on Letter pages through PdfPig; the HTML engine setting has no effect here.
+// (no styles, no images) on Letter pages through PdfPig; the HTML engine setting has no effect here. The text is
+// drawn in DejaVu Sans (Debian's fonts-dejavu-core), which holds the accents and the euro sign of Spanish texts;
+// where that file is missing, in Helvetica, which holds neither.
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -37,6 +39,7 @@ namespace WebSupergoo.ABCpdf9
     public class Doc : IDisposable
     {
         private const double FontSize = 10, LineHeight = 12, PageWidth = 612, PageHeight = 792;
+        private const string FontFile = "/usr/share/fonts/truetype/dejavu/DejaVuSans.ttf";
         private readonly List<List<string>> _pages = new List<List<string>>();
         private readonly Dictionary<int, Queue<string>> _chains = new Dictionary<int, Queue<string>>();
 
@@ -79,7 +82,7 @@ namespace WebSupergoo.ABCpdf9
         public void Save(string path)
         {
             var builder = new PdfDocumentBuilder();
-            var font = builder.AddStandard14Font(Standard14Font.Helvetica);
+            var font = File.Exists(FontFile) ? builder.AddTrueTypeFont(File.ReadAllBytes(FontFile)) : builder.AddStandard14Font(Standard14Font.Helvetica);
             foreach (var lines in _pages)
             {
                 var page = builder.AddPage(PageSize.Letter);
@@ -112,7 +115,8 @@ namespace WebSupergoo.ABCpdf9
 
         private IEnumerable<string> Wrap(string text)
         {
-            var perLine = Math.Max(1, (int)((Rect.Right - Rect.Left) / (FontSize * 0.5)));
+            // Glyphs of DejaVu Sans average a little over half the font size across.
+            var perLine = Math.Max(1, (int)((Rect.Right - Rect.Left) / (FontSize * 0.6)));
             foreach (var raw in text.Split('\n').Select(l => Regex.Replace(l, @"\s+", " ").Trim()).Where(l => l.Length > 0))
             {
                 var line = raw;
