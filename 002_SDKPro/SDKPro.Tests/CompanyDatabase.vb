@@ -27,7 +27,15 @@ Public Class CompanyDatabase
             "CREATE TABLE orgCustomer (CustomerID INTEGER PRIMARY KEY AUTOINCREMENT, OwnedBusinessEntityID INTEGER, BusinessEntityID INTEGER, CustomerTypeID INTEGER, CurrencyID INTEGER, TaxTypeID INTEGER, CreditLimit DOUBLE, SalesUp BOOLEAN, CreatedBy INTEGER, CreatedOn DATETIME, DeletedOn DATETIME)",
             "CREATE TABLE engParameter ([Key] TEXT, [Value] TEXT)",
             "INSERT INTO engParameter VALUES ('CurrencyID', '1'), ('CountryID', '412'), ('LanguageID', '3')",
-            "CREATE TABLE docDocument (DocumentID INTEGER PRIMARY KEY AUTOINCREMENT, AltID INTEGER, AltSystem TEXT, SubTotal DOUBLE, TotalTax DOUBLE, TotalRetention DOUBLE, Total DOUBLE, DeletedOn DATETIME)",
+            "CREATE TABLE docDocument (DocumentID INTEGER PRIMARY KEY AUTOINCREMENT, AltID INTEGER, AltSystem TEXT, ModuleID INTEGER, DocumentTypeID INTEGER, DocRecipientID INTEGER, OwnedBusinessEntityID INTEGER, BusinessEntityID INTEGER, CurrencyID INTEGER, DepotID INTEGER, FolioPrefix TEXT, Folio TEXT, SubTotal DOUBLE, TotalTax DOUBLE, TotalRetention DOUBLE, Total DOUBLE, DeletedOn DATETIME)",
+            "CREATE TABLE docDocumentCFD (DocumentID INTEGER, Anexo20Ver TEXT, FormaPago TEXT, MetodoPago TEXT)",
+            "CREATE TABLE engModule (ModuleID INTEGER PRIMARY KEY)",
+            "CREATE TABLE engModuleParameter (ModuleID INTEGER, ParameterKey TEXT, [Value] TEXT)",
+            "CREATE TABLE vwLBSDocumentMainParameters (ModuleID INTEGER, DocumentTypeID INTEGER, DocRecipient INTEGER, StockAffectation INTEGER)",
+            "CREATE TABLE engDocumentFolio (DocumentFolioID INTEGER PRIMARY KEY AUTOINCREMENT, OwnedBusinessEntityID INTEGER, ModuleID INTEGER, DepotID INTEGER, Serie TEXT, DocNumberFrom INTEGER, DocNumberTo INTEGER)",
+            "CREATE TABLE engRefCurrency (CurrencyID INTEGER PRIMARY KEY, DeletedOn DATETIME)",
+            "CREATE TABLE orgWOpen (BusinessEntityID INTEGER, URL TEXT, WOpenUser TEXT, WOpenPassword TEXT, PeriodSync INTEGER)",
+            "CREATE TABLE engDramelinTransaction (TransactionID INTEGER PRIMARY KEY AUTOINCREMENT, ModuleID INTEGER, SyncronizedDate DATETIME, CreatedOn DATETIME, IsSyncronizing BOOLEAN)",
             "CREATE TABLE orgCloudAccounting (CloudAccountingID INTEGER PRIMARY KEY AUTOINCREMENT, BusinessEntityID INTEGER, IdToken TEXT, IdTokenExpiresIn INTEGER, RefreshToken TEXT, RefreshTokenExpiresIn INTEGER, CreatedOn DATETIME, InstanceId TEXT, CompanyId TEXT, IsActive BOOLEAN)",
             "CREATE TABLE engRefCombo (ComboID INTEGER PRIMARY KEY AUTOINCREMENT, CboGroupName TEXT, ItemData DOUBLE, ItemValue TEXT, CboOrder DOUBLE, UserEditable BOOLEAN, Custom1 TEXT, Custom2 TEXT, CreatedOn DATETIME, CreatedBy INTEGER, DeletedOn DATETIME)",
             "CREATE TABLE engEventLog (EventLogID INTEGER PRIMARY KEY AUTOINCREMENT, SourceProcessName TEXT, EventID INTEGER, EventDate DATETIME, EventTypeID INTEGER, EventDescription TEXT)",
@@ -36,11 +44,32 @@ Public Class CompanyDatabase
         Next
     End Sub
 
+    ''' <summary>
+    ''' Writes this database's DB.ini and, beside the SDK, the SDKPro.dll.config that names it (read by
+    ''' the SDK's sessions) and lists it for the Wopen sync (read through the configuration system).
+    ''' Dispose deletes both. The tests run one at a time (xunit.runner.json), as the config and the registry are shared.
+    ''' </summary>
+    Public Sub WriteConfig()
+        IO.File.WriteAllLines(Ini, {"[RecentDatasources]", "DS1=1", "[DB1]", "DBEngine=1", "DataSource=" & File, "InitialCatalog=", "User=", "Password="})
+        IO.File.WriteAllText(Config, "<configuration><configSections>" &
+            "<section name=""SDKProDbIniStartUp"" type=""" & GetType(Configuration.IgnoreSection).AssemblyQualifiedName & """/>" &
+            "<section name=""wopenConfigurations"" type=""" & GetType(DormeZa.WopenConfiguration.RegisterWopenConfigurationSection).AssemblyQualifiedName & """/>" &
+            "</configSections><SDKProDbIniStartUp fileName=""" & Ini & """/>" &
+            "<wopenConfigurations><databases><database dataSource=""empresa"" connString=""" & ConnectionString & """/></databases></wopenConfigurations></configuration>")
+    End Sub
+
+    Private ReadOnly Property Ini As String = Path.ChangeExtension(File, ".ini")
+    Private ReadOnly Property Config As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SDKPro.dll.config")
+
     Public Function Scalar(sql As String) As Object
         Return Db.ExecuteScalar(sql)
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        If IO.File.Exists(Ini) Then
+            IO.File.Delete(Config)
+            IO.File.Delete(Ini)
+        End If
         IO.File.Delete(File)
     End Sub
 End Class

@@ -16,6 +16,25 @@ Public Class DocumentTests
     End Sub
 
     <Fact>
+    Public Sub TwoDocumentsInARowOfAModuleWithMandatoryFoliosGetConsecutiveFolios()
+        Using db As New CompanyDatabase(), sdk As New clsMain(db.ConnectionString)
+            db.Db.ExecuteNonQuery("INSERT INTO engModule VALUES (201); INSERT INTO engRefCurrency (CurrencyID) VALUES (1);
+                INSERT INTO engRefCombo (CboGroupName, ItemData) VALUES ('DocumentType', 2), ('DocRecipient', 1);
+                INSERT INTO vwLBSDocumentMainParameters VALUES (201, 2, 1, 0); INSERT INTO engModuleParameter VALUES (201, 'FolioMandatory', '1');
+                INSERT INTO engDocumentFolio (OwnedBusinessEntityID, ModuleID, DepotID, DocNumberFrom) VALUES (1, 201, 0, 1);
+                INSERT INTO engParameter VALUES ('CFDIAnexo20', '4.0')")
+            Dim folios As New List(Of String)
+            For Each n In {1, 2}
+                Dim id As Long
+                Assert.True(sdk.CrearDocumento(New Models.Pro.Document With {.ModuleID = 201, .BusinessEntityID = 1}, id))
+                folios.Add(CStr(db.Scalar("SELECT Folio FROM docDocument WHERE DocumentID = " & id)))
+            Next
+
+            Assert.Equal({"1", "2"}, folios)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ADocumentSubclassKeepsItsTypeAndRecipient()
         Dim orden As New OrdenCompra With {.DocumentTypeID = 1, .DocRecipientID = 1}
 
