@@ -24,4 +24,24 @@ Public Class PostingTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub StampingFromTheConfigSessionReachesTheLicenceHelperOfTheRegistryFolderWhichRefuses()
+        Using db As New CompanyDatabase(), erp = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\\Computación en Acción, SA CV\\LORLEREL I COMERCIAL SP")
+            Dim before = erp.GetValue("DirectorioBase")
+            erp.SetValue("DirectorioBase", AppDomain.CurrentDomain.BaseDirectory.TrimEnd(IO.Path.DirectorySeparatorChar))
+            db.WriteConfig()
+            Try
+                Using sdk As New clsMain()
+                    Dim errors As New List(Of String)
+                    AddHandler sdk.eError, Sub(ex) errors.Add(ex.Message)
+
+                    Assert.False(sdk.TimbrarDocumentos("10", "clave-csd"))
+                    Assert.Equal("Ocurrio un error al generar el token: 'Sin licencia: no se emite token de timbrado para el RFC EMP010101AB1'", errors.Single())
+                End Using
+            Finally
+                If before Is Nothing Then erp.DeleteValue("DirectorioBase") Else erp.SetValue("DirectorioBase", before)
+            End Try
+        End Using
+    End Sub
+
 End Class

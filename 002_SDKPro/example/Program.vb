@@ -1,7 +1,8 @@
 ' Does the host's part for 002 and 005: opens an SDK session from the SDK's own settings (SDKPro.dll.config
 ' beside SDKPro.dll, naming a DB.ini), lists the owned companies and looks up a customer through SDKPro, and adds
 ' and finds it through SDKProPremium's facade. With --demo, or when no SDKPro.dll.config exists, it first writes a small
-' company file (SQLite, opened as the ERP's Access file), its DB.ini and SDKPro.dll.config here.
+' company file (SQLite, opened as the ERP's Access file), its DB.ini and SDKPro.dll.config here, and sets the ERP's folder
+' (the registry value DirectorioBase) to this one.
 Module Program
     Sub Main(args As String())
         Dim dir = AppDomain.CurrentDomain.BaseDirectory
@@ -38,10 +39,17 @@ Module Program
             "CREATE TABLE orgCustomer (CustomerID INTEGER PRIMARY KEY AUTOINCREMENT, OwnedBusinessEntityID INTEGER, BusinessEntityID INTEGER, CustomerTypeID INTEGER, CurrencyID INTEGER, TaxTypeID INTEGER, CreditLimit DOUBLE, SalesUp BOOLEAN, CreatedBy INTEGER, CreatedOn DATETIME, DeletedOn DATETIME)",
             "CREATE TABLE orgSupplier (SupplierID INTEGER PRIMARY KEY AUTOINCREMENT, BusinessEntityID INTEGER)",
             "CREATE TABLE engParameter ([Key] TEXT, [Value] TEXT)",
+            "CREATE TABLE engEventLog (EventLogID INTEGER PRIMARY KEY AUTOINCREMENT, SourceProcessName TEXT, EventID INTEGER, EventDate DATETIME, EventTypeID INTEGER, EventDescription TEXT)",
             "INSERT INTO engParameter VALUES ('CurrencyID', '1'), ('CountryID', '412'), ('LanguageID', '3')"}
             db.ExecuteNonQuery(statement)
         Next
         IO.File.WriteAllLines(ini, {"[RecentDatasources]", "DS1=1", "[DB1]", "DBEngine=1", "DataSource=" & file, "InitialCatalog=", "User=", "Password="})
-        IO.File.WriteAllText(Path.Combine(dir, "SDKPro.dll.config"), "<configuration><SDKProDbIniStartUp fileName=""" & ini & """/></configuration>")
+        IO.File.WriteAllText(Path.Combine(dir, "SDKPro.dll.config"), "<configuration><configSections><section name=""SDKProDbIniStartUp"" " &
+            "type=""System.Configuration.IgnoreSection, System.Configuration, Version=4.0.0.0, Culture=neutral, PublicKeyToken=b03f5f7f11d50a3a""/>" &
+            "</configSections><SDKProDbIniStartUp fileName=""" & ini & """/></configuration>")
+        ' The ERP's folder, where the SDK finds its licence helper SDKPro.CommonRA.exe (under Mono HKLM is the file store /etc/mono/registry).
+        Using erp = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\Computación en Acción, SA CV\LORLEREL I COMERCIAL SP")
+            erp.SetValue("DirectorioBase", dir.TrimEnd(Path.DirectorySeparatorChar))
+        End Using
     End Sub
 End Module

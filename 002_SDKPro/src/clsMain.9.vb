@@ -192,12 +192,13 @@ Partial Public Class clsMain
     objRK = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(sKeyData)
     Dim objValue As Object = Nothing
     If objRK IsNot Nothing Then objValue = objRK.GetValue("DirectorioBase")
-    ' The config file takes precedence, and the registry is only a fallback. ApplicationPath is
-    ' set only on that fallback. The function returns "" when neither source supplies a path.
+    ' ApplicationPath, the folder of the licence helper, is the registry's in either case. For
+    ' DB.ini the config file takes precedence, and the registry is only a fallback. The function
+    ' returns "" when neither source supplies a path.
+    If Not objValue Is Nothing Then Me.ApplicationPath = objValue.ToString()
     If Not (ObtenerIniFromConfig(iniFile)) Then
       If Not objValue Is Nothing Then
-        Me.ApplicationPath = objValue.ToString()
-        iniFile = objValue.ToString() + "\DB.ini"
+        iniFile = System.IO.Path.Combine(objValue.ToString(), "DB.ini")
       End If
 
     End If

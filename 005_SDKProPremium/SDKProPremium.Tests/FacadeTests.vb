@@ -14,8 +14,17 @@ Public Class FacadeTests
 
     <Fact>
     Public Sub New_WithoutDbIni_PassesTheSdkFailureOn()
-        Dim ex = Assert.ThrowsAny(Of Exception)(Function() New clsMain())
-        Assert.Equal("No se encontró el archivo db.ini de Comercial SP", ex.Message)
+        ' Nor is there an ERP folder in the registry (002's example sets one) while the session opens.
+        Using erp = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\\Computación en Acción, SA CV\\LORLEREL I COMERCIAL SP")
+            Dim folder = erp.GetValue("DirectorioBase")
+            erp.DeleteValue("DirectorioBase", False)
+            Try
+                Dim ex = Assert.ThrowsAny(Of Exception)(Function() New clsMain())
+                Assert.Equal("No se encontró el archivo db.ini de Comercial SP", ex.Message)
+            Finally
+                If folder IsNot Nothing Then erp.SetValue("DirectorioBase", folder)
+            End Try
+        End Using
     End Sub
 
     <Fact>
