@@ -3,16 +3,17 @@ Imports System.IO
 ''' <summary>
 ''' A company database in a file, opened as the ERP's file (Access) engine; off Windows the
 ''' Konnector stand-in opens it with SQLite. It holds the tables the tests touch, with one owned
-''' company (ID 1).
+''' company (ID 1). The 002 example writes its demo company with it, in a file of its own.
 ''' </summary>
 Public Class CompanyDatabase
     Implements IDisposable
 
-    Public ReadOnly Property File As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".mdb")
+    Public ReadOnly Property File As String
     Public ReadOnly Property ConnectionString As String
     Public ReadOnly Property Db As ORM.Konnector
 
-    Public Sub New()
+    Public Sub New(Optional fileName As String = Nothing)
+        File = If(fileName, Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".mdb"))
         IO.File.WriteAllBytes(File, New Byte() {})
         ConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & File
         Db = New ORM.Konnector(New ORM.Connections.DBAccessConnection With {.ConnectionString = ConnectionString})
@@ -24,6 +25,7 @@ Public Class CompanyDatabase
             "INSERT INTO orgBusinessEntityMainInfo (BusinessEntityID, OfficialNumber) VALUES (1, 'EMP010101AB1')",
             "CREATE TABLE orgBusinessEntityCFD (BusinessEntityID INTEGER, CSDPassword TEXT)",
             "INSERT INTO orgBusinessEntityCFD VALUES (1, 'clave-csd')",
+            "CREATE TABLE orgSupplier (SupplierID INTEGER PRIMARY KEY AUTOINCREMENT, BusinessEntityID INTEGER)",
             "CREATE TABLE orgCustomer (CustomerID INTEGER PRIMARY KEY AUTOINCREMENT, OwnedBusinessEntityID INTEGER, BusinessEntityID INTEGER, CustomerTypeID INTEGER, CurrencyID INTEGER, TaxTypeID INTEGER, CreditLimit DOUBLE, SalesUp BOOLEAN, CreatedBy INTEGER, CreatedOn DATETIME, DeletedOn DATETIME)",
             "CREATE TABLE engParameter ([Key] TEXT, [Value] TEXT)",
             "INSERT INTO engParameter VALUES ('CurrencyID', '1'), ('CountryID', '412'), ('LanguageID', '3')",
@@ -58,7 +60,11 @@ Public Class CompanyDatabase
             "<wopenConfigurations><databases><database dataSource=""empresa"" connString=""" & ConnectionString & """/></databases></wopenConfigurations></configuration>")
     End Sub
 
-    Private ReadOnly Property Ini As String = Path.ChangeExtension(File, ".ini")
+    Private ReadOnly Property Ini As String
+        Get
+            Return Path.ChangeExtension(File, ".ini")
+        End Get
+    End Property
     Private ReadOnly Property Config As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SDKPro.dll.config")
 
     Public Function Scalar(sql As String) As Object
