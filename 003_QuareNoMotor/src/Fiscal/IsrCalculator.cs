@@ -54,11 +54,14 @@ public sealed class IsrCalculator
 
         // For example, 1500 taxable over 15 days is 100 a day, or 3040 a month, and the tariff is
         // applied to that figure.
-        decimal d23 = (gravablePeriodo / diasPeriodo) * Factor;
+        decimal d23 = Mensualizado(gravablePeriodo, diasPeriodo);
         // The monthly tax is scaled by days over 30.4 and rounded to cents away from zero, so a
         // 15-day period gets 15/30.4 of the tariff result.
         return Round2((tarifa.Calcular(d23) * diasPeriodo) / Factor);
     }
+
+    /// <summary>D23: el gravable del periodo llevado a un mes (diario × Factor).</summary>
+    private static decimal Mensualizado(decimal gravablePeriodo, decimal diasPeriodo) => (gravablePeriodo / diasPeriodo) * Factor;
 
     /// <summary>
     /// Calcula el bloque completo del ISR con sus partidas D41/D43/D46/D49.
@@ -69,7 +72,7 @@ public sealed class IsrCalculator
         // With the default 535.65 and 15 days, this is 17.855 × 15 = 267.825, rounded to 267.83;
         // periods that do not end a month, or whose income brought to a month (D23) is above the
         // cap, get none.
-        decimal d43 = finMes && diasPeriodo > 0m && gravablePeriodo / diasPeriodo * Factor <= topeSubsidio
+        decimal d43 = finMes && diasPeriodo > 0m && Mensualizado(gravablePeriodo, diasPeriodo) <= topeSubsidio
             ? Round2((subsidioMensual / 30m) * diasPeriodo)
             : 0m;
         // The applied subsidy never exceeds the tax: with a tax of 200 and 267.83 available, 200
