@@ -3,8 +3,9 @@
  * assertion built from two helpers: a role match on the principal, or a permission name found in
  * the comma-separated "Permisos" claim. A policy passes if either side matches, except
  * EditarTodos, which accepts roles only, and the help desk and system policies, which take roles
- * (the help desk's read and write also a user with no role claim at all). Controllers refer to policies by the CrmPolicies
- * constants, so AddCrmPolicies must be called at startup for those names to resolve.
+ * (the help desk's read and write also a user with no role claim at all). Controllers refer to
+ * policies by the CrmPolicies constants, so AddCrmPolicies must be called at startup for those
+ * names to resolve.
  */
 using System.Security.Claims;
 using Microsoft.AspNetCore.Authorization;
