@@ -44,7 +44,7 @@ public sealed class EcpFiscalLoader
         if (id is null) return 0m;
 
         using var cmd = cn.CreateCommand();
-        cmd.CommandText = "SELECT Cantidad FROM dbo.EcpVigenciaCreditoEmpleo WHERE IdEcpVigenciaCreditoEmpleo = @id;";
+        cmd.CommandText = "SELECT Cantidad FROM dbo.EcpVigenciaCreditoEmpleo WHERE IdEcpVigenciaTiempo = @id;";
         cmd.Parameters.AddWithValue("@id", id.Value);
         var v = cmd.ExecuteScalar();
         return v == null || v == DBNull.Value ? 0m : Convert.ToDecimal(v);
@@ -60,7 +60,7 @@ public sealed class EcpFiscalLoader
         if (id is null) return null;
 
         using var cmd = cn.CreateCommand();
-        cmd.CommandText = "SELECT TopeVal FROM dbo.EcpVigenciaCreditoEmpleo WHERE IdEcpVigenciaCreditoEmpleo = @id;";
+        cmd.CommandText = "SELECT TopeVal FROM dbo.EcpVigenciaCreditoEmpleo WHERE IdEcpVigenciaTiempo = @id;";
         cmd.Parameters.AddWithValue("@id", id.Value);
         var v = cmd.ExecuteScalar();
         return v == null || v == DBNull.Value ? null : Convert.ToDecimal(v);
