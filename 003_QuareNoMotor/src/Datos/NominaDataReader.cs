@@ -92,9 +92,9 @@ public sealed class SqlNominaDataReader : INominaDataReader
             // its own code's column and 0 to the other two.
             cmd.CommandText =
                 @"SELECT
-                    SUM(CASE WHEN cp.codigo_concepto = 'DIAS_COT' THEN ne.importe ELSE 0 END),
-                    SUM(CASE WHEN cp.codigo_concepto = 'DIAS_AUS' THEN ne.importe ELSE 0 END),
-                    SUM(CASE WHEN cp.codigo_concepto = 'DIAS_INC' THEN ne.importe ELSE 0 END)
+                    ISNULL(SUM(CASE WHEN cp.codigo_concepto = 'DIAS_COT' THEN ne.importe ELSE 0 END), 0),
+                    ISNULL(SUM(CASE WHEN cp.codigo_concepto = 'DIAS_AUS' THEN ne.importe ELSE 0 END), 0),
+                    ISNULL(SUM(CASE WHEN cp.codigo_concepto = 'DIAS_INC' THEN ne.importe ELSE 0 END), 0)
                   FROM NominaEncabezado ne
                   JOIN ConceptosPercepcion cp ON cp.idConceptoPercepcion = ne.idConceptoPercepcion AND cp.idProducto = 2
                  WHERE ne.idEmpleado = @IdEmpleado AND ne.idPeriodo = @IdPeriodo";
