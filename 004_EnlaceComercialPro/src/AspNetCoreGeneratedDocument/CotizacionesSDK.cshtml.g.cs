@@ -241,7 +241,7 @@ DefineSection("Scripts", async() => {
                 <td class=""text-end fw-bold"">$${fmt(p.total ?? p.Total)}</td>
                 <td class=""text-center"">${estatusBadge(p)}</td>
                 <td class=""text-center"">
-                    <button class=""btn btn-sm btn-outline-primary"" onclick=""verDetalle(${p.documentID ?? p.DocumentID}, '${escapeHtml(p.docFolio || p.DocFolio || '')}')"" title=""Detalle""><i class=""bi bi-eye""></i></button>
+                    <button class=""btn btn-sm btn-outline-primary"" onclick=""verDetalle(${p.documentID ?? p.DocumentID}, ${escapeHtml(JSON.stringify(String(p.docFolio || p.DocFolio || '')))})"" title=""Detalle""><i class=""bi bi-eye""></i></button>
                     <a class=""btn btn-sm btn-outline-danger"" href=""/api/cotizaciones-sdk/pdf/${p.documentID ?? p.DocumentID}"" target=""_blank"" title=""Imprimir PDF""><i class=""bi bi-file-earmark-pdf""></i></a>
                 </td>
             </tr>
