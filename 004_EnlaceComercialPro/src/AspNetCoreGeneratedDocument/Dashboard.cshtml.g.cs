@@ -143,6 +143,7 @@ namespace AspNetCoreGeneratedDocument
         function getCsrf() { var t = document.querySelector('input[name=""__RequestVerificationToken""]'); return t ? t.value : ''; }
         function money(n) { return new Intl.NumberFormat('es-MX',{style:'currency',currency:'MXN',maximumFractionDigits:0}).format(n||0); }
         function fmtFecha(s) { try { return new Date(s).toLocaleDateString('es-MX',{day:'2-digit',month:'short'}); } catch { return s; } }
+        function esc(s) { return String(s == null ? '' : s).replace(/&/g,'&amp;').replace(/</g,'&lt;').replace(/>/g,'&gt;').replace(/""/g,'&quot;').replace(/'/g,'&#39;'); }
 
         // Charts instances (para destruirlos al refrescar).
         var chartPipeline = null, chartTickets = null, chartTiempoEtapa = null;
@@ -205,7 +206,7 @@ namespace AspNetCoreGeneratedDocument
             cont.innerHTML = d.rows.map(r => {
                 const pct = Math.round((r.cantidad/max)*100);
                 return `<div class=""funnel-row"">
-                    <span class=""small"" style=""min-width:130px"">${r.etapa}</span>
+                    <span class=""small"" style=""min-width:130px"">${esc(r.etapa)}</span>
                     <div class=""funnel-bar"" style=""width:${pct}%""><span>${r.cantidad}</span></div>
                     <span class=""funnel-tasa"">${r.tasaConversion}%</span>
                 </div>`;
