@@ -124,6 +124,22 @@ public class VistasTests
         Assert.Contains("src=\"\" nonce=\"n0nce\"", html);
     }
 
+    [Fact]
+    public async Task DetalleDeLicencia_DejaElTokenFueraDeSuScript()
+    {
+        using var scope = PortalHost.Instancia.Fabrica.Services.CreateScope();
+        var sp = scope.ServiceProvider;
+        var vista = sp.GetRequiredService<IRazorViewEngine>().GetView(null, "/Views/Crm/Licencias/Detalle.cshtml", isMainPage: true);
+        var licencia = new EnlaceComercialPro.Modulos.Soporte.Modelos.Licencia { IdLicencia = 7, Producto = "Nómina", EmpresaRazon = "Ruiz & Hijos" };
+
+        var html = await Dibujar(sp, vista.View, licencia);
+
+        var inicio = html.IndexOf("const ID_LIC = 7;", StringComparison.Ordinal);
+        Assert.True(inicio >= 0);
+        Assert.DoesNotContain("<input", html[inicio..html.IndexOf("</script>", inicio, StringComparison.Ordinal)]);
+        Assert.Contains("name=\"__RequestVerificationToken\"", html[inicio..]);
+    }
+
     [Theory]
     [InlineData("SeguridadPanel", "Monitoreo", "/Views/SeguridadPanel/Monitoreo.cshtml")]
     [InlineData("Plantillas", "Index", "/Views/Plantillas/Index.cshtml")]

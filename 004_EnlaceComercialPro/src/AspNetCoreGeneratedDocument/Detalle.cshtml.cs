@@ -317,6 +317,7 @@ namespace AspNetCoreGeneratedDocument
                 // table.
                 WriteLiteral(@";
         function getCsrf() { var t = document.querySelector('input[name=""__RequestVerificationToken""]'); return t ? t.value : ''; }
+        function escHtml(s) { return String(s).replace(/&/g,'&amp;').replace(/</g,'&lt;').replace(/>/g,'&gt;').replace(/""/g,'&quot;').replace(/'/g,'&#39;'); }
 
         async function cargarMovimientos() {
             const cont = document.getElementById('movimientosContenedor');
@@ -340,10 +341,10 @@ namespace AspNetCoreGeneratedDocument
                 for (const m of d.movimientos) {
                     h += `<tr>
                         <td class=""ps-3 small"">${new Date(m.fecha).toLocaleString('es-MX')}</td>
-                        <td><span class=""mov-tipo mov-${m.tipo}"">${m.tipo}</span></td>
+                        <td><span class=""mov-tipo mov-${escHtml(m.tipo||'')}"">${escHtml(m.tipo||'')}</span></td>
                         <td class=""small"">${(m.valorAnterior||'').replace(/</g,'&lt;')}${m.valorNuevo ? ' <i class=""bi bi-arrow-right text-muted""></i> '+m.valorNuevo.replace(/</g,'&lt;') : ''}</td>
                         <td class=""small"">${(m.descripcion||'').replace(/</g,'&lt;')}</td>
-                        <td class=""pe-3 small"">${m.usuario||'—'}</td>
+                        <td class=""pe-3 small"">${escHtml(m.usuario||'—')}</td>
                     </tr>`;
                 }
                 h += '</tbody></table>';
@@ -393,12 +394,13 @@ namespace AspNetCoreGeneratedDocument
             } catch (e) { alert('Error: ' + e.message); }
         }
 
-        ");
+    </script>
+");
 #nullable restore
                 Write(Html.AntiForgeryToken());
 
 #nullable disable
-                WriteLiteral("\n    </script>\n");
+                WriteLiteral("\n");
             }
             );
         }
