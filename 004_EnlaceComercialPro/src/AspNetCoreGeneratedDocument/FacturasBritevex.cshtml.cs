@@ -452,7 +452,7 @@ namespace AspNetCoreGeneratedDocument
           .btn-ley-type {
             border: none;
             background-color: #585858;
-            color: #585858;
+            color: #fff;
             cursor: pointer;
             transition: background-color 0.2s ease, color 0.2s ease, box-shadow 0.2s ease;
           }
