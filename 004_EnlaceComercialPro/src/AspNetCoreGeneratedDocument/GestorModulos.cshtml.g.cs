@@ -255,7 +255,14 @@ namespace AspNetCoreGeneratedDocument
         };
 
         window.guardarFamiliaCompleta = async function(famKey, parentClave, parentName) {
-            await guardarConfigModulo(parentClave, false);
+            try {
+                var parentActivoEl = document.getElementById('active-' + parentClave);
+                await fetch('/api/configuracion/modulos-config', {
+                    method: 'POST',
+                    headers: { 'Content-Type': 'application/json' },
+                    body: JSON.stringify({ Clave: parentClave, Nombre: parentName, Activo: parentActivoEl ? parentActivoEl.checked : false, RequierePin: false })
+                });
+            } catch (e) { }
 
             var childSwitches = document.querySelectorAll('.child-switch-' + famKey);
             var tareas = Array.from(childSwitches).map(function(cb) {
