@@ -465,6 +465,7 @@ using EnlaceSuite.Shared;
             } catch(e) {
                 if (typeof mostrarToast === 'function') mostrarToast(""No se pudo cargar: "" + e.message, ""danger"");
                 if (lblActual) lblActual.innerText = ""Error de Lectura"";
+                archivoCargado = null;
             }
         };
 
