@@ -382,6 +382,10 @@ namespace AspNetCoreGeneratedDocument
             exportarExcel();
         }
 
+        function escHtml(v) {
+            return String(v).replace(/[&<>"']/g, c => ({ '&': '&amp;', '<': '&lt;', '>': '&gt;', '"': '&quot;', "'": '&#39;' }[c]));
+        }
+
         function renderizar(datos) {
             const tbody = document.getElementById('tbodyPrecios');
             const empty = document.getElementById('emptyState');
@@ -397,11 +401,11 @@ namespace AspNetCoreGeneratedDocument
             table.classList.remove('d-none');
 
             tbody.innerHTML = datos.map(p => {
-                const id    = p.Codigo || p.codigo;
-                const desc  = p.Descripcion || p.descripcion;
-                const fam   = p.Familia || p.familia || '-';
-                const freq  = p.Frecuencia || p.frecuencia || 0;
-                const imp   = p.Impuestos || p.impuestos || '-';
+                const id    = escHtml(p.Codigo || p.codigo);
+                const desc  = escHtml(p.Descripcion || p.descripcion);
+                const fam   = escHtml(p.Familia || p.familia || '-');
+                const freq  = escHtml(p.Frecuencia || p.frecuencia || 0);
+                const imp   = escHtml(p.Impuestos || p.impuestos || '-');
                 const price = (p.PrecioSinImpuesto || p.precioSinImpuesto || 0)
                                 .toLocaleString('es-MX', { minimumFractionDigits: 2 });
                                 
@@ -418,7 +422,7 @@ namespace AspNetCoreGeneratedDocument
                             });
                         } else { tooltipText += "Escalas no definidas"; }
                     } catch(e){}
-                    badgeHtml = `<span class="badge-mayoreo no-print" title="${tooltipText}">🛍️ Mayoreo</span>`;
+                    badgeHtml = `<span class="badge-mayoreo no-print" title="${escHtml(tooltipText)}">🛍️ Mayoreo</span>`;
                 }
 
                 return `<tr>
