@@ -691,7 +691,7 @@ AddHtmlAttributeValue("", 1642, cspNonce, 1642, 9, false);
             });
         },
         toggleDoc: function (btn) {
-            var tl = btn.closest('.relative.pl-6');
+            var tl = btn.closest('.min-w-0.flex-1');
             if (!tl) return;
             var content = tl.querySelector('[data-state]');
             if (content.classList.contains('hidden')) {
