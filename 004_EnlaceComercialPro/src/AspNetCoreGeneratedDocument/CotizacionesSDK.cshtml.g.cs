@@ -197,7 +197,7 @@ DefineSection("Scripts", async() => {
     }
 
     async function cargarCotizaciones(p) {
-        if (typeof p === 'number') pagActual = p;
+        pagActual = (typeof p === 'number') ? p : 1;
         const tbody = document.getElementById('tbodyCotizaciones');
         tbody.innerHTML = '<tr><td colspan=""10"" class=""text-center text-muted py-4""><div class=""spinner-bo");
                 WriteLiteral(@"rder spinner-border-sm me-2""></div>Cargando...</td></tr>';
