@@ -179,6 +179,7 @@ namespace AspNetCoreGeneratedDocument
             document.getElementById(""prodVentaNegativo"").checked = ventaNegativo === 1;
             
             const familiaSelect = document.getElementById(""prodFamilia"");
+            familiaSelect.value = ""0"";
             if (familia) {
                 Array.from(familiaSelect.options).forEach(opt => {
                     if (opt.tex");
