@@ -543,7 +543,7 @@ WriteLiteral(@"n-title { font-size: 0.75rem; font-weight: 700; color: #64748b; l
         // The link opens in a new tab. rel="noopener" keeps the opened page from reaching this one
         // through window.opener.
         BeginWriteAttribute("href", " href=\"", 22761, "\"", 22788, 1);
-        WriteAttributeValue("", 22768, t.LinkSoporteRemoto, 22768, 20, false);
+        WriteAttributeValue("", 22768, HrefSeguro(t.LinkSoporteRemoto), 22768, 20, false);
         EndWriteAttribute();
 
         WriteLiteral(" target=\"_blank\" rel=\"noopener\"><i class=\"bi bi-display me-1\"></i>Conectar</a></dd>\n");
@@ -1401,6 +1401,13 @@ WriteLiteral(@"n-title { font-size: 0.75rem; font-weight: 700; color: #64748b; l
 
         }
         );
+    }
+    // Only absolute links whose scheme cannot run script are kept; anything else becomes "#".
+    private static string HrefSeguro(string url)
+    {
+        if (!global::System.Uri.TryCreate(url, global::System.UriKind.Absolute, out var u)) return "#";
+        var s = u.Scheme;
+        return s == "javascript" || s == "vbscript" || s == "data" ? "#" : url;
     }
     [global::Microsoft.AspNetCore.Mvc.Razor.Internal.RazorInjectAttribute]
     public global::Microsoft.AspNetCore.Mvc.ViewFeatures.IModelExpressionProvider ModelExpressionProvider { get; private set; } = default!;
