@@ -242,14 +242,15 @@ namespace AspNetCoreGeneratedDocument
                 var res = await fetch('/api/configuracion/backup-settings');
                 if (res.ok) {
                     var data = await res.json();
+                    var primeraCarga = !window._empresasCargadas;
                     var chk = document.getElementById('chkBackupEnabled');
-                    if (chk) chk.checked = data.enabled;
+                    if (chk && primeraCarga) chk.checked = data.enabled;
                     var txtTime = document.getElementById('txtBackupTime');
-                    if (txtTime) txtTime.value = data.time;
+                    if (txtTime && primeraCarga) txtTime.value = data.time;
                     var txtPath = document.getElementById('txtBackupPath');
-                    if (txtPath) txtPath.value = data.path;
+                    if (txtPath && primeraCarga) txtPath.value = data.path;
                     var txtRet = document.getElementById('txtBackupRetention');
-                    if (txtRet) txtRet.value = data.retention || 4;
+                    if (txtRet && primeraCarga) txtRet.value = data.retention || 4;
 
                     var badge = document.getElementById('badgeBackupStatus');
                     if (badge) {
@@ -400,6 +401,7 @@ namespace AspNetCoreGeneratedDocument
         }, 10000);
     }
 
+    window._empresasCargadas = false;
     if (document.readyState === 'loading') {
         document.addEventListener('DOMContentLoaded', function() { cargarBackupSettings(); cargarBackupHistory(); cargarBackupFiles(); });
     } else {
