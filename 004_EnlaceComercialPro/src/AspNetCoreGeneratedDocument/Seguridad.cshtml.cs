@@ -414,7 +414,7 @@ DefineSection("Scripts", async() => {
                 if (!data || !data.success) return;
                 const abs = data.absoluteUrl || data.relativeUrl;
                 const rel = data.relativeUrl || data.absoluteUrl;
-                const newWindow = window.open(abs, '_blank', 'noopener');
+                const newWindow = window.open(abs, '_blank');
                 if (newWindow) { try { newWindow.opener = null; } catch (_) { } }
                 setTimeout(() => {
                     if (!newWindow) {
@@ -459,7 +459,7 @@ DefineSection("Scripts", async() => {
                     </div>`;
             }).join('');
             sdkContainer.innerHTML = sdkHtml + `
-                                    < div class=""col-12 col-sm-6 col-md-4 col-lg-3 d-flex"" >
+                                    <div class=""col-12 col-sm-6 col-md-4 col-lg-3 d-flex"">
                                         <div class=""product-card card border-0 shadow-sm text-center rounded-3 p-3 mb-4 flex-fill"">
                                             <div class=""product-image-wrap d-flex align-items-center justify-content-center"">
                                                 <a class=""file-icon d-flex align-items-center justify-content-center""
@@ -538,9 +538,9 @@ DefineSection("Scripts", async() => {
             });
 
 
-            container.querySelectorAll('button.btn-sdk').forEach(btn => {
+            document.querySelectorAll('#sdkContainer button.btn-sdk').forEach(btn => {
     btn.addEventListener('click', async (ev) => {
-        const item = sdkList[Array.from(container.querySelectorAll('button.btn-sdk')).indexOf(btn)];
+        const item = sdkList[Array.from(document.querySelectorAll('#sdkContainer button.btn-sdk')).indexOf(btn)];
         if (!item) return;
         const sdkUrl = '/archivos/' + (item.apiKey.replace(/\s+/g, '_') + '.gz');
         pendingDownload = { url: sdkUrl, title: item.displayName };
