@@ -182,7 +182,7 @@ namespace AspNetCoreGeneratedDocument
     }
 
     async function cargarVentas(p) {
-        if (typeof p === 'number') pagActual = p;
+        pagActual = (typeof p === 'number') ? p : 1;
         const tbody = document.getElementById('tbodyVentas');
         tbody.innerHTML = '<tr><td colspan=""11"" class=""text-center text-muted py-4""><div class=""spinner-bor");
                 WriteLiteral(@"der spinner-border-sm me-2""></div>Cargando...</td></tr>';
@@ -227,7 +227,7 @@ namespace AspNetCoreGeneratedDocument
                 <td class=""text-end fw-bold"">$${fmt(p.total ?? p.Total)}</td>
                 <td class=""text-center"">${estatusBadge(p)}</td>
                 <td class=""text-center"">
-                    <button class=""btn btn-sm btn-outline-primary"" onclick=""verDetalle(${p.documentID ?? p.DocumentID}, '${escapeHtml(p.docFolio || p.DocFolio || '')}')"" title=""Detalle""><i class=""bi bi-eye""></i></button>
+                    <button class=""btn btn-sm btn-outline-primary"" onclick=""verDetalle(${p.documentID ?? p.DocumentID}, ${escapeHtml(JSON.stringify(String(p.docFolio || p.DocFolio || '')))})"" title=""Detalle""><i class=""bi bi-eye""></i></button>
                     <a class=""btn btn-sm btn-outline-danger"" href=""/api/ventas-sdk/pdf/${p.documentID ?? p.DocumentID}"" target=""_blank"" title=""Imprimir PDF""><i class=""bi bi-file-earmark-pdf""></i></a>
                 </td>
             </tr>
