@@ -631,7 +631,7 @@ document.addEventListener('DOMContentLoaded', function () {
         document.getElementById('tpDesc').value = t.descripcion || '';
         document.getElementById('tpTipo').value = t.tipoPoliza;
         document.getElementById('tpNivel').value = t.nivelSoporte || '';
-        document.getElementById('tpHoras').value = t.horasIncluidas || '';
+        document.getElementById('tpHoras').value = t.horasIncluidas == null ? '' : t.horasIncluidas;
         document.getElementById('tpTarifa').value = t.tarifaMensual || '';
         document.getElementById('tpHoraExtra').value = t.tarifaHoraExtra || '';
         document.getElementById('tpSla').value = t.slaHorasRespuesta || '';
