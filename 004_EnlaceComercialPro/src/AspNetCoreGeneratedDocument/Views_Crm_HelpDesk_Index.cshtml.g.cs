@@ -195,7 +195,9 @@ namespace AspNetCoreGeneratedDocument
         p.addEventListener('click', function () {
             document.querySelectorAll('[data-estado-pill]').forEach(x => x.classList.remove('active'));
             this.classList.add('active');
-            document.getElementById('fEstado').value = this.dataset.estadoPill;
+            var selEstado = document.getElementById('fEstado');
+            if (![...selEstado.options].some(o => o.value === this.dataset.estadoPill)) selEstado.add(new Option('', this.dataset.estadoPill));
+            selEstado.value = this.dataset.estadoPill;
             cargar();
         });
     });
