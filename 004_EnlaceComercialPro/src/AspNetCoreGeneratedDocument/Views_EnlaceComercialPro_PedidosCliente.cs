@@ -958,7 +958,7 @@ WriteAttributeValue("", 7400, esAdmin ? "1" : "0", 7400, 22, false);
                 data.forEach(p => {
    ");
                 WriteLiteral(@"                 const nombre = p.NombrePlanta || p.nombrePlanta;
-                    sel.innerHTML += `<option value=""${nombre}"">${nombre}</option>`;
+                    sel.innerHTML += `<option value=""${escapeHtmlClient(nombre)}"">${escapeHtmlClient(nombre)}</option>`;
                 });
             } catch (e) { console.error(""Error cargando plantas:"", e); }
         }
@@ -1167,13 +1167,13 @@ WriteAttributeValue("", 7400, esAdmin ? "1" : "0", 7400, 22, false);
                             <div class=""d-flex align-items-center"">");
                 WriteLiteral(@"
                                 ${badgeFreq}
-                                <span class=""fw-bold text-secondary me-2"" style=""font-size:0.75rem;"">${codigo}</span>
+                                <span class=""fw-bold text-secondary me-2"" style=""font-size:0.75rem;"">${escapeHtmlClient(codigo)}</span>
                                 ${precioTag}
                             </div>
-                            <div class=""text-dark fw-bold text-truncate"" style=""font-size:0.85rem;"" title=""${desc}"">${desc}</div>
+                            <div class=""text-dark fw-bold text-truncate"" style=""font-size:0.85rem;"" title=""${escapeHtmlClient(desc)}"">${escapeHtmlClient(desc)}</div>
                         </div>
                         <button class=""btn btn-sm ${estaEnCarrito ? 'btn-outline-success' : 'btn-primary'} ms-2 px-2 py-1""
-                                onclick=""agregarAlCarrito(${id}, '${codigo.replace(/'/g, ""\\'"")}', '${desc.replace(/'/g, ""\\'"")}', ${ultimoPrecio || 0})""
+                                onclick=""agregarAlCarrito(${id}, '${escapeHtmlClient(codigo.replace(/\\/g, '\\\\').replace(/'/g, ""\\'""))}', '${escapeHtmlClient(desc.replace(/\\/g, '\\\\').replace(/'/g, ""\\'""))}', ${ultimoPrecio || 0})""
                                 ${estaEnCarrito ? 'disabled' : ''}>
                             <i class=""bi ${estaEnCarrito ? 'bi-check-lg' : 'bi-plus-lg'}""></i>
                         </button>
@@ -1267,8 +1267,8 @@ WriteAttributeValue("", 7400, esAdmin ? "1" : "0", 7400, 22, false);
                                onchange=""actualizarCantidad(${i}, this.value)"">
       ");
                 WriteLiteral(@"              </td>
-                    <td class=""fw-bold text-secondary text-center align-middle"" style=""font-size:0.75rem;"">${item.codigo}</td>
-                    <td class=""text-start align-middle""><span class=""fw-bold text-dark"" style=""font-size:0.8rem;"">${item.descripcion}</span></td>
+                    <td class=""fw-bold text-secondary text-center align-middle"" style=""font-size:0.75rem;"">${escapeHtmlClient(item.codigo)}</td>
+                    <td class=""text-start align-middle""><span class=""fw-bold text-dark"" style=""font-size:0.8rem;"">${escapeHtmlClient(item.descripcion)}</span></td>
                     <td class=""text-end text-muted align-middle"" style=""font-size:0.8rem;"">
                         <div class=""input-group input-group-sm"" style=""width: 95px; margin-left: auto;"">
                             <span class=""input-group-text py-0 px-1 bg-light text-muted border-end-0"">$</span>
@@ -1601,7 +1601,7 @@ WriteAttributeValue("", 7400, esAdmin ? "1" : "0", 7400, 22, false);
                         <button class=""btn btn-sm btn-outline-info py-0 px-2 me-1"" onclick=""verTimelinePedido(${id})"" title=""Ver progreso del pedido"">
                             <i class=""bi bi-graph-up-arrow""></i>
                         </button>
-                        <button class=""btn btn-sm btn-outline-primary py-0 px-2"" onclick='repetirPedido(${JSON.stringify(JSON.stringify(detalle))})' title=""Repetir este pedido"">
+                        <button class=""btn btn-sm btn-outline-primary py-0 px-2"" onclick=""repetirPedido(${escapeHtmlClient(JSON.stringify(JSON.stringify(detalle)))})"" title=""Repetir este pedido"">
                             <i class=""bi bi-arrow-repeat""></i>
                         </button>
                     </td>
