@@ -90,7 +90,7 @@ Write(empresa.Nombre);
 #line default
 #line hidden
 #nullable disable
-            WriteLiteral("    <ul id=\"perfiles-attrs-modal\"");
+            WriteLiteral("    </ul>\r\n    <ul id=\"perfiles-attrs-modal\"");
             // Like the selection list, the profiles list starts with an empty data-clave
             // attribute.
             BeginWriteAttribute("data-clave", "\r\n               data-clave=\"", 1096, "\"", 1131, 0);
