@@ -155,14 +155,14 @@ using Microsoft.AspNetCore.Mvc.ModelBinding.Validation;
 #line hidden
 #nullable disable
             WriteLiteral("            <input type=\"hidden\"");
-            // The value attribute is built from the single dynamic part pair.Key, and its false
+            // The value attribute is built from the single dynamic part pair.Value, and its false
             // flag means Razor HTML-encodes that part as it writes it.
             BeginWriteAttribute("value", " value=\"", 7773, "\"", 7785, 1);
 #nullable restore
 #line (35,35)-(35,43) "Modulos/Plataforma/Views/Usuarios/_ModalUsuario.cshtml"
-// For the key "Origen" this part renders value="Origen", so the hidden input carries the key text
-// itself as its value.
-WriteAttributeValue("", 7780, pair.Key, 7780, 8, false);
+// For the entry {"Origen": "x"} this part renders value="x", so the hidden input carries the
+// entry's value.
+WriteAttributeValue("", 7780, pair.Value, 7780, 8, false);
 
 #line default
 #line hidden
