@@ -321,7 +321,7 @@ WriteLiteral(@"                   lineaActual = [item.str];
 
                     // REGEX PARA FORMATO PRINELIA:
                     // NA (opcional) -> Descripcion -> MXN -> Precio Unitario -> Cantidad -> Total
-                    const regexPrinelia = /^(?:NA)?\s*(.+?)\s+MXN\s+\$?([\d,]+\.\d{2})\s+(\d+)\s+\$?[\d,]+\.\d{2}/i;
+                    const regexPrinelia = /^(?:NA\s+)?(.+?)\s+MXN\s+\$?([\d,]+\.\d{2})\s+(\d+)\s+\$?[\d,]+\.\d{2}/i;
                     let match = regexPrinelia.exec(t);
                     if (match) {
                         lineasExtraidas.push({
