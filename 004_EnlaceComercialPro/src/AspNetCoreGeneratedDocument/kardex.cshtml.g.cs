@@ -273,6 +273,7 @@ namespace AspNetCoreGeneratedDocument
         if (!productoActual) return;
         const params = new URLSearchParams();
         params.set('producto', productoActual.id);
+        if (productoActual.key) params.set('clave', productoActual.key);
         const f = document.getElementById('filtroFrom').value;
         const t = document.getElementById('filtroTo').value;
         const d = document.getElementById('filtroAlmacen').value;
@@ -432,7 +433,7 @@ namespace AspNetCoreGeneratedDocument
         if (pid) {
             // Pre-cargar: buscar producto por ID via lookup
             try {
-                const r = await fetch('/api/reportes/kardex/buscar-productos?q=&max=500');
+                const r = await fetch('/api/reportes/kardex/buscar-productos?q=' + encodeURIComponent(params.get('clave') || '') + '&max=500');
                 const all = await r.json();
                 const p = all.find(x => x.productID == pid);
                 if (p) {
