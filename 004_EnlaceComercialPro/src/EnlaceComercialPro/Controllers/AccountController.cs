@@ -575,7 +575,7 @@ namespace EnlaceComercialPro.Controllers
             try
             {
                 // The first active SMTP account is used. Having none throws into the catch below
-                // and shows the same error message.
+                // and shows the same generic message.
                 var account = (await _emailService.GetAccountsAsync()).FirstOrDefault(a => a.IsActive);
                 if (account == null)
                 {
@@ -584,11 +584,11 @@ namespace EnlaceComercialPro.Controllers
                 // The token is saved before sending, so a failed send still leaves a stored token
                 // until it expires or is replaced.
                 await _emailService.SendEmailAsync(account.AccountId, email, "Recuperación de Contraseña - Enlace Comercial Pro", "", html);
-                ViewBag.Success = "El enlace mágico ha sido enviado a tu correo. Revisa tu bandeja de entrada (y la carpeta de spam).";
+                ViewBag.Warning = "Si el correo está registrado en nuestro sistema, en breve recibirás un enlace mágico.";
             }
             catch (Exception)
             {
-                ViewBag.Error = "No se pudo enviar el correo porque el sistema SMTP no está configurado. Contacta al administrador del sistema.";
+                ViewBag.Warning = "Si el correo está registrado en nuestro sistema, en breve recibirás un enlace mágico.";
             }
 
             return View();
@@ -640,6 +640,14 @@ namespace EnlaceComercialPro.Controllers
             {
                 ViewBag.Error = "El enlace mágico es inválido o ya ha expirado (duración 2 horas). Por favor, solicita uno nuevo.";
                 return View("Login");
+            }
+
+            // Same policy as ChangePassword: min 8 chars + al menos 1 letra + 1 dígito + 1 símbolo.
+            if (password.Length < 8 || !Regex.IsMatch(password, @"[A-Za-z]") || !Regex.IsMatch(password, @"\d") || !Regex.IsMatch(password, @"[^A-Za-z0-9]"))
+            {
+                ViewBag.Error = "El password debe tener al menos 8 caracteres, 1 letra, 1 numero y 1 simbolo (ej. ! @ # $ %).";
+                ViewBag.Token = token;
+                return View();
             }
 
             // Guardar el nuevo password hasheado con BCrypt y limpiar token y bloqueos
