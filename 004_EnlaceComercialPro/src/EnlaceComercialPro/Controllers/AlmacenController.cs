@@ -66,6 +66,10 @@ namespace EnlaceComercialPro.Controllers
         [HttpGet("api/traspasos")]
         public async Task<IActionResult> GetTraspasos(int sucursalId, bool comoDestino = true)
         {
+            if (sucursalId <= 0)
+                sucursalId = GetSucursalIdFromClaim();
+            else if (!await IsSucursalAutorizadaAsync(sucursalId))
+                return Forbid();
             try
             {
                 var traspasos = await _inventoryRepo.GetTraspasosAsync(sucursalId, comoDestino);
