@@ -24,10 +24,12 @@ public class LeerCfdiCompraTests
         </cfdi:Comprobante>
         """;
 
-    private static IActionResult Leer(string xml)
+    private static IActionResult Leer(string xml) => Leer(xml, CultureInfo.InvariantCulture);
+
+    private static IActionResult Leer(string xml, CultureInfo servidor)
     {
         var cultura = CultureInfo.CurrentCulture;
-        CultureInfo.CurrentCulture = CultureInfo.InvariantCulture;
+        CultureInfo.CurrentCulture = servidor;
         try
         {
             var bytes = Encoding.UTF8.GetBytes(xml.Trim());
@@ -48,6 +50,19 @@ public class LeerCfdiCompraTests
         Assert.Equal(30, compra.DiasCredito);
         var partida = Assert.Single(compra.Partidas);
         Assert.Equal(("ARZ-25", 2m, 500m), (partida.NoIdentificacion, partida.Cantidad, partida.ValorUnitario));
+    }
+
+    [Fact]
+    public void EnUnServidorConComaDecimal_LosImportesDelCfdiNoSeInflan()
+    {
+        var coma = (CultureInfo)CultureInfo.InvariantCulture.Clone();
+        coma.NumberFormat.NumberDecimalSeparator = ",";
+        coma.NumberFormat.NumberGroupSeparator = ".";
+
+        var compra = Assert.IsType<CompraDto>(Assert.IsType<OkObjectResult>(Leer(Cfdi, coma)).Value);
+
+        Assert.Equal((1000m, 1160m, 160m), (compra.Subtotal, compra.Total, compra.TotalImpuestos));
+        Assert.Equal((2m, 500m, 1000m), (compra.Partidas[0].Cantidad, compra.Partidas[0].ValorUnitario, compra.Partidas[0].Importe));
     }
 
     [Fact]

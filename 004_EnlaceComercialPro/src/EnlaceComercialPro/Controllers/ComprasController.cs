@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Globalization;
 using System.IO;
 using System.Linq;
 using System.Text.Json;
@@ -120,9 +121,9 @@ namespace EnlaceComercialPro.Controllers
                         if (match.Success) int.TryParse(match.Value, out diasCredito);
                     }
 
-                    // A failed parse leaves 0. Separators follow the server's current culture.
-                    decimal.TryParse(subTotal, out decimal subVal);
-                    decimal.TryParse(total, out decimal totalVal);
+                    // A failed parse leaves 0. Amounts are read with the invariant culture (dot as decimal separator).
+                    decimal.TryParse(subTotal, NumberStyles.Number, CultureInfo.InvariantCulture, out decimal subVal);
+                    decimal.TryParse(total, NumberStyles.Number, CultureInfo.InvariantCulture, out decimal totalVal);
                     // A failed parse leaves DateTime.MinValue, which is sent as a null
                     // FechaFactura.
                     DateTime.TryParse(fecha, out DateTime fechaVal);
@@ -133,8 +134,8 @@ namespace EnlaceComercialPro.Controllers
                     {
                         // Missing attributes count as 0. Withheld taxes are added to transferred
                         // ones: 160 and 10 give 170.
-                        decimal.TryParse(impuestos.Attribute("TotalImpuestosTrasladados")?.Value ?? "0", out decimal tras);
-                        decimal.TryParse(impuestos.Attribute("TotalImpuestosRetenidos")?.Value ?? "0", out decimal reten);
+                        decimal.TryParse(impuestos.Attribute("TotalImpuestosTrasladados")?.Value ?? "0", NumberStyles.Number, CultureInfo.InvariantCulture, out decimal tras);
+                        decimal.TryParse(impuestos.Attribute("TotalImpuestosRetenidos")?.Value ?? "0", NumberStyles.Number, CultureInfo.InvariantCulture, out decimal reten);
                         impuestosVal = tras + reten;
                     }
 
@@ -146,9 +147,9 @@ namespace EnlaceComercialPro.Controllers
                         // Line items are copied as they are and not checked against SubTotal.
                         foreach (var conc in conceptos.Elements(comp.Name.Namespace + "Concepto"))
                         {
-                            decimal.TryParse(conc.Attribute("Cantidad")?.Value, out decimal cant);
-                            decimal.TryParse(conc.Attribute("ValorUnitario")?.Value, out decimal valU);
-                            decimal.TryParse(conc.Attribute("Importe")?.Value, out decimal imp);
+                            decimal.TryParse(conc.Attribute("Cantidad")?.Value, NumberStyles.Number, CultureInfo.InvariantCulture, out decimal cant);
+                            decimal.TryParse(conc.Attribute("ValorUnitario")?.Value, NumberStyles.Number, CultureInfo.InvariantCulture, out decimal valU);
+                            decimal.TryParse(conc.Attribute("Importe")?.Value, NumberStyles.Number, CultureInfo.InvariantCulture, out decimal imp);
 
                             listaPartidas.Add(new PartidaDto
                             {
@@ -260,6 +261,8 @@ namespace EnlaceComercialPro.Controllers
 
                     // OUTPUT INSERTED.IdCompra returns the new key in the same round trip; the
                     // detail rows need it.
+                    await db.OpenAsync();
+                    using var tx = db.BeginTransaction();
                     int idCompra = await db.QuerySingleAsync<int>(sqlInsert, new
                     {
                         req.Uuid,
@@ -277,7 +280,7 @@ namespace EnlaceComercialPro.Controllers
                         req.CondicionesDePago,
                         req.DiasCredito,
                         req.FechaVencimiento
-                    });
+                    }, transaction: tx);
 
                     if (req.Partidas != null && req.Partidas.Any())
                     {
@@ -296,10 +299,11 @@ namespace EnlaceComercialPro.Controllers
                                 item.Cantidad,
                                 item.ValorUnitario,
                                 item.Importe
-                            });
+                            }, transaction: tx);
                         }
                     }
 
+                    tx.Commit();
                     return Ok(new { ok = true, id = idCompra });
                 }
             }
