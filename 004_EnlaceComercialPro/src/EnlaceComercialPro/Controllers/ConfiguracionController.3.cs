@@ -217,6 +217,7 @@ namespace EnlaceComercialPro.Controllers
 
         [NonAction]
         [HttpGet("credenciales")]
+        [Authorize(Roles = "Admin,SuperAdmin,Administrador")]
         public IActionResult GetCredenciales([FromServices] Microsoft.Extensions.Configuration.IConfiguration config)
         {
             // Only keys passed through MaskSecret are masked. The other values are returned as
