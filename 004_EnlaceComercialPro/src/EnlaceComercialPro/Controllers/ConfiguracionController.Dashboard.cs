@@ -163,7 +163,7 @@ public partial class ConfiguracionController
             return BadRequest("Nombre de archivo no válido.");
 
         // Auditoría de intento de descarga sin privilegios (Aunque la capa de arriba ya lo bloquea)
-        if (!User.IsInRole("Admin"))
+        if (!User.IsInRole("Admin") && !User.IsInRole("SuperAdmin") && !User.IsInRole("Administrador"))
         {
             // The rejection is logged only when a connection string is set. Unauthorized is
             // returned either way.
