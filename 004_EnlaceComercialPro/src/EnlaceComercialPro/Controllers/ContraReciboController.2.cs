@@ -34,6 +34,9 @@ namespace EnlaceComercialPro.Controllers
             try
             {
                 using var db = new SqlConnection(_connectionString);
+                var clienteIdClaim = this.User.Claims.FirstOrDefault(c => c.Type == "ClienteId")?.Value;
+                var rol = this.User.Claims.FirstOrDefault(c => c.Type == System.Security.Claims.ClaimTypes.Role)?.Value;
+                if (!string.IsNullOrEmpty(clienteIdClaim) && clienteIdClaim != "0" && rol != "Admin" && rol != "Staff") clienteId = int.Parse(clienteIdClaim);
                 var mesF = mes ?? DateTime.Now.Month;
                 var anioF = anio ?? DateTime.Now.Year;
 
@@ -123,6 +126,9 @@ namespace EnlaceComercialPro.Controllers
             DbConnection db = new SqlConnection(_connectionString);
             try
             {
+                var clienteIdClaim = this.User.Claims.FirstOrDefault(c => c.Type == "ClienteId")?.Value;
+                var rol = this.User.Claims.FirstOrDefault(c => c.Type == System.Security.Claims.ClaimTypes.Role)?.Value;
+                if (!string.IsNullOrEmpty(clienteIdClaim) && clienteIdClaim != "0" && rol != "Admin" && rol != "Staff") clienteId = int.Parse(clienteIdClaim);
                 var sql = @"
                 SELECT doc.Folio as folio, CONVERT(VARCHAR, doc.DateDocument, 103) as fechaFactura, doc.Title as planta, doc.Total as total, doc.Balance as saldo 
                 FROM docDocument doc WITH(NOLOCK) 
