@@ -40,6 +40,8 @@ namespace EnlaceComercialPro.Controllers
         [HttpGet("/api/EnlaceComercialPro/pagos-contrarecibo/{id}")]
         public async Task<IActionResult> GetPagosContraRecibo(int id)
         {
+            // Only a customer user (a ClienteId claim above 0) is held to his own receipts.
+            if (User.GetClienteId() != null && !await UsuarioPuedeAccederCR(id)) return Forbid();
             using var db = new SqlConnection(_connectionString);
 
             var todos = new List<IDictionary<string, object?>>();
@@ -182,6 +184,16 @@ namespace EnlaceComercialPro.Controllers
                     if (tieneComprobantes > 0)
                     {
                         return BadRequest(new { success = false, message = "No se puede MODIFICAR un Contra Recibo que ya tiene comprobantes de pago registrados. Debe eliminar los pagos primero para mantener la integridad." });
+                    }
+
+                    // Validar que ningún folio en la lista ya esté ligado a otro Contra Recibo
+                    foreach (var det in data.Detalles)
+                    {
+                        var otroCR = await db.QueryFirstOrDefaultAsync<int?>(
+                            "SELECT IdContraRecibo FROM ECP_DetalleFacturas WHERE Folio = @Folio AND IdContraRecibo <> @id",
+                            new { det.Folio, id }, t);
+                        if (otroCR.HasValue)
+                            return BadRequest(new { success = false, message = $"El folio {det.Folio} ya está registrado en el Contra Recibo #{otroCR}." });
                     }
 
                     var foliosAntiguos = await db.QueryAsync<string>(
