@@ -65,10 +65,9 @@ namespace EnlaceComercialPro.Controllers
                 if (!montosPdf.Any()) return BadRequest("No se detectó ningún importe. Por favor ingrese el monto manualmente o suba un archivo válido.");
 
                 int? clienteSugeridoId = clienteIdManual;
-                if (!clienteSugeridoId.HasValue)
                 {
                     var ciClaim = User.Claims.FirstOrDefault(c => c.Type == "ClienteId")?.Value;
-                    if (!string.IsNullOrEmpty(ciClaim)) clienteSugeridoId = int.Parse(ciClaim);
+                    if (!string.IsNullOrEmpty(ciClaim) && ciClaim != "0") clienteSugeridoId = int.Parse(ciClaim);
                 }
 
                 using (SqlConnection db = new SqlConnection(_connectionString))

@@ -558,6 +558,8 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
         {
             try
             {
+                // A customer user may only name his own customer.
+                if (clienteIdManual.HasValue) clienteIdManual = ScopeClienteId(clienteIdManual.Value);
                 if (archivoPdf == null || archivoPdf.Length == 0)
                     return Ok(new { exito = false, mensaje = "Debe seleccionar un archivo PDF e intentar leer con IA." });
 
