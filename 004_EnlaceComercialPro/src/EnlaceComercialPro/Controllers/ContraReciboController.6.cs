@@ -125,7 +125,7 @@ namespace EnlaceComercialPro.Controllers
 
             decimal comisionBancaria = pagoInfo.ComisionBancaria ?? 0;
             decimal saldoFavorMonto = 0;
-            var appSaldo = resultadoPKObj is AnalisisPagoApp a ? a : null;
+            var appSaldo = resultadoPKObj != null ? System.Text.Json.JsonSerializer.Deserialize<AnalisisPagoApp>(System.Text.Json.JsonSerializer.Serialize(resultadoPKObj), new System.Text.Json.JsonSerializerOptions { PropertyNameCaseInsensitive = true }) : null;
             if (comisionBancaria <= 0 && appSaldo != null)
             {
                 // Extraer saldo a favor del componente con código 999001
