@@ -27,13 +27,15 @@ namespace EnlaceComercialPro.Controllers
             try
             {
                 using var connection = new SqlConnection(_connectionString);
+                await connection.OpenAsync();
+                using var tx = connection.BeginTransaction();
 
                 // Validar duplicidad
                 if (req.IdContraRecibo > 0)
                 {
                     // Only positive ids are checked, so manual payments (id 0 or less) are never
                     // treated as duplicates.
-                    string? existeFolio = await connection.QueryFirstOrDefaultAsync<string>("SELECT FolioRecepcion FROM ECP_PagosRecibidos WHERE IdContraRecibo = @id", new { id = req.IdContraRecibo });
+                    string? existeFolio = await connection.QueryFirstOrDefaultAsync<string>("SELECT FolioRecepcion FROM ECP_PagosRecibidos WITH (UPDLOCK, HOLDLOCK) WHERE IdContraRecibo = @id", new { id = req.IdContraRecibo }, transaction: tx);
                     if (!string.IsNullOrEmpty(existeFolio))
                         return BadRequest(new { error = "Ya se registró un pago para este Contra Recibo (Folio: " + existeFolio + ")." });
                 }
@@ -111,7 +113,8 @@ namespace EnlaceComercialPro.Controllers
                         json = JsonSerializer.Serialize(jsonAcuse),
                         usr = user,
                         fechaOp = fechaOp
-                    });
+                    }, transaction: tx);
+                tx.Commit();
 
                 // The same object that was serialized into JSON_Acuse.
                 return Ok(jsonAcuse);
