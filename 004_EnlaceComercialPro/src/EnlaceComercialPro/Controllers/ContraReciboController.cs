@@ -148,6 +148,13 @@ namespace EnlaceComercialPro.Controllers
                 var header = await db.QueryFirstOrDefaultAsync<dynamic>("SELECT BusinessEntityID as IdCliente, FechaCR as Fecha, Planta FROM ECP_ContraRecibos WHERE IdContraRecibo = @id", new { id });
                 if (header == null) return NotFound();
 
+                var role = User.Claims.FirstOrDefault(c => c.Type == ClaimTypes.Role)?.Value ?? "";
+                if (role != "Admin" && role != "Staff")
+                {
+                    var userClienteId = User.Claims.FirstOrDefault(c => c.Type == "ClienteId")?.Value;
+                    if (!string.IsNullOrEmpty(userClienteId) && userClienteId != "0" && Convert.ToInt32(((IDictionary<string, object>)header)["IdCliente"]) != int.Parse(userClienteId)) return NotFound();
+                }
+
                 var facturas = await db.QueryAsync(@"
                     SELECT 
                         LTRIM(RTRIM(df.Folio)) as folio, 
@@ -182,6 +189,13 @@ namespace EnlaceComercialPro.Controllers
                 // Detectar columna de fecha válida
                 string dateCol = await db.QueryFirstOrDefaultAsync<string>("SELECT TOP 1 name FROM sys.columns WHERE object_id = OBJECT_ID('docDocument') AND system_type_id IN (40, 42, 43, 58, 61) AND name NOT LIKE '%Cancel%' ORDER BY column_id") ?? "CreatedOn";
                 
+                var role = User.Claims.FirstOrDefault(c => c.Type == ClaimTypes.Role)?.Value ?? "";
+                if (role != "Admin" && role != "Staff")
+                {
+                    var userClienteId = User.Claims.FirstOrDefault(c => c.Type == "ClienteId")?.Value;
+                    if (!string.IsNullOrEmpty(userClienteId) && userClienteId != "0") clienteId = int.Parse(userClienteId);
+                }
+
                 int m = mes ?? DateTime.Now.Month;
                 int y = anio ?? DateTime.Now.Year;
 

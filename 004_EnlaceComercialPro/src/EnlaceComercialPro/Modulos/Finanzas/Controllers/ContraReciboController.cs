@@ -666,6 +666,9 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
 
             if (registro is IDictionary<string, object> dict)
             {
+                // A customer user sees only a receipt of his own customer.
+                if (!EsInterno() && ResourceAuthorization.EsExterno(User)
+                    && Convert.ToString(dict["ClienteID"]) != Convert.ToString(User.GetClienteId())) return NotFound();
                 var ciPartida = new System.Text.RegularExpressions.Regex(@"^CI-\d{1,6}$");
                 if (dict.TryGetValue("Referencia", out var refValObj))
                 {
