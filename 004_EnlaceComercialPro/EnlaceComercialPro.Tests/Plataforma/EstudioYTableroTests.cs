@@ -3,8 +3,11 @@ using System.Security.Claims;
 using EnlaceComercialPro.Models;
 using EnlaceComercialPro.Modulos.Plataforma.Controllers;
 using EnlaceComercialPro.Modulos.Plataforma.Servicios;
+using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Http;
 using Microsoft.AspNetCore.Mvc;
+using Microsoft.AspNetCore.Mvc.Controllers;
+using Microsoft.AspNetCore.Mvc.Infrastructure;
 using Microsoft.Extensions.DependencyInjection;
 using TableroController = SynoBex.Modulos.Plataforma.Controllers.DashboardController;
 
@@ -62,5 +65,24 @@ public class EstudioYTableroTests
         var c = Controlador<TableroController>(scope.ServiceProvider, new Claim("UsuarioId", "7"));
         var r = Assert.IsType<BadRequestObjectResult>(await c.GuardarAviso(new Aviso { Titulo = new string('a', 301), Contenido = "x" }));
         Assert.Contains("máximo", r.Value!.ToString());
+    }
+
+    [Theory]
+    [InlineData("Cliente", "5", false)]
+    [InlineData("Administrador", "0", true)]
+    public async Task Los_avisos_del_portal_solo_los_borra_el_personal_administrador(string rol, string clienteId, bool puede)
+    {
+        var accion = PortalHost.Instancia.Fabrica.Services.GetRequiredService<IActionDescriptorCollectionProvider>()
+            .ActionDescriptors.Items.OfType<ControllerActionDescriptor>()
+            .Single(a => a.ControllerTypeInfo.AsType() == typeof(EnlaceComercialPro.Controllers.DashboardController)
+                         && a.MethodInfo.Name == nameof(EnlaceComercialPro.Controllers.DashboardController.EliminarAviso));
+        var politica = await AuthorizationPolicy.CombineAsync(
+            Programa.GetRequiredService<IAuthorizationPolicyProvider>(), accion.EndpointMetadata.OfType<IAuthorizeData>());
+        var usuario = new ClaimsPrincipal(new ClaimsIdentity(
+            new[] { new Claim(ClaimTypes.Name, "u1"), new Claim(ClaimTypes.Role, rol), new Claim("ClienteId", clienteId) }, "prueba"));
+
+        var r = await Programa.GetRequiredService<IAuthorizationService>().AuthorizeAsync(usuario, politica!);
+
+        Assert.Equal(puede, r.Succeeded);
     }
 }

@@ -397,6 +397,7 @@ namespace EnlaceComercialPro.Controllers
         }
 
         [HttpPost("/api/EnlaceComercialPro/avisos-guardar")]
+        [Authorize(Roles = "Admin,SuperAdmin,Administrador,Staff")]
         public async Task<IActionResult> GuardarAviso([FromBody] Aviso aviso)
         {
             try
@@ -408,6 +409,7 @@ namespace EnlaceComercialPro.Controllers
         }
 
         [HttpDelete("/api/EnlaceComercialPro/avisos-eliminar/{id}")]
+        [Authorize(Roles = "Admin,SuperAdmin,Administrador,Staff")]
         public async Task<IActionResult> EliminarAviso(int id)
         {
             try
