@@ -570,6 +570,14 @@ public async Task<IActionResult> GetInfoContraRecibo(int id)
         
         if (cr == null) return NotFound(new { error = "Contra Recibo no encontrado." });
 
+        var rol = User.Claims.FirstOrDefault(c => c.Type == System.Security.Claims.ClaimTypes.Role)?.Value;
+        if (rol == "Cliente" || rol == "Compras")
+        {
+            var clienteId = User.Claims.FirstOrDefault(c => c.Type == "ClienteId")?.Value;
+            string duenoId = Convert.ToString(cr.BusinessEntityID);
+            if (string.IsNullOrEmpty(clienteId) || clienteId != duenoId) return Forbid();
+        }
+
         var fechasSql = @"
                     SELECT df.Folio as folio, ROUND(CAST(ISNULL(doc.Total, 0) AS DECIMAL(18,2)), 2) as monto, 
                            ISNULL(doc.Balance, 0) as saldo, 
@@ -644,13 +652,21 @@ public IActionResult VistaAdminParametros()
                 using var db = new SqlConnection(_connectionString);
 
                 var maestroSql = @"
-                    SELECT m.IdContraRecibo, m.FechaCR, c.OfficialName, m.Planta
+                    SELECT m.IdContraRecibo, m.FechaCR, c.OfficialName, m.Planta, m.BusinessEntityID
                     FROM ECP_ContraRecibos m
                     INNER JOIN orgBusinessEntity c WITH(NOLOCK) ON m.BusinessEntityID = c.BusinessEntityID
                     WHERE m.IdContraRecibo = @id";
                 var maestro = await db.QueryFirstOrDefaultAsync(maestroSql, new { id });
 
                 if (maestro == null) return Content($"No se encontró el Contra Recibo #{id} en la base de datos.");
+
+                var rol = User.Claims.FirstOrDefault(c => c.Type == System.Security.Claims.ClaimTypes.Role)?.Value;
+                if (rol == "Cliente" || rol == "Compras")
+                {
+                    var clienteId = User.Claims.FirstOrDefault(c => c.Type == "ClienteId")?.Value;
+                    string duenoId = Convert.ToString(maestro.BusinessEntityID);
+                    if (string.IsNullOrEmpty(clienteId) || clienteId != duenoId) return Forbid();
+                }
 
                 // --- OBTENER NOMBRE DE LA EMPRESA EMISORA DE FORMA DINÁMICA ---
                 string? empresaEmisora = await db.QueryFirstOrDefaultAsync<string>(
