@@ -64,6 +64,7 @@ namespace EnlaceComercialPro.Controllers
 
                 var venta = await _fiscalRepository.ObtenerVentaPorFolioAsync(folio, total);
                 if (venta == null) return BadRequest(new { success = false, message = "Folio inválido." });
+                if (!string.IsNullOrEmpty(venta.FolioDocumento)) return BadRequest(new { success = false, message = "Este ticket ya ha sido facturado anteriormente." });
 
                 var fiscal = new FiscalData
                 {
