@@ -312,9 +312,10 @@ public partial class FacturasSDKController : ControllerBase
             defMeta = await EnlaceComercialPro.Services.PolizaDefinitionEngine.PolizaDefinitionEngine.GetMetaAsync(
                 conSync, "Factura_Venta");
 
+            var idCFDi = await _svcSdk.ObtenerIDCFDiDelSDK(id);
             var yaExiste = await conSync.QueryFirstOrDefaultAsync<int>(
                 "SELECT COUNT(*) FROM dbo.PolizasFactura WHERE IDCFDi=@D",
-                new { D = id });
+                new { D = idCFDi });
             // An existing row returns 200 with yaExistia=true, so repeated calls do not create a
             // second entry.
             if (yaExiste > 0)
@@ -460,8 +461,8 @@ public partial class FacturasSDKController : ControllerBase
 
                     // 2. Leer el doc nuevo (el proxy creó el encabezado)
                     var dfDocs = new DFDocConnector(con);
-                    // The header is read before the edit and the save. The folio and uuid returned
-                    // below therefore come from this earlier read, not from the saved document.
+                    // The header is read before the edit to check the type, and read again after
+                    // the save so the folio and uuid returned below come from the saved document.
                     var docNuevo = await dfDocs.GetEncabezadoAsync(idCopia.Value);
 
                     // 3. Validar que es de tipo 71805 (Comprobante de Pago)
@@ -485,6 +486,7 @@ public partial class FacturasSDKController : ControllerBase
 
                     // 5. Guardar — el SDK genera CFDi.R_CToDO con SAT
                     var guardado = await proxy.DocSaveAsync(idCopia.Value);
+                    docNuevo = await dfDocs.GetEncabezadoAsync(idCopia.Value);
 
                     resultados.Add(new
                     {
@@ -609,6 +611,9 @@ public partial class FacturasSDKController : ControllerBase
             // becomes a 500.
             if (doc.CancelStatus is 1 or 3)
                 return BadRequest(new { error = "Documento ya cancelado" });
+
+            if (doc.UUID is { Length: > 6 })
+                return Ok(new { error = "Documento ya timbrado", uuid = doc.UUID, folio = doc.Folio });
 
             // El documento para nómina tendrá tipo diferente
 
