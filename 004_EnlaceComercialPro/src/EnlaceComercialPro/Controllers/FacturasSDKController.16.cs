@@ -131,7 +131,7 @@ namespace EnlaceComercialPro.Modulos.Facturacion.Controllers
                 if (doc == null) return NotFound(new { error = "Factura no encontrada" });
                 // Without an obligation, step B would have no receivable or flow rows to move, so
                 // the request is refused.
-                if (!doc.ObligationId.HasValue) return BadRequest(new { error = "La factura no tiene Obligación CxC asociada" });
+                if (doc.ObligationId == null) return BadRequest(new { error = "La factura no tiene Obligación CxC asociada" });
 
                 // With no nuevoClienteId the current customer is kept. The header is still reset
                 // and the fiscal data rebuilt from that customer's current record.
