@@ -129,9 +129,11 @@ namespace EnlaceComercialPro.Modulos.Facturacion.Controllers
                         // read the same MAX(Num). With LockOwner 'Transaction' the lock is held
                         // until this document's commit or rollback. Callers wait up to 5000 ms for
                         // it.
-                        await db.ExecuteAsync(@"EXEC sp_getapplock @Resource = @key, @LockMode = 'Exclusive', 
-                              @LockOwner = 'Transaction', @LockTimeout = 5000",
+                        var lockResult = await db.ExecuteScalarAsync<int>(@"DECLARE @r int; EXEC @r = sp_getapplock @Resource = @key, @LockMode = 'Exclusive', 
+                              @LockOwner = 'Transaction', @LockTimeout = 5000; SELECT @r;",
                             new { key = $"PolizaNum:T{tipo}:E{ejercicio}:P{periodo}" }, trx);
+                        if (lockResult < 0)
+                            throw new InvalidOperationException("No se pudo obtener el bloqueo de numeración, reintentar");
 
                         // This is only correct while the app lock above is held. Rows with
                         // DeletedOn set are ignored. Existing numbers 1..7 give 8, and an empty
@@ -202,8 +204,8 @@ namespace EnlaceComercialPro.Modulos.Facturacion.Controllers
                                     conc = concepto,
                                     debe = l.Debe,
                                     haber = l.Haber,
-                                    debeME = l.Moneda == "MXN" ? 0.0 : (double)l.Debe,
-                                    haberME = l.Moneda == "MXN" ? 0.0 : (double)l.Haber,
+                                    debeME = (double)l.DebeME,
+                                    haberME = (double)l.HaberME,
                                     moneda = l.Moneda,
                                     tc = (double)(doc.TipCamb ?? 1),
                                     diario = defMeta.Diario,

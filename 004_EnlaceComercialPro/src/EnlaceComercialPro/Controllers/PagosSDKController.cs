@@ -744,8 +744,9 @@ namespace EnlaceComercialPro.Controllers
                             cid, id, lineasValidacion.Sum(l => l.Debe), lineasValidacion.Sum(l => l.Haber));
 
                         // PASO G: Next poliza number (locked)
-                        await db.ExecuteAsync(@"EXEC sp_getapplock @Resource=@key, @LockMode='Exclusive', @LockOwner='Transaction', @LockTimeout=5000",
-                            new { key = $"PolizaNum:T{tipo}:E{ejercicio}:P{periodo}" }, trx);
+                        if (await db.ExecuteScalarAsync<int>(@"DECLARE @r int; EXEC @r = sp_getapplock @Resource=@key, @LockMode='Exclusive', @LockOwner='Transaction', @LockTimeout=5000; SELECT @r;",
+                            new { key = $"PolizaNum:T{tipo}:E{ejercicio}:P{periodo}" }, trx) < 0)
+                            throw new InvalidOperationException("No se pudo obtener el bloqueo de numeración, reintentar");
                         // The application lock taken just above is keyed by type, year and period
                         // and owned by the transaction, so it is released on commit or rollback
                         // and serializes numbering only within one period; callers wait up to 5000
