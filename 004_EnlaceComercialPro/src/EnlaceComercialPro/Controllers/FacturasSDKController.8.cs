@@ -124,9 +124,14 @@ public partial class FacturasSDKController : ControllerBase
             if (GetDecimal("tipoCambio") is decimal tc2 && tc2 > 0)
             { setsDoc.Add("Rate = @tc"); setsDoc.Add("CommercialRate = @tc"); pDoc.Add("tc", tc2); }
 
+            if (await db.ExecuteScalarAsync<int>("SELECT COUNT(*) FROM docDocument WHERE DocumentID = @id", new { id = docId }, transaction: tx) == 0)
+            {
+                await tx.RollbackAsync();
+                return NotFound(new { success = false, message = "Documento no encontrado." });
+            }
+
             int rowsDoc = 0;
-            // rowsDoc stays 0 both when no header field was sent and when no document matched.
-            // Neither case stops the method.
+            // rowsDoc stays 0 when no header field was sent. That case does not stop the method.
             if (setsDoc.Count > 0)
             {
                 // Only fixed column fragments are concatenated here, and all values travel as
