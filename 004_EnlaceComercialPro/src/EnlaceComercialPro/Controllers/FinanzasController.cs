@@ -76,7 +76,8 @@ namespace EnlaceComercialPro.Controllers
                         string rfcCarpeta = req.DatosExtraidos?.Rfc ?? "S_RFC"; 
                         
                         string baseDir = _rutaDocumentosXml;
-                        string dirPagos = Path.Combine(baseDir, "Pagos", rfcCarpeta + "_" + req.NombreCliente, DateTime.Now.Year.ToString()).Replace(" ", "_");
+                        string carpetaCliente = string.Concat((rfcCarpeta + "_" + req.NombreCliente).Split(Path.GetInvalidFileNameChars()));
+                        string dirPagos = Path.Combine(baseDir, "Pagos", carpetaCliente, DateTime.Now.Year.ToString()).Replace(" ", "_");
 
                         if (!Directory.Exists(dirPagos)) Directory.CreateDirectory(dirPagos);
 
@@ -508,7 +509,8 @@ namespace EnlaceComercialPro.Controllers
                     Directory.CreateDirectory(pathRaiz);
                 }
 
-                string nombreArchivo = $"{idProvee}_{tipo}_{DateTime.Now:yyyyMMddHHmmss}.pdf";
+                string tipoArchivo = string.Concat((tipo ?? string.Empty).Split(Path.GetInvalidFileNameChars()));
+                string nombreArchivo = $"{idProvee}_{tipoArchivo}_{DateTime.Now:yyyyMMddHHmmss}.pdf";
                 string fullPath = Path.Combine(pathRaiz, nombreArchivo);
 
                 using (var stream = new FileStream(fullPath, FileMode.Create))
