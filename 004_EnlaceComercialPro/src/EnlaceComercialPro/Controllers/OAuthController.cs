@@ -15,7 +15,7 @@ namespace EnlaceComercialPro.Controllers
 {
     [Route("api/oauth")]
     [ApiController]
-    [AllowAnonymous]
+    [Authorize]
     public class OAuthController : ControllerBase
     {
         private readonly IConfiguration _config;
