@@ -604,12 +604,14 @@ namespace EnlaceComercialPro.Controllers
                             SELECT TOP 1 t.NumCta FROM accPolizaTransaccion t WITH(NOLOCK)
                             WHERE t.NumCta LIKE '%1113%' AND t.NombreCta LIKE '%' + @s + '%'
                             ORDER BY t.PolizaTransaccionID DESC", new { s = clientName }, trx);
+                        bool cuentaClienteDelCatalogo = false;
                         if (string.IsNullOrEmpty(cuentaCliente))
                         {
                             cuentaCliente = await db.QueryFirstOrDefaultAsync<string>(@"
                                 SELECT TOP 1 AliasAccountNumber FROM engrefAccountingCatalog WITH(NOLOCK)
                                 WHERE AliasAccountNumber LIKE '%1113%' AND AccountName LIKE '%' + @s + '%' AND DeletedOn IS NULL",
                                 new { s = clientName }, trx);
+                            cuentaClienteDelCatalogo = !string.IsNullOrEmpty(cuentaCliente);
                         }
                         if (cuentaCliente == null) cuentaCliente = $"1113-{doc.BusinessEntityID}";
 
@@ -635,13 +637,14 @@ namespace EnlaceComercialPro.Controllers
                         // PASO D: Buscar cat 1113 y 1112
                         var catCliente = await db.QueryFirstOrDefaultAsync(@"
                             SELECT AccountingCatalogID, AccountName, AliasAccountNumber 
-                            FROM engrefAccountingCatalog WITH(NOLOCK) WHERE AliasAccountNumber = @alias AND DeletedOn IS NULL", new { alias = getAlias(cuentaCliente) }, trx);
+                            FROM engrefAccountingCatalog WITH(NOLOCK) WHERE AliasAccountNumber = @alias AND DeletedOn IS NULL", new { alias = cuentaClienteDelCatalogo ? cuentaCliente : getAlias(cuentaCliente) }, trx);
                         var catBancos = await db.QueryFirstOrDefaultAsync(@"
                             SELECT AccountingCatalogID, AccountName, AliasAccountNumber 
                             FROM engrefAccountingCatalog WITH(NOLOCK) WHERE AliasAccountNumber = @alias AND DeletedOn IS NULL", new { alias = getAlias(cuentaBancos) }, trx);
 
                         // Both accounts must exist in the catalog under the alias built by
-                        // getAlias, or the receipt is skipped.
+                        // getAlias (or, for a customer account taken from the catalog, under
+                        // that alias itself), or the receipt is skipped.
                         if (catCliente == null) { trx.Rollback(); errores.Add($"Pago {id}: Cuenta cliente no existe"); continue; }
                         if (catBancos == null) { trx.Rollback(); errores.Add($"Pago {id}: Cuenta banco no existe"); continue; }
 
