@@ -638,6 +638,7 @@ public partial class ProductosSDKController : ControllerBase
                         ProductIsService = r.ProductTypeID == 2
                     }, tx);
 
+                    keysExistentes.Add(r.ProductKey);
                     insertados++;
                 }
 
@@ -1157,6 +1158,9 @@ public partial class ProductosSDKController : ControllerBase
                 : "AND (p.ProductName LIKE '%' + @q + '%' OR p.ProductKey LIKE '%' + @q + '%' OR p.BarCode LIKE '%' + @q + '%')";
             var catClause = string.IsNullOrWhiteSpace(categoria) ? "" : "AND p.Category1 = @categoria";
             var tipoClause = string.IsNullOrWhiteSpace(tipo) ? "" : "AND p.ProductTypeName = @tipo";
+            var stockClause = conStock
+                ? "AND ISNULL((SELECT SUM(QtyPresent) FROM vwLBSProductQtyPresentPerDepot WHERE ProductID = p.ProductID), 0) <> 0"
+                : "";
 
             // Whitelist de columnas ordenables
             var columnasOrden = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase)
@@ -1193,13 +1197,13 @@ public partial class ProductosSDKController : ControllerBase
                            p.ForSale, p.SaleNegative, p.MainProductPicture,
                            ISNULL((SELECT SUM(QtyPresent) FROM vwLBSProductQtyPresentPerDepot WHERE ProductID = p.ProductID), 0) AS ExistenciaTotal
                     FROM vwLBSProductList p
-                    WHERE 1=1 {qClause} {catClause} {tipoClause}
+                    WHERE 1=1 {qClause} {catClause} {tipoClause} {stockClause}
                     {orderBy}
                     OFFSET @offset ROWS FETCH NEXT @limit ROWS ONLY;
 
                     SELECT COUNT(*)
                     FROM vwLBSProductList p
-                    WHERE 1=1 {qClause} {catClause} {tipoClause};";
+                    WHERE 1=1 {qClause} {catClause} {tipoClause} {stockClause};";
 
             // The two result sets are read in statement order, page first, then the count, which
             // ignores paging.
