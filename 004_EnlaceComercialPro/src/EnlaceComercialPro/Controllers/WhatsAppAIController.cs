@@ -79,7 +79,8 @@ public class WhatsAppAIController : ControllerBase
                 }
                 else
                 {
-                    _logger.LogWarning("[WhatsApp AI] AppSettings:WhatsApp:AppSecret NO configurado — webhook aceptado SIN verificar firma.");
+                    _logger.LogWarning("[WhatsApp AI] AppSettings:WhatsApp:AppSecret NO configurado — webhook rechazado.");
+                    return Unauthorized();
                 }
 
                 try {
