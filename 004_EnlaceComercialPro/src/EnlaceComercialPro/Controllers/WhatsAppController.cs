@@ -80,7 +80,8 @@ public class WhatsAppController : ControllerBase
                 }
                 else
                 {
-                    _logger.LogWarning("[WhatsApp] AppSettings:WhatsApp:AppSecret NO configurado — webhook aceptado SIN verificar firma. Configurar urgente.");
+                    _logger.LogWarning("[WhatsApp] AppSettings:WhatsApp:AppSecret NO configurado — webhook rechazado, no se puede verificar firma. Configurar urgente.");
+                    return Unauthorized();
                 }
 
                 // 1. Guardar Log en CommonApplicationData. Como corre como Windows Service
