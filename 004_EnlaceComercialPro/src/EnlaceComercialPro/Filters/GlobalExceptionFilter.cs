@@ -45,7 +45,7 @@ public class GlobalExceptionFilter : IExceptionFilter
             var isApi = context.HttpContext.Request.Headers["Accept"].ToString().Contains("application/json", StringComparison.OrdinalIgnoreCase);
             var isAjax = !string.IsNullOrEmpty(context.HttpContext.Request.Headers["X-Requested-With"].ToString());
 
-            if (isApi && !isAjax)
+            if (!isApi && !isAjax)
             {
                 // Respuesta HTML con enlaces para reintentar
                 var tenantClean = (empresa ?? "").Trim().ToLowerInvariant();
