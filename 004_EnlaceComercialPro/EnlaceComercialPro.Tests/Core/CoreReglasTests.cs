@@ -46,3 +46,22 @@ public class PermisosCatalogoTests
         Assert.False(PermisosCatalogo.EsSoloInterno(""));
     }
 }
+
+public class ModuloActivoNavegacionTests
+{
+    private static HttpRequest Peticion(string accept)
+    {
+        var ctx = new DefaultHttpContext();
+        ctx.Request.Method = "GET";
+        ctx.Request.Headers["Accept"] = accept;
+        return ctx.Request;
+    }
+
+    [Fact]
+    public void UnaPaginaDelNavegadorEsNavegacionYUnFetchNo()
+    {
+        Assert.True(EnlaceComercialPro.Filters.ModuloActivoAttribute.EsNavegacion(
+            Peticion("text/html,application/xhtml+xml,application/xml;q=0.9,*/*;q=0.8")));
+        Assert.False(EnlaceComercialPro.Filters.ModuloActivoAttribute.EsNavegacion(Peticion("*/*")));
+    }
+}

@@ -76,11 +76,12 @@ public sealed class ModuloActivoAttribute : Attribute, IAuthorizationFilter
         {
             if (accept.Equals("*/*", StringComparison.OrdinalIgnoreCase)
                 || accept.Equals("application/json", StringComparison.OrdinalIgnoreCase))
-                return true;
+                return false;
 
-            if (string.IsNullOrEmpty(accept) || accept.Equals("text/html", StringComparison.OrdinalIgnoreCase))
+            if (string.IsNullOrEmpty(accept) || accept.Contains("text/html", StringComparison.OrdinalIgnoreCase))
             {
-                if (req.Headers["Content-Type"].ToString().Contains("x-www-form-urlencoded", StringComparison.OrdinalIgnoreCase))
+                if ((!string.IsNullOrEmpty(accept) && req.Method.Equals("GET", StringComparison.OrdinalIgnoreCase))
+                    || req.Headers["Content-Type"].ToString().Contains("x-www-form-urlencoded", StringComparison.OrdinalIgnoreCase))
                     return req.Headers["X-Requested-With"] != "XMLHttpRequest";
             }
             return false;
