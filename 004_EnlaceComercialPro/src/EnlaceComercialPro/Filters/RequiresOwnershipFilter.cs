@@ -65,9 +65,10 @@ public sealed class RequiresOwnershipFilter : IAsyncActionFilter
     private static IActionResult Denied(ActionExecutingContext context, OwnershipResult result)
     {
         // A request counts as API-like when it has a JSON Content-Type, an X-Requested-With header
-        // containing application/json, or a path containing /api/.
+        // containing application/json or XMLHttpRequest, or a path containing /api/.
         var wantsJson = context.HttpContext.Request.Headers["Content-Type"].ToString().Contains("json", StringComparison.OrdinalIgnoreCase);
         var isApi = context.HttpContext.Request.Headers["X-Requested-With"].ToString().Contains("application/json", StringComparison.OrdinalIgnoreCase)
+                    || context.HttpContext.Request.Headers["X-Requested-With"].ToString().Contains("XMLHttpRequest", StringComparison.OrdinalIgnoreCase)
                     || context.HttpContext.Request.Path.Value?.Contains("/api/", StringComparison.OrdinalIgnoreCase) == true;
 
         if (result == OwnershipResult.NotFound)
