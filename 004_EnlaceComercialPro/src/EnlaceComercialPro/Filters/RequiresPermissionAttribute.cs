@@ -79,7 +79,7 @@ public class RequiresPermissionAttribute : Attribute, IAuthorizationFilter
     {
         var wantsJson = context.HttpContext.Request.Headers["Content-Type"].ToString().Contains("json", StringComparison.OrdinalIgnoreCase);
         var isApi = context.HttpContext.Request.Headers["X-Requested-With"].ToString().Contains("application/json")
-                    || context.HttpContext.Request.Path.Value?.EndsWith("/api/", StringComparison.OrdinalIgnoreCase) == true;
+                    || context.HttpContext.Request.Path.Value?.Contains("/api/", StringComparison.OrdinalIgnoreCase) == true;
 
         if (isApi || wantsJson)
         {
