@@ -79,12 +79,13 @@ namespace EnlaceComercialPro.Models
                 if (!string.IsNullOrWhiteSpace(rutaLogo) && File.Exists(rutaLogo) && new FileInfo(rutaLogo).Length < 300_000)
                 {
                     var ext = Path.GetExtension(rutaLogo).ToLowerInvariant().TrimStart('.');
-                    // Only png and jpeg keep their own type. Any other extension is labelled
+                    // Only png and jpeg (or jpg) keep their own type. Any other extension is labelled
                     // svg+xml.
                     string mime = ext switch
                     {
                         "png" => "png",
                         "jpeg" => "jpeg",
+                        "jpg" => "jpeg",
                         _ => "svg+xml"
                     };
                     var bytes = await System.IO.File.ReadAllBytesAsync(rutaLogo);
