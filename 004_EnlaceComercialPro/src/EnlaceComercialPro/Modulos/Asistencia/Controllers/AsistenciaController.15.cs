@@ -127,7 +127,7 @@ public partial class AsistenciaController : ControllerBase
                     foreach (var mnemo in MnemosNecesarios.Concat(AsistenciaCalculo.TiposJustificante.Keys))
                         if (!s.Descripciones.ContainsKey(mnemo)) s.Avisos.Add($"Mnemo de asistencia {mnemo} no está en Nomina1.conceptos: se alerta, no se bloquea.");
                     if (!s.Descripciones.ContainsKey("FALT") && !s.Descripciones.ContainsKey("TD0016"))
-                        s.Avisos.Add("No existe el concepto FALT ni TD0016 en Nomina1.conceptos: el cierre se bloqueará.");
+                        s.Bloqueos.Add("No existe el concepto FALT ni TD0016 en Nomina1.conceptos: el cierre se bloqueará.");
                     else if (!s.Descripciones.ContainsKey("FALT"))
                         s.Avisos.Add("Esta empresa no usa el concepto de falta 'FALT' de Nomina1: la exportación usará 'TD0016' por automático (tareas programadas) — funciona igual.");
                     // When early-leave or meal-excess deductions are active, their configured keys
