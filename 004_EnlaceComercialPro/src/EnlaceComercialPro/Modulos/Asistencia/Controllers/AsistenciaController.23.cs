@@ -131,9 +131,9 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Controllers
                 // días con cambio temporal — un día bajo un turno temporal no es día sucio.
                 var cambios = await AsistenciaCalculo.TurnosTemporalesAsync(cn, expedienteId, hoy.AddDays(100));
                 var fechasCambio = cambios.Select(c => ((DateTime)c.Fecha).Date).ToHashSet();
-                // Goes backwards from today for 31 days, so today, yesterday, and so on down to
-                // today minus 30.
-                var dias = Enumerable.Range(0, 31).Select(i => hoy.AddDays(-i))
+                // Goes forward from today for 31 days, so today, tomorrow, and so on up to
+                // today plus 30.
+                var dias = Enumerable.Range(0, 31).Select(i => hoy.AddDays(i))
                     .Select(x => AsistenciaCalculo.DetalleDia(x, t, rolSolo, fechasCambio.Contains(x.Date)));
                 // inicio is formatted as yyyy-MM-dd, or null when there is no start date.
                 return Ok(new { disponible = true, modo = ModoDescanso(rpat, rich), patron = rpat,
