@@ -93,7 +93,7 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Controllers
                 string mensaje = borradas > 0 ? "Falta justificada y justificante borrado" : "Falta justificada";
                 if (ok)
                     return Ok(new { ok = true, mensaje = mensaje + "(closed loop)" });
-                return Ok(new { ok = true, mensaje });
+                return StatusCode(500, new { ok = false, mensaje = "No se pudo justificar la falta" });
             }
             catch (Exception ex)
             {
