@@ -131,8 +131,8 @@ public partial class AsistenciaController : ControllerBase
                 enviado = cierre.EnviadoIdPeriodo != null,
                 filas,
                 firmados = filas.Count(x => x.estado == "firmo"),
-                inconformes = filas.Count(x => x.estado == "pendiente"),
-                pendientes = filas.Count(x => x.estado == "sin-aplicar"),
+                inconformes = 0,
+                pendientes = filas.Count(x => x.estado == "pendiente"),
             });
         }
         catch (Exception ex)
