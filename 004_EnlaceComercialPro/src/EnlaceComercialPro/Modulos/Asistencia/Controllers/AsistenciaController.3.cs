@@ -153,9 +153,15 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Controllers
             if (reemplazar)
                 await db.ExecuteAsync($"UPDATE {d.Tabla} SET EncargadosJson=@j WHERE {nsj.dltz(27874)}=@id;", new { j = json, id = d.Id });
             else
+            {
+                var prevJ = await db.QueryFirstOrDefaultAsync<string>(
+                    $"SELECT EncargadosJson FROM {d.Tabla} WHERE {nsj.dltz(27874)}=@id;", new { id = d.Id });
+                var union = EnlaceComercialPro.Modulos.Calidad.Servicios.NominaReglasEncargados
+                    .LeerEncargadosIds(prevJ).Concat(ids).Distinct().OrderBy(x => x).ToList();
                 await db.ExecuteAsync(
-                    $"UPDATE {d.Tabla} SET EncargadosJson=(SELECT STRING_AGG(CONVERT(VARCHAR(11), v), ',') FROM STRING_SPLIT(ISNULL(EncargadosJson, ''), ',') WHERE NULLIF(LTRIM(RTRIM(value)), '') IS NOT NULL UNION ALL SELECT CONVERT(VARCHAR(11), j.value) FROM OPENJSON(@j, '$.encargados') j WHERE j.value IS NOT NULL) WHERE {nsj.dltz(27874)}=@id;",
-                    new { j = json, id = d.Id });
+                    $"UPDATE {d.Tabla} SET EncargadosJson=@j WHERE {nsj.dltz(27874)}=@id;",
+                    new { j = JsonSerializer.Serialize(new { encargados = union }), id = d.Id });
+            }
             // The success message names the table through GuiaUsuario.Tabla, so the user sees a
             // readable label instead of the raw table name.
             return Ok(new { ok = true, mensaje = $"Encargados de {EnlaceComercialPro.Modulos.Plataforma.Servicios.GuiaUsuario.Tabla(d.Tabla)} actualizados." });
