@@ -40,7 +40,7 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Controllers
                 }
                 else if (modo == DescansoSemanal)
                 {
-                    if (!tipo.All(c => c is '0' or '1')) return BadRequest(new { error = "Patrón inválido (7 dígitos 0/1, lun→dom)." });
+                    if (tipo.Length != 7 || !tipo.All(c => c is '0' or '1')) return BadRequest(new { error = "Patrón inválido (7 dígitos 0/1, lun→dom)." });
                     // The start must fall in year 2000 or later and before one year from today.
                     // Its time of day is dropped.
                     if (!d!.Inicio.HasValue || d.Inicio.Value.Year < 2000 || d.Inicio.Value >= DateTime.Today.AddYears(1)) return BadRequest(new { error = "Fecha de inicio inválida." });
