@@ -1,6 +1,6 @@
 /*
  * Handles two HR actions on the attendance controller. A holiday request is checked for a date and
- * a trimmed name, refused when saving a day already reported on paper for that year, then passed
+ * a trimmed name, refused when saving or deleting a day already reported on paper for that year, then passed
  * to RhAsistencia to be added or deleted. A closing decision checks the state and note, opens a
  * connection, and confirms the signature table exists. It then loads the closing, checks that the
  * person belongs to it and is within the caller's scope, and approves or returns it. Both actions
@@ -38,9 +38,9 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Controllers
             if (!d.Eliminar && nombre == null)
                 return BadRequest(new { mensaje = "El nombre del festivo es obligatorio." });
 
-            // No re-registrar un festivo ya firmado en un periodo cerrado
+            // No re-registrar ni eliminar un festivo ya firmado en un periodo cerrado
             // en papel (D-383): invalidaria los partes que incluyen ese dia.
-            if (!d.Eliminar && FestivosReportado(fecha.Year).ContainsKey(fecha))
+            if (FestivosReportado(fecha.Year).ContainsKey(fecha))
                 return BadRequest(new { mensaje = "Ese día está ya firmado en papel como festivo: no se puede modificar." });
 
             try
