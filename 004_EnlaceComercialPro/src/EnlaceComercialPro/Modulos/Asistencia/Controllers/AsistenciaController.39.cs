@@ -178,7 +178,9 @@ public partial class AsistenciaController : ControllerBase
             ExpedienteId = _empleadoApp,
             Tipo = tipo,
             FechaHora = fechaHora,
-            Motivo = "Solicitud desde la App" + (limpio == null ? "" : ": " + limpio)
+            Motivo = "Solicitud desde la App" + (limpio == null ? "" : ": " + limpio),
+            // Employee requests stay pending; the overlap text goes into the motive for the authorizer.
+            ConfirmarBaja = true
         }, true);
     }
 
