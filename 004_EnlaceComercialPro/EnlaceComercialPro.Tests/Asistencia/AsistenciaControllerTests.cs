@@ -55,7 +55,7 @@ public class AsistenciaControllerTests
     }
 
     [Fact]
-    public void Bono_de_asistencia_por_porcentaje_gana_al_monto_y_cuenta_los_retardos()
+    public void Bono_de_asistencia_por_porcentaje_gana_al_monto_y_se_toma_del_sueldo_de_los_dias()
     {
         var fila = new AsistenciaController.FilaSemana { SalarioDiario = 300m };
         foreach (var t in new[] { "Retardo", "Falta", "Retardo" })
@@ -64,7 +64,7 @@ public class AsistenciaControllerTests
 
         Assert.Equal(150m, cfg.MontoAsis(fila));
         cfg.AsisPct = 10m;
-        Assert.Equal(60m, cfg.MontoAsis(fila));
+        Assert.Equal(90m, cfg.MontoAsis(fila));
         Assert.True(cfg.AsisActivo);
     }
 

@@ -163,7 +163,7 @@ public partial class AsistenciaController : ControllerBase
         /// becomes -12.35.
         /// </summary>
         public static decimal PctSueldo(FilaSemana f, decimal pct) => Math.Round(
-            f.SalarioDiario * f.Dias.Count(d => d.Texto == Incidencia.Retardo) * pct / 100m,
+            f.SalarioDiario * f.Dias.Count * pct / 100m,
             2, MidpointRounding.AwayFromZero);
         public decimal PuntPct { get; set; }
         public bool PuntActivo => PuntMonto > 0 || PuntPct > 0;
