@@ -265,7 +265,7 @@ public partial class AsistenciaController : ControllerBase
                     bool preIngreso = e.Ingreso.HasValue && x.f < e.Ingreso.Value.Date;
                     // A day that is not pre-ingreso and is calculated as non-working counts both
                     // as a rest day and in the net count; any other empty cell counts as inhábil.
-                    bool descAlta = !preIngreso && db1?.EsLaborable == false;
+                    bool descAlta = !preIngreso && db1?.FirstOrDefault(d => d.Fecha.Date == x.f.Date)?.EsLaborable == false;
                     if (descAlta) { dd++; nl++; }
                     else inh++;
                     return new { fecha = x.f.ToString("yyyy-MM-dd"), dia = x.d,
@@ -948,9 +948,10 @@ public partial class AsistenciaController : ControllerBase
             if (parent == null) continue;
             foreach (var (i, fe) in subciclos)
             {
-                // Only the sub-cycle's start is compared with the successor's start; its end is
+                // Only the sub-cycle's start is compared with the successors' starts; its end is
                 // not checked here.
                 if (i < d0) continue;
+                if (fechasCreadas.Any(g => DateTime.Parse(g) > d0 && DateTime.Parse(g) <= i)) continue;
                 // A sub-cycle is skipped if any kardex row already starts on its date, so it is
                 // never inserted twice, whether for a second successor or on a rerun.
                 var yaHay = await con.ExecuteScalarAsync<int>(
