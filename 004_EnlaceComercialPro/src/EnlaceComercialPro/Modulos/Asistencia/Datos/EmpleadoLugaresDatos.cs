@@ -142,21 +142,15 @@ public static class EmpleadoLugaresDatos
     {
         // Sin tabla no hay asignaciones: no permitido
         if (!await TablaAsync(db)) return false;
-        // Counts the employee's rows when either condition holds: a centre assignment for centroId
-        // is in force on dia, or any location-only assignment of the employee is in force that
-        // day, whatever centroId is. A null Desde or Hasta counts as an open bound.
+        // Counts the employee's centre assignments for centroId that are in force on dia.
+        // A null Desde or Hasta counts as an open bound.
         const string sql = @"
             SELECT COUNT(*) FROM ECP_AsistEmpleadoLugar
              WHERE ExpedienteId = @expedienteId
                AND (
                      (CentroTrabajoId = @centroId
                         AND (Desde IS NULL OR Desde <= @dia)
-                        AND (Hasta IS NULL OR Hasta >= @dia))
-                  OR EXISTS (SELECT 1 FROM ECP_AsistEmpleadoLugar x
-                              WHERE x.ExpedienteId = @expedienteId
-                                AND x.CentroTrabajoId IS NULL
-                                AND (x.Desde IS NULL OR x.Desde <= @dia)
-                                AND (x.Hasta IS NULL OR x.Hasta >= @dia)))";
+                        AND (Hasta IS NULL OR Hasta >= @dia)))";
         // dia.Date drops the time part, so the inclusive comparisons cover whole days.
         var n = await db.ExecuteScalarAsync<int>(sql, new { expedienteId, centroId, dia = dia.Date });
         return n > 0;
