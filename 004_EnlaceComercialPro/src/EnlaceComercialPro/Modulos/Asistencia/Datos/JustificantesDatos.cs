@@ -24,13 +24,12 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Datos;
 public static class JustificantesDatos
 {
     /// <summary>
-    /// Returns true only when the count is exactly one: zero active rows gives false, and so do two
-    /// or more.
+    /// Returns true when the AS_Justificantes table exists, whatever number of rows it holds.
     /// </summary>
     public static async Task<bool> TablasAsync(IDbConnection db)
     {
         var n = await db.ExecuteScalarAsync<int?>(
-            "SELECT COUNT(*) FROM AS_Justificantes WHERE Activo = 1");
+            "SELECT CASE WHEN OBJECT_ID('dbo.AS_Justificantes') IS NULL THEN 0 ELSE 1 END");
         return (n ?? 0) == 1;
     }
 
