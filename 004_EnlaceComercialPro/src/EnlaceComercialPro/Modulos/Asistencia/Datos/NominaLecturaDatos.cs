@@ -105,16 +105,17 @@ public static class NominaLecturaDatos
         // The first branch keeps detail rows whose CVEJORNADA, cut at the first ' - ' and trimmed,
         // matches a catalog key with the same periodicity. For example, 'A1 - Matutino' matches
         // catalog key 'A1' and returns 'A1'. The UNION ALL branch returns every detail row with
-        // its raw value, so a matched assignment appears twice. The outer query keeps three
-        // columns and has no ORDER BY, so row order is not fixed.
+        // its raw value. The outer query keeps three columns and one row per employee and
+        // periodicity, preferring the matched row (lower Ord) over the raw one.
         return (await db.QueryAsync<EmpCpqTurno>(
-            $@"SELECT IDEmpleado, CVEJornada, IDPeriodicidad FROM (
+            $@"SELECT DISTINCT ON (IDEmpleado, IDPeriodicidad) IDEmpleado, CVEJornada, IDPeriodicidad FROM (
                  SELECT d.IDEmpleado, j.CVEJORNADA AS CVEJornada, j.IDPERIODICIDAD AS IDPeriodicidad, 0 AS Ord
                  FROM {det} d JOIN {jor} j
                    ON j.CVEJORNADA = TRIM(SPLIT_PART(d.CVEJORNADA, ' - ', 1)) AND j.IDPERIODICIDAD = d.IDPERIODICIDAD
                  UNION ALL
                  SELECT IDEmpleado, CVEJORNADA, IDPERIODICIDAD, 1 FROM {det}
-               ) q",
+               ) q
+               ORDER BY IDEmpleado, IDPeriodicidad, Ord",
             transaction: tx))
             .ToList();
     }
