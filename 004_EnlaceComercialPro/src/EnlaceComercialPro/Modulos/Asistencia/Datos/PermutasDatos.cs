@@ -87,7 +87,8 @@ public static class PermutasDatos
     {
         // Clears both worked totals so they are computed again from the new day rows.
         await db.ExecuteAsync(
-            "UPDATE AsistPermutas SET TotalLaboradosPrimero=NULL, TotalLaboradosSegundo=NULL WHERE PermutaId=@permutaId",
+            "UPDATE AsistPermutas SET TotalLaboradosPrimero=NULL, TotalLaboradosSegundo=NULL WHERE PermutaId=@permutaId; " +
+            "DELETE FROM AsistPermutaDias WHERE PermutaId=@permutaId",
             new { permutaId }, tx);
 
         // The parameters cross over so each employee takes the other's shift. TurnoIdOriginalA and
@@ -166,11 +167,11 @@ public static class PermutasDatos
         await db.ExecuteAsync(SQL, new { id, u = usuario, n = nota }, tx);
 
         // Updates only AsistCambiosTurno rows on the swap's stored days whose TurnoAPrimeroId
-        // still equals that day's TurnoIdOriginalA and whose CambioId has no row in
+        // still equals that day's TurnoIdDePermutaA and whose CambioId has no row in
         // AsistencaRevisionIncidenciaObservacion; all other rows are left unchanged.
         const string REVIERTE =
-            "UPDATE E SET TurnoAPrimeroId=X.TurnoIdDePermutaA FROM AsistCambiosTurno E INNER JOIN AsistPermutaDias X " +
-            "  ON X.PermutaId=@id AND X.Fecha=E.Fecha WHERE E.TurnoAPrimeroId=X.TurnoIdOriginalA " +
+            "UPDATE E SET TurnoAPrimeroId=X.TurnoIdOriginalA FROM AsistCambiosTurno E INNER JOIN AsistPermutaDias X " +
+            "  ON X.PermutaId=@id AND X.Fecha=E.Fecha WHERE E.TurnoAPrimeroId=X.TurnoIdDePermutaA " +
             "AND NOT EXISTS (SELECT 1 FROM Cig..AsistencaRevisionIncidenciaObservacion R WHERE R.AsistencaRevisionIncidenciaId=E.CambioId)";
         // Runs on the same tx as the status update, so when a transaction is given both changes
         // commit or roll back together.
