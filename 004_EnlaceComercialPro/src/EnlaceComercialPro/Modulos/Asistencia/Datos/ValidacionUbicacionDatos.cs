@@ -77,10 +77,10 @@ ORDER BY Fecha DESC, IdValidacion DESC;",
 
         if (validacion is null)
         {
-            // A null validacion adds no row. It only clears ArchivoFoto on every row of this
-            // record, leaving their Validacion values untouched.
+            // A null validacion adds no row. It clears ArchivoFoto and Validacion on every row of
+            // this record.
             await db.ExecuteAsync(
-                "UPDATE ECP_ValidacionUbicacion SET ArchivoFoto = NULL WHERE IdExpediente = @expedienteId;",
+                "UPDATE ECP_ValidacionUbicacion SET ArchivoFoto = NULL, Validacion = NULL WHERE IdExpediente = @expedienteId;",
                 new { expedienteId });
         }
         else
