@@ -34,7 +34,7 @@ SELECT CASE WHEN EXISTS(SELECT 1 FROM sys.columns
 
         // Zone names are stored without their surrounding spaces, and each IdCentro becomes one
         // dictionary key.
-        return filas.ToDictionary(x => x.Centro, x => x.Zona.Trim());
+        return filas.ToDictionary(x => x.Centro, x => (x.Zona ?? string.Empty).Trim());
     }
 
     /// <summary>Centros que tienen vacantes asignadas (OPERATIVO = 1).</summary>
