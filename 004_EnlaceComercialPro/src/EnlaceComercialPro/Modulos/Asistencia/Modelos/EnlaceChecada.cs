@@ -45,7 +45,7 @@ public sealed class EnlaceChecada
     public bool GpsSinPrecision { get; set; }
 
     /// <summary>Checada que vino de la App.</summary>
-    public bool EsApp => string.Equals(Origen, OrigenRostro, StringComparison.OrdinalIgnoreCase);
+    public bool EsApp => string.Equals(Origen, "APP", StringComparison.OrdinalIgnoreCase);
 
     /// <summary>Checada por identificación de rostro.</summary>
     public bool EsRostro => string.Equals(Origen, OrigenRostro, StringComparison.OrdinalIgnoreCase);
