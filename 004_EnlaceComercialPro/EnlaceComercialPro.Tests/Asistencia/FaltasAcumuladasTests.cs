@@ -24,4 +24,13 @@ public class FaltasAcumuladasTests
             [new(2025, 9, 1), new(2025, 9, 2), new(2025, 9, 3), new(2025, 9, 4)], new DateTime(2026, 2, 1)));
         Assert.Null(FaltasAcumuladas.Evaluar([], new DateTime(2026, 2, 1)));
     }
+
+    [Fact]
+    public void Acta_avisa_cuatro_faltas_en_treinta_dias_aunque_haya_otra_despues()
+    {
+        var html = ActaFaltasFormato.Html(new ActaFaltasFormato.Datos("Empresa", "Ana", "Cajera", "Centro", "7",
+            [new(2026, 3, 2), new(2026, 3, 3), new(2026, 3, 4), new(2026, 3, 5), new(2026, 5, 11)], new DateTime(2026, 5, 12)));
+
+        Assert.Contains("agrupadas dentro de un mismo periodo de 30 días", html);
+    }
 }

@@ -47,7 +47,7 @@ public static class ActaFaltasFormato
             throw new ArgumentException("El acta requiere al menos una falta.", nameof(d));
 
         // 4 o más faltas dentro de un periodo de 30 días.
-        var mediano = dias.Count >= 4 && (dias[^1] - dias[0]).TotalDays < 30;
+        var mediano = Enumerable.Range(0, Math.Max(0, dias.Count - 3)).Any(i => (dias[i + 3] - dias[i]).TotalDays < 30);
 
         // The CSS and fixed banners are a raw literal. Only the company name is inserted into the
         // header, and it is HTML-encoded first.
@@ -121,9 +121,9 @@ public static class ActaFaltasFormato
             sb.Append($" durante el periodo del {dias[0]:dd/MM/yyyy} al {dias[^1]:dd/MM/yyyy}");
         sb.Append(".</p>");
 
-        // The notice depends on the span from the first to the last day being under 30 days. For
-        // example, days 1, 8, 15 and 29 of a month span 28 days and show it. Days 1 and 31 span 30
-        // days and do not, even if other absences fall between them.
+        // The notice depends on some four consecutive days spanning under 30 days. For
+        // example, days 1, 8, 15 and 29 of a month span 28 days and show it. Four days running
+        // from day 1 to day 31 span 30 days and do not.
         if (mediano)
         {
             sb.Append("<p>Dichas faltas se encuentran agrupadas dentro de un mismo periodo de 30 días, por lo que procede ")
