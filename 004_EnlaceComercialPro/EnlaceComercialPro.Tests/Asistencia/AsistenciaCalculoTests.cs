@@ -96,4 +96,15 @@ public class AsistenciaCalculoTests
         Assert.Equal("ENTRADA", TipoSiguiente(null));
         Assert.Null(TokenDeQr("ecpa1:abc"));
     }
+
+    [Fact]
+    public void Rol_anterior_rige_antes_del_cambio_y_el_actual_despues()
+    {
+        var rol = new RolDescanso { Patron = "TL", Inicio = new DateTime(2026, 3, 1) };
+        rol.Anteriores.Add((new DateTime(2026, 3, 10), "LT", new DateTime(2026, 3, 1)));
+
+        Assert.False(rol.Labora(new DateTime(2026, 3, 5)));
+        Assert.False(rol.Labora(new DateTime(2026, 3, 12)));
+        Assert.True(rol.Labora(new DateTime(2026, 3, 13)));
+    }
 }

@@ -31,10 +31,10 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Servicios
             // Time of day is dropped so the lookup matches the date-only keys in Cambios.
             DateTime f = fecha.Date;
             if (Cambios.TryGetValue(f, out bool c)) return c;
-            // Entries are checked in the order added; the first whose Desde is on or before the
+            // Entries are checked in the order added; the first whose Desde is after the
             // date decides.
             foreach (var a in Anteriores)
-                if (f >= a.Desde) return Igual(a.Patron, a.Inicio, f);
+                if (f < a.Desde) return Igual(a.Patron, a.Inicio, f);
             return Igual(Patron, Inicio, f);
         }
 
@@ -94,7 +94,7 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Servicios
                     var hist = await db.QueryAsync<(int E, string P, DateTime? I, DateTime D)>(
                         "SELECT ID_EXPEDIENTE E, ROL_ANTES P, ROL_INICIO_ANTES I, DESDE D " +
                         "FROM dbo.ROL_TURNO_HISTORIA WHERE ID_EXPEDIENTE IN @lote " +
-                        "AND DESDE >= @desde", new { lote, desde = desde.Date });
+                        "AND DESDE >= @desde ORDER BY DESDE", new { lote, desde = desde.Date });
                     foreach (var h in hist)
                     {
                         if (!res.TryGetValue(h.E, out var r))
