@@ -96,21 +96,27 @@ public sealed class AsistenciaWaRelayService : BackgroundService
     {
         // A base that fails to read is skipped, so the list may be partial; the id below then
         // differs and triggers a new send.
+        bool forzar = _resincronizar;
+        _resincronizar = false;
         var nums = await ObtenerPersonalAsync();
         // ID estable: ordenar evita releer el directorio si solo cambió el orden de la misma lista.
         string id = string.Join(",", nums.OrderBy(x => x));
         _ultimaSincronizacion = DateTime.UtcNow;
         // The forced flag sends even when the list is unchanged. On failure both the flag and the
         // stored id stay as they were, so a forced sync retries on the next cycle.
-        if (_resincronizar || id != _directorioId)
+        if (forzar || id != _directorioId)
         {
             var (exito, cuantos, msg) = await _relay.DirectorioAsync(nums);
             if (exito)
             {
-                _directorioId = id; _resincronizar = false;
+                _directorioId = id;
                 _log.LogInformation("[WA][RELAY] Directorio sincronizado ({N} números)", cuantos);
             }
-            else _log.LogWarning("[WA][RELAY] Directorio: {Msg}", msg);
+            else
+            {
+                if (forzar) _resincronizar = true;
+                _log.LogWarning("[WA][RELAY] Directorio: {Msg}", msg);
+            }
         }
     }
 
