@@ -32,6 +32,13 @@ public class RostroTests
     }
 
     [Fact]
+    public void Rostro_girado_a_cualquier_lado_no_pasa_como_de_frente()
+    {
+        Assert.Equal("No estás de frente. Mira recto a la cámara y no incline la cabeza.",
+            RostroReglas.ErrorCalidad(null, 1, true, 200, -0.5, 100, 100, 0));
+    }
+
+    [Fact]
     public void Rasgos_se_comparan_por_coseno_y_viajan_como_bytes()
     {
         float[] a = [1f, 0f, 0f], b = [0.8f, 0.6f, 0f];

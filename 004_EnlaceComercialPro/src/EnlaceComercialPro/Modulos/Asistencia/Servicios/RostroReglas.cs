@@ -34,7 +34,7 @@ public static class RostroReglas
         if (anchoPx < AnchoMinPx) return "La imagen es muy pequeña o estás lejos. Acerca el rostro a la cámara.";
         // A null giro skips this check, and rounding to three decimals lets 0.2804 pass while
         // 0.2806 fails.
-        if (giro.HasValue && Math.Round(giro.Value, 3) > GiroMaxFrente)
+        if (giro.HasValue && Math.Round(Math.Abs(giro.Value), 3) > GiroMaxFrente)
             return "No estás de frente. Mira recto a la cámara y no incline la cabeza.";
         if (brillo < BrilloMin) return "La imagen está muy oscura. Busca mejor iluminación.";
         if (nitidez < NitidezMin) return "La imagen está borrosa. Sostén el teléfono firme y enfoca el rostro.";
