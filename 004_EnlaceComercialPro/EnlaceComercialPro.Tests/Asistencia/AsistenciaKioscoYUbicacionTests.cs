@@ -33,6 +33,15 @@ public class AsistenciaKioscoYUbicacionTests
     }
 
     [Fact]
+    public void TipoAutomatico_TrasSalirEnLaTarde_ReiniciaEsaNoche()
+    {
+        var turno = new Turno { HoraEntrada = new TimeSpan(8, 0, 0), HoraSalida = new TimeSpan(16, 0, 0), Dias = "1111111" };
+        var lunes = new DateTime(2026, 3, 9);
+
+        Assert.Equal("E", TipoAutomatico.Siguiente("S", lunes.AddHours(18), lunes.AddDays(1).AddHours(3), turno));
+    }
+
+    [Fact]
     public void Ubicacion_LaOrdenDelEmpleadoMandaSobreLaEmpresa()
     {
         var empresa = new UbicacionChecada.ReglasEmpresa(false, false, 150, 100);

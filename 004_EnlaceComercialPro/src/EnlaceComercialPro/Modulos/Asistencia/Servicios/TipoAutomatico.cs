@@ -32,8 +32,8 @@ public static class TipoAutomatico
     }
 
     /// <summary>
-    /// La salida de la jornada más reciente que arranca ayer, hoy o mañana respecto
-    /// a la marca (la marca misma si la salida ya pasó, o si no hay jornada) y la
+    /// La salida de la jornada más reciente ya iniciada en la marca, entre ayer, hoy
+    /// y mañana (la marca misma si la salida ya pasó, o si no hay jornada) y la
     /// primera entrada del turno posterior a ese momento.
     /// </summary>
     public static (DateTime Entrada, DateTime Salida) JornadaAbierta(DateTime tL, Turno turno)
@@ -44,7 +44,7 @@ public static class TipoAutomatico
             var f = tL.Date.AddDays(off);
             var tt = turno.EnFecha(f, null);
             var ent = f.Date + tt.HoraEntrada;
-            if (ent > tL.AddHours(24)) continue;
+            if (ent > tL) continue;
             if (entrada is null || ent > entrada.Value)
             {
                 entrada = ent;
