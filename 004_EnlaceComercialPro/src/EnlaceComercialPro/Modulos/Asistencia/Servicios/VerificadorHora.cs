@@ -42,7 +42,7 @@ public static partial class VerificadorHora
         if (hace > Vigencia)
             return new Veredicto("obsoleta", $"{Cap(tableta)} revisó su hora por última vez hace {Hace(hace)}: el reporte está caducado.", null, null);
 
-        var centro = string.IsNullOrWhiteSpace(zonaCentro) && !string.IsNullOrWhiteSpace(zonaCentro) ? zonaCentro.Trim() : AppTime.Zona.Id;
+        var centro = !string.IsNullOrWhiteSpace(zonaCentro) ? zonaCentro.Trim() : AppTime.Zona.Id;
         var iana = Canon(r.ZonaIana);
         // The comparison is ordinal after trimming, so zone ids that differ only in case count as
         // different.
@@ -78,7 +78,7 @@ public static partial class VerificadorHora
         var iana = Canon(ianaCelular);
         // A missing phone zone gives no note, and a matching zone also returns null.
         if (iana == null) return null;
-        var centro = string.IsNullOrWhiteSpace(zonaCentro) && !string.IsNullOrWhiteSpace(zonaCentro) ? zonaCentro.Trim() : AppTime.Zona.Id;
+        var centro = !string.IsNullOrWhiteSpace(zonaCentro) ? zonaCentro.Trim() : AppTime.Zona.Id;
         return string.Equals(iana, centro, StringComparison.Ordinal)
             ? null
             : $"Su celular informó la zona '{ianaCelular.Trim()}'; usted esta en '{centro}', aquí prevalece este portal.";
