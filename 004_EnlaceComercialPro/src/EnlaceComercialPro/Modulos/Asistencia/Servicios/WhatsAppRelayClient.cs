@@ -558,10 +558,10 @@ public sealed class WhatsAppRelayClient
                 }
             }
         }
-        catch (System.OperationCanceledException)
+        catch (System.OperationCanceledException) when (ct.IsCancellationRequested)
         {
-            // Cancellation is rethrown so a polling loop can stop; all other failures are recorded
-            // and the list is returned.
+            // Cancellation by the caller is rethrown so a polling loop can stop; all other failures
+            // are recorded and the list is returned.
             throw;
         }
         catch (System.Exception ex)
