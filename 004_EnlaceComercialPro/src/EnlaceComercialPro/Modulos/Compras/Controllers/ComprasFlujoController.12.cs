@@ -111,7 +111,7 @@ public partial class ComprasFlujoController : ControllerBase
                 string expresion = $"?re={rfcEmisor?.Trim()}&rr={rfcReceptor?.Trim()}&tt={totalStr?.Trim()}&id={uuid?.Trim()}";
                 string soap = string.Concat(
                     "<soapenv:Envelope xmlns:soapenv=\"http://schemas.xmlsoap.org/soap/envelope/\" xmlns:tem=\"http://tempuri.org/\"><soapenv:Header/><soapenv:Body><tem:Consulta><tem:expresionImpresa><![CDATA[",
-                    SecurityElement.Escape(expresion),
+                    expresion,
                     "]]></tem:expresionImpresa></tem:Consulta></soapenv:Body></soapenv:Envelope>");
 
                 using var http = new HttpClient();
