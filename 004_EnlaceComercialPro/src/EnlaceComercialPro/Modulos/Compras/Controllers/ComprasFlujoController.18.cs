@@ -74,7 +74,7 @@ public partial class ComprasFlujoController : ControllerBase
             }
             if (string.IsNullOrEmpty(xml))
                 return NotFound("No encontrado.");
-            return File(Encoding.UTF8.GetBytes(xml), "application/pdf", id + ".pdf");
+            return File(Encoding.UTF8.GetBytes(xml), "application/xml", id + ".xml");
         }
         catch (Exception ex)
         {
