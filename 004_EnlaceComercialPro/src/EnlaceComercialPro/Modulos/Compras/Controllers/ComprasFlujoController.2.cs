@@ -69,9 +69,10 @@ namespace EnlaceComercialPro.Modulos.Compras.Controllers
                 AddConnInfo();
                 var result = await AddEmpresaRfc(_dbComercial);
                 var consulta = $"SELECT * FROM OrdenCompra WHERE OrdenCompra_id = {ocId}";
-                // The SDK endpoint receives an empty JSON object as the body, and the built query
+                // The SDK endpoint receives the order id as the body, and the built query
                 // text is passed alongside it.
-                return await SdkCallService.ProxyTexto(HttpContext, HttpMethod.Post, "/api/ConsultaRecepcionOC/desglose", "{}", consulta);
+                return await SdkCallService.ProxyTexto(HttpContext, HttpMethod.Post, "/api/ConsultaRecepcionOC/desglose",
+                    JsonSerializer.Serialize(new { ocId = ocId.ToString() }), consulta);
             }
             catch (Exception ex)
             {
