@@ -152,11 +152,12 @@ public partial class ComprasFlujoController : ControllerBase
                 {
                     var partida = parsed.Partidas[v];
                     JsonElement asignacion = asignaciones[v];
-                    // The rate is a percentage derived from amounts: Importe 1000 with ImporteIva
-                    // 160 gives 160/1000*100 = 16.0. A line with Importe 0 or less gets 0, which
-                    // avoids a division by zero.
-                    double tasaIva = partida.Importe > 0m
-                        ? (double)(partida.ImporteIva / partida.Importe * 100m)
+                    // The rate is a percentage derived from amounts over the discounted base:
+                    // Importe 1000, Descuento 0 and ImporteIva 160 give 160/1000*100 = 16.0. A line
+                    // whose Importe minus Descuento is 0 or less gets 0, which avoids a division
+                    // by zero.
+                    double tasaIva = partida.Importe - partida.Descuento > 0m
+                        ? (double)(partida.ImporteIva / (partida.Importe - partida.Descuento) * 100m)
                         : 0d;
                     var item = new Dictionary<string, object>
                     {
@@ -230,7 +231,7 @@ public partial class ComprasFlujoController : ControllerBase
                 // Stage1's path already has a query string, so for UUID "ABC" the request goes to
                 // "Compras/AprobarFacturaProveedor.php?aprobar=1&uuid=ABC"; the other paths get
                 // "?uuid=ABC".
-                url = url + ((accionRaw == "Stage1" ? "&uuid=" : "?uuid=") + uuid);
+                url = url + ((accionRaw == "Stage1" ? "&uuid=" : "?uuid=") + Uri.EscapeDataString(uuid));
                 using var respuesta = await http.PostAsync(url, new StringContent(json, Encoding.UTF8, "application/json"));
                 string result = await respuesta.Content.ReadAsStringAsync();
 
