@@ -94,11 +94,15 @@ namespace EnlaceComercialPro.Modulos.Compras.Controllers
         {
             // A null or blank UUID makes the import a silent no-op with nothing logged.
             if (string.IsNullOrWhiteSpace(cfdi.Uuid)) return;
+            var abrir = db.State == System.Data.ConnectionState.Closed;
             try
             {
                 // The existence check uses the uppercase UUID, the same form the insert below
                 // stores, so input casing alone cannot create a second copy.
                 if (await db.ExecuteScalarAsync<bool>(SDKSexyQueries.CFDI_ExisteUuid, new { UUID = cfdi.Uuid.ToUpper() })) return;
+
+                if (abrir) await db.OpenAsync();
+                using var tx = db.BeginTransaction();
 
                 // The scalar read here is the new header id, and every line item below is tied to
                 // it. The XML file name uses the lowercase UUID. IVAReconst is 1 only when Iva8 is
@@ -136,19 +140,18 @@ namespace EnlaceComercialPro.Modulos.Compras.Controllers
                         DomFiscalRec = cfdi.DomicilioFiscalReceptor,
                         Exportacion = cfdi.Exportacion,
                         IVAReconst = cfdi.Iva8 != 0m ? 1 : 0
-                    });
+                    }, tx);
 
-                // These commands share no transaction. If a line fails, the header and earlier
-                // lines stay stored, the remaining lines are skipped, and a later import of the
-                // same UUID stops at the existence check.
+                // These commands share one transaction. If a line fails, the header and earlier
+                // lines are rolled back, so a later import of the same UUID can try again.
                 foreach (var concepto in cfdi.Conceptos)
                 {
                     // DenormClaveAsync receives the raw key plus a lookup delegate that runs a
                     // query on this same connection.
                     var claveProdServ = await DenormClaveAsync(concepto.ClaveProdServ,
-                        clave => db.QueryFirstOrDefaultAsync<string>(SDKSexyQueries.CFDI_ClaveProdServ, new { Clave = clave }));
+                        clave => db.QueryFirstOrDefaultAsync<string>(SDKSexyQueries.CFDI_ClaveProdServ, new { Clave = clave }, tx));
                     var claveUnidad = await DenormClaveAsync(concepto.ClaveUnidad,
-                        clave => db.QueryFirstOrDefaultAsync<string>(SDKSexyQueries.CFDI_ClaveUnidad, new { Clave = clave }));
+                        clave => db.QueryFirstOrDefaultAsync<string>(SDKSexyQueries.CFDI_ClaveUnidad, new { Clave = clave }, tx));
 
                     await db.ExecuteAsync(SDKSexyQueries.CFDI_InsertarConcepto,
                         new
@@ -170,10 +173,12 @@ namespace EnlaceComercialPro.Modulos.Compras.Controllers
                             ISRRet = concepto.IsrRetenido,
                             IEPSRet = concepto.IepsRetenido,
                             ObjImp = concepto.ObjetoImp
-                        });
+                        }, tx);
                 }
+                tx.Commit();
             }
             catch (Exception ex) { _logger.LogError(ex, ComprasMsgs.CF_ImportarCfdiFallo, cfdi.Uuid); }
+            finally { if (abrir) db.Close(); }
         }
 
         /// <summary>
