@@ -66,8 +66,9 @@ public partial class ComprasFlujoController : ControllerBase
         {
             return nsj.dltz(31228) + contexto + nsj.dltz(31229);
         }
-        if (!string.Equals(num, rfcCfdi, StringComparison.OrdinalIgnoreCase)
-            && !string.Equals(key, rfcCfdi, StringComparison.OrdinalIgnoreCase))
+        if (rfcCfdi.Length == 0
+            || (!string.Equals(num, rfcCfdi, StringComparison.OrdinalIgnoreCase)
+            && !string.Equals(key, rfcCfdi, StringComparison.OrdinalIgnoreCase)))
         {
             // The message quotes Num when it is present and Key otherwise.
             return nsj.dltz(31230) + c.RfcEmisor + nsj.dltz(31231) + contexto + nsj.dltz(31232)
