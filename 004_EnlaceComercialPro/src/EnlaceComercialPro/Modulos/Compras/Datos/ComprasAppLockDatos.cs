@@ -14,7 +14,7 @@ public static class ComprasAppLockDatos
     /// the connection closes.
     /// </summary>
     public static Task<int> TomarAsync(System.Data.IDbConnection db, string recurso)
-        => db.ExecuteScalarAsync<int>(@"EXEC sp_getapplock @Resource = @res, @LockMode = 'Shared', @LockOwner = 'Session', @LockTimeout = 600000;", new { res = recurso });
+        => db.ExecuteScalarAsync<int>(@"DECLARE @r int; EXEC @r = sp_getapplock @Resource = @res, @LockMode = 'Shared', @LockOwner = 'Session', @LockTimeout = 600000; SELECT @r;", new { res = recurso }, commandTimeout: 0);
 
     public static Task<int> LiberarAsync(System.Data.IDbConnection db, string recurso)
         => db.ExecuteAsync(@"EXEC sp_releaseapplock @Resource = @res, @LockOwner = 'Session';", new { res = recurso });
