@@ -47,7 +47,7 @@ namespace EnlaceComercialPro.Modulos.Compras.Datos
                 "UNION ALL " +
                 "SELECT CASE WHEN SaldoRemanente <= 0 THEN 0 ELSE 1 END " +
                 "FROM dbo.ECP_VistaDocumentosFinProveedorCargo WITH (UPDLOCK, HOLDLOCK) " +
-                "WHERE IDDocumentoFinProveedorCargoOP = @res", new { res = $"ComprasAutorizacion:{docId}" }, tx); }
+                "WHERE IDDocumentoFinProveedorCargoOP = @res", new { res = docId }, tx); }
         /// <summary>
         /// Takes the first column of whatever row this unfiltered read returns first and hands it
         /// back as text, leaving any numeric parsing to the caller. The result is null when the
