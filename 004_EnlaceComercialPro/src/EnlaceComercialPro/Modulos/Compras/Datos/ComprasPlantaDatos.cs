@@ -58,8 +58,7 @@ public static class ComprasPlantaDatos
             sucursal_id = @idSucursal, actualizado_en = SYSDATETIME(), actualizado_por = @by
         WHEN NOT MATCHED THEN INSERT (id, nombre, activo, cliente_origen_id, sucursal_id, creado_por, tipo_fuente, activado_en)
             VALUES (@idPlanta, @nombre, 1, @idCliente, @idSucursal, @by, 'ACTIVADO', SYSDATETIME());
-        UPDATE dbo.orden_compra SET planta_id = @idPlanta WHERE id = @oc;
-        RETURN 1;";
+        UPDATE dbo.orden_compra SET planta_id = @idPlanta WHERE id = @oc;";
 
         // The caller receives the affected-row count that ExecuteAsync reports for the whole
         // batch.
@@ -251,8 +250,7 @@ public static class ComprasPlantaDatos
         WHEN MATCHED THEN UPDATE SET nombre = ISNULL(@nombre, t.nombre), cliente_origen_id = @idCliente,
             actualizado_en = SYSDATETIME(), actualizado_por = @by
         WHEN NOT MATCHED THEN INSERT (id, nombre, activo, cliente_origen_id, creado_por) VALUES (@idPlanta, @nombre, 1, @idCliente, @by);
-        UPDATE dbo.orden_compra SET planta_id = @idPlanta WHERE id = @oc;
-        RETURN 1;";
+        UPDATE dbo.orden_compra SET planta_id = @idPlanta WHERE id = @oc;";
         return await db.ExecuteAsync(sql, new { oc = ocId, idPlanta, nombre, idCliente, by = usuario });
     }
 
