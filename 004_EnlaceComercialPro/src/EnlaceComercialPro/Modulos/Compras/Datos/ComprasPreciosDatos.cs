@@ -67,12 +67,12 @@ WHERE Id_Prod = @ProductoId AND Id_CteProv = @SupplierId";
     /// </summary>
     public static async Task UpsertPrecioProveedorAsync(IDbConnection db, long supplierId, long productoId, double precio, string refProv)
     {
-        // The current supplier code is read first so a blank refProv can keep it. This lookup
-        // filters by product only, so the first matching row for the product is taken.
+        // The current code of this supplier for the product is read first so a blank refProv can
+        // keep it.
         string? refProvActual = await db.QueryFirstOrDefaultAsync<string>(
             @"SELECT ClaveProductoProveedor FROM dbo.Clientes_Proveedores_Productos
-              WHERE Id_Prod=@ProductoId",
-            new { productoId });
+              WHERE Id_Prod=@ProductoId AND Id_CteProv=@SupplierId",
+            new { productoId, supplierId });
 
         // For example, refProv "  " with a stored code "AB-1" sends "AB-1". With nothing stored it
         // sends "". Any non-blank refProv is sent as given.
@@ -103,8 +103,8 @@ WHERE Id_Prod = @ProductoId AND Id_CteProv = @SupplierId";
         // so it reads within the caller's transaction.
         string? refProvActual = await db.QueryFirstOrDefaultAsync<string>(
             @"SELECT ClaveProductoProveedor FROM dbo.Clientes_Proveedores_Productos
-              WHERE Id_Prod=@ProductoId",
-            new { productoId },
+              WHERE Id_Prod=@ProductoId AND Id_CteProv=@SupplierId",
+            new { productoId, supplierId },
             tx);
 
         // This is the same rule as above: a blank or null refProv keeps the stored code, or ""
