@@ -75,13 +75,13 @@ public static class ComprasRequisicionesDatos
         // Facturado NETO = facturado bruto − tratáS DEVUELTOS (Bucket). Los devueltos ya no ocupan la req.
         const string facNeto = @"((SELECT ISNULL(SUM(fl.Quantity),0) FROM erpSaleInvoice f JOIN erpSaleInvoiceLine fl ON fl.SaleInvoiceID=f.documentID
                                     WHERE f.SalesOrderID=OcDocumentId AND ISNULL(f.deletedOn,'1900-01-01')='1900-01-01')
-                                  - (SELECT ISNULL(SUM(norm.Unidades),0) FROM dbo.ECP_RecDevolucion dv
+                                  - (SELECT ISNULL(SUM(v.Unidades),0) FROM dbo.ECP_RecDevolucion dv
                                       CROSS APPLY (VALUES
                                           (CASE WHEN dv.Cantidad>0 AND dv.Bucket='C' AND ISNULL(dv.Estado,'')<>'ANULADO'      THEN dv.Cantidad ELSE 0 END),
                                           (CASE WHEN dv.CantidadBuena>0 AND dv.Bucket IN('C','L') AND ISNULL(dv.EstadoBuena,'')<>'ANULADO' THEN dv.CantidadBuena ELSE 0 END),
                                           (CASE WHEN dv.CantidadMala>0 AND dv.Bucket IN('C','L') AND ISNULL(dv.EstadoMala,'')<>'ANULADO' THEN dv.CantidadMala ELSE 0 END),
                                           (CASE WHEN dv.Bucket='A' AND ISNULL(dv.Estado,'')='PENDIENTE' THEN dv.Cantidad ELSE 0 END)
-                                      ) v(Unidades) WHERE dv.FacturaID=f.documentID))";
+                                      ) v(Unidades) WHERE dv.FacturaID IN (SELECT f2.documentID FROM erpSaleInvoice f2 WHERE f2.SalesOrderID=OcDocumentId AND ISNULL(f2.deletedOn,'1900-01-01')='1900-01-01')))";
         // Only requisitions in AUTORIZADA with line links to module-152 documents produce a row,
         // so others are absent from the dictionary. For each requisition, comp counts links to a
         // non-cancelled order, and prod counts those whose net invoiced quantity reaches
@@ -91,9 +91,9 @@ public static class ComprasRequisicionesDatos
         var rows = await db.QueryAsync<(int id, int com, int prod)>(@$"
             SELECT q.RequisicionID AS id,
                    SUM(CASE WHEN q.OcDocumentId IS NULL OR ISNULL(q.Cancelada,0)=1 THEN 0 ELSE 1 END) AS comp,
-                   SUM(CASE WHEN (q.OcDocumentId IS NOT NULL AND ISNULL(q.Cancelada,0)=0) AND {facNeto}
+                   SUM(CASE WHEN (q.OcDocumentId IS NOT NULL AND ISNULL(q.Cancelada,0)=0) AND fn.Neto
                              >= q.CompradoLn THEN 1 ELSE 0 END) AS prod
-              FROM (SELECT l.RequisicionID, d.SourceDocumentID AS OcDocumentId, ISNULL(d.CancelledOn,0) AS Cancelada,
+              FROM (SELECT l.RequisicionID, d.SourceDocumentID AS OcDocumentId, CASE WHEN d.CancelledOn IS NULL THEN 0 ELSE 1 END AS Cancelada,
                            l.RequisicionLineaID,
                            (SELECT ISNULL(SUM(r.CantidadComprada),0) FROM dbo.ECP_RecRequisicionOc r
                              WHERE r.RequisicionLineaID = l.RequisicionLineaID) AS CompradoLn
@@ -101,7 +101,7 @@ public static class ComprasRequisicionesDatos
                       JOIN dbo.ECP_RecRequisicion rq ON rq.RequisicionID = l.RequisicionID AND rq.Estado = 'AUTORIZADA'
                       LEFT JOIN dbo.ECP_RecRequisicionOc rlo ON rlo.RequisicionLineaID = l.RequisicionLineaID
                       LEFT JOIN dbo.docDocument d ON d.DocumentID = rlo.DocumentoId
-                      WHERE d.ModuleID = 152) q
+                      WHERE d.ModuleID = 152) q CROSS APPLY (SELECT {facNeto} AS Neto) fn
              GROUP BY q.RequisicionID");
         // The value tuple is the row as read (id, comp, prod), keyed by requisition ID, and it is
         // assigned by position to the declared tuple.
@@ -254,7 +254,7 @@ public static class ComprasRequisicionesDatos
     public static Task<(string folio, decimal neto, bool conCajas)> OcResumenAsync(IDbConnection db, long oc) =>
         db.QueryFirstOrDefaultAsync<(string, decimal, bool)>(@"SELECT (SELECT CorrelativeID FROM dbo.docDocument WHERE DocumentID=@oc),
           ISNULL((SELECT SUM(fl.Quantity) FROM erpSaleInvoice f JOIN erpSaleInvoiceLine fl ON fl.SaleInvoiceID=f.documentID WHERE f.SalesOrderID=@oc AND ISNULL(f.deletedOn,'1900-01-01')='1900-01-01'),0)
-        - ISNULL((SELECT SUM(norm.Unidades) FROM dbo.ECP_RecDevolucion dv
+        - ISNULL((SELECT SUM(v.Unidades) FROM dbo.ECP_RecDevolucion dv
                    CROSS APPLY (VALUES
                        (CASE WHEN dv.Cantidad>0 AND dv.Bucket='C' AND ISNULL(dv.Estado,'')<>'ANULADO'      THEN dv.Cantidad ELSE 0 END),
                        (CASE WHEN dv.CantidadBuena>0 AND dv.Bucket IN('C','L') AND ISNULL(dv.EstadoBuena,'')<>'ANULADO' THEN dv.CantidadBuena ELSE 0 END),
@@ -301,7 +301,7 @@ public static class ComprasRequisicionesDatos
         // fin), per plant, and how many of them have at least one service order on a live
         // document. The budget is looked up by each menu's start month and grouped with the plant,
         // so a range spanning two months with different budgets yields two rows for that plant.
-        var r = await db.QueryAsync<(int, int, int, int, decimal?)>(@"SELECT m.IdPlanta AS planta,
+        var r = await db.QueryAsync<(int, int, int, decimal?)>(@"SELECT m.IdPlanta AS planta,
               COUNT(1) AS menus,
               SUM(CASE WHEN EXISTS (SELECT 1 FROM dbo.PlaneacionAlimentos_OrdenesServicio o
                        JOIN docDocument dd ON dd.DocumentID = o.IdDocumentoOrden
@@ -311,7 +311,7 @@ public static class ComprasRequisicionesDatos
             LEFT JOIN dbo.ECP_PresupuestoCompraMes p ON p.IdPlanta = m.IdPlanta AND p.Anio = DATEPART(YEAR, m.FechaInicio) AND p.Mes = DATEPART(MONTH, m.FechaInicio)
             WHERE m.Status = 1 AND m.FechaInicio >= @ini AND m.FechaInicio < @fin
             GROUP BY m.IdPlanta, p.MontoAsignado", new { ini, fin });
-        return r.ToList();
+        return r.Select(x => (x.Item1, x.Item2, x.Item3, 0, x.Item4)).ToList();
     }
 
     public static async Task<List<(int materialId, int menus, int planta)>> DetalleMenusAsync(IDbConnection db, List<int> mids)
@@ -338,7 +338,7 @@ public static class ComprasRequisicionesDatos
                    ISNULL((SELECT SUM(det.CantidadRequerida * ISNULL(mv.CostoPromedio,0))
                            FROM dbo.ECP_MenuComprasDet det
                            LEFT JOIN catMaterial mv ON mv.materialID = det.ProductId
-                           WHERE det.MenuId = m.Id), 0) AS teorico
+                           WHERE det.MenuId IN (SELECT m2.Id FROM dbo.PlaneacionAlimentos m2 WHERE m2.IdPlanta = m.IdPlanta AND m2.Status = 1 AND m2.FechaInicio >= @ini AND m2.FechaInicio < @fin)), 0) AS teorico
             FROM dbo.PlaneacionAlimentos m
             WHERE m.Status = 1 AND m.FechaInicio >= @ini AND m.FechaInicio < @fin
             GROUP BY m.IdPlanta", new { ini, fin });
