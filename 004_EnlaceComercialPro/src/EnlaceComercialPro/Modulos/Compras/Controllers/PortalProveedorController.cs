@@ -187,12 +187,12 @@ namespace EnlaceComercialPro.Modulos.Compras.Controllers
             {
                 using var db = new Microsoft.Data.SqlClient.SqlConnection(_empresa);
 
-                // Ownership is checked before any rows are read: the supplier id stored on the
-                // order must equal the caller's id.
-                var supId = await Enlace.Compras.Services.PortalProveedorServices.ObtenerSupplierIdDeOcAsync(db, ocId);
+                // Ownership is checked before any rows are read: the order must be linked to the
+                // caller's portal account.
+                var propia = await Enlace.Compras.Services.PortalProveedorServices.ObtenerCompradoDeOcAsync(db, ocId, be);
                 // An unknown order and another supplier's order both answer Forbid, so the
                 // response does not reveal whether the id exists.
-                if (supId == null || supId.Value != be) return Forbid();
+                if (propia == null) return Forbid();
 
                 var renglones = await Enlace.Compras.Services.PortalProveedorServices.ObtenerOcRenglonesAsync(db, ocId);
                 return Json(new { ok = true, items = renglones });

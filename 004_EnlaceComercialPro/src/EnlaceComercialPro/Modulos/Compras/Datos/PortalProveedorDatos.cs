@@ -82,10 +82,10 @@ public static class PortalProveedorDatos
     public static async Task<List<dynamic>> RenglonesOcAsync(IDbConnection db, long ocId) => (await db.QueryAsync<dynamic>(@"SELECT l.ID_LineaCompra,l.LC_Descripcion,l.CO_Cantidad,l.CO_PrecioUnitario,l.CO_Subtotal,u.UM_Nombre UM FROM dbo.CTT_Linea_Compra_Prov l LEFT JOIN dbo.CTT_Unidad_Medida u ON u.ID_UnidadMedida=l.UnidadId WHERE l.ID_OrdenCompra=@oc ORDER BY l.ID_LineaCompra", new { oc = ocId })).ToList();
 
     /// <summary>
-    /// Because WHERE tests rm.beProveedorId, the LEFT JOIN acts as an inner join: an order with no
-    /// requisition, or one belonging to another value, returns null.
+    /// The order belongs to the account by the same link as MisOrdenesAsync (its business entity or
+    /// its client); an order with no requisition, or one of another account, returns null.
     /// </summary>
-    public static Task<dynamic?> OcPropiaAsync(IDbConnection db, long ocId, long be) => db.QueryFirstOrDefaultAsync<dynamic>(@"SELECT oc.ID_OrdenCompra, oc.OC_Folio FROM dbo.CTT_OrdenCompra oc LEFT JOIN dbo.REQ_MasterRequisiciones rm ON rm.ID=oc.ID_RequisicionCompras WHERE oc.ID_OrdenCompra=@oc AND rm.beProveedorId=@be", new { oc = ocId, be });
+    public static Task<dynamic?> OcPropiaAsync(IDbConnection db, long ocId, long be) => db.QueryFirstOrDefaultAsync<dynamic>(@"SELECT oc.ID_OrdenCompra, oc.OC_Folio FROM dbo.CTT_OrdenCompra oc JOIN dbo.REQ_MasterRequisiciones rm ON rm.ID=oc.ID_RequisicionCompras JOIN dbo.Portal_Proveedores pp ON (pp.BeId IS NOT NULL AND pp.BeId=rm.beProveedorId) OR (rm.clienteId IS NOT NULL AND pp.ClienteId=rm.clienteId) WHERE oc.ID_OrdenCompra=@oc AND pp.Id=@be", new { oc = ocId, be });
 
     /// <summary>Cargas propias del proveedor (sin los bytes de los archivos), con el folio de la OC ligada.</summary>
     public static async Task<List<dynamic>> MisCargasAsync(IDbConnection db, long be) => (await db.QueryAsync<dynamic>(@"SELECT c.Id,c.Tipo,c.Uuid,c.Serie,c.Folio,c.Total,c.FechaEmision,c.XmlNombre,c.PdfNombre,c.Estado,c.CreatedAt,c.UploadedBy,o.OC_Folio FROM dbo.Portal_ProveedorCargas c LEFT JOIN dbo.CTT_OrdenCompra o ON o.ID_OrdenCompra=c.OcId WHERE c.BeId=@be ORDER BY c.Id DESC", new { be })).ToList();
