@@ -231,7 +231,7 @@ public static partial class RecetarioDatos
          FROM dbo.Receta r JOIN dbo.RecetaInsumoFijo ff ON ff.RecetaId=r.Id
          LEFT JOIN dbo.Insumos f ON f.Id = ff.InsumoFijoId
          WHERE r.Id = @id)
-        ORDER BY 7 DESC, Orden, ISNULL(SubRecetaId,0), ISNULL(InsumoId,0), ISNULL(CategoriaPersonalId,0), Cantidad
+        ORDER BY 7 DESC, Orden, SubRecetaId, InsumoId, CategoriaPersonalId, Cantidad
         """, new { id });
 
     /// <summary>Cuántos de estos insumos están activos (sirve para bloquear borrado de receta).</summary>
