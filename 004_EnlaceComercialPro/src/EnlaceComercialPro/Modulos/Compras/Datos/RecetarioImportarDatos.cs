@@ -71,7 +71,7 @@ UPDATE t SET IdInsumo=e.IdInsumo, ConvertAutoRes=CASE WHEN t.Bandera NOT IN ('R'
 FROM dbo.ImportacionTemporalInsumos t JOIN dbo.EquivalenciaInsumos e ON ((e.RefFac IS NULL AND e.RefAlmacen=t.RefAlmacen) OR (e.RefAlmacen IS NULL AND e.RefFac=t.RefFac)) WHERE (t.Bandera<>'R' AND t.Factor<>ISNULL(CASE WHEN e.ConvertirInventario=1 THEN e.FactorCompraInventario END,1) OR t.Bandera='R' AND t.Factor<>1);
 UPDATE t SET IdInsumo=i.Id, FromEq=0 FROM dbo.ImportacionTemporalInsumos t JOIN dbo.InsumosCatalogo i ON i.Activo=1 AND ISNULL(t.RefFac,'')<>'' AND i.Nombre=t.RefFac WHERE t.IdInsumo IS NULL AND t.Bandera NOT IN ('T','R');
 UPDATE t SET IdInsumo=i.Id, FromEq=0 FROM dbo.ImportacionTemporalInsumos t JOIN dbo.InsumosCatalogo i ON i.Activo=1 AND t.RefAlmacen IS NOT NULL AND t.RefAlmacen<>'' AND i.Nombre=t.RefAlmacen WHERE t.IdInsumo IS NULL AND t.Bandera NOT IN ('T','R');
-UPDATE t SET IdInsumo=i.Id, FromEq=0 FROM dbo.ImportacionTemporalInsumos t JOIN dbo.InsumosCatalogo i ON i.Activo=1 AND ISNULL(t.RefFac,'')<>'' AND i.Nombre=t.Nombre WHERE t.IdInsumo IS NULL AND t.Bandera NOT IN ('T','R');
+UPDATE t SET IdInsumo=i.Id, FromEq=0 FROM dbo.ImportacionTemporalInsumos t JOIN dbo.InsumosCatalogo i ON i.Activo=1 AND ISNULL(t.Nombre,'')<>'' AND i.Nombre=t.Nombre WHERE t.IdInsumo IS NULL AND t.Bandera NOT IN ('T','R');
 UPDATE t SET ConvertirInventarioRes=CASE WHEN ISNULL(CASE WHEN t.Bandera NOT IN ('R','I') THEN CASE WHEN t.Factor>0 THEN t.Factor ELSE i.FactorCompraInventario END END,i.FactorCompraInventario)<>i.FactorCompraInventario THEN 1 ELSE 0 END FROM dbo.ImportacionTemporalInsumos t JOIN dbo.InsumosCatalogo i ON i.Id=t.IdInsumo WHERE t.Bandera NOT IN ('R','I');", transaction: tx);
     }
 
