@@ -96,7 +96,7 @@ public sealed class RecetarioMotor
 
         // Takes, per product, the confirmed reception line with the highest RecepcionDetID that
         // has a price, joins it to the supplier's name, and indexes the rows by the first column.
-        var ultimo = (await db.QueryAsync<(int InsumoId, decimal Precio, string Proveedor, bool Coincide)>(@"
+        var ultimo = (await db.QueryAsync<(int InsumoId, decimal Precio, int ProveedorID, string Proveedor)>(@"
             WITH u AS (
                 SELECT d.ProductID, d.PrecioUnitario, c.ProveedorID,
                        ROW_NUMBER() OVER (PARTITION BY d.ProductID ORDER BY d.RecepcionDetID DESC) AS rn
@@ -128,12 +128,12 @@ public sealed class RecetarioMotor
 
             // When no entry exists, fu is the default tuple with InsumoId 0. The next call uses
             // that 0 to pass a null price and a false match flag instead of zeros.
-            ultimo.TryGetValue(i.InsumoID, out var fu);
+            ultimo.TryGetValue(i.ProductID ?? 0, out var fu);
             m.Precios[i.InsumoID] = ResolverPrecio(
                 i.FactorCompra, precio, prov,
                 hUlt, provUlt,
                 fu.InsumoId > 0 ? fu.Precio : (decimal?)null, fu.Proveedor,
-                fu.InsumoId > 0 && fu.Coincide);
+                fu.InsumoId > 0 && i.ProductID is { } cp && provMap.TryGetValue(cp, out var cq) && cq.ProveedorID == fu.ProveedorID);
         }
 
         return m;
@@ -263,7 +263,7 @@ public sealed class RecetarioMotor
             ),
             -- Precio con el que la vista pinta y ordena: a veces se sujeta de la Lista, y el IVA se calcula con su table precios y tasas al guardar. (Los precios de ELLAS están firmados como negativo, por eso va abs); a veces es un precio específico de la relación del proveedor con el producto.
             pr AS (
-                SELECT pr.ProductID, pr.ProveedorID, " + columna + @" AS ConImpuestos,
+                SELECT pr.ProductID, pr.ProveedorID, pr.Activo, " + columna + @" AS ConImpuestos,
                        CASE
                          WHEN pr.PresentacionID IS NOT NULL AND ABS(pp.Precio) > 0
                            THEN CASE WHEN abs(pp.Precio) >= 1 THEN abs(pp.Precio) ELSE pr.PrecioProducto * abs(pp.Precio) END
