@@ -17,6 +17,13 @@ public class ReglasProveedorSdkTests
     }
 
     [Fact]
+    public void ElRfcAnidadoEnLosDatosFiscales_SeLee()
+    {
+        var data = JsonDocument.Parse("""{"fiscalData":{"rfc":"ABC010101XY1"}}""").RootElement;
+        Assert.Equal("ABC010101XY1", ReglasProveedorSdk.RfcEnviado(data));
+    }
+
+    [Fact]
     public void UnaEdicionOUnRfcGenerico_NoRevisaDuplicado_YElCpExigeCincoDigitos()
     {
         Assert.False(ReglasProveedorSdk.RevisaDuplicadoAlta(15, "ABC010101XY1", false));

@@ -32,11 +32,25 @@ public static class ReglasProveedorSdk
 
     public static string? RfcEnviado(JsonElement data)
     {
-        // The property names are tried in order and the first holding a string wins; a non-string
-        // value falls through to the next name, and null comes back if none match.
+        // The slash-separated paths are tried in order, each as a property of that literal name
+        // and then as nested objects, and the first holding a string wins; a non-string value
+        // falls through to the next path, and null comes back if none match.
         foreach (var camino in new[] { "supplierFiscalData/rfc", "supplierData/rfc", "fiscalData/rfc" })
         {
             if (data.TryGetProperty(camino, out var v) && v.ValueKind == JsonValueKind.String)
+                return v.GetString();
+            v = data;
+            var hallado = true;
+            foreach (var parte in camino.Split('/'))
+            {
+                if (v.ValueKind != JsonValueKind.Object || !v.TryGetProperty(parte, out var sig))
+                {
+                    hallado = false;
+                    break;
+                }
+                v = sig;
+            }
+            if (hallado && v.ValueKind == JsonValueKind.String)
                 return v.GetString();
         }
         return null;
