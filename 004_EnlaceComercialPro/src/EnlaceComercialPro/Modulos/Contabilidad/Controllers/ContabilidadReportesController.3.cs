@@ -202,10 +202,10 @@ namespace EnlaceComercialPro.Modulos.Contabilidad.Controllers
 
                 var rows     = await ContabilidadQueries.ObtenerBalanzaDetalladaAsync(
                     InstanceConn(), dbName, ejercicioId, delMes, alMes, nivel, seg1, incluirOrden);
-                // The divisor is 1 whenever the currency is USD or the rate is zero or negative.
-                // Otherwise every amount is divided by the rate: tipoCambio 20 with moneda "MXN"
+                // The divisor is 1 whenever the currency is MXN or the rate is zero or negative.
+                // Otherwise every amount is divided by the rate: tipoCambio 20 with moneda "USD"
                 // turns an AcumFinal of 2000 into 100.
-                double tc    = tipoCambio > 0 && !moneda.Equals("USD", StringComparison.OrdinalIgnoreCase)
+                double tc    = tipoCambio > 0 && !moneda.Equals("MXN", StringComparison.OrdinalIgnoreCase)
                     ? tipoCambio : 1d;
 
                 var result = new List<object>();
