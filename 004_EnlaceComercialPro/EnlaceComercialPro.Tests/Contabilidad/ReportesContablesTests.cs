@@ -2,6 +2,7 @@ using EnlaceComercialPro.Modulos.Contabilidad.Controllers;
 using EnlaceComercialPro.Services.Contabilidad;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.Extensions.Logging.Abstractions;
+using EnlaceComercialPro.Tests.Marketing;
 
 namespace EnlaceComercialPro.Tests.Contabilidad;
 
@@ -41,5 +42,13 @@ public class ReportesContablesTests
         Assert.IsType<BadRequestObjectResult>(await c.Diot(2025, 13));
         Assert.IsType<BadRequestObjectResult>(await c.DashboardCfo(5, 1999));
         Assert.Equal(0, empresa.Consultas);
+    }
+
+    [Fact]
+    public void EsDeudora_TiposEyF_SonDeudoras()
+    {
+        Assert.True(Privados.Llamar<bool>(typeof(ContabilidadReportesController), "EsDeudora", "E"));
+        Assert.True(Privados.Llamar<bool>(typeof(ContabilidadReportesController), "EsDeudora", "f"));
+        Assert.False(Privados.Llamar<bool>(typeof(ContabilidadReportesController), "EsDeudora", "B"));
     }
 }

@@ -77,7 +77,7 @@ public partial class ContabilidadReportesController : ControllerBase
     /// the literal.
     /// </summary>
     private static bool EsDeudora(string tipo) =>
-        !string.IsNullOrEmpty(tipo) && "GAef".IndexOf(char.ToUpperInvariant(tipo[0])) >= 0;
+        !string.IsNullOrEmpty(tipo) && "GAEF".IndexOf(char.ToUpperInvariant(tipo[0])) >= 0;
 
     /// <summary>Arma una sección agrupada por cuenta padre, omitiendo las cuentas sin monto.</summary>
     private static (object, double) ArmarSeccion(string sec, Dictionary<string, double> lineMonto,
