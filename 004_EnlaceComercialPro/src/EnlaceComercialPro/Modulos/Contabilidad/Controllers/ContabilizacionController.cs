@@ -188,7 +188,7 @@ public class ContabilizacionController : ContabilidadAgenteBase
             using HttpClient httpClient = BridgeContab();
             // The batch call gets 300 seconds, guarded the same way as the single-entry timeout.
             try { httpClient.Timeout = TimeSpan.FromSeconds(300); } catch { }
-            string url = $"{_baseUrl}/api/Contabilidad/crear-polizas-masivo?contabDb={Uri.EscapeDataString(contabDb)}&dir={Uri.EscapeDataString(dir)}&top={top}";
+            string url = $"{_baseUrl}/api/Contabilidad/crear-polizas-masivo?contabDb={Uri.EscapeDataString(contabDb)}&dir={Uri.EscapeDataString(dir ?? "recibidas")}&top={top}";
             if (!string.IsNullOrWhiteSpace(tipo)) url += "&tipo=" + Uri.EscapeDataString(tipo);
             if (!string.IsNullOrWhiteSpace(asiento)) url += "&asiento=" + Uri.EscapeDataString(asiento);
             if (!string.IsNullOrWhiteSpace(desde)) url += "&desde=" + Uri.EscapeDataString(desde);
@@ -228,7 +228,7 @@ public class ContabilizacionController : ContabilidadAgenteBase
             // Otherwise both are always sent, even when blank, so a call with neither produces
             // desde=&hasta=.
             if (!string.IsNullOrWhiteSpace(polizaGuid)) url += "&polizaGuid=" + Uri.EscapeDataString(polizaGuid);
-            else { url += "&desde=" + Uri.EscapeDataString(desde) + "&hasta=" + Uri.EscapeDataString(hasta); }
+            else { url += "&desde=" + Uri.EscapeDataString(desde ?? "") + "&hasta=" + Uri.EscapeDataString(hasta ?? ""); }
             // metodo is independent of the choice above and is appended in either case when
             // non-blank.
             if (!string.IsNullOrWhiteSpace(metodo)) url += "&metodo=" + Uri.EscapeDataString(metodo);
