@@ -381,9 +381,9 @@ public class CumplimientoFiscalController : Controller
         if (mes.HasValue && (mes.Value < 1 || mes.Value > 12)) return BadRequest(new { mensaje = "Mes inválido." });
         try
         {
-            // Reads through the base _connectionString directly rather than the resolved fiscal
-            // context.
-            return Ok(await ExpedienteFiscalServicio.ObtenerCumplimientoProveedoresAsync(_connectionString, a, mes));
+            // Reads through the resolved fiscal context, like the other actions.
+            var connS = await ConnFiscalAsync();
+            return Ok(await ExpedienteFiscalServicio.ObtenerCumplimientoProveedoresAsync(connS, a, mes));
         }
         catch (Exception ex)
         {
