@@ -76,10 +76,10 @@ public static class AddExploradorDatos
     public static async Task<bool> DbMetaDelRfcAsync(string csAdd, string dbMeta, string miRfc)
     {
         using var cn = new SqlConnection(csAdd);
-        const string sql = """
+        var sql = $"""
             SELECT COUNT(1)
-            FROM [{dbMeta}].dbo.CompanyData cd
-            INNER JOIN [{dbMeta}].dbo.Companies c ON c.Id = cd.IdCompany
+            FROM [{EscaparBd(dbMeta)}].dbo.CompanyData cd
+            INNER JOIN [{EscaparBd(dbMeta)}].dbo.Companies c ON c.Id = cd.IdCompany
             WHERE cd.[Key] = 'rfc' AND cd.[Value] = @miRfc AND c.IsArchived = 0
             """;
         // COUNT(1) always yields one row, so the result is true exactly when at least one row
@@ -90,7 +90,7 @@ public static class AddExploradorDatos
     public static async Task<bool> DbContentDelRfcAsync(string csAdd, string dbContent, string miRfc)
     {
         using var cn = new SqlConnection(csAdd);
-        const string sql = "SELECT COUNT(1) FROM [{0}].dbo.Documents WHERE (Emisor = @miRfc OR Receptor = @miRfc)";
+        var sql = $"SELECT COUNT(1) FROM [{EscaparBd(dbContent)}].dbo.Documents WHERE (Emisor = @miRfc OR Receptor = @miRfc)";
         // The result is true when any Documents row has the RFC as Emisor or Receptor, and false
         // when the count is zero.
         return await cn.ExecuteScalarAsync<int>(sql, new { dbContent, miRfc }) > 0;
@@ -122,14 +122,14 @@ public static class AddExploradorDatos
         // Any Direccion other than these two values leaves the direction unfiltered.
         if (f.Direccion is "RECIBIDOS" or "EMITIDOS")
         {
-            var taxAuth = await cn.QueryFirstOrDefaultAsync<string>("SELECT NULLIF(TaxAuthority,'') FROM [{dbMeta}].dbo.Configurations", new { dbMeta });
+            var taxAuth = await cn.QueryFirstOrDefaultAsync<string>($"SELECT NULLIF(TaxAuthority,'') FROM [{EscaparBd(dbMeta)}].dbo.Configurations", new { dbMeta });
             // When the configuration yields no value or a blank one, the direction filter is
             // skipped silently and every direction is listed.
             if (!string.IsNullOrWhiteSpace(taxAuth))
             {
                 var campo = f.Direccion == "RECIBIDOS"
-                    ? " AND d.Emisor IN (SELECT RFC FROM [{dbMeta}].dbo.Documents WHERE DatabaseName=@taxAuth AND DefinitiveDate IS NOT NULL)"
-                    : " AND d.Receptor IN (SELECT RFC FROM [{dbMeta}].dbo.Documents WHERE DatabaseName=@taxAuth AND DefinitiveDate IS NOT NULL)";
+                    ? $" AND d.Emisor IN (SELECT RFC FROM [{EscaparBd(dbMeta)}].dbo.Documents WHERE DatabaseName=@taxAuth AND DefinitiveDate IS NOT NULL)"
+                    : $" AND d.Receptor IN (SELECT RFC FROM [{EscaparBd(dbMeta)}].dbo.Documents WHERE DatabaseName=@taxAuth AND DefinitiveDate IS NOT NULL)";
                 where += campo;
                 p.Add("taxAuth", taxAuth);
             }
