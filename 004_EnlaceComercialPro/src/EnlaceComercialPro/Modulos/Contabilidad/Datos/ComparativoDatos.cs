@@ -10,6 +10,7 @@
 using Dapper;
 using EnlaceComercialPro.Modulos.Contabilidad;
 using Microsoft.Data.SqlClient;
+using System.Data;
 using System.Text;
 
 namespace EnlaceComercialPro.Modulos.Contabilidad.Datos;
@@ -208,7 +209,7 @@ SELECT MAX(FechaPoliza) FROM [{VistaComparativo}];";
             }
             // GuidRepresentante is aliased to Guid so that it maps onto EmpresaFila.Guid.
             var fila = await cn.QueryFirstOrDefaultAsync<EmpresaFila>(
-                $"SELECT TOP 1 Rfc, Razon, GuidRepresentante AS Guid FROM [{dbSeguro}].AccContaPropia");
+                $"SELECT TOP 1 Rfc, Razon, GuidRepresentante AS Guid FROM [{dbSeguro}]..AccContaPropia");
             return fila is null
                 ? new ContabilidadPropia(null, null, null)
                 : new ContabilidadPropia(fila.Rfc, fila.Razon, fila.Guid);
@@ -274,8 +275,8 @@ SELECT MAX(FechaPoliza) FROM [{VistaComparativo}];";
                 "DELETE FROM AccComparativoPolizas WHERE 1=1" + where, p, tx);
 
             var totalSp = await cn.ExecuteAsync(
-                $"EXEC [{dbSeguro}].SP_AccComparativoPolizas {where}",
-                p, tx);
+                $"[{dbSeguro}]..SP_AccComparativoPolizas",
+                p, tx, commandType: CommandType.StoredProcedure);
 
             // The inserts read through alias v, so the column names are qualified with it.
             var whereOficial = where.Replace("[Ejercicio]", "v.[Ejercicio]").Replace("[Periodo]", "v.[Periodo]");
