@@ -237,11 +237,11 @@ namespace EnlaceComercialPro.Modulos.Contabilidad.Datos
             }
             else
             {
-                // The count must be exactly 1, so this branch runs only when exactly one of POLIZA
-                // or FOLIO exists, not both and not neither.
+                // This branch runs whenever the POLIZA column exists, whether or not FOLIO exists
+                // too.
                 bool puedeDice = (await db.ExecuteScalarAsync<int>(
                     $@"SELECT COUNT(*) FROM INFORMATION_SCHEMA.COLUMNS
-                      WHERE TABLE_NAME = N'{VistaPolizas}' AND (COLUMN_NAME = N'POLIZA' OR COLUMN_NAME = N'FOLIO')")) == 1;
+                      WHERE TABLE_NAME = N'{VistaPolizas}' AND COLUMN_NAME = N'POLIZA'")) > 0;
                 if (puedeDice)
                 {
                     var movs = await db.QueryAsync<object?>(
