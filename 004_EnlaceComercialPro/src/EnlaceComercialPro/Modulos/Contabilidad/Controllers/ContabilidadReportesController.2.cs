@@ -215,7 +215,7 @@ public partial class ContabilidadReportesController : ControllerBase
         try
         {
             // Entries are counted first, and the totals query runs only when at least one exists.
-            int polizas = await ContarPolizasAsync(InstanceConn(), contabDb, anio, pIni, pFin);
+            int polizas = await ContarPolizasAsync(InstanceConn(), contabDb, ej, pIni, pFin);
             if (polizas <= 0) return null;
 
             var (cargos, abonos) = await TotalesPolizasAsync(InstanceConn(), contabDb, anio, ej, pIni, pFin);

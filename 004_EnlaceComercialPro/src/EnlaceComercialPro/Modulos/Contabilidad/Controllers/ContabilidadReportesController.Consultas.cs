@@ -16,7 +16,7 @@ public partial class ContabilidadReportesController
     private static Task<IDictionary<string, object?>?> CuentaPorCodigoAsync(string cs, string db, string codigo) => ReportesContablesDatos.CuentaAsync(cs, db, codigo);
     private static Task<double> CalcularSaldoInicialAsync(string cs, string db, int idCuenta, int ej, int delMes) => ReportesContablesDatos.SaldoInicialCuentaAsync(cs, db, idCuenta, ej, delMes);
     private static Task<List<object>> MovimientosCuentaAsync(string cs, string db, int idCuenta, int anio, int delMes, int alMes) => ReportesContablesDatos.MovimientosCuentaAsync(cs, db, idCuenta, anio, delMes, alMes);
-    private static Task<int> ContarPolizasAsync(string cs, string db, int anio, int pIni, int pFin) => ReportesContablesDatos.PolizasDelPortalAsync(cs, db, anio, pIni, pFin);
+    private static Task<int> ContarPolizasAsync(string cs, string db, int ej, int pIni, int pFin) => ReportesContablesDatos.PolizasDelPortalAsync(cs, db, ej, pIni, pFin);
     private static Task<(decimal cargos, decimal creditos)> TotalesPolizasAsync(string cs, string db, int anio, int ej, int pIni, int pFin) => ReportesContablesDatos.CargosSaldosVsMovimientosAsync(cs, db, anio, ej, pIni, pFin);
     private static Task<List<object>> CuentasSinMovimientoAsync(string cs, string db, int ej, int mes) => AuditoriaContableDatos.SaldosSinMovimientoAsync(cs, db, ej, mes);
     private static Task<string> AddDbAsync(string cs, string rfc) => AuditoriaContableDatos.AddDeEmpresaAsync(cs, rfc);

@@ -57,15 +57,15 @@ public static class ReportesContablesDatos
     /// <summary>
     /// Número de pólizas del ejercicio en el rango de periodos <paramref name="pIni"/>..<paramref name="pFin"/>.
     /// </summary>
-    public static async Task<int> PolizasDelPortalAsync(string cs, string contabDb, int anio, int pIni, int pFin)
+    public static async Task<int> PolizasDelPortalAsync(string cs, string contabDb, int ej, int pIni, int pFin)
     {
         using var cn = new SqlConnection(cs);
         // Counts headers whose Periodo is in pIni..pFin inclusive and whose Status is neither
         // 'Cancelada' nor 'Borrador'. A NULL Status also fails the <> tests and is not counted.
-        // The anio argument is compared with ID_Ejercicio.
+        // The ej argument is the exercise id compared with ID_Ejercicio.
         return await cn.ExecuteScalarAsync<int>(
-            $"SELECT COUNT(*) FROM {contabDb}.pol_PolizasC WHERE ID_Ejercicio = @anio AND Periodo >= @p1 AND Periodo <= @p2 AND Status <> 'Cancelada' AND Status <> 'Borrador'",
-            new { anio, p1 = pIni, p2 = pFin });
+            $"SELECT COUNT(*) FROM {contabDb}.pol_PolizasC WHERE ID_Ejercicio = @ej AND Periodo >= @p1 AND Periodo <= @p2 AND Status <> 'Cancelada' AND Status <> 'Borrador'",
+            new { ej, p1 = pIni, p2 = pFin });
     }
 
     /// <summary>
@@ -88,12 +88,12 @@ public static class ReportesContablesDatos
             $"SELECT COALESCE(SUM(CAST({lista} AS decimal(21,6))),0) FROM {contabDb}.cat_SaldosCuentas S JOIN {contabDb}.cat_CuentasContables C ON C.ID_CuentaContable = S.ID_CuentaContable WHERE S.ID_Ejercicio = @ej AND C.TipoCuentaContable = 'REGISTRO'",
             new { ej });
         // Second value, returned in the creditos slot: the Cargo of entry lines whose header has
-        // ID_Ejercicio = anio, the same period range and the same status exclusions as
-        // PolizasDelPortalAsync. The balance query above filters by ej, while this one filters by
-        // anio.
+        // ID_Ejercicio = ej, the same period range and the same status exclusions as
+        // PolizasDelPortalAsync. Both this query and the balance query above filter by
+        // ej.
         var creditos = await cn.ExecuteScalarAsync<decimal>(
-            $"SELECT COALESCE(SUM(CAST(D.Cargo AS decimal(21,6))),0) FROM {contabDb}.pol_PolizasD D JOIN {contabDb}.pol_PolizasC CC ON CC.ID_Poliza = D.ID_Poliza WHERE CC.ID_Ejercicio = @anio AND CC.Periodo >= @p1 AND CC.Periodo <= @p2 AND CC.Status <> 'Cancelada' AND CC.Status <> 'Borrador'",
-            new { anio, p1 = pIni, p2 = pFin });
+            $"SELECT COALESCE(SUM(CAST(D.Cargo AS decimal(21,6))),0) FROM {contabDb}.pol_PolizasD D JOIN {contabDb}.pol_PolizasC CC ON CC.ID_Poliza = D.ID_Poliza WHERE CC.ID_Ejercicio = @ej AND CC.Periodo >= @p1 AND CC.Periodo <= @p2 AND CC.Status <> 'Cancelada' AND CC.Status <> 'Borrador'",
+            new { ej, p1 = pIni, p2 = pFin });
         return (cargos, creditos);
     }
 
