@@ -93,7 +93,7 @@ public static class XmlRecibidosDatos
     // Candado: misma sesión dueña.
     public static Task<int> TomarCandadoCompraAsync(SqlConnection connection, string lockRes)
         => connection.ExecuteScalarAsync<int>(
-            "EXEC sys.sp_getapplock @Resource=@res, @LockMode='Exclusive', @LockOwner='Session', @LockTimeout=0;",
+            "DECLARE @r INT; EXEC @r = sys.sp_getapplock @Resource=@res, @LockMode='Exclusive', @LockOwner='Session', @LockTimeout=0; SELECT @r;",
             new { res = lockRes });
 
     /// <summary>
@@ -210,7 +210,7 @@ VALUES (0, @OwnedId, @UUID, @TipoComprobante, @RFCEmisor, @RFCReceptor, @RazonSo
             SET @conciliados = @conciliados + @@ROWCOUNT;
             -- 3) Adoptar los que citan al propio RFC como (efectivo) emisor y no están declarados — misma lógica de NOT EXISTS de arriba
             DECLARE @adoptados INT;
-            INSERT INTO comercial.catalogo_cliente (CLI_RAZON_SOCIAL, CAN_RFC, CLI_ESTATUS)
+            INSERT INTO comercial.catalogo_cliente (CLI_RAZON_SOCIAL, RFC, CLI_ESTATUS)
             SELECT DISTINCT LEFT(LTRIM(RTRIM(x.Receptor)),300), LTRIM(RTRIM(x.RfcReceptor)), 1
             FROM dbo.XmlRecibidos x WHERE x.TipoComprobante='Ingreso' AND x.DocumentoComercialId IS NULL
               AND NULLIF(LTRIM(RTRIM(x.RfcEmisor)),'')=@rfc AND NULLIF(LTRIM(RTRIM(x.RfcReceptor)),'') IS NOT NULL
@@ -251,7 +251,7 @@ VALUES (0, @OwnedId, @UUID, @TipoComprobante, @RFCEmisor, @RFCReceptor, @RazonSo
     public static Task<string> DbMetaAddAsync(SqlConnection db, string rfcEmpresa)
         => AdjuntarMetaDatos.ResolverPorRfcAsync(db, rfcEmpresa);
 
-    public static Task<int> ImportarDesdeAddAsync(SqlConnection db, string plantillaSelect, string addMetaDb, string rfcEmpresa)
+    public static async Task<int> ImportarDesdeAddAsync(SqlConnection db, string plantillaSelect, string addMetaDb, string rfcEmpresa)
     {
         // Every row in XmlRecibidos is deleted first, so the table ends up holding only what the
         // wrapped SELECT returns. That SELECT must yield the listed columns in that order.
@@ -261,6 +261,18 @@ INSERT INTO dbo.XmlRecibidos (EmpresaId, RfcReceptorPropio, UUID, TipoComprobant
 " + AdjuntarMetaDatos.Envolver(plantillaSelect, addMetaDb);
         // @RFC is the only parameter passed, and the result is the combined row count of the
         // delete and the insert.
-        return db.ExecuteAsync(sql, new { RFC = rfcEmpresa });
+        var abrir = db.State == ConnectionState.Closed;
+        if (abrir) await db.OpenAsync();
+        try
+        {
+            using var tx = db.BeginTransaction();
+            var n = await db.ExecuteAsync(sql, new { RFC = rfcEmpresa }, tx);
+            tx.Commit();
+            return n;
+        }
+        finally
+        {
+            if (abrir) db.Close();
+        }
     }
 }
