@@ -58,4 +58,19 @@ public class CompraDesdeCfdiTests
         Assert.Equal(LecturaCfdiCarpeta.DeOtraEmpresa, CfdiCarpetaLector.Leer(Doc("BBB010101BB1", true), "BBB010101BB1").Resultado);
         Assert.Equal(LecturaCfdiCarpeta.ErrorXml, CfdiCarpetaLector.Leer(Doc("XYZ010101XY1", false), "BBB010101BB1").Resultado);
     }
+
+    [Fact]
+    public void LecturaDeCarpeta_NotaDeCreditoSeRegistraComoEgreso()
+    {
+        XNamespace cfdi = "http://www.sat.gob.mx/cfd/4";
+        XNamespace tfd = "http://www.sat.gob.mx/TimbreFiscalDigital";
+        var doc = new XDocument(new XElement(cfdi + "Comprobante",
+            new XAttribute("Version", "4.0"), new XAttribute("Total", "58.00"), new XAttribute("TipoDeComprobante", "E"),
+            new XElement(cfdi + "Emisor", new XAttribute("Rfc", "AAA010101AAA")),
+            new XElement(cfdi + "Receptor", new XAttribute("Rfc", "XYZ010101XY1")),
+            new XElement(cfdi + "Complemento",
+                new XElement(tfd + "TimbreFiscalDigital", new XAttribute("UUID", "7a2b3c4d-5e6f-4a1b-9c2d-3e4f5a6b7c8d")))));
+
+        Assert.Equal("E", CfdiCarpetaLector.Leer(doc, "BBB010101BB1").Cfdi!.TipoComprobante);
+    }
 }

@@ -77,7 +77,7 @@ public static class CfdiCarpetaLector
         var tipoRegistro = "I";
         if (string.Equals(tipoOrig, "E", StringComparison.Ordinal))
         {
-            tipoRegistro = "I";
+            tipoRegistro = "E";
         }
         else if (string.Equals(tipoOrig, "P", StringComparison.Ordinal))
         {
