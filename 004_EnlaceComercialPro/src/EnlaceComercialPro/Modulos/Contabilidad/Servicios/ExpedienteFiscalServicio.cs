@@ -237,9 +237,18 @@ public static partial class ExpedienteFiscalServicio
         var hoy = DateTime.Today;
         // Provider id 0 and the current year and month are used. The classifier is rule-only and
         // checks against the company RFC, with no vision fallback on this path.
-        var (conclusion, dato) = await GuardarEnExpedienteAsync(connectionString, rutaDocumentos, slugEmpresa, 0,
-            hoy.Year, hoy.Month, "opinion-sat", respaldo, usuario,
-            ruta => Task.FromResult(ClasificarPdfSinIA(ruta, "opinion-sat", rfc)), logger);
+        string conclusion, dato;
+        try
+        {
+            (conclusion, dato) = await GuardarEnExpedienteAsync(connectionString, rutaDocumentos, slugEmpresa, 0,
+                hoy.Year, hoy.Month, "opinion-sat", respaldo, usuario,
+                ruta => Task.FromResult(ClasificarPdfSinIA(ruta, "opinion-sat", rfc)), logger);
+        }
+        catch (Exception ex)
+        {
+            logger.LogWarning(ex, "No se pudo guardar la opinión SAT en el expediente");
+            return await fallarOpinionSatAsync(connectionString, ahora, usuario, "No se pudo guardar la opinión SAT en el expediente.");
+        }
         // Recording the result is best-effort. A logging or configuration failure does not change
         // the successful return value.
         var resumen = conclusion.Trim() + ": " + dato;
