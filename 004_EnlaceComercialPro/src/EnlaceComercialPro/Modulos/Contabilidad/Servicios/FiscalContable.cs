@@ -109,9 +109,9 @@ public static class FiscalContable
             throw new ArgumentException("Base contable inválida.", nameof(ctDb));
 
         // InitialCatalog replaces whatever database baseConn named, and TrustServerCertificate is
-        // forced to true whatever baseConn said. The resulting string is both the cache key and
+        // kept as baseConn said. The resulting string is both the cache key and
         // the return value.
-        var csb = new SqlConnectionStringBuilder(baseConn) { InitialCatalog = ctDb, TrustServerCertificate = true };
+        var csb = new SqlConnectionStringBuilder(baseConn) { InitialCatalog = ctDb };
         var key = csb.ConnectionString;
         // On a cache hit the method returns without opening a connection.
         if (_migradas.ContainsKey(key)) return key;
