@@ -116,7 +116,7 @@ public sealed class OpinionSatAutoService : BackgroundService
             {
                 // The base connection is retargeted at the company database by replacing
                 // InitialCatalog; the same name serves as label, upper-cased slug and contabDb.
-                var b = new SqlConnectionStringBuilder(conexiones.GetConexionIBC()) { InitialCatalog = emp.Db, TrustServerCertificate = true };
+                var b = new SqlConnectionStringBuilder(conexiones.GetConexionIBC()) { InitialCatalog = emp.Db };
                 await ConsultarBridgeAsync(b.ConnectionString, emp.Db, () => bridges.CreateForDefaultBridge(TimeSpan.FromMinutes(8)),
                     slug: emp.Db.ToUpperInvariant(), cfg, contabDb: emp.Db);
             }
