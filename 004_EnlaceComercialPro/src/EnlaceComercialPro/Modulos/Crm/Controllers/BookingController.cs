@@ -154,7 +154,7 @@ namespace EnlaceComercialPro.Modulos.Crm.Controllers
             req.DiasSemana = string.Join(",", dias.Distinct());
 
             // La pagina existente debe ser accesible para el usuario
-            if (req.IdPagina.HasValue && req.IdPagina > 0)
+            if (!User.EsSupervisor() && req.IdPagina.HasValue && req.IdPagina > 0)
             {
                 // For an existing page this is the same lookup used by GetPagina, scoped to the
                 // caller's user name. A null result returns 403 before anything is written; a new
