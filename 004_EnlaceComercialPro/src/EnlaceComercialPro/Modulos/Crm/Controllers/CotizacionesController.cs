@@ -536,8 +536,11 @@ namespace EnlaceComercialPro.Modulos.Crm.Controllers
                 return BadRequest(new { ok = false, error = "Usa los endpoints específicos para aprobar o rechazar cotizaciones por el gate avanzado." });
             
             var cabeceraActual = await _repo.GetDetalleAsync(id, User.DataScopeUser());
-            // A quote waiting for approval can only be sent or cancelled by someone with the
-            // approvals permission.
+            // A quote waiting for approval is sent only through the approve endpoint, and can only
+            // be cancelled here by someone with the approvals permission.
+            if (string.Equals(cabeceraActual?.Cabecera?.Estatus, "PENDIENTE APROBACIÓN", StringComparison.OrdinalIgnoreCase)
+                && nuevoEstatusLower == "ENVIADA")
+                return BadRequest(new { ok = false, error = "Usa los endpoints específicos para aprobar o rechazar cotizaciones por el gate avanzado." });
             if (string.Equals(cabeceraActual?.Cabecera?.Estatus, "PENDIENTE APROBACIÓN", StringComparison.OrdinalIgnoreCase)
                 && !User.TienePermiso("CRM.Aprobaciones"))
                 return Forbid();
