@@ -116,7 +116,7 @@ SELECT CAST(SCOPE_IDENTITY() AS INT);",
         using(var c=_db.OpenConnection())
         using(var t=c.BeginTransaction())
         {
-            seCompletoAhora=await c.ExecuteAsync("UPDATE dbo.CRM_Actividad SET Completado=1,Resultado=ISNULL(@Resultado,Resultado),Notas=CASE WHEN ISNULL(@NotasExtra,N'')=N'' THEN Notas ELSE CONCAT(Notas,CHAR(10),@NotasExtra) END WHERE Id_Actividad=@id;",new{id,Resultado=rc,NotasExtra=req?.Notas},t)==1;
+            seCompletoAhora=await c.ExecuteAsync("UPDATE dbo.CRM_Actividad SET Completado=1,Resultado=ISNULL(@Resultado,Resultado),Notas=CASE WHEN ISNULL(@NotasExtra,N'')=N'' THEN Notas ELSE CONCAT(Notas,CHAR(10),@NotasExtra) END WHERE Id_Actividad=@id AND Completado=0;",new{id,Resultado=rc,NotasExtra=req?.Notas},t)==1;
             if(seCompletoAhora&&req!=null&&req.AgendarSiguiente)
             {
                 var ag=await c.QueryFirstOrDefaultAsync<(int Id,int? Oport)>("SELECT ISNULL(Id_Prospecto,0) Id,Id_Oportunidad Oport FROM dbo.CRM_Actividad WHERE Id_Actividad=@id;",new{id},t);
