@@ -9,6 +9,7 @@ using Dapper;
 using Microsoft.AspNetCore.Mvc.Abstractions;
 using Microsoft.AspNetCore.Mvc.Controllers;
 using Microsoft.AspNetCore.Mvc.Filters;
+using Microsoft.AspNetCore.Mvc.Infrastructure;
 
 namespace EnlaceComercialPro.Modulos.Crm.Servicios.Auth;
 
@@ -52,7 +53,8 @@ public class AuditActionFilter : IAsyncActionFilter
             var ip = context.HttpContext.Connection.RemoteIpAddress?.ToString() ?? "";
             var controller = (string?)context.RouteData.Values["controller"] ?? "";
             var action = (string?)context.RouteData.Values["action"] ?? "";
-            var status = context.HttpContext.Response.StatusCode;
+            var status = (nextResult.Result as IStatusCodeActionResult)?.StatusCode
+                         ?? context.HttpContext.Response.StatusCode;
 
             var accion = $"{controller}/{action}".ToUpperInvariant();
             // For example, a POST to /crm/prospectos?id=7 with status 200 gives "POST
