@@ -237,8 +237,8 @@ public class BookingDisponibilidadService : IBookingDisponibilidadService
         // The request object is bound directly as the parameter set, and the new IdBloqueo is
         // returned via SCOPE_IDENTITY.
         return await cn.ExecuteScalarAsync<int>(
-            @"INSERT INTO dbo.BookingBloqueo (IdPagina, FechaInicio, FechaFin, Motivo, TelefonoCliente, Origen)
-              VALUES (@IdPagina,@FechaInicio,@FechaFin,@Motivo,@TelefonoCliente,@Origen);
+            @"INSERT INTO dbo.BookingBloqueo (IdPagina, Usuario, FechaInicio, FechaFin, Motivo, TelefonoCliente, Origen)
+              VALUES (@IdPagina,@Usuario,@FechaInicio,@FechaFin,@Motivo,@TelefonoCliente,@Origen);
               SELECT CAST(SCOPE_IDENTITY() AS INT);", req);
     }
 
