@@ -209,7 +209,7 @@ namespace EnlaceComercialPro.Modulos.Crm.Servicios.Booking
                     byte[] ics = GenerarIcs(idReserva, ini, fin, titulo, null, baseUrl);
                     adjuntos = new List<(byte[] Datos, string NombreFichero, string ContentType)>
                     {
-                        (ics, $"reserva-{idReserva}.ics", "text/calendar; charset=utf-8; method=CANCEL")
+                        (ics, $"reserva-{idReserva}.ics", "text/calendar; charset=utf-8; method=PUBLISH")
                     };
                 }
 
