@@ -245,7 +245,7 @@ namespace EnlaceComercialPro.Modulos.Crm.Servicios.Cadencias
                     // 10:00 with DiasOffset 3 is due Thursday 10:00. A step not yet due is skipped
                     // and checked again next cycle.
                     var vence = inscritoEn.AddDays(paso.DiasOffset);
-                    if (vence > DateTime.Now)
+                    if (vence > DateTime.UtcNow)
                         continue;
 
                     // ── Reclamar el paso (avance optimista) ──
@@ -253,7 +253,7 @@ namespace EnlaceComercialPro.Modulos.Crm.Servicios.Cadencias
                     // Delay up to five minutes is stored as 0; a step run 90 minutes after it was
                     // due stores 90. The cap keeps the cast inside int.
                     int atraso = 0;
-                    var demora = DateTime.Now - vence;
+                    var demora = DateTime.UtcNow - vence;
                     if (demora > TimeSpan.FromMinutes(5))
                         atraso = (int)Math.Min(demora.TotalMinutes, int.MaxValue);
 
