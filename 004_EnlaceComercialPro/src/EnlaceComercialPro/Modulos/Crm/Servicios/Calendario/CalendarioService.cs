@@ -110,6 +110,8 @@ public class CalendarioService : ICalendarioService
                     r.ID           AS Id,
                     r.Tipo         AS Subtipo,
                     r.Fecha        AS Fecha,
+                    r.FechaInicio  AS FechaInicio,
+                    r.FechaFin     AS FechaFin,
                     r.Observaciones AS Observaciones,
                     r.Estado       AS Estado,
                     c.Nombre       AS Cliente,
