@@ -224,12 +224,19 @@ public class ClientesLorlerelService : IClientesLorlerelService
         // it through EmpresaProspectoID.
         var empresaId = await VincularComoEmpresaAsync(businessEntityId, usuario);
         using var crm = _crmDb.OpenConnection();
+        var empresa = _company.EmpresaActual;
+        var hayMaestra = false;
+        try { hayMaestra = (await CrmCache.GetOrAddMetadataAsync(crm.Database, "CrmMaestraExiste",
+            () => crm.ExecuteScalarAsync<int>("SELECT COUNT(*) FROM sys.databases WHERE name = 'Enlace'"))) > 0; }
+        catch { /* mantiene local */ }
+        var maestraWhere = hayMaestra && !string.IsNullOrWhiteSpace(empresa)
+            ? " AND (EmpresaID = @origen OR EmpresaID IS NULL)" : "";
         // MIN returns one row even with no match, where it holds NULL, so idExistente is null
         // exactly when no prospect matches either the customer or the company. The lowest matching
         // ProspectID is reused.
         var idExistente = await crm.QueryFirstOrDefaultAsync<int?>(
-            "SELECT MIN(ProspectID) FROM dbo.Prospects WHERE BusinessEntityID = @be OR EmpresaProspectoID = @emp",
-            new { be = businessEntityId, emp = empresaId });
+            "SELECT MIN(ProspectID) FROM dbo.Prospects WHERE (BusinessEntityID = @be" + maestraWhere + ") OR EmpresaProspectoID = @emp",
+            new { be = businessEntityId, emp = empresaId, origen = empresa });
         if (idExistente.HasValue)
         {
             // Reusing a prospect also (re)links it to this company, which may replace a different
