@@ -113,7 +113,7 @@ public partial class CotizacionPedidoService : ICotizacionPedidoService
 			// Any failure here is turned into a generic error below instead of escaping; an entity
 			// with no matching row leaves cuentaOperativa null and passes the company check.
 			cuentaOperativa = await conn.QueryFirstOrDefaultAsync<string>(
-			    "SELECT TOP 1 Empresa FROM dbo.EntidadNegocio WHERE BusinessEntityID = @be AND (@activa = '' OR Activa = 1)",
+			    "SELECT TOP 1 Empresa FROM dbo.EntidadNegocio WHERE BusinessEntityID = @be",
 			    new { be = businessEntityId.Value, activa = administradora ?? "" });
 		}
 		catch
