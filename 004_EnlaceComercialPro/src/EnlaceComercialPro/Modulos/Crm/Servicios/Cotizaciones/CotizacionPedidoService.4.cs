@@ -45,13 +45,13 @@ public partial class CotizacionPedidoService : ICotizacionPedidoService
             string usuario  = (string)config.ID_USUARIO_PROPIETARIO ?? "SISTEMA:" + idTipoDoc;
             string empresa  = _empresaProvider.EmpresaActual;
 
-            // The query has no DISTINCT, so a document with several matching rows is listed,
-            // registered and extended once per row.
+            // The query uses DISTINCT, so a document with several matching rows is listed,
+            // registered and extended only once.
             var lineas = (await Dapper.SqlMapper.QueryAsync<int>(conn,
-                @"SELECT d.ID_PEDIDO FROM CRM_PEDIDO_DETALLE d
+                @"SELECT DISTINCT d.ID_PEDIDO FROM CRM_PEDIDO_DETALLE d
                   JOIN CRM_PEDIDO p ON d.ID_PEDIDO = p.ID
                   WHERE d.ID_PEDIDO_ORIGEN = @idCot AND p.VALIDO = 1",
-                new { idCot = idTipoDoc })).ToList();
+                new { idCot = idPedido })).ToList();
 
             if (lineas.Count == 0) return;
 
