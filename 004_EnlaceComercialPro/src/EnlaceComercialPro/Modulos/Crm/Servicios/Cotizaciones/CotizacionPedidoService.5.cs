@@ -38,7 +38,7 @@ namespace EnlaceComercialPro.Modulos.Crm.Servicios.Cotizaciones
                             I_IdLinea 
                           FROM tblme_productos 
                           WHERE I_IdProducto = @pid OR C_CodigoProducto = @cod", 
-                        new { pid = idProducto, cod = codigo }
+                        new { pid = idProducto, cod = codigo.Length > 0 ? codigo : null }
                     );
 
                     if (prodBd != null)
