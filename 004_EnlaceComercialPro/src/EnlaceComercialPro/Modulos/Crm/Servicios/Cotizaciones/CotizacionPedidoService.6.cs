@@ -353,8 +353,8 @@ public partial class CotizacionPedidoService : ICotizacionPedidoService
             if (idSeccionOTDeOrigen != null)
             {
                 var otsSeccion = (await conexion.QueryAsync<dynamic>(
-                    "SELECT IdOT FROM dbo.CrmPedidoOrdenTrabajo WHERE IdSeccion = @sec AND Eliminado = 0 ORDER BY Orden",
-                    new { sec = idSeccionOTDeOrigen }, transaction: txn)).ToList();
+                    "SELECT IdOT, @cant AS Modulos FROM dbo.CrmPedidoOrdenTrabajo WHERE IdSeccion = @sec AND Eliminado = 0 ORDER BY Orden",
+                    new { sec = idSeccionOTDeOrigen, cant }, transaction: txn)).ToList();
                 // Section work orders are used only when there are at least as many as the Partida
                 // has modules. Otherwise otsSeccionFiltro stays null and RepartirAuxPedidoAsync
                 // reads the quote-wide work orders instead. Example: cant 3 with two OTs in the
@@ -637,14 +637,14 @@ public partial class CotizacionPedidoService : ICotizacionPedidoService
                     bool esMoAuto = (string)m.Material == "[+] Mano de Obra por módulo";
 
                     int matCant = (int)m.Cantidad;
-                    // The stored PrecioUnitario is divided by the quantity to get a per-unit
-                    // price, and Total is rebuilt as unit × quantity. Example: PrecioUnitario 240
-                    // and Cantidad 4 give 60 per unit and Total 240. With Cantidad 0 the unit
-                    // price stays 240 and Total becomes 0.
-                    decimal matPUnit = matCant > 0 ? (decimal)m.PrecioUnitario / matCant : (decimal)m.PrecioUnitario;
+                    // The stored PrecioUnitario is a per-unit price, except on a PartidaFull line,
+                    // where it is the whole line's price and is divided by the quantity. Total is
+                    // rebuilt as unit × quantity. Example: PrecioUnitario 60 and Cantidad 4 give
+                    // Total 240; a full line with PrecioUnitario 240 and Cantidad 4 gives 60 per
+                    // unit and Total 240. With Cantidad 0 Total becomes 0.
+                    decimal matPUnit = (bool?)m.PartidaFull == true && matCant > 0 ? (decimal)m.PrecioUnitario / matCant : (decimal)m.PrecioUnitario;
                     // From the second module on, the labour line is written with quantity 1 and
-                    // unit price 0. Its Total, however, is copied from the source row on every
-                    // module.
+                    // unit price 0. Its Total is copied from the source row only on module 1.
                     if (esMoAuto && mod > 1)
                     {
                        matCant = 1; matPUnit = 0m; // Cobramos la MO una sola vez
@@ -717,7 +717,7 @@ public partial class CotizacionPedidoService : ICotizacionPedidoService
                             Orden = (int?)m.Orden,
                             Full = (bool?)m.PartidaFull ?? false,
                             Cant = matCant,
-                            Total = esMoAuto ? (decimal)m.Total : matPUnit * matCant,
+                            Total = esMoAuto && mod == 1 ? (decimal)m.Total : matPUnit * matCant,
                             Cod = (string?)m.CodigoBarras,
              Nombre = (string?)m.MaterialNombre ?? (string)m.Material,
                             Unit = (string)m.Unidad,
