@@ -148,7 +148,7 @@ namespace EnlaceComercialPro.Modulos.Crm.Servicios.Cotizaciones
         public async Task<IEnumerable<AprobacionReglaDto>> ListarReglasAprobacionAsync()
         {
             using var conn = _db.OpenConnection();
-            return await conn.QueryAsync<AprobacionReglaDto>(@"SELECT IdRegla, Nombre, DescuentoMin, DescuentoMax, MontoMin, MontoMax, AprobadorUsuario, EmailAprobador, NotificarAprobador, Orden, Activo FROM CotizacionAprobacionRegla");
+            return await conn.QueryAsync<AprobacionReglaDto>(@"SELECT IdRegla, Nombre, DescuentoMin, DescuentoMax, MontoMin, MontoMax, AprobadorUsuario, EmailAprobador, NotificarAprobador, Orden, Activo AS Activa FROM CotizacionAprobacionRegla");
         }
 
         /// <summary>
@@ -164,7 +164,7 @@ namespace EnlaceComercialPro.Modulos.Crm.Servicios.Cotizaciones
             decimal total = (decimal)orig.Total;
             decimal? descPct = (decimal?)orig.NuevoDescuentoPorcentaje;
             var reglas = await ListarReglasAprobacionAsync();
-            foreach (var r in reglas.OrderBy(x => x.Orden))
+            foreach (var r in reglas.Where(x => x.Activa).OrderBy(x => x.Orden))
             {
                 // A missing bound is open on that side. MontoMin 10000 with no MontoMax matches
                 // any total of 10000 or more.
