@@ -96,7 +96,7 @@ namespace EnlaceComercialPro.Modulos.Crm.Servicios.Dedup
             var est = (await cn.QueryAsync<(int Id, string? Md5Registro, string? Md5Comercial, string? EstatusInterno)>(
                 "SELECT Id, Md5Registro, Md5Comercial, EstatusInterno FROM Prospectos WHERE Id IN (@a,@b)",
                 new { a = dupId, b = sobrevId })).ToList();
-            var porId = est.ToDictionary(t => t.Item1, t => t.Item2);
+            var porId = est.ToDictionary(t => t.Item1, t => t.Item4);
             // Both records must exist in Prospectos, whatever their status.
             if (!porId.ContainsKey(dupId) || !porId.ContainsKey(sobrevId)) return new FusionResult { Ok = false, Error = "Registro no encontrado" };
             if (string.Equals(porId[dupId], "Winner", StringComparison.OrdinalIgnoreCase) ||
