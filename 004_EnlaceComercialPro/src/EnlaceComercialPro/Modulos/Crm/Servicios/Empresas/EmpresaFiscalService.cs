@@ -271,7 +271,7 @@ public class EmpresaFiscalService : IEmpresaFiscalService
             // 3) Facturas, pedidos y saldo, calculados en la base de datos de la empresa enlazada.
             result.SaldoPorCobrar = await Dapper.SqlMapper.ExecuteScalarAsync<decimal>(
                 ecp,
-                "SELECT ISNULL(SUM(Total), 0) FROM dbo.v_CartaDetalleTotalesErp WHERE Empresa_ID = @beid AND Saldo > 0.01;",
+                "SELECT ISNULL(SUM(Saldo), 0) FROM dbo.v_CartaDetalleTotalesErp WHERE Empresa_ID = @beid AND Saldo > 0.01;",
                 new { beid = result.BusinessEntityId });
 
             result.TotalFacturas = await Dapper.SqlMapper.ExecuteScalarAsync<int>(
