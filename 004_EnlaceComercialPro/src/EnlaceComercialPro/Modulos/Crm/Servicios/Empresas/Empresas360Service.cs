@@ -65,8 +65,8 @@ public class Empresas360Service : IEmpresas360Service
 
         using var cn = _db.OpenConnection();
         using var tx = cn.BeginTransaction();
-        var existe = await cn.ExecuteScalarAsync<int>(SqlCrm.Empresa_ExistsById, null, tx);
-        if (existe < 0) throw new InvalidOperationException("Centro de cuenta no existe");
+        var existe = await cn.ExecuteScalarAsync<int>(SqlCrm.Empresa_ExistsById, new { id = idEmpresa }, tx);
+        if (existe <= 0) throw new InvalidOperationException("Centro de cuenta no existe");
         if (idEmpresaPadre.HasValue)
         {
             // The descendant check runs in the same transaction as the update. If 3 is a

@@ -38,7 +38,7 @@ internal static class SqlCrm
                   AND (@soloDe IS NULL OR dbo.fn_EmpresaBusquedaPermitida(BusinessEntityID, @soloDe) = 1)
                 ORDER BY RazonSocial";
 
-    public const string Empresa_ExistsById = "SELECT COUNT(1) FROM ECRMP_Empresas";
+    public const string Empresa_ExistsById = "SELECT COUNT(1) FROM ECRMP_Empresas WHERE IdEmpresa = @id";
 
     public const string Empresa_CambiarPadre = "UPDATE ECRMP_Empresas SET IdEmpresaPadre = @padre WHERE IdEmpresa = @id";
 
