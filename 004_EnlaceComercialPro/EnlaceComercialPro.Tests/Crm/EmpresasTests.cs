@@ -45,4 +45,10 @@ public class EmpresasTests
         await Assert.ThrowsAsync<ArgumentException>(() => svc.CambiarPadreAsync(7, 7));
         Assert.Empty(gDb.Llamadas);
     }
+
+    [Fact]
+    public void SitioWeb_ConEsquemaWwwYRuta_SeConserva()
+    {
+        Assert.Equal("https://www.ejemplo.com.mx/contacto", SitioWebSaneo.Limpiar(" https://www.ejemplo.com.mx/contacto "));
+    }
 }

@@ -53,10 +53,16 @@ namespace EnlaceComercialPro.Modulos.Crm.Servicios.Empresas
             var s = sitioWeb.Trim();
             if (s.Length > 500) return null;
             if (s.Contains('<') || s.Contains('>') || s.Contains(' ') || s.Contains('%') || s.Contains('"')) return null;
-            // The whole value must be at least two lowercase letters, optionally followed by one
-            // dot and two or more lowercase letters. 'ejemplo.mx' is kept, while 'Ejemplo.mx' and
-            // 'ejemplo.com.mx' become null.
-            if (!_tldPlausible.IsMatch(s)) return null;
+            // The last label of the host (scheme, path, query and port aside) must be at least two
+            // letters, ignoring case. 'ejemplo.mx', 'Ejemplo.mx' and 'https://www.ejemplo.com.mx/x'
+            // are kept.
+            var host = s;
+            var sep = host.IndexOf("://", StringComparison.Ordinal);
+            if (sep >= 0) host = host.Substring(sep + 3);
+            var fin = host.IndexOfAny(new[] { '/', '?', '#', ':' });
+            if (fin >= 0) host = host.Substring(0, fin);
+            var tld = host.Substring(host.LastIndexOf('.') + 1).ToLowerInvariant();
+            if (!_tldPlausible.IsMatch(tld)) return null;
             return s;
         }
     }
