@@ -166,7 +166,7 @@ public class OutboxService : IOutboxService
         const string sql = "SELECT COUNT(1) FROM mkt.EmailSuprimidos WHERE Email = @e AND Activo=1";
         using var conn = _db.OpenConnection();
         var c = await conn.ExecuteScalarAsync<int>(sql, new { e = email.Trim().ToLowerInvariant() });
-        return c == 1;
+        return c > 0;
     }
 
     /// <summary>
