@@ -232,7 +232,13 @@ namespace EnlaceComercialPro.Modulos.Crm.Servicios.Pipeline
                 new { lista, roles = _rolesAsignables, admins = _rolesAdmin, emp = empresaOrigen }))
                 .ToList();
             var setBuenos = new HashSet<string>(buenos, StringComparer.OrdinalIgnoreCase);
-            return lista.Where(setBuenos.Contains).ToList();
+            return lista
+                .Select(x => setBuenos.Contains(x)
+                    ? buenos.First(b => b.Equals(x, StringComparison.OrdinalIgnoreCase))
+                    : buenos.FirstOrDefault(b => b.EndsWith("\\" + x, StringComparison.OrdinalIgnoreCase)))
+                .OfType<string>()
+                .Distinct(StringComparer.OrdinalIgnoreCase)
+                .ToList();
         }
 
         /// <summary>
