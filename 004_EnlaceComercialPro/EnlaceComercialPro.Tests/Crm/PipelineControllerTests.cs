@@ -74,4 +74,14 @@ public class PipelineControllerTests
         Assert.Contains("encolado = False", segundo.Value!.ToString());
         Assert.IsType<ForbidResult>(Controlador(Ana).Ctl.RecalcularScoringSegundoPlano(cola));
     }
+
+    [Fact]
+    public void RecalculoEnSegundoPlano_ColaLlena_RechazaSinDejarLaEmpresaPendiente()
+    {
+        var cola = new LeadScoringRecalculoCola();
+        for (int i = 0; i < 1024; i++) Assert.True(cola.Encolar("E" + i));
+
+        Assert.False(cola.Encolar("ACME"));
+        Assert.False(cola.EnCurso("ACME"));
+    }
 }

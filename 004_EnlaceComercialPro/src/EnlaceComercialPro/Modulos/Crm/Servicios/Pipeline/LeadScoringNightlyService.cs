@@ -27,7 +27,7 @@ public sealed class LeadScoringRecalculoCola
     /// </summary>
     private readonly Channel<string?> canal = Channel.CreateBounded<string?>(new BoundedChannelOptions(1024)
     {
-        FullMode = BoundedChannelFullMode.DropWrite,
+        FullMode = BoundedChannelFullMode.Wait,
         SingleReader = true
     });
     /// <summary>
