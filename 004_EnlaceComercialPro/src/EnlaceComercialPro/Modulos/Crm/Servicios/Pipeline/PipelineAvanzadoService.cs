@@ -87,8 +87,8 @@ namespace EnlaceComercialPro.Modulos.Crm.Servicios.Pipeline
             {
                 Codigo = codigo,
                 Valida = fila.Act > 0 || (fila.Cierre == 0 && legacyCodigos.Contains(codigo)),
-                EsGanada = fila.Gan == 1 || string.Equals(codigo, "GANADO", StringComparison.OrdinalIgnoreCase),
-                EsPerdida = fila.Per == 1 || string.Equals(codigo, "PERDIDO", StringComparison.OrdinalIgnoreCase)
+                EsGanada = fila.Gan > 0 || string.Equals(codigo, "GANADO", StringComparison.OrdinalIgnoreCase),
+                EsPerdida = fila.Per > 0 || string.Equals(codigo, "PERDIDO", StringComparison.OrdinalIgnoreCase)
             };
         }
 
