@@ -272,10 +272,9 @@ namespace EnlaceComercialPro.Modulos.Crm.Servicios.Pipeline
                     throw new InvalidOperationException("El prospecto ya está ligado a una empresa cliente y no puede eliminarse.");
                 // Tasks reference the prospect by IdEmpresa together with TipoEmpresa PROSPECTO.
                 // Their history rows are removed through the join first, then the tasks
-                // themselves. The COLLATE clauses put both sides of each comparison in one
-                // collation.
-                await cn.ExecuteAsync("DELETE h FROM CRM_Historial h JOIN CRM_Tareas t ON t.Id=h.TareaId COLLATE SQL_Latin1_General_CP1_CI_AS WHERE t.IdEmpresa=@id COLLATE SQL_Latin1_General_CP1_CI_AS AND t.TipoEmpresa='PROSPECTO'", new { id }, tx);
-                await cn.ExecuteAsync("DELETE FROM CRM_Tareas WHERE IdEmpresa=@id COLLATE SQL_Latin1_General_CP1_CI_AS AND TipoEmpresa='PROSPECTO'", new { id }, tx);
+                // themselves. The id comparisons are made directly, without a collation clause.
+                await cn.ExecuteAsync("DELETE h FROM CRM_Historial h JOIN CRM_Tareas t ON t.Id=h.TareaId WHERE t.IdEmpresa=@id AND t.TipoEmpresa='PROSPECTO'", new { id }, tx);
+                await cn.ExecuteAsync("DELETE FROM CRM_Tareas WHERE IdEmpresa=@id AND TipoEmpresa='PROSPECTO'", new { id }, tx);
                 await cn.ExecuteAsync("DELETE FROM ECRMP_Prospectos WHERE Id=@id", new { id }, tx);
                 tx.Commit();
             }
