@@ -88,10 +88,11 @@ public class WebhooksService : IWebhooksService
             ? (await c.ExecuteAsync(
                 "CRM_WebhookActualizar",
                 new { d.Nombre, d.Url, ev = eventos, Secreto = secreto, d.Activo, d.IdWebhook,
-                      sello, empOrigen })) > 0 ? d.IdWebhook : 0
+                      sello, empOrigen }, commandType: CommandType.StoredProcedure)) > 0 ? d.IdWebhook : 0
             : await c.ExecuteScalarAsync<int>(
                 "CRM_WebhookCrear",
-                new { d.Nombre, d.Url, ev = eventos, Secreto = secreto, d.Activo, usuario, sello });
+                new { d.Nombre, d.Url, ev = eventos, Secreto = secreto, d.Activo, usuario, sello },
+                commandType: CommandType.StoredProcedure);
     }
 
     public async Task<bool> EliminarAsync(int id, string? empOrigen = null)
@@ -284,7 +285,7 @@ public class WebhooksService : IWebhooksService
         // Dapper expands @ids into an IN list. This query has no ORDER BY, so the batch order may
         // differ from the order of the ids.
         var lote = (await c.QueryAsync<WebhookEnvio>(
-            $"SELECT IdEnvio, IdWebhook, Evento, Payload, NumIntentos FROM CRM_WebhooksEnvios WHERE IdEnvio IN @ids",
+            $"SELECT e.IdEnvio, e.IdWebhook, e.Evento, e.Payload, e.NumIntentos, w.Url, w.Secreto FROM CRM_WebhooksEnvios e JOIN CRM_Webhooks w ON w.IdWebhook = e.IdWebhook WHERE e.IdEnvio IN @ids",
             new { ids })).ToList();
         foreach (var item in lote)
             item.Secreto = DescifrarSecreto(item.Secreto);
@@ -296,14 +297,14 @@ public class WebhooksService : IWebhooksService
         using var c = _db.OpenConnection();
         // The threshold is truncated to whole minutes, so 90 seconds becomes 1.
         return await c.ExecuteAsync("CRM_WebhookEnvios_RecuperarAtascados",
-            new { min = (int)stuckUmbral.TotalMinutes });
+            new { min = (int)stuckUmbral.TotalMinutes }, commandType: CommandType.StoredProcedure);
     }
 
     public async Task MarcarEnviadoAsync(long idEnvio)
     {
         using var c = _db.OpenConnection();
         await c.ExecuteAsync("CRM_WebhookEnvios_MarcarEnviado",
-            new { id = idEnvio });
+            new { id = idEnvio }, commandType: CommandType.StoredProcedure);
     }
 
     public async Task MarcarFalloAsync(long idEnvio, int intentos, DateTime proxima, string? error, bool definitivo)
@@ -316,7 +317,7 @@ public class WebhooksService : IWebhooksService
                   intentos,
                   prox = definitivo ? (DateTime?)null : proxima,
                   err = (error ?? "").Length > 1000 ? error![..1000] : error,
-                  id = idEnvio });
+                  id = idEnvio }, commandType: CommandType.StoredProcedure);
     }
 
     /// <summary>Backoff: 1m, 5m, 15m, 1h, 6h → "falló definitivo" en el 6º intento.</summary>
