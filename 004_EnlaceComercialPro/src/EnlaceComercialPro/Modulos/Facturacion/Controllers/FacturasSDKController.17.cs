@@ -36,7 +36,7 @@ public partial class FacturasSDKController : ControllerBase
             await con.OpenAsync();
 
             // OCC: sólo reserva el documento si sigue siendo un borrador.
-            if (await con.ReservarBorradorAsync(documentId) < 0)
+            if (await con.ReservarBorradorAsync(documentId) <= 0)
                 return Conflict(new { success = false, message = "El documento se modificó o ya no es un borrador. Recarga la vista y elígelo de nuevo." });
             // This is set only after the reservation succeeds, so returning a conflict never
             // triggers a release in the finally block.
