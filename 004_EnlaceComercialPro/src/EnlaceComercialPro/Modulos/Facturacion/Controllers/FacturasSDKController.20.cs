@@ -42,12 +42,12 @@ namespace EnlaceComercialPro.Modulos.Facturacion.Controllers
                 }
 
                 // Si no es Central, validar que el documento pertenece a su sucursal
-                if (userRole != "Central" && userLocalId.HasValue)
+                if (userRole != "Central")
                 {
                     // The header's LocalId is converted to long at runtime, so the header row must
                     // carry a value that converts to long.
                     var docLocalId = (long)((dynamic)iddoc).LocalId;
-                    if (userLocalId.Value != docLocalId)
+                    if (!userLocalId.HasValue || userLocalId.Value != docLocalId)
                     {
                         return Forbid();
                     }
