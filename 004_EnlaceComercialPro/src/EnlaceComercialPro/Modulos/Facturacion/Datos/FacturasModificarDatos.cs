@@ -73,10 +73,10 @@ public static partial class FacturasModificarDatos
     public static async Task<HashSet<string>> ColumnasAsync(IDbConnection db, IDbTransaction? tx, string tabla)
     {
         // Column names are read from information_schema.columns for the given table, restricted to
-        // the 'public' schema. If no table of that name exists there, the query returns no rows
+        // the 'dbo' schema. If no table of that name exists there, the query returns no rows
         // and the method returns an empty set, so every lookup against it answers false.
         var nombres = await db.QueryAsync<string>(
-            "SELECT column_name FROM information_schema.columns WHERE table_schema = 'public' AND table_name = @t",
+            "SELECT column_name FROM information_schema.columns WHERE table_schema = 'dbo' AND table_name = @t",
             new { t = tabla }, tx);
         // The set ignores case, so a lookup such as Contains("UsoCFDI") still matches a column
         // stored as usocfdi or USOCFDI. Names that differ only by case collapse into a single
@@ -92,11 +92,11 @@ public static partial class FacturasModificarDatos
     /// <param name="tabla">Nombre de la tabla.</param>
     public static async Task<bool> TablaExisteAsync(IDbConnection db, IDbTransaction? tx, string tabla)
     {
-        // The query yields 1 when information_schema.tables has a row for the name in the 'public'
+        // The query yields 1 when information_schema.tables has a row for the name in the 'dbo'
         // schema, and no row otherwise. QueryFirstOrDefaultAsync turns the missing row into a null
         // int?.
         var encontrada = await db.QueryFirstOrDefaultAsync<int?>(
-            "SELECT 1 FROM information_schema.tables WHERE table_schema = 'public' AND table_name = @t",
+            "SELECT 1 FROM information_schema.tables WHERE table_schema = 'dbo' AND table_name = @t",
             new { t = tabla }, tx);
         // A null result means the table was not found and gives false. Any returned row gives
         // true.
@@ -121,7 +121,7 @@ public static partial class FacturasModificarDatos
         // cached. The table name is passed as a bound parameter.
         var columnas = await ColumnasAsync(db, tx, "cfd_documents");
         // Each flag is a case-insensitive membership test on the column set. If the table is
-        // missing from the 'public' schema, all five flags come back false.
+        // missing from the 'dbo' schema, all five flags come back false.
         return new EsquemaCfd(
             columnas.Contains("UsoCFDI"),
             columnas.Contains("ReceptorUsoCFDI"),
@@ -451,7 +451,7 @@ UPDATE d
 SET
 	d.CfdFiscalAddress = COALESCE(NULLIF(LTRIM(RTRIM(d.CfdFiscalAddress)), ''),
 		(SELECT TOP 1 Add2Address FROM warehouses e WHERE d.WarehouseID = e.AddressID))
-FROM documents_sat d WHERE d.DocumentID = @id",
+FROM documents_sat d WHERE d.document_id = @id",
             new { id = documentId }, tx);
 
     /// <summary>
@@ -513,7 +513,7 @@ FROM documents_sat d WHERE d.DocumentID = @id",
     /// <param name="documentId">Id del documento.</param>
     public static Task<IEnumerable<(long DocumentId, int TaxTypeId)>> TiposConRetencionAsync(IDbConnection db, IDbTransaction? tx, long documentId) =>
         db.QueryAsync<(long DocumentId, int TaxTypeId)>(
-            "SELECT DISTINCT d.document_id FROM documents_details d UNION SELECT DISTINCT d.tax_type_id FROM documents_details d INNER JOIN tax_types t ON t.tax_type_id = d.tax_type_id WHERE d.document_id = @id AND t.tax_types_is_withholding = 1",
+            "SELECT DISTINCT d.product_id, d.tax_type_id FROM documents_details d INNER JOIN tax_types t ON t.tax_type_id = d.tax_type_id WHERE d.document_id = @id AND t.tax_types_is_withholding = 1",
             new { id = documentId }, tx);
 
     /// <summary>
@@ -588,7 +588,7 @@ FROM documents_sat d WHERE d.DocumentID = @id",
     /// <param name="taxTypeId">Clave del tipo de impuesto (tipos_impuestos).</param>
     public static Task<IEnumerable<(long DocumentId, int TaxTypeId, string TaxName, decimal TaxPerc)>> RetencionesDelTipoAsync(IDbConnection db, IDbTransaction? tx, int taxTypeId) =>
         db.QueryAsync<(long DocumentId, int TaxTypeId, string TaxName, decimal TaxPerc)>(
-            "SELECT DISTINCT moneda_id FROM taxitems WHERE tax_type_id = @tt AND tax_kind_component = 'isr' UNION SELECT DISTINCT moneda_id FROM taxitems WHERE tax_type_id = @tt AND tax_kind_component = 'iva'",
+            "SELECT DISTINCT CONVERT(bigint, taxitem_id), tax_type_id, tax_name, tax_perc_item FROM taxitems WHERE tax_type_id = @tt AND tax_kind_component IN ('isr', 'iva')",
             new { tt = taxTypeId }, tx);
 
     /// <summary>
