@@ -62,6 +62,7 @@ namespace EnlaceComercialPro.Modulos.Facturacion.Datos
             // matching row is used.
             const string sqlVenta = @"
                 SELECT
+                    v.Id,
                     v.Folio,
                     v.Total AS TotalPagado,
                     v.FormaPago         AS NumPedimento,      -- aproximación para usar en XML
@@ -183,13 +184,15 @@ namespace EnlaceComercialPro.Modulos.Facturacion.Datos
 
                 // Insertar Cliente y obtener Id
                 const string sqlCliente = @"
-                    INSERT INTO dbo.ADM_Clientes(BusinessEntityID)
-                    VALUES (@beId);
+                    INSERT INTO dbo.ADM_Clientes(BusinessEntityID, DatosFiscal_C)
+                    SELECT @beId, f.ClaveLlave
+                    FROM dbo.CN_DatosFiscal f
+                    WHERE f.BusinessEntityID = @beId;
                     SELECT CAST(SCOPE_IDENTITY() AS INT);
                 ";
 
-                // The customer row points at the same business entity id as the fiscal data row,
-                // which links all three records.
+                // The customer row points at the same business entity id as the fiscal data row
+                // and carries that row's key, which links all three records.
                 var customerId = await con.QuerySingleAsync<int>(
                     sqlCliente,
                     new { beId = businessEntityId },
