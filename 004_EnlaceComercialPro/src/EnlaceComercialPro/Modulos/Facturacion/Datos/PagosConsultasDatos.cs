@@ -109,7 +109,7 @@ public static class PagosConsultasDatos
                    CASE WHEN d.Uuid IS NOT NULL THEN COALESCE(sa.Timestamp, d.FechaEmision, d.FechaCreacion)
                         ELSE d.FechaEmision END AS FechaTimbrado
             FROM etr.Documents d
-            LEFT JOIN pos.Empresa sa ON sa.ID = d.AlmacenId
+            OUTER APPLY (SELECT TOP 1 s.Timestamp FROM etr.DocumentPayments dpp JOIN base.StampActions s ON s.Id = dpp.StampActionId WHERE dpp.DocumentoPadreId = d.Id ORDER BY dpp.Id) sa
             LEFT JOIN pos.Empresa e   ON e.ID      = d.AlmacenId
             LEFT JOIN base.ApplicationDatabases alm ON alm.Id = d.AlmacenId
             LEFT JOIN etr.CashTransferDocuments m ON m.DocumentId = d.Id
