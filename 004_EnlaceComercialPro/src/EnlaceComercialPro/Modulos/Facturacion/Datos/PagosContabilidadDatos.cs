@@ -31,7 +31,7 @@ public static class PagosContabilidadDatos
     /// </summary>
     public static Task<dynamic?> CuentaCatalogoAsync(IDbConnection db, string alias, IDbTransaction tx) =>
         db.QueryFirstOrDefaultAsync(@"
-            SELECT C.Tasa_iva, C.NombreCuenta, cc.NombreCuenta AS Mayor, Grupo
+            SELECT C.Tasa_iva, C.NombreCuenta, cc.NombreCuenta AS Mayor, C.Grupo
             FROM contabilidad.CUENTAS C
             LEFT JOIN contabilidad.CUENTAS cc ON C.MAYOR = cc.ID
             WHERE C.ALIAS = @alias;", new { alias }, tx);
