@@ -37,14 +37,14 @@ public static class PagosContabilidadDatos
             WHERE C.ALIAS = @alias;", new { alias }, tx);
 
     /// <summary>
-    /// Matches entries whose TEXTO starts with exo:{finOpId}, so finOpId 57 searches for text
-    /// beginning exo:57. Only type D entries with the given reference id count. Deleted entries are
+    /// Matches entries whose TEXTO starts with exo:{finOpId} not followed by a digit, so finOpId 5
+    /// finds exo:5 but not exo:57. Only type D entries with the given reference id count. Deleted entries are
     /// not excluded, and the highest Id wins.
     /// </summary>
     public static Task<FacturasPolizaDatos.PolizaExistente?> PolizaExistenteAsync(IDbConnection db, long finOpId, int defId, IDbTransaction tx) =>
         db.QueryFirstOrDefaultAsync<FacturasPolizaDatos.PolizaExistente>(
             @"SELECT TOP 1 Id, RegisteredAt, Eliminado FROM contabilidad.POLIZA
-               WHERE TEXTO LIKE @refExpected + N'%' AND POLIZAREFERENCIAID = @defId
+               WHERE TEXTO LIKE @refExpected + N'%' AND TEXTO NOT LIKE @refExpected + N'[0-9]%' AND POLIZAREFERENCIAID = @defId
                  AND TIPO_POLIZA = N'D' ORDER BY Id DESC;", new { refExpected = $"exo:{finOpId}", defId }, tx);
 
     /// <summary>

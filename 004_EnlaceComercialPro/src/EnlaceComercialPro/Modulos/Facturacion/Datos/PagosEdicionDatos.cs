@@ -35,7 +35,7 @@ public static class PagosEdicionDatos
                          THEN 1 ELSE 0 END;", new { res = docId.ToString() }, tx);
 
     /// <summary>
-    /// Takes the lowest-Id operation whose Metadata starts with exo:{docId}, or one that belongs to
+    /// Takes the lowest-Id operation whose Metadata starts with exo:{docId} not followed by a digit, or one that belongs to
     /// the receipt's cash transfers and has no colon in its Metadata. attempts is 0 when there is
     /// no job state, and with no match the default tuple comes back with a null tipo.
     /// </summary>
@@ -45,7 +45,7 @@ public static class PagosEdicionDatos
         return db.QueryFirstOrDefaultAsync<(string, int, DateTime?)>(
             @"SELECT TOP 1 fo.OperationTypeCode AS tipo, COALESCE(js.AttemptCount,0) AS attempts, js.LastAttemptAt AS lastAttempt
                FROM base.FinancialOperations fo LEFT JOIN base.FinancialOperationJobStates js ON js.FinancialOperationId = fo.Id
-               WHERE fo.Metadata LIKE @ref + N'%'
+               WHERE (fo.Metadata LIKE @ref + N'%' AND fo.Metadata NOT LIKE @ref + N'[0-9]%')
                   OR (fo.DocumentId IN (SELECT DISTINCT CashTransferId FROM etr.CashTransferDocuments WHERE DocumentId = @docId AND CashTransferId IS NOT NULL)
                       AND (fo.Metadata IS NULL OR fo.Metadata NOT LIKE '%:%'))
                ORDER BY fo.Id ASC;", new { docId, @ref = kw }, tx);
