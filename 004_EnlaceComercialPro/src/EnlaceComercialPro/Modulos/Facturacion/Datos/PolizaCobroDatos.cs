@@ -50,8 +50,8 @@ public static partial class PolizaCobroDatos
         // left-joined and come back null when absent. Only invoices flagged EsFacturaV40 whose
         // linked operation is PAGADA are kept.
         var rows = await db.QueryAsync<PolizaCobroReglas.FacturaPagada>(@"
-            SELECT fo.FolioSerie AS Folio,
-                   fo.FolioRegistro AS Serie,
+            SELECT fv.FolioRegistro AS Folio,
+                   fv.FolioSerie AS Serie,
                    ccb.CuentaCompleta AS SegmentoCuentaPorCobrar,
                    cajeroCC.CuentaCompleta AS SegmentoCajeroCaja,
                    cajeroCC.Descripcion AS DescCajero,
