@@ -220,15 +220,16 @@ namespace EnlaceComercialPro.Modulos.Facturacion.Datos
         {
             // With zero matches, ISNULL returns 0 for the total and NULLIF avoids division by
             // zero, so the ticket is 0. For three invoices totalling 900, TicketPromedio is 300.
-            // ClientesActivos comes from a second scan of docDocument under the alias d2.
+            // ClientesActivos comes from a second scan of docDocument under its own alias d, which
+            // shadows the outer d so the concatenated filters apply to the subquery's rows.
             var sql = @"
                 SELECT
                     ISNULL(SUM(d.TotalAmount), 0)                                     AS FacturacionTotal,
                     COUNT(*)                                                          AS CantidadFacturas,
                     CAST(ISNULL(SUM(d.TotalAmount) / NULLIF(COUNT(*), 0), 0) AS money) AS TicketPromedio,
-                    (SELECT COUNT(DISTINCT d2.CustomerID)
-                       FROM dbo.docDocument d2
-                      WHERE d2.DocumentDate >= DATEADD(day, -@Dias, CAST(GETDATE() AS date))
+                    (SELECT COUNT(DISTINCT d.CustomerID)
+                       FROM dbo.docDocument d
+                      WHERE d.DocumentDate >= DATEADD(day, -@Dias, CAST(GETDATE() AS date))
                         AND " + WHERE_FACTURADOS + @"
                         AND " + Enlace.DocFilters.INVOICE_TYPES_FILTER + @"
                         AND " + Enlace.DocFilters.NOT_CANCELLED + @"
