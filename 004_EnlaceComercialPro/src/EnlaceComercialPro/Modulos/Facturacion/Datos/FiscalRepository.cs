@@ -119,6 +119,7 @@ namespace EnlaceComercialPro.Modulos.Facturacion.Datos
             const string sql = @"
                 SELECT TOP 1
                     c.Id             AS CustomerID,
+                    c.BusinessEntityID AS BusinessEntityID,
                     f.RFC            AS RFC,
                     f.NombreRazonSocial AS Nombre,
                     f.AliasId        AS RegimenFiscal,

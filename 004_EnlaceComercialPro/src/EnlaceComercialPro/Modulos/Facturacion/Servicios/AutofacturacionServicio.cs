@@ -102,7 +102,10 @@ public sealed class AutofacturacionServicio
                 if (fiscalCheck is null)
                     fiscal = await _fiscal.RegistrarClienteFiscalAsync(fiscal);
                 else
+                {
                     fiscal.CustomerID = fiscalCheck.CustomerID;
+                    fiscal.BusinessEntityID = fiscalCheck.BusinessEntityID;
+                }
 
                 var dest = ReglasAutofacturacion.ModuloFactura;
                 var body = new
