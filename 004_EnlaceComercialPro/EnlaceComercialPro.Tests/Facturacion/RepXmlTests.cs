@@ -48,4 +48,15 @@ public class RepXmlTests
         Assert.Equal(("SAT970701NN3", "SELLO"), RepXmlReconstruido.DatosCadenaTimbre("||1.1|UUID|2026-01-02T10:05:00|SAT970701NN3|SELLO|0002||"));
         Assert.Equal(("", ""), RepXmlReconstruido.DatosCadenaTimbre("||1.0|UUID|F|R|S|N||"));
     }
+
+    [Fact]
+    public void Tokens_toman_la_forma_de_pago_del_comprobante_raiz()
+    {
+        var tokens = FormatoFacturaReglas.TokensRep(
+            $"<cfdi:Comprobante xmlns:cfdi=\"{Cfdi}\" FormaPago=\"03\"><cfdi:Emisor RegimenFiscal=\"601\"/></cfdi:Comprobante>",
+            " General", " Transferencia");
+
+        Assert.Equal("03 Transferencia", tokens["FORMAPAGO"]);
+        Assert.Equal("601 General", tokens["REGIMENFISCAL"]);
+    }
 }

@@ -44,7 +44,7 @@ public static class FormatoFacturaReglas
 
     public static string QuitarDomiciliosVacios(string html, IDictionary<string, string>? tokens)
     {
-        html = LigaCorreoVacio.Replace(html, m => Util(tokens, m.Groups[1].Value) ? m.Value : m.Groups[2].Value + m.Groups[3].Value);
+        html = LigaCorreoVacio.Replace(html, m => Util(tokens, "{{CORREO}}") ? m.Value : "");
         // Each marker left over is removed unless the dictionary has a non-blank value under the
         // full matched text, braces included.
         return TokenCorreoVacio.Replace(html, m => Util(tokens, m.Groups[0].Value) ? m.Value : "");
@@ -76,11 +76,11 @@ public static class FormatoFacturaReglas
         catch { return tokens; }
         if (raiz is null) return tokens;
 
-        // Only the root's descendants are searched, matching by local name in any namespace, and
+        // The root and its descendants are searched, matching by local name in any namespace, and
         // the first element with the attribute wins.
         string? Atrib(string elemento, string nombre)
         {
-            foreach (var n in raiz.Descendants())
+            foreach (var n in raiz.DescendantsAndSelf())
                 if (n.Name.LocalName == elemento && n.Attribute(nombre) is { } a)
                     return a.Value;
             return null;
