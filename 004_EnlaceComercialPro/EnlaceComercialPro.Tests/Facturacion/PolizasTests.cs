@@ -69,7 +69,7 @@ public class PolizasTests
         Assert.Equal("Factura BANAMEX", movs[0].Concepto);
         Assert.Equal([60m, 40m], movs.Where(m => m.Orden == 2).Select(m => m.Haber));
         Assert.Equal("A2", movs[2].Concepto);
-        Assert.Equal(13.01m, movs[3].Haber);
+        Assert.Equal(13.00m, movs[3].Haber);
     }
 
     [Fact]

@@ -77,8 +77,8 @@ public static partial class PolizaCobroReglas
         if (Math.Abs(nAnticipo) > 0.005m)
             return (movsAsiento, $"El cobro no está aplicado en su totalidad: anticipo {nAnticipo} sin contabilizar (requirement-04-contabilidad-total.md párrafo 9).");
 
-        // VAT is summed first and rounded once, so invoice VAT of 1.004 and 2.004 gives 3.01 here.
-        decimal totalIva = Cent(c.Facturas.Sum(f => f.Iva));
+        // Each invoice VAT is rounded before summing, so invoice VAT of 1.004 and 2.004 gives 3.00 here.
+        decimal totalIva = IvaDelPago(c.Facturas.Select(f => f.Iva));
         // On an error return the list already holds the movements from rules handled before the
         // failing one, so callers must check Error first.
         foreach (var p in partidas.OrderBy(p => p.Orden))
