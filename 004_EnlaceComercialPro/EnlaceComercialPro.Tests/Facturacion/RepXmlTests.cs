@@ -7,6 +7,7 @@ public class RepXmlTests
 {
     private static readonly XNamespace Cfdi = "http://www.sat.gob.mx/cfd/4";
     private static readonly XNamespace Pago20 = "http://www.sat.gob.mx/Pagos20";
+    private static readonly XNamespace Tfd = "http://www.sat.gob.mx/TimbreFiscalDigital";
 
     private static RepCabecera Cabecera(string moneda = "USD", decimal tc = 17.25m, string uuid = "UUID-1") => new(
         "P", "10", "2026-01-02T10:00:00", "SELLO", "0001", "CERT", "06000",
@@ -21,8 +22,7 @@ public class RepXmlTests
     {
         var xml = RepXmlReconstruido.Construir(Cabecera(), Doctos);
 
-        // The pago20 prefix is not declared by the builder; declare it to read the document.
-        var doc = XDocument.Parse(xml.Replace("<pago20:Pagos ", $"<pago20:Pagos xmlns:pago20=\"{Pago20}\" "));
+        var doc = XDocument.Parse(xml);
         var pago = doc.Descendants(Pago20 + "Pago").Single();
         Assert.Equal("P", doc.Root!.Attribute("TipoDeComprobante")!.Value);
         Assert.Equal("EMISOR & CIA", doc.Root.Element(Cfdi + "Emisor")!.Attribute("Nombre")!.Value);
@@ -30,6 +30,7 @@ public class RepXmlTests
         Assert.Equal("17.25", pago.Attribute("TipoCambioP")!.Value);
         Assert.Null(pago.Attribute("NumOperacion"));
         Assert.Equal("100.00", pago.Element(Pago20 + "DoctoRelacionado")!.Attribute("ImpPagado")!.Value);
+        Assert.Equal("1.1", doc.Descendants(Tfd + "TimbreFiscalDigital").Single().Attribute("Version")?.Value);
     }
 
     [Fact]

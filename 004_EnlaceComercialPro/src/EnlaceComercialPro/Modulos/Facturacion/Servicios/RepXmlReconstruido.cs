@@ -119,7 +119,7 @@ public static class RepXmlReconstruido
             ? "1"
             : c.TipoCambioP.ToString("0.######", C);
 
-        sb.Append("<pago20:Pagos Version=\"2.0\">");
+        sb.Append("<pago20:Pagos xmlns:pago20=\"http://www.sat.gob.mx/Pagos20\" Version=\"2.0\">");
         // Converts Monto with TipoCambioP, treating 0 as 1, then rounds to two decimals with
         // midpoint-to-even: Monto 100 at 17.25 gives "1725.00".
         sb.Append($"<pago20:Totales MontoTotalPagos=\"{Venc(Math.Round(c.Monto * (c.TipoCambioP == 0m ? 1m : c.TipoCambioP), 2))}\"/>");
@@ -140,7 +140,7 @@ public static class RepXmlReconstruido
 
         sb.Append("</pago20:Pago></pago20:Pagos>");
 
-        sb.Append("<tfd:TimbreFiscalDigital xmlns:tfd=\"http://www.sat.gob.mx/TimbreFiscalDigital\" version=\"1.1\" ");
+        sb.Append("<tfd:TimbreFiscalDigital xmlns:tfd=\"http://www.sat.gob.mx/TimbreFiscalDigital\" Version=\"1.1\" ");
         sb.Append($"UUID=\"{X(c.Uuid)}\" FechaTimbrado=\"{X(c.FechaTimbrado)}\" RfcProvCertif=\"{X(c.RfcProvCertif)}\" SelloCFD=\"{X(c.Sello)}\" NoCertificadoSAT=\"{X(c.NoCertificadoSAT)}\" SelloSAT=\"{X(c.SelloSAT)}\"");
         sb.Append("/>");
 
