@@ -170,7 +170,7 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
                 await using var cmd = new SqlCommand(sql, conn);
                 cmd.Parameters.AddWithValue("@idcr", req.IdContraRecibo);
                 cmd.Parameters.AddWithValue("@iddoc", (object)req.IdDocumento ?? DBNull.Value);
-                cmd.Parameters.AddWithValue("@fp", req.NuevoFolioPago);
+                cmd.Parameters.AddWithValue("@fp", (object)req.NuevoFolioPago ?? DBNull.Value);
                 cmd.Parameters.AddWithValue("@m", req.MontoPago);
                 cmd.Parameters.AddWithValue("@ma", req.MontoAplicar);
                 cmd.Parameters.AddWithValue("@ref", req.ReferenciaPago ?? "Pendiente");
@@ -204,7 +204,7 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
                     null, null, "Alta");
 
                 // Borrar comprobante si fue rechazado
-                if (!string.IsNullOrWhiteSpace(req.RutaComprobante))
+                if (idPagoInsertado == 0 && !string.IsNullOrWhiteSpace(req.RutaComprobante))
                     BorrarPdfHuerfano(req.RutaComprobante);
 
                 // ── CASO 5 ─ DESMARCAR Intereses automáticamente cuando se cierra el CR ──
