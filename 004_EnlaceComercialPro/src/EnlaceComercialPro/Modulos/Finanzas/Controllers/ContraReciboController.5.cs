@@ -170,6 +170,14 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
         public async Task<IActionResult> BorrarPorFolio(string folio)
         {
             using var con = new SqlConnection(_connectionString);
+            var crIds = await con.QueryAsync<int?>(
+                "SELECT DISTINCT ContraReciboId FROM CuentasPorPagar_Evidencias WHERE Folio = @folio",
+                new { folio });
+            foreach (var crId in crIds)
+            {
+                if (crId.HasValue && !await UsuarioPuedeAccederCR(crId.Value))
+                    return Forbid();
+            }
             var ruta = await con.ExecuteScalarAsync<string>(
                 "SELECT TOP 1 Ruta FROM CuentasPorPagar_Evidencias WHERE Folio = @folio",
                 new { folio });
