@@ -49,6 +49,16 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
             return (int)(ResourceAuthorization.ClienteIdDelUsuario(User, solicitado) ?? 0);
         }
 
+        // Only a customer user (a ClienteId claim above 0) is held to his own receipts.
+        private async Task<bool> PerteneceContraReciboAsync(int id)
+        {
+            if (User.GetClienteId() is not long clienteId) return true;
+            using var db = new SqlConnection(_connectionString);
+            return (await db.QueryAsync<int>(
+                "SELECT 1 FROM [erp].[ContraRecibos] WHERE [Id] = @Id AND [ClienteID] = @ClienteId",
+                new { Id = id, ClienteId = clienteId })).Any();
+        }
+
         [HttpGet("/api/EnlaceComercialPro/evidencias-cr/{id}")]
         public async Task<IActionResult> GetEvidenciasCR(int id)
         {
@@ -64,7 +74,7 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
                     !Path.GetFileNameWithoutExtension(f).EndsWith("_thumb"))
                 .Select(f => {
                     var basePath  = f.Substring(_rutaDocumentosXml.Length).Replace("\\", "/").TrimStart('/');
-                    var rutaRel   = Uri.EscapeDataString("CR/" + id + "/" + Path.GetFileName(f));
+                    var rutaRel   = Uri.EscapeDataString(Path.GetFileName(f));
                     var extension = Path.GetExtension(f).ToLower();
                     var thumbPath = Path.Combine(Path.GetDirectoryName(f),
                                         Path.GetFileNameWithoutExtension(f) + "_thumb" + extension);
@@ -303,6 +313,7 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
                         var paginaImportada = writer.GetImportedPage(reader, pagina);
                         cb.AddTemplate(paginaImportada, 0, 0);
                     }
+                    writer.FreeReader(reader);
                 }
                 else if (extension is ".jpg" or ".jpeg" or ".png")
                 {
@@ -752,14 +763,16 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
         {
             try
             {
+                // A customer user (a ClienteId claim above 0) sees only his own payments.
+                var clienteId = User.GetClienteId();
                 using var db = new SqlConnection(_connectionString);
                 var pagos = await db.QueryAsync(
                     @"SELECT fcr.*, ABS(CAST(fcr.Cantidad AS float)) AS CantidadPositiva
                       FROM [erp].[FacturasContraRecibos] fcr
-                      WHERE fcr.Folio = @Folio",
-                    new { Folio = folio }
+                      WHERE fcr.Folio = @Folio AND (@ClienteId IS NULL OR fcr.IdClient = @ClienteId)",
+                    new { Folio = folio, ClienteId = clienteId }
                 );
-                return Ok(new { success = true, data = pagos });
+                return Ok(new { success = true, data = clienteId == null ? pagos : SinCamposInternos(pagos.Cast<IDictionary<string, object>>().ToList()) });
             }
             catch (Exception ex)
             {
@@ -771,6 +784,17 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
         [EnableRateLimiting("HeavyOpPolicy")]
         public async Task<IActionResult> GetRepPdf(string folio)
         {
+            if (string.IsNullOrWhiteSpace(folio) || folio != Path.GetFileName(folio) || folio == "." || folio == "..")
+                return BadRequest(new { success = false, mensaje = "Folio inválido" });
+            // Only a customer user (a ClienteId claim above 0) is held to his own invoices.
+            if (User.GetClienteId() is long clienteDueno)
+            {
+                using var dbAuth = new SqlConnection(_connectionString);
+                var esDueno = (await dbAuth.QueryAsync<int>(
+                    "SELECT 1 FROM [erp].[FacturasContraRecibos] WHERE [Folio] = @Folio AND [IdClient] = @ClienteId",
+                    new { Folio = folio, ClienteId = clienteDueno })).Any();
+                if (!esDueno) return Forbid();
+            }
             var directorioNc = Path.Combine(_rutaDocumentosXml, "Facturas NC", folio);
             var candidatosNc = Directory.Exists(directorioNc)
                 ? Directory.EnumerateFiles(directorioNc, "*.pdf", SearchOption.TopDirectoryOnly)
@@ -886,7 +910,7 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
                 {
                     success = false,
                     mensaje = $"No se encontró el archivo REP en el servidor.",
-                    rutaIntentada = rutaRepPath
+                    rutaIntentada = $"{folio}.pdf"
                 });
             }
         }
@@ -918,6 +942,7 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
         [HttpGet("/api/EnlaceComercialPro/pagos-contrarecibo/{id}")]
         public async Task<IActionResult> GetPagosContraRecibo(int id)
         {
+            if (!await PerteneceContraReciboAsync(id)) return Forbid();
             const string sql = @"SELECT fcr.*, ABS(CAST(fcr.Cantidad AS float)) AS CantidadPositiva
                                  FROM [erp].[FacturasContraRecibos] fcr
                                  WHERE fcr.Id_CR = @Id";
