@@ -60,6 +60,7 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
                 using (var conn = new SqlConnection(cs))
                 {
                     var df = new DynamicParameters();
+                    df.Add("clienteId", clienteId);
                     df.Add("inicio", inicio);
                     df.Add("fin",    fin);
                     var result = await conn.QueryAsync(FinanzasSql.GetPendientes,
