@@ -31,6 +31,10 @@ public partial class FinanzasController : Controller
     {
         using var conn = new SqlConnection(_connectionString);
 
+        // Solo personal interno puede elegir el cliente; el resto usa el de su sesión.
+        if (req != null && !EsInterno())
+            req.ClienteId = (int)(User.ObtenerClienteIdOComparar(req.ClienteId) ?? 0);
+
         if (req == null || req.ClienteId <= 0)
             return BadRequest(new { error = RecursosCompartidos.Texto(25638) });
 
