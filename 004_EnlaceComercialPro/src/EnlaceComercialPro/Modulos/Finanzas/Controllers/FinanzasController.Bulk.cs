@@ -65,11 +65,11 @@ public partial class FinanzasController : Controller
             .Where(g => g.Count() > 1)
             .Select(g => g.Key)
             .ToHashSet();
-        // Reportar cada par con IdPago repetido como error al cliente.
-        foreach (var (movId, pagoId) in uniq.Where(x => pagosRep.Contains(x.IdPago)))
-            errores.Add(new { idMovBanco = movId, idPagoRecibido = (int?)pagoId, motivo = "IdPagoRecibido duplicado en el lote" });
+        // Reportar cada par con IdMovBanco o IdPago repetido como error al cliente.
+        foreach (var (movId, pagoId) in uniq.Where(x => movsRep.Contains(x.IdMovBanco) || pagosRep.Contains(x.IdPago)))
+            errores.Add(new { idMovBanco = movId, idPagoRecibido = (int?)pagoId, motivo = pagosRep.Contains(pagoId) ? "IdPagoRecibido duplicado en el lote" : "IdMovBanco duplicado en el lote" });
         // Every pair touching a repeated movement or payment is dropped; in the example above all
-        // three pairs go, and only the two with payment 10 appear in errores.
+        // three pairs go, and all three appear in errores.
         uniq = uniq.Where(x => !movsRep.Contains(x.IdMovBanco) && !pagosRep.Contains(x.IdPago)).ToList();
 
         var usuario    = UsuarioConciliacion();
