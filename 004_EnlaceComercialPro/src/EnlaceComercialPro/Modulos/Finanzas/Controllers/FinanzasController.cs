@@ -116,7 +116,7 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
                 var tfd = await db.QueryFirstOrDefaultAsync<(string X, string P)>(@"
                     SELECT TOP (1) dt.xml_documento AS X, dt.pdf_documento AS P
                     FROM (SELECT TOP (1) r.Id FROM dbo.FFP_Documentos r WHERE @d IS NOT NULL AND r.Id=@d ORDER BY r.Id DESC) q
-                    CROSS APPLY (SELECT r.tipo_documento_id, r.numero_documento
+                    CROSS APPLY (SELECT r.Id, r.tipo_documento_id, r.numero_documento
                                  FROM dbo.FFP_Documentos r WHERE r.EsActivo=1 AND r.TimbradoEstado IN ('publicado','error_timbrado')
                                    AND r.tipo_documento_id=41
                                    AND r.numero_documento IN (
@@ -124,7 +124,7 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
                                  ) x
                     JOIN dbo.Documents_Tables dt ON dt.tipo_documento = x.tipo_documento_id AND dt.numero_documento = x.numero_documento
                     JOIN dbo.FFP_Documentos_Documents m ON m.Documents_Tables_Id = dt.Id
-                    WHERE m.Documentos_Tables_Id = x.Id AND (dt.xml_documento IS NOT NULL OR dt.pdf_documento IS NOT NULL)
+                    WHERE m.Documents_Tables_Id = x.Id AND (dt.xml_documento IS NOT NULL OR dt.pdf_documento IS NOT NULL)
                     ORDER BY dt.Id DESC", new { d = documentId });
                 if (tfd.X != null || tfd.P != null)
                     return new EnlaceComercialPro.Modulos.Finanzas.Modelos.CfdiRef { Xml = tfd.X, Pdf = tfd.P };
