@@ -203,20 +203,21 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
             }
             xml.Append("</cfdi:Conceptos>");
 
-            // The header total leaves out "Exento" rows, while the grouped Traslado elements below
-            // sum every row.
+            // The header total leaves out "Exento" rows, and so do the grouped Traslado elements
+            // below.
             decimal totalTrasladados = impuestos
                 .Where(t => (string)t.TipoFactor != "Exento")
                 .Sum(t => Dec(t.Importe));
             xml.Append($"<cfdi:Impuestos TotalImpuestosTrasladados=\"{Fmt(totalTrasladados, 2)}\"><cfdi:Traslados>");
-            // Rows with the same tax clave and rate are merged into one Traslado, with their bases
+            // Rows with the same tax clave, factor type and rate are merged into one Traslado, with their bases
             // and amounts summed and rounded to two decimals.
             foreach (var grupo in impuestos
-                .GroupBy(t => new { Imp = ClaveImpuesto((string)t.Impuesto), Tasa = Dec(t.TasaOCuota) })
+                .Where(t => (string)t.TipoFactor != "Exento")
+                .GroupBy(t => new { Imp = ClaveImpuesto((string)t.Impuesto), Factor = (string)t.TipoFactor, Tasa = Dec(t.TasaOCuota) })
                 .OrderBy(g => g.Key.Imp)
                 .ThenBy(g => g.Key.Tasa))
             {
-                xml.Append($"<cfdi:Traslado Base=\"{Fmt(grupo.Sum(t => Dec(t.Base)), 2)}\" Impuesto=\"{grupo.Key.Imp}\" TipoFactor=\"Tasa\" TasaOCuota=\"{Fmt(grupo.Key.Tasa, 6)}\" Importe=\"{Fmt(grupo.Sum(t => Dec(t.Importe)), 2)}\" />");
+                xml.Append($"<cfdi:Traslado Base=\"{Fmt(grupo.Sum(t => Dec(t.Base)), 2)}\" Impuesto=\"{grupo.Key.Imp}\" TipoFactor=\"{EscaparXml(grupo.Key.Factor)}\" TasaOCuota=\"{Fmt(grupo.Key.Tasa, 6)}\" Importe=\"{Fmt(grupo.Sum(t => Dec(t.Importe)), 2)}\" />");
             }
             xml.Append("</cfdi:Traslados></cfdi:Impuestos>");
 
