@@ -34,6 +34,7 @@ public static class CfdiDatos
                     WHERE d.DeletedOn IS NULL
                       AND (d.ModuleID = 21 OR cfd.DocumentID IS NOT NULL)
                       AND (d.Folio = @folio OR ISNULL(d.FolioPrefix,'') + ISNULL(d.Folio,'') = @folio)
+                      AND (@documentId IS NULL OR d.DocumentID = @documentId)
 """;
     /// <summary>
     /// Matches an operation's DocumentNumber either bare or with 'REP' in front, so operation
@@ -54,6 +55,7 @@ public static class CfdiDatos
                     ) cfd
                     WHERE f.DeletedOn IS NULL
                       AND ('REP' + CAST(f.DocumentNumber AS VARCHAR(50)) = @folio OR CAST(f.DocumentNumber AS VARCHAR(50)) = @folio)
+                      AND (@operacionId IS NULL OR f.FinancialOperationID = @operacionId)
 """;
     /// <summary>
     /// Returns null when no live document matches the folio.
@@ -91,7 +93,7 @@ public static class CfdiDatos
                     WHERE f.DeletedOn IS NULL
                       AND (CAST(f.DocumentNumber AS VARCHAR(50)) = @folio OR 'REP' + CAST(f.DocumentNumber AS VARCHAR(50)) = @folio)
                 ) x
-                ORDER BY x.Orden,
+                ORDER BY CASE WHEN x.CFDFileXML IS NULL AND x.CFDIFolioFiscal IS NULL THEN 1 ELSE 0 END, x.Orden,
                          CASE WHEN ISNULL(x.CFDIFolioFiscal,'')<>'' THEN 0 ELSE 1 END,
                          CASE WHEN ISNULL(x.CFDFileXML,'')<>'' THEN 0 ELSE 1 END
                 """,new{folio});
@@ -180,13 +182,13 @@ public static class CfdiDatos
     /// </summary>
     public static Task<string?> CondicionPagoAsync(IDbConnection db,object? paymentTermId)=>db.QueryFirstOrDefaultAsync<string?>("SELECT TOP 1 pt.cShortName FROM comPaymentTerm pt WITH (NOLOCK) WHERE pt.PaymentTermID=@p",new{p=paymentTermId});
     /// <summary>
-    /// Returns lines in DocumentDetailID order. The same m.cKey fills both ClaveProdServ and
-    /// ClaveUnidad, so the two differ only when no master key is mapped and their separate fallback
-    /// literals apply. Cantidad defaults to 1 when Quantity is null.
+    /// Returns lines in DocumentDetailID order. ClaveProdServ comes from m.cKey with a fallback
+    /// literal, while ClaveUnidad is always 'E48' to match the Unidad text.
+    /// Cantidad defaults to 1 when Quantity is null.
     /// </summary>
     public static Task<IEnumerable<object>> PartidasAsync(IDbConnection db,long docId)=>db.QueryAsync<object>("""
             SELECT 'Unidad de servicio' AS Unidad, ISNULL(m.cKey,'84111506') AS ClaveProdServ,
-                   ISNULL(m.cName,'Servicio') AS Descripcion, ISNULL(m.cKey,'E48') AS ClaveUnidad,
+                   ISNULL(m.cName,'Servicio') AS Descripcion, 'E48' AS ClaveUnidad,
                    ISNULL(d.Quantity,1) AS Cantidad, d.Price AS ValorUnitario, d.Subtotal AS Importe
             FROM docDocumentDetail d WITH (NOLOCK) LEFT JOIN fisMasterKeyMap mm WITH (NOLOCK)
               ON mm.FMKMID=d.FMKMID LEFT JOIN fisMasterKey m WITH (NOLOCK) ON m.FMKID=mm.FMKID
