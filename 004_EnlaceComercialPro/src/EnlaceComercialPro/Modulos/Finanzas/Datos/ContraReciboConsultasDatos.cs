@@ -70,7 +70,7 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Datos
                                             + REPLACE(CAST(S.MiId AS varchar(50)), '.0000000', '')
                                         )
                                     )
-                                  AND M.MiEmpresaID = @ClienteId
+                                  AND M.ClienteId = S.BusinessEntityID
                             ) AS [Facturas]
                         FROM tbMaestroContraRecibos S WITH (NOLOCK)
                         LEFT JOIN view_CR_BusinessEntity B ON B.BusinessEntityID = S.BusinessEntityID
