@@ -239,7 +239,7 @@ WHERE fe.MiDocumentoID IN (
     SELECT DocumentId
     FROM tbCR_MarcasFactura
     WHERE IdCR = @id
-      AND MiEmpresaID = @cli
+      AND ClienteId = @cli
 )
 ORDER BY fe.FechaRecepcion ASC;";
             return db.QueryAsync<dynamic>(DETALLE, new { id, cli = cli });

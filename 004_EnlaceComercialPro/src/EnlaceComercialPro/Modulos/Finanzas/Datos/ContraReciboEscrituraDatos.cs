@@ -158,7 +158,7 @@ SELECT CASE WHEN EXISTS(
 SELECT TOP 1 IdCR 
 FROM tbCR_MarcasFactura
 WHERE IdCR <> @id
-   AND ( DocumentId = @doc AND (MiEmpresaID = @cli OR Folio = @folioCap OR Folio = @folioBd OR Folio = @folioCompleto) );
+   AND ( DocumentId = @doc AND (ClienteId = @cli OR Folio = @folioCap OR Folio = @folioBd OR Folio = @folioCompleto) );
 ",
                     new
                     {

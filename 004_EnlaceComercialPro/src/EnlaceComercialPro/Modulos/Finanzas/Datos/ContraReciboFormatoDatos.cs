@@ -56,7 +56,7 @@ LEFT JOIN Paquete_EB.tbFacturaElectronica fe
     ON fe.MiDocumentoID = f.DocumentId
 LEFT JOIN Paquete_EB.Ingreso I 
     ON CONVERT(VARCHAR, I.FactId) = f.DocumentId AND I.Aplica = 2
-WHERE f.DocumentId IN (SELECT DocumentId FROM tbCR_MarcasFactura WHERE IdCR = @id AND MiEmpresaID = @cli)
+WHERE f.DocumentId IN (SELECT DocumentId FROM tbCR_MarcasFactura WHERE IdCR = @id AND ClienteId = @cli)
 GROUP BY f.Folio, f.folio2, f.DocumentId, f.FechaPago, f.Importe, fe.Uuid
 ORDER BY f.FechaPago ASC;";
             return db.QueryAsync<dynamic>(FACTURAS_INFO, new { id, cli = cliente });
@@ -114,7 +114,7 @@ WITH BaseFacturas AS (
         CASE WHEN f.Status = 3 THEN 1 ELSE 0 END AS Cancelado
     FROM tbCR_MarcasFactura m WITH (NOLOCK)
     LEFT JOIN Paquete_EB.vwParaCR f WITH (NOLOCK) ON f.DocumentId = m.DocumentId
-    WHERE m.IdCR = @id AND m.MiEmpresaID = @cli
+    WHERE m.IdCR = @id AND m.ClienteId = @cli
 ),
 PagosAgrupados AS (
     SELECT
