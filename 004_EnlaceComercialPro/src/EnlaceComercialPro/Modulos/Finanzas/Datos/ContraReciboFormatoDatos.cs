@@ -119,7 +119,7 @@ WITH BaseFacturas AS (
 PagosAgrupados AS (
     SELECT
         p.DocumentId AS DocumentId,
-        COALESCE(SUM(DISTINCT CASE WHEN p.SyncConEnlace = 1 AND p.DeletedAtSwc IS NULL AND p.Tipo <> 'S' THEN COALESCE(TRY_CONVERT(DECIMAL(18,2), p.PPTotal), 0) ELSE 0 END), 0)
+        COALESCE(SUM(CASE WHEN p.SyncConEnlace = 1 AND p.DeletedAtSwc IS NULL AND p.Tipo <> 'S' THEN COALESCE(TRY_CONVERT(DECIMAL(18,2), p.PPTotal), 0) ELSE 0 END), 0)
         +
         COALESCE(SUM(CASE WHEN p.SyncConEnlace = 1 AND p.DeletedAtSwc IS NULL AND p.Tipo = 'S' AND COALESCE(p.EsCarryOver, 0) = 0 THEN COALESCE(TRY_CONVERT(DECIMAL(18,2), p.PPTotal), 0) ELSE 0 END), 0) AS PagosMes,
         COALESCE(SUM(CASE WHEN p.SyncConEnlace = 1 AND p.DeletedAtSwc IS NULL AND p.Tipo = 'S' AND COALESCE(p.EsCarryOver, 0) = 1 THEN COALESCE(TRY_CONVERT(DECIMAL(18,2), p.PPTotal), 0) ELSE 0 END), 0) AS HistoricosPosteriores,
