@@ -30,7 +30,7 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Datos
             // and saldo 500. dias_restantes is diasCredito plus ClienteDiasExtra minus days since
             // vigenciaFecha, e.g. 30 + 5 - 10 = 25, and turns negative once the elapsed days
             // exceed credit plus extra.
-            string sql = $@"SELECT Id,
+            string sql = $@"SELECT DocumentosDigital.Id,
                                    folio AS folio,
                                    movFechaOperacion AS fecha,
                                    CONVERT(decimal(18,2), IIF(ncFolio.DocumentoId IS NULL, TotalImporte, TotalImporte - COALESCE(ncFolio.Monto, 0))) AS total,
