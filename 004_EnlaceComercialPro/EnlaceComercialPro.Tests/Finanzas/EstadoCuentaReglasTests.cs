@@ -18,6 +18,14 @@ public class EstadoCuentaReglasTests
     }
 
     [Fact]
+    public void El_saldo_real_de_la_factura_resta_los_pagos_de_su_propia_clave()
+    {
+        var sql = EnlaceComercialPro.Modulos.Finanzas.Datos.FinanzasSql.SaldoRealFactura("dv");
+
+        Assert.Contains("pd.IdDocumentoOrigen = dv.Id", sql);
+    }
+
+    [Fact]
     public void Periodo_sin_fechas_va_de_1900_a_hoy()
     {
         var p = EstadoCuentaReglas.Periodo(null, "x", new DateTime(2025, 6, 1, 15, 0, 0));

@@ -11,9 +11,9 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Datos;
 public static class FinanzasSql
 {
     /// <summary>
-    /// Accepts only 1 to 19 decimal digits: '12' passes, while 'dv1' or an empty string fails.
+    /// Accepts a letter or underscore followed by letters, digits or underscores: 'dv1' passes, while '12' or an empty string fails.
     /// </summary>
-    private static readonly Regex AliasSqlValido = new Regex(@"^[0-9]{1,19}$", RegexOptions.Compiled);
+    private static readonly Regex AliasSqlValido = new Regex(@"^[A-Za-z_][A-Za-z0-9_]*$", RegexOptions.Compiled);
 
     // Valida el alias antes de insertarlo en el SQL; rechaza vacíos y entradas indebidas.
     private static string ComprobarAliasSql(string alias)
@@ -41,7 +41,7 @@ public static class FinanzasSql
               FROM [EnlaceComercialPro].[dbo].[PagosDetalles] pd 
               JOIN [EnlaceComercialPro].[dbo].[Pagos] p 
                 ON pd.PagoId = p.Id 
-             WHERE pd.IdDocumentoOrigen = {PagosVivosFactura(alias)}
+             WHERE pd.IdDocumentoOrigen = {alias}.Id
                AND p.MovimientosEstadoId IN (1, 3) AND p.PagosDigitalTipoId NOT IN (4, 7)), 0.00))";
 
     public static string FacturaClienteViva(string alias) =>
