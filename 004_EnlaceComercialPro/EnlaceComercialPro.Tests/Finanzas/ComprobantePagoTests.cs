@@ -42,6 +42,16 @@ public class ComprobantePagoTests
     }
 
     [Fact]
+    public void Extraer_lee_rfc_clave_de_rastreo_y_cuenta_de_cuatro_grupos()
+    {
+        var d = ComprobantePagoPdf.Extraer("Cuenta CLABE/Tarjeta 1234 5678 9012 3456 Clave de rastreo: MBAN01002503050012 RFC: ABC010203XY1");
+
+        Assert.Equal("1234567890123456", d.Cuenta);
+        Assert.Equal("MBAN01002503050012", d.Rastreo);
+        Assert.Equal("ABC010203XY1", d.Rfc);
+    }
+
+    [Fact]
     public void La_fecha_escrita_gana_a_la_del_pdf_y_no_puede_ser_futura()
     {
         var delPdf = FechaPagoRegla.Interpretar(null, "Fecha del pago: 5/03/25");

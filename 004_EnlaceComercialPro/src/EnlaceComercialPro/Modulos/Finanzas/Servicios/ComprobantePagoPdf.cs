@@ -71,12 +71,12 @@ public static class ComprobantePagoPdf
         if (string.IsNullOrWhiteSpace(textoLimpio))
             return DatosComprobantePago.Vacio;
 
-        string rfc = Regex.Match(textoLimpio, @"Tarifario\s+(MXN|USD|EUR|CAD)", RegexOptions.IgnoreCase).Groups[1].Value;
+        string rfc = Regex.Match(textoLimpio, @"RFC\s*:?\s*([A-ZÑ&]{3,4}[0-9]{6}[A-Z0-9]{3})", RegexOptions.IgnoreCase).Groups[1].Value;
 
-        string rastreoClave = Regex.Replace(Regex.Match(textoLimpio, @"(Clave|Rastreo|Identificador|Folio|ID)\s*:?\s*([A-Z0-9]{8,24})", RegexOptions.IgnoreCase).Groups[1].Value, @"^Rastreo$", "");
-        // Accepts four-digit groups separated by spaces or 16–18 contiguous digits. Removing
-        // spaces makes both forms come out as digits only.
-        string cuentaBeneficio = Regex.Match(textoLimpio, @"Cuenta CLABE/Tarjeta\s+([0-9]{4} [0-9]{4} [0-9]{4}|[0-9]{16,18})", RegexOptions.IgnoreCase).Groups[1].Value.Replace(" ", "");
+        string rastreoClave = Regex.Replace(Regex.Match(textoLimpio, @"(Clave|Rastreo|Identificador|Folio|ID)\s*:?\s*([A-Z0-9]{8,24})", RegexOptions.IgnoreCase).Groups[2].Value, @"^Rastreo$", "");
+        // Accepts three or four four-digit groups separated by spaces or 16–18 contiguous digits.
+        // Removing spaces makes both forms come out as digits only.
+        string cuentaBeneficio = Regex.Match(textoLimpio, @"Cuenta CLABE/Tarjeta\s+([0-9]{4} [0-9]{4} [0-9]{4}(?: [0-9]{4})?|[0-9]{16,18})", RegexOptions.IgnoreCase).Groups[1].Value.Replace(" ", "");
         // The lazy match stops at the first following label, so the concept is the text between
         // "Concepto" and the nearest Monto, Referencia, Importe, RFC or Banco.
         string concepto = Regex.Match(textoLimpio, @"Concepto\s+(.+?)\s+(?:Monto|Referencia|Importe|RFC|Banco)", RegexOptions.IgnoreCase).Groups[1].Value.Trim();
