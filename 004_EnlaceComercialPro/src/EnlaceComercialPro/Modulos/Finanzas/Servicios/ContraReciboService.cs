@@ -90,12 +90,11 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Servicios
             // folio are both used below.
             string folioLimpio = (folio ?? "").Replace("PREFIJO", "").Trim();
             
-            // Counts a receipt as a duplicate when FacturaFolio followed by Folio ends with the
-            // cleaned folio. For example, the cleaned folio "345" matches a stored "12345" by its
-            // last three characters. A deleted receipt never blocks re-registration.
+            // Counts a receipt as a duplicate when FacturaFolio followed by Folio, cleaned the
+            // same way, equals the cleaned folio. A deleted receipt never blocks re-registration.
             int? cReciboID = await conn.QueryFirstOrDefaultAsync<int?>(
                 @"SELECT TOP 1 ContraReciboID FROM MaestroContraRecibos 
-                  WHERE LTRIM(RIGHT(CONCAT(ISNULL(FacturaFolio,''), ISNULL(Folio,'')), LEN(@folioLimpio))) = @folioLimpio 
+                  WHERE LTRIM(RTRIM(REPLACE(CONCAT(ISNULL(FacturaFolio,''), ISNULL(Folio,'')), 'PREFIJO', ''))) = @folioLimpio 
                     AND ClienteID = @clienteId AND Estatus != 'Eliminado'", 
                 new { folio, folioLimpio, clienteId }
             );
@@ -126,7 +125,7 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Servicios
             decimal monto = 0m;
             // Parses through text with the invariant culture. If parsing fails, TryParse sets
             // monto to 0 and the method still reports existe = true.
-            decimal.TryParse(historialFactura.Total?.ToString() ?? "0", NumberStyles.Any, CultureInfo.InvariantCulture, out monto);
+            decimal.TryParse(Convert.ToString((object?)historialFactura.Total, CultureInfo.InvariantCulture) ?? "0", NumberStyles.Any, CultureInfo.InvariantCulture, out monto);
 
             // The invoice counts as stamped (timbrado) when its UUID is non-empty.
             return new { existe = true, monto, timbrado = !string.IsNullOrEmpty(historialFactura.UUID), planta = historialFactura.Planta };
