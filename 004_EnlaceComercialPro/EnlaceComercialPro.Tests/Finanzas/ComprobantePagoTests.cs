@@ -52,6 +52,12 @@ public class ComprobantePagoTests
     }
 
     [Fact]
+    public void La_fecha_del_pdf_con_anio_de_cuatro_cifras()
+    {
+        Assert.Equal(new DateTime(2025, 3, 5), FechaPagoRegla.Interpretar(null, "Fecha del pago: 5/03/2025"));
+    }
+
+    [Fact]
     public void La_fecha_escrita_gana_a_la_del_pdf_y_no_puede_ser_futura()
     {
         var delPdf = FechaPagoRegla.Interpretar(null, "Fecha del pago: 5/03/25");

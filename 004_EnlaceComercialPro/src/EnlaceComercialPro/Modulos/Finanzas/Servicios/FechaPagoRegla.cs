@@ -29,7 +29,7 @@ public static class FechaPagoRegla
             return null;
 
         var pdf = Regex.Match(delPdf,
-            @"Fecha\s+del\s+pago:?\s*(\d{1,2})/(\d{2}|\d{4})/(\d{2}|\d{4})");
+            @"Fecha\s+del\s+pago:?\s*(\d{1,2})/(\d{2}|\d{4})/(\d{4}|\d{2})");
         if (!pdf.Success)
             return null;
 
