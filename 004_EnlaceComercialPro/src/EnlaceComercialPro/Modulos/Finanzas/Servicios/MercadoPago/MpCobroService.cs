@@ -416,9 +416,9 @@ WHERE fi.DocID = @documentId", new { documentId });
             if (cobro.Estado == "pagado" && cobro.PaymentId == pago.Id && estado == "pagado")
                 return;
 
-            // Reverso (devolucion o contracargo) de un cobro ya pagado o en revision
+            // Reverso (devolucion, contracargo o rechazo) de un cobro ya pagado o en revision
             if ((cobro.Estado == "pagado" || cobro.Estado == "revision")
-                && (estado == "reembolsado" || estado == "cancelado"))
+                && (estado == "reembolsado" || estado == "cancelado" || estado == "rechazado"))
             {
                 // A reversal is applied only when it belongs to the payment already recorded on
                 // the charge. Reversals of other payments are logged and ignored.
