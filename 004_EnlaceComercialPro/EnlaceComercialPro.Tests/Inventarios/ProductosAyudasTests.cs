@@ -1,3 +1,4 @@
+using EnlaceComercialPro.Modulos.Inventarios.Controllers;
 using EnlaceComercialPro.Modulos.Inventarios.Servicios;
 using EnlaceComercialPro.Services;
 using Microsoft.Extensions.Logging.Abstractions;
@@ -28,6 +29,14 @@ public class ProductosAyudasTests
         Assert.Equal(ResultadoSugerencia.Ok, estado);
         Assert.Equal("31161500", Assert.Single(sugerencias!).Clave);
         Assert.Contains("Tornillo de acero", ia.Prompt);
+    }
+
+    [Fact]
+    public async Task LaSugerenciaSatRecibeElNombreSinCodificar()
+    {
+        var ia = new IaFija("[]");
+        await new InventariosPageController(Servicio(ia), NullLogger<InventariosPageController>.Instance).SugerirClaveSat("Tornillo 1/4\" & tuerca");
+        Assert.Contains("Tornillo 1/4\" & tuerca", ia.Prompt);
     }
 
     [Theory]

@@ -1,6 +1,6 @@
 /*
  * Serves the product and kardex pages and two JSON lookups that delegate to
- * ProductosAyudasServicio. Both lookups HTML-encode the query value, reject it when blank, call
+ * ProductosAyudasServicio. Both lookups pass the query value as given, reject it when blank, call
  * the service and map its result enum to an HTTP status. Unexpected exceptions are logged and
  * answered with 500 and a fixed message, so no exception detail reaches the client.
  */
@@ -48,10 +48,9 @@ public class InventariosPageController : Controller
     [Authorize(Policy = "Interno")]
     public async Task<IActionResult> GetExistencia(string? codigo)
     {
-        // The null check turns a missing code into an empty string. Encoding keeps whitespace, so
-        // the blank check catches null, empty and whitespace-only input. The service receives the
-        // encoded text, not the raw query value.
-        var productoEntrada = System.Net.WebUtility.HtmlEncode(codigo ?? "");
+        // The null check turns a missing code into an empty string, so the blank check catches
+        // null, empty and whitespace-only input. The service receives the raw query value.
+        var productoEntrada = codigo ?? "";
         if (string.IsNullOrWhiteSpace(productoEntrada))
             return BadRequest(new { success = false, message = "Debe indicar un código de producto." });
 
@@ -71,8 +70,7 @@ public class InventariosPageController : Controller
         }
         catch (Exception ex)
         {
-            // The encoded code is logged with the exception so the failing lookup can be
-            // identified.
+            // The code is logged with the exception so the failing lookup can be identified.
             _logger.LogError(ex, "productos/existencia falló para '{Producto}'", productoEntrada);
             return StatusCode(StatusCodes.Status500InternalServerError,
                 new { success = false, message = "No se pudo consultar la existencia. Intente más tarde." });
@@ -89,7 +87,7 @@ public class InventariosPageController : Controller
     {
         // Enforce Guard Clauses: la validación de la consulta SIEMPRE va antes
         // de cualquier invocación que dependa de la misma.
-        var nombre = System.Net.WebUtility.HtmlEncode(producto ?? "");
+        var nombre = producto ?? "";
         // Blank input returns 400 before the rate-limited service call is made.
         if (string.IsNullOrWhiteSpace(nombre))
             return BadRequest(new { success = false, message = "Debe indicar un nombre de producto." });
