@@ -197,8 +197,9 @@ namespace EnlaceComercialPro.Modulos.Inventarios.Controllers
         {
             try
             {
-                // Unlike the other product endpoints, this one resolves no warehouse scope.
-                var rows = await SdkProductosRepository.FamiliaAsync(_connectionString, id, 4);
+                // Like the other product endpoints, this one resolves the warehouse scope first.
+                var (nivel, ids) = await ScopeDepotsAsync();
+                var rows = await SdkProductosRepository.FamiliaAsync(_connectionString, id, nivel, ids);
                 return Ok(new { ok = true, items = rows });
             }
             catch (Exception ex)
