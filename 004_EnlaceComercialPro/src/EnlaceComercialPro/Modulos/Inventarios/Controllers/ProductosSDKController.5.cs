@@ -100,9 +100,8 @@ namespace EnlaceComercialPro.Modulos.Inventarios.Controllers
                         }
                     }
 
-                    // This check runs only when a retention ID is also sent; the IVA ID must then
-                    // not be a retention type.
-                    if (req.RetentionTypeID > 0 && await EsImpuestoDeRetencionAsync(_connectionString, req.TaxTypeID))
+                    // The IVA ID must not be a retention type.
+                    if (await EsImpuestoDeRetencionAsync(_connectionString, req.TaxTypeID))
                         return BadRequest(new { ok = false, error = "La Clave SAT " + claveSat + " corresponde a una retención; no puede usarse como IVA." });
                 }
                 else if (taxFraccion > 0m)
