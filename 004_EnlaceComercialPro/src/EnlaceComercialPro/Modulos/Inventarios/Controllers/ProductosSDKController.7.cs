@@ -154,7 +154,7 @@ public partial class ProductosSDKController : ControllerBase
                 if (!before.ProductIsMatrix)
                 {
                     var componentCount = await ConsultarMatrixComponentCountAsync(_connectionString, id);
-                    if (componentCount != 1)
+                    if (componentCount < 1)
                     {
                         return BadRequest(new { ok = false, error = "matrix_components_required" });
                     }
