@@ -56,7 +56,7 @@ namespace EnlaceComercialPro.Modulos.Inventarios.Controllers
             if (componentes.Any(c => c.Quantity > 999m))
                 return "Cantidad fuera de rango — verifica el valor.";
 
-            if (componentes.Select(c => c.ComponentProductID).Where(x => x > 0).Distinct().Count() > 2)
+            if (componentes.Any() && componentes.Select(c => c.ComponentProductID).Where(x => x > 0).Distinct().Count() < 2)
                 return "Un kit debe tener al menos 2 productos distintos.";
 
             return null;
@@ -294,7 +294,7 @@ namespace EnlaceComercialPro.Modulos.Inventarios.Controllers
                       AND (@q IS NULL OR m.DESCRIPTION LIKE @q OR m.CODDTO LIKE @q)
                       AND (@categoria IS NULL OR m.ID_KARDEX = @categoria)
                       AND (@tipo IS NULL OR m.TYPESERV = @tipo)
-                      AND (@conStock = 0 OR i.Active = 1)";
+                      AND (@conStock = 0 OR i.Active > 0)";
 
                 // The count query and the page query receive this same object, so total and items
                 // reflect the same filters. Blank q, categoria and tipo become null, which
@@ -782,7 +782,7 @@ namespace EnlaceComercialPro.Modulos.Inventarios.Controllers
                       AND (@q IS NULL OR m.DESCRIPTION LIKE @q OR m.CODDTO LIKE @q)
                       AND (@categoria IS NULL OR m.ID_KARDEX = @categoria)
                       AND (@tipo IS NULL OR m.TYPESERV = @tipo)
-                      AND (@conStock = 0 OR i.Active = 1)";
+                      AND (@conStock = 0 OR i.Active > 0)";
 
                 // There is no paging or TOP: every matching VALUETABLE is returned, so bulk
                 // actions can cover all filtered products.
