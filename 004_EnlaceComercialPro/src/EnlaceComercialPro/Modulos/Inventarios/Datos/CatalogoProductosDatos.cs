@@ -37,7 +37,7 @@ public static class CatalogoProductosDatos
                    NAME      AS name,
                    PRICE     AS price,
                    CLAVE_SAT AS claveSat,
-                   T_OPER    AS taxTypeId,
+                   T_TYPE    AS taxTypeId,
                    T_PORC    AS taxPerc,
                    DISPONIBLE AS disponible,
                    vtaNeg      AS ventaNegativo
