@@ -78,7 +78,7 @@ INNER JOIN dbo.ProductDepot pe
    AND pe.DepotID = @depotId
 LEFT JOIN dbo.dvCostoSoft ct
     ON ct.ProductID = p.ProductID
-   AND ct.ProductDepotID = p.ProductID
+   AND ct.ProductDepotID = pe.ProductDepotID
 LEFT JOIN dbo.dvListPricesC cp
     ON cp.ProductID = p.ProductID
    AND cp.PCCIT = 1
@@ -219,7 +219,7 @@ WHERE a.OKTomaInventarioID = @DepotID;",
                 // Both statements are skipped when no records are linked to the header.
                 if (activos.Count > 0)
                 {
-                    descartadas = await db.ExecuteScalarAsync<int>(
+                    descartadas = await db.ExecuteAsync(
                         @"DELETE FROM dbo.nmActivosDetalle
 WHERE OKActivoID IN @tomas;",
                         new { tomas = activos }, tran);
