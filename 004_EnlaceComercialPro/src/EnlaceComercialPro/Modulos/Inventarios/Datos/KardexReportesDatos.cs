@@ -113,9 +113,10 @@ ORDER BY k.DateTransaction, k.StockTransactionID;";
             // quantities are excluded either way. Entries sum positive quantities, and exits sum
             // negatives, which yields a result of zero or less.
             string op = soloEntradas ? ">" : "<";
-            // Reads the Kardex table directly rather than through CTE_BASE. It uses the same day
+            // Reads through CTE_BASE like the other queries. It uses the same day
             // window as FilasAnalisisAsync.
-            string sql = @"SELECT SUM(k.Quantity) FROM dbo.orgProductKardex k
+            string sql = "WITH CBIN AS " + CTE_BASE + @"
+SELECT SUM(k.Quantity) FROM CBIN k
 WHERE k.ProductID = @productoId
   AND k.DateTransaction >= DATEADD(day, -@dias, CONVERT(date, GETDATE()))
   AND k.DateTransaction < DATEADD(day, 1, CONVERT(date, GETDATE()))
