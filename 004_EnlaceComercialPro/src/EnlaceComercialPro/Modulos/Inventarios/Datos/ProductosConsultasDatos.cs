@@ -47,7 +47,7 @@ public static class ProductosConsultasDatos
         if (string.Equals(col, "Predeterminado", StringComparison.Ordinal))
             return $"Predeterminado {dir}, Nombre ASC";
         if (string.Equals(col, "Activo", StringComparison.Ordinal))
-            return $"Activo {dir}";
+            return $"Activo {dir}, Nombre ASC";
         // The CASE puts nulls last in either direction. For example, sortBy "precioBase" with
         // sortDir "asc" yields "CASE WHEN PrecioBase IS NULL THEN 1 ELSE 0 END, PrecioBase ASC,
         // Nombre ASC".
@@ -163,9 +163,11 @@ public static class ProductosConsultasDatos
         // NumeroTicket is filled only when TablaTieneCampo reports that column, and the name uses
         // RazonComercial when reported, otherwise RazonSocial. The inner join to Proveedores drops
         // orders without a matching supplier, and canceled or inactive orders are excluded.
-        const string sql = "SELECT oc.IdOrdenCompra AS OrdenCompraId, p.IdProveedor AS ProveedorId, " +
-            "CASE WHEN EXISTS (SELECT 1 FROM dbo.TablaTieneCampo('OrdenesCompra','NumeroTicket')) THEN oc.NumeroTicket ELSE NULL END AS NumeroTicket, " +
-            "CASE WHEN EXISTS (SELECT 1 FROM dbo.TablaTieneCampo('Proveedores','RazonComercial')) THEN p.RazonComercial ELSE p.RazonSocial END AS RazonSocial, " +
+        var tieneTicket = await db.ExecuteScalarAsync<int>("SELECT CASE WHEN EXISTS (SELECT 1 FROM dbo.TablaTieneCampo('OrdenesCompra','NumeroTicket')) THEN 1 ELSE 0 END;") == 1;
+        var tieneComercial = await db.ExecuteScalarAsync<int>("SELECT CASE WHEN EXISTS (SELECT 1 FROM dbo.TablaTieneCampo('Proveedores','RazonComercial')) THEN 1 ELSE 0 END;") == 1;
+        var sql = "SELECT oc.IdOrdenCompra AS OrdenCompraId, p.IdProveedor AS ProveedorId, " +
+            (tieneTicket ? "oc.NumeroTicket" : "NULL") + " AS NumeroTicket, " +
+            (tieneComercial ? "p.RazonComercial" : "p.RazonSocial") + " AS RazonSocial, " +
             "oc.FechaEmision AS FechaCompra, d.CostoUnitario AS PrecioCompra, " +
             "'Compra' AS Origen FROM OrdenesCompraDetalle d " +
             "JOIN OrdenesCompra oc ON oc.IdOrdenCompra = d.IdOrdenCompra AND (oc.ProveedorId IS NOT NULL OR oc.CatalogoCompraCodigo IS NULL) " +
