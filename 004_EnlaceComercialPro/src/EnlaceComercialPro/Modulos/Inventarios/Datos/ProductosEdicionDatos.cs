@@ -52,7 +52,7 @@ namespace EnlaceComercialPro.Modulos.Inventarios.Datos
                   WHERE (T1.MovementType <> 0)
                     AND (T2.DocPending = 0)
                     AND ((T1.ProductID = @id))",
-                new { id = productId }, tx)) == 1;
+                new { id = productId }, tx)) > 0;
 
         /// <summary>Abre y cierra una conexión propia.</summary>
         public static async Task<bool> TieneMovimientosAsync(string cs, long productId)
@@ -202,10 +202,10 @@ namespace EnlaceComercialPro.Modulos.Inventarios.Datos
             string setDescSat = (prodTieneClave ? ", ClaveProdServ=@cps" : "") + (unidadTieneClave ? ", ClaveUnidad=@cu" : "");
             // Both UPDATE statements go in one batch, and the returned count is the total across
             // both. The first statement changes orgProducts only for a row that is not removed;
-            // the second changes orgProductsInventory with no such filter.
+            // the second changes orgProductsInventory only when the first changed a row.
             int filas = await db.ExecuteAsync(
                 "UPDATE orgProducts SET ProductName=@pn, ProductKey=@pk, ProductDescription=@pd, BarCode=@bc, Category1=@c1, Category2=@c2, Category3=@c3, Category4=@c4, ProductTypeID=@pt, ProductIsService=@pis, AvailableForSale=@afs, CanSaleNegative=@csn WHERE ProductID=@id AND ProductRemoved = 0;"
-                + " UPDATE orgProductsInventory SET Unit=@u, SKUCode=@sku, GTIN=@gtin"
+                + " IF @@ROWCOUNT > 0 UPDATE orgProductsInventory SET Unit=@u, SKUCode=@sku, GTIN=@gtin"
                 + setDescSat + " WHERE ProductId=@id",
                 new
                 {
@@ -228,8 +228,8 @@ namespace EnlaceComercialPro.Modulos.Inventarios.Datos
                     sku = v.SKUCode,
                     gtin = v.GTIN
                 }, tx);
-            // Because the count is summed across both statements, it is 0 only when neither table
-            // had a row for this id. In that case the rollback releases the lock.
+            // The count is 0 only when orgProducts had no live row for this id. In that case the
+            // rollback releases the lock.
             if (filas == 0)
             {
                 await tx.RollbackAsync();
@@ -395,9 +395,9 @@ namespace EnlaceComercialPro.Modulos.Inventarios.Datos
         /// <summary>`true` si el tipo de cliente existe.</summary>
         public static async Task<bool> TipoClienteExisteAsync(string cs, long customerTypeId)
         {
-            // Counts price rows for this customer type across all products, so the result is true
-            // only when some product already has a price for it. cliVwForProducts is not queried.
-            const string sql = $"SELECT COUNT(1) FROM orgProductCustomerTypeSalePrice WHERE CustomerTypeID = @ct";
+            // Counts rows for this customer type in cliVwForProducts, the same list that
+            // TiposClienteAsync reads.
+            const string sql = $"SELECT COUNT(1) FROM cliVwForProducts WHERE CustomerTypeID = @ct";
             using var db = new SqlConnection(cs);
             return await db.ExecuteScalarAsync<int>(sql, new { ct = customerTypeId }) > 0;
         }
