@@ -41,7 +41,7 @@ public static class ProductosEliminarDatos
                 await trx.RollbackAsync(); res.Code = "producto.has.copies"; res.Motivo = $"Libro {row.ProductKey} ({row.ProductName}) tiene {res.RefCount} ejemplar(es) registrado(s).";
                 return res;
             }
-            var kits = (await db.QueryAsync<ProductoEliminarRow>("SELECT k.ProductID, k.ProductKey, k.ProductName, k.DeletedOn FROM Product k INNER JOIN KitComponent c ON c.KitProductID=k.ProductID WHERE c.KitComponentProductID=@id AND (k.DeletedOn IS NULL OR k.DeletedOn<'19000101');", new { id }, trx)).ToList();
+            var kits = (await db.QueryAsync<ProductoEliminarRow>("SELECT k.ProductID, k.ProductKey, k.ProductName, k.DeletedOn FROM Product k INNER JOIN KitComponent c ON c.KitProductID=k.ProductID WHERE c.KitComponentProductID=@id AND (k.DeletedOn IS NULL OR k.DeletedOn<='19000101');", new { id }, trx)).ToList();
             if (kits.Count > 0)
             {
                 await trx.RollbackAsync(); res.Code = "producto.is.kit.component";
