@@ -94,7 +94,7 @@ WHERE (DeletedOn IS NULL OR DeletedOn < '1900-01-01') AND TaxTypeID =
 	public static async Task<Dictionary<string,long>> MonedasAsync(SqlConnection db, SqlTransaction tx)
 	{
 		// ISNULL turns a missing SAT code into an empty string, which the loop below skips.
-		var rows=await db.QueryAsync<(long ID,string ISO,string SAT)>(@"SELECT MonedaID,LTRIM(RTRIM(MonedaISO)) ISO,LTRIM(RTRIM(ISNULL(CodigoSAT,''))) SAT FROM satMoneda WITH(NOLOCK) WHERE ISNULL(Status,0)=1 AND (DeletedOn IS NULL)",transaction:tx);
+		var rows=await db.QueryAsync<(long ID,string ISO,string SAT)>(@"SELECT MonedaID,LTRIM(RTRIM(MonedaISO)) ISO,LTRIM(RTRIM(ISNULL(CodigoSAT,''))) SAT FROM satMoneda WITH(NOLOCK) WHERE ISNULL(Status,0)=1 AND (DeletedOn IS NULL OR DeletedOn < '1900-01-01')",transaction:tx);
 		var mon=new Dictionary<string,long>(StringComparer.OrdinalIgnoreCase);
 		// Indexes each currency under both its ISO key and its SAT code. TryAdd keeps the first ID
 		// seen, so if one currency's SAT code equals another's ISO key, the earlier row owns that
@@ -107,7 +107,7 @@ WHERE (DeletedOn IS NULL OR DeletedOn < '1900-01-01') AND TaxTypeID =
 	public static async Task<Dictionary<string,List<ProductoImportActual>>> ActualesAsync(SqlConnection db, List<string> keys, SqlTransaction tx, bool bloquear)
 	{
 		var por=new Dictionary<string,List<ProductoImportActual>>(StringComparer.OrdinalIgnoreCase);
-		string sql=bloquear?"SELECT ProductID,ProductKey,Kardex,Componentes FROM orgProduct WITH(NOLOCK,UPDLOCK,ROWLOCK) WHERE ProductKey IN @keys":"SELECT ProductID,ProductKey,Kardex,Componentes FROM orgProduct WITH(NOLOCK) WHERE ProductKey IN @keys";
+		string sql=bloquear?"SELECT ProductID,ProductKey,Kardex,Componentes FROM orgProduct WITH(UPDLOCK,ROWLOCK) WHERE ProductKey IN @keys":"SELECT ProductID,ProductKey,Kardex,Componentes FROM orgProduct WITH(NOLOCK) WHERE ProductKey IN @keys";
 		// Groups rows by trimmed key, and a null key becomes "". A list is kept per key because
 		// the query does not filter out deleted rows, so several rows can share one key.
 		foreach(var lote in Lotes(keys,1000)){var rows=await db.QueryAsync<ProductoImportActual>(sql,new{keys=lote},transaction:tx);foreach(var r in rows){var k=(r.ProductKey??"").Trim();if(!por.TryGetValue(k,out var l))por[k]=l=new();l.Add(r);}}
@@ -122,12 +122,12 @@ WHERE (DeletedOn IS NULL OR DeletedOn < '1900-01-01') AND TaxTypeID =
 	/// transaction.
 	/// </summary>
 	public static async Task<HashSet<string>> ClavesBloqueadasAsync(SqlConnection db, List<string> keys, SqlTransaction tx)
-	{var r=new HashSet<string>(StringComparer.OrdinalIgnoreCase);foreach(var lote in Lotes(keys,1000))r.UnionWith(await db.QueryAsync<string>("SELECT ProductKey FROM orgProduct WITH(NOLOCK,UPDLOCK,ROWLOCK) WHERE ProductKey IN @keys",new{keys=lote},transaction:tx));return r;}
+	{var r=new HashSet<string>(StringComparer.OrdinalIgnoreCase);foreach(var lote in Lotes(keys,1000))r.UnionWith(await db.QueryAsync<string>("SELECT ProductKey FROM orgProduct WITH(UPDLOCK,ROWLOCK) WHERE ProductKey IN @keys",new{keys=lote},transaction:tx));return r;}
 
 	/// <summary>
 	/// The nullable read plus ?? 0 make the result 0 when no value is found.
 	/// </summary>
-	public static async Task<long> MonedaEmpresaAsync(SqlConnection db, SqlTransaction tx)=>await db.ExecuteScalarAsync<long?>("SELECT ISNULL(MAX(CAST(Valor AS bigint)),0) FROM catParamGen WITH(NOLOCK) WHERE :ParGen = 'Ventas - Moneda'",transaction:tx)??0;
+	public static async Task<long> MonedaEmpresaAsync(SqlConnection db, SqlTransaction tx)=>await db.ExecuteScalarAsync<long?>("SELECT ISNULL(MAX(CAST(Valor AS bigint)),0) FROM catParamGen WITH(NOLOCK) WHERE ParGen = 'Ventas - Moneda'",transaction:tx)??0;
 
 	public static async Task<(HashSet<string> Numericas,HashSet<string> Todas)> ClavesSatValidasAsync(SqlConnection db, IEnumerable<ImportRow> rows, SqlTransaction tx)
 	{
@@ -144,7 +144,7 @@ WHERE (DeletedOn IS NULL OR DeletedOn < '1900-01-01') AND TaxTypeID =
 		// unit codes found. If no row has a candidate code, Lotes yields nothing and no query
 		// runs.
 		foreach(var lote in Lotes(cps,1000)) numericas.UnionWith(await db.QueryAsync<string>("SELECT ProductTypeSATClave FROM cfgProductType WITH(NOLOCK) WHERE ProductTypeSATClave IN @b",new{b=lote},transaction:tx));
-		foreach(var lote in Lotes(ums,1000)) todas.UnionWith(await db.QueryAsync<string>("SELECT ClaveUnidad FROM SATUnidadMedida WITH(NOLOCK) WHERE ClaveUnidad IN @b AND (DeletahedOn IS NULL OR DeletahedOn < '1900-01-01')",new{b=lote},transaction:tx));
+		foreach(var lote in Lotes(ums,1000)) todas.UnionWith(await db.QueryAsync<string>("SELECT ClaveUnidad FROM SATUnidadMedida WITH(NOLOCK) WHERE ClaveUnidad IN @b AND (DeletedOn IS NULL OR DeletedOn < '1900-01-01')",new{b=lote},transaction:tx));
 		return (numericas,todas);
 	}
 
@@ -152,9 +152,9 @@ WHERE (DeletedOn IS NULL OR DeletedOn < '1900-01-01') AND TaxTypeID =
 	/// Returns category names as a case-insensitive set, so the caller can test a spreadsheet value
 	/// before inserting it.
 	/// </summary>
-	public static async Task<HashSet<string>> Categorias1Async(SqlConnection db, SqlTransaction tx)=>new HashSet<string>(await db.QueryAsync<string>("SELECT Category1Name FROM catCategory1 WITH(NOLOCK) WHERE (:DeletedOn IS NULL OR :DeletedOn < '1900-01-01')",transaction:tx),StringComparer.OrdinalIgnoreCase);
+	public static async Task<HashSet<string>> Categorias1Async(SqlConnection db, SqlTransaction tx)=>new HashSet<string>(await db.QueryAsync<string>("SELECT Category1Name FROM catCategory1 WITH(NOLOCK) WHERE (DeletedOn IS NULL OR DeletedOn < '1900-01-01')",transaction:tx),StringComparer.OrdinalIgnoreCase);
 
-	public static async Task<HashSet<string>> Categorias2Async(SqlConnection db, SqlTransaction tx)=>new HashSet<string>(await db.QueryAsync<string>("SELECT Category2Name FROM catCategory2 WITH(NOLOCK) WHERE (:DeletedOn IS NULL OR :DeletedOn < '1900-01-01')",transaction:tx),StringComparer.OrdinalIgnoreCase);
+	public static async Task<HashSet<string>> Categorias2Async(SqlConnection db, SqlTransaction tx)=>new HashSet<string>(await db.QueryAsync<string>("SELECT Category2Name FROM catCategory2 WITH(NOLOCK) WHERE (DeletedOn IS NULL OR DeletedOn < '1900-01-01')",transaction:tx),StringComparer.OrdinalIgnoreCase);
 
 	/// <summary>
 	/// Adds a category with Status 1, Sort 0 and an empty Info.
