@@ -125,6 +125,7 @@ public static class ProductosImpuestosDatos
             WHERE s.StoreName='CARGA INICIAL' AND p.ProductID=@Id;
 
             UPDATE dbo.Product SET
+                TaxTypeID=@tt,
                 TaxFraccion=@tp,
                 CustomTaxPerc=@ctp,
                 CustomFee=@cf,
