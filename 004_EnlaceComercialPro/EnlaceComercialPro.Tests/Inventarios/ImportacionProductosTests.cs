@@ -55,6 +55,13 @@ public class ImportacionProductosTests
     }
 
     [Fact]
+    public async Task LaComaDecimalDeUnPrecioSeLeeComoPunto()
+    {
+        var filas = await Leer(new Dictionary<string, object> { ["sku"] = "A-1", ["producto"] = "Tornillo", ["precio"] = "1,5" });
+        Assert.Equal(1.5m, filas[0].PriceList);
+    }
+
+    [Fact]
     public void ValidarFila_AplicaLasReglasDelCatalogo()
     {
         ImportRow Fila() => new()

@@ -720,9 +720,13 @@ public partial class ProductosSDKController : ControllerBase
     private static decimal GetDec(IDictionary<string, object> d, string k)
     {
         if (!d.TryGetValue(k, out var v) || v == null) return 0m;
-        // Invariant culture with NumberStyles.Any: "1,234.50" reads as 1234.50, and anything
+        // Invariant culture with NumberStyles.Any: "1,234.50" reads as 1234.50, a lone comma not
+        // followed by exactly three digits is the decimal point ("1,5" reads as 1.5), and anything
         // unparseable becomes 0.
-        return decimal.TryParse(v.ToString(),
+        var s = v.ToString() ?? "";
+        if (!s.Contains('.') && s.Count(c => c == ',') == 1 && !System.Text.RegularExpressions.Regex.IsMatch(s, @",\d{3}$"))
+            s = s.Replace(',', '.');
+        return decimal.TryParse(s,
             System.Globalization.NumberStyles.Any,
             System.Globalization.CultureInfo.InvariantCulture,
             out var n) ? n : 0m;

@@ -265,9 +265,14 @@ namespace EnlaceComercialPro.Modulos.Inventarios.Servicios
                 // here too.
                 case float f: return (decimal)f;
             }
-            // Dollar signs and every comma are removed from text before parsing, so "$1,234.50"
-            // becomes "1234.50".
-            var s = v.ToString()?.Trim().Replace("$", "").Replace(",", "") ?? "";
+            // Dollar signs are removed from text before parsing. A single comma with no dot that is
+            // not followed by exactly three digits is the decimal separator, so "1,5" becomes "1.5";
+            // any other comma is a thousands separator and is removed, so "$1,234.50" becomes "1234.50".
+            var s = v.ToString()?.Trim().Replace("$", "") ?? "";
+            if (!s.Contains('.') && s.Count(c => c == ',') == 1 && !Regex.IsMatch(s, @",\d{3}$"))
+                s = s.Replace(',', '.');
+            else
+                s = s.Replace(",", "");
             // A cell that held only symbols, such as "$", reads as 0 with no error.
             if (s.Length == 0) return 0;
             // Un punto decimal seguido de exactamente tres dígitos puede ser un separador de miles: se rechaza
