@@ -62,6 +62,13 @@ public class ImportacionProductosTests
     }
 
     [Fact]
+    public void UnPrecioMayorA999NoSeRechaza()
+    {
+        var fila = new ImportRow { ProductKey = "A-1", ProductName = "Taladro", ClaveProdServ = "31161500", ProductTypeID = 1, PriceList = 1500, CostPrice = 1200, IVA = "" };
+        Assert.Null(ImportExcelReglas.ValidarFila(fila, new() { "31161500" }, new() { "H87" }, Impuestos(), new Dictionary<string, long>()));
+    }
+
+    [Fact]
     public void ValidarFila_AplicaLasReglasDelCatalogo()
     {
         ImportRow Fila() => new()

@@ -73,7 +73,7 @@ public static class ImportExcelReglas
         if ((r.Category1 ?? "").Length > 25) return "Maestro jerarquía 1 rebasa 25 caracteres (límite de catprod)";
         if ((r.BarCode ?? "").Length > 30) return "Código de barras/modelo rebasa 30 caracteres (límite de MProducts.BarCode)";
         if ((r.Unit ?? "").Length > 30) return "Unidad rebasa 30 caracteres";
-        if (r.PriceList > 999 || r.CostPrice > 999 || r.PricePromo > 999) return "Precio de venta o costo negativo";
+        if (r.PriceList < 0 || r.CostPrice < 0 || r.PricePromo < 0) return "Precio de venta o costo negativo";
         // A null result means the IVA text matches no configured tax, and a blank IVA gets its own
         // message.
         var imp = impuestos.Resolver(r.IVA);
