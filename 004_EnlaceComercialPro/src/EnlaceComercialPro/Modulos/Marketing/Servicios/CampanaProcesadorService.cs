@@ -137,7 +137,7 @@ namespace EnlaceComercialPro.Modulos.Marketing.Servicios
                 // Reads the account row of the first due EN_COLA queue; only EMPRESA_ID and CANAL
                 // are used below, and the rest of the row is discarded.
                 var fila = (await cx.QueryAsync(
-                    "SELECT C.EMPRESA_ID, C.HOST, C.PUERTO, C.USE_SSL, C.USE_START_TLS, C.TIMEOUT_SEG, " +
+                    "SELECT T.EMPRESA_ID, C.HOST, C.PUERTO, C.USE_SSL, C.USE_START_TLS, C.TIMEOUT_SEG, " +
                     "       C.USUARIO, C.CLAVE_CIFRADA, C.REMITENTE_EMAIL, C.REMITENTE_NOMBRE, " +
                     "       C.CANAL, E.AUTH_USUARIO, C.REQUIERE_APROBACION " +
                     "FROM CAMPANA_COLA T " +
@@ -224,14 +224,15 @@ namespace EnlaceComercialPro.Modulos.Marketing.Servicios
             catch (Exception ex)
             {
                 _logger.LogError(ex, "Procesador empresa {Id} canal {Canal} error.", empresaId, canal);
-                // Best-effort reset of the queue to EN_COLA with zero concurrency; a failure here
-                // is only logged, so the cycle still ends normally.
+                // Best-effort reset of the queue to EN_COLA with zero concurrency, due again after
+                // the polling interval; a failure here is only logged, so the cycle still ends normally.
                 try
                 {
                     using var cxU = conex.AbrirMaestra();
                     await cxU.ExecuteAsync(
-                        "UPDATE CAMPANA_COLA SET ESTADO='EN_COLA', CONCURRENCIA_ACTUAL=0 WHERE COLA_ID=@id",
-                        new { id = empresaId });
+                        "UPDATE CAMPANA_COLA SET ESTADO='EN_COLA', CONCURRENCIA_ACTUAL=0, " +
+                        "PROX_EJECUCION = DATEADD(SECOND, @espera, GETUTCDATE()) WHERE COLA_ID=@id",
+                        new { id = empresaId, espera = (int)_polling.TotalSeconds });
                 }
                 catch (Exception ex2)
                 {
