@@ -58,7 +58,7 @@ ORDER BY Leads DESC;", new { emp = empresa })).ToList();
 			r.PorCampania = (await cx.QueryAsync<CampaniaFila>($@"
 SELECT ISNULL(NULLIF(cp.Nombre,''),'Sin campaña') Campania,
        COUNT(DISTINCT p.IdProspecto) Leads,
-       SUM(CASE WHEN {QGanado} THEN 1 ELSE 0 END) Ganados
+       COUNT(DISTINCT CASE WHEN {QGanado} THEN p.IdProspecto END) Ganados
 FROM Prospecto p
 JOIN CampanaProspecto cp ON cp.IdProspecto=p.IdProspecto
 WHERE p.{cond}{filEmp} AND {QSinFusionados}
