@@ -299,9 +299,9 @@ FROM dbo.NomFiniquito ORDER BY Creado DESC"));
 
         // SDI: el capturado en la ficha o, si no hay, el sueldo diario por el factor de integración.
         decimal sdi = (decimal)emp.Sdi;
-        // When SDI is 0 or less, daily wage times (1 + (bonus days + a quarter of vacation days) /
-        // 365). Example: 300 with 15 and 12 days gives 300 * (1 + 18/365) = 314.79.
-        if (sdi <= 0) sdi = (decimal)emp.SueldoDiario * (1m + (agDias + vacDias * 0.25m) / 365m);
+        // When SDI is 0 or less, daily wage times (1 + (bonus days + a quarter of the current service
+        // year's vacation entitlement) / 365). Example: 300 with 15 and 12 days gives 300 * (1 + 18/365) = 314.79.
+        if (sdi <= 0) sdi = (decimal)emp.SueldoDiario * (1m + (agDias + DiasVacacionesLft(aniosCompletos + 1) * 0.25m) / 365m);
         bool baseSdi = string.Equals(baseIndem, "sdi", StringComparison.OrdinalIgnoreCase);
         // Severance is based on SDI only when baseIndem is "sdi", case ignored; any other value
         // uses the daily wage.
