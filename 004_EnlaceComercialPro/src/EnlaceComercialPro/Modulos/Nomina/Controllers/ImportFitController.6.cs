@@ -69,7 +69,7 @@ public partial class ImportFitController : Controller
 
             // Every missing code is reported in a single message instead of failing on the first
             // one.
-            var empleadosFaltantes = codigos.Where(c => !empMap.ContainsKey(c)).ToList();
+            var empleadosFaltantes = codigos.Concat(incs.Select(i => i.codigo)).Distinct().Where(c => !empMap.ContainsKey(c)).ToList();
             if (empleadosFaltantes.Count > 0)
                 return BadRequest(new { mensaje = "Empleados del cierre FIT sin alta en nómina: " + string.Join(", ", empleadosFaltantes) });
 
