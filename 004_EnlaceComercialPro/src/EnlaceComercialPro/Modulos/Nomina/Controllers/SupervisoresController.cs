@@ -50,9 +50,9 @@ public class SupervisoresController : Controller
     // Reutilizamos la connection string de nómina para abrir el contexto CPQ.
     private SqlConnection Cpq()
     {
-        // Copies the tenant connection string and sets TrustServerCertificate to true; each call
+        // Copies the tenant connection string as configured; each call
         // returns a new, unopened connection.
-        var cs = new SqlConnectionStringBuilder(_tenant.ConnectionString) { TrustServerCertificate = true }.ConnectionString;
+        var cs = new SqlConnectionStringBuilder(_tenant.ConnectionString).ConnectionString;
         return new SqlConnection(cs);
     }
 
