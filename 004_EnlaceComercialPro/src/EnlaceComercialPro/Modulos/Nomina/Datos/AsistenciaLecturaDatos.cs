@@ -50,8 +50,8 @@ public static class AsistenciaLecturaDatos
         // the select.
         bool tieneIdTrab = await ecp.ExecuteScalarAsync<int?>(
             "SELECT CASE WHEN COL_LENGTH('Nomina.Cierre','IdTrabajador') IS NULL THEN 0 ELSE 1 END") == 1;
-        // The LEFT JOINs keep the closure even without a period or trace, leaving those fields
-        // null; an unknown id returns default(T).
+        // The LEFT JOIN and OUTER APPLY keep the closure even without a period or trace, leaving
+        // those fields null; an unknown id returns default(T).
         return await ecp.QueryFirstOrDefaultAsync<T>(
             string.Concat(
                 "SELECT c.Id, c.FechaCierre, c.UsuarioCierre, c.IdTipoPeriodo, " +
@@ -60,7 +60,8 @@ public static class AsistenciaLecturaDatos
                 tieneIdTrab ? ", c.IdTrabajador" : "",
                 " FROM Nomina.Cierre c " +
                 "LEFT JOIN Nomina.Periodo p ON p.Id = c.IdPeriodo " +
-                "LEFT JOIN Nomina.CierreTraza t ON t.IdCierre = c.Id " +
+                "OUTER APPLY (SELECT TOP 1 x.Estado, x.Altas FROM Nomina.CierreTraza x WHERE x.IdCierre = c.Id " +
+                "             ORDER BY CASE WHEN x.Estado = N'Enviado' THEN 0 ELSE 1 END) t " +
                 "WHERE c.Id = @id"),
             new { id });
     }
