@@ -89,9 +89,14 @@ public static class FiniquitoDatos
         db.ExecuteScalarAsync<decimal>("""
             SELECT ISNULL(SUM(p.IMPORTE), 0) - ISNULL(SUM(n.IMPORTE), 0) AS Monto
             FROM dbo.WC_Nomfonacot_Tablaamortizacion p INNER JOIN dbo.WC_Nom_Fonacot_Emp e ON p.ID_AMORTIZACION = e.ID
-             LEFT OUTER JOIN dbo.WC_Nomfonacot_Pagos t ON t.ID_TABLAAMORTIZACION = p.ID_TABLAAMORTIZACION
-             LEFT OUTER JOIN dbo.WC_Nomfonacot_detallePago n ON n.ID_PAGO = t.ID_PAGO
-            WHERE e.ID_EMPLEADO = @id AND t.CONCILIADO = 'NO'
+             LEFT OUTER JOIN (SELECT t.ID_TABLAAMORTIZACION, SUM(d.IMPORTE) AS IMPORTE
+                              FROM dbo.WC_Nomfonacot_Pagos t
+                              INNER JOIN dbo.WC_Nomfonacot_detallePago d ON d.ID_PAGO = t.ID_PAGO
+                              WHERE t.CONCILIADO = 'NO'
+                              GROUP BY t.ID_TABLAAMORTIZACION) n ON n.ID_TABLAAMORTIZACION = p.ID_TABLAAMORTIZACION
+            WHERE e.ID_EMPLEADO = @id
+              AND (NOT EXISTS (SELECT 1 FROM dbo.WC_Nomfonacot_Pagos t WHERE t.ID_TABLAAMORTIZACION = p.ID_TABLAAMORTIZACION)
+                   OR EXISTS (SELECT 1 FROM dbo.WC_Nomfonacot_Pagos t WHERE t.ID_TABLAAMORTIZACION = p.ID_TABLAAMORTIZACION AND t.CONCILIADO = 'NO'))
             """, new { id = idEmpleado });
 
     /// <summary>Crédito Infonavit permanente del empleado.</summary>
