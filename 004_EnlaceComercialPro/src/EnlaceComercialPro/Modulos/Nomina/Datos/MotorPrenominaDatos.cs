@@ -435,7 +435,7 @@ public static class MotorPrenominaDatos
             INNER JOIN WC_Permanentes_Descuentos D ON D.IDPERMANENTE = r.IDPERMANENTE AND D.TipoDescuento = 2
             LEFT JOIN FORMULAS_PERMANENTES x ON x.IDPERCEPCION = r.IDPERCEPCION AND x.IDPERMANENTE = r.IDPERMANENTE
             WHERE v.IDPERIODO = @prev AND r.WC_ACTIVO = 1 AND ((v.HORAPARCIAL1 = 0) OR (v.ALTA_BAJA = -1)) AND CF_SE_PAGA=1
-            AND NOT (IDTIPOINCIDENCIA = 62 AND CP_ID = 201) AND (CASE WHEN NFECHA1 = NFECHA2 THEN NFECHA1 ELSE DATEADD(SECOND, -1, DATEADD(DAY, 1, NFECHA2)) END) BETWEEN NFECHA1 AND NFECHA2
+            AND NOT (IDTIPOINCIDENCIA = 62 AND CP_ID = 201) AND (CASE WHEN NFECHA1 = NFECHA2 THEN NFECHA1 ELSE DATEADD(SECOND, -1, DATEADD(DAY, 1, NFECHA2)) END) BETWEEN NFECHA1 AND DATEADD(SECOND, -1, DATEADD(DAY, 1, NFECHA2))
             """, new { prev = idPrevio });
 
     /// <summary>Catálogo de permanentes (TipoDescuento 1), con y sin descuentos asignados.</summary>
@@ -606,23 +606,23 @@ public static class MotorPrenominaDatos
         db.ExecuteAsync("DELETE FROM WC_Tnomina_Empleados_HojaTrabajo WITH (TABLOCK, XLOCK) WHERE IDPERIODO = @p", new { p = idPeriodo }, tx);
 
     /// <summary>
-    /// Copies the period's RECIBO rows into the worksheet only when the worksheet already holds
-    /// rows for that period, so after BorrarHojaTrabajoAsync in the same transaction it inserts
-    /// nothing. SELECT * into an insert with no column list maps columns by position, so both
-    /// tables need the same columns in the same order. Existing worksheet rows are kept, and the
-    /// copy adds to them.
+    /// Copies the period's RECIBO rows into the worksheet only when the worksheet holds no
+    /// rows for that period, so after BorrarHojaTrabajoAsync in the same transaction it copies
+    /// them. SELECT * into an insert with no column list maps columns by position, so both
+    /// tables need the same columns in the same order. When worksheet rows already exist, nothing
+    /// is copied.
     /// </summary>
     public static Task<int> CopiarReciboAHojaTrabajoAsync(IDbConnection db, IDbTransaction tx, int idPeriodo) =>
-        db.ExecuteAsync("IF EXISTS(SELECT IDEMPRESA FROM WC_Tnomina_Empleados_HojaTrabajo WITH (TABLOCK, XLOCK) WHERE IDPERIODO = @p) INSERT INTO WC_Tnomina_Empleados_HojaTrabajo SELECT * FROM WC_Tnomina_Empleados_Recibo WITH (TABLOCK, XLOCK) WHERE IDPERIODO = @p",
+        db.ExecuteAsync("IF NOT EXISTS(SELECT IDEMPRESA FROM WC_Tnomina_Empleados_HojaTrabajo WITH (TABLOCK, XLOCK) WHERE IDPERIODO = @p) INSERT INTO WC_Tnomina_Empleados_HojaTrabajo SELECT * FROM WC_Tnomina_Empleados_Recibo WITH (TABLOCK, XLOCK) WHERE IDPERIODO = @p",
             new { p = idPeriodo }, tx);
 
     /// <summary>
     /// Inserts one worksheet row for each element of filas, using its IDEMPRESA, IDPERIODO and
-    /// IDEMPLEADO. The insert names no columns, so these three values fill the table's columns by
-    /// position.
+    /// IDEMPLEADO. The insert names those three columns; the others get their defaults or
+    /// NULL.
     /// </summary>
     public static Task<int> InsertarHojaTrabajoAsync(IDbConnection db, IDbTransaction tx, IEnumerable<object> filas) =>
-        db.ExecuteAsync("INSERT INTO WC_Tnomina_Empleados_HojaTrabajo SELECT @IDEMPRESA, @IDPERIODO, @IDEMPLEADO", filas, tx);
+        db.ExecuteAsync("INSERT INTO WC_Tnomina_Empleados_HojaTrabajo(IDEMPRESA, IDPERIODO, IDEMPLEADO) SELECT @IDEMPRESA, @IDPERIODO, @IDEMPLEADO", filas, tx);
 
     /// <summary>
     /// Sets CF_FOTO to the element's comentarios for the element's empleado in period id. Elements
