@@ -52,7 +52,7 @@ ORDER BY emp.tipo, emp.Numero");
         /// <summary>Nombres de incidencias de sistema ("Días Laborados", "Retardos"…).</summary>
         public static Task<IEnumerable<string>> TiposIncidenciaAsync(System.Data.IDbConnection db)
             => db.QueryAsync<string>(@"
-SELECT inc.Id as Id, Descripcion
+SELECT Descripcion
 FROM cEmpresaMiCatalogoSistema inc
 ORDER BY Descripcion");
 
@@ -183,6 +183,12 @@ IF OBJECT_ID('{Vivo(tabla)}_Respaldo_{idPeriodo}') IS NOT NULL SELECT 1 ELSE SEL
         public static Task<int> CrearRespaldosAsync(System.Data.IDbConnection db, System.Data.IDbTransaction tx, int idPeriodo)
             => db.ExecuteAsync($@"
 DELETE FROM [dbo].Cadena_Respaldo_{idPeriodo};
+DELETE FROM [dbo].Respaldo_Cajon_{idPeriodo};
+DELETE FROM [dbo].Incapacidades_Respaldo_{idPeriodo};
+DELETE FROM [dbo].IncapacidadesLLave_Respaldo_{idPeriodo};
+DELETE FROM [dbo].SP_EMPLEADOS_SUELDOS_{idPeriodo};
+DELETE FROM [dbo].SP_EMPLEADOS_DATOS_{idPeriodo};
+DELETE FROM [dbo].SP_EMPLEADOS_TIEMPOS_{idPeriodo};
 -- «INSERT … SELECT *» en vez de columnas nombradas: la plantilla Respaldos.Sql.tpl
 -- del legado nombra columnas por llamada que cuatro tablas no tienen (maquetado=i entera,
 -- Respaldo_Cajon=llavec, Incapacidades_Respaldo=llavec, y las tres SP_EMPLEADOS_-*
@@ -390,7 +396,8 @@ WHERE NOT EXISTS(SELECT 1 FROM [dbo].Acumulado_Empleado_Ejercicio a WHERE a.empl
 INSERT INTO [dbo].Acumulado_Empleado_Ejercicio(Empleado_Id,empleado_id,Ejercicio,ejercicio,Afectado,lActualizado)
 SELECT c.Id,c.Id,c.EjercicioAct,c.EjercicioAct,1,0
 FROM(SELECT DISTINCT Empleado_Id FROM [dbo].MovimientoFit WHERE PeriodoOrdinario_Id=@p)m
-JOIN cEmpresa_Id c ON c.Id=m.Empleado_Id;", new { p = idPeriodo }, tx);
+JOIN cEmpresa_Id c ON c.Id=m.Empleado_Id
+WHERE NOT EXISTS(SELECT 1 FROM [dbo].Acumulado_Empleado_Ejercicio a WHERE a.empleado_id=c.Id AND a.ejercicio=c.EjercicioAct);", new { p = idPeriodo }, tx);
 
         /// <summary>Cuenta las filas del delta del periodo.</summary>
         public static Task<int> ContarDeltaAsync(System.Data.IDbConnection db, System.Data.IDbTransaction tx, int idPeriodo)
@@ -423,20 +430,21 @@ SELECT DISTINCT m.Empleado_Id,m.Empleado_Id,@e,@e,1,0 FROM [dbo].MovimientoFit
             // against the period's Acumulado_Empleado_Prenomina table named in the UPDATE below.
             var mesCol = $"[m{mes}]";
             // When signo is 0 or positive, movements with CalculoLlave 3 are subtracted and all
-            // others are added, and a null CalculoLlave counts as 1. When signo is negative, every
-            // Valor1 is negated whatever its CalculoLlave. A null Valor1 counts as 0. Example:
+            // others are added, and a null CalculoLlave counts as 1. When signo is negative, that
+            // same amount is negated, so CalculoLlave 3 movements are added back. A null Valor1 counts as 0. Example:
             // Valor1 250 with CalculoLlave 1 adds 250 when signo is 1 and subtracts 250 when signo
             // is -1; Valor1 250 with CalculoLlave 3 and signo 1 subtracts 250.
-            var calc = signo >= 0 ? "CASE WHEN ISNULL(m.CalculoLlave,1)=3 THEN -ISNULL(m.Valor1,0) ELSE ISNULL(m.Valor1,0) END" : "-ISNULL(m.Valor1,0)";
+            var calc = signo >= 0 ? "CASE WHEN ISNULL(m.CalculoLlave,1)=3 THEN -ISNULL(m.Valor1,0) ELSE ISNULL(m.Valor1,0) END" : "-(CASE WHEN ISNULL(m.CalculoLlave,1)=3 THEN -ISNULL(m.Valor1,0) ELSE ISNULL(m.Valor1,0) END)";
             // Joins each delta row to the period's movements for the same employee, and only for
             // the given ejercicio. ISNULL on the month column lets a null month start from 0
             // instead of turning the sum into null. The period id is spliced in as an int, while
             // ejercicio travels as the parameter @e. The returned count is the number of delta
             // rows SQL Server reports as updated, not the number of movements read.
             return db.ExecuteAsync($@"
-UPDATE A SET A.{mesCol}=ISNULL(A.{mesCol},0)+{calc}
- FROM Acumulado_Empleado_Prenomina_{idPeriodo} A INNER JOIN MovimientoFit m
-   ON m.Empleado_Id=A.empleado_id AND m.PeriodoOrdinario_Id={idPeriodo}
+UPDATE A SET A.{mesCol}=ISNULL(A.{mesCol},0)+t.Total
+ FROM Acumulado_Empleado_Prenomina_{idPeriodo} A INNER JOIN
+   (SELECT m.Empleado_Id, SUM({calc}) AS Total FROM MovimientoFit m WHERE m.PeriodoOrdinario_Id={idPeriodo} GROUP BY m.Empleado_Id) t
+   ON t.Empleado_Id=A.empleado_id
   WHERE A.ejercicio=@e",
                 new { e = ejercicio }, tx);
         }
