@@ -145,6 +145,12 @@ public sealed partial class MotorPrenomina
                             diasAusencia[id] = fechasFalta;
                         }
                         fechasFalta.Add(fecha.Value);
+                        if (!faltasContadas.TryGetValue(id, out var contadasFalta))
+                        {
+                            contadasFalta = new HashSet<DateTime>();
+                            faltasContadas[id] = contadasFalta;
+                        }
+                        contadasFalta.Add(fecha.Value);
                     }
                 }
                 else if (clave == ConceptoDescansoTrabajado)
