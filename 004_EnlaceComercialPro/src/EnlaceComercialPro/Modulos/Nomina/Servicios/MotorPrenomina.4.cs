@@ -173,7 +173,7 @@ namespace EnlaceComercialPro.Modulos.Nomina.Servicios
                     }
                 }
                 // A value of -1 means no AUSENTISMO concept is configured for this column.
-                FailFullaAusch = FaltaDicPorGrupoColumna.TryGetValue(("AUSENTISMO", 1118), out int conceptoAusentismo) ? conceptoAusentismo : -1;
+                FailFullaAusch = FaltaDicPorGrupoColumna.TryGetValue(("AUSENTISMO", FailaAusch), out int conceptoAusentismo) ? conceptoAusentismo : -1;
                 FaltaDiasAusencia = new HashSet<int>();
                 foreach (dynamic fila in await PrenominaDatos.VigPerAsync(Connection, 46))
                 {
