@@ -338,7 +338,9 @@ ORDER BY f.Id;";
             var rows = conn.Query(sql, new
             {
                 Empleado = empleadoId,
-                PeriodoId = periodoId ?? ""
+                PeriodoId = periodoId ?? "",
+                Desde = sugirePeriodoPreNomina.FechaDesde,
+                Hasta = sugirePeriodoPreNomina.FechaHasta
             }).ToList();
 
             foreach (var r in rows)
@@ -690,7 +692,7 @@ ORDER BY f.Id;";
                 if (req.EntidadId is > 0) _entidad = req.EntidadId.Value;
             }
 
-            // For each distinct employee with an entry or exit check-in flagged as shifted,
+            // For each distinct employee of the entity with an entry or exit check-in flagged as shifted,
             // inserts one approval request for the suggested period with zero counts and amounts
             // and Estatus 0, unless a request with the same entity, employee, start and end
             // already exists.
@@ -722,10 +724,11 @@ WHERE (
     c.Entrada_EsDesfasada = 1
     OR c.Salida_EsDesfasada = 1
 )
+AND c.Empleado IN (SELECT EmpleadoId FROM dbo.RemD_Empleados WHERE EntidadId = @EntidadEmpleados)
 AND NOT EXISTS (
     SELECT 1
     FROM [dbo].[Ap_SolicitudAutorizacionRetardos] p
-    WHERE p.[EntidadId]    = @EntidadId
+    WHERE (p.[EntidadId] = @EntidadId OR (p.[EntidadId] IS NULL AND @EntidadId IS NULL))
       AND p.[EmpleadoId]   = c.Empleado
       AND p.[PeriodoPagoInicio] = @PeriodoIni
       AND p.[PeriodoPagoFin]    = @PeriodoFin
@@ -741,6 +744,7 @@ AND NOT EXISTS (
                 connSx.Execute(sx, new
                 {
                     EntidadId       = _entidad,
+                    EntidadEmpleados = entidadId,
                     PeriodoIni      = sugirePeriodoPreNomina.FechaDesde, 
                     PeriodoFin      = sugirePeriodoPreNomina.FechaHasta,
                     FechaSolicitud  = preBD,    // UTC
