@@ -31,13 +31,12 @@ public sealed partial class MotorPrenomina
     #region funciones internas del puerto
 
     /// <summary>
-    /// DELETE filtrando por periodo y empleado.
+    /// DELETE filtrando por periodo.
     /// </summary>
     private async Task BorrarCalcAsync(SqlConnection db, SqlTransaction? tx, int idPeriodo, int mes, int ejercicio)
     {
-        // Removes rows only for employees whose MesInicio and Ejercicio match the given month and
-        // year, so CalcDet rows of other employees in the same period stay untouched.
-        await using var cmd = NominaScripts.Cmd(db, @"DELETE FROM nomina.CalcDet WHERE IdPeriodo = @P AND IdEmpleado IN (SELECT IdEmpleado FROM nomina.empleados WHERE MesInicio = @M AND Ejercicio = @E);", tx);
+        // Removes every CalcDet row of the period, so a recalculation never leaves stale rows behind.
+        await using var cmd = NominaScripts.Cmd(db, @"DELETE FROM nomina.CalcDet WHERE IdPeriodo = @P;", tx);
         cmd.Parameters.Add("@P", SqlDbType.Int).Value = idPeriodo;
         cmd.Parameters.Add("@M", SqlDbType.SmallInt).Value = mes;
         cmd.Parameters.Add("@E", SqlDbType.SmallInt).Value = ejercicio;
