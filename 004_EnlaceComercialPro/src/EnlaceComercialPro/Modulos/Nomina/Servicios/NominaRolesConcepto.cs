@@ -58,7 +58,7 @@ public static class NominaRolesConcepto
             "Solo coincidencia del SAT"),
         new("Prima de Antigüedad (MX)", "Prima de Antigüedad", 'P', 3, ["002"], null,
             false, "Solo coincidencia del SAT"),
-        new("ISR (reforma 2025) (MX)", "ISR (reforma 2025)", 'D', 0, ["045"], null,
+        new("ISR (reforma 2025) (MX)", "ISR (reforma 2025)", 'P', 0, ["045"], null,
             false, "Solo coincidencia del SAT"),
         new("Vacaciones (MX)", "Vacaciones", 'D', -10, ["002"], null,
             false, "Solo coincidencia del SAT"),
