@@ -375,7 +375,10 @@ namespace EnlaceComercialPro.Modulos.Nomina.Servicios
                     // from the start date in the first year.
                     var refDesde = item.UltimoAniversario ?? inicio;
                     var vacaciones = percs
-                        .Where(x => x.Tipo != "AGUINALDO" && x.Tipo != "PRIMA VACACIONAL" && x.FechaPago >= refDesde)
+                        .Where(x => x.Tipo != "AGUINALDO" && x.Tipo != "PRIMA VACACIONAL" && x.FechaPago >= refDesde
+                                 && !(esBaja && x.TipoNomina == "ESPECIAL"
+                                      && x.FechaPago >= e.FechaBaja!.Value.AddDays(-7)
+                                      && x.FechaPago <= e.FechaBaja.Value.AddDays(7)))
                         .ToList();
                     // Days taken are inferred from money: paid amount / daily wage, to one
                     // decimal. For example, 3000 / 500 = 6.0 days.
