@@ -51,9 +51,9 @@ public class ReciboNominaPdfService
     /// </summary>
     private SqlConnection OpenSql()
     {
-        // Sin TrustServerCertificate, las conexiones a SQL Server con certificado
-        // autofirmado fallan al validar la cadena del certificado.
-        var csb = new SqlConnectionStringBuilder(_company.ConnectionString!) { TrustServerCertificate = true };
+        // TrustServerCertificate se toma de la cadena de conexión de la empresa; para
+        // servidores con certificado autofirmado debe indicarse allí.
+        var csb = new SqlConnectionStringBuilder(_company.ConnectionString!);
         return new SqlConnection(csb.ConnectionString);
     }
 
