@@ -41,6 +41,20 @@ public class AppTrabajadorTests
     }
 
     [Fact]
+    public async Task Quien_tiene_el_permiso_de_la_app_puede_administrar_el_acceso()
+    {
+        var c = Controlador("Ventas");
+        c.HttpContext.User = new ClaimsPrincipal(new ClaimsIdentity(new[]
+        {
+            new Claim(EnlaceComercialPro.Services.ClaimTypes.Role, "Ventas"),
+            new Claim(EnlaceComercialPro.Services.ClaimTypes.Permissions, "Empleados.AppTrabajador"),
+        }, "test"));
+
+        var req = new ExpedientesAppTrabajadorController.LoteReq { Ids = Enumerable.Range(1, AppTrabajadorService.MaxLote + 1).ToList() };
+        Assert.IsType<BadRequestObjectResult>(await c.Lote(req));
+    }
+
+    [Fact]
     public async Task No_se_activa_a_quien_esta_de_baja_o_no_tiene_telefono()
     {
         var baja = await AppTrabajadorService.ActivarAsync(null!, new AppTrabajadorDatos.Exp { Estatus = "BAJA", Telefono = "5512345678" }, "EMP01", "rh");

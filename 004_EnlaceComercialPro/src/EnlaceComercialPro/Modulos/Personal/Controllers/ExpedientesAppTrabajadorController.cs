@@ -88,7 +88,7 @@ public class ExpedientesAppTrabajadorController : ControllerBase
     private bool VerTodo => EsAdmin || P(Permisos.PermisoVer) || P(Permisos.AppTrabajador) || P(Permisos.Empleados);
 
     /// <summary>Puede emitir el código, habilitar/inhabilitar y quitar celulares.</summary>
-    private bool PuedeAdministrar => EsAdmin || P(Permisos.PermisoVer) || P(Permisos.PermisoEditar) || P(Permisos.Empleados);
+    private bool PuedeAdministrar => EsAdmin || P(Permisos.AppTrabajador) || P(Permisos.PermisoEditar) || P(Permisos.Empleados);
 
     /// <summary>Ve y cambia los permisos de función de la app del trabajador.</summary>
     private bool PuedeConfigurar => EsAdmin || P(Permisos.PermisoVer) || P(Permisos.Empleados)
