@@ -72,7 +72,10 @@ public partial class MovimientosImssController : ControllerBase
             // path C:\suim2\a.pdf fails the test.
             var rutaCarta = Path.GetFullPath(archivoCarta ?? "");
             if (!rutaCarta.StartsWith(raiz + Path.DirectorySeparatorChar, StringComparison.OrdinalIgnoreCase) || !System.IO.File.Exists(rutaCarta))
+            {
+                await VsLogica.LiberarRecuperacionAsync(c0, id);
                 return NotFound(new { mensaje = "No se encontró el archivo del trámite en la carpeta del SUIM." });
+            }
 
             var pdfBytes = await System.IO.File.ReadAllBytesAsync(rutaCarta);
             // Latin1 maps each byte to exactly one char, so the PDF bytes survive the conversion
@@ -82,7 +85,10 @@ public partial class MovimientosImssController : ControllerBase
             // A zero result means the operation changed state after it was read, so the external
             // query is skipped.
             if (await VsLogica.ResetearOperacionRecuperandoPendienteAsync(c0, id, Usuario) == 0)
+            {
+                await VsLogica.LiberarRecuperacionAsync(c0, id);
                 return Conflict(new { mensaje = "La operación cambió o ya terminó. Recarga el detalle e intenta de nuevo." });
+            }
 
             var (resuelto, pendiente, error, acuse, respuesta, acusePdf) = await VsLogica.ConsultarEstadoTramiteAsync(
                 conexionIbc, _log, folio, pdfText, HttpContext.RequestAborted, false);
