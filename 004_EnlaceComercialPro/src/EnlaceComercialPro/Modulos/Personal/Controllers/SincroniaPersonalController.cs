@@ -77,7 +77,7 @@ public class SincroniaPersonalController : ControllerBase
                     baja = filas.Count(f => f.Prioridad == "Baja"),
                     trabajando = filas.Count(f => f.Portal == "Activo" || f.Contalink == "Activo"),
                     sinTurno = filas.Count(f => f.Portal == "Activo" && f.Turno.Length == 0),
-                    sinDepto = filas.Count(f => f.Portal == "Activo" && f.Hallazgos.Any(h => h.Codigo is "IMSS-RFC-CONFLICTO" or "IMSS-NSS-CONFLICTO")),
+                    sinDepto = filas.Count(f => f.Portal == "Activo" && string.IsNullOrEmpty(f.Departamento)),
                     sinCentro = filas.Count(f => f.Portal == "Activo" && f.Planta.Length == 0),
                 },
                 fuentes = lote,
