@@ -443,7 +443,7 @@ END", fila, tx);
        CAST(CASE WHEN r.IdExpediente IS NULL THEN 0 ELSE 1 END AS BIT) AS TieneRecibo,
        (SELECT TOP 1 Estado FROM dbo.SucursalCatalogo s WHERE s.IdExpediente = e.Id ORDER BY Id DESC) AS EstadoAlta
 FROM dbo.ExpedientesEmpleados e
-LEFT JOIN dbo.ExpedientesRecibos r ON r.IdExpediente = e.Id AND r.Tipo = 'nomina'
+OUTER APPLY (SELECT TOP 1 x.IdExpediente FROM dbo.ExpedientesRecibos x WHERE x.IdExpediente = e.Id AND x.Tipo = 'nomina') r
 WHERE e.CodigoNomina IS NOT NULL
 ORDER BY e.CodigoNomina");
 
