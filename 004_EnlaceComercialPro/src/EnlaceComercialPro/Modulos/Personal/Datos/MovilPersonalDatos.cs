@@ -52,7 +52,7 @@ public static class MovilPersonalDatos
         var sql = "SELECT r.ReciboId, r.Numero, r.CodigoDocumento, r.Estatus, r.IdFacturama, r.ClienteId,"
           + "       r.Rfc AS RfcReceptor, r.RazonSocial AS Cliente, r.FormaPago, r.FechaCancelacion,"
           + "       r.MotivoCancelacion, r.CreadoEn, r.PdfUrl, CAST(ISNULL(r.Total,0) AS decimal(18,2)) AS Total,"
-          + "       (CASE WHEN SUBSTRING(LTRIM(RTRIM(r.Rfc)),4,1) LIKE '[0-9]' THEN N'Fisica' ELSE N'Moral' END) AS RegimenReceptor,"
+          + "       (CASE WHEN SUBSTRING(LTRIM(RTRIM(r.Rfc)),4,1) LIKE '[0-9]' THEN N'Moral' ELSE N'Fisica' END) AS RegimenReceptor,"
           + "       CAST('' AS nvarchar(300)) AS Comentario"
           + " FROM dbo.Recibos r WHERE ISNULL(r.Estatus,'') IN (N'Cancelado', N'Sustituido')"
           + " ORDER BY COALESCE(r.FechaCancelacion, r.CreadoEn, r.FechaPago) DESC, r.ReciboId DESC";
