@@ -48,6 +48,13 @@ CREATE TABLE dbo.RecibosNomina (
     TotalOtrosPagos DECIMAL(18,2) NULL,
     RegistroPatronal NVARCHAR(20) NULL, Departamento NVARCHAR(200) NULL,
     ClaveEntFed NVARCHAR(10) NULL,
+    RfcPatron NVARCHAR(13) NULL, TipoRelacion NVARCHAR(MAX) NULL,
+    CfdiRelacionado NVARCHAR(36) NULL, ConceptoNomina NVARCHAR(MAX) NULL,
+    IngresoMesGravado DECIMAL(18,2) NULL, IngresoMesExento DECIMAL(18,2) NULL,
+    IngresoAcumuladoGravado DECIMAL(18,2) NULL, IngresoAcumuladoExento DECIMAL(18,2) NULL,
+    DiasPorPagar DECIMAL(10,2) NULL,
+    EspecieOrigen NVARCHAR(MAX) NULL, TipoTransporte NVARCHAR(MAX) NULL,
+    NumViaje NVARCHAR(MAX) NULL, ResidenciaFiscal NVARCHAR(MAX) NULL,
     Uuid NVARCHAR(36) NULL,
     Version NVARCHAR(5) NULL DEFAULT '1.2',
     CertificadoNumeroSerie NVARCHAR(50) NULL,
@@ -202,15 +209,18 @@ SELECT @@ROWCOUNT;";
         IDbConnection db, string? curp, string? rfc, bool conSat)
     {
         // conSat switches the whole query between the SAT table and the cache; both branches use
-        // the same column list and filter.
+        // the same column list, and the filter names each table's own employee columns.
         var desde = conSat ? "dbo.NominasSat" : "dbo.RecibosNomina";
+        var filtro = conSat
+            ? FiltroEmpleado
+            : FiltroEmpleado.Replace("Curp = @curp", "CurpEmpleado = @curp").Replace("RfcReceptor = @rfc", "RfcEmpleado = @rfc");
         // UUID y Version se alias-an a mayúsculas para que la clave de cada fila sea siempre la misma.
         var sql = $@"SELECT *, UUID AS UUID, Version AS Version,
                        COALESCE(NULLIF(RfcPatron, ''), NULLIF(RfcEmpleado, ''), RfcPatron, RfcEmpleado) AS RfcRazonSocial,
-                       XmlTimbrado.value('(/Comprobante/Nomina12/Receptor/@Files)[1]', 'NVARCHAR(20)') AS Files,
-                       XmlTimbrado.value('(/Comprobante/Nomina12/Receptor/@IsRescue)[1]', 'NVARCHAR(20)') AS IsRescue
+                       CAST(XmlTimbrado AS XML).value('(/Comprobante/Nomina12/Receptor/@Files)[1]', 'NVARCHAR(20)') AS Files,
+                       CAST(XmlTimbrado AS XML).value('(/Comprobante/Nomina12/Receptor/@IsRescue)[1]', 'NVARCHAR(20)') AS IsRescue
                   FROM {desde}
-                 WHERE {FiltroEmpleado}
+                 WHERE {filtro}
                  ORDER BY FechaPago DESC";
         // Dapper returns dynamic rows whose keys come from the column names. RfcRazonSocial uses
         // NULLIF so that blank RFCs count as missing: with RfcPatron NULL and RfcEmpleado 'ABC' it
