@@ -33,7 +33,11 @@ public static class RepseInformativasDatos
             NombreArchivo  NVARCHAR(120)  NOT NULL,
             RutaArchivo    NVARCHAR(400)  NOT NULL,
             FechaRecibido  DATETIME       NOT NULL CONSTRAINT DF_PRI_Recibido DEFAULT GETDATE(),
-            Observaciones  NVARCHAR(500)  NULL
+            Observaciones  NVARCHAR(500)  NULL,
+            GuiaEnvio         NVARCHAR(MAX) NULL,
+            CodigoSeguimiento NVARCHAR(MAX) NULL,
+            ResumenExtraccion NVARCHAR(MAX) NULL,
+            ExtraidoEn        DATETIME      NULL
         );
         CREATE INDEX IX_PRI_IcsoeId      ON dbo.PersonalRepseInformativas (IcsoeId);
         CREATE INDEX IX_PRI_FechaRecibido ON dbo.PersonalRepseInformativas (FechaRecibido);
