@@ -4,7 +4,7 @@
  * optional transaction to the query, so a caller can chain a lookup, a catalogue insert and a
  * period change as one unit. Catalogue lookups consider only rows whose estatus is 2 or null.
  * AbrirPeriodoAltaAsync closes the open period on the day before the new start, but only when that
- * period began on or before the new start. For example, a period opened on day 3 followed by a new
+ * period began before the new start. For example, a period opened on day 3 followed by a new
  * start on day 10 ends on day 9, and a new open period begins on day 10. The insert is skipped
  * when an open period with that start already exists, and the check takes UPDLOCK and HOLDLOCK.
  */
@@ -42,7 +42,7 @@ public static class TurnosAsignacionDatos
     public static Task<int> AbrirPeriodoAltaAsync(IDbConnection db, IDbTransaction? tx, int id, int turno, DateTime fecha, string usuario)
         => db.ExecuteAsync(@"
 UPDATE dbo.turnos SET fechaFin = DATEADD(day,-1, @f), modifico=@u, fechaUltimaModif=GETDATE()
-WHERE id=@id AND fechaFin IS NULL AND DATEADD(day,1,@f) > fechaInicio;
+WHERE id=@id AND fechaFin IS NULL AND @f > fechaInicio;
 INSERT INTO dbo.turnos (id, turno, fechaInicio, fechaFin, modifico, fechaUltimaModif, usuarioEnlace)
 SELECT @id, @t, @f, NULL, @u, GETDATE(), 2 WHERE NOT EXISTS (SELECT 1 FROM dbo.turnos WITH (UPDLOCK,HOLDLOCK) WHERE id=@id AND fechaFin IS NULL AND fechaInicio=@f);",
             new { id, t = turno, f = fecha, u = usuario }, tx);
