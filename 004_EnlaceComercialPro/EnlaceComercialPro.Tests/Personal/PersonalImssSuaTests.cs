@@ -44,6 +44,21 @@ public class PersonalImssSuaTests
     }
 
     [Fact]
+    public void Dispmag_alta_con_curp_real_y_baja_dan_renglones_de_168()
+    {
+        var alta = Baja();
+        alta.TipoMovimiento = "Alta";
+        alta.Curp = "PELJ800101HDFRPN09";
+        alta.Sbc = 300m;
+        Assert.Empty(DispmagFormato.Validar(alta));
+
+        var r = DispmagFormato.Renglon(alta);
+        Assert.Equal(DispmagFormato.Longitud, r.Length);
+        Assert.Equal("08000A1", r.Substring(131, 7));
+        Assert.Equal(DispmagFormato.Longitud, DispmagFormato.Renglon(Baja()).Length);
+    }
+
+    [Fact]
     public void Dispmag_un_archivo_no_mezcla_tipos()
     {
         var alta = Baja();

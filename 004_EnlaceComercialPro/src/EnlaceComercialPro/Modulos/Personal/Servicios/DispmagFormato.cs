@@ -87,7 +87,7 @@ public static partial class DispmagFormato
         Regex.IsMatch(nss ?? "", @"^\d{11}$") && DigitoNss(nss[..10]) == nss[10] - '0';
 
     public static bool CurpValida(string curp) =>
-        Regex.IsMatch(curp ?? "", @"^[A-ZÑ]{4}\d{6}[M,H]\d{3}$");
+        Regex.IsMatch(curp ?? "", @"^[A-ZÑ]{4}\d{6}[M,H][A-ZÑ]{5}[A-Z0-9]\d$");
 
     /// <summary>Palabras en mayúsculas, sin acentos y con la Ñ como X.</summary>
     static string[] Tokens(string s)
@@ -175,7 +175,7 @@ public static partial class DispmagFormato
     public static string Texto(string s, int largo)
     {
         // Leaves only A-Z, digits, space, dot, hyphen and ampersand after removing accent marks.
-        var norm = (s ?? "").Trim().ToUpperInvariant().Replace('Ñ', '\t')
+        var norm = (s ?? "").Trim().ToUpperInvariant().Replace('Ñ', 'X')
             .Normalize(NormalizationForm.FormD);
         var sb = new StringBuilder();
         foreach (var c in norm)
@@ -288,9 +288,9 @@ public static partial class DispmagFormato
             // Validar allows one to three digits here, so Parse succeeds and Nd pads to three;
             // blank becomes "000".
             r.Append(string.IsNullOrWhiteSpace(m.Umf) ? "000" : Nd(long.Parse(m.Umf, CultureInfo.InvariantCulture), 3));
-            r.Append("0000");
-            r.Append("Alta");
-            r.Append(m.Guia);
+            r.Append("00");
+            r.Append(Tipos[m.TipoMovimiento]);
+            r.Append(m.Guia.PadLeft(5, '0'));
             r.Append(Texto(m.ClaveTrabajador, 10));
             r.Append(' ');
             r.Append(Texto(m.Curp, 18));
@@ -304,9 +304,9 @@ public static partial class DispmagFormato
             r.Append(m.Jornada.ToString(CultureInfo.InvariantCulture));
             r.Append(Fecha(m.Fecha));
             r.Append("00");
-            r.Append("0000");
-            r.Append("Modificacion");
-            r.Append(m.Guia);
+            r.Append("000");
+            r.Append(Tipos[m.TipoMovimiento]);
+            r.Append(m.Guia.PadLeft(5, '0'));
             r.Append(Texto(m.ClaveTrabajador, 10));
             r.Append(' ');
             r.Append(Texto(m.Curp, 18));
@@ -318,11 +318,11 @@ public static partial class DispmagFormato
             r.Append(new string(' ', 15));
             r.Append(Fecha(m.Fecha));
             r.Append("00");
-            r.Append("0000");
-            r.Append(m.TipoMovimiento);
-            r.Append(m.Guia);
+            r.Append("00");
+            r.Append(Tipos[m.TipoMovimiento]);
+            r.Append(m.Guia.PadLeft(5, '0'));
             r.Append(Texto(m.ClaveTrabajador, 10));
-            r.Append(m.CausaBaja);
+            r.Append(CausasBaja[m.CausaBaja]);
             r.Append(Texto(m.Curp, 18));
         }
         else
