@@ -12,7 +12,7 @@ public class ValidadorSuaTests
 {
     private static readonly string[] EncabezadosEma =
     {
-        "NSS", "NOMBRE", "DIAS", "SALARIO DIARIO", "CESANTIA", "EXCEDENTE G.M.", "EXCEDENTE O.",
+        "NSS", "NOMBRE", "DIAS", "SALARIO DIARIO", "CUOTA FIJA", "EXCEDENTE G.M.", "EXCEDENTE O.",
         "PREST. DINERO PATRONAL", "PREST. DINERO OBRERO", "GTOS. MED. PVDO PATRONAL", "GTOS. MED. PVDO OBRERO",
         "RIESGO TRAB.", "INVALIDEZ PATRONAL", "INVALIDEZ OBRERO", "G.P.S.", "TOTAL",
     };

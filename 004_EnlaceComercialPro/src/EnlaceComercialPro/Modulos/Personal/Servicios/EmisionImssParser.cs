@@ -122,7 +122,7 @@ public static partial class EmisionImssParser
         var csNombre = Col(headers, "NOMBRE");
         var csDias = Col(headers, "DIAS");
         var csSdi = Col(headers, "SALARIO DIARIO");
-        var csCesantia = Col(headers, "CESANTIA");
+        var csCesantia = Col(headers, "CUOTA FIJA");
         var csExcG = Col(headers, "EXCEDENTE G.M.");
         var csExcO = Col(headers, "EXCEDENTE O.");
         var csPrestPat = Col(headers, "PREST. DINERO PATRONAL");
