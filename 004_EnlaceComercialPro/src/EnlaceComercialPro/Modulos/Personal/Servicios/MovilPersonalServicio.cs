@@ -58,8 +58,12 @@ public sealed partial class MovilPersonalServicio
 
         if (await EnlaceSuite.Shared.EmpleadoRepositorio.TieneTablaAsync(cs))
         {
-            var porPresentar = await EnlaceSuite.Shared.MovimientoRepositorio.ListarPorPresentarAsync(cs);
-            AgregarSinDuplicar(avisos, EnlaceSuite.Shared.AvisoServicio.GenerarMovimientosPorPresentar(empleados, porPresentar));
+            try
+            {
+                var porPresentar = await EnlaceSuite.Shared.MovimientoRepositorio.ListarPorPresentarAsync(cs);
+                AgregarSinDuplicar(avisos, EnlaceSuite.Shared.AvisoServicio.GenerarMovimientosPorPresentar(empleados, porPresentar));
+            }
+            catch (Exception ex) { _log.LogWarning(ex, "Movimientos por presentar no disponibles en la sede para los avisos"); }
         }
 
         AgregarSinDuplicar(avisos, EnlaceSuite.Shared.AvisoServicio.GenerarVencimientos(activos));
