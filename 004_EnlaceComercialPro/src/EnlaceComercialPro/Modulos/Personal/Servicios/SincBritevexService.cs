@@ -93,11 +93,10 @@ public sealed class SincBritevexService : BackgroundService
                 if (!await BdPersonal.TablaExisteAsync(cn, "ConfigSincBritevex")) return;
                 var cfg = await ConfigSincBritevex.ObtenerAsync(cn);
                 if (!cfg.Activa || cfg.Pausada) return;
-                // With IntervaloMin 60 the threshold is 30, so a company checked 20 minutes ago is
-                // skipped. With IntervaloMin of 30 or less the threshold is zero or negative, so
-                // it is never skipped.
+                // With IntervaloMin 60 the threshold is 60, so a company checked 20 minutes ago is
+                // skipped. The threshold is never below five minutes.
                 if (cfg.UltimaRevision is { } ultima
-                    && (DateTime.UtcNow - ultima).TotalMinutes < Math.Max(5, cfg.IntervaloMin) - 30)
+                    && (DateTime.UtcNow - ultima).TotalMinutes < Math.Max(5, cfg.IntervaloMin))
                     return;
             }
 
