@@ -505,7 +505,7 @@ public static class SisubCalculo
             sbTrab.Append(string.Join(",", new[]
             {
                 r.Cuatrimestre.ToString(), r.Anio.ToString(), f.Bimestre.ToString(), rfc,
-                string.Join(", ", f.ContratosNum), patronal28,
+                string.Join(" / ", f.ContratosNum), patronal28,
                 f.Nss, T(k.Calle,100), T(k.NumExterior,10), T(k.NumInterior,10), T(k.Colonia,100),
                 CP(k.CodigoPostal), T(k.Municipio,60), T(k.Entidad,60), "N/A",
                 Num(f.PercepcionesFijas), f.DiasIncapacidad.ToString(), "N/A", Num(f.SalarioNoExcedente),
