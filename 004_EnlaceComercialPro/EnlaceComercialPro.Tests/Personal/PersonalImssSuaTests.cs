@@ -59,6 +59,12 @@ public class PersonalImssSuaTests
     }
 
     [Fact]
+    public void Sua_curp_sin_entidad_conocida_da_la_clave_numerica_de_la_cdmx()
+    {
+        Assert.Equal("09", SuaImportFormato.DatosCurp("CORTA").estado);
+    }
+
+    [Fact]
     public void Dispmag_un_archivo_no_mezcla_tipos()
     {
         var alta = Baja();

@@ -73,9 +73,9 @@ public static class SuaImportFormato
     public static (DateTime? finicio, string sexo, string estado, string nacion) DatosCurp(string curp)
     {
         curp = (curp ?? "").Trim().ToUpperInvariant();
-        // Any length other than 18 gives no date, sex "X" and the fallback state "DIF".
+        // Any length other than 18 gives no date, sex "X" and the fallback state code of "DF".
         if (curp.Length != 18)
-            return (null, "X", "DIF", "");
+            return (null, "X", Estados["DF"].Item1, "");
 
         DateTime? finicio = null;
         if (int.TryParse(curp.Substring(4, 2), out int anio) &&
@@ -92,7 +92,7 @@ public static class SuaImportFormato
 
         var sexo = curp[10] == 'H' ? "M" : curp[10] == 'M' ? "F" : "X";
         if (!Estados.TryGetValue(curp.Substring(11, 2), out var est))
-            return (finicio, sexo, "DIF", "");
+            return (finicio, sexo, Estados["DF"].Item1, "");
 
         return (finicio, sexo, est.Item1, est.Item2);
     }
@@ -142,7 +142,7 @@ public static class SuaImportFormato
         sb.Append(sexo);
         sb.Append(t.TipoSalario.ToString(CultureInfo.InvariantCulture));
         sb.Append(' ');
-        // Width depends on the state and UMF fields, whose lengths vary with the input.
+        // Width depends on the UMF field, whose length varies with the input.
         if (sb.Length != 197)
             throw new InvalidOperationException($"Renglón afiliatorio: {sb.Length} caracteres (longitud inválida).");
         return sb.ToString();
