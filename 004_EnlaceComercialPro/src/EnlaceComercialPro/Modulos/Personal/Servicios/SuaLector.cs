@@ -66,9 +66,10 @@ public static class SuaLector {
         if (!carpeta.StartsWith(@"\\") || carpeta.Contains("..")) return "Ruta inválida: se requiere UNC absoluta (\\\\servidor\\recurso).";
         // Una unidad mapeada no es la ruta directa del equipo.
         try {
-            // Only the first character is handed to DriveInfo. A NoRootDirectory or Network
-            // result, or any exception from DriveInfo, returns the mapped-drive message.
-            System.IO.DriveType tipo = new System.IO.DriveInfo(carpeta[..1]).DriveType;
+            // A path starting with two backslashes is not handed to DriveInfo; otherwise only the
+            // first character is. A NoRootDirectory or Network result, or any exception from
+            // DriveInfo, returns the mapped-drive message.
+            System.IO.DriveType tipo = carpeta.StartsWith(@"\\") ? System.IO.DriveType.Unknown : new System.IO.DriveInfo(carpeta[..1]).DriveType;
             if (tipo == System.IO.DriveType.NoRootDirectory || tipo == System.IO.DriveType.Network)
                 return "Los equipos IMSS requieren ruta invariable: captura la ruta directa del equipo en lugar de una unidad mapeada.";
         } catch {
@@ -106,7 +107,7 @@ public static class SuaLector {
             // Rebuilt from the caller's carpeta, since ValidarCarpeta normalized only its own
             // copy. Trailing separators are trimmed before SUA.MDB is appended.
             String mdb = System.IO.Path.Combine(carpeta.Trim().TrimEnd('\\', '/'), _ARCHIVO_MDB);
-            (String Mdb, String Vbs, String Out) = (RutaMdb: System.IO.Path.Combine(tmp, _ARCHIVO_MDB), RutaVbs: System.IO.Path.Combine(tmp, "suadump.vbs"), RutaOut: System.IO.Path.Combine(tmp, "suadump.txt"));
+            (String Mdb, String Vbs, String Out) = (RutaMdb: System.IO.Path.Combine(tmp, _ARCHIVO_MDB), RutaVbs: System.IO.Path.Combine(tmp, "suadump.js"), RutaOut: System.IO.Path.Combine(tmp, "suadump.txt"));
 
             // The timestamp is taken from the original file before copying and is reported as
             // ArchivoModificado.
