@@ -321,10 +321,10 @@ public static class SuaVsEmision
                 // The SUA credit counts as active only when a number exists and CreditoVigente
                 // holds at the range end.
                 bool infonavitActivoSua = idInfSua.Length > 0 && CreditoVigente(sua, nss, fin);
-                // Taken when the emission has a credit and the SUA has none or has it active.
-                // Because an active SUA credit always lands here, the number, type and value
-                // checks below run only when the SUA credit is inactive.
-                if (idInfEma.Length > 0 && (idInfSua.Length == 0 || infonavitActivoSua))
+                // Taken when the emission has a credit and the SUA has none or has it inactive.
+                // Because an inactive SUA credit always lands here, the number, type and value
+                // checks below run only when the SUA credit is active.
+                if (idInfEma.Length > 0 && (idInfSua.Length == 0 || !infonavitActivoSua))
                 {
                     difs.Add(new DiferenciaDto
                     {
@@ -348,7 +348,7 @@ public static class SuaVsEmision
                 }
                 else if (idInfEma.Length > 0 && idInfSua.Length > 0)
                 {
-                    // Both sides have a credit and the SUA one is inactive. The trimmed credit
+                    // Both sides have a credit and the SUA one is active. The trimmed credit
                     // numbers are compared first.
                     if (!string.Equals(idInfEma, idInfSua, StringComparison.Ordinal))
                         difs.Add(new DiferenciaDto
