@@ -48,9 +48,9 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
                 return BadRequest();
             try
             {
-                // The tenant key is read from configuration on each call, and the password goes
-                // through Sha256Hex before it reaches the service.
-                await _email.AddAccountAsync(_config.TenantKey(), req.Email, req.ImapServer, req.SmtpServer, req.Password.Sha256Hex());
+                // The tenant key is read from configuration on each call, and the password is passed
+                // to the service as given, since it is needed to sign in to the mail servers.
+                await _email.AddAccountAsync(_config.TenantKey(), req.Email, req.ImapServer, req.SmtpServer, req.Password);
                 return Ok(new { success = true });
             }
             catch (Exception ex)
