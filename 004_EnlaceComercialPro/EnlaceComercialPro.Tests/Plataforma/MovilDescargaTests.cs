@@ -1,5 +1,7 @@
 using EnlaceComercialPro.Modulos.Plataforma.Controllers;
 using Microsoft.AspNetCore.Mvc;
+using Microsoft.AspNetCore.Routing;
+using Microsoft.AspNetCore.Routing.Template;
 using Microsoft.Extensions.Configuration;
 
 namespace EnlaceComercialPro.Tests.Plataforma;
@@ -22,5 +24,16 @@ public class MovilDescargaTests
         Assert.Equal(Path.Combine(carpeta, "app.apk"), r.FileName);
         Assert.Contains("1.2", r.FileDownloadName);
         Assert.IsType<NotFoundObjectResult>(c.Descargar("otra/app.apk"));
+    }
+
+    [Fact]
+    public void La_ruta_de_descarga_recibe_el_ticket_con_su_diagonal()
+    {
+        var ruta = typeof(MovilDescargaController).GetMethod(nameof(MovilDescargaController.Descargar))!
+            .GetCustomAttributes(typeof(HttpGetAttribute), false).Cast<HttpGetAttribute>().Single().Template!;
+        var valores = new RouteValueDictionary();
+
+        Assert.True(new TemplateMatcher(TemplateParser.Parse(ruta.TrimStart('/')), new RouteValueDictionary()).TryMatch("/movil/apk/descargas/ab12", valores));
+        Assert.Equal("descargas/ab12", valores["ticket"]);
     }
 }

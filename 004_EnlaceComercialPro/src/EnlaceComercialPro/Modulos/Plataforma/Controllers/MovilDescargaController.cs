@@ -16,7 +16,7 @@ public class MovilDescargaController : Controller
     private readonly IConfiguration _cfg;
     public MovilDescargaController(IConfiguration cfg) { _cfg = cfg; }
 
-    [HttpGet("/movil/apk/{ticket}")]
+    [HttpGet("/movil/apk/{**ticket}")]
     [AllowAnonymous]
     [EnableRateLimiting("HeavyOpPolicy")]
     public IActionResult Descargar(string ticket)
