@@ -64,6 +64,21 @@ public class AdministracionTests
     }
 
     [Fact]
+    public void SqlBootstrap_status_no_devuelve_la_clave_sugerida()
+    {
+        using var scope = Programa.CreateScope();
+        var cfg = new ConfigurationBuilder().AddInMemoryCollection(new Dictionary<string, string?>
+        {
+            ["ConnectionStrings:Cadena"] = @"Server=.\SQLEXPRESS;Database=Ecp",
+            ["EcpAppLogin:SuggestedPassword"] = "Clave-Sugerida-1"
+        }).Build();
+
+        var estado = Json(Controlador<SqlBootstrapController>(scope.ServiceProvider, "Admin", null, cfg).GetStatus());
+
+        Assert.DoesNotContain("Clave-Sugerida-1", estado.GetRawText());
+    }
+
+    [Fact]
     public async Task SqlBootstrap_rechaza_otra_instancia_antes_de_tocar_SQL()
     {
         using var scope = Programa.CreateScope();

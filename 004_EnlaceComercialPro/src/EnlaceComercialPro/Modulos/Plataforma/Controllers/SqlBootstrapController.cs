@@ -74,7 +74,7 @@ public class SqlBootstrapController : ControllerBase
             saDetected = string.Equals(cadena.UserID, "sa", StringComparison.OrdinalIgnoreCase),
             integrada = cadena.IntegratedSecurity,
             rotatedAt = _config["EcpAppLogin:SuggestedName"],
-            canPurgeAfter = _config["EcpAppLogin:SuggestedPassword"],
+            canPurgeAfter = !string.IsNullOrWhiteSpace(_config["EcpAppLogin:SuggestedPassword"]),
             backupExists = !string.IsNullOrWhiteSpace(_config["EcpAppLogin:DefaultLocation"]),
             currentLogin = cadena.UserID,
             currentServer = cadena.DataSource,
