@@ -53,6 +53,16 @@ public class SistemaEmpresaTests
     }
 
     [Fact]
+    public void Elegir_empresa_del_pool_acepta_cualquiera_de_las_empresas_del_usuario()
+    {
+        using var scope = Programa.CreateScope();
+        var r = Sistema(scope.ServiceProvider, "Vendedor", "Compras, Ventas")
+            .SelectEmpresaPool(new SelectEmpresaPoolRequest { EmpresaId = "Ventas" }, PoolCon("Ventas", "Compras"));
+
+        Assert.IsType<OkObjectResult>(r);
+    }
+
+    [Fact]
     public async Task Cambiar_a_una_base_fuera_del_pool_sin_empresa_activa_se_rechaza()
     {
         using var scope = Programa.CreateScope();

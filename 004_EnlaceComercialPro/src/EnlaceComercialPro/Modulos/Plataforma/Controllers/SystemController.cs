@@ -66,10 +66,10 @@ public class SystemController : ControllerBase
         if (req == null || string.IsNullOrWhiteSpace(req.EmpresaId))
             return BadRequest(new { success = false, error = "EmpresaId requerido" });
 
-        // For non-admins, the whole UserEmpresaId claim must equal the requested id exactly, with
-        // case-sensitive comparison. A missing claim gives null, which never equals a non-blank
-        // id, so the request gets 403.
-        if (!EsAdmin && User.FindFirst("UserEmpresaId")?.Value != req.EmpresaId)
+        // For non-admins, the requested id must be one of the comma-separated, trimmed entries of
+        // the UserEmpresaId claim, compared without regard to case. A missing claim gives no
+        // entries, so the request gets 403.
+        if (!EsAdmin && !(User.FindFirst("UserEmpresaId")?.Value?.Split(',').Select(x => x.Trim()).Contains(req.EmpresaId, StringComparer.OrdinalIgnoreCase) ?? false))
             return StatusCode(403, new { success = false, error = $"No tienes acceso a la empresa '{req.EmpresaId}'" });
 
         // Resolve is only reached for ids the registry reports as present.
