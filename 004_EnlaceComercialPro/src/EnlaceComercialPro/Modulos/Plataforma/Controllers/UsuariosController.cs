@@ -143,12 +143,12 @@ public class UsuariosController : Controller
         if (await _usuarios.EsCuentaTrabajadorAsync(idUsuario))
             return RechazoTrabajador();
 
-        // Reached only after both worker checks passed. The contab fields are read from the raw
-        // form, so a screen that does not post them yields null rather than an empty string.
+        // Reached only after both worker checks passed. The payroll and contab fields are read from
+        // the raw form, so a screen that does not post them yields null rather than an empty string.
         GuardarUsuarioSolicitud datos = new(
             idUsuario, usuario, password, nombreCompleto, rol, permisos, businessEntityId,
             telefono, email, sucursales, empresaDefault, empresasAutorizadas,
-            CampoDelFormulario("empresasContab"), tableroInicio, CampoDelFormulario("contabAutorizado"));
+            CampoDelFormulario("empresasNomina"), tableroInicio, CampoDelFormulario("contabAutorizado"));
         // Actor is rebuilt from User and the connection on each access, so the identity written to
         // the log never comes from the form.
         ResultadoUsuarios resultado = await _usuarios.GuardarAsync(datos, Actor);
