@@ -82,10 +82,9 @@ ORDER BY o.OperadorId";
     public static Task RevocarDispositivosPorPinAsync(IDbConnection db, IDbTransaction tx,
         int id, string yo) =>
         db.ExecuteAsync(
-            "INSERT INTO ECP_Configuracion_DispositivoApp " +
-            "(Usuario, DispositivoId, Modelo, TokenHash, RevocadoPor, FechaRevocacion) " +
-            "SELECT Usuario, DispositivoId, Modelo, TokenHash, @yo, GETDATE() " +
-            "FROM ECP_Configuracion_DispositivoApp WHERE UsuarioId = @id AND Revocado = 0",
+            "UPDATE ECP_Configuracion_DispositivoApp " +
+            "SET Revocado = 1, RevocadoPor = @yo, FechaRevocacion = GETDATE() " +
+            "WHERE UsuarioId = @id AND Revocado = 0",
             new { id, yo }, transaction: tx);
 
     /// <summary>
@@ -135,10 +134,9 @@ WHERE ID = @id",
     /// </summary>
     public static Task RevocarAccesoAsync(IDbConnection db, int id, string rol, string yo) =>
         db.ExecuteAsync(@"
-INSERT INTO ECP_Configuracion_DispositivoApp
-    (Usuario, DispositivoId, Modelo, TokenHash, RevocadoPor, FechaRevocacion)
-SELECT Usuario, DispositivoId, Modelo, TokenHash, @yo, GETDATE()
-FROM ECP_Configuracion_DispositivoApp WHERE UsuarioId = @id AND Revocado = 0;
+UPDATE ECP_Configuracion_DispositivoApp
+SET Revocado = 1, RevocadoPor = @yo, FechaRevocacion = GETDATE()
+WHERE UsuarioId = @id AND Revocado = 0;
 UPDATE ECP_Configuracion_Usuario SET Estatus = 'Baja'
 WHERE ID = @id AND Rol = @r;",
             new { id, r = rol, yo });
