@@ -29,7 +29,9 @@ public static class AppEmpleadoDatos
     public static Task<(int ExpedienteId, bool Activo, bool Habilitado, int Intentos, DateTime? BloqueadoHasta)>
         EstadoAsync(IDbConnection central, string empresa, int expedienteId)
         => central.QueryFirstOrDefaultAsync<(int, bool, bool, int, DateTime?)>(
-            "SELECT expediente_id AS \"ExpedienteId\", activo AS \"Activo\", habilitado AS \"Habilitado\",",
+            "SELECT expediente_id AS \"ExpedienteId\", activo AS \"Activo\", habilitado AS \"Habilitado\"," +
+            " intentos_fallidos AS \"Intentos\", bloqueado_hasta AS \"BloqueadoHasta\"" +
+            " FROM capa_plataforma.app_empleado_cuenta WHERE empresa = @e AND expediente_id = @x LIMIT 1;",
             new { e = empresa, x = expedienteId });
 
     /// <summary>
@@ -55,7 +57,8 @@ public static class AppEmpleadoDatos
     /// <summary>Expediente al que pertenece un usuario, si lo hay.</summary>
     public static Task<(string Empresa, int ExpedienteId)> LigaAsync(IDbConnection central, int idUsuario, IDbTransaction tx)
         => central.QueryFirstOrDefaultAsync<(string, int)>(
-            "SELECT empresa AS \"Empresa\", expediente_id AS \"ExpedienteId\"",
+            "SELECT empresa AS \"Empresa\", expediente_id AS \"ExpedienteId\"" +
+            " FROM capa_plataforma.app_empleado_cuenta WHERE id_usuario = @id LIMIT 1;",
             new { id = idUsuario }, tx);
 
     /// <summary>Reactivación por recontratación (decisión 2026-07-17): el usuario ligado del
