@@ -79,6 +79,8 @@ public static class BritevexConfiguracionDatos
     public static Task<IEnumerable<dynamic>> DocumentosDeModulosAsync(SqlConnection db, IEnumerable<int> ids)
     {
         var idList = string.Join(",", ids.Select(i => i.ToString(System.Globalization.CultureInfo.InvariantCulture)));
+        if (idList.Length == 0)
+            return Task.FromResult<IEnumerable<dynamic>>(Enumerable.Empty<dynamic>());
         return DbW.Q(db, $@"SELECT ID_CATALOGO_DOCUMENTO AS DocumentId, ID_MODULO_EMPRESA AS ModuleId
                         FROM VW_CATALOGO_DOCUMENTO_POR_MODULOS
                         WHERE ID_MODULO_EMPRESA IN ({idList})");
