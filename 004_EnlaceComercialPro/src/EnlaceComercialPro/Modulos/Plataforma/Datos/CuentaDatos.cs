@@ -111,7 +111,7 @@ public static class CuentaDatos
 
     /// <summary>Logout: SELLO = NULL para invalidar el pasaporte firmado.</summary>
     public static Task RotarSelloAsync(SqlConnection db, string usuario)
-        => DbW.X(db, "UPDATE USUARIO SET SELLO = NULL WHERE Usuario = CONVERT(VARCHAR,HASHBYTES('SHA1',@u),2)", new { u = usuario });
+        => DbW.X(db, "UPDATE USUARIO SET SELLO = NULL WHERE Usuario = CASE WHEN (SELECT TOP 1 HMAC FROM Config) = 1 THEN CONVERT(VARCHAR,HASHBYTES('SHA1',@u),2) ELSE @u END", new { u = usuario });
 
     // ─────────────────────────────────────────────────────────────────────
     // Cambio forzoso
