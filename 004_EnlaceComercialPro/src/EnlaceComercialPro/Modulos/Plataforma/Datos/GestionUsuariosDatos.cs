@@ -235,7 +235,7 @@ WHERE IdUsuario=@IdUsuario;",
     public static async Task BorrarEmpresasAsync(SqlConnection db, int idUsuario)
     {
         await db.ExecuteAsync("sp_Auth_AsignacionEmpresaBorrar", new { IdUsuario = idUsuario });
-        try { await db.ExecuteAsync("sp_Auth_AsignacionNominaBorrar", new { IdUsuario = idUsuario }); } catch { }
+        try { await db.ExecuteAsync("sp_Auth_AsignacionNominaBorrar", new { id = idUsuario }); } catch { }
     }
 
     public static Task BorrarSucursalesAsync(SqlConnection db, int idUsuario)
