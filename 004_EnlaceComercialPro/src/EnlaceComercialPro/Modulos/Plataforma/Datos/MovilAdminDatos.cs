@@ -54,7 +54,10 @@ ORDER BY u.Usuario;",
         // Vendedor trae AgenteNombre ya compuesto. Si la vista cambia, la BD
         // lo reporta al primer uso (falla visible, no datos corruptos).
         var r = await db.QueryAsync(
-            "SELECT AgenteId, AgenteNombre FROM dbo.Vendedor ORDER BY AgenteNombre;");
+            @"SELECT v.AgenteId, v.AgenteNombre,
+  (SELECT COUNT(*) FROM dbo.MovimientoCliente c WHERE c.AgenteId = v.AgenteId
+     AND c.DireccionLatitud IS NOT NULL AND c.DireccionLongitud <> 0) AS Clientes
+FROM dbo.Vendedor v ORDER BY v.AgenteNombre;");
         // The dynamic values are cast to object so that the object overloads of Convert are
         // chosen. A null AgenteNombre becomes an empty string.
         return r.Select(a => new AgenteCartera(Convert.ToInt64((object)a.AgenteId),
