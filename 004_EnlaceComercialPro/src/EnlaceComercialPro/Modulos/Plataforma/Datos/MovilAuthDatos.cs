@@ -92,7 +92,8 @@ public static class MovilAuthDatos
         int id = await db.ExecuteScalarAsync<int>("""
             MERGE WCE.cfgMovilSesiones AS t
             USING (SELECT CAST(@uid AS sql_variant) AS uuid_cmp) AS s
-               ON t.gi_usuarioMovil = @id AND t.gc_uidDispositivo <=> s.uuid_cmp
+               ON t.gi_usuarioMovil = @id
+              AND (t.gc_uidDispositivo = s.uuid_cmp OR (t.gc_uidDispositivo IS NULL AND s.uuid_cmp IS NULL))
             WHEN MATCHED THEN UPDATE SET
                  gc_usuarioSnapshot = @u, gc_stampUsado = @st,
                  gc_refreshHash = @h, gc_modelo = @mod, gc_appVersion = @ver,
