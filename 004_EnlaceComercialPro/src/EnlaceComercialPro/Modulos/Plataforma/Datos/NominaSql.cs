@@ -27,7 +27,7 @@ public static class NominaSql
         => $"(SELECT OBJECT_ID(N'{Tabla(tabla)}', N'U') AS TablaId, N'{tabla}' AS TipoId)";
 
     public static string Columna(string tabla, string columna)
-        => $"(SELECT CAST(c.column_id AS int) AS ValorColumna FROM sys.columns c INNER JOIN sys.types ty ON ty.user_type_id = c.user_type_id WHERE c.object_id = OBJECT_ID(N'{Tabla(tabla)}') AND c.name = N'{Tabla(columna)}')";
+        => $"(SELECT CAST(c.column_id AS int) AS ValorColumna FROM sys.columns c INNER JOIN sys.types ty ON ty.user_type_id = c.user_type_id WHERE c.object_id = OBJECT_ID(N'{Tabla(tabla)}') AND c.name = N'{(_nombreBase.IsMatch(columna ?? "") ? columna : throw new ArgumentException($"Nombre de columna no válido: {columna}"))}')";
 
     public static string NombreBasePortal(string db)
     {
