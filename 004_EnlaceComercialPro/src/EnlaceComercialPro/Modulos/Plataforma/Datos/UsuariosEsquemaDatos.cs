@@ -46,7 +46,7 @@ public static class UsuariosEsquemaDatos
             SELECT TOP 1 CASE WHEN CHARINDEX('.', TABLE_NAME) > 0
                               THEN SUBSTRING(TABLE_NAME, 1, CHARINDEX('.', TABLE_NAME) - 1)
                               ELSE REPLACE(@tabla, '[', '') END AS Base,
-                         REPLACE(TABLE_NAME,'tbUsuarios','${tabla}') AS QualTabla
+                         REPLACE(TABLE_NAME,'tbUsuarios',@tabla) AS QualTabla
             FROM INFORMATION_SCHEMA.TABLES
             WHERE TABLE_NAME = @tabla OR TABLE_NAME LIKE '%.' + @tabla
             ORDER BY CASE WHEN TABLE_NAME = @tabla THEN 0 ELSE 1 END
