@@ -27,12 +27,14 @@ public static class AgenteSdkServicio
         // thread-pool thread.
         return Task.Run(() =>
         {
+            var estadoLeido = false;
             try
             {
                 using var servicio = new ServiceController(NombreServicio);
                 // Reading Status throws InvalidOperationException when the service cannot be
                 // reached, which the first catch reports as not installed.
                 var estado = servicio.Status;
+                estadoLeido = true;
                 if (estado is ServiceControllerStatus.StartPending or ServiceControllerStatus.Running)
                 {
                     servicio.Stop();
@@ -64,7 +66,7 @@ public static class AgenteSdkServicio
                 servicio.Refresh();
                 log.LogInformation("Agente SDK reiniciado; estado actual: {Estado}", servicio.Status);
             }
-            catch (InvalidOperationException)
+            catch (InvalidOperationException) when (!estadoLeido)
             {
                 log.LogInformation("El servicio {Servicio} no está instalado", NombreServicio);
             }
