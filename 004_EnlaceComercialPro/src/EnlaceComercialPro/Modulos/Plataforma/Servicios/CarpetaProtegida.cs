@@ -108,7 +108,7 @@ public static class CarpetaProtegida
         var di = new DirectoryInfo(ruta);
         // This guard lets the public method be called on any platform, while ProtectAclImpl
         // carries the Windows-only attribute.
-        if (!OperatingSystem.IsWindows())
+        if (!OperatingSystem.IsWindows() || !di.Exists)
             return "Logs ACL: no se hace nada: la carpeta protegida (scope Logs) no existe (el instalador no la ha creado aún o falló).";
 
         return ProtectAclImpl(di, cuentasSql);
