@@ -52,7 +52,9 @@ public static class ConexionMovil
         var destino = Paquete + "/" + Uri.EscapeDataString(servidor)
             + (string.IsNullOrEmpty(usuario) ? "" : "%3Fuser%3D" + Uri.EscapeDataString(usuario));
         return $"intent://connect?server={destino}#Intent;scheme={Esquema};"
-            + $"package={Paquete};S.browser_fallback_url={Uri.EscapeDataString(paginaSiNoEsta!)};end";
+            + $"package={Paquete};"
+            + (paginaSiNoEsta is null ? "" : $"S.browser_fallback_url={Uri.EscapeDataString(paginaSiNoEsta)};")
+            + "end";
     }
 
     public static string QrPngBase64(string texto)
