@@ -107,12 +107,12 @@ public sealed class CuentaServicio
         var stamp = "";
         try
         {
-            // If this read throws or returns null, the initial values (no forced change, no TOTP,
-            // empty stamp) are kept.
+            // If this read returns null, the initial values (no forced change, no TOTP, empty
+            // stamp) are kept; if it throws, the login ends with that exception.
             var b = await nsg.djgx(conn, existe, 0);
             if (b != null) { mustChange = b.MustChange; stamp = b.Stamp ?? ""; totp = b.Totp; }
         }
-        catch { }
+        catch { throw; }
         if (nsg.dhzi(stamp, 0))
         {
             try
