@@ -36,10 +36,10 @@ public partial class EnlaceStudioReportService
             new { appKey });
         if (rep == null) return null; // No encontrado -> 404 en la API
 
-        // descripcion is the UserKey of the first active EnlUsu row for the same appKey, and it is
+        // descripcion is the Nombre of the report row for the same appKey, and it is
         // null when there is none.
         var descripcion = await con.QueryFirstOrDefaultAsync<string>(
-            "SELECT TOP 1 UserKey FROM dbo.EnlUsu WHERE AppKey = @appKey AND IsActive = 1",
+            "SELECT TOP 1 Nombre FROM dbo.EnlAC_ReportesEN WHERE AppKey = @appKey",
             new { appKey });
 
         // Parameters come sorted by name and columns by ColumnOrder, so callers get a stable
