@@ -84,7 +84,7 @@ public sealed partial class EscritorioRemotoServicio
     {
         var (sid, tkTec, tkEvt, _, ttl) = Preparar();
         var ice = _turnIce.IceServersFor(sid);
-        var ignoreAuth = _config["Rd:IgnoreAuth"] ?? "true";
+        var ignoreAuth = _config["Rd:IgnoreAuth"] ?? "false";
         SesionesRd.Registrar(sid, usuario, ttl);
         // When the agent call fails, the method returns null and writes no database row, so
         // callers must treat null as failure.
