@@ -570,7 +570,8 @@ public sealed class NominaBasePortal
 
     /// <summary>
     /// Renames each existing table once, dropping its first four characters and adding the
-    /// old-table prefix, so Emp_Nomina becomes ECP_old_Nomina. When exactas is false, or the plain
+    /// old-table prefix, so Emp_Nomina becomes ECP_old_Nomina; SchemaVersions keeps its whole name
+    /// after the prefix. When exactas is false, or the plain
     /// name is already taken, a shared timestamp is inserted after the prefix. Returns how many
     /// were renamed.
     /// </summary>
@@ -585,9 +586,10 @@ public sealed class NominaBasePortal
             // Names that are not an existing user table are skipped, so repeated or stale names
             // cause no error.
             if (await c.ExecuteScalarAsync<int?>(SqlExisteTabla, new { t = "dbo." + Bracket(t) }) != 1) continue;
-            var nuevo = PrefijoViejas + t.Substring(4);
+            var resto = t.Equals(Versiones, StringComparison.OrdinalIgnoreCase) ? Versiones : t.Substring(4);
+            var nuevo = PrefijoViejas + resto;
             var fechar = !exactas || await c.ExecuteScalarAsync<int?>(SqlExisteTabla, new { t = "dbo." + Bracket(nuevo) }) == 1;
-            if (fechar) nuevo = PrefijoViejas + fecha + "_" + t.Substring(4);
+            if (fechar) nuevo = PrefijoViejas + fecha + "_" + resto;
             // Trimmed to 128 characters, the longest identifier SQL Server allows.
             if (nuevo.Length > 128) nuevo = nuevo.Substring(0, 128);
             await c.ExecuteAsync("EXEC sp_rename @o, @n", new { o = "dbo." + Bracket(t), n = nuevo });
@@ -678,9 +680,12 @@ public sealed class NominaBasePortal
                     foreach (var vieja in apartadas)
                     {
                         // "Emp_" plus everything after the old-table prefix, so ECP_old_Nomina
-                        // becomes Emp_Nomina. Renaming is skipped when a table with that name
-                        // already exists.
-                        var original = "Emp_" + vieja.Substring(PrefijoViejas.Length);
+                        // becomes Emp_Nomina, and ECP_old_SchemaVersions becomes SchemaVersions.
+                        // Timestamped names stay set aside. Renaming is skipped when a table with
+                        // that name already exists.
+                        var resto = vieja.Substring(PrefijoViejas.Length);
+                        if (Regex.IsMatch(resto, @"^\d{14}_")) continue;
+                        var original = resto.Equals(Versiones, StringComparison.OrdinalIgnoreCase) ? Versiones : "Emp_" + resto;
                         if (await origen.ExecuteScalarAsync<int?>(SqlExisteTabla, new { t = "dbo." + Bracket(original) }) == 1) continue;
                         await origen.ExecuteAsync("EXEC sp_rename @o, @n", new { o = "dbo." + Bracket(vieja), n = original });
                     }
