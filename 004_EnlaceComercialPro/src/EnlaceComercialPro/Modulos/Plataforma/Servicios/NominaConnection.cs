@@ -90,13 +90,12 @@ public class NominaConnection
 
     private string Conexion(string catalogo)
     {
-        // Each call builds a fresh string from the template and keeps its other settings. It
-        // overrides the catalog, trusts the server certificate and sets a 15-second connect
-        // timeout.
+        // Each call builds a fresh string from the template and keeps its other settings, the
+        // server-certificate setting among them. It overrides the catalog and sets a 15-second
+        // connect timeout.
         var builder = new SqlConnectionStringBuilder(BaseTemplate())
         {
             InitialCatalog = catalogo,
-            TrustServerCertificate = true,
             ConnectTimeout = 15,
         };
         if (string.IsNullOrWhiteSpace(builder.ApplicationName)
