@@ -118,7 +118,7 @@ public sealed class PersonalBases
         try
         {
             using SqlConnection gcn = new SqlConnection(_conexion.GeneralesConnectionString);
-            var r = await gcn.QueryFirstOrDefaultAsync<(string Nombre, string Empresa, string Rfc, string RegimenFiscal, string Calle, string Numero, string Localidad, string Telefono, string Representante1, string Representante2, string Representante3)>("SELECT Nombre, Empresa, Rfc, RegimenFiscal, Calle, NumeroExterior, NumeroInterior,\n                       Municipio, Estado, Cp, Pais, Telefono, Email\n                FROM dbo.Configuracion WHERE Predeterminada=1", new
+            var r = await gcn.QueryFirstOrDefaultAsync<(string Nombre, string Empresa, string Rfc, string RegimenFiscal, string Calle, string Numero, string Localidad, string Telefono, string Representante1, string Representante2, string Representante3)>("SELECT Nombre, Empresa, Rfc, RegimenFiscal, Calle, CONCAT_WS(' ', NumeroExterior, NumeroInterior) AS Numero,\n                       CONCAT_WS(', ', Municipio, Estado, Cp, Pais) AS Localidad, Telefono,\n                       NULL AS Representante1, NULL AS Representante2, NULL AS Representante3\n                FROM dbo.Configuracion WHERE Predeterminada=1", new
             {
                 db = nominaDb
             });
