@@ -33,8 +33,8 @@ public class PlantillaDocService : IPlantillaDocService
 
     /// <summary>
     /// Returns the active default template for the type among shared rows and the current company's
-    /// rows, or null when none exists. Normally only one row qualifies, because the default-setting
-    /// paths clear the flag across both groups first.
+    /// rows, or null when none exists. When both a shared and a company row qualify, the company
+    /// row is preferred.
     /// </summary>
     public async Task<DocPlantilla?> ResolverPredeterminadaAsync(string tipoDocumento)
     {
@@ -44,6 +44,7 @@ public class PlantillaDocService : IPlantillaDocService
             SELECT IdPlantilla, TipoDocumento, EmpresaOrigen, Nombre, Modo, ConfigJSON, HtmlScriban, EsPredeterminada, Activa, CreadoPor, FechaCreacion, ActualizadoPor, FechaActualizacion
             FROM Doc_Plantilla
             WHERE TipoDocumento = @tipo AND Activa = 1 AND EsPredeterminada = 1 AND (EmpresaOrigen IS NULL OR EmpresaOrigen = @emp)
+            ORDER BY CASE WHEN EmpresaOrigen IS NULL THEN 1 ELSE 0 END
             """, new { tipo = tipoDocumento, emp = empresa });
         return plantilla;
     }
@@ -126,12 +127,13 @@ public class PlantillaDocService : IPlantillaDocService
                     ? existing.Modo
                     : req.Modo;
 
-                // Clears the flag on every shared and company row of this type before the write
-                // sets it, so only the saved row is left as default.
+                // Clears the flag on the company's own rows of this type (the shared rows when
+                // there is no company) before the write sets it, so only the saved row is left as
+                // that company's default.
                 if (req.EsPredeterminada)
                     await cn.ExecuteAsync("""
                     UPDATE Doc_Plantilla SET EsPredeterminada = 0
-                    WHERE TipoDocumento = @tipo AND (EmpresaOrigen IS NULL OR EmpresaOrigen = @emp);
+                    WHERE TipoDocumento = @tipo AND (EmpresaOrigen = @emp OR (@emp IS NULL AND EmpresaOrigen IS NULL));
                     """, new { tipo = tipoDocumento, emp = empresa }, tx);
 
                 // Si es global (Plantilla Maestra), al editar forzamos a que se guarde como una Copia para esta empresa
@@ -166,7 +168,7 @@ public class PlantillaDocService : IPlantillaDocService
                 if (req.EsPredeterminada)
                     await cn.ExecuteAsync("""
                     UPDATE Doc_Plantilla SET EsPredeterminada = 0
-                    WHERE TipoDocumento = @tipo AND (EmpresaOrigen IS NULL OR EmpresaOrigen = @emp);
+                    WHERE TipoDocumento = @tipo AND (EmpresaOrigen = @emp OR (@emp IS NULL AND EmpresaOrigen IS NULL));
                     """, new { tipo = tipoDocumento, emp = empresa }, tx);
 
                 id = await cn.ExecuteScalarAsync<int>("""
@@ -222,8 +224,8 @@ public class PlantillaDocService : IPlantillaDocService
                 return;
             }
 
-            // id is replaced by the copy's id, so the final update flags the copy, while the
-            // clearing step also resets the shared row's flag.
+            // id is replaced by the copy's id, so the final update flags the copy; the shared
+            // row's flag is left as it is.
             if (existing.EmpresaOrigen is null && empresa is not null)
             {
                 // Si es maestra, se crea una copia para esta empresa y esa copia pasa a ser la predeterminada
@@ -239,7 +241,7 @@ public class PlantillaDocService : IPlantillaDocService
             // the ownership check need.
             await cn.ExecuteAsync("""
             UPDATE Doc_Plantilla SET EsPredeterminada = 0
-            WHERE TipoDocumento = @tipo AND (EmpresaOrigen IS NULL OR EmpresaOrigen = @emp);
+            WHERE TipoDocumento = @tipo AND (EmpresaOrigen = @emp OR (@emp IS NULL AND EmpresaOrigen IS NULL));
             """, new { tipo = existing.TipoDocumento, emp = empresa }, tx);
 
             // This must run after the clear; in the reverse order the clear would also reset the
