@@ -158,4 +158,8 @@ public class PlataformaNovenaTests
     [InlineData("", false)]
     public void Roles_privilegiados_por_nombre_exacto(string rol, bool admin)
         => Assert.Equal(admin, RolesUsuarios.EsAdmin(rol));
+
+    [Fact]
+    public void Acceso_internet_lee_el_puerto_de_la_url_y_no_de_la_ip()
+        => Assert.Equal(5000, ReglasAccesoInternet.PuertoPortal("http://127.0.0.1:5000"));
 }

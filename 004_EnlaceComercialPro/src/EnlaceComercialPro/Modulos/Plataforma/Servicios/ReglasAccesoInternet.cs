@@ -109,5 +109,5 @@ public static class ReglasAccesoInternet
     private static readonly Regex SubValidoRegex =
         new(@"^[a-zA-Z0-9](?:[a-z0-9-]{0,40}[a-z0-9])?$", RegexOptions.Compiled);
     private static readonly Regex AlNumerico =
-        new(@"(\d+)", RegexOptions.Compiled);
+        new(@":(\d+)(?:[/;]|$)", RegexOptions.Compiled);
 }
