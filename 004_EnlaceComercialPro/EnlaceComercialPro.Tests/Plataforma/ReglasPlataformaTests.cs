@@ -73,4 +73,8 @@ public class ReglasPlataformaTests
         var u = ReglasConfiguracion.ValidarCredenciales(new EnlaceComercialPro.Modulos.Plataforma.Modelos.CredencialesRequest { MercadoPagoNotificationUrl = "http://x.mx/api/mercadopago/webhook" });
         Assert.Equal(ErroresCredenciales.MpNotificationUrlInvalida, u?.Mensaje);
     }
+
+    [Fact]
+    public void ArranqueConHttpsSeFuerzaALaUrlHttpDelPortal()
+        => Assert.Equal(ReglasArranquePrevio.UrlHttpForzada, ReglasArranquePrevio.UrlsForzadas("https://0.0.0.0:7443"));
 }

@@ -44,7 +44,7 @@ public static class ReglasArranquePrevio
     // no se toca nada.
     public static string? UrlsForzadas(string? urlsActuales) =>
         urlsActuales != null && urlsActuales.Contains("https")
-            ? "http://127.0.0.1:5000"
+            ? UrlHttpForzada
             : null;
 
     /*
