@@ -90,4 +90,11 @@ public class PlataformaServiciosTests
         var e = Assert.Single(r.GetProperty("empresas").EnumerateArray());
         Assert.Equal("Ventas", e.GetProperty("dbName").GetString());
     }
+
+    [Fact]
+    public void El_pool_de_puentes_acepta_puntos_en_el_nombre_de_base_pero_no_solo_puntos()
+    {
+        Assert.True(ReglasBridgePoolAdmin.EsIdentValido("ventas.2024"));
+        Assert.False(ReglasBridgePoolAdmin.EsIdentValido(".."));
+    }
 }

@@ -22,9 +22,9 @@ public static class ReglasBridgePoolAdmin
     /// </summary>
     public const int MaxIdent = 96;
 
-    /// <summary>Identificador de BD/empresa en alta-listar-baja: alfanumérico + .+_-, sin vacío, máx 96.</summary>
+    /// <summary>Identificador de BD/empresa en alta-listar-baja: alfanumérico + .+_-, sin vacío, máx 96, no solo puntos.</summary>
     public static bool EsIdentValido(string? s)
-        => !string.IsNullOrWhiteSpace(s) && s.Length <= MaxIdent && RegexIdent.IsMatch(s);
+        => !string.IsNullOrWhiteSpace(s) && s.Length <= MaxIdent && RegexIdent.IsMatch(s) && s.Trim('.').Length > 0;
 
     /// <summary>DataSource para el connstr de AltaEmpresa: <c>"</c>/;/saltos de línea son inyección lateral; máx 128.</summary>
     public static bool EsDataSourceValido(string dataSource)
@@ -138,8 +138,8 @@ public static class ReglasBridgePoolAdmin
         => "Servicio: " + (ok ? "borrado" : $"no se pudo borrar {servicio} (ver logs server)");
 
     /// <summary>
-    /// Anchored at both ends, so the whole string must be 1 to 64 letters, digits, underscores or
-    /// hyphens; compiled once as a static field.
+    /// Anchored at both ends, so the whole string must be 1 to 96 letters, digits, dots, underscores
+    /// or hyphens; compiled once as a static field.
     /// </summary>
-    private static readonly Regex RegexIdent = new(@"^[A-Za-z0-9_-]{1,64}$", RegexOptions.Compiled);
+    private static readonly Regex RegexIdent = new(@"^[A-Za-z0-9._-]{1,96}$", RegexOptions.Compiled);
 }
