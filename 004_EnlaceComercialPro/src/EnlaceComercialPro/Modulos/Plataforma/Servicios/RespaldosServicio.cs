@@ -23,11 +23,11 @@ public sealed class RespaldosServicio
     private readonly string _cs;
     private readonly Microsoft.AspNetCore.Hosting.IWebHostEnvironment _env;
     /// <summary>
-    /// The suffix is appended even when the configured string is missing, so every connection in
-    /// this class shares the same certificate setting.
+    /// The configured string is used as given, so every connection in this class shares its
+    /// certificate setting.
     /// </summary>
     public RespaldosServicio(Microsoft.Extensions.Configuration.IConfiguration configuration, Microsoft.AspNetCore.Hosting.IWebHostEnvironment env)
-    { _env = env; _cs = (configuration.GetConnectionString("SqlServer") ?? "") + ";TrustServerCertificate=true"; }
+    { _env = env; _cs = configuration.GetConnectionString("SqlServer") ?? ""; }
 
     internal string Cadena => _cs;
 
