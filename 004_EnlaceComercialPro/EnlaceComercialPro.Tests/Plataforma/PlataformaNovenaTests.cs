@@ -162,4 +162,8 @@ public class PlataformaNovenaTests
     [Fact]
     public void Acceso_internet_lee_el_puerto_de_la_url_y_no_de_la_ip()
         => Assert.Equal(5000, ReglasAccesoInternet.PuertoPortal("http://127.0.0.1:5000"));
+
+    [Fact]
+    public void Borrar_el_nombre_de_la_cuenta_maestra_se_rechaza()
+        => Assert.Equal("No se puede borrar el nombre de una cuenta de maestro.", RolesUsuarios.ValidarNombreMaestra("maestro", " "));
 }

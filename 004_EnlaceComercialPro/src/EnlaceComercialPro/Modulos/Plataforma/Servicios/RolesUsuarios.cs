@@ -60,9 +60,9 @@ public static class RolesUsuarios
         var nuevo = (usuarioNuevo ?? "").Trim();
         bool previoVacio = previo.Length == 0;
         bool nuevoVacio = nuevo.Length == 0;
-        // A blank new name returns null at once. Otherwise only a blank previous name yields a
-        // message: "" → "x" gives the add message, while "x" → "y" gives null.
-        if (nuevo.Length == 0 || previoVacio == nuevoVacio) return null;
+        // Only a change between blank and non-blank yields a message: "" → "x" gives the add
+        // message, "x" → "" gives the delete message, while "x" → "y" gives null.
+        if (previoVacio == nuevoVacio) return null;
         return previoVacio
             ? "No se puede agregar un nombre a una cuenta de maestro."
             : "No se puede borrar el nombre de una cuenta de maestro.";
