@@ -105,8 +105,10 @@ internal class Totp2FAService : ITotp2FAService
             var filas = await cnn.ExecuteAsync(@"
                 UPDATE plataforma_usuarios_2fa
                 SET FechaUltimoLoginExitoso = SYSDATETIME(), FallosConsecutivos = 0
-                WHERE Usuario = @u;",
-                new { u = usuario, v = timeStepJump });
+                WHERE Usuario = @u
+                  AND (FechaUltimoLoginExitoso IS NULL
+                       OR FechaUltimoLoginExitoso < DATEADD(MINUTE, DATEDIFF(MINUTE, SYSUTCDATETIME(), SYSDATETIME()), @inicio));",
+                new { u = usuario, v = timeStepJump, inicio = DateTime.UnixEpoch.AddSeconds(Math.Min(timeStepJump, DateTimeOffset.UtcNow.ToUnixTimeSeconds() / 30) * 30L) });
             return filas > 0;
         }
         catch (SqlException ex) when (ex.Number == 1205 || ex.Number == 1222)
