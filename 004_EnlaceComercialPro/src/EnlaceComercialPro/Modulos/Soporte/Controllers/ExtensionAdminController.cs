@@ -62,9 +62,9 @@ public class ExtensionAdminController : ControllerBase
         var entrada = $"{meta.id};{ExtensionDist.UrlPublica(baseUrl, crxFile)}";
         var script = ExtensionReg
             .Reemplazar(ExtensionReg.TemplateCmd, entrada, baseUrl, meta.version)
-            .Replace("\r\n", "\r").Replace("\n", "\r\n");
-        // Encoding.Unicode produces UTF-16 little-endian bytes, and GetBytes adds no byte-order
+            .Replace("\r\n", "\n").Replace("\n", "\r\n");
+        // Encoding.UTF8 produces UTF-8 bytes, and GetBytes adds no byte-order
         // mark.
-        return File(Encoding.Unicode.GetBytes(script), "application/cmd", "instalar-extension-enlace.cmd");
+        return File(Encoding.UTF8.GetBytes(script), "application/cmd", "instalar-extension-enlace.cmd");
     }
 }
