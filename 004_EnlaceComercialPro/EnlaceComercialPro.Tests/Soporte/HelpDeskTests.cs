@@ -51,6 +51,14 @@ public class HelpDeskTests
     }
 
     [Fact]
+    public async Task Sugerir_respuesta_con_ia_de_un_ticket_ajeno_se_rechaza()
+    {
+        var (c, repo, _) = Controlador();
+        repo.Respuestas["DuenoDeAsync"] = ((string PermisoTipo, string PermisoOrigen)?)("ana", "eva");
+        Assert.IsType<ForbidResult>(await c.SugerirRespuestaIa(7));
+    }
+
+    [Fact]
     public async Task Dividir_sin_titulo_se_rechaza_sin_tocar_el_ticket()
     {
         var (c, _, extras) = Controlador();

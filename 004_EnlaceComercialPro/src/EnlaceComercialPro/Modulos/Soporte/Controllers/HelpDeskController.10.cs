@@ -30,6 +30,7 @@ namespace EnlaceComercialPro.Modulos.Soporte.Controllers
         [HttpPost("SugerirRespuestaIa")]
         public async Task<IActionResult> SugerirRespuestaIa(int id)
         {
+            if (!await PuedeVerTicketAsync(id)) return Forbid();
             try
             {
                 var txt = await _ia.SugerirRespuestaAsync(id);
