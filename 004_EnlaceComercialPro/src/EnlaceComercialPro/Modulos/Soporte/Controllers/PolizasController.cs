@@ -196,7 +196,7 @@ namespace EnlaceComercialPro.Modulos.Soporte.Controllers
         {
             // The repository filters by search text and the user's own-records scope. The
             // remaining result is narrowed below to the active company.
-            var lista = await _empresas.ListarAsync(q, null, "PENDIENTE_RENOVACION", Solo(), null, null);
+            var lista = await _empresas.ListarAsync(q, null, null, Solo(), null, null);
             var emp = Emp();
             // The comparison ignores case. If Emp() is null, only companies whose EmpresaOrigen is
             // also null pass, because string.Equals(null, null) is true.
