@@ -113,16 +113,17 @@ public class CatalogosService : ICatalogosService
     public async Task GuardarClasificacionAsync(int idTicket, GuardarClasificacionRequest req)
     {
         using var connection = _db.OpenConnection();
+        using var tx = connection.BeginTransaction();
 
         await connection.ExecuteAsync(
             "UPDATE dbo.Ats_Ticket SET IdCategoria = @Cat WHERE IdTicket = @Id",
-            new { Id = idTicket, Cat = req.IdCategoria });
+            new { Id = idTicket, Cat = req.IdCategoria }, tx);
 
         // Deleting every existing link first makes the saved tags replace the old set, so a null
         // or empty IdsTags clears all of the ticket's tags.
         await connection.ExecuteAsync(
             "DELETE FROM dbo.Help_HilosTags WHERE IdTicket = @Id",
-            new { Id = idTicket });
+            new { Id = idTicket }, tx);
 
         if (req.IdsTags is not null && req.IdsTags.Length > 0)
         {
@@ -133,8 +134,10 @@ public class CatalogosService : ICatalogosService
             {
                 await connection.ExecuteAsync(
                     "INSERT INTO dbo.Help_HilosTags (IdTicket, IdTag) VALUES (@IdTicket, @IdTag)",
-                    new { IdTicket = idTicket, IdTag = tag });
+                    new { IdTicket = idTicket, IdTag = tag }, tx);
             }
         }
+
+        tx.Commit();
     }
 }
