@@ -65,7 +65,7 @@ public partial class HelpDeskMailService : IHelpDeskMailService
     /// </summary>
     private static string Link(string link) => string.IsNullOrWhiteSpace(link)
         ? ""
-        : $"<p><a href=\"{System.Net.WebUtility.HtmlEncode(link)}\"...";
+        : $"<p><a href=\"{System.Net.WebUtility.HtmlEncode(link)}\">{System.Net.WebUtility.HtmlEncode(link)}</a></p>";
     private async Task<string> TokenRecuperacionAsync(int idTicket)
     {
         // An empty string here or from the catch means the mail is built without a recovery link
