@@ -223,12 +223,12 @@ namespace EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Notificaciones
             try
             {
                 using var conn = _db.OpenConnection();
-                // With empresa null, only the global row matches. With empresa set, only that
-                // company's row matches, so a company without its own row gets null here (and
-                // therefore sends) rather than inheriting the global switch.
+                // With empresa null, only the global row matches. With empresa set, that
+                // company's row is preferred and the global row is the fallback, so a company
+                // without its own row inherits the global switch.
                 var v = await conn.QueryFirstOrDefaultAsync<bool?>(
                     @"SELECT TOP 1 Enviar FROM dbo.Helpdesk_PlantillaCorreo
-                       WHERE Evento=@Evento AND ((@Empresa IS NULL AND EmpresaClave IS NULL) OR EmpresaClave=@Empresa)
+                       WHERE Evento=@Evento AND (EmpresaClave IS NULL OR EmpresaClave=@Empresa)
                        ORDER BY CASE WHEN EmpresaClave=@Empresa THEN 0 ELSE 1 END",
                     new { evento, empresa });
                 // No row means send.
