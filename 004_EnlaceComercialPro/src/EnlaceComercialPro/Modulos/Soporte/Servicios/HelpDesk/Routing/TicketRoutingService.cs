@@ -71,12 +71,15 @@ namespace EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Routing
                         // An empty pick leaves the ticket unassigned and the flow continues to the
                         // trigger.
                         if (!string.IsNullOrEmpty(responsable))
+                        {
                             await _repo.AsignarAsync(idTicket, responsable, "ruleta");
+                            t.AsignadoA = responsable;
+                        }
                     }
                 }
 
-                // asignado_a comes from the row read before assignment, so a ticket assigned just
-                // above still sends "" here.
+                // asignado_a comes from the row read before assignment, or from the member assigned
+                // just above.
                 var payload = new Dictionary<string, object>
                 {
                     ["ticket_id"]       = idTicket,
