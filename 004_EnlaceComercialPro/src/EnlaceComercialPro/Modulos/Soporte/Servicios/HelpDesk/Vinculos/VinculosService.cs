@@ -31,14 +31,15 @@ public class VinculosService : IVinculosService
     public async Task<IReadOnlyList<VinculoItem>> ListarPorTicketAsync(int idTicket)
     {
         using var cn = _db.OpenConnection();
-        // Only links whose source is this ticket are returned, so a link created from the other
-        // ticket does not appear here, even though CrearAsync treats pairs as undirected.
+        // Links in either direction are returned, matching CrearAsync, which treats pairs as
+        // undirected; the joined number is always that of the other ticket.
         var rows = await cn.QueryAsync<VinculoItem>(@"
 SELECT v.HelpDeskVinculoId, v.HelpDeskTicketId, v.HelpDeskTicketIdVinculado, v.TipoVinculo,
        v.CreadoPor, v.CreadoEnUtc, t.Numero AS NumeroTicketVinculado
 FROM svc.HelpDeskTicketVinculo v
-INNER JOIN svc.HelpDeskTickets t ON t.HelpDeskTicketId = v.HelpDeskTicketIdVinculado
-WHERE v.HelpDeskTicketId = @id
+INNER JOIN svc.HelpDeskTickets t ON t.HelpDeskTicketId =
+    CASE WHEN v.HelpDeskTicketId = @id THEN v.HelpDeskTicketIdVinculado ELSE v.HelpDeskTicketId END
+WHERE v.HelpDeskTicketId = @id OR v.HelpDeskTicketIdVinculado = @id
 ORDER BY v.TipoVinculo, t.Numero",
             new { id = idTicket });
         return rows.ToList();
