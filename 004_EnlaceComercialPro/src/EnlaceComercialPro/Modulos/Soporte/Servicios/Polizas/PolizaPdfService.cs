@@ -381,7 +381,7 @@ public class PolizaPdfService : IPolizaPdfService
         // "0.00 h". A null HorasTotales shows "Ilimitadas" in both hour labels.
         var data = new
         {
-            folio = folio,
+            folio = Esc(folio),
             fecha_emision = DateTime.Now.ToString("yyyy-MM-dd"),
             fecha_emision_full = DateTime.Now.ToString("dd 'de' MMMM 'de' yyyy", new CultureInfo("es-MX")),
             empresa_emisora = Esc(emisor.Nombre),
@@ -518,11 +518,11 @@ public class PolizaPdfService : IPolizaPdfService
 <meta charset=""UTF-8"">
 <link rel=""stylesheet"" href=""{{basePath}}wwwroot/css/print-base.css"">
 <style>
-/* Portado casi verbatim de TeletrabajoPoliza.cshtml; marcado Handlebars →
+{%{/* Portado casi verbatim de TeletrabajoPoliza.cshtml; marcado Handlebars →
    sintaxis Scriban ({{#if x}}→{{if x}}, {{#each}}→{{for}}, {{/if}}→{{end}},
    {{this.prop}}/{{this.r[0]}}→{{r[0]}} índice numérico, {{this}} en loop
    escalar Hmac). minicell además es un helper que captura un fragmento
-   apilado. @media blocks NUNCA se cortan entre páginas (break-inside:avoid). */
+   apilado. @media blocks NUNCA se cortan entre páginas (break-inside:avoid). */}%}
 :root { --gold:#C9A227; --gold-light:#F5E6C8; --dark:#1a1a1a; --gray:#666; --border:#E8D5A3; --success:#1E7B49; --warning:#B8860B; --danger:#C0392B; --info:#2E6DA4; --exp:#2E6DA4; }
 body { -webkit-print-color-adjust:exact; print-color-adjust:exact; color-adjust:exact; }
 .badge-horas,.badge-inout,.badge-tipo { -webkit-print-color-adjust:exact; print-color-adjust:exact; color-adjust:exact; }
@@ -558,28 +558,28 @@ color:var(--dark); border-bottom:2px solid var(--gold); }
 </head>
 <body>
 <div class=""header"">
-  <img src=""{{logoSrcPolizaPdf()}}"" alt=""Nova Servicios"">
+  <img src=""{{logo_empresa}}"" alt=""Nova Servicios"">
   <div class=""company-info"">
-    <strong>{{emisor.Nombre}}</strong><br>
-    {{if emisor.TieneRfc}}RFC: {{emisor.TieneRfc}}<br>{{end}}
-    {{if emisor.TieneRegimen}}Régimen: {{emisor.TieneRegimen}}<br>{{end}}
-    {{if emisor.TieneDomicilio}}{{emisor.TieneDomicilio}}<br>{{end}}
-    {{if emisor.TieneTelefono}}Tel: {{emisor.TieneTelefono}}{{end}}
-    {{if emisor.TieneEmail}} · Email: {{emisor.TieneEmail}}<br>{{end}}
-    {{if emisor.TieneRepresentante}}Representante: {{emisor.TieneRepresentante}}<br>{{end}}
+    <strong>{{empresa_emisora}}</strong><br>
+    {{if emisor_tiene_rfc}}RFC: {{emisor_rfc}}<br>{{end}}
+    {{if emisor_tiene_regimen}}Régimen: {{emisor_regimen}}<br>{{end}}
+    {{if emisor_tiene_domicilio}}{{emisor_domicilio}}<br>{{end}}
+    {{if emisor_tiene_tel}}Tel: {{emisor_telefono}}{{end}}
+    {{if emisor_tiene_email}} · Email: {{emisor_email}}<br>{{end}}
+    {{if emisor_tiene_rep}}Representante: {{emisor_representante}}<br>{{end}}
     <div class=""emisor"">Documento comercial (no CFDI electrónico)</div>
   </div>
 </div>
 
-<h1>PÓLIZA DE SOPORTE COMERCIAL N.º {{nPoliza}}</h1>
+<h1>PÓLIZA DE SOPORTE COMERCIAL N.º {{folio}}</h1>
 
 <div class=""grid-2"">
   <div class=""grid-cell"">
-    <span class=""gv"">{{nombre}}</span>
+    <span class=""gv"">{{nivel_nombre}}</span>
     <span class=""gk"">Nombre</span>
   </div>
   <div class=""grid-cell"">
-    <span class=""gv"">{{nivel}}</span>
+    <span class=""gv"">{{nivel_soporte}}</span>
     <span class=""gk"">Nivel</span>
   </div>
   <div class=""grid-cell"">
@@ -587,7 +587,7 @@ color:var(--dark); border-bottom:2px solid var(--gold); }
     <span class=""gk"">Estatus</span>
   </div>
   <div class=""grid-cell"">
-    <span class=""gv"">{{tipoMostrar}}</span>
+    <span class=""gv"">{{tipo_poliza}}</span>
     <span class=""gk"">Tipo</span>
   </div>
   <div class=""grid-cell"">
@@ -595,15 +595,15 @@ color:var(--dark); border-bottom:2px solid var(--gold); }
     <span class=""gk"">Cobertura</span>
   </div>
   <div class=""grid-cell"">
-    <span class=""gv"">${{tarifaMensual}}</span>
+    <span class=""gv"">${{tarifa}}</span>
     <span class=""gk"">Mensualidad</span>
   </div>
-  {{if tarifaHoraExtra}}<div class=""grid-cell"">
-    <span class=""gv"">${{tarifaHoraExtra}}</span>
+  {{if hora_extra}}<div class=""grid-cell"">
+    <span class=""gv"">${{hora_extra}}</span>
     <span class=""gk"">Tarifa hora extra</span>
   </div>{{end}}
   <div class=""grid-cell"">
-    <span class=""gv"">{{ciclo}}</span>
+    <span class=""gv"">{{ciclo_facturacion}}</span>
     <span class=""gk"">Ciclo</span>
   </div>
 </div>
@@ -611,44 +611,43 @@ color:var(--dark); border-bottom:2px solid var(--gold); }
 <div class=""main-card"">
   <h2>Datos del cliente</h2>
   <div class=""card-content"">
-    <div class=""info-row""><span class=""ir-l"">Empresa</span><span class=""ir-v"">{{empresaRazon}}</span></div>
-    <div class=""info-row""><span class=""ir-l"">RFC</span><span class=""ir-v"">{{empresaRfc}}</span></div>
+    <div class=""info-row""><span class=""ir-l"">Empresa</span><span class=""ir-v"">{{cliente_razon_social}}</span></div>
+    <div class=""info-row""><span class=""ir-l"">RFC</span><span class=""ir-v"">{{cliente_rfc}}</span></div>
   </div>
 </div>
 
 <div class=""main-card"">
   <h2>Vigencia</h2>
   <div class=""card-content"">
-    <div class=""info-row""><span class=""ir-l"">Inicio</span><span class=""ir-v"">{{fechaInicio}}</span></div>
-    <div class=""info-row""><span class=""ir-l"">Vencimiento</span><span class=""ir-v"">{{fechaVencimiento}}</span></div>
-    <div class=""info-row""><span class=""ir-l"">Meses</span><span class=""ir-v"">{{meses}}</span></div>
-    {{if tarifaHoraExtra}}
-    <div class=""info-row""><span class=""ir-l"">Tarifa hora extra</span><span class=""ir-v"">${{tarifaHoraExtra}}</span></div>
+    <div class=""info-row""><span class=""ir-l"">Inicio</span><span class=""ir-v"">{{fecha_inicio}}</span></div>
+    <div class=""info-row""><span class=""ir-l"">Vencimiento</span><span class=""ir-v"">{{fecha_vencimiento}}</span></div>
+    <div class=""info-row""><span class=""ir-l"">Meses</span><span class=""ir-v"">{{duracion_meses}}</span></div>
+    {{if hora_extra}}
+    <div class=""info-row""><span class=""ir-l"">Tarifa hora extra</span><span class=""ir-v"">${{hora_extra}}</span></div>
     {{end}}
-    <div class=""info-row""><span class=""ir-l"">Horas totales</span><span class=""ir-v"">{{horasTotales}}</span></div>
-    {{if horasTotales != ""Ilimitadas""}}
-    <div class=""info-row""><span class=""ir-l"">Horas consumidas</span><span class=""ir-v"">{{horasConsumidas}}</span></div>
-    <div class=""info-row""><span class=""ir-l"">Horas restantes</span><span class=""ir-v"">{{horasRestantes}}</span></div>
+    <div class=""info-row""><span class=""ir-l"">Horas totales</span><span class=""ir-v"">{{horas_label}}</span></div>
+    {{if horas_label != ""Ilimitadas""}}
+    <div class=""info-row""><span class=""ir-l"">Horas consumidas</span><span class=""ir-v"">{{horas_consumidas}}</span></div>
+    <div class=""info-row""><span class=""ir-l"">Horas restantes</span><span class=""ir-v"">{{horas_disponibles}}</span></div>
     {{end}}
   </div>
 </div>
 
-{{if movimientos.Count > 0}}
+{{if tiene_eventos}}
 <div class=""main-card"">
 <h2>Movimientos</h2>
 <div class=""card-content"" style=""padding:0"">
   <table class=""mov-table"" aria-label=""Movimientos de la póliza"">
-    <thead><tr><th scope=""col"">FECHA</th><th scope=""col"">TIPO</th><th scope=""col"">DIR</th><th scope=""col"">HORAS</th><th scope=""col"">TICKET</th><th scope=""col"">DESCRIPCIÓN</th><th scope=""col"">USUARIO</th></tr></thead>
+    <thead><tr><th scope=""col"">FECHA</th><th scope=""col"">TIPO</th><th scope=""col"">HORAS</th><th scope=""col"">TICKET</th><th scope=""col"">DESCRIPCIÓN</th><th scope=""col"">USUARIO</th></tr></thead>
     <tbody>
-      {{for r in movimientos}}
+      {{for r in eventos}}
       <tr>
-        <td>{{r[0]}}</td>
-        <td><span class=""badge-tipo"">{{r[1]}}</span></td>
-        <td><span class=""badge-inout"">{{r[2]}}</span></td>
-        <td><span class=""badge-horas"">{{r[3]}}</span></td>
-        <td>{{r[4]}}</td>
-        <td>{{r[5]}}</td>
-        <td>{{r[6]}}</td>
+        <td>{{r.fecha}}</td>
+        <td><span class=""badge-tipo"">{{r.tipo}}</span></td>
+        <td><span class=""badge-horas"">{{r.horas}}</span></td>
+        <td>{{r.ticket}}</td>
+        <td>{{r.descripcion}}</td>
+        <td>{{r.usuario}}</td>
       </tr>
       {{end}}
     </tbody>
@@ -658,12 +657,12 @@ color:var(--dark); border-bottom:2px solid var(--gold); }
 {{end}}
 
 <div class=""hmac-box"">
-  <img src=""{{qrImagePoliza(urlPortal)}}"" alt=""QR de verificación de la póliza"" width=""120"" height=""120"">
+  <img src=""{{qr_data_uri}}"" alt=""QR de verificación de la póliza"" width=""120"" height=""120"">
   <div class=""hmac-text"">
     <b>Verificación de autenticidad</b><br>
-    <span class=""h-label"">HMAC CRM</span> <span class=""h-value"">{{hmacPoliza}}</span><br>
+    <span class=""h-label"">HMAC CRM</span> <span class=""h-value"">{{hmac}}</span><br>
     Verifique en línea con el código QR o consulte en:
-    <span class=""h-value"">{{urlPortal}}/Poliza/Verificar/{{idPoliza}}</span>
+    <span class=""h-value"">{{verificar_url}}</span>
   </div>
 </div>
 
