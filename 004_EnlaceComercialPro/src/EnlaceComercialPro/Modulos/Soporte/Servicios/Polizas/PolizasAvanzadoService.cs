@@ -362,7 +362,7 @@ namespace EnlaceComercialPro.Modulos.Soporte.Servicios.Polizas
                     capNueva = horasBase + extraHs;
                 }
 
-                DateTime baseFechaFin = ((DateTime)actual.FechaFin).Date;
+                DateTime baseFechaFin = actual.FechaFin == null ? DateTime.MinValue : ((DateTime)actual.FechaFin).Date;
                 DateTime nuevaFechaInicio;
                 DateTime nuevaFechaFin;
 
