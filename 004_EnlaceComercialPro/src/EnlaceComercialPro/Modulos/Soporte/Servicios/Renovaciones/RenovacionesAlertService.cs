@@ -138,10 +138,12 @@ public class RenovacionesAlertService : BackgroundService
 
         // Obtener los certificados activos
         const string sql = """
-            SELECT id, nombre, tipo_vencimiento, fecha_vencimiento, proveedor_id
+            SELECT id, nombre, tipo_vencimiento, fecha_vencimiento, proveedor_id,
+                   DATEDIFF(day, CAST(GETDATE() AS date), fecha_vencimiento) AS dias_al_vencimiento,
+                   CAST(CASE WHEN fecha_vencimiento < CAST(GETDATE() AS date) THEN 1 ELSE 0 END AS bit) AS vencido,
+                   CAST(CASE WHEN tipo_vencimiento = 'RENOVACION_ANUAL' THEN 1 ELSE 0 END AS bit) AS renovacion_anual
             FROM   renovaciones_certificado
             WHERE  activo = 1
-              AND  tipo_vencimiento <> 'RENOVACION_ANUAL'
             """;
 
         var certs = (await sqlCon.QueryAsync(sql)).ToList();
