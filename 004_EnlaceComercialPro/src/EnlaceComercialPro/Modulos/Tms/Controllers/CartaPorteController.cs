@@ -95,6 +95,8 @@ public partial class CartaPorteController : ControllerBase
             // below runs on it.
             using var src = new SqlConnection(db.ConnectionString);
             await src.OpenAsync();
+            // One query at a time on the shared connection.
+            using var gate = new SemaphoreSlim(1, 1);
 
             // Reads the key and trimmed description from the named table, keeps rows with ESTATUS
             // of zero or more, and orders them by key; a null column becomes an empty string. The
@@ -102,26 +104,36 @@ public partial class CartaPorteController : ControllerBase
             // names listed below.
             async Task<IEnumerable<object>> Items(string tabla)
             {
-                var rows = await src.QueryAsync(
-                    $"SELECT CVECLAVE AS clave, RTRIM(DESNOMBRE) AS descripcion FROM dbo.[{tabla}] WHERE ESTATUS>=0 ORDER BY 1");
-                return rows.Select(r => new
+                await gate.WaitAsync();
+                try
                 {
-                    clave = ((string)r.clave ?? "").Trim(),
-                    descripcion = ((string)r.descripcion ?? "").Trim(),
-                });
+                    var rows = await src.QueryAsync(
+                        $"SELECT CVECLAVE AS clave, RTRIM(DESNOMBRE) AS descripcion FROM dbo.[{tabla}] WHERE ESTATUS>=0 ORDER BY 1");
+                    return rows.Select(r => new
+                    {
+                        clave = ((string)r.clave ?? "").Trim(),
+                        descripcion = ((string)r.descripcion ?? "").Trim(),
+                    }).ToList();
+                }
+                finally { gate.Release(); }
             }
 
             // Countries use the alphabetic key column and DESPAIS instead of CVECLAVE and
             // DESNOMBRE, so they need a query of their own.
             async Task<IEnumerable<object>> Paises()
             {
-                var rows = await src.QueryAsync(
-                    "SELECT CVECLAVEALPHA AS clave, RTRIM(DESPAIS) AS descripcion FROM dbo.[SAT_CARTA_PORTE_CAT_PAIS] WHERE ESTATUS>=0 ORDER BY 1");
-                return rows.Select(r => new
+                await gate.WaitAsync();
+                try
                 {
-                    clave = ((string)r.clave ?? "").Trim(),
-                    descripcion = ((string)r.descripcion ?? "").Trim(),
-                });
+                    var rows = await src.QueryAsync(
+                        "SELECT CVECLAVEALPHA AS clave, RTRIM(DESPAIS) AS descripcion FROM dbo.[SAT_CARTA_PORTE_CAT_PAIS] WHERE ESTATUS>=0 ORDER BY 1");
+                    return rows.Select(r => new
+                    {
+                        clave = ((string)r.clave ?? "").Trim(),
+                        descripcion = ((string)r.descripcion ?? "").Trim(),
+                    }).ToList();
+                }
+                finally { gate.Release(); }
             }
 
             // Task.WhenAll returns its results in argument order, so the indexes 0 to 19 used in
