@@ -53,6 +53,7 @@ namespace EnlaceComercialPro.Modulos.Tms.Controllers
 
         // Aprobar / rechazar un gasto MANUAL.
         [HttpPost("gasto/aprobar")]
+        [RequiresPermission("TMS_Liquidar")]
         public async Task<IActionResult> AprobarGasto([FromBody] AprobarGastoDto dto)
         {
             if (dto == null || dto.Id <= 0)
