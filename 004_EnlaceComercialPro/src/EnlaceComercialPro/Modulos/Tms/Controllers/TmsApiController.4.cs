@@ -8,6 +8,7 @@
  * succeeds, so any rejection leaves it cached for a retry. Every endpoint answers with the { ok,
  * ... } shape and a 400 carrying the error text on failure.
  */
+using System.Collections.Concurrent;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Http;
 using Microsoft.AspNetCore.Mvc;
@@ -27,6 +28,8 @@ namespace EnlaceComercialPro.Modulos.Tms.Controllers;
 /// </summary>
 public partial class TmsApiController : ControllerBase
 {
+    // Cotizaciones cuyo guardado está en curso; una misma cotización no se guarda dos veces a la vez.
+    private static readonly ConcurrentDictionary<string, byte> _cotizEnGuardado = new(StringComparer.Ordinal);
     /// <summary>
     /// Guarda un viaje. La proyección se RECALCULA AQUÍ, en el servidor, a
     /// partir de la cotización guardada en caché; nunca se confía en los montos
@@ -187,11 +190,23 @@ public partial class TmsApiController : ControllerBase
         v.ChoferTelefono = TmsReglas.Trunc(v.ChoferTelefono, 40);
 
         // El usuario sale de la sesión: lo que mande el navegador se ignora.
-        var id = await _tms.GuardarViajeAsync(v, Usuario);
-        // The entry is removed only after a successful save, so the same quote cannot be saved
-        // twice.
-        cache.Remove(CotizarViajeApiController.TmsPrefix + cotizId);
-        return Ok(new { ok = true, id, precioFuente = v.PrecioFuente, proyTotal = v.ProyTotal });
+        var claveCotiz = CotizarViajeApiController.TmsPrefix + cotizId;
+        if (!_cotizEnGuardado.TryAdd(claveCotiz, 0))
+            return BadRequest(new { ok = false, error = "No hay una cotización reciente que guardar. Calcula el viaje." });
+        try
+        {
+            if (!cache.TryGetValue(claveCotiz, out _))
+                return BadRequest(new { ok = false, error = "No hay una cotización reciente que guardar. Calcula el viaje." });
+            var id = await _tms.GuardarViajeAsync(v, Usuario);
+            // The entry is removed only after a successful save, so the same quote cannot be saved
+            // twice.
+            cache.Remove(claveCotiz);
+            return Ok(new { ok = true, id, precioFuente = v.PrecioFuente, proyTotal = v.ProyTotal });
+        }
+        finally
+        {
+            _cotizEnGuardado.TryRemove(claveCotiz, out _);
+        }
     }
 
     /// <summary>
