@@ -164,11 +164,11 @@ namespace EnlaceComercialPro.Modulos.Tms.Controllers
         [HttpPost("viaje/{id:int}/cartaporte")]
         public async Task<IActionResult> CartaPorte(int id, [FromBody] CartaPorteDto dto)
         {
-            var r = await _tms.GuardarCartaPorteAsync(id, dto);
             // el operador solo opera sus viajes.
-            var op = r is CartaPorteOk cpo ? cpo.OperadorId : ((CartaPorteFacturada)r).Ok.OperadorId;
-            if (!await _tms.UsuarioPuedeVerOperadorAsync(Usuario, op))
+            var det = await _tms.ViajeDetalleAsync(id);
+            if (det is DetalleOk dv && !await _tms.UsuarioPuedeVerOperadorAsync(Usuario, dv.OperadorId))
                 return StatusCode(StatusCodes.Status403Forbidden, new { error = "Este viaje no corresponde a tu operador — solo tu operador tiene acceso." });
+            var r = await _tms.GuardarCartaPorteAsync(id, dto);
             return r switch
             {
                 CartaPorteOk ok => Ok(new { viajeId = id, guiaAlta = ok.GuiaAlta, isrAplica = ok.IsrAplica, comboAplica = ok.ComboAplica }),
@@ -186,6 +186,9 @@ namespace EnlaceComercialPro.Modulos.Tms.Controllers
         {
             try
             {
+                var det = await _tms.ViajeDetalleAsync(id);
+                if (det is DetalleOk dv && !await _tms.UsuarioPuedeVerOperadorAsync(Usuario, dv.OperadorId))
+                    return StatusCode(StatusCodes.Status403Forbidden, new { error = "Este viaje no corresponde a tu operador — solo tu operador tiene acceso." });
                 var r = await _tms.EmitirCartaPorteDocumentoAsync(id, dto);
                 if (r is CupdOk cupd && !await _tms.UsuarioPuedeVerOperadorAsync(Usuario, cupd.OperadorId))
                     return StatusCode(StatusCodes.Status403Forbidden, new { error = "Este viaje no corresponde a tu operador — solo tu operador tiene acceso." });
