@@ -141,13 +141,13 @@ namespace EnlaceComercialPro.Modulos.Tms.Datos
                 GROUP BY p1.Codigo, m1.ClaveProdServCodigo, p1.Unidad;", new { grupos, pedidos })).ToList();
 
         /// <summary>
-        /// Codes missing from dbo.ZipCode are absent from the result. Estado is the country
-        /// catalog's Key_SAT reached through the state's CatalogoPaisCodigo, and it is null when
-        /// either lookup fails. DISTINCT removes repeats caused by the joins.
+        /// Codes missing from dbo.ZipCode are absent from the result. Estado is the state
+        /// catalog's Estado matched on the zip code's StateProvinceCode, and it is null when
+        /// that lookup fails. DISTINCT removes repeats caused by the joins.
         /// </summary>
         public static async Task<List<CpSatCodigoPostal>> CodigosPostalesAsync(IDbConnection db, List<string> cps) =>
             (await db.QueryAsync<CpSatCodigoPostal>(@"
-                SELECT DISTINCT a.ZipCode AS Cp, p.Key_SAT AS Estado
+                SELECT DISTINCT a.ZipCode AS Cp, ent.Estado AS Estado
                 FROM dbo.ZipCode a
                 LEFT JOIN dbo.v_CatalogoEntidadFederativa c ON a.StateProvinceCode = c.Estado
                 LEFT JOIN dbo.v_CatalogoEntidadFederativa m ON a.StateProvinceCode = m.Estado
