@@ -39,9 +39,7 @@ namespace EnlaceComercialPro.Modulos.Tms.Datos
                 FROM dbo.Gastos gl
                 WHERE EXISTS (SELECT 1 FROM dbo.CFDIBGasto cb
                               WHERE UPPER(LTRIM(RTRIM(cb.CFDIBGastoUUID))) = @u
-                                AND cb.CFDIBGastoStatus <> 'Cancelado'
-                                AND cb.CFDIBGastoId >= ISNULL((SELECT MIN(CFDIBGastoId) FROM dbo.CFDIBGasto
-                                                                WHERE Id = (SELECT MAX(Id) FROM dbo.CFDIBGasto)), 1));",
+                                AND cb.CFDIBGastoStatus <> 'Cancelado');",
                 new { u = uuidMayusculas });
 
         /// <summary>
