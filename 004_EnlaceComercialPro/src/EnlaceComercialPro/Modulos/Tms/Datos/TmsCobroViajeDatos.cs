@@ -200,7 +200,7 @@ SELECT COUNT(1) FROM dbo.engViaje WITH (NOLOCK)
         /// <summary>¿El CFDI quedó cancelado? (>0 = ya no pega).</summary>
         public static Task<int> CfdiCanceladoAsync(IDbConnection db, string uuid)
             => db.ExecuteScalarAsync<int>(
-                "SELECT COUNT(1) FROM dbo.engViaje WITH (NOLOCK) WHERE UPPER(LTRIM(RTRIM(UUIDCobro))) = @u",
+                "SELECT COUNT(1) FROM dbo.docDocumentCFD c WITH (NOLOCK) JOIN dbo.docDocument d WITH (NOLOCK) ON d.DocumentID = c.DocumentID WHERE UPPER(LTRIM(RTRIM(c.CFDIFolioFiscal))) = @u AND d.CancelledOn IS NOT NULL",
                 new { u = uuid });
 
         /// <summary>Limpia el cobro del viaje.</summary>
