@@ -59,7 +59,7 @@ public static class TmsConciliacionDatos
             FROM dbo.Gasto g
             OUTER APPLY (
                 SELECT COUNT(1) AS Intentos,
-                       CAST(CASE WHEN s.Proveedor IS NOT NULL THEN 1 ELSE 0 END AS bit) AS TieneProveedor
+                       CAST(MAX(CASE WHEN s.Proveedor IS NOT NULL THEN 1 ELSE 0 END) AS bit) AS TieneProveedor
                 FROM dbo.ScorecardViajeGastoCorreo sc
                 LEFT JOIN dbo.Socio s ON s.ClaveCorta = sc.ProveedorClaveCorta
                 WHERE sc.GastoID = g.ID
@@ -88,7 +88,7 @@ public static class TmsConciliacionDatos
     /// es un Ingreso vigente en pesos del RFC indicado.</summary>
     public static Task<TmsCfdiCandidato?> CfdiPorUuidAsync(IDbConnection da, string dbMeta, string empRfc, string uuid) =>
         da.QueryFirstOrDefaultAsync<TmsCfdiCandidato>($"""
-            SELECT Uuid, {SqlSubtotalNeto}, NumeroTotal, Folio, Fecha, Serie, FileName, TipoComprobante, Moneda, NombreEmisor
+            SELECT c.Uuid, {SqlSubtotalNeto}, NumeroTotal, Folio, Fecha, Serie, FileName, TipoComprobante, Moneda, NombreEmisor
             FROM {NombreBaseSeguro(dbMeta)}.dbo.CFDIsRegistrados c
             LEFT JOIN {NombreBaseSeguro(dbMeta)}.dbo.CFDIsEstatus d ON d.Uuid = c.Uuid
             WHERE c.Uuid = @u AND c.RFCEmisor = @emp AND {SqlFiltroVigente}
@@ -102,7 +102,7 @@ public static class TmsConciliacionDatos
         // Both ends of the window are inclusive under BETWEEN. If Fecha carries a time, a d2 at
         // midnight leaves out invoices later that same day.
         var rows = await da.QueryAsync<TmsCfdiCandidato>($"""
-            SELECT Uuid, {SqlSubtotalNeto}, NumeroTotal, Folio, Fecha, Serie, FileName, TipoComprobante, Moneda, NombreEmisor
+            SELECT c.Uuid, {SqlSubtotalNeto}, NumeroTotal, Folio, Fecha, Serie, FileName, TipoComprobante, Moneda, NombreEmisor
             FROM {NombreBaseSeguro(dbMeta)}.dbo.CFDIsRegistrados c
             LEFT JOIN {NombreBaseSeguro(dbMeta)}.dbo.CFDIsEstatus d ON d.Uuid = c.Uuid
             WHERE c.RFCEmisor = @emp
@@ -120,7 +120,7 @@ public static class TmsConciliacionDatos
         // Dapper expands IN @uuids into one parameter per array element, and an empty array
         // matches no rows. The UUIDs are sent as given, with no trimming or case change here.
         var rows = await da.QueryAsync<TmsCfdiCandidato>($"""
-            SELECT Uuid, {SqlSubtotalNeto}, NumeroTotal, Folio, Fecha, Serie, FileName, TipoComprobante, Moneda, NombreEmisor
+            SELECT c.Uuid, {SqlSubtotalNeto}, NumeroTotal, Folio, Fecha, Serie, FileName, TipoComprobante, Moneda, NombreEmisor
             FROM {NombreBaseSeguro(dbMeta)}.dbo.CFDIsRegistrados c
             LEFT JOIN {NombreBaseSeguro(dbMeta)}.dbo.CFDIsEstatus d ON d.Uuid = c.Uuid
             WHERE c.RFCEmisor = @emp
@@ -153,7 +153,7 @@ public static class TmsConciliacionDatos
         db.ExecuteScalarAsync<int>("""
             DECLARE @n int;
             UPDATE dbo.Gasto SET CFDIConciliadoUUID=@u, CFDIConciliadoRFCEmi=@r, CFDIConciliadoFolioEmi=@f,
-                                CFDIConciliadoYaNoPasa=0, ImporteFacturado=@total,
+                                CFDIConciliadoYaNoPasa=0, ImporteFacturado=COALESCE(@sub, @total),
                                 ImporteFacturadoIva=CASE WHEN @sub IS NULL THEN NULL WHEN @iva IS NULL THEN @total - @sub ELSE @iva END
             WHERE ID=@id;
             SET @n = @@ROWCOUNT;

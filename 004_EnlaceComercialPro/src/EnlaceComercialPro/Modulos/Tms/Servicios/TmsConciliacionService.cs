@@ -460,8 +460,8 @@ public sealed class TmsConciliacionService : ITmsConciliacionService
             await using (var cn = new Microsoft.Data.SqlClient.SqlConnection(comercial))
             {
                 await cn.OpenAsync();
-                // The CFDI total is stored alongside subtotal and IVA, which are both null when
-                // DesglosarIva rejects the subtotal.
+                // The subtotal is stored as the billed amount, as on the trip path; the CFDI total
+                // only when DesglosarIva rejects the subtotal, and then IVA is null.
                 var serieFolio = Recortar((cand.Serie + cand.Folio).Trim(), MaxUuidFolio);
                 var rfcEmisor = Recortar(cand.RfcEmisor ?? "", MaxRfc);
                 var filas = await cn.VincularCfdiConTotalAsync(
