@@ -28,7 +28,6 @@ public static class TmsDatos
         // database.
         b.Remove("Initial Catalog");
         b.Remove("Attachdbfilename");
-        b.TrustServerCertificate = true;
         return b.ConnectionString;
     }
 
