@@ -53,6 +53,13 @@ public class TmsReglasTests
         Assert.Null(TmsReglas.Trunc(null, 3));
     }
 
+    [Fact]
+    public void Estado_Mexico_es_la_clave_15_y_Mexico_DF_la_09()
+    {
+        Assert.Equal("15", EstadosMx.Codigo("Mexico"));
+        Assert.Equal("09", EstadosMx.Codigo("Mexico DF"));
+    }
+
     private sealed class SinConexion : IConnectionStringAccessor
     {
         public string GetConexionIBC() => "";

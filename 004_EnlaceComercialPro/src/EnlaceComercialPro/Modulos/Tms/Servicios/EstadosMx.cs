@@ -30,7 +30,7 @@ public static class EstadosMx
         ["GUERRERO"]="12",
         ["HIDALGO"]="13",
         ["JALISCO"]="14",
-        ["ESTADO DE MEXICO"]="15", ["EDO MEX"]="15",
+        ["ESTADO DE MEXICO"]="15", ["EDO MEX"]="15", ["MEXICO"]="15", ["MEX"]="15",
         ["MICHOACAN"]="16", ["MICH"]="16",
         ["MORELOS"]="17",
         ["NAYARIT"]="18",
@@ -73,9 +73,9 @@ public static class EstadosMx
         // Only text equal to one of the two-digit keys can match here.
         if (Canonicos.Contains(up)) return up;
 
-        // Any upper-cased text starting with MEX returns "09" before the alias table is consulted,
-        // so such input never reaches that table.
-        if (up.StartsWith("MEX", StringComparison.Ordinal)) return "09"; // "Mexico", "Mexico DF"
+        // Upper-cased text starting with MEX, other than MEX or MEXICO alone, returns "09" before
+        // the alias table is consulted, so such input never reaches that table.
+        if (up.StartsWith("MEX", StringComparison.Ordinal) && up != "MEX" && up != "MEXICO") return "09"; // "Mexico DF"
 
         // FormD splits each accented letter into a base letter plus a combining mark. Dropping
         // marks and any remaining non-ASCII character turns "MICHOACÁN" into "MICHOACAN".
