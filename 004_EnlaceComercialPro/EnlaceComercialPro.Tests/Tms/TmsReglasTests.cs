@@ -60,6 +60,13 @@ public class TmsReglasTests
         Assert.Equal("09", EstadosMx.Codigo("Mexico DF"));
     }
 
+    [Fact]
+    public void Gasto_por_WhatsApp_reconoce_el_importe_del_mensaje()
+    {
+        Assert.Equal((850m, false), TmsChoferGastoService.ParsearImporte("Diesel 850"));
+        Assert.Equal((85.5m, false), TmsChoferGastoService.ParsearImporte("Caseta $85,50"));
+    }
+
     private sealed class SinConexion : IConnectionStringAccessor
     {
         public string GetConexionIBC() => "";

@@ -35,7 +35,7 @@ namespace EnlaceComercialPro.Modulos.Tms.Servicios
             // With no usable amount, a recognised plate turns the message into a request to move
             // the operator's latest expense; a positive count from the service means that move
             // happened.
-            if (importe == null || importe <= 0)
+            if (!ambiguo && (importe == null || importe <= 0))
             {
                 // SLC-T-08.4: sin importe — si se mencionó una placa válida, re-ligar el último gasto del
                 // chofer (hoy ligado a otra unidad, típico el auto de pruebas) a esa unidad. Best-effort.
@@ -174,12 +174,12 @@ namespace EnlaceComercialPro.Modulos.Tms.Servicios
             var clU = new List<decimal>();
             foreach (Match m in ReNumerosMoneda.Matches(work))
             {
-                bool pesos = m.Groups[1].Success, simb = m.Groups[3].Success;
-                string s = m.Groups[2].Value;
+                bool pesos = work.Substring(0, m.Index).TrimEnd().EndsWith('$') || work.Substring(m.Index + m.Length).TrimStart().StartsWith('$'), simb = m.Groups[2].Success;
+                string s = m.Groups[1].Value;
                 bool punto = s.IndexOf('.') >= 0;
                 // Values that fail to parse or are not positive are dropped before any
                 // classification.
-                if (!decimal.TryParse(s.Replace(",", "") + (simb ? m.Groups[3].Value : ""), NumberStyles.Number, CultureInfo.InvariantCulture, out var imp) || imp <= 0) continue;
+                if (!decimal.TryParse(s.Replace(",", "") + (simb ? "." + m.Groups[2].Value : ""), NumberStyles.Number, CultureInfo.InvariantCulture, out var imp) || imp <= 0) continue;
                 // Text before and after the match is taken from work, so masked RD$ text shows up
                 // there as '¤'.
                 string antes = work.Substring(0, m.Index), despues = work.Substring(m.Index + m.Length);
