@@ -46,7 +46,7 @@ public sealed class TmsChoferMovilService : ITmsChoferMovilService
                 new { i = operadorId })).ToList(),
             Unidades = (await cn.QueryAsync<MovilChUnidad>(
                 @"SELECT Id, COALESCE(NULLIF(Numero,''), NEID) AS Economico FROM dbo.TMSUnidad
-                  WHERE COALESCE(ISNULL(Activo,0),CAST(EstatusActivo AS bit))=1 AND COALESCE(ISNULL(Baja,0),CAST(EstatusBaja AS bit))=0
+                  WHERE COALESCE(Activo,CAST(EstatusActivo AS bit),0)=1 AND COALESCE(Baja,CAST(EstatusBaja AS bit),0)=0
                   ORDER BY COALESCE(NULLIF(Numero,''), NEID)")).ToList()
         };
         // Trips sort 'En camino' first, then by pickup date and Id. An in-progress trip therefore
@@ -101,12 +101,12 @@ public sealed class TmsChoferMovilService : ITmsChoferMovilService
         using var cn = new SqlConnection(Conn); await cn.OpenAsync();
         // If this trip already has an event of this type, no new one is inserted, so retries don't
         // duplicate it.
-        var antes = await cn.ExecuteScalarAsync<int>(
-            "SELECT COUNT(*) FROM dbo.movil_ch_evento WHERE ViajeId = @v AND Tipo = @t", new { v = viaje.Id, t = tipo });
+        var antes = await cn.ExecuteScalarAsync<int?>(
+            "SELECT TOP 1 Id FROM dbo.movil_ch_evento WHERE ViajeId = @v AND Tipo = @t ORDER BY Id", new { v = viaje.Id, t = tipo });
         // Precision is kept only within (0, 100000] and rounded to two places, so 12.347 becomes
         // 12.35. Phone time is kept only if it is under a year old and at most two hours ahead.
         // Otherwise null is passed.
-        var id = antes != 0 ? antes : await TmsService.RegistrarEventoAsync(cn, viaje.Id, operadorId, tipo, lat, lng,
+        var id = antes is int existente ? existente : await TmsService.RegistrarEventoAsync(cn, viaje.Id, operadorId, tipo, lat, lng,
             precision is > 0 and <= 100000 ? decimal.Round(precision.Value, 2) : null,
             fechaCelular is { } fc && fc.Date >= DateTime.Today.AddYears(-1) && fc <= DateTime.Now.AddHours(2) ? fc : null);
         // Entregar: además del evento, el viaje se marca Entregado en TMS
