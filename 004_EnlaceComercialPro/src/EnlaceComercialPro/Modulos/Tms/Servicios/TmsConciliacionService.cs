@@ -233,6 +233,7 @@ public sealed class TmsConciliacionService : ITmsConciliacionService
             var usados = new HashSet<string>(yaUsados, StringComparer.OrdinalIgnoreCase);
             var reservados = new HashSet<string>(
                 aceptacionMap.Values, StringComparer.OrdinalIgnoreCase);
+            var reenlazados = new HashSet<string>(StringComparer.OrdinalIgnoreCase);
 
             // Links to persist after the loop; proposals are never added here.
             var vinculosDefinitivos = new List<(int gastoId, string? uuid, string? rfcEmisor,
@@ -251,16 +252,19 @@ public sealed class TmsConciliacionService : ITmsConciliacionService
                 if (!string.IsNullOrWhiteSpace(g.UuidCFDI))
                 {
                     // The stored UUID is relinked only if that CFDI came back from the UUID query
-                    // and is not yet in usados. Otherwise the expense counts as unmatched and its
+                    // and is not yet taken in this run. Otherwise the expense counts as unmatched and its
                     // detail keeps the UUID.
                     var primeraDuplicada = candidatosPorUuid.FirstOrDefault(c =>
-                        !usados.Contains((c.Uuid ?? "").ToUpperInvariant()) &&
+                        !reenlazados.Contains((c.Uuid ?? "").Trim()) &&
+                        (!usados.Contains((c.Uuid ?? "").ToUpperInvariant()) ||
+                         yaUsados.Contains((c.Uuid ?? "").Trim(), StringComparer.OrdinalIgnoreCase)) &&
                         (c.Uuid ?? "").Trim().Equals(g.UuidCFDI.Trim(), StringComparison.OrdinalIgnoreCase));
                     if (primeraDuplicada != null)
                     {
                         // Marked as used before the next expense, so the same CFDI cannot be
                         // assigned again in this run.
                         usados.Add((primeraDuplicada.Uuid ?? "").ToUpperInvariant());
+                        reenlazados.Add((primeraDuplicada.Uuid ?? "").Trim());
                         var series = (primeraDuplicada.Serie + primeraDuplicada.Folio).Trim();
                         var iva = DesglosarIva(primeraDuplicada.Total, primeraDuplicada.Subtotal);
                         vinculosDefinitivos.Add((g.Id, primeraDuplicada.Uuid, primeraDuplicada.RfcEmisor, series, iva.subtotal, iva.iva));
