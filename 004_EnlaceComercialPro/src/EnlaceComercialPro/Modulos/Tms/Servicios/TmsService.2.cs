@@ -69,8 +69,8 @@ public sealed partial class TmsService : ITmsService
         var claseVeh = ClaseUnidadSibuac(vehiculoSibuac);                  // SENCILLO / TRAILER / "" (sin SIBUAC → no se descarta por clase)
         var oq = Toks(origen);
         var dq = Toks(destino);
-        // A null state becomes empty. ListarTarifasAsync maps missing states to empty, so an empty
-        // state here matches only tariffs that also have no state.
+        // A null state becomes empty. An empty state here, or a tariff with no state, does not
+        // discard the tariff.
         var eo = (estadoOrigen ?? "").Trim();
         var edd = (estadoDestino ?? "").Trim();
 
@@ -90,8 +90,8 @@ public sealed partial class TmsService : ITmsService
         // comes before priced rows.
         var mejor = tarifas
             .Where(f => TokensCoinciden(oq, Toks(f.Origen)) && TokensCoinciden(dq, Toks(f.Destino))
-                        && string.Equals(f.EstadoOrigen, eo, StringComparison.OrdinalIgnoreCase)
-                        && string.Equals(f.EstadoDestino, edd, StringComparison.OrdinalIgnoreCase)
+                        && RutaCoincide(f.EstadoOrigen, eo)
+                        && RutaCoincide(f.EstadoDestino, edd)
                         && ClaseCompatible(f.Unidad))
             .OrderByDescending(f => (oq.SetEquals(Toks(f.Origen)) ? 1 : 0) + (dq.SetEquals(Toks(f.Destino)) ? 1 : 0))
             .ThenBy(f => f.Revisar == true ? 1 : 0)
@@ -148,7 +148,7 @@ public sealed partial class TmsService : ITmsService
     public async Task<List<TmsTarifaRuta>> ListarTarifasAsync()
     {
         // Only rows with Activo=1 are returned. ISNULL gives callers empty strings rather than
-        // nulls, which the exact state comparison in BuscarTarifaAsync relies on.
+        // nulls.
         const string sql = @"SELECT Id, Origen, Destino, ISNULL(EstadoOrigen,'') AS EstadoOrigen, ISNULL(EstadoDestino,'') AS EstadoDestino, ISNULL(Unidad,'') AS Unidad,
  ProyCostoFijo, ProyOperador, ProyPeajes, ProyCombustible, ProyViaticos, ProyOtros, Tarifa2026, TarifaExtra,
  ISNULL(BaseCalculo,'ABIERTO') AS BaseCalculo, Revisar, ISNULL(Origen2026,'') AS Origen2026, ISNULL(Observacion,'') AS Observacion
