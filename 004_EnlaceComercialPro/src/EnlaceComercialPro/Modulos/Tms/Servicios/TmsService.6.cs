@@ -113,9 +113,9 @@ namespace EnlaceComercialPro.Modulos.Tms.Servicios
                 var info = await InfoDocumentoCartaPorteAsync(documentId);
                 if (info is null) return (false, "El documento no existe o no tiene Carta Porte con timbre.");
                 if (info.Cancelado) return (false, "El documento está cancelado en el SAT.");
-                // The document is rejected only when the UUID check fails and TieneCartaPorte is
-                // also false; if either passes, it continues.
-                if (!CFDIManager.VerificarValidezUUID(info.Uuid) && !info.TieneCartaPorte)
+                // The document is rejected when the UUID check fails or TieneCartaPorte is
+                // false; it continues only if both pass.
+                if (!CFDIManager.VerificarValidezUUID(info.Uuid) || !info.TieneCartaPorte)
                     return (false, "Carta Porte del CFDI inválida.");
 
                 using var conn = SqlConnectionFactory.Create(Conn);
