@@ -1,5 +1,9 @@
 using System.Security.Claims;
 using EnlaceComercialPro.Modulos.Ventas;
+using EnlaceComercialPro.Modulos.Ventas.Controllers;
+using Microsoft.AspNetCore.Http;
+using Microsoft.AspNetCore.Mvc;
+using Microsoft.Extensions.Logging.Abstractions;
 
 namespace EnlaceComercialPro.Tests.Ventas;
 
@@ -15,5 +19,16 @@ public class CotizacionesSdkModuloTests
         Assert.Equal(42, cliente.GetClaveClienteOrNull());
         Assert.Equal(7, personal.GetClaveClienteOrNull(7));
         Assert.Null(personal.GetClaveClienteOrNull());
+    }
+
+    [Fact]
+    public async Task UnClienteNoRecorreElCatalogoDeClientes()
+    {
+        var cliente = new ClaimsPrincipal(new ClaimsIdentity(new[] { new Claim("ClienteId", "42") }, "t"));
+        var c = new CotizacionesSDKController(null!, NullLogger<CotizacionesSDKController>.Instance)
+        {
+            ControllerContext = new ControllerContext { HttpContext = new DefaultHttpContext { User = cliente } }
+        };
+        Assert.IsType<ForbidResult>(await c.ClientesFilter("a"));
     }
 }

@@ -199,6 +199,8 @@ public class CotizacionesSDKController : ControllerBase
     {
         try
         {
+            // A user limited to one client key may not browse the client catalogue.
+            if (User.GetClaveClienteOrNull().HasValue) return Forbid();
             using var db = new SqlConnection(_connectionString);
             // A null q becomes an empty string and is escaped for LIKE like the list filters; the
             // rows are returned unchanged.
