@@ -526,6 +526,7 @@ namespace EnlaceComercialPro.Modulos.Ventas.Controllers
                 {
                     items = lineas.Select(i => JsonSerializer.Deserialize<object>(i.GetRawText())).ToList(),
                     facturadoExpress = true,
+                    ordenCompra,
                     docIdFactura
                 });
 
