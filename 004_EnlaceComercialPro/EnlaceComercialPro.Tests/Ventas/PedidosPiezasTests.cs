@@ -82,6 +82,18 @@ public class PedidosPiezasTests
     }
 
     [Fact]
+    public async Task LasPartidasDeUnaImagenTraenSuPrecio()
+    {
+        var png = new byte[] { 0x89, 0x50, 0x4E, 0x47, 0x0D, 0x0A, 0x1A, 0x0A, 0, 0, 0, 0 };
+        var imagen = new FormFile(new MemoryStream(png), 0, png.Length, "imagen", "f") { Headers = new HeaderDictionary(), ContentType = "image/png" };
+
+        var r = await Controlador(new VisionFija("[{\"nombre\":\"SILLA\",\"cantidad\":2,\"precio\":150.5}]"), Personal).ParseImagenPresupuesto(imagen, null);
+
+        var partida = JsonSerializer.SerializeToElement(Assert.IsType<OkObjectResult>(r).Value).GetProperty("partidas")[0];
+        Assert.Equal(150.5m, partida.GetProperty("precio").GetDecimal());
+    }
+
+    [Fact]
     public void LoYaFacturadoSeDescuentaDeLasPartidasDelMismoProductoEnOrden()
     {
         var (cantidades, parcial) = PedidosController.CalcularPendientesPorFacturar(

@@ -157,9 +157,10 @@ namespace EnlaceComercialPro.Modulos.Ventas.Controllers
                         // nombre, unidad or codigo makes GetString throw, which the outer catch
                         // turns into a 500.
                         var cant = el.TryGetProperty("cantidad", out var c) && c.ValueKind == System.Text.Json.JsonValueKind.Number ? c.GetDecimal() : 1m;
+                        var precio = el.TryGetProperty("precio", out var pr) && pr.ValueKind == System.Text.Json.JsonValueKind.Number ? pr.GetDecimal() : 0m;
                         var unidad = el.TryGetProperty("unidad", out var u) ? u.GetString() ?? "" : "";
                         var codigo = el.TryGetProperty("codigo", out var cod) ? cod.GetString() ?? "" : "";
-                        return new { nombre, cantidad = cant, unidad, codigo };
+                        return new { nombre, cantidad = cant, precio, unidad, codigo };
                     }).Where(p => !string.IsNullOrWhiteSpace(p.nombre)).ToList();
                     _logger.LogInformation("ParseImagenPresupuesto: {Count} productos detectados (clienteId={ClienteId})", productos.Count, clienteId);
                     // clienteId is only logged and echoed back.
