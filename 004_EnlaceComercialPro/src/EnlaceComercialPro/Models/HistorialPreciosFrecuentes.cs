@@ -7,6 +7,7 @@ namespace EnlaceComercialPro.Models
     public class HistorialPreciosFrecuentes
     {
         public int ProductoId { get; set; }
+        public string? Codigo { get; set; }
         public decimal UltimoPrecio { get; set; }
         public DateTime? FechaActualizacion { get; set; }
     }

@@ -280,11 +280,11 @@ VALUES (@Codigo, @Descripcion, @Cantidad, @Precio, @Comentario, @Producto, @Clie
                 decimal precioDescuento = data.Precio;
                 // A code of A–E letters gets a 37% reduction. For example, Precio 100 is stored as
                 // 63 in the price history, while the dictionary row keeps the original 100.
-                if (char.IsLetter(data.Codigo[0]) && esAbcde)
+                if (esAbcde && char.IsLetter(data.Codigo[0]))
                 {
                     precioDescuento = data.Precio - (data.Precio * (decimal)0.37); // Codigo comienza con letra
                 }
-                else if (char.IsDigit(data.Codigo[0]) && esAbcde)
+                else if (!string.IsNullOrEmpty(data.Codigo) && char.IsDigit(data.Codigo[0]))
                 {
                     precioDescuento = data.Precio - (data.Precio * (decimal)(data.Codigo[0] switch { '0' => 0.37, '1' => 0.34, '2' => 0.31, '3' => 0.28, '4' => 0.25, '5' => 0.22, '6' => 0.19, _ => 0.16 })); // Codigo comienza con número
                 }
@@ -337,7 +337,7 @@ VALUES (@ProductoId, @ClienteId, @UltimoPrecio, SYSDATETIME());",
                 // Rows come newest first and are not grouped, so a product priced several times
                 // for the client appears once per history row.
                 var precios = await db.QueryAsync<HistorialPreciosFrecuentes>(@"
-SELECT p.UIN AS ProductoId, UPPER(p.ParNum), h.UltimoPrecio, h.FechaActualizacion
+SELECT p.UIN AS ProductoId, UPPER(p.ParNum) AS Codigo, h.UltimoPrecio, h.FechaActualizacion
 FROM SmaHistorialPreciosClientePedido_zalsazo h
 JOIN CES010 p ON h.ProductoId = p.UIN
 WHERE h.ClienteId = @clienteId
@@ -693,8 +693,8 @@ SELECT TOP 10 * FROM dbo.entregas WITH(NOLOCK) WHERE CLIENTE = @Id AND NOT (FORM
             {
                 using var db = new SqlConnection(_connectionString);
                 var plantas = await db.QueryAsync<HistorialEntrega>(@"
-SELECT ID_NOTA, CONVERT(varchar(10), CAST(LEFT(FECHA, 8) AS date), 23) + ' ' + SUBSTRING(FECHA, 9, 2) + ':' + SUBSTRING(FECHA, 11, 2) + ':' + SUBSTRING(FECHA, 13, 2) AS FECHA, MONEDA, FORMA_PAGO, METODO_PAGO, CAST(TOTAL AS DECIMAL(18, 2)) AS TOTAL FROM entregas (nolock) WHERE Cliente = 23 AND NOT (FORMA_PAGO = 'PPD' AND MONEDA LIKE N'%un precio%') AND FECHA >= FORMAT(GETDATE(), 'yyyyMMddHHmmss') - (SELECT TOP 1 CiPer_Orde FROM ESQPER)
-UNION ALL
+SELECT ID_NOTA, CONVERT(varchar(10), CAST(LEFT(FECHA, 8) AS date), 23) + ' ' + SUBSTRING(FECHA, 9, 2) + ':' + SUBSTRING(FECHA, 11, 2) + ':' + SUBSTRING(FECHA, 13, 2) AS FECHA, MONEDA, FORMA_PAGO, METODO_PAGO, CAST(TOTAL AS DECIMAL(18, 2)) AS TOTAL FROM entregas (nolock) WHERE Cliente = 23 AND NOT (FORMA_PAGO = 'PPD' AND MONEDA LIKE N'%un precio%') AND FECHA >= CAST(FORMAT(GETDATE(), 'yyyyMMddHHmmss') AS bigint) - (SELECT TOP 1 CiPer_Orde FROM ESQPER)
+UNION
 (SELECT ID_NOTA, CONVERT(varchar(10), CAST(LEFT(FECHA, 8) AS date), 23) + ' ' + SUBSTRING(FECHA, 9, 2) + ':' + SUBSTRING(FECHA, 11, 2) + ':' + SUBSTRING(FECHA, 13, 2) AS FECHA, MONEDA, FORMA_PAGO, METODO_PAGO, CAST(TOTAL AS DECIMAL(18, 2)) AS TOTAL FROM entregas (nolock) WHERE Cliente = 23 AND NOT (FORMA_PAGO = 'PPD' AND MONEDA LIKE N'%un precio%'))
 ;");
                 return Ok(new { plantas });
