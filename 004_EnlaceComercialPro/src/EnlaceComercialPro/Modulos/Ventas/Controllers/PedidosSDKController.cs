@@ -296,6 +296,14 @@ public partial class PedidosSDKController : ControllerBase
             ctx["OBS"] = obs;
             ctx["OBSERVACIONES"] = obs;
 
+            tmpl = EnlaceSuite.Shared.TemplateHistorialPatcher.AplicarCoalescing(tmpl, msg => _logger.LogWarning(msg));
+
+            tmpl = System.Text.RegularExpressions.Regex.Replace(
+                tmpl,
+                @"\{\{\s*end\s+FINAL\s*;\s*~\}\}",
+                "{{ 'final' }}",
+                System.Text.RegularExpressions.RegexOptions.IgnoreCase);
+
             string html;
             try
             {
@@ -313,14 +321,6 @@ public partial class PedidosSDKController : ControllerBase
                 _logger.LogError(ex, "PedidosSDK.Pdf id={Id} render fallo", id);
                 return StatusCode(500, new { ok = false, error = "render_failed" });
             }
-
-            html = EnlaceSuite.Shared.TemplateHistorialPatcher.AplicarCoalescing(html, msg => _logger.LogWarning(msg));
-
-            html = System.Text.RegularExpressions.Regex.Replace(
-                html,
-                @"\{\{\s*end\s+FINAL\s*;\s*~\}\}",
-                "{{ 'final' }}",
-                System.Text.RegularExpressions.RegexOptions.IgnoreCase);
 
             var sanitizer = new HtmlSanitizer();
             html = sanitizer.Sanitize(html);
