@@ -60,13 +60,13 @@ merge ERPEnlace_OC_Buzon_Config as t
 using (select @Activo Activo, @Host Host, @Puerto Puerto, @Ssl Ssl, @Usuario Usuario, @pwd Pwd, @Carpeta Carpeta, @SoloClientesConocidos Solo, @EnviarAcuse Acuse, @u UsuarioMod) as s
 on t.Id=1
 when matched then update set Activo=s.Activo, Host=s.Host, Puerto=s.Puerto, Ssl=s.Ssl, Usuario=s.Usuario,
- Password=s.Pwd, Carpeta=s.Carpeta, SoloClientesConocidos=s.Solo, EnviarAcuse=s.Acuse,
+ Password=coalesce(s.Pwd, t.Password), Carpeta=s.Carpeta, SoloClientesConocidos=s.Solo, EnviarAcuse=s.Acuse,
  FechaModificacion=getdate(), UsuarioModificacion=s.UsuarioMod
 when not matched then insert (Id, Activo, Host, Puerto, Ssl, Usuario, Password, Carpeta, SoloClientesConocidos, EnviarAcuse, UsuarioModificacion, FechaModificacion)
  values (1, s.Activo, s.Host, s.Puerto, s.Ssl, s.Usuario, s.Pwd, s.Carpeta, s.Solo, s.Acuse, s.UsuarioMod, getdate());
 """;
-        // A null or empty password becomes null, and the update sets Password unconditionally, so
-        // it replaces whatever was stored.
+        // A null or empty password becomes null, and the update then keeps whatever Password was
+        // stored.
         string? pwd = string.IsNullOrEmpty(q.Password) ? null : clave_sql.AplicarALN(q.Password, clave_sql.Llave);
         await c.ExecuteAsync(SQL, new
         {
