@@ -64,10 +64,12 @@ namespace EnlaceComercialPro.Modulos.Ventas.Datos
                       AND CONVERT(bigint, NULLIF(REVERSE(LEFT(REVERSE(d.AmountBase),
                             PATINDEX('%[^0-9]%', REVERSE(d.AmountBase)+'.')-1)),'')) = @base
                       {(hayLiga
-                        ? @"AND (CASE WHEN REPLACE(REPLACE(REPLACE(d.OrderNumber,',',''),'$',''),' ','') LIKE 'PO-%'
+                        ? @"AND EXISTS (SELECT 1 FROM Enlace.dbo.Context_ExtraBD_OCLigarFactura lf
+                                  WHERE TRY_CONVERT(bigint, lf.DocBase) = @base
+                              AND (CASE WHEN REPLACE(REPLACE(REPLACE(d.OrderNumber,',',''),'$',''),' ','') LIKE 'PO-%'
                                  THEN SUBSTRING(REPLACE(REPLACE(REPLACE(d.OrderNumber,',',''),'$',''),' ',''),4,200)
                                  ELSE REPLACE(REPLACE(REPLACE(d.OrderNumber,',',''),'$',''),' ','') END
-                              = (CASE WHEN lf.OrderNumber LIKE 'PO-%' THEN SUBSTRING(lf.OrderNumber,4,200) ELSE lf.OrderNumber END))"
+                              = (CASE WHEN lf.OrderNumber LIKE 'PO-%' THEN SUBSTRING(lf.OrderNumber,4,200) ELSE lf.OrderNumber END)))"
                         : "")}
                       AND ABS(libvta.fn_enlace_ImporteInteligente(d.Amount,0,3) - @sub) <= 0.05
                     ORDER BY d.DocumentID",
