@@ -46,7 +46,8 @@ namespace EnlaceComercialPro.Modulos.Ventas.Datos
                     AND ISNULL(e.DeletedOn,'1900-01-01') = '1900-01-01' AND e.CancelledOn IS NULL
                     AND RIGHT(RTRIM(f.UUID),12) IN
                         (SELECT RIGHT(RTRIM(c.UUID),12) FROM Enlace.dbo.DocEncFiscal c
-                          WHERE c.DocumentID = @beid AND RTRIM(ISNULL(c.UUID,''))<>'')
+                          WHERE c.DocumentID IN (SELECT d.DocumentID FROM Enlace.dbo.DocEnc d WHERE d.BussinessEntityID = @beid)
+                            AND RTRIM(ISNULL(c.UUID,''))<>'')
                   ORDER BY e.DocDate DESC, e.DocumentID DESC",
                 new { beid });
 
@@ -102,7 +103,7 @@ SELECT ArticleID,
             => c.QueryAsync<(long, decimal)>(@"
 SELECT ArticleID, CAST(REPLACE(Price,',','') AS decimal(18,4)) AS Price
   FROM Enlace.dbo.ItemPrice
- WHERE BussinessEntityID = @beid AND Price > 0
+ WHERE BussinessEntityID = @beid AND TRY_CAST(REPLACE(Price,',','') AS decimal(38,10)) > 0
    AND PriceIndex = 1 AND ListPrice IN ('', 'Cliente')
    AND ArticleID IN @ids",
             new { beid, ids });
