@@ -238,10 +238,10 @@ ORDER BY a.IdCotizacion DESC", new { id });
         public static async Task<List<dynamic>> PartidasAsync(IDbConnection db, long id)
             => (await db.QueryAsync<dynamic>(@"
 SELECT a.IdPartida, a.IdCotizacion,
-    ISNULL((SELECT TOP 1 p.NombreRazonSocial FROM "+T.Clientes+@" p WHERE p.Id = @id),'') AS NombreRazonSocial,
-    ISNULL((SELECT TOP 1 p.RazonSocial       FROM "+T.Clientes+@" p WHERE p.Id = @id),'') AS RazonSocial,
-    ISNULL((SELECT TOP 1 p.NombreComercial   FROM "+T.Clientes+@" p WHERE p.Id = @id),'') AS NombreComercial,
-    ISNULL((SELECT TOP 1 p.RFC               FROM "+T.Clientes+@" p WHERE p.Id = @id),'') AS RFC,
+    ISNULL((SELECT TOP 1 p.NombreRazonSocial FROM "+T.Clientes+@" p WHERE p.Id = a.ClienteID),'') AS NombreRazonSocial,
+    ISNULL((SELECT TOP 1 p.RazonSocial       FROM "+T.Clientes+@" p WHERE p.Id = a.ClienteID),'') AS RazonSocial,
+    ISNULL((SELECT TOP 1 p.NombreComercial   FROM "+T.Clientes+@" p WHERE p.Id = a.ClienteID),'') AS NombreComercial,
+    ISNULL((SELECT TOP 1 p.RFC               FROM "+T.Clientes+@" p WHERE p.Id = a.ClienteID),'') AS RFC,
     d.Serie + '-' + d.Folio AS SerieFolio, d.NoClave, d.NumPosicion, ISNULL(a.EsEmpleado,0) AS EsEmpleado,
     d.Descripcion, ISNULL(d.Descuento,0) AS Descuento, ISNULL(d.Unidad,'Unidad') AS Unidad, ISNULL(d.Cantidad,0) AS Cantidad,
     (CAST(ISNULL(d.Precio,0) AS DECIMAL(23,6))
@@ -277,7 +277,7 @@ SELECT a.IdPartida, a.IdCotizacion,
     ISNULL(IIF(a.ProductoId>0 AND d.Unidad IN (SELECT IdProducto FROM "+T.ProductosServicios+@"),ISNULL((SELECT TOP 1 e.Nombre COLLATE SQL_Latin1_General_CP1_CI_AS+' ' FROM "+T.StpAlmacenPt+@" e WITH (NOLOCK) WHERE e.IdAlmacenPT=a.Unidad),'')+(d.NoClave COLLATE SQL_Latin1_General_CP1_CI_AS),'') AS poNumber,
     ISNULL(a.ProductoId,0) AS ProductoId, ISNULL(d.Money,0) AS Money, ISNULL(a.TipoPartida,0) AS TipoPartida,
     ISNULL((SELECT TOP 1 prod.Opcion FROM "+T.Productos+@" prod WHERE prod.IdProducto=(SELECT TOP 1 x.ProductoId FROM "+T.CotizacionesDetalle+@" x WHERE x.IdCotizacion=a.IdCotizacion AND x.IdPartida=a.IdPartida)),0) AS Opcion,
-    ISNULL((SELECT TOP 1 e.Existencias2 FROM "+T.StpAlmacenPt+@" e WITH (NOLOCK) WHERE CAST(a.Unidad AS VARCHAR)=SUBSTRING(d.NoClave,1,CHARINDEX('-',d.NoClave)-1)),0) AS Existencias2,
+    ISNULL((SELECT TOP 1 e.Existencias2 FROM "+T.StpAlmacenPt+@" e WITH (NOLOCK) WHERE CAST(a.Unidad AS VARCHAR)=SUBSTRING(d.NoClave,1,NULLIF(CHARINDEX('-',d.NoClave),0)-1)),0) AS Existencias2,
     /* Columnas de stock para QueryWithStock<T> (KS_BASE/KS_DISPONIBLE/KS_IDPRODUCTO) */
     ISNULL(soh.baseOnHand, 0)                          AS KS_BASE,
     ISNULL(soh.baseOnHand, 0) - ISNULL(soc2.totalC, 0) AS KS_DISPONIBLE,
@@ -357,7 +357,7 @@ GROUP BY a.IdPartida,a.IdCotizacion,d.Serie,d.NoClave,d.NumPosicion,a.EsEmpleado
          d.ObjetoImpuesto,d.PU,d.PUmod,d.PUImporteBruto,d.PUIVA,d.PUIEPS,d.PURetencion,d.PUImporteNeto,
          d.Clave,d.Folio,d.PrecioOriginal,d.MoneyOriginal,d.PUOriginal,d.PUingresado,
          d.Money,m.Simbolo,d.IVA,d.IEPS,d.Retencion,
-         a.ProductoId,a.TipoPartida,a.Unidad,
+         a.ProductoId,a.TipoPartida,a.Unidad,a.ClienteID,
          soh.baseOnHand,soc2.totalC,d.ProductoId,
          sc.NoClave,sc.Disponible12,sc.P1V,sc.P2V,sc.P3V,sc.P4V,sc.P5V,sc.P6V,sc.P7V,sc.P8V,sc.P9V,sc.P10V
 ORDER BY d.NumPosicion ASC;", new { id })).ToList();
