@@ -724,7 +724,7 @@ public partial class ProductosSDKController : ControllerBase
         // followed by exactly three digits is the decimal point ("1,5" reads as 1.5), and anything
         // unparseable becomes 0.
         var s = v.ToString() ?? "";
-        if (!s.Contains('.') && s.Count(c => c == ',') == 1 && !System.Text.RegularExpressions.Regex.IsMatch(s, @",\d{3}$"))
+        if (EnlaceComercialPro.Modulos.Inventarios.Servicios.ImportExcelCeldas.ComaEsDecimal(s))
             s = s.Replace(',', '.');
         return decimal.TryParse(s,
             System.Globalization.NumberStyles.Any,

@@ -243,6 +243,10 @@ namespace EnlaceComercialPro.Modulos.Inventarios.Servicios
             return v.ToString()?.Trim() ?? "";
         }
 
+        /// <summary>A single comma with no dot that is not followed by exactly three digits is the decimal separator ("1,5").</summary>
+        public static bool ComaEsDecimal(string s)
+            => !s.Contains('.') && s.Count(c => c == ',') == 1 && !Regex.IsMatch(s, @",\d{3}$");
+
         /// <summary>Lee un decimal de la celda, soportando coma/punto decimal y separador de miles.</summary>
         public static decimal GetDec(IDictionary<string, object?> d, string k, List<string> errs)
         {
@@ -269,7 +273,7 @@ namespace EnlaceComercialPro.Modulos.Inventarios.Servicios
             // not followed by exactly three digits is the decimal separator, so "1,5" becomes "1.5";
             // any other comma is a thousands separator and is removed, so "$1,234.50" becomes "1234.50".
             var s = v.ToString()?.Trim().Replace("$", "") ?? "";
-            if (!s.Contains('.') && s.Count(c => c == ',') == 1 && !Regex.IsMatch(s, @",\d{3}$"))
+            if (ComaEsDecimal(s))
                 s = s.Replace(',', '.');
             else
                 s = s.Replace(",", "");
