@@ -42,16 +42,16 @@ public static class MovilVendedorDatos
             new { id = idUsuario, e = empresa });
 
     /// <summary>
-    /// Reads idem_pedido from the device row and returns it as a number.
+    /// Reads idem_confirmada from the device row holding the key and returns it as a number.
     /// </summary>
     public static async Task<int?> IdemPedidoAsync(IDbConnection central, int dispositivoId, string clave)
     {
-        // The untyped Dapper row is null only when no device row has this id.
+        // The untyped Dapper row is null when no device row has this id and this key.
         dynamic actual = await central.QueryFirstOrDefaultAsync(
-            "SELECT idem_pedido FROM movil_dispositivos WHERE id = @d",
+            "SELECT idem_confirmada FROM movil_dispositivos WHERE id = @d AND idem_pedido = @c",
             new { d = dispositivoId, c = clave });
 
-        // An unknown device id returns null rather than a number.
+        // An unknown device id or key returns null rather than a number.
         if (actual == null)
         {
             return null;
@@ -59,7 +59,7 @@ public static class MovilVendedorDatos
 
         // Convert.ToInt32 receives the column as object, and a NULL column converts to 0 rather
         // than null.
-        return Convert.ToInt32((object)actual.idem_pedido);
+        return Convert.ToInt32((object)actual.idem_confirmada);
     }
 
     /// <summary>
@@ -81,7 +81,7 @@ public static class MovilVendedorDatos
                       WHEN idem_pedido      IS NULL OR idem_pedido      = ''  THEN NULL
                       WHEN idem_confirmada  IS NULL OR idem_confirmada  = ''
                            OR ('3'+LEFT(idem_confirmada, 11)) < @e
-                           THEN idem_confirmada
+                           THEN NULL
                       ELSE idem_confirmada
                   END
               WHERE id = @d",
