@@ -24,7 +24,7 @@ namespace EnlaceComercialPro.Modulos.Ventas.Datos
             var f = string.IsNullOrEmpty(folio) ? "" : "AND (CAST(P.PedidoID AS varchar) = @folio OR NUMERO_FOLIO = @folio)";
             // Zero, negative or missing client ids add no filter; @cli is still always bound, as 0
             // when absent.
-            var f2 = clienteId.HasValue && clienteId.Value > 0 ? "AND BusinessEntityID = @cli" : "";
+            var f2 = clienteId.HasValue && clienteId.Value > 0 ? "AND P.BusinessEntityID = @cli" : "";
             // The search text matches by substring in client notes, customer name or any line's
             // product code or description, and exactly against the order id.
             var fq = string.IsNullOrEmpty(search) ? "" : @"AND (
