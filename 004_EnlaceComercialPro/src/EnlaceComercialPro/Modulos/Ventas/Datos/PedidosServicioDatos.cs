@@ -103,7 +103,7 @@ namespace EnlaceComercialPro.Modulos.Ventas.Datos
                 // The single row exposes a Precio member, or is null when the customer never got
                 // the product.
                 precio = await g.ReadFirstOrDefaultAsync();
-                var hist = (await g.ReadAsync()).ToList();
+                var hist = g.IsConsumed ? new List<dynamic>() : (await g.ReadAsync()).ToList();
                 return (precio, hist);
             }
         }
@@ -117,7 +117,7 @@ namespace EnlaceComercialPro.Modulos.Ventas.Datos
             => db.QueryAsync(@"
                     WITH TodasLasCompras AS 
                         (SELECT dv.Numero_Partida, p.[Código], p.[Descripción], dv.Cantidad as cantidad, dvp.Precio as precio 
-                        FROM NETSAT_Pedidos_Partidas dv JOIN viJiiM_Productos p ON p.ID = dv.ProductoID JOIN[NETSAT_Pedidos] dvp ON p.ID = dvp.PedidoID
+                        FROM NETSAT_Pedidos_Partidas dv JOIN viJiiM_Productos p ON p.ID = dv.ProductoID JOIN[NETSAT_Pedidos] dvp ON dv.PedidoID = dvp.PedidoID
                             WHERE dvp.[BusinessEntityID] = @clienteId AND dvp.[Estatus] = 'cotizado' 
                             and dvp.FechaPedido>= DATEADD(YEAR, -1, GETDATE())
                         UNION ALL 
@@ -128,7 +128,7 @@ namespace EnlaceComercialPro.Modulos.Ventas.Datos
                                 (SELECT tc.Numero_Partida, Código, Descripción, SUM(cantidad) AS TotalCant 
                                     FROM TodasLasCompras tc
                                     GROUP BY Código, Descripción,tc.Numero_Partida) 
-                                            SELECT Número_Partida AS Numero_Partida, 
+                                            SELECT Numero_Partida AS Numero_Partida, 
                                             Código AS Código, 
                                             Descripción AS Descripción, 
                                             TotalCant AS Cantidad 
