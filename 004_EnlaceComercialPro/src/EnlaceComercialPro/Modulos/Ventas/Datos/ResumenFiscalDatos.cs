@@ -24,10 +24,10 @@ public static class ResumenFiscalDatos
             "SELECT COLUMN_NAME FROM INFORMATION_SCHEMA.COLUMNS WHERE " +
             "TABLE_SCHEMA='dbo' AND TABLE_NAME='Clientes' AND " +
             "COLUMN_NAME IN('RowVersion','HVersion')")).Any();
-        // If either version column exists, the select adds c.HVersion and c.RowVersion. Otherwise
-        // HVersion is a literal NULL and no RowVersion column is selected.
-        var hCol = hasRowVersion ? "c.HVersion" : "NULL";
-        var rvCol = hasRowVersion ? ",c.RowVersion" : "";
+        // Each version column is selected only if it exists. A missing HVersion becomes a literal
+        // NULL, and a missing RowVersion is left out of the select.
+        var hCol = hasRowVersion && cols.Contains("HVersion") ? "c.HVersion" : "NULL";
+        var rvCol = hasRowVersion && cols.Contains("RowVersion") ? ",c.RowVersion" : "";
         var sql = "SELECT x.* FROM (SELECT ISNULL(c.RFC,'') AS RFC,ISNULL(c.RazonSocial,'') AS RazonSocial," +
                   "ISNULL(c.CodigoPostal,'') AS CodigoPostal,ISNULL(c.Colonia,'') AS Colonia," +
                   "ISNULL(c.Ciudad,'') AS Ciudad,ISNULL(c.Pais,'') AS Pais,ISNULL(c.Email,'') AS Email," +
