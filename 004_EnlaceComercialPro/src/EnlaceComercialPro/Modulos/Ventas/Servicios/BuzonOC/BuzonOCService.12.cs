@@ -59,7 +59,7 @@ public partial class BuzonOCService : IBuzonOCService
         if (string.IsNullOrWhiteSpace(observaciones)) observaciones = null;
 
         // The user name is cut to 50 characters before it is stored.
-        await AR_CrearPedidoDesdeOCAsync(
+        var pedidoId = await AR_CrearPedidoDesdeOCAsync(
             conn, tx, clienteId, observaciones,
             Truncar(usuario, 50), idEntrante);
 
@@ -72,6 +72,6 @@ public partial class BuzonOCService : IBuzonOCService
 
         _log.LogInformation("BuzonOC orden creada: entrante={Id} rfc={Rfc} clienteId={Cid} user={U}",
             idEntrante, rfc, clienteId, usuario);
-        return (true, clienteId, null);
+        return (true, pedidoId, null);
     }
 }

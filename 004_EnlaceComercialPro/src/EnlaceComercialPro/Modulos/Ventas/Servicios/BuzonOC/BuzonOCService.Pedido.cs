@@ -53,6 +53,6 @@ namespace EnlaceComercialPro.Modulos.Ventas.Servicios.BuzonOC
             BuzonOCDatos.ClienteNoPropioPorRfcAsync(c, tx, rfc);
 
         private static Task<int> AR_CrearPedidoDesdeOCAsync(SqlConnection c, SqlTransaction tx, int? clienteId, string? observaciones, string? usuario, int idEntrante) =>
-            c.ExecuteAsync(SqlEBOPedido.CrearPedido, new { clienteId, obs = observaciones, u = usuario, id = idEntrante }, tx);
+            c.ExecuteScalarAsync<int>(SqlEBOPedido.CrearPedido, new { clienteId, obs = observaciones, u = usuario, id = idEntrante }, tx);
     }
 }
