@@ -358,7 +358,7 @@ namespace EnlaceComercialPro.Modulos.Ventas.Servicios.BuzonOC
                         }
                     }
                 }
-                catch (JsonException)
+                catch (Exception ex) when (ex is JsonException || ex is InvalidOperationException)
                 {
                 }
 
