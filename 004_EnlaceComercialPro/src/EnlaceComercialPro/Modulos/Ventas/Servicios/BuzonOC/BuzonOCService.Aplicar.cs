@@ -44,8 +44,14 @@ namespace EnlaceComercialPro.Modulos.Ventas.Servicios.BuzonOC
             int lockRc = await AdquirirBloqueoAsync(conn, recursoLock);
             if (lockRc < 0) return (false, "Sistema ocupado: otra aplicación de Buzón está en curso. Reintente en unos segundos.", false, null);
 
+            // Candado por documento, tomado siempre después del candado del lote.
+            string recursoLockDoc = "BUZON_APPLY_DOC_LOCK_" + documentId.ToString();
+            int lockDocRc = -1;
             try
             {
+                lockDocRc = await AdquirirBloqueoAsync(conn, recursoLockDoc);
+                if (lockDocRc < 0) return (false, "Sistema ocupado: otra aplicación de Buzón está en curso. Reintente en unos segundos.", false, null);
+
                 // Refreshes the batch balances while the lock is held, so the state and balances
                 // read below are not changed by another apply for the same batch.
                 await ActualizarSaldosAsync(conn, idEntrante);
@@ -150,6 +156,10 @@ namespace EnlaceComercialPro.Modulos.Ventas.Servicios.BuzonOC
             {
                 // Errors on release are ignored so that they never hide the result or the original
                 // exception.
+                if (lockDocRc >= 0)
+                {
+                    try { await LiberarBloqueoAsync(conn, recursoLockDoc); } catch { }
+                }
                 try { await LiberarBloqueoAsync(conn, recursoLock); } catch { }
             }
         }
