@@ -184,7 +184,7 @@ namespace EnlaceComercialPro.Modulos.Ventas.Servicios.BuzonOC
                 {
                     await c.ExecuteAsync(
                         "UPDATE dbo.BuzonEntrante SET AsignadoA = @tmH WHERE BuzonEntranteID = @id AND AsignadoA IS NULL",
-                        new { id });
+                        new { id, tmH = usuario });
                 }
                 catch (Exception exA)
                 {
