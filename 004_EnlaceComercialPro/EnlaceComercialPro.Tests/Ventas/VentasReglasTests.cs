@@ -144,3 +144,10 @@ public class OrdenCompraIaTests
         Assert.Null(OrdenCompraPdfParser.DesdeJsonIa("sin json"));
     }
 }
+
+public class ReglasListaPreciosTests
+{
+    [Fact]
+    public void UnRolAdminEnMinusculasVeElPanelAdmin()
+        => Assert.Equal(ReglasListaPrecios.VistaAdmin, ReglasListaPrecios.Vista("ventasadmin"));
+}

@@ -37,7 +37,7 @@ public static class ReglasListaPrecios
 
     // Vista a renderizar según el rol (panel admin vs cliente).
     public static string Vista(string rol) =>
-        rol is "ADMIN" or "LISTAPRECIOSADMIN" or "VENTASADMIN" ? VistaAdmin : VistaCliente;
+        EsRolAdmin(rol) ? VistaAdmin : VistaCliente;
 
     // Valida/normaliza la acción AVISAR/CAMBIOS; null ⇒ 400 "Acción no válida.".
     public static string? Accion(string? pedida)
