@@ -45,6 +45,10 @@ public class ResumenFiscalTests
     }
 
     [Fact]
+    public void SinRegimenUnRfcDeDoceCaracteresSeMuestraComoPersonaMoral()
+        => Assert.Equal("601", ResumenFiscalCliente.DesdeCliente(ClienteFiscalLeido.DesdeFila(Fila(("RegimenFiscal", null)))).Regimen);
+
+    [Fact]
     public async Task UnClienteNoVeElResumenYUnIdInvalidoEs400()
     {
         ResumenFiscalController Controlador(string rol) => new(new ResumenFiscalServicio(null!), NullLogger<ResumenFiscalController>.Instance)

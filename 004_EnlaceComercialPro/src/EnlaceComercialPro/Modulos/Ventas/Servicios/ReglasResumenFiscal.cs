@@ -56,9 +56,10 @@ public static class ReglasResumenFiscal
         if (!string.IsNullOrEmpty(codigo)) return (codigo, regimenReal!.Trim());
         // These fallbacks run only when no code was parsed, in this order, and compare the RFC
         // exactly as given, without trimming.
-        if (rfc == "XAXX" || rfc == "XEXX") return ("616", "Sin obligaciones fiscales");
-        if ((rfc ?? "").Length == 30) return ("605", "Sueldos (persona física)");
-        if ((rfc ?? "").Length == 29) return ("601", "General de ley persona moral");
+        if (rfc?.StartsWith("XAXX", StringComparison.Ordinal) == true
+            || rfc?.StartsWith("XEXX", StringComparison.Ordinal) == true) return ("616", "Sin obligaciones fiscales");
+        if ((rfc ?? "").Length == 13) return ("605", "Sueldos (persona física)");
+        if ((rfc ?? "").Length == 12) return ("601", "General de ley persona moral");
         return ("Sin especificar", "");
     }
 
@@ -85,7 +86,7 @@ public static class ReglasResumenFiscal
         if (string.IsNullOrEmpty(c.UsoCfdi))
             avisos.Add(new AvisoFiscal("aviso",
                 "Uso CFDI P01 (por definir) — CFDI 4.0 lo rechaza"));
-        else if (codigoRegimen == "616" && !c.UsoCfdi.Equals("G03", StringComparison.OrdinalIgnoreCase))
+        else if (codigoRegimen == "626" && !c.UsoCfdi.Equals("G03", StringComparison.OrdinalIgnoreCase))
             avisos.Add(new AvisoFiscal("aviso",
                 $"Régimen 626 (RESICO) con uso {c.UsoCfdi} — solo admite G03"));
 
