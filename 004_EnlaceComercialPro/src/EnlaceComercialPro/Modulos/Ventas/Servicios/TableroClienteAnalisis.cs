@@ -24,12 +24,12 @@ public static class TableroClienteAnalisis
         if (verCompras && m.VentasMesAnteriorAnio > 0)
         {
             // This is the percentage change against the same month of the prior year; sales of 97
-            // against 100 give -3, which falls under the threshold of 3.
+            // against 100 give -3, which reaches the drop threshold of -3.
             var cambio = (m.VentasMes - m.VentasMesAnteriorAnio) * 100 / m.VentasMesAnteriorAnio;
             var periodoCambio = m.EsComparativoMTD ? __f.__s(4941) : "";
-            // Changes from 3 to 10 inclusive add no card. A drop is printed as an absolute value,
-            // so -5 shows as 5.
-            if (cambio < 3)
+            // Changes above -3 up to 10 inclusive add no card. A drop is printed as an absolute
+            // value, so -5 shows as 5.
+            if (cambio <= -3)
                 lista.Add(new Recomendacion(__f.__s(3978), __f.__s(11650), __f.__s(11651), $"{__f.__s(11652)}{Math.Abs(cambio):0.#}{__f.__s(11653)}{periodoCambio}{__f.__s(8915)}"));
             else if (cambio > 10)
                 lista.Add(new Recomendacion(__f.__s(3979), __f.__s(3453), __f.__s(11654), $"{__f.__s(11652)}{cambio:0.#}{__f.__s(11655)}{periodoCambio}{__f.__s(8915)}"));
