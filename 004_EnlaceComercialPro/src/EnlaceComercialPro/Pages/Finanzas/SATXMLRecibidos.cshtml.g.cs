@@ -500,7 +500,7 @@ using System.Text.Json.Serialization;
 
             const resumenConceptos = productos.map(p => `• ${escHtml(p.descripcion)} (x${escHtml(p.cantidad)})`).join('<br>');
             Swal.fire('¡Éxito!', `La compra se registró correctamente.<br>Documento ID: ${escHtml(data.documentId)}<br><br><small>${resumenConceptos}</small>`, 'success');
-            cargarDatos(false, true);
+            cargarDatos(false, false);
 
         } catch (e) {
             Swal.fire('Error', e.message, 'error');
