@@ -97,4 +97,13 @@ public class PlataformaServiciosTests
         Assert.True(ReglasBridgePoolAdmin.EsIdentValido("ventas.2024"));
         Assert.False(ReglasBridgePoolAdmin.EsIdentValido(".."));
     }
+
+    [Fact]
+    public void Un_catalogo_guardado_en_base64_con_marca_UTF8_se_lee()
+    {
+        var xml = "<catalogo><item/></catalogo>";
+        var datos = System.Text.Encoding.UTF8.GetPreamble().Concat(System.Text.Encoding.UTF8.GetBytes(xml)).ToArray();
+
+        Assert.Equal(xml, AddContenido.AXml(Convert.ToBase64String(datos)));
+    }
 }

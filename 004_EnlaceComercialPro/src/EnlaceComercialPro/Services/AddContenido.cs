@@ -40,11 +40,11 @@ public static class AddContenido
                 decoded = msOut.ToArray();
             }
             var decodedStr = System.Text.Encoding.UTF8.GetString(decoded);
-            // If UTF-8 decoding yields U+FEFF anywhere, the bytes are read again as UTF-16
-            // little-endian.
-            if (decodedStr.IndexOf('\ufeff') >= 0)
+            // If the bytes start with the UTF-16 little-endian byte-order mark (0xFF 0xFE), they are
+            // read again as UTF-16 little-endian; a leading U+FEFF is then removed.
+            if (decoded.Length >= 2 && decoded[0] == 0xFF && decoded[1] == 0xFE)
                 decodedStr = System.Text.Encoding.Unicode.GetString(decoded);
-            decodedStr = decodedStr.TrimStart('!');
+            decodedStr = decodedStr.TrimStart('\ufeff').TrimStart('!');
             // TrimStart here only serves the check, so the returned string keeps any leading
             // whitespace.
             return decodedStr.TrimStart().StartsWith("<") ? decodedStr : null;
