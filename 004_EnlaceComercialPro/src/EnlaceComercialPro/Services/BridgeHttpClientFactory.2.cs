@@ -64,8 +64,8 @@ public class BridgeHttpClientFactory
         string? tenantId = ctx != null ? ctx.GetTenantId() : null;
         try
         {
-            // Resolve throws InvalidOperationException only when the registry is empty. Any other
-            // exception propagates to the caller.
+            // Resolve throws InvalidOperationException when the registry is empty or the tenant is
+            // not registered. Any other exception propagates to the caller.
             return _registry.Resolve(tenantId);
         }
         catch (InvalidOperationException ex)

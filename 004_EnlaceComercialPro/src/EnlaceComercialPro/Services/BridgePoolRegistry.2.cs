@@ -30,7 +30,7 @@ namespace EnlaceComercialPro.Services;
 /// <para>
 /// Registry kept in-memory; configuracion en <c>appsettings.Persistent.json:BridgePool[]</c>.
 /// Default safe port: 5001. El Bridge responde en <c>EmpresaId</c>
-/// solicitado; si no esta en el registry, fallback al endpoint default.
+/// solicitado; si no esta en el registry, la resolucion falla (sin fallback al default).
 /// </para>
 /// </summary>
 public class BridgePoolRegistry
@@ -309,8 +309,8 @@ public class BridgePoolRegistry
     }
 
     /// <summary>
-    /// Resolver endpoint por EmpresaId. Si no esta registrado, devuelve el endpoint default
-    /// (o el primero registrado como fallback).
+    /// Resolver endpoint por EmpresaId. Si no esta registrado, lanza <see cref="InvalidOperationException"/>;
+    /// solo un EmpresaId vacio usa el endpoint default.
     /// </summary>
     public BridgeEndpoint Resolve(string? empresaId)
     {
@@ -321,10 +321,10 @@ public class BridgePoolRegistry
         if (_endpoints.TryGetValue(empresaId, out var endpoint))
             return endpoint;
 
-        _logger.LogWarning("[BridgePool] empresaId '{EmpresaId}' no encontrada, usando default EMPRESADEMO", empresaId);
-        // An unregistered id also goes to the default endpoint rather than failing, so the caller
-        // always gets some endpoint while the registry is non-empty.
-        return GetDefault();
+        _logger.LogWarning("[BridgePool] empresaId '{EmpresaId}' no encontrada en el registry", empresaId);
+        // An unregistered id fails rather than going to the default endpoint, so a request is
+        // never served from another company's database.
+        throw new InvalidOperationException("[BridgePool] EmpresaId no registrada en el registry.");
     }
 
     /// <summary>
@@ -347,8 +347,8 @@ public class BridgePoolRegistry
         // enumeration order, not the order in config.
         if (first != null) return first;
 
-        // This is the only throw path in resolution. BridgeHttpClientFactory catches it and hands
-        // out the 503 client.
+        // Together with the unregistered-id throw in Resolve, this is a throw path in resolution.
+        // BridgeHttpClientFactory catches it and hands out the 503 client.
         throw new InvalidOperationException("[BridgePool] Registry vacio y sin default configurable. Revisar appsettings.Persistent.json:BridgePool[] o fallback hardcoded.");
     }
 
