@@ -39,6 +39,15 @@ public class SistemaEmpresaTests
     }
 
     [Fact]
+    public void El_pool_no_resuelve_una_empresa_que_no_tiene_registrada()
+    {
+        var pool = PoolCon("Ventas", "Compras");
+
+        Assert.Null(pool.Resolve("Otra"));
+        Assert.Equal("Compras", pool.Resolve("Compras")!.EmpresaId);
+    }
+
+    [Fact]
     public void Elegir_empresa_del_pool_pone_la_cookie_solo_si_es_la_del_usuario()
     {
         using var scope = Programa.CreateScope();

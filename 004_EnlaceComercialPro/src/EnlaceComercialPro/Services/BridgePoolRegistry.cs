@@ -175,9 +175,8 @@ namespace EnlaceComercialPro.Services
                 // existing default is kept.
                 if (count == 0) return false;
 
-                // When no entry set IsDefault, this sets the default to null, and GetDefault then
-                // uses its fallbacks.
-                _defaultEmpresaId = defaultMarked;
+                // When no entry set IsDefault, the first valid entry becomes the default.
+                _defaultEmpresaId = defaultMarked ?? firstId;
                 _logger.LogInformation(
                     "[BridgePool] {Count} empresas cargadas. Default={Default}. IDs: [{Ids}]",
                     count, _defaultEmpresaId ?? "(none)",
@@ -288,9 +287,8 @@ namespace EnlaceComercialPro.Services
         }
 
         /// <summary>
-        /// Blank and unknown ids both fall back to GetDefault. An unknown id therefore gets the
-        /// default company's endpoint, and the call throws InvalidOperationException when the pool
-        /// is empty.
+        /// Blank ids fall back to GetDefault, which throws InvalidOperationException when the pool
+        /// is empty. An unknown id returns null instead of another company's endpoint.
         /// </summary>
         public BridgeEndpoint? Resolve(string? empresaId)
         {
@@ -300,8 +298,8 @@ namespace EnlaceComercialPro.Services
             if (_pool.TryGetValue(empresaId, out var ep))
                 return ep;
 
-            _logger.LogWarning("[BridgePool] EmpresaId '{EmpresaId}' no registrado en pool → usar default", empresaId);
-            return GetDefault();
+            _logger.LogWarning("[BridgePool] EmpresaId '{EmpresaId}' no registrado en pool", empresaId);
+            return null;
         }
 
         /// <summary>
