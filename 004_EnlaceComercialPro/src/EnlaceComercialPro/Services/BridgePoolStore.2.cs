@@ -413,16 +413,33 @@ public class BridgePoolStore
     /// </summary>
     private async Task<IDisposable> AcquireMutexAsync(int timeoutMs)
     {
-        return await Task.Run<IDisposable>(() =>
+        // The mutex belongs to the thread that took it, so one dedicated thread takes it, holds it
+        // until the returned handle is disposed, and then releases it itself.
+        var acquired = new TaskCompletionSource<IDisposable>(TaskCreationOptions.RunContinuationsAsynchronously);
+        var releaseSignal = new ManualResetEventSlim(false);
+        var owner = new Thread(() =>
         {
-            var mtx = new Mutex(initiallyOwned: false, name: MUTEX_NAME);
-            if (!mtx.WaitOne(timeoutMs))
+            try
             {
-                mtx.Dispose();
-                throw new TimeoutException($"No pude adquirir mutex {MUTEX_NAME} tras {timeoutMs}ms");
+                var mtx = new Mutex(initiallyOwned: false, name: MUTEX_NAME);
+                if (!mtx.WaitOne(timeoutMs))
+                {
+                    mtx.Dispose();
+                    throw new TimeoutException($"No pude adquirir mutex {MUTEX_NAME} tras {timeoutMs}ms");
+                }
+                using (new MutexRelease(mtx))
+                {
+                    acquired.SetResult(new ReleaseSignal(releaseSignal));
+                    releaseSignal.Wait();
+                }
             }
-            return new MutexRelease(mtx);
-        });
+            catch (Exception ex)
+            {
+                acquired.TrySetException(ex);
+            }
+        }) { IsBackground = true };
+        owner.Start();
+        return await acquired.Task;
     }
 
     /// <summary>
@@ -438,6 +455,18 @@ public class BridgePoolStore
             try { _m?.ReleaseMutex(); } catch { }
             _m?.Dispose();
             _m = null;
+        }
+    }
+
+    /// <summary>Tells the thread holding the mutex to release it. A second Dispose does nothing.</summary>
+    private sealed class ReleaseSignal : IDisposable
+    {
+        private ManualResetEventSlim? _e;
+        public ReleaseSignal(ManualResetEventSlim e) { _e = e; }
+        public void Dispose()
+        {
+            _e?.Set();
+            _e = null;
         }
     }
 }

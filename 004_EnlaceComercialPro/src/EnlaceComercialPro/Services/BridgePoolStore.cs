@@ -481,9 +481,12 @@ public class BridgePoolStore
     /// </summary>
     private Task<IDisposable> AcquireMutexAsync(int timeoutMs)
     {
-        // The blocking wait runs on a thread-pool thread so the async caller is not blocked while
-        // it waits.
-        return Task.Run<IDisposable>(() =>
+        // The mutex belongs to the thread that took it, and the caller awaits file I/O while it
+        // holds it, so one dedicated thread takes it, keeps it until the returned handle is
+        // disposed, and then releases it itself. The async caller is not blocked while it waits.
+        var acquired = new TaskCompletionSource<IDisposable>(TaskCreationOptions.RunContinuationsAsynchronously);
+        var release = new ManualResetEventSlim(false);
+        new Thread(() =>
         {
             // Every process that opens a mutex with this same name contends for the same lock.
             var mutex = new Mutex(false, "EnlaceComercialPro.BridgePoolStore");
@@ -492,19 +495,43 @@ public class BridgePoolStore
                 // All callers pass 30,000 ms, so a held lock makes them fail after thirty seconds.
                 if (!mutex.WaitOne(timeoutMs))
                 {
-                    // Disposed before throwing because no handle will be returned to own it.
+                    // Disposed before failing because no handle will be returned to own it.
                     mutex.Dispose();
-                    throw new TimeoutException($"BridgePoolStore mutex timeout tras {timeoutMs}ms");
+                    acquired.SetException(new TimeoutException($"BridgePoolStore mutex timeout tras {timeoutMs}ms"));
+                    return;
                 }
             }
             catch (AbandonedMutexException)
             {
                 // El dueño anterior terminó sin liberarlo: el mutex queda adquirido.
             }
+            catch (Exception ex)
+            {
+                mutex.Dispose();
+                acquired.SetException(ex);
+                return;
+            }
             // When AbandonedMutexException was caught, the wait still succeeded, so control
             // reaches here holding the mutex.
-            return new MutexHandle(mutex);
-        });
+            using (new MutexHandle(mutex))
+            {
+                acquired.SetResult(new ReleaseSignal(release));
+                release.Wait();
+            }
+        }) { IsBackground = true }.Start();
+        return acquired.Task;
+    }
+
+    /// <summary>Tells the thread holding the mutex to release it. A second Dispose does nothing.</summary>
+    private sealed class ReleaseSignal : IDisposable
+    {
+        private ManualResetEventSlim? _e;
+        public ReleaseSignal(ManualResetEventSlim e) => _e = e;
+        public void Dispose()
+        {
+            _e?.Set();
+            _e = null;
+        }
     }
 
     /// <summary>
@@ -553,12 +580,12 @@ public class BridgePoolStore
         public MutexHandle(Mutex mutex) => _mutex = mutex;
         public void Dispose()
         {
-            // Release is attempted first; a throw here is swallowed so the handle is still closed
-            // below.
+            // Release is attempted first, on the thread that took the mutex; a throw here is
+            // swallowed so the handle is still closed below.
             try { _mutex?.ReleaseMutex(); }
             catch
             {
-                // Best-effort: el mutex puede no pertenecer al hilo actual.
+                // Best-effort.
             }
             _mutex?.Dispose();
             _mutex = null;
