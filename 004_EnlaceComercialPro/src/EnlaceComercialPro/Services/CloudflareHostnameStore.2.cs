@@ -155,11 +155,13 @@ public class CloudflareHostnameStore
         // se reintenta hasta 3 veces con espera creciente (200/400ms).
         // El backup contiene SIEMPRE el contenido ORIGINAL antes del save.
         var attemptedBackupName = "";
+        var truncated = false;
         Exception lastIoErr = null;
         for (int attempt = 1; attempt <= 3; attempt++)
         {
             try
             {
+                truncated = false;
                 string timestamp = DateTime.UtcNow.ToString("yyyyMMdd_HHmmssfff");
                 string random6 = Guid.NewGuid().ToString("N").Substring(0, 6);
                 // Millisecond timestamp plus six hex characters gives
@@ -204,6 +206,7 @@ public class CloudflareHostnameStore
                     stream.Position = 0;
                     // Truncation is needed because the new JSON can be shorter than the old;
                     // without it, old bytes would remain after the new content.
+                    truncated = true;
                     stream.SetLength(0);
                     stream.Write(bytes, 0, bytes.Length);
                     stream.Flush(flushToDisk: true);
@@ -244,7 +247,9 @@ public class CloudflareHostnameStore
                 _logger.LogWarning("[CFHostStore] Write attempt {Attempt} hit IO: {Msg}. Retrying in {Delay}ms.", attempt, ioEx.Message, waitMs);
                 try { System.Threading.Thread.Sleep(waitMs); } catch {}
                 // Si el backup ya se creo, eliminar para no acumular orphans en el proximo retry.
-                try { if (!string.IsNullOrEmpty(attemptedBackupName) && File.Exists(attemptedBackupName)) File.Delete(attemptedBackupName); } catch {}
+                // Si el archivo ya se trunco, restaurar el original desde el backup; si no se pudo, conservar el backup.
+                if (truncated) { try { File.Copy(attemptedBackupName, path, overwrite: true); truncated = false; } catch {} }
+                try { if (!truncated && !string.IsNullOrEmpty(attemptedBackupName) && File.Exists(attemptedBackupName)) File.Delete(attemptedBackupName); } catch {}
                 continue;
             }
             catch (Exception ex)
