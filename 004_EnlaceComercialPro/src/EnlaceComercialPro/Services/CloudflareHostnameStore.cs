@@ -190,6 +190,7 @@ public class CloudflareHostnameStore
         // success result can report its name.
         string backup = "";
         Exception? lastIo = null;
+        var written = false;
 
         // Only an IOException on attempts 1 and 2 loops back; any other exception, or an
         // IOException on attempt 3, reaches the general catch and returns a failed result.
@@ -200,6 +201,7 @@ public class CloudflareHostnameStore
                 // A millisecond timestamp plus six hex characters of a new GUID keeps backup names
                 // distinct even within one millisecond, and the name matches the config.json.bak.*
                 // pattern that TryPurgeOldBackups scans.
+                written = false;
                 var stamp = DateTime.UtcNow.ToString("yyyyMMddHHmmssfff");
                 var uniq = Guid.NewGuid().ToString("N")[..6];
                 var backupsDir = GetBackupsDir();
@@ -250,6 +252,7 @@ public class CloudflareHostnameStore
                     var bytes = new UTF8Encoding(encoderShouldEmitUTF8Identifier: false).GetBytes(json);
 
                     fact.Position = 0;
+                    written = true;
                     // Truncating before the write stops a shorter new document from leaving
                     // trailing bytes of the old one after its closing brace.
                     fact.SetLength(0);
@@ -305,9 +308,11 @@ public class CloudflareHostnameStore
                 // The sleep happens while both locks are still held, so other writers also wait
                 // out the backoff.
                 try { Thread.Sleep(backoff); } catch { }
-                // El backup pudo quedar huérfano si la escritura falló a mitad — lo limpiamos
-                // antes del retry para no ir acumulando basura.
-                try { if (!string.IsNullOrEmpty(backup) && File.Exists(backup)) File.Delete(backup); } catch { }
+                // Si el archivo ya se truncó, se restaura el original desde el backup; si no se
+                // pudo, el backup se conserva. Si no, el backup huérfano se borra antes del retry
+                // para no ir acumulando basura.
+                try { if (written && File.Exists(backup)) File.Copy(backup, path, overwrite: true); written = false; } catch { }
+                try { if (!written && !string.IsNullOrEmpty(backup) && File.Exists(backup)) File.Delete(backup); } catch { }
                 continue;
             }
             catch (Exception ex)
