@@ -169,7 +169,6 @@ public static partial class CloudflareTunnelDetector
                     if (ip.AddressFamily != AddressFamily.InterNetwork) continue;
                     if (IPAddress.IsLoopback(ip)) continue;
                     var s = ip.ToString();
-                    if (s.StartsWith("10.")) continue;
                     seen.Add(s);
                 }
             }
@@ -214,8 +213,8 @@ public static partial class CloudflareTunnelDetector
             Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "cloudflared", "config.yaml"),
             Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "cloudflared", "config.yml"),
             @"C:\CloudflareBin\config.yaml",
-            @"C:\Users\AlmeTra\.cloudflared\config.yml",
-            @"C:\Users\AlmeTra\.cloudflared\config.yaml",
+            Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.UserProfile), ".cloudflared", "config.yml"),
+            Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.UserProfile), ".cloudflared", "config.yaml"),
         };
 
         // The first candidate that exists wins, and the loop stops there even if reading it fails,
@@ -226,14 +225,14 @@ public static partial class CloudflareTunnelDetector
             // ConfigYamlPath is set before the file is read, so it names the file even when
             // parsing adds a warning.
             r.ConfigYamlPath = candidate;
-            // The pattern matches lines indented by exactly two whitespace characters whose first
-            // token ends in ".dev" and is followed by a colon; for example, "  app.example.dev:"
-            // captures "app.example.dev", and other hostnames are not captured.
+            // The pattern matches ingress lines of the form "hostname: value", with or without a
+            // leading list dash; for example, "  - hostname: app.example.dev"
+            // captures "app.example.dev".
             try
             {
                 // Captura los hostnames declarados en el YAML.
                 foreach (Match m in Regex.Matches(
-                    File.ReadAllText(candidate), @"(?m)^\s{2}(\S+\.dev)\s*:", RegexOptions.Multiline))
+                    File.ReadAllText(candidate), @"(?m)^\s*-?\s*hostname\s*:\s*[""']?([^\s""'#]+)", RegexOptions.Multiline))
                 {
                     var h = m.Groups[1].Value.Trim();
                     if (!string.IsNullOrWhiteSpace(h)) r.HostnamesFromYaml.Add(h);
