@@ -106,9 +106,8 @@ public static partial class ContabilidadPolizaHelpers
                 AND CODIGO > @pref + '03'
                 AND CODIGO LIKE '%-%'
                 AND NODO = 'H'
-                AND (SAT = @full OR DescripcionMatriz = @full
-                     OR SAT = @short OR DescripcionMatriz = @short
-                     OR FiscalName = @full OR FiscalName = @short
+                AND ((@full <> '' AND (SAT = @full OR DescripcionMatriz = @full OR FiscalName = @full))
+                     OR (@short <> '' AND (SAT = @short OR DescripcionMatriz = @short OR FiscalName = @short))
                      OR (@rfc <> '' AND FiscalName = @rfc))",
             new
             {
@@ -215,20 +214,21 @@ public static partial class ContabilidadPolizaHelpers
         if (aliasDoc is not ("1" or "2"))
             throw new ArgumentException("aliasDoc debe ser '1' o '2'.", nameof(aliasDoc));
 
-        // Counts every enabled config row that is current by its flag and by its end date,
-        // compared against today's date with no time part.
+        // Counts every enabled config row for this alias that is current by its flag and by its
+        // end date, compared against today's date with no time part.
         var habilitado = await db.ExecuteScalarAsync<int>(
             @"SELECT COUNT(1)
               FROM PolizaAliasDocumentoConfig
               WHERE Habilitado = 1
+                AND AliasDocumento = @aliasDoc
                 AND (Vigente IS NULL OR Vigente = 1)
                 AND (VigenteHasta IS NULL OR VigenteHasta >= CAST(GETDATE() AS date))",
-            transaction: trx);
+            new { aliasDoc }, trx);
 
-        // Only a count of exactly one produces the EXISTS form. A count of zero, or of two or
-        // more, yields the bare TipoPolizaID filter with a reminder comment. The fragment expects
+        // Any count above zero produces the EXISTS form. A count of zero yields the bare
+        // TipoPolizaID filter with a reminder comment. The fragment expects
         // the caller's query to alias the definitions table as dp.
-        return habilitado == 1
+        return habilitado > 0
             ? $"dp.TipoPolizaID = {aliasDoc} AND EXISTS (SELECT 1 FROM PolizaAliasDocumentoConfig pac WHERE pac.AliasDocumento = '{aliasDoc}' AND pac.Habilitado = 1) /* alias '{aliasDoc}' */"
             : $"dp.TipoPolizaID = {aliasDoc} /* alias '{aliasDoc}' inactivo o fuera de vigencia en PolizaAliasDocumentoConfig — verifica la configuración */";
     }
