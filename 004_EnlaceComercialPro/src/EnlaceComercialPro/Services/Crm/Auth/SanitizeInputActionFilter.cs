@@ -1,3 +1,4 @@
+using System.Linq;
 using System.Reflection;
 using System.Text.RegularExpressions;
 using Microsoft.AspNetCore.Mvc.Filters;
@@ -32,9 +33,11 @@ public class SanitizeInputActionFilter : IActionFilter
 
     public void OnActionExecuting(ActionExecutingContext context)
     {
-        foreach (var arg in context.ActionArguments)
+        foreach (var arg in context.ActionArguments.ToList())
         {
-            if (arg.Value is not null)
+            if (arg.Value is string s)
+                context.ActionArguments[arg.Key] = Sanitize(s);
+            else if (arg.Value is not null)
                 SanitizeObject(arg.Value);
         }
     }
@@ -51,7 +54,7 @@ public class SanitizeInputActionFilter : IActionFilter
         // Procesar todas las propiedades públicas escribibles
         foreach (var prop in type.GetProperties(BindingFlags.Public | BindingFlags.Instance))
         {
-            if (!prop.CanRead || !prop.CanWrite) continue;
+            if (!prop.CanRead || !prop.CanWrite || prop.GetIndexParameters().Length > 0) continue;
 
             if (prop.PropertyType == typeof(string))
             {

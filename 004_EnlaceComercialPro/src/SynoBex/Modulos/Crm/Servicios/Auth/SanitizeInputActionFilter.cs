@@ -39,11 +39,11 @@ public class SanitizeInputActionFilter : IActionFilter
     public void OnActionExecuting(ActionExecutingContext context)
     {
         if (!EsControllerCrm(context)) return;
-        foreach (var kv in context.ActionArguments)
+        foreach (var kv in context.ActionArguments.ToList())
         {
-            // An argument that is itself a string returns unchanged from SanitizeObject, so only
-            // properties of bound objects are rewritten.
-            if (kv.Value != null) SanitizeObject(kv.Value);
+            // An argument that is itself a string is rewritten in place; bound objects are walked.
+            if (kv.Value is string s) context.ActionArguments[kv.Key] = Sanitize(s);
+            else if (kv.Value != null) SanitizeObject(kv.Value);
         }
     }
 
