@@ -95,7 +95,7 @@ public class BookingDisponibilidadService : IBookingDisponibilidadService
         using var c = _db.OpenConnection();
         // Anti doble-booking: transacción serializable con UPDLOCK/HOLDLOCK; ante cualquier error
         // se hace rollback y se relanza para que el controller decida.
-        c.Open();
+        if (c.State != System.Data.ConnectionState.Open) c.Open();
         using var tx = c.BeginTransaction(System.Data.IsolationLevel.Serializable);
         try
         {
