@@ -151,13 +151,14 @@ namespace EnlaceComercialPro.Services.Crm.Cotizaciones
 
             // Scriban writes values without HTML escaping, so every text field is encoded here,
             // while numbers are passed raw and formatted by the template. Property names must
-            // match the template's {{ }} variables exactly. The tick suffix gives the logo a new
-            // URL on each render, so a cached copy is not reused. A quote with no FolioWeb shows
+            // match the template's {{ }} variables exactly. The logo is embedded as a data URI when
+            // its file is found; otherwise the relative URL gets a tick suffix so a cached copy is
+            // not reused. A quote with no FolioWeb shows
             // COT- plus the id padded to five digits, e.g. 7 gives COT-00007.
             var modelo = new
             {
                 empresa_emisora = WebUtility.HtmlEncode(_config["AppSettings:EmpresaNombre"] ?? "DISTRIBUIDORA DEMO"),
-                logo_url = "/img/logo_empresa.png?v=" + DateTime.UtcNow.Ticks,
+                logo_url = ObtenerLogoUrl(),
                 folio = WebUtility.HtmlEncode(c.FolioWeb ?? $"COT-{c.IdCotizacion:D5}"),
                 fecha = c.FechaCreacion.ToString("dd/MM/yyyy"),
                 vigencia_dias = c.VigenciaDias,
@@ -260,6 +261,16 @@ namespace EnlaceComercialPro.Services.Crm.Cotizaciones
             }
 
             return PlantillaEmbebida;
+        }
+
+        private static string ObtenerLogoUrl()
+        {
+            var rutaLogo = System.IO.Path.Combine(System.IO.Directory.GetCurrentDirectory(), "wwwroot", "img", "logo_empresa.png");
+            if (System.IO.File.Exists(rutaLogo))
+            {
+                return "data:image/png;base64," + Convert.ToBase64String(System.IO.File.ReadAllBytes(rutaLogo));
+            }
+            return "/img/logo_empresa.png?v=" + DateTime.UtcNow.Ticks;
         }
     }
 }
