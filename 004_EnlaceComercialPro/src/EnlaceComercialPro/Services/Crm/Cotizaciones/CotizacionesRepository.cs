@@ -83,7 +83,7 @@ namespace EnlaceComercialPro.Services.Crm.Cotizaciones
 
             using var c = _db.OpenConnection();
             // BeginTransaction needs an open connection.
-            c.Open();
+            if (c.State != System.Data.ConnectionState.Open) c.Open();
             using var tx = c.BeginTransaction();
 
             try
