@@ -25,7 +25,15 @@ public static class CrmDbBootstrap
     /// </summary>
     public static void EnsureAndMigrate(ICrmDbContext crmDb, Action<string> log)
     {
-        string connStr = crmDb.ConnectionString;
+        string connStr;
+        try
+        {
+            connStr = crmDb.ConnectionString;
+        }
+        catch (InvalidOperationException)
+        {
+            connStr = string.Empty;
+        }
         if (string.IsNullOrWhiteSpace(connStr))
         {
             log("⚠ Módulo CRM: ConexionZALSAZO no configurada — skip de migraciones.");
