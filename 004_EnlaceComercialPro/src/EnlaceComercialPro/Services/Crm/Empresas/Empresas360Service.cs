@@ -56,13 +56,13 @@ public class Empresas360Service : IEmpresas360Service
         using var cn = _db.OpenConnection();
         // Excluir la empresa actual y sus descendientes (para evitar ciclos de jerarquía).
         var descendientes = (await cn.QueryAsync<int>(@"
-                ;WITH Desc AS (
+                ;WITH Descendientes AS (
                     SELECT IdEmpresa FROM ECRMP_Empresas WHERE IdEmpresa = @id
                     UNION ALL
                     SELECT e.IdEmpresa FROM ECRMP_Empresas e
-                    INNER JOIN Desc d ON e.IdEmpresaPadre = d.IdEmpresa
+                    INNER JOIN Descendientes d ON e.IdEmpresaPadre = d.IdEmpresa
                 )
-                SELECT IdEmpresa FROM Desc
+                SELECT IdEmpresa FROM Descendientes
                 OPTION (MAXRECURSION 10)", new { id = idEmpresa }))
             .ToHashSet();
 
@@ -88,13 +88,13 @@ public class Empresas360Service : IEmpresas360Service
         {
             // Verificar que el nuevo padre no sea descendiente de esta empresa (ciclo).
             var descendientes = (await cn.QueryAsync<int>(@"
-                    ;WITH Desc AS (
+                    ;WITH Descendientes AS (
                         SELECT IdEmpresa FROM ECRMP_Empresas WHERE IdEmpresa = @id
                         UNION ALL
                         SELECT e.IdEmpresa FROM ECRMP_Empresas e
-                        INNER JOIN Desc d ON e.IdEmpresaPadre = d.IdEmpresa
+                        INNER JOIN Descendientes d ON e.IdEmpresaPadre = d.IdEmpresa
                     )
-                    SELECT IdEmpresa FROM Desc
+                    SELECT IdEmpresa FROM Descendientes
                     OPTION (MAXRECURSION 10)", new { id = idEmpresa }))
                 .ToHashSet();
             // descendientes always contains idEmpresa, so this also rejects self-parenting. The

@@ -23,13 +23,13 @@ internal static class SqlCrm
                 OPTION (MAXRECURSION 10)";
 
     public const string EmpresasJerarquia_Descendientes = @"
-                ;WITH Desc AS (
+                ;WITH Descendientes AS (
                     SELECT IdEmpresa FROM ECRMP_Empresas WHERE IdEmpresa = @id
                     UNION ALL
                     SELECT e.IdEmpresa FROM ECRMP_Empresas e
-                    INNER JOIN Desc d ON e.IdEmpresaPadre = d.IdEmpresa
+                    INNER JOIN Descendientes d ON e.IdEmpresaPadre = d.IdEmpresa
                 )
-                SELECT IdEmpresa FROM Desc
+                SELECT IdEmpresa FROM Descendientes
                 OPTION (MAXRECURSION 10)";
 
     public const string Empresas_DisponiblesParaPadre = @"
