@@ -160,8 +160,10 @@ public class EmpresasRepository : IEmpresasRepository
     public async Task EliminarAsync(int id)
     {
         using var cn = _db.OpenConnection();
+        using var tx = cn.BeginTransaction();
         // Contacts are deleted first so no contact row is left pointing at the removed company.
-        await cn.ExecuteAsync("DELETE FROM ECRMP_Contactos WHERE IdEmpresa = @id", new { id });
-        await cn.ExecuteAsync("DELETE FROM ECRMP_Empresas WHERE IdEmpresa = @id", new { id });
+        await cn.ExecuteAsync("DELETE FROM ECRMP_Contactos WHERE IdEmpresa = @id", new { id }, tx);
+        await cn.ExecuteAsync("DELETE FROM ECRMP_Empresas WHERE IdEmpresa = @id", new { id }, tx);
+        tx.Commit();
     }
 }
