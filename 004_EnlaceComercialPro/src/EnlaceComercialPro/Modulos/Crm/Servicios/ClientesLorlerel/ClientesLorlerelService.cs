@@ -259,12 +259,12 @@ public class ClientesLorlerelService : IClientesLorlerelService
         const string sqlProspecto = @"
 INSERT INTO dbo.Prospects
     (RazonSocial, Email, Telefono, RFC, BusinessEntityID, EmpresaProspectoID, UsuarioCreacion)
-OUTPUT INSERTED.ProspectID
-VALUES
-    (@Nombre, @Correo, @Telefono, @RFC, @Be, @Emp, @Usuario)";
+SELECT @Nombre, @Correo, @Telefono, @RFC, @Be, @Emp, @Usuario
+WHERE NOT EXISTS (SELECT 1 FROM dbo.Prospects WITH (UPDLOCK, HOLDLOCK) WHERE EmpresaProspectoID = @Emp);
+SELECT MIN(ProspectID) FROM dbo.Prospects WHERE EmpresaProspectoID = @Emp;";
 
-        // OUTPUT INSERTED.ProspectID returns the identity of the inserted row as the method's
-        // result.
+        // The row is inserted only if no prospect points at the company yet, holding a range lock
+        // during the check, so a concurrent link reuses it; the final SELECT returns its id.
         return await crm.ExecuteScalarAsync<int>(sqlProspecto, new
         {
             Nombre = nombre,

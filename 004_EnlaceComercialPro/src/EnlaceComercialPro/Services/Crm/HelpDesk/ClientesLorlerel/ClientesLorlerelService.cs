@@ -207,14 +207,19 @@ public class ClientesLorlerelService : IClientesLorlerelService
         // Unlike the search, RFC has no fallback here and may be stored as NULL.
         var rfc      = (string?)cliente.RFC;
 
-        // OUTPUT returns the identity of the new row. FechaRegistro uses the CRM server's clock.
+        // The row is inserted only if no prospect exists for the BusinessEntityID, holding a range
+        // lock during the check. The final SELECT returns the prospect's identity. FechaRegistro
+        // uses the CRM server's clock.
         const string ins = """
             INSERT INTO ECRMP_Prospectos
                 (Nombre, Empresa, Correo, Telefono, Origen, Estatus, AsignadoA,
                  RFC, BusinessEntityID, FechaRegistro)
-            OUTPUT INSERTED.IdProspecto
-            VALUES (@Nombre, @Empresa, @Correo, @Telefono, 'LORLEREL', 'NUEVO', @Usuario,
-                    @RFC, @Be, GETDATE())
+            SELECT @Nombre, @Empresa, @Correo, @Telefono, 'LORLEREL', 'NUEVO', @Usuario,
+                    @RFC, @Be, GETDATE()
+            WHERE NOT EXISTS (SELECT 1 FROM ECRMP_Prospectos WITH (UPDLOCK, HOLDLOCK)
+                              WHERE BusinessEntityID = @Be);
+            SELECT TOP 1 IdProspecto FROM ECRMP_Prospectos
+            WHERE BusinessEntityID = @Be ORDER BY IdProspecto;
             """;
 
         return await crm.ExecuteScalarAsync<int>(ins, new
