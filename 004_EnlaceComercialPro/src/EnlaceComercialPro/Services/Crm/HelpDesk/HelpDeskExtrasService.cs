@@ -166,7 +166,7 @@ public class HelpDeskExtrasService : IHelpDeskExtrasService
     public async Task<bool> MergeAsync(int idOrigen, MergeTicketReq req, string usuario)
     {
         using var c = _db.OpenConnection();
-        c.Open();
+        if (c.State != System.Data.ConnectionState.Open) c.Open();
         // The copy, link, close and marker steps commit together or not at all. Every command
         // takes tx, because SqlClient rejects commands on a connection that has a pending local
         // transaction but no transaction assigned.
