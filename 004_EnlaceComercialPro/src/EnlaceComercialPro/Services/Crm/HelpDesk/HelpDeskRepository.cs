@@ -169,8 +169,8 @@ public class HelpDeskRepository : IHelpDeskRepository
         var n = await c.ExecuteAsync(@"
                 INSERT INTO ECRMP_HelpDesk_Mensajes
                     (IdTicket, Remitente, Cuerpo, Interno, FechaCreacion)
-                VALUES
-                    (@IdTicket, @Usuario, @Cuerpo, @Interno, GETDATE());",
+                SELECT @IdTicket, @Usuario, @Cuerpo, @Interno, GETDATE()
+                WHERE NOT EXISTS (SELECT 1 FROM ECRMP_HelpDesk_Tickets WHERE IdTicket = @IdTicket AND Estado = 'CERRADO');",
             new { IdTicket = idTicket, Usuario = usuario, req.Cuerpo, req.Interno });
         return n > 0;
     }
