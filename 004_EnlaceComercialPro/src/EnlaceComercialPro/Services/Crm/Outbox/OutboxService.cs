@@ -59,11 +59,11 @@ public class OutboxService : IOutboxService
                     ORDER BY FechaProgramada ASC, IdMensaje ASC
                 )
                 UPDATE Cte
-                   SET Estado = 'ENVIANDO'
+                   SET Estado = 'ENVIANDO', FechaProgramada = GETDATE()
                 OUTPUT INSERTED.IdMensaje, INSERTED.Canal, INSERTED.Destinatario, INSERTED.Asunto,
                        INSERTED.CuerpoTexto, INSERTED.CuerpoHtml, INSERTED.AccountId,
                        INSERTED.IdProspecto, INSERTED.IdTicket, INSERTED.Estado, INSERTED.Intentos,
-                       INSERTED.UltimoError, INSERTED.FechaCreacion, INSERTED.FechaProgramada,
+                       INSERTED.UltimoError, INSERTED.FechaCreacion, DELETED.FechaProgramada,
                        INSERTED.FechaEnvio, INSERTED.CreadoPor;";
         // OUTPUT INSERTED returns the values after the update, so Estado comes back as ENVIANDO.
         // Column names map to OutboxMensaje properties by name.
@@ -111,7 +111,7 @@ public class OutboxService : IOutboxService
                 UPDATE ECRMP_OutboxMensajes
                    SET Estado = 'PENDIENTE'
                  WHERE Estado = 'ENVIANDO'
-                   AND DATEDIFF(MINUTE, FechaCreacion, GETDATE()) > @min";
+                   AND DATEDIFF(MINUTE, FechaProgramada, GETDATE()) > @min";
         // Minutes are truncated to an integer, so 10.9 minutes becomes 10. Returns the number of
         // rows moved back to PENDIENTE.
         return await cn.ExecuteAsync(sql, new { min = (int)stuckUmbral.TotalMinutes });
