@@ -31,7 +31,8 @@ public class PipelineAvanzadoService : IPipelineAvanzadoService
         string? etapaAnterior = null;
         int? diasEnAnterior = null;
 
-        // The latest history row gives the current stage and the date it was entered. Without
+        // The latest history row gives the current stage and the date it was entered, unless Estatus
+        // has since changed without a history row. Without
         // history, the prospect's own Estatus and FechaRegistro are used instead.
         if (ultimoHist != null)
         {
@@ -39,6 +40,15 @@ public class PipelineAvanzadoService : IPipelineAvanzadoService
             DateTime fechaIngreso = (DateTime)ultimoHist.Fecha;
             // .Days truncates, so 2 days 23 hours counts as 2.
             diasEnAnterior = (int)(DateTime.UtcNow - fechaIngreso).Days;
+            var estatusActual = await c.ExecuteScalarAsync<string?>(
+                "SELECT Estatus FROM ECRMP_Prospectos WHERE IdProspecto = @id",
+                new { id = idProspecto });
+            // Estatus changed without a history row: its entry date is unknown.
+            if (estatusActual != null && !string.Equals(estatusActual, etapaAnterior, StringComparison.OrdinalIgnoreCase))
+            {
+                etapaAnterior = estatusActual;
+                diasEnAnterior = null;
+            }
         }
         else
         {
