@@ -144,7 +144,8 @@ public static class EcpSchemaInstaller
             var dbName = sb.InitialCatalog;
             if (string.IsNullOrWhiteSpace(dbName)) return;
 
-            using var masterConn = new SqlConnection(connString);
+            sb.InitialCatalog = "master";
+            using var masterConn = new SqlConnection(sb.ConnectionString);
             masterConn.Open();
 
             bool mustCreate;
@@ -152,8 +153,9 @@ public static class EcpSchemaInstaller
             {
                 check.CommandText =
                     "SELECT CASE WHEN EXISTS(SELECT 1 FROM sys.databases WHERE name = @n) THEN 1 ELSE 0 END";
+                check.Parameters.AddWithValue("@n", dbName);
                 var raw = check.ExecuteScalar();
-                mustCreate = raw is bool b && b;
+                mustCreate = raw is int i && i == 0;
             }
 
             if (mustCreate)
