@@ -344,6 +344,7 @@ namespace EnlaceComercialPro.Services
             catch (Exception ex)
             {
                 _log.LogWarning(ex, "Error cargando vectores semánticos");
+                return vecs;
             }
 
             // Cache 1 h; ReindexarAsync lo invalida
