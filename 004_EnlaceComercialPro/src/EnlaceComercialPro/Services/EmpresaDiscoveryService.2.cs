@@ -67,6 +67,7 @@ public class EmpresaDiscoveryService : IEmpresaDiscoveryService
         // The scan runs outside the lock so network I/O never blocks readers. Two callers arriving
         // after expiry each scan, and the one that finishes last sets the cache.
         var resultado = await DiscoverAllServersAsync(ct);
+        ct.ThrowIfCancellationRequested();
 
         // A forced refresh also stores its result, which restarts the TTL for later callers.
         lock (_lock)
@@ -210,7 +211,7 @@ public class EmpresaDiscoveryService : IEmpresaDiscoveryService
         foreach (var dbName in candidates)
         {
             // On cancellation the companies found so far are returned, and ListarEmpresasAsync
-            // caches that partial list.
+            // discards that partial list and throws instead of caching it.
             if (ct.IsCancellationRequested) break;
             // Any error on one database skips only that database.
             try

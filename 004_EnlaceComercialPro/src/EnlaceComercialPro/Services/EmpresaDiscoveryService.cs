@@ -79,8 +79,10 @@ public class EmpresaDiscoveryService : IEmpresaDiscoveryService
         }
 
         // Whatever DescubrirAsync returns is cached for the full TTL, including an empty or
-        // partial list when servers were unreachable.
+        // partial list when servers were unreachable; a list cut short by cancellation is
+        // discarded and the cancellation is thrown instead.
         var lista = await DescubrirAsync(ct);
+        ct.ThrowIfCancellationRequested();
         lock (_cacheLock)
         {
             _cache = lista;
@@ -165,8 +167,8 @@ public class EmpresaDiscoveryService : IEmpresaDiscoveryService
             foreach (var instanceName in instanceNames)
             {
                 // Cancelling stops the loop between servers. A cancelled OpenAsync throws and is
-                // logged by the catch below, so the companies already found are returned and then
-                // cached.
+                // logged by the catch below; ListarEmpresasAsync then throws instead of caching
+                // the companies already found.
                 if (ct.IsCancellationRequested) break;
                 if (string.IsNullOrWhiteSpace(instanceName)) continue;
                 // Si el servidor es el mismo que el default, su par ya se descubrió arriba.
