@@ -122,7 +122,7 @@ public sealed class CancelacionSatMonitor : BackgroundService
         // Candidates are at most 200 CFDIs per company per pass, stamped within the last 30 days
         // (UTC), not yet flagged as cancellation requested, ordered newest first.
         var candidatos = (await cn.QueryAsync<(long Id, string Uuid, decimal Total, string RfcEmisor, string RfcReceptor)>(@"
-SELECT TOP 200 c.Id, c.XmlText, c.Total, c.RfcEmisor, c.RfcReceptor
+SELECT TOP 200 c.Id, c.Uuid, c.Total, c.RfcEmisor, c.RfcReceptor
 FROM   dbo.Fiscal_Cfdi c
 WHERE  c.TipoCfdi NOT LIKE '%Cancel%'
   AND  ISNULL(c.CancelacionFiscalSolicitada, 0) = 0
