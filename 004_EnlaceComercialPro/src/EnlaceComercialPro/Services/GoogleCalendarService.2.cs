@@ -212,8 +212,8 @@ namespace EnlaceComercialPro.Services
                     foreach (var busy in busyPeriods)
                     {
                         // Overlap condition: (start1 < end2) and (end1 > start2)
-                        var busyStart = busy.StartDateTimeOffset?.DateTime ?? DateTime.MinValue;
-                        var busyEnd = busy.EndDateTimeOffset?.DateTime ?? DateTime.MaxValue;
+                        var busyStart = busy.StartDateTimeOffset?.LocalDateTime ?? DateTime.MinValue;
+                        var busyEnd = busy.EndDateTimeOffset?.LocalDateTime ?? DateTime.MaxValue;
 
                         // Edges that only touch do not overlap. A busy period from 10:00 to 10:30
                         // leaves the 10:30 slot free.

@@ -171,9 +171,9 @@ namespace EnlaceComercialPro.Services
                 // Moves the start up to the next half hour. Example: at 10:17:42, resto is 17, so
                 // 13 minutes are added giving 10:30:42, then 42 seconds are removed giving
                 // 10:30:00. At exactly 10:00, resto is 0 and the start becomes 10:30.
-                if (horaMinima < DateTime.UtcNow)
+                if (horaMinima < DateTime.Now)
                 {
-                    horaMinima = DateTime.UtcNow;
+                    horaMinima = DateTime.Now;
                     int resto = horaMinima.Minute % 30;
                     horaMinima = horaMinima.AddMinutes(30 - resto).AddSeconds(-horaMinima.Second);
                 }
@@ -225,8 +225,8 @@ namespace EnlaceComercialPro.Services
                     {
                         // A missing start or end makes the busy period open-ended on that side, so
                         // it blocks every slot in that direction.
-                        DateTime busyStart = b.StartDateTimeOffset?.DateTime ?? DateTime.MinValue;
-                        DateTime busyEnd = b.EndDateTimeOffset?.DateTime ?? DateTime.MaxValue;
+                        DateTime busyStart = b.StartDateTimeOffset?.LocalDateTime ?? DateTime.MinValue;
+                        DateTime busyEnd = b.EndDateTimeOffset?.LocalDateTime ?? DateTime.MaxValue;
 
                         // Strict comparisons mean touching periods don't clash. Example: busy
                         // 10:00–10:30 blocks the 09:45 slot but leaves the 10:30 slot free.
