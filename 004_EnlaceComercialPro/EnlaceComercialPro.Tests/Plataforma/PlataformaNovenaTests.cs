@@ -152,6 +152,13 @@ public class PlataformaNovenaTests
         await Assert.ThrowsAsync<TimeoutException>(() => new ObservedAIService(new IaFija(null), cfg, NullLogger<ObservedAIService>.Instance).GetVisionCompletionAsync("x", [], "image/png"));
     }
 
+    private sealed class Clasificacion { public string? Categoria { get; set; } }
+
+    [Fact]
+    public async Task Groq_sin_clave_no_da_una_respuesta_estructurada_como_valida()
+        => Assert.Null(await new GroqService(new HttpClient(), new ConfigurationBuilder().Build(), NullLogger<GroqService>.Instance)
+            .GetStructuredCompletionAsync<Clasificacion>("x"));
+
     [Theory]
     [InlineData(" admin ", true)]
     [InlineData("Visualizador", false)]

@@ -110,8 +110,8 @@ public class GroqService : IAIService
     }
 
     /// <summary>
-    /// Callers get default, null for reference types, on blank replies or unparsable JSON; error
-    /// JSON from GetCompletionAsync has braces and is deserialized like an answer.
+    /// Callers get default, null for reference types, on blank replies, unparsable JSON or the
+    /// error JSON returned by GetCompletionAsync.
     /// </summary>
     public async Task<T> GetStructuredCompletionAsync<T>(string prompt, string? systemPrompt = null)
     {
@@ -131,6 +131,7 @@ public class GroqService : IAIService
         try
         {
             if (string.IsNullOrWhiteSpace(response)) return default;
+            if (response == "{\"error\": \"apikey_not_configured\"}" || response == "{\"error\": \"exception_occurred\"}") return default;
 
             // Limpieza defensiva de residuos markdown (por si el modelo ignora la instrucción).
             var cleaned = response.Trim();
