@@ -8,6 +8,7 @@
  */
 using System.Diagnostics;
 using System.Net;
+using System.Text.RegularExpressions;
 
 namespace EnlaceComercialPro.Services
 {
@@ -129,7 +130,7 @@ namespace EnlaceComercialPro.Services
                 var htmlPath = Path.Combine(tempDir, $"enlace_pdf_{opts.Etiqueta}_{Guid.NewGuid():N}.html");
                 var pdfPath = Path.Combine(tempDir, $"enlace_pdf_{opts.Etiqueta}_{Guid.NewGuid():N}.pdf");
 
-                File.WriteAllText(htmlPath, html, System.Text.Encoding.UTF8);
+                File.WriteAllText(htmlPath, AplicarPoliticaRecursos(html), System.Text.Encoding.UTF8);
 
                 try
                 {
@@ -137,7 +138,7 @@ namespace EnlaceComercialPro.Services
                     // only extra spaces. The format goes through NormalizarFormato and each margin
                     // through NormalizarDimension.
                     var arguments =
-                        $"--headless --disable-gpu --allow-file-access-from-files --virtual-time-budget=5000 --paper-format={NormalizarFormato(opts.Formato)}" +
+                        $"--headless --disable-gpu --virtual-time-budget=5000 --paper-format={NormalizarFormato(opts.Formato)}" +
                         $" {(opts.Horizontal ? "--paper-orientation=landscape" : "")}" +
                         $" --paper-margin-top={NormalizarDimension(opts.MargenTop)}" +
                         $" --paper-margin-bottom={NormalizarDimension(opts.MargenBottom)}" +
@@ -219,6 +220,29 @@ namespace EnlaceComercialPro.Services
                 return addresses.Length > 0 && !addresses.Any(Modulos.Crm.Servicios.Webhooks.WebhookSsrfGuard.IsBlockedIp);
             }
             catch { return false; }
+        }
+
+        private static string AplicarPoliticaRecursos(string html)
+        {
+            // Only inline content and origins that pass EsUrlPermitidaAsync may be loaded by the CLI browser.
+            var revisados = new HashSet<string>(StringComparer.OrdinalIgnoreCase);
+            var origenes = new List<string>();
+            foreach (Match m in Regex.Matches(html, @"https?://[^\s""'()<>]+", RegexOptions.IgnoreCase))
+            {
+                if (!Uri.TryCreate(m.Value, UriKind.Absolute, out var uri))
+                    continue;
+                var origen = uri.GetLeftPart(UriPartial.Authority);
+                if (revisados.Add(origen) && EsUrlPermitidaAsync(origen).GetAwaiter().GetResult())
+                    origenes.Add(origen);
+            }
+
+            var fuentes = string.Join(" ", origenes.Prepend("data: blob:"));
+            var meta = $"<meta http-equiv=\"Content-Security-Policy\" content=\"default-src 'none'; style-src 'unsafe-inline' {fuentes}; img-src {fuentes}; font-src {fuentes}\">";
+            var head = Regex.Match(html, @"<head\b[^>]*>", RegexOptions.IgnoreCase);
+            if (head.Success)
+                return html.Insert(head.Index + head.Length, meta);
+            var doctype = Regex.Match(html, @"<!doctype[^>]*>", RegexOptions.IgnoreCase);
+            return doctype.Success ? html.Insert(doctype.Index + doctype.Length, meta) : meta + html;
         }
 
         private static string? BuscarBrowserEnFallback()
