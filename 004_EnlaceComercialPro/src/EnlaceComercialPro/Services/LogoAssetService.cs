@@ -76,7 +76,7 @@ public class LogoAssetService : ILogoAssetService
         // Read once and then reused, falling back to a static image path when the file can't be
         // read.
         if (_logoCache != null) return _logoCache;
-        var logo = LeerArchivoLogo("previews\\logo.png") ?? "/images/icon_logo_pacifico.png";
+        var logo = LeerArchivoLogo("logo.png") ?? "/images/icon_logo_pacifico.png";
         _logoCache = logo;
         return logo;
     }
