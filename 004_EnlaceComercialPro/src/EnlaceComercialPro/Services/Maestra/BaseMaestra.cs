@@ -335,10 +335,10 @@ public static partial class BaseMaestra
             return Nombre(cfg);
         using var c = new SqlConnection(connServidor);
         c.Open();
-        // Without configuration, Maestra is chosen if a database by that name already exists, and
-        // Master otherwise.
+        // Without configuration, the default name from Nombre (Maestra) is used whether or not a
+        // database by that name already exists.
         var existen = c.ExecuteScalar<int?>("SELECT 1 FROM sys.databases WHERE name=N'Maestra'");
-        return existen != null ? "Maestra" : "Master";
+        return Nombre(cfg);
     }
 
     /// <summary>
