@@ -204,7 +204,7 @@ public class ModuleToggleService
                                    OR ([CLAVE] LIKE 'VENTAS_CFDI_%' OR [CLAVE] LIKE '%ModuloCuentas%' OR [CLAVE] LIKE 'VENTAS_%'
                                        OR UPPER([CLAVE]) LIKE '%PREDIAL%'
                                        OR UPPER([CLAVE]) LIKE '%COMEDOR%'
-                                       OR UPPER([CLAVE]) LIKE '%IMPUESTOSRETENIDOS%'
+                                       OR UPPER([CLAVE]) LIKE '%IMPUESTOS_RETENIDOS%'
                                        OR UPPER([CLAVE]) LIKE '%BANCOS%'
                                        OR UPPER([CLAVE]) LIKE '%TARJETAS_AMEX%'
                                        OR UPPER([CLAVE]) LIKE '%POLIZAS_COLA%'
