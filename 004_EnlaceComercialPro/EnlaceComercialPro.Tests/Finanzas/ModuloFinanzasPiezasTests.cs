@@ -135,4 +135,18 @@ public class ModuloFinanzasPiezasTests
         Assert.Equal("03", tokens["__FORMA_PAGO_PAGO__"]);
         Assert.Null(XmlFacturaHelper.ConstruirXmlRepDesdeBd(cab, new List<IDictionary<string, object?>>()));
     }
+
+    [Fact]
+    public async Task ElQrDeLaFacturaLlevaElTotalSinSeparadorDeMiles()
+    {
+        var plantilla = Path.GetTempFileName();
+        try
+        {
+            File.WriteAllText(plantilla, "[CodigoBidimensional]");
+            var html = await new PdfGeneratorService(plantilla).GenerarFacturaHtmlAsync(
+                "<cfdi:Comprobante xmlns:cfdi=\"http://www.sat.gob.mx/cfd/4\" Total=\"1234.50\"/>");
+            Assert.Contains("tt%3D1234.50%26", html);
+        }
+        finally { File.Delete(plantilla); }
+    }
 }

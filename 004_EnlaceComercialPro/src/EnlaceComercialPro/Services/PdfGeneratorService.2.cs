@@ -85,7 +85,8 @@ public class PdfGeneratorService
         var timbre = comprobante.Element(cfdi + "Complemento")?.Element(tfd + "TimbreFiscalDigital");
 
         // On .NET 8 this encoding name resolves only after CodePagesEncodingProvider is
-        // registered. Otherwise GetEncoding throws.
+        // registered, so it is registered here.
+        Encoding.RegisterProvider(CodePagesEncodingProvider.Instance);
         string htmlTemplate = await File.ReadAllTextAsync(_htmlTemplatePath, Encoding.GetEncoding("windows-1252"));
         if (_extraTokens != null)
             foreach (var t in _extraTokens)
@@ -157,7 +158,8 @@ public class PdfGeneratorService
         // QR y Sellos
         string selloCFD = timbre?.Attribute("SelloCFD")?.Value ?? "";
         string uuid = timbre?.Attribute("UUID")?.Value ?? "";
-        string total = ParseDecimal(comprobante.Attribute("Total")?.Value ?? "0", "N2");
+        decimal.TryParse(comprobante.Attribute("Total")?.Value ?? "0", System.Globalization.NumberStyles.Number, System.Globalization.CultureInfo.InvariantCulture, out decimal totalDecimal);
+        string total = totalDecimal.ToString("F2", System.Globalization.CultureInfo.InvariantCulture);
         string rfcEmisor = emisor?.Attribute("Rfc")?.Value ?? "";
         string rfcReceptor = receptor?.Attribute("Rfc")?.Value ?? "";
         
