@@ -136,14 +136,14 @@ public class PdfGeneratorService
         int fracCentavos    = (int)Math.Round((double)(fracExacta * 100M), 0, MidpointRounding.AwayFromZero);
         if (fracCentavos >= 100) { entero += 1; fracCentavos = 0; }
 
-        // Codes starting with DOL read DÓLARES, MXN reads PESOS, and anything else is printed as
+        // Codes starting with DOL or USD read DÓLARES, MXN reads PESOS, and anything else is printed as
         // given; an empty string stays empty because ?? only replaces null. The M.N. suffix is
-        // always appended, so 1234.565 in MXN gives "MIL DOSCIENTOS TREINTA Y CUATRO PESOS 57/100
+        // appended except for dollars, so 1234.565 in MXN gives "MIL DOSCIENTOS TREINTA Y CUATRO PESOS 57/100
         // M.N.".
         var mon = (moneda ?? "MXN").ToUpperInvariant();
-        string monTexto = mon.StartsWith("DOL") ? "DÓLARES" : (mon.StartsWith("MXN") ? "PESOS" : mon);
+        string monTexto = mon.StartsWith("DOL") || mon.StartsWith("USD") ? "DÓLARES" : (mon.StartsWith("MXN") ? "PESOS" : mon);
         var letras = entero == 0 ? "CERO" : NumeroLetras(entero);
-        return $"{letras} {monTexto} {fracCentavos:00}/100 M.N.";
+        return $"{letras} {monTexto} {fracCentavos:00}/100{(monTexto == "DÓLARES" ? "" : " M.N.")}";
     }
 
     /// <summary>
@@ -353,8 +353,8 @@ public class PdfGeneratorService
         htmlBase = htmlBase.Replace("{FOLIO-FOLIO}", EscapeHtml(comprobante.Attribute("Folio")?.Value ?? ""));
 
         var cfdiRel = comprobante.Element(cfdi + "CfdiRelacionados");
-        // This token takes the TipoRelacion attribute of CfdiRelacionados.
-        htmlBase = htmlBase.Replace("{FOLIO-FISCAL-RELACIONADO}", EscapeHtml(cfdiRel?.Attribute("TipoRelacion")?.Value ?? ""));
+        // This token takes the UUID of the first CfdiRelacionado inside CfdiRelacionados.
+        htmlBase = htmlBase.Replace("{FOLIO-FISCAL-RELACIONADO}", EscapeHtml(cfdiRel?.Element(cfdi + "CfdiRelacionado")?.Attribute("UUID")?.Value ?? ""));
 
         var moneda = comprobante.Attribute("Moneda")?.Value ?? "";
         // Total defaults to 0 when missing. A missing Moneda becomes an empty string here, so the
@@ -458,8 +458,9 @@ public class PdfGeneratorService
                 if (TPago10 is not null)
                 {
                     // In the 1.0 branch, Serie, Folio, ImpPagado and NumParcialidad are read from
-                    // the Pago element itself, and {NO-PARCIALIDAD} keeps its default of 1.
+                    // the first DoctoRelacionado of the Pago, and {NO-PARCIALIDAD} keeps its default of 1.
                     var trans0 = TPago10.Element(pago10 + "Pago");
+                    var docRel10 = trans0?.Element(pago10 + "DoctoRelacionado");
                     htmlBase = htmlBase.Replace("{PAGO-FECHA}", EscapeHtml(trans0?.Attribute("FechaPago")?.Value ?? ""));
                     htmlBase = htmlBase.Replace("{PAGO-FORMA}", EscapeHtml(trans0?.Attribute("FormaDePagoP")?.Value ?? ""));
                     htmlBase = htmlBase.Replace("{PAGO-MONEDA}", EscapeHtml(trans0?.Attribute("MonedaP")?.Value ?? ""));
@@ -467,14 +468,14 @@ public class PdfGeneratorService
                     htmlBase = htmlBase.Replace("{PAGO-TIPO-CAMBIO}", FormatDecimal(trans0?.Attribute("TipoCambioP")?.Value, "N6"));
                     htmlBase = htmlBase.Replace("{PAGO-REFERENCIA}", EscapeHtml(trans0?.Attribute("NumOperacion")?.Value ?? ""));
 
-                    var serie10 = EscapeHtml(trans0?.Attribute("Serie")?.Value ?? "");
-                    var folio10 = EscapeHtml(trans0?.Attribute("Folio")?.Value ?? "");
+                    var serie10 = EscapeHtml(docRel10?.Attribute("Serie")?.Value ?? "");
+                    var folio10 = EscapeHtml(docRel10?.Attribute("Folio")?.Value ?? "");
 
                     // Both halves are already escaped, so they are joined directly: Serie B and
                     // Folio 45 give B45.
                     htmlBase = htmlBase.Replace("{PAGO-FOLIO}", serie10 + folio10);
-                    htmlBase = htmlBase.Replace("{PAGO-IMPORTE}", FormatDecimal(trans0?.Attribute("ImpPagado")?.Value));
-                    htmlBase = htmlBase.Replace("{PAGO-PARCIALIDAD}", EscapeHtml(trans0?.Attribute("NumParcialidad")?.Value ?? ""));
+                    htmlBase = htmlBase.Replace("{PAGO-IMPORTE}", FormatDecimal(docRel10?.Attribute("ImpPagado")?.Value));
+                    htmlBase = htmlBase.Replace("{PAGO-PARCIALIDAD}", EscapeHtml(docRel10?.Attribute("NumParcialidad")?.Value ?? ""));
                 }
             }
         }
@@ -510,10 +511,11 @@ public class PdfGeneratorService
         htmlBase = htmlBase.Replace("{SELLO-SAT}", EscapeHtml(timbre?.Attribute("SelloSAT")?.Value ?? ""));
 
         var tfdVersion = timbre?.Attribute("Version")?.Value ?? "";
-        // Builds a pipe-delimited string of the stamp's version, UUID, stamping date, CFD seal and
-        // SAT certificate number between double pipes. Absent attributes leave empty fields, so a
-        // missing stamp gives "||||||||".
-        htmlBase = htmlBase.Replace("{CADENA-ORIGINAL-SAT}", EscapeHtml($"||{tfdVersion}|{timbre?.Attribute("UUID")?.Value}|{timbre?.Attribute("FechaTimbrado")?.Value}|{timbre?.Attribute("SelloCFD")?.Value}|{timbre?.Attribute("NoCertificadoSAT")?.Value}||"));
+        // Builds a pipe-delimited string of the stamp's version, UUID, stamping date, provider RFC, CFD seal and
+        // SAT certificate number between double pipes. The provider RFC field exists only in stamp
+        // version 1.1. Absent attributes leave empty fields, so a missing stamp gives "||||||||".
+        var rfcProvCertif = timbre?.Attribute("RfcProvCertif") is { } rpc ? $"{rpc.Value}|" : "";
+        htmlBase = htmlBase.Replace("{CADENA-ORIGINAL-SAT}", EscapeHtml($"||{tfdVersion}|{timbre?.Attribute("UUID")?.Value}|{timbre?.Attribute("FechaTimbrado")?.Value}|{rfcProvCertif}{timbre?.Attribute("SelloCFD")?.Value}|{timbre?.Attribute("NoCertificadoSAT")?.Value}||"));
 
         // Montos Generales
         var subTotal = comprobante.Attribute("SubTotal")?.Value ?? "0.00";
@@ -538,7 +540,7 @@ public class PdfGeneratorService
         
         if(imp != null)
         {
-            var retenidos = imp.Element(cfdi + "Retenidos");
+            var retenidos = imp.Element(cfdi + "Retenciones");
             if (retenidos != null)
             {
                 // Retentions are split by rate: zero, or a rate that fails to parse, adds to
