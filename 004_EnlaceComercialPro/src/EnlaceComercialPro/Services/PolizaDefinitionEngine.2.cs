@@ -94,7 +94,7 @@ public static class PolizaDefinitionEngine
                 WITH ItemFlags AS (
                     SELECT DocumentItemID,
                            MAX(CASE WHEN TaxTypeName='IEPS' THEN 1 ELSE 0 END) AS HasIeps,
-                           MAX(CASE WHEN TaxTypeName='IVA'  AND TaxPerc > 0 THEN 1 ELSE 0 END) AS HasIvaPos
+                           MAX(CASE WHEN TaxTypeName='IVA'  AND TaxPerc = 0.08 THEN 1 WHEN TaxTypeName='IVA' AND TaxPerc > 0 THEN 2 ELSE 0 END) AS HasIvaPos
                     FROM docDocumentTaxDetail WITH(NOLOCK)
                     WHERE DocumentID = @documentId
                     GROUP BY DocumentItemID
@@ -126,8 +126,8 @@ public static class PolizaDefinitionEngine
                     ISNULL(SUM(CASE WHEN TaxTypeName='IVA' AND TaxPerc=0 THEN TaxBase ELSE 0 END),0) AS Iva0RawBase
                 FROM Tagged", new { documentId }, trx);
         // The flags are set per item. IVA 8% is split by whether the same item also has IEPS. IEPS
-        // is split by whether the item has any IVA above zero, so IEPS on an item with IVA 16%
-        // lands in the IepsIva8 buckets. Tax rows with no matching item get both flags as 0.
+        // is split by the item's IVA: 0 for no IVA above zero, 1 for IVA 8%, 2 for another positive
+        // rate, so IEPS on an item with IVA 16% lands in neither combo. Tax rows with no matching item get both flags as 0.
         decimal iva0RawBase = (decimal)(impuestosExtra?.Iva0RawBase ?? 0m);
         decimal iepsIva0B = (decimal)(impuestosExtra?.IepsIva0Base ?? 0m);
         decimal iepsIva0T = (decimal)(impuestosExtra?.IepsIva0Tax ?? 0m);
@@ -364,11 +364,11 @@ public static class PolizaDefinitionEngine
                 FROM accPolizaTransaccion t WITH(NOLOCK)
                 INNER JOIN accPoliza p WITH(NOLOCK) ON t.PolizaID = p.PolizaID
                 INNER JOIN docDocument d WITH(NOLOCK) ON p.DocumentID = d.DocumentID
-                WHERE d.BusinessEntityID = @bid AND t.Debe > 0 AND p.DeletedOn IS NULL
+                WHERE d.BusinessEntityID = @bid AND t.Debe > 0 AND t.NumCtaAlias LIKE '1113%' AND p.DeletedOn IS NULL
                 ORDER BY p.CreatedOn DESC",
             new { bid = businessEntityId }, trx);
 
-        // The first choice is the debit account of the most recently created non-deleted entry for
+        // The first choice is the 1113 debit account of the most recently created non-deleted entry for
         // any document of the same business entity. An empty string counts as not found.
         if (!string.IsNullOrEmpty(cuentaDeFacturacion))
             return cuentaDeFacturacion;
