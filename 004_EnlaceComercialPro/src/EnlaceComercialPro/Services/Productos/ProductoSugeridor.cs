@@ -47,8 +47,8 @@ public static class ProductoSugeridor
         => p1 == p2
             || p1 + "S" == p2
             || p2 + "S" == p1
-            || p1 + "E" == p2
-            || p2 + "E" == p1;
+            || p1 + "ES" == p2
+            || p2 + "ES" == p1;
 
     // ---------------- puntuación ----------------
     public static int Puntuar(string[] palabras, ProductoCandidato c, string claveProdServ,
