@@ -68,6 +68,7 @@ public static partial class PublicUrlHelper
             return allowedHosts.Any(a =>
                 // Soporta "sub.dominio.com" si en la whitelist está "*.dominio.com"
                 a.StartsWith("*.", System.StringComparison.Ordinal) &&
+                System.Uri.CheckHostName(h) == System.UriHostNameType.Dns &&
                 h.Length > a.Length - 1 &&
                 h.EndsWith(a.Substring(1), System.StringComparison.OrdinalIgnoreCase));
         }
