@@ -334,16 +334,16 @@ public class ReportesBritevexService
     public async Task<KpisDto> KpisAsync(int diasAtras = 30)
     {
         using var db = Open();
-        // Only deleted rows are excluded, so cancelled invoices still count in the totals, the
-        // average and the balance, and are also counted separately.
+        // Only deleted rows are filtered out; cancelled invoices are left out of the totals, the
+        // average and the balance, and are counted separately.
         const string sql = @"
                 SELECT
-                  SUM(Total)                          AS TotalFacturado,
-                  SUM(TotalTax)                       AS IvaTotal,
-                  COUNT(DISTINCT DocumentID)          AS NumFacturas,
+                  SUM(CASE WHEN Cancelled=0 THEN Total ELSE 0 END)    AS TotalFacturado,
+                  SUM(CASE WHEN Cancelled=0 THEN TotalTax ELSE 0 END) AS IvaTotal,
+                  COUNT(DISTINCT CASE WHEN Cancelled=0 THEN DocumentID END) AS NumFacturas,
                   COUNT(DISTINCT BusinessEntityName)  AS NumClientes,
-                  AVG(Total)                          AS TicketPromedio,
-                  SUM(Balance)                        AS SaldoPorCobrar,
+                  AVG(CASE WHEN Cancelled=0 THEN Total END)           AS TicketPromedio,
+                  SUM(CASE WHEN Cancelled=0 THEN Balance ELSE 0 END)  AS SaldoPorCobrar,
                   SUM(CASE WHEN Cancelled=1 THEN 1 ELSE 0 END) AS NumCanceladas
                 FROM dbo.vwLBSDocCustomerInvoiceList
                 WHERE Deleted = 0
