@@ -62,9 +62,9 @@ public class ClientesSdkTests
         Assert.Contains("homoclave", Json(Assert.IsType<BadRequestObjectResult>(
             await c.GuardarClienteSDK(Cuerpo("""{"rfc":"ABC0101019A4"}""")))));
         Assert.Contains("debe tener 5", Json(Assert.IsType<BadRequestObjectResult>(
-            await c.GuardarClienteSDK(Cuerpo("""{"RFC":"ABC-010101-9A3","Direccion":{"CodigoPostal":"1000"}}""")))));
+            await c.GuardarClienteSDK(Cuerpo("""{"RFC":"ABC-010101-9A6","Direccion":{"CodigoPostal":"1000"}}""")))));
         Assert.Equal(403, Assert.IsType<ObjectResult>(
-            await c.GuardarClienteSDK(Cuerpo("""{"RFC":"ABC0101019A3","ID":1,"Direccion":{"CodigoPostal":"01000"}}"""))).StatusCode);
+            await c.GuardarClienteSDK(Cuerpo("""{"RFC":"ABC0101019A6","ID":1,"Direccion":{"CodigoPostal":"01000"}}"""))).StatusCode);
         Assert.IsType<BadRequestObjectResult>(await c.BloquearCliente(new ClientesSdkController.BloqueoClienteRequest { BusinessEntityID = 1 }));
         Assert.IsType<BadRequestObjectResult>(await c.DesbloquearCliente(null!));
     }
@@ -75,7 +75,7 @@ public class ClientesSdkTests
         using var scope = PortalHost.Instancia.Fabrica.Services.CreateScope();
         var c = Controlador(scope.ServiceProvider);
 
-        var json = Json(c.ValidarRfc(new ClientesSdkController.ValidarRfcRequest { Rfc = "abc-010101-9a3" }));
+        var json = Json(c.ValidarRfc(new ClientesSdkController.ValidarRfcRequest { Rfc = "abc-010101-9a6" }));
         Assert.Contains("\"esValido\":true", json);
         Assert.Contains("\"tipoPersona\":\"Persona Moral\"", json);
 

@@ -94,10 +94,10 @@ public class RfcValidatorTests
     [Fact]
     public void UnRfcConSuHomoclaveEsValido()
     {
-        var r = RfcValidator.Validar(" abc-010101-9a3 ");
+        var r = RfcValidator.Validar(" abc-010101-9a6 ");
         Assert.True(r.EsValido);
         Assert.Equal("Persona Moral", r.TipoPersona);
-        Assert.True("GOMA850315HX3".EsValido().EsValido);
+        Assert.True("GOMA850315HX9".EsValido().EsValido);
     }
 
     [Theory]
@@ -122,7 +122,7 @@ public class OrdenCompraIaTests
     public void LaLecturaDeIaCuadraYSoloGuardaRfcsValidos()
     {
         const string raw = """
-            Aquí está: {"numeroOC":"4500123","fechaTexto":"2026-03-02","rfcs":["ABC-010101-9A3","ABC0101019A4"],
+            Aquí está: {"numeroOC":"4500123","fechaTexto":"2026-03-02","rfcs":["ABC-010101-9A6","ABC0101019A4"],
             "subtotal":150,"iva":24,"total":174,
             "lineas":[{"descripcion":"Tornillo","cantidad":3,"precio":33.3333,"importe":100},
                       {"descripcion":"Tuerca","importe":50},{"cantidad":2}]} fin
@@ -130,7 +130,7 @@ public class OrdenCompraIaTests
         var oc = OrdenCompraPdfParser.DesdeJsonIa(raw)!;
         Assert.Equal("4500123", oc.NumeroOC);
         Assert.Equal(new DateTime(2026, 3, 2), oc.Fecha);
-        Assert.Equal(new[] { "ABC0101019A3" }, oc.Rfcs);
+        Assert.Equal(new[] { "ABC0101019A6" }, oc.Rfcs);
         Assert.Equal(2, oc.Lineas.Count);
         Assert.True(oc.Lineas[0].Cuadra);
         Assert.Equal(50m, oc.Lineas[1].PrecioUnitario);

@@ -126,13 +126,13 @@ public static class RfcValidator
             // Prefixing a 12-character code with a space aligns both lengths to 13, so weights 13
             // down to 2 always apply to positions 0-11 and position 12 holds the check character.
             var rfcCompleto = rfc.Length == 12 ? " " + rfc : rfc;
-            var tabla = "ABCDEFGHIJKLMNOPQRSTUVWXYZ0123456789 ";
+            var tabla = "0123456789ABCDEFGHIJKLMN&OPQRSTUVWXYZ Ñ";
             var suma = 0;
             for (var i = 0; i < 12; i++)
             {
                 var c = rfcCompleto[i];
                 var posicion = tabla.IndexOf(c);
-                // Any character not in tabla makes the check fail; the space maps to position 36.
+                // Any character not in tabla makes the check fail; the space maps to position 37.
                 if (posicion < 0) return false;
                 suma += posicion * (13 - i);
             }
