@@ -316,6 +316,8 @@ public class ScheduledBackupService : BackgroundService
 
             var files = dirInfo.GetFiles(targetDb + "_*Backup_*.*")
                                .Where(f => f.Extension == ".zip" || f.Extension == ".bak")
+                               .Where(f => f.Name.StartsWith(targetDb + "_AutoBackup_", StringComparison.OrdinalIgnoreCase)
+                                        || f.Name.StartsWith(targetDb + "_ManualBackup_", StringComparison.OrdinalIgnoreCase))
                                .OrderByDescending(f => f.LastWriteTime)
                                .ToArray();
 
