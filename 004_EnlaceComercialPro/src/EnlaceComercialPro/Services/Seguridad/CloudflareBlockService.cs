@@ -44,7 +44,7 @@ public class CloudflareBlockService : ICloudflareBlockService
         _cfg = cfg; _log = log;
     }
 
-    private string Token => _cfg.GetRequired("CLOUDFLARE_API_TOKEN");   // nunca hardcodeado
+    private string Token => _cfg["CLOUDFLARE_API_TOKEN"] ?? "";   // nunca hardcodeado
     private string ZoneId => _cfg["CLOUDFLARE_ZONE_ID"] ?? "";
     public bool Habilitado => !string.IsNullOrWhiteSpace(Token) && !string.IsNullOrWhiteSpace(ZoneId);
 
