@@ -112,7 +112,7 @@ namespace EnlaceComercialPro.Services
 
             // The client is disposed when the method exits, whether or not sending succeeded.
             using var client = new SmtpClient();
-            await client.ConnectAsync(host, intPort, useSsl ? SecureSocketOptions.StartTls : SecureSocketOptions.SslOnConnect);
+            await client.ConnectAsync(host, intPort, useSsl ? SecureSocketOptions.StartTls : SecureSocketOptions.Auto);
             await client.AuthenticateAsync(username, decryptedPassword);
             await client.SendAsync(message);
             await client.DisconnectAsync(true);
