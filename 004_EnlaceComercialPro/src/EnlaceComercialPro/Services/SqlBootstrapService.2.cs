@@ -32,6 +32,8 @@ public class SqlBootstrapService
     public async Task<BootstrapResult> ExecuteBootstrapAsync(BootstrapRequest req)
     {
         var result = new BootstrapResult { Steps = new List<string>() };
+        string? rollbackConn = null;
+        string? rollbackLogin = null;
 
         try
         {
@@ -56,6 +58,8 @@ public class SqlBootstrapService
 
             // Paso 4 — Ejecutar script SQL como SA (CREATE LOGIN + USER + GRANT)
             result.Steps.Add("Ejecutando bootstrap SQL como SA para crear login [" + ecpAppLogin + "]...");
+            rollbackConn = saConnString;
+            rollbackLogin = ecpAppLogin;
             await ExecuteBootstrapScriptAsync(saConnString, ecpAppLogin, ecpAppPassword, bdsDetectadas);
             result.Steps.Add($"[OK] Login [" + ecpAppLogin + "] creado con permisos minimos");
 
@@ -166,6 +170,8 @@ public class SqlBootstrapService
             // Failures are returned as a result instead of being thrown, so callers read Success
             // and Error.
             _logger.LogError(ex, "[SqlBootstrap] Excepcion no manejada en ExecuteBootstrapAsync");
+            if (rollbackConn != null && rollbackLogin != null)
+                await RollbackBootstrapAsync(rollbackConn, rollbackLogin);
             result.Steps.Add($"[FAIL] {ex.Message}");
             result.Success = false;
             result.Error = ex.Message;

@@ -43,6 +43,8 @@ public class SqlBootstrapService
         // Steps is created up front so every return path, including the outer catch, can append to
         // it and the caller sees the trail up to the point of failure.
         var result = new BootstrapResult { Steps = new List<string>() };
+        string? rollbackConn = null;
+        string? rollbackLogin = null;
         try
         {
             // The same sa string is reused for enumeration, the script and any rollback, so all of
@@ -84,6 +86,8 @@ public class SqlBootstrapService
             result.Steps.Add($"Creando login {login} con DENY en BDs sensibles...");
 
             // Step 4: Execute bootstrap SQL script
+            rollbackConn = saConnString;
+            rollbackLogin = login;
             await ExecuteBootstrapScriptAsync(saConnString, login, password, bds);
             // ExecuteBootstrapScriptAsync throws on a missing script or a SQL error, so reaching
             // this line means the script completed, the login exists, and each later failure path
@@ -206,6 +210,8 @@ public class SqlBootstrapService
             // returns them as a result rather than throwing, so callers always get a
             // BootstrapResult.
             _logger.LogError(ex, "Bootstrap SQL fallo.");
+            if (rollbackConn != null && rollbackLogin != null)
+                await RollbackBootstrapAsync(rollbackConn, rollbackLogin);
             result.Steps.Add($"ROLLBACK: {ex.Message}");
             result.Success = false;
             result.Error = ex.Message;
