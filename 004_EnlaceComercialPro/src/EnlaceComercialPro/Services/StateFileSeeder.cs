@@ -67,12 +67,16 @@ public class StateFileSeeder
     {
         try
         {
-            // Both name checks return before any disk access, so a rejected name creates no
+            // The name checks return before any disk access, so a rejected name creates no
             // folder.
             if (string.IsNullOrWhiteSpace(opts.DbName))
                 return new SeedResult(false, null, "DbName required");
             // Refuse anything outside the expected database naming.
             if (!opts.DbName.StartsWith("EnlaceXAXX010101000_", StringComparison.OrdinalIgnoreCase))
+                return new SeedResult(false, null, "DbName outside allowlist");
+            // The name must be a single folder name directly under StateDir.
+            if (opts.DbName.IndexOfAny(Path.GetInvalidFileNameChars()) >= 0
+                || opts.DbName.IndexOfAny(new[] { '\\', '/' }) >= 0)
                 return new SeedResult(false, null, "DbName outside allowlist");
 
             // For example, EnlaceXAXX010101000_Cliente_1C3FE6 gives
