@@ -11,8 +11,8 @@ namespace EnlaceComercialPro.Services
     }
 
     /// <summary>
-    /// A failed login or a missing element throws nothing here. Swallowed step failures show up as
-    /// an empty product list.
+    /// A failed login or a missing navigation or search element throws. Other swallowed step
+    /// failures show up as an empty product list.
     /// </summary>
     public class ValroVanScraperService : IValroVanScraperService
     {
@@ -48,13 +48,13 @@ namespace EnlaceComercialPro.Services
             // 🚀 PASO 2: Ir a Entrada de Mercancía
             try
             {
-                // If this navigation fails, the next step times out too and the result is empty.
+                // If this navigation fails, the error is passed on to the caller.
                 var btnAviso = page.Locator("#emClick, a:has-text('Entrada de Mercancía')").First;
                 await btnAviso.WaitForAsync(new LocatorWaitForOptions { State = WaitForSelectorState.Visible, Timeout = 5000 });
                 await btnAviso.ClickAsync();
                 await page.WaitForLoadStateAsync(LoadState.NetworkIdle);
             }
-            catch { }
+            catch { throw; }
 
             // 🔍 PASO 3: Ingresar la Orden e introducir la Fecha
             try
@@ -76,7 +76,7 @@ namespace EnlaceComercialPro.Services
                 // the table still loading.
                 await page.WaitForTimeoutAsync(3000); // Esperar la respuesta del servidor
             }
-            catch { }
+            catch { throw; }
 
             var productos = new List<ProductoValroVan>();
 
