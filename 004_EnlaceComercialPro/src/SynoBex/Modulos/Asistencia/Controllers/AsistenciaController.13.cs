@@ -87,9 +87,9 @@ public partial class AsistenciaController : ControllerBase
                 var turnoDe = TurnoPorDia(expedienteId, turnoId, rolId, turnosV,
                     await PeriodosTurnoAsync(cn, new[] { expedienteId }, desde, hasta),
                     await RolesDescansoAsync(cn, new[] { expedienteId }, desde, hasta));
-                // Only justifications whose Escuela is 0 and whose type code maps to "VAC" are
-                // kept.
-                var vacs = ctx.Justificantes.Where(j => j.Escuela == 0 && ctx.TipoCodigo.TryGetValue(j.TipoId, out var c) && c == "VAC").ToList();
+                // Only this employee's justifications whose Escuela is 0 and whose type code maps
+                // to "VAC" are kept.
+                var vacs = ctx.Justificantes.Where(j => j.ExpedienteId == expedienteId && j.Escuela == 0 && ctx.TipoCodigo.TryGetValue(j.TipoId, out var c) && c == "VAC").ToList();
                 dedDem = vacs.Sum(j =>
                 {
                     // The day's shift is used when it exists and is nonzero. Otherwise Escuela is
