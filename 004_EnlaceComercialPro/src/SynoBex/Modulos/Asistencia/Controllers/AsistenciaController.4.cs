@@ -89,8 +89,9 @@ public partial class AsistenciaController : ControllerBase
             using var tx = db.BeginTransaction();
             // The lock belongs to the transaction, so commit or rollback releases it; concurrent
             // bulk changes wait up to 10 seconds for each other.
-            await db.ExecuteScalarAsync<int>("DECLARE @r int; EXEC @r = sp_getapplock @Resource = 'Asistencia.CambioTurnoMasivo', @LockMode = 'Exclusive', @LockOwner = 'Transaction', @LockTimeout = 10000; SELECT @r;",
+            var bloqueo = await db.ExecuteScalarAsync<int>("DECLARE @r int; EXEC @r = sp_getapplock @Resource = 'Asistencia.CambioTurnoMasivo', @LockMode = 'Exclusive', @LockOwner = 'Transaction', @LockTimeout = 10000; SELECT @r;",
                 transaction: tx, commandTimeout: 30);
+            if (bloqueo < 0) { tx.Rollback(); return Conflict(new { mensaje = "Otro cambio masivo de turno está en curso; intente de nuevo." }); }
             foreach (var exp in empleados)
             {
                 // The closed check runs first, so an employee who is both closed and outside the
