@@ -82,6 +82,6 @@ public partial class AsistenciaController : ControllerBase
     /// <summary>Cierre registrado para la semana y el centro (null si no existe).</summary>
     private static async Task<object> CierreVigenteAsync(IDbConnection db, DateTime lunes, int? centro, FiltroPeriodoAjuste? pn)
         => await db.QueryFirstOrDefaultAsync(
-            "SELECT desde, hasta, cerradaEn, notaSnapshot FROM Asistencia.CierreSemanal WHERE desde=@d AND centro=@c AND cerradoPor IS NOT NULL",
+            "SELECT desde, hasta, cerradaEn, notaSnapshot FROM Asistencia.CierreSemanal WHERE desde=@d AND (centro=@c OR (@c IS NULL AND centro IS NULL)) AND cerradoPor IS NOT NULL",
             new { d = lunes, c = centro, hayPeriodo = pn != null, tipo = pn?.IdTipo, especial = pn?.EsSemanal ?? false });
 }
