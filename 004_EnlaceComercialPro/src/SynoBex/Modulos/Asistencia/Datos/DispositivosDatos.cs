@@ -23,7 +23,8 @@ public static class DispositivosDatos
     /// <summary>¿Existe la tabla del kiosco?</summary>
     public static async Task<bool> ExisteTablaAsync(IDbConnection db) =>
         await db.ExecuteScalarAsync<int?>(
-            "SELECT CASE WHEN EXISTS (SELECT 1 FROM MIC!00_TAlmacenReloj) " +
+            "SELECT CASE WHEN EXISTS (SELECT 1 FROM INFORMATION_SCHEMA.TABLES " +
+            "WHERE TABLE_NAME = 'MIC!00_TAlmacenReloj') " +
             "THEN 1 ELSE 0 END;") == 1;
 
     /// <summary>El kiosco identificado por su token (c02). Null si no existe o no tiene token.</summary>
@@ -110,7 +111,7 @@ public static class DispositivosDatos
     /// <summary>Lista cruda para el panel. El servicio la traduce a view models.</summary>
     public static Task<IEnumerable<object>> ListaAsync(IDbConnection db) =>
         db.QueryAsync("""
-                      SELECT API AS Id, C07 AS Nombre, C04 AS CentroId, C06 AS Activo, C02 AS TokenHash, C01 AS Vista.
+                      SELECT API AS Id, C07 AS Nombre, C04 AS CentroId, C06 AS Activo, C02 AS TokenHash, C01 AS Vista,
                         C10 AS Usuario, D02 AS Alta
                       FROM MIC!00_TAlmacenReloj ORDER BY C07;
                       """);
@@ -165,7 +166,7 @@ public static class DispositivosDatos
         db.QueryFirstOrDefaultAsync<(string?, int?, string?, bool)>(
             """
             SELECT C18 AS AppVersion, C19 AS AppActualizada, C20 AS AppBloqueo,
-                   C21 IS NOT NULL AS TieneCodigoSalida
+                   CASE WHEN C21 IS NOT NULL THEN CAST(1 AS bit) ELSE CAST(0 AS bit) END AS TieneCodigoSalida
             FROM MIC!00_TAlmacenReloj WHERE API = @id
             """, new { id });
 
@@ -178,9 +179,9 @@ public static class DispositivosDatos
     /// <summary>Las últimas salidas anotadas de un kiosco (usuario y cuándo), para el panel.</summary>
     public static Task<IEnumerable<(string Usuario, DateTime Fecha)>> SalidasAsync(IDbConnection db, int id, int max = 5) =>
         db.QueryAsync<(string, DateTime)>("""
-                                          SELECT D01 AS Usuario, D02 AS Fecha
+                                          SELECT TOP (@max) D01 AS Usuario, D02 AS Fecha
                                           FROM MIC!01_Detalle_AlmacenReloj
                                           WHERE c01 = 'CODIGO-SALIDA' AND api = @id
-                                          ORDER BY API DESC TOP (@max);
+                                          ORDER BY API DESC;
                                           """, new { id, max });
 }
