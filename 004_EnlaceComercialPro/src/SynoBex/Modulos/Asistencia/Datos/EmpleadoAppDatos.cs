@@ -20,12 +20,12 @@ public static class EmpleadoAppDatos
     /// </summary>
     public static async Task<bool> TieneTipoEnDiaAsync(IDbConnection db, int expedienteId, DateTime dia, string tipo)
     {
-        // Overlap test: the record starts no later than the next midnight (i01 <= d1) and ends no
-        // earlier than this midnight (c03 >= d0). Both bounds are inclusive, so a record starting
-        // exactly at the next midnight also counts.
+        // Overlap test: the record starts before the next midnight (i01 < d1) and ends no
+        // earlier than this midnight (c03 >= d0). The upper bound is exclusive, so a record starting
+        // exactly at the next midnight does not count.
         const string sql = """
                            SELECT COUNT(*) FROM MIC!01_Detalle_Expediente
-                           WHERE c01 = @tipo AND c02 = @exp AND i01 <= @d1 AND c03 >= @d0
+                           WHERE c01 = @tipo AND c02 = @exp AND i01 < @d1 AND c03 >= @d0
                            """;
         // Taking dia.Date drops the time of day: D at 15:30 gives d0 = D 00:00 and d1 = D+1 00:00.
         var n = await db.ExecuteScalarAsync<int>(sql, new { exp = expedienteId, tipo, d0 = dia.Date, d1 = dia.Date.AddDays(1) });
