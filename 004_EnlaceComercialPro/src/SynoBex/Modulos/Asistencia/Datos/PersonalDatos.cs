@@ -25,7 +25,7 @@ namespace SynoBex.Modulos.Asistencia.Datos
         /// centre, giving a null Centro.
         /// </summary>
         private const string SqlFoto = @"
-                    SELECT e.Id, e.NombreCompleto, e.Nombre, e.ApellidoPaterno, e.Estatus, e.CentroTrabajoId, e.TurnoId, c.Nombre AS Centro
+                    SELECT e.Id, e.RutaFotoJpg, e.RutaFotoPng, c.Nombre AS Centro
                     FROM ECP_EmpleadoExpediente e LEFT JOIN ECP_CentroTrabajo c ON c.Id = e.CentroTrabajoId ";
 
         public const string PrefijoActaFaltas = "Acta administrativa por faltas";
@@ -38,7 +38,7 @@ namespace SynoBex.Modulos.Asistencia.Datos
             db.ExecuteScalarAsync<int?>(@"SELECT CentroTrabajoId FROM ECP_EmpleadoExpediente WHERE Id=@expedienteId", new { expedienteId });
 
         public static Task<(int Id, string Nombre, int? TurnoId, string Token)> EmpleadoAsync(IDbConnection db, int id) =>
-            db.QueryFirstOrDefaultAsync<(int, string, int?, string)>(@"SELECT DatosPersonalesCompletos FROM ECP_EmpleadoExpediente WHERE Id=@id", new { id });
+            db.QueryFirstOrDefaultAsync<(int, string, int?, string)>(@"SELECT Id, NombreCompleto, TurnoId, DatosPersonalesCompletos FROM ECP_EmpleadoExpediente WHERE Id=@id", new { id });
 
         /// <summary>
         /// Dapper fills value tuples by column position, not by name, so the SELECT order must
