@@ -26,7 +26,7 @@ public static class TurnosDatos
         // already has open on the same connection.
         var rows = await db.QueryAsync<AsistenciaCalculo.Turno>(
             "SELECT Id, Nombre, Tipo, Entrada, Salida, Tolerancia, Comida, Dias, " +
-            "CONVERT(nvarchar(5), RotacionInicio, 23) AS RotacionInicio " +
+            "CONVERT(nvarchar(10), RotacionInicio, 23) AS RotacionInicio " +
             "FROM asist.Turnos WHERE Activo=1", transaction: tx);
         // An empty result gives an empty list, never null.
         return rows.ToList();
@@ -223,7 +223,7 @@ public static class TurnosDatos
         // is in no set order.
         var rows = await db.QueryAsync<AsistenciaCalculo.Turno>(
             "SELECT Id, Nombre, Tipo, Entrada, Salida, Tolerancia, Comida, Dias, Activo, " +
-            "CONVERT(nvarchar(5), RotacionInicio, 23) AS RotacionInicio " +
+            "CONVERT(nvarchar(10), RotacionInicio, 23) AS RotacionInicio " +
             "FROM asist.Turnos WHERE Id IN @ids", new { ids });
         return rows.ToList();
     }
