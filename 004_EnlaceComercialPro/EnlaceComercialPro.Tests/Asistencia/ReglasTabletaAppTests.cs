@@ -19,4 +19,14 @@ public class ReglasTabletaAppTests
         Assert.False(ReglasTabletaApp.CodigoValido(hash, codigo, ahora.AddSeconds(3 * ReglasTabletaApp.SegundosVentana)));
         Assert.False(ReglasTabletaApp.CodigoValido(hash, "12a456", ahora));
     }
+
+    [Fact]
+    public void Token_bien_formado_es_valido_y_el_agente_conserva_su_bloqueo()
+    {
+        var token = new string('a', 43) + "." + new string('0', 64);
+
+        Assert.True(ReglasTabletaApp.TokenValido(token));
+        Assert.Equal(ReglasTabletaApp.BloqueoTotal,
+            ReglasTabletaApp.LeerAgente(ReglasTabletaApp.Agente("2026.121600.1", "TOTAL"))?.bloqueo);
+    }
 }

@@ -58,10 +58,10 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Servicios
             new Regex("^[A-Za-z0-9_-]{43}$", RegexOptions.IgnoreCase | RegexOptions.CultureInvariant);
         /// <summary>
         /// Group 1 is the version as four digits, dot, six digits, dot, digits; group 2 is an
-        /// optional upper-case lock word after whitespace.
+        /// optional lock word in either case after whitespace.
         /// </summary>
         private static readonly Regex PatronAgente =
-            new Regex(@"\bDalmeFen-Agente/([0-9]{4}\.[0-9]{6}\.[0-9]+)(?:\s+bloqueo=([A-Z]+))?\b",
+            new Regex(@"\bDalmeFen-Agente/([0-9]{4}\.[0-9]{6}\.[0-9]+)(?:\s+bloqueo=([A-Za-z]+))?\b",
                 RegexOptions.CultureInvariant);
 
         /// <summary>Hash SHA-256 del secreto, en hexadecimal.</summary>
@@ -84,7 +84,7 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Servicios
             // The split is at the last dot, so the secret part can never contain a dot while the
             // id part is checked as a whole.
             var cut = t.LastIndexOf('.');
-            return cut > 0 && cut < t.Length - 1 && t.Length <= 90
+            return cut > 0 && cut < t.Length - 1 && t.Length <= 108
                    && PatronId.IsMatch(t.Substring(0, cut))
                    && PatronSecreto.IsMatch(t.Substring(cut + 1));
         }
@@ -273,7 +273,7 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Servicios
             return $"intent://sala?servidor={Uri.EscapeDataString(servidor)}&token={Uri.EscapeDataString(token)}"
                    + $"#Intent;scheme={Esquema};package={PaqueteApp};"
                    + $"S.browser_fallback_url="
-                   + Uri.EscapeDataString(servidor + "/app") + ";end";
+                   + Uri.EscapeDataString(EnlaceQr(servidor, token)) + ";end";
         }
 
         /// <summary>
