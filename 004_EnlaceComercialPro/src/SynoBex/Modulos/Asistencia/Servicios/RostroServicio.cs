@@ -109,7 +109,7 @@ public sealed partial class RostroServicio : IDisposable
             // AnchoRel divides by the longer image side, so a 160 px face on 640×480 gives 0.25.
             // SegundaRel is the second face's width over the first's, with a floor of 1 on the
             // divisor.
-            var an = new Analisis(caras.Count, null, null, caras[0].Score)
+            var an = new Analisis(caras.Count, null, null, RostroMotor.Giro(caras[0]))
             {
                 AnchoPx = r.Width,
                 AnchoRel = r.Width / Math.Max(mat.Width, mat.Height),
