@@ -623,7 +623,7 @@ async function enviar(){
     utmSource:p.get('utm_source')||'', utmMedium:p.get('utm_medium')||'',
     utmCampaign:p.get('utm_campaign')||'', utmTerm:p.get('utm_term')||'',
     utmContent:p.get('utm_content')||'', referrer:document.referrer||'',
-    emp:p.get('emp')||p.get('empresa')||''
+    emp:p.get('emp')||p.get('empresa')||p.get('utm_emp')||''
   };
   try{
     var r = await fetch('/lead',{method:'POST',headers:{'Content-Type':'application/json'},body:JSON.stringify(body)});
