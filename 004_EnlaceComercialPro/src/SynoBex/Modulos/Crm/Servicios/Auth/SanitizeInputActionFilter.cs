@@ -31,7 +31,7 @@ public class SanitizeInputActionFilter : IActionFilter
     /// Removes only the "onclick=" part together with its leading whitespace, so '&lt;b
     /// onclick="x"&gt;' becomes '&lt;b"x"&gt;'.
     /// </summary>
-    private static readonly Regex RxOnAttr = new Regex(@"\son[a-zA-Z]+\s*=",
+    private static readonly Regex RxOnAttr = new Regex(@"(?:\s|\b)on[a-zA-Z]+\s*=",
         RegexOptions.IgnoreCase | RegexOptions.Compiled);
     private static readonly Regex RxJsHref = new Regex(@"href\s*=\s*(""|')?\s*javascript:",
         RegexOptions.IgnoreCase | RegexOptions.Compiled);
@@ -120,11 +120,17 @@ public class SanitizeInputActionFilter : IActionFilter
         // standalone tags, then event attributes. Last, javascript: hrefs are replaced with an
         // inert anchor rather than deleted, so "<a href='javascript:go()'>" becomes '<a
         // href="#skip-unsafe-js"go()\'>'.
-        var output = RxScript.Replace(input, "");
-        output = RxIframe.Replace(output, "");
-        output = RxObject.Replace(output, "");
-        output = RxOnAttr.Replace(output, "");
-        output = RxJsHref.Replace(output, "href=\"#skip-unsafe-js\"");
+        var output = input;
+        string previous;
+        do
+        {
+            previous = output;
+            output = RxScript.Replace(output, "");
+            output = RxIframe.Replace(output, "");
+            output = RxObject.Replace(output, "");
+            output = RxOnAttr.Replace(output, "");
+            output = RxJsHref.Replace(output, "href=\"#skip-unsafe-js\"");
+        } while (output != previous);
         return output;
     }
 }
