@@ -27,4 +27,17 @@ public class AutomatizacionCondicionesTests
         Assert.False(Cumple("[{\"Campo\":\"Monto\",\"Operador\":\"like\",\"Valor\":\"abc\"}]", ctx));
         Assert.False(Cumple("{no es json", ctx));
     }
+
+    [Fact]
+    public async Task Accion_email_deja_el_valor_legible_en_el_cuerpo()
+    {
+        var (outbox, registro) = EnlaceComercialPro.Tests.Soporte.Grabadora.Crear<EnlaceComercialPro.Modulos.Crm.Servicios.Outbox.IOutboxService>();
+        var motor = new AutomationEngineService(null!, null!,
+            Microsoft.Extensions.Logging.Abstractions.NullLogger<AutomationEngineService>.Instance, null!, null, outbox);
+        var json = "[{\"Tipo\":\"EMAIL\",\"Params\":{\"Para\":\"ana@demo.mx\",\"Template\":\"<p>Hola {{Nombre}}</p>\"}}]";
+        var m = typeof(AutomationEngineService).GetMethod("EjecutarAccionesAsync", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic)!;
+        await (Task)m.Invoke(motor, new object[] { 1, json, new Dictionary<string, object> { ["Nombre"] = "Ana López" } })!;
+        var req = (EnlaceComercialPro.Modulos.Crm.Servicios.Outbox.EncolarEmailRequest)Assert.Single(registro.Llamadas).Args[0]!;
+        Assert.Equal("<p>Hola Ana López</p>", System.Net.WebUtility.HtmlDecode(req.CuerpoHtml));
+    }
 }

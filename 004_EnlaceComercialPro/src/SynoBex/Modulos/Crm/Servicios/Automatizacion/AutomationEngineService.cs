@@ -347,9 +347,9 @@ namespace EnlaceComercialPro.Modulos.Crm.Servicios.Automatizacion
                         {
                             var destino = ParamStr(a, "Para", ctx, "");
                             var asunto = ParamStr(a, "Asunto", ctx, "");
-                            // The template is read raw and then substituted with URL-escaped
-                            // values, so "Ana López" becomes "Ana%20L%C3%B3pez" in the HTML body.
-                            var cuerpo = SubUrl(ParamRaw(a, "Template", ""), ctx);
+                            // The template is read raw and then substituted with HTML-encoded
+                            // values, so "Ana López" reads "Ana López" in the HTML body.
+                            var cuerpo = SubHtml(ParamRaw(a, "Template", ""), ctx);
                             if (string.IsNullOrWhiteSpace(destino)) break;
                             await _outbox.EncolarEmailAsync(new Outbox.EncolarEmailRequest
                             {
@@ -629,6 +629,15 @@ namespace EnlaceComercialPro.Modulos.Crm.Servicios.Automatizacion
             if (string.IsNullOrEmpty(template)) return "";
             foreach (var kv in ctx)
                 template = template.Replace("{{" + kv.Key + "}}", Uri.EscapeDataString(kv.Value?.ToString() ?? ""));
+            return template;
+        }
+
+        // Variante HTML-Encoded
+        private static string SubHtml(string template, Dictionary<string, object> ctx)
+        {
+            if (string.IsNullOrEmpty(template)) return "";
+            foreach (var kv in ctx)
+                template = template.Replace("{{" + kv.Key + "}}", System.Net.WebUtility.HtmlEncode(kv.Value?.ToString() ?? ""));
             return template;
         }
 
