@@ -155,6 +155,7 @@ namespace EnlaceComercialPro.Modulos.Crm.Servicios.Pipeline
                          CAST(SUM(ISNULL(ValorEstimado,0) * ISNULL(EtapaProb,(ISNULL(Probabilidad,10) / 100.0))) AS DECIMAL(19,4)) AS Ponderado
                   FROM ECRMP_Prospectos
                   WHERE ((ISNULL(Estatus,'') <> 'FUSIONADO') AND NOT (ISNULL(EtapaGanada,CASE WHEN ISNULL(NULLIF(Estatus,''),'NUEVO') = 'GANADO' THEN 1 ELSE 0 END) = 1) AND NOT (ISNULL(EtapaPerdida,CASE WHEN ISNULL(NULLIF(Estatus,''),'NUEVO') = 'PERDIDO' THEN 1 ELSE 0 END) = 1))
+                    AND (@soloDe IS NULL OR AsignadoA = @soloDe)
                   GROUP BY ISNULL(NULLIF(Estatus,''),'NUEVO')",
                 new { soloDe });
             var l = q.ToList();
@@ -192,9 +193,10 @@ namespace EnlaceComercialPro.Modulos.Crm.Servicios.Pipeline
             if (probabilidad > 100) probabilidad = 100;
             using var conn = _db.OpenConnection();
             await conn.ExecuteAsync(
-                "INSERT INTO ECRM_ProbabilidadEtapa (Etapa, Probabilidad) VALUES (@e, @p)",
+                "UPDATE ECRM_ProbabilidadEtapa SET Probabilidad = @p WHERE Etapa = @e; " +
+                "IF @@ROWCOUNT = 0 INSERT INTO ECRM_ProbabilidadEtapa (Etapa, Probabilidad) VALUES (@e, @p)",
                 new { e = etapa, p = probabilidad });
-            // Runs after the insert so the cached system settings for this database are rebuilt
+            // Runs after the save so the cached system settings for this database are rebuilt
             // with the new value.
             CrmCache.InvalidarBaseDatos(_db.DatabaseName);
         }
