@@ -131,7 +131,7 @@ public class WhatsAppLeadCaptureService : IWhatsAppLeadCaptureService
         {
             ["prospecto_id"] = idNuevo,
             ["nombre"] = nombre,
-            ["telefono"] = "",
+            ["telefono"] = telefonoNormalizado,
             ["origen"] = "whatsapp",
             ["asesor"] = asesor ?? "",
             ["evento"] = "ingreso",
