@@ -54,6 +54,14 @@ public class FacturasEdicionReglasTests
     }
 
     [Fact]
+    public void TasaElegida_iva16_y_claves_de_retencion()
+    {
+        Assert.Equal((0.16m, 16m, 0m), FacturasEdicionReglas.TasaElegida("IVA16", null, null));
+        Assert.Equal(("ISR", "001"), FacturasEdicionReglas.NombreRetencion(1, "ISR"));
+        Assert.Equal(("RET IVA", "002"), FacturasEdicionReglas.NombreRetencion(2, "RET IVA"));
+    }
+
+    [Fact]
     public void RenglonesResumenImpuestos_tasas_y_luego_retenciones_por_nombre()
     {
         var filas = FacturasEdicionReglas.RenglonesResumenImpuestos(

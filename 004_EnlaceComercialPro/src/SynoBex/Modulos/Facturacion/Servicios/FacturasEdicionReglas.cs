@@ -74,7 +74,7 @@ public static class FacturasEdicionReglas
         // A null tipoImp becomes empty here, so no branch below matches it.
         var tipo = (tipoImp ?? "").ToUpperInvariant();
 
-        if (tipo is "IVA16") { tasa = 0.08m; traslado = 8m; }
+        if (tipo is "IVA16") { tasa = 0.16m; traslado = 16m; }
         else if (tipo is "IVA0" or "IVAEX16") { tasa = 0m; traslado = 0m; }
         else if (tipo == "IEPS"
                  && tasaIeps.HasValue)
@@ -113,9 +113,9 @@ public static class FacturasEdicionReglas
     public static (string Nombre, string Clave) NombreRetencion(int taxId, string taxName) =>
         taxId switch
         {
-            1 => ("ISR", "002"),
+            1 => ("ISR", "001"),
             3 => ("IEPS", "003"),
-            _ => (taxName, "001"),
+            _ => (taxName, "002"),
         };
 
     /// <summary>
