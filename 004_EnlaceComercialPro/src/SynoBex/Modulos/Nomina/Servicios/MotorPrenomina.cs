@@ -56,7 +56,7 @@ namespace SynoBex.Modulos.Nomina.Servicios
                 var deds  = _dedCorridas.ToList();
 
                 // ── Borrar detalles del período actual
-                if (percs.Count > 0 && _tiposDetalle.TryGetValue(("Deducciones", 16), out var idTipoPerc))
+                if (percs.Count > 0 && _tiposDetalle.TryGetValue(("Percepciones", 16), out var idTipoPerc))
                 {
                     // The delete is skipped when there are no catalog keys or no matching detail
                     // type id, and existing rows then stay.
