@@ -125,7 +125,7 @@ public static partial class SincBritevexDatos
     public static Task<IEnumerable<ExpedienteSinc>> ExpedientesAsync(IDbConnection db, IDbTransaction? tx)
         => db.QueryAsync<ExpedienteSinc>(
             "SELECT [id], [cpq], [departamento], [baja_at]" +
-            " FROM [dbo].[expediente_nomina] WHERE [alta_status]='BORRADOR' AND [cpq] IS NOT NULL", transaction: tx);
+            " FROM [dbo].[expediente_nomina] WHERE [cpq] IS NOT NULL", transaction: tx);
 
     /// <summary>Inserta un expediente y devuelve su id.</summary>
     public static Task<int> InsertarAsync(IDbConnection db, IDbTransaction? tx, object fila)
