@@ -246,7 +246,7 @@ public static class CedulaSuaParser
 
             // Inserts dashes after the first 2 and 8 digits: 12345678901 becomes 12-345678-901.
             string nss = Regex.Replace(fila.Groups[1].Value, @"(\d{2})(\d{6})(\d)", "$1-$2-$3");
-            List<string> nomToks = [.. fila.Groups[2].Value
+            List<string> nomToks = [.. fila.Groups[4].Value
                 .Split(' ', StringSplitOptions.RemoveEmptyEntries)];
 
             // A final token of 16 or more characters is dropped before the name split.
