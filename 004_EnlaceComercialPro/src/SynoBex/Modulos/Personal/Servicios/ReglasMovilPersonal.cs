@@ -296,7 +296,7 @@ public static class ReglasMovilPersonal
         // hiring-request phrases or the electoral institute's name.
         d.TipoDoc = (t.Contains("SOLICITUD DE ALTA") && t.Contains("SEGURO SOCIAL")) || credIne ? "INE"
             : t.Contains("SUBDELEGACION") || t.Contains("SUA") ? "LV"
-            : t.Contains("PASAPORTE") || d.Nss == "" ? "PAS"
+            : t.Contains("PASAPORTE") ? "PAS"
             : t.Contains("NACIMIENTO") || t.Contains("PASSPORT") ? "RDOM"
             : "OTRO";
         return d;
