@@ -4,7 +4,9 @@ using EnlaceComercialPro.Modulos.Plataforma.Servicios;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.Extensions.Configuration;
 using Microsoft.Extensions.Logging.Abstractions;
+using EnlaceComercialPro.Modulos.Personal.Servicios;
 using SynoBex.Modulos.Personal.Datos;
+using SynoBex.Modulos.Personal.Servicios;
 
 namespace EnlaceComercialPro.Tests.Personal;
 
@@ -32,6 +34,19 @@ public class PersonalTableroSincroniaTests
         var c = new SincroniaPersonalController(new SinBase(), NullLogger<SincroniaPersonalController>.Instance);
 
         Assert.IsType<BadRequestObjectResult>(await c.ImportarContalink(JsonDocument.Parse("[]").RootElement));
+    }
+
+    [Fact]
+    public void Sin_curp_en_rrhh_el_ultimo_pago_sale_por_la_curp_de_contabilidad()
+    {
+        var filas = SincroniaPersonal.Evaluar(
+            [new SincExpediente { Id = 1, Nss = "12345678903" }],
+            new Dictionary<string, SincImss>(),
+            [new SincContalink { Nss = "12345678903", Curp = "PELJ800101HDFRRN09", Activo = true }],
+            new Dictionary<string, DateTime> { ["PELJ800101HDFRRN09"] = new DateTime(2026, 3, 15) },
+            new DateTime(2026, 3, 15), new DateTime(2026, 3, 20));
+
+        Assert.NotEqual("", Assert.Single(filas).UltimoPago);
     }
 
     [Fact]

@@ -212,7 +212,7 @@ public static class SincroniaPersonal
             DateTime? ultimoPago = null;
             // CURP comes from the HR record first, then accounting. Social-security-only rows have
             // no CURP, so ultimoPago stays null and UltimoPago is "".
-            var curp = e?.Curp ?? c?.Curp ?? "";
+            var curp = (e != null && e.Curp.Length > 0 ? e.Curp : null) ?? c?.Curp ?? "";
             if (curp.Length > 0 && ultimoPagoPorCurp.TryGetValue(curp, out var pago))
                 ultimoPago = pago;
             f.UltimoPago = ContalinkFecha(ultimoPago);
