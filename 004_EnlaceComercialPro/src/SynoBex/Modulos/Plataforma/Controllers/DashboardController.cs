@@ -274,6 +274,7 @@ namespace SynoBex.Modulos.Plataforma.Controllers
         [HttpGet("/api/SynoBex/clientes/saldos/{clienteId}")]
         public async Task<IActionResult> GetSaldosCliente(int clienteId, [FromQuery] int mes, [FromQuery] int anio)
         {
+            if (SeccionBloqueada(TablerosCatalogo.Facturas) || SeccionBloqueada(TablerosCatalogo.Pagos)) return SinSeccion();
             // L-12: consultar un cliente ajeno no devuelve sus saldos
             var idCliente = User.FiltroPorCliente(clienteId);
             // When FiltroPorCliente returns null, client 0 is queried instead of the requested id.
