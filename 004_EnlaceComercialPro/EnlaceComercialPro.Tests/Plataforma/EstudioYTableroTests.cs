@@ -34,6 +34,7 @@ public class EstudioYTableroTests
     [InlineData("SELECT * INTO dbo.Copia FROM dbo.Facturas", false)]
     [InlineData("SELECT * FROM OtraBase.dbo.Facturas", false)]
     [InlineData("SELECT name FROM sys.objects", false)]
+    [InlineData("SELECT Nombre FROM dbo.ECP_Usuarios", false)]
     public void Estudio_solo_acepta_un_select_sobre_objetos_permitidos(string sql, bool aceptada)
     {
         using var scope = Programa.CreateScope();

@@ -367,7 +367,7 @@ public partial class EnlaceStudioReportService
         foreach (var token in script.ScriptTokenStream)
         {
             var t = (token.Text ?? string.Empty).ToLowerInvariant();
-            if (t.StartsWith("xp_") || t.StartsWith("sp_") || Array.IndexOf(ExcludePrefixes, t) >= 0)
+            if (t.StartsWith("xp_") || t.StartsWith("sp_") || ExcludePrefixes.Any(p => t.StartsWith(p, StringComparison.OrdinalIgnoreCase)))
                 return (false, "Elemento no permitido: " + token.Text);
         }
         // The write check runs before the object check, so a query that both writes and touches a
