@@ -145,6 +145,7 @@ public static class ReglasCuenta
             // Null, any other type, or text that cannot be parsed ends here as not valid.
             return false;
         }
+        if (marca.Kind == DateTimeKind.Local) marca = marca.ToUniversalTime();
         // Example: with ahoraUtc 12:00 and minutos 15, a marca of 11:50 gives 10 ≤ 15 and is
         // valid, while 11:40 gives 20 and is not. A mark in the future yields negative minutes and
         // so counts as valid.
