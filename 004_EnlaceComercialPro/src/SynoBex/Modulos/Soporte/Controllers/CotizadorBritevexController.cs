@@ -507,7 +507,7 @@ namespace EnlaceComercialPro.Modulos.Soporte.Controllers
                   </tr>
                   <tr class=""precios""><td>Precio sin IVA</td><td>{M(r.PrecioSinIva)}</td></tr>
                   <tr class=""precios""><td>IVA 16%</td><td>{M(iva)}</td></tr>
-                  <tr class=""total""><td>Total con IVA ({moneda})</td><td>{M(r.PrecioConIva)}</td></tr>
+                  <tr class=""total""><td>Total con IVA ({System.Security.SecurityElement.Escape(moneda)})</td><td>{M(r.PrecioConIva)}</td></tr>
                 </table>
                 <table>
                   <tr><td colspan=""2"" style=""background:#EEF3FA"">Vigencia de la licencia</td></tr>
