@@ -28,6 +28,7 @@ namespace EnlaceComercialPro.Modulos.Soporte.Controllers
     public partial class HelpDeskController : Controller
     {
         [HttpPost("api/{id:int}/clasificacion")]
+        [Authorize(Policy = EnlaceComercialPro.Modulos.Soporte.Constants.Policies.Crm.HelpDeskWrite)]
         public async Task<IActionResult> GuardarClasificacion(int id, [FromBody] GuardarClasificacionRequest req)
         {
             // A missing or unparsable JSON body binds to null and is rejected with 400 before the

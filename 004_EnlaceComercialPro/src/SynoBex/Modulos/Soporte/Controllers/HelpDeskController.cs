@@ -610,6 +610,7 @@ namespace EnlaceComercialPro.Modulos.Soporte.Controllers
         /// </summary>
         [HttpPost("api/ticket/{id:int}/clasificacion")]
         [ValidateAntiForgeryToken]
+        [Authorize(Policy = "Crm.HelpDeskWrite")]
         public async Task<IActionResult> ApiSaveClasificacion(int id, [FromBody] SynoBex.Modulos.Soporte.Modelos.GuardarClasificacionRequest req)
         {
             // A missing or unreadable body binds to null and gets a 400 with a JSON error.
