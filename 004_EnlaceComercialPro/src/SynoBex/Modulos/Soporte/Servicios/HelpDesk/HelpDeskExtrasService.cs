@@ -34,13 +34,13 @@ public partial class HelpDeskExtrasService : IHelpDeskExtrasService
     public HelpDeskExtrasService(ICrmDbContext db, ICompanyContext? company) { _db = db; _company = company; }
 
     /// <summary>
-    /// Reads template rows ordered by name; the Eliminado flag is not part of this query.
+    /// Reads template rows with Eliminado=0, ordered by name.
     /// </summary>
     public async Task<IEnumerable<HelpDeskPlantillaDto>> ListarPlantillasAsync()
     {
         using var cn = _db.OpenConnection();
         return await cn.QueryAsync<HelpDeskPlantillaDto>(
-            "SELECT IdPlantilla, Nombre, Cuerpo, Categoria, Activa, Atajo, UsuarioCreo, FechaCreacion, FechaModifico FROM HelpDeskPlantillas ORDER BY Nombre");
+            "SELECT IdPlantilla, Nombre, Cuerpo, Categoria, Activa, Atajo, UsuarioCreo, FechaCreacion, FechaModifico FROM HelpDeskPlantillas WHERE Eliminado=0 ORDER BY Nombre");
     }
 
     /// <summary>
