@@ -42,7 +42,6 @@ public partial class TmsApiController : ControllerBase
     {
         if (dto == null) return BadRequest(new { ok = false, error = "Datos de Carta Porte inválidos." });
         if (dto.Monto <= 0) return BadRequest(new { ok = false, error = "El monto debe ser mayor a cero." });
-        if (dto.Monto > 5000) return BadRequest(new { ok = false, error = "El monto excede el máximo permitido." });
         var motivo = await _tms.MotivoNoEditableAsync(id);
         if (motivo != null) return Bloqueado(motivo);
         var (ok, error, monto, cerro) = await _tms.VincularCartaPorteAsync(
