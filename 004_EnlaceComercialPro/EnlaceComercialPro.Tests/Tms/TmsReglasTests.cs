@@ -67,6 +67,14 @@ public class TmsReglasTests
         Assert.Equal((85.5m, false), TmsChoferGastoService.ParsearImporte("Caseta $85,50"));
     }
 
+    [Fact]
+    public void Comprobante_PDF_lee_el_importe_con_separador_de_miles()
+    {
+        var m = typeof(TmsAdjuntoService).GetMethod("ImporteDeTexto",
+            System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Static)!;
+        Assert.Equal(1500.00m, (decimal?)m.Invoke(null, new object[] { "Total: $1,500.00 MXN" }));
+    }
+
     private sealed class SinConexion : IConnectionStringAccessor
     {
         public string GetConexionIBC() => "";

@@ -655,12 +655,13 @@ public sealed class TmsAdjuntoService : ITmsAdjuntoService
     private static readonly Regex UuidRegex  = new Regex(
         @"\b[0-9A-Fa-f]{8}-[0-9A-Fa-f]{4}-[0-9A-Fa-f]{4}-[0-9A-Fa-f]{4}-[0-9A-Fa-f]{12}\b", RegexOptions.Compiled);
     /// <summary>
-    /// Captures 1 to 7 digits with an optional two-digit decimal part after "$" or after "total"
+    /// Captures 1 to 7 digits, or digits grouped in thousands with commas, with an optional
+    /// two-digit decimal part after "$" or after "total"
     /// plus up to 12 non-digits; matching is case-sensitive, so "total: 850.00" yields 850.00 and
     /// "$1500" yields 1500.
     /// </summary>
     private static readonly Regex ImporteRegex = new Regex(
-        @"(?:\$\s*|total[^0-9]{0,12})(\d{1,7}(?:[.,]\d{2})?)",
+        @"(?:\$\s*|total[^0-9]{0,12})(\d{1,3}(?:,\d{3})+(?:\.\d{2})?|\d{1,7}(?:[.,]\d{2})?)",
         RegexOptions.Compiled);
 
     /// <summary>
