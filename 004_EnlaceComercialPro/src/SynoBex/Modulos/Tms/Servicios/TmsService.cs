@@ -57,10 +57,10 @@ public sealed partial class TmsService : ITmsService
 
     public async Task<(int unidadId, string placa)?> BuscarUnidadDesdeTextoAsync(string? texto)
     {
-        // Input is uppercased and its spaces removed, so "abc 123" becomes "ABC123" and matches a
+        // Input is uppercased and its spaces and hyphens removed, so "abc 123" becomes "ABC123" and matches a
         // stored plate "ABC-123", because stored plates also lose spaces and hyphens. Tokens
         // shorter than five characters, such as "AB 12", are rejected.
-        var token = (texto ?? "").ToUpperInvariant().Replace(" ", "");
+        var token = (texto ?? "").ToUpperInvariant().Replace(" ", "").Replace("-", "");
         if (token.Length < 5) return null;
 
         using var cn = new SqlConnection(Conn);
