@@ -65,7 +65,7 @@ public class StateFileSeeder
 
             // Reject path-separator chars so a manipulated DbName can't escape
             // the state root and write outside it.
-            if (!Regex.IsMatch(opts.DbName, "^[A-Za-z0-9._\\-]+$"))
+            if (!Regex.IsMatch(opts.DbName, "^[A-Za-z0-9._\\-]+$") || opts.DbName.Trim('.').Length == 0)
                 return new SeedResult(false, null, "DbName tiene caracteres invalidos (solo A-Z 0-9 . _ -)");
 
             string dbDir = Path.Combine(STATE_ROOT, opts.DbName);
