@@ -306,8 +306,9 @@ internal static class ValidadorEFirmaSat
         }
         catch { }
 
-        // Runs the regex on the upper-cased subject and returns the whole match text.
-        return ValidadorEFirmaSat.PatronCurp.Match(cert.Subject.ToUpperInvariant()).Value;
+        // Runs the regex on the upper-cased subject and returns the captured identifier, or null.
+        var coincidencia = ValidadorEFirmaSat.PatronCurp.Match(cert.Subject.ToUpperInvariant());
+        return coincidencia.Success ? coincidencia.Groups[1].Value : null;
     }
 
     /// <summary>

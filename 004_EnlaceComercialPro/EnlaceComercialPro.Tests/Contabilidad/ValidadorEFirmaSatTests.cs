@@ -58,6 +58,10 @@ public class ValidadorEFirmaSatTests
     }
 
     [Fact]
+    public void SinIdentificador_LaCurpRotuladaDelSujetoSaleSinElRotulo()
+        => Assert.Equal("PEJX800101HDFRRN09", ValidadorEFirmaSat.ObtenerCurp(CrearRaiz("CN=JUAN PEREZ CURP: PEJX800101HDFRRN09, C=MX")));
+
+    [Fact]
     public void EFirmaDeOtraAutoridad_SeRechaza()
     {
         var otra = CrearRaiz("CN=AC Ajena");
