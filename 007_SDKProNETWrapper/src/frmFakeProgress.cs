@@ -19,7 +19,7 @@ namespace SDKProNETWrapper
 
         private void backgroundWorker1_DoWork(object sender, DoWorkEventArgs e)
         {
-            this.Activate();
+            this.Invoke((MethodInvoker)delegate { this.Activate(); });
 
             while (DoWork)
             {
@@ -27,9 +27,18 @@ namespace SDKProNETWrapper
                 {
                     System.Windows.Forms.Application.DoEvents();
 
-                    if (i <= this.progressBar1.Maximum)
+                    bool updated = false;
+                    this.Invoke((MethodInvoker)delegate
                     {
-                        this.progressBar1.Value = i;
+                        if (i <= this.progressBar1.Maximum)
+                        {
+                            this.progressBar1.Value = i;
+                            updated = true;
+                        }
+                    });
+
+                    if (updated)
+                    {
                         Thread.Sleep(1000);
                     }
 
