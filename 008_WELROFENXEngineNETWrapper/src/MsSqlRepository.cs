@@ -1035,14 +1035,18 @@ namespace WELROFEN.XEngineNETWrapper
 
                         if (!String.IsNullOrEmpty(primaryKeyName))
                         {
-                            // The results of both index steps are not checked here, so result is
-                            // true even when one of them sets messageError.
-                            CreateTablePrimaryKeyIndex(tableName, primaryKeyName, primaryKeyColumnNames, out messageError);
+                            // If either index step fails, result stays false and messageError
+                            // keeps that step's message.
+                            if (!CreateTablePrimaryKeyIndex(tableName, primaryKeyName, primaryKeyColumnNames, out messageError))
+                            {
+                                return false;
+                            }
                         }
 
-                        CreateTableNonClusteredIndexes(tableName, nonClusteredTableIndexes, out messageError);
-
-                        result = true;
+                        if (CreateTableNonClusteredIndexes(tableName, nonClusteredTableIndexes, out messageError))
+                        {
+                            result = true;
+                        }
                     }
                     catch (SqlServerManagementException exception)
                     {
