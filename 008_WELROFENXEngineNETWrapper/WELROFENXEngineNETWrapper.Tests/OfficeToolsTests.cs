@@ -55,6 +55,20 @@ namespace WELROFEN.XEngineNETWrapper.Tests
         }
 
         [Fact]
+        public void CreateWorkbook_WithoutRangesWritesTheCells()
+        {
+            using (var files = new TestFiles())
+            {
+                var path = Path.Combine(files.Folder, "lista.xlsx");
+
+                Assert.True(new OfficeTools().CreateWorkbook("<Workbook><Worksheet><Cells><Cell Row='1' Column='1' Value='Ventas'/></Cells></Worksheet></Workbook>", path));
+
+                using (var workbook = new XLWorkbook(path))
+                    Assert.Equal("Ventas", workbook.Worksheet("Resultado").Cell(1, 1).GetString());
+            }
+        }
+
+        [Fact]
         public void CreateWorkbook_WithoutWorksheetReturnsFalse()
         {
             Assert.False(new OfficeTools().CreateWorkbook("<Workbook/>", Path.GetTempFileName()));

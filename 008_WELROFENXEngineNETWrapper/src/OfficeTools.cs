@@ -1,4 +1,5 @@
 using System.Linq;
+using System.Xml.Linq;
 
 namespace WELROFEN.XEngineNETWrapper
 {
@@ -45,7 +46,7 @@ namespace WELROFEN.XEngineNETWrapper
             ClosedXML.Excel.IXLWorksheet worksheet = workbook.Worksheets.Add("Resultado");
 
             // Process Merging/FormatoAlineacion
-            System.Collections.Generic.List<System.Xml.Linq.XElement> rangesList = documentDefinition.Element("Workbook").Element("Worksheet").Element("Ranges").Elements("Range").ToList();
+            System.Collections.Generic.List<System.Xml.Linq.XElement> rangesList = documentDefinition.Element("Workbook").Element("Worksheet").Elements("Ranges").Elements("Range").ToList();
 
             // Ranges are styled before any cell is written, so cell settings win wherever the two
             // overlap. Each Cells entry writes all four of its borders, so a false or missing flag
