@@ -234,7 +234,8 @@ namespace WELROFEN.XEngineNETWrapper
                 string logFile = dataSet.Tables[0].Rows[0][0].ToString();
 
                 // Reducción de log
-                database.ExecuteNonQuery(string.Format("ALTER DATABASE [{1}] SET RECOVERY SIMPLE; DBCC SHRINKFILE([{0}], 1); ALTER DATABASE [{1}] SET RECOVERY FULL;", logFile.Replace("]", "]]"), databaseName.Replace("]", "]]")));
+                string recoveryModel = database.RecoveryModel == RecoveryModel.Simple ? "SIMPLE" : database.RecoveryModel == RecoveryModel.BulkLogged ? "BULK_LOGGED" : "FULL";
+                database.ExecuteNonQuery(string.Format("ALTER DATABASE [{1}] SET RECOVERY SIMPLE; DBCC SHRINKFILE([{0}], 1); ALTER DATABASE [{1}] SET RECOVERY {2};", logFile.Replace("]", "]]"), databaseName.Replace("]", "]]"), recoveryModel));
 
                 result = true;
             }
@@ -741,6 +742,10 @@ namespace WELROFEN.XEngineNETWrapper
 
             // Recupera estructura de base de datos
             _msAccess.GetDatabaseSchema(out messageError);
+            if (!string.IsNullOrEmpty(messageError))
+            {
+                return false;
+            }
             
             // Lanza evento de avance
             if (OnProgressUpdateEvent != null)
@@ -1044,6 +1049,7 @@ namespace WELROFEN.XEngineNETWrapper
             }
 
             /* Versiones de SQL Server definidas
+                957 = SQL Server 2022
                 904 = SQL Server 2019
                 869 = SQL Server 2017
                 852 = SQL Server 2016
@@ -1069,6 +1075,9 @@ namespace WELROFEN.XEngineNETWrapper
                 // Se obtiene el valor decimal 16 bits en dos bytes que se reflejan de derecha a izquierda en el editor hexadecimal a pesar de que en el toolbar indique lo contrario
                 switch (sqlServerMdfVersion)
                 {
+                    case 957:
+                        sqlVersion = new Version(16, 0);
+                        break;
                     case 904:
                         sqlVersion = new Version(15, 0);
                         break;
