@@ -180,9 +180,9 @@ namespace WELROFEN.XEngineNETWrapper
 
         private void ValidationEventHandler(object sender, ValidationEventArgs e)
         {
-            // The parsed value is always Error, so every event, warnings included, throws and its
-            // message becomes the return value.
-            if (Enum.TryParse("Error", out XmlSeverityType type))
+            // Only error events throw, and their message becomes the return value; warnings are
+            // ignored.
+            if (Enum.TryParse(e.Severity.ToString(), out XmlSeverityType type))
             {
                 if (type == XmlSeverityType.Error)
                 {
