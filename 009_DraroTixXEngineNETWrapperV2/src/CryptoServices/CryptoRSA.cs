@@ -92,6 +92,7 @@ namespace DraroTix.XEngineNETWrapperV2.CryptoServices
             }
             catch (CryptographicException)
             {
+                throw;
             }
             return wrappedKey;
         }
