@@ -99,5 +99,14 @@ namespace DraroTixXEngineNETWrapperV2.Tests
         {
             Assert.Throws<NotSupportedException>(() => CryptoRSA.Encrypt(new byte[4], new byte[5]));
         }
+
+        [Fact]
+        public void Unreachable_key_service_is_answered_as_an_error()
+        {
+            string masterKey = new CryptoService().GetMasterKeyBritevexNube("http://127.0.0.1:1/crypto", "token-app", out var error);
+
+            Assert.Equal(string.Empty, masterKey);
+            Assert.NotNull(error);
+        }
     }
 }

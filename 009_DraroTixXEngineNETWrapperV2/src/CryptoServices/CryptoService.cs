@@ -24,12 +24,12 @@ namespace DraroTix.XEngineNETWrapperV2.CryptoServices
                 string httpResult = string.Empty;
                 try
                 {
-                    // Blocking on Result can deadlock if called from a thread with a
+                    // Blocking on the task can deadlock if called from a thread with a
                     // synchronization context.
-                    HttpResponseMessage response = httpClient.GetAsync(url).Result;
+                    HttpResponseMessage response = httpClient.GetAsync(url).GetAwaiter().GetResult();
                     // The body is read before the status check so the error text can include the
                     // API response.
-                    httpResult = response.Content.ReadAsStringAsync().Result;
+                    httpResult = response.Content.ReadAsStringAsync().GetAwaiter().GetResult();
                     response.EnsureSuccessStatusCode();
                     // A missing base64Key yields null, not an empty string; JSON or binder errors
                     // are not caught here.
