@@ -35,9 +35,9 @@ namespace DraroTix.XEngineNETWrapperV2
 			}
 			set
 			{
-				// Opening HKLM for writing usually requires administrator rights; if the subkey or
-				// name is missing, nothing is written and no error is raised.
-				using (Microsoft.Win32.RegistryKey key = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(HKLM_COMERCIALSP, true))
+				// Opening HKLM for writing usually requires administrator rights; a missing subkey is
+				// created, and if the name is missing, nothing is written and no error is raised.
+				using (Microsoft.Win32.RegistryKey key = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(HKLM_COMERCIALSP))
 				{
 					if (key != null && !string.IsNullOrWhiteSpace(_privateKeyRegistryKeyName))
 						key.SetValue(_privateKeyRegistryKeyName, value);
@@ -99,7 +99,7 @@ namespace DraroTix.XEngineNETWrapperV2
 
 					_privateKeyRegistryKeyName = privateKeyRegistryKeyName;
 					// CreateAESPrivateKey returns true even when the setter wrote nothing because
-					// the subkey was absent.
+					// the name was empty.
 					AES_PrivateKey = base64PrivateKey;
 					 
 					keyCreated = true;
