@@ -621,20 +621,11 @@ namespace EnlaceComercialPro.Modulos.Crm.Servicios.Automatizacion
             return template;
         }
 
-        // Variante URL-Encoded
-        private static string SubUrl(string template, Dictionary<string, object> ctx)
-        {
-            // Same walk as Sub, but each value is passed through Uri.EscapeDataString before
-            // insertion.
-            if (string.IsNullOrEmpty(template)) return "";
-            foreach (var kv in ctx)
-                template = template.Replace("{{" + kv.Key + "}}", Uri.EscapeDataString(kv.Value?.ToString() ?? ""));
-            return template;
-        }
-
         // Variante HTML-Encoded
         private static string SubHtml(string template, Dictionary<string, object> ctx)
         {
+            // Same walk as Sub, but each value is passed through WebUtility.HtmlEncode before
+            // insertion.
             if (string.IsNullOrEmpty(template)) return "";
             foreach (var kv in ctx)
                 template = template.Replace("{{" + kv.Key + "}}", System.Net.WebUtility.HtmlEncode(kv.Value?.ToString() ?? ""));
