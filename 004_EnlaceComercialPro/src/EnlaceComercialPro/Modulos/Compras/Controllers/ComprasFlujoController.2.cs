@@ -57,7 +57,7 @@ namespace EnlaceComercialPro.Modulos.Compras.Controllers
             return m;
         }
 
-        // ── Parte 22 fase A: desglose + ligar-oc ──
+        // ── desglose + ligar-oc ──
         /// <summary>Desglose de las recepciones de una OC (POST /api/ConsultaRecepcionOC/desglose).</summary>
         [HttpGet("desglose/{ocId:long}")]
         public async Task<IActionResult> Desglose(long ocId)

@@ -23,7 +23,7 @@ using EnlaceComercialPro.Services;
 namespace EnlaceComercialPro.Modulos.Compras.Controllers;
 
 /// <summary>
-/// Flujo de revisión interna de compras (fase 1-2): el recepcionista revisa CFDIs de proveedores,
+/// Flujo de revisión interna de compras: el recepcionista revisa CFDIs de proveedores,
 /// los asigna a OCs o registra como gasto directo, y se envían a Tesorería.
 ///
 /// Compatibilidad SDK ↔ REST:

@@ -94,7 +94,7 @@ public partial class ComprasFlujoController : ControllerBase
         }
     }
 
-    // ============== fase E: visibilidad de órdenes entre hijos ==============
+    // ============== visibilidad de órdenes entre hijos ==============
     [HttpGet("oc-estados")]
     public async Task<IActionResult> OcEstadosAsync([FromQuery] long ocId)
     {

@@ -23,7 +23,7 @@ using Microsoft.Data.SqlClient;
 namespace EnlaceComercialPro.Modulos.Compras.Controllers;
 
 /// <summary>
-/// Flujo de compras — Etapa 0 (ingestión del CFDI): cargar XML, poblar maestros (proveedor),
+/// Flujo de compras — ingestión del CFDI: cargar XML, poblar maestros (proveedor),
 /// listar recibidos y acciones pendientes. La homologación de conceptos + generación de la
 /// orden de compra (MovimientoCompra) y el CxP vendrán en las etapas siguientes.
 /// </summary>

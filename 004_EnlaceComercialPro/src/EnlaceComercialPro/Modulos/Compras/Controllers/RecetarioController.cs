@@ -33,7 +33,7 @@ using EnlaceComercialPro.Modulos.Compras.Modelos;
 namespace EnlaceComercialPro.Modulos.Compras.Controllers
 {
     /// <summary>
-    /// Recetario · fases: importador de recetas, dimensiones y estructura de grupos, y el árbol de
+    /// Recetario: importador de recetas, dimensiones y estructura de grupos, y el árbol de
     /// insumos (grupo→submenú→insumo). Cambios de datos en bodega CON bitácora de auditoría.
     /// Reusa RecetarioMotor (resolución) y RecetarioAudit (bitácora).
     /// </summary>
@@ -175,7 +175,7 @@ SELECT
             }
             catch (Exception ex) { _log.LogError(ex, "Resumen recetario"); return StatusCode(500, new { ok = false, mensaje = MsgError }); }
         }
-        // === Importador (fase ⌂ · decisión 2) ===
+        // === Importador ===
         private static Dictionary<string, object?> Fila(object row) => row is System.Data.IDataRecord rd
             ? Enumerable.Range(0, rd.FieldCount).ToDictionary(i => rd.GetName(i), i => rd.IsDBNull(i) ? null : (object?)rd.GetValue(i), StringComparer.OrdinalIgnoreCase) :
             ((IDictionary<string, object?>)row).ToDictionary(
@@ -903,7 +903,7 @@ SELECT TOP (40) CAST(a1 AS nvarchar(20)) AS Codigo, CAST(a2 AS nvarchar(400)) AS
         /// </summary>
         private bool EsMando => EsAdmin || User.IsInRole("Mando");
 
-        // === Fase menús: plantas, árboles y totales ===
+        // === Menús: plantas, árboles y totales ===
         private static Task<bool> TablaMenusAsync(SqlConnection db)
             => ReceUtil.ExisteTablaRecetarioAsync(db, EsTablasRow.T.Menu);
 
