@@ -62,14 +62,14 @@ public partial class ComprasFlujoController : ControllerBase
                 consumo.TryGetValue(c.Id, out var q);
                 var tienePresup = presup.TryGetValue(c.Id, out var p);
                 decimal comprometido = q?.Comprometido ?? 0m;
-                decimal? importe = tienePresup ? p.Item2 : (decimal?)null;
+                decimal? importe = tienePresup ? p.Item2 : null;
                 // Without a budget this stays null. It goes negative when overspent: a budget of
                 // 1000 with 1200 committed gives -200.
-                decimal? disponible = importe.HasValue ? importe.Value - comprometido : (decimal?)null;
+                decimal? disponible = importe.HasValue ? importe.Value - comprometido : null;
                 // A zero budget leaves pct null, which avoids dividing by zero. 750 committed
                 // against 1000 gives 75.0.
                 decimal? pct = importe.HasValue && importe.Value != 0
-                    ? Math.Round(comprometido / importe.Value * 100m, 1) : (decimal?)null;
+                    ? Math.Round(comprometido / importe.Value * 100m, 1) : null;
                 // Checks run in order: no budget, then over budget, then 80% or more. With a zero
                 // budget, any positive commitment is "excedido", and anything else falls through
                 // to "ok" because a null pct fails the comparison.

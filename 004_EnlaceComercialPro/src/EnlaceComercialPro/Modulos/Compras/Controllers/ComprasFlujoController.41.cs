@@ -59,7 +59,7 @@ namespace EnlaceComercialPro.Modulos.Compras.Controllers
                         Accion = accion,
                         RegistroId = ocId.GetValueOrDefault(),
                         CampoRelacionado = documentId.GetValueOrDefault(),
-                        ValorAnterior = monto.HasValue ? (decimal?)Math.Round(monto.Value, 2) : (decimal?)null,
+                        ValorAnterior = monto.HasValue ? (decimal?)Math.Round(monto.Value, 2) : null,
                         ValorNuevo = ok ? "OK" : "ERROR",
                         Detalle = detalleFinal,
                         Ip = ip,

@@ -480,10 +480,10 @@ UPDATE dbo.CCProveedoresProducto SET EsPreferido=@f WHERE SupplierId=@s AND Prod
         // null for the previous price and the minimum. A unidad that is present but empty stays
         // empty here and becomes "PIEZA" only in the history insert.
         decimal precio = body.TryGetProperty("precio", out var p) && p.ValueKind == JsonValueKind.Number ? p.GetDecimal() : 0m;
-        decimal? precioPrev = body.TryGetProperty("precioPrev", out var pv) && pv.ValueKind == JsonValueKind.Number ? pv.GetDecimal() : (decimal?)null;
+        decimal? precioPrev = body.TryGetProperty("precioPrev", out var pv) && pv.ValueKind == JsonValueKind.Number ? pv.GetDecimal() : null;
         string vigencia = body.TryGetProperty("vigencia", out var vg) && vg.ValueKind == JsonValueKind.String ? (vg.GetString() ?? "") : "";
         string unidad = body.TryGetProperty("unidad", out var u) && u.ValueKind == JsonValueKind.String ? (u.GetString() ?? "") : "PIEZA";
-        decimal? minimo = body.TryGetProperty("minimo", out var mn) && mn.ValueKind == JsonValueKind.Number ? mn.GetDecimal() : (decimal?)null;
+        decimal? minimo = body.TryGetProperty("minimo", out var mn) && mn.ValueKind == JsonValueKind.Number ? mn.GetDecimal() : null;
         string moneda = body.TryGetProperty("moneda", out var mo) && mo.ValueKind == JsonValueKind.String ? (mo.GetString() ?? "") : "";
 
         var cs = _csAccessor.GetConexionIBC();

@@ -290,7 +290,7 @@ namespace EnlaceComercialPro.Modulos.Compras.Controllers
                 importe = decimal.TryParse(ObtenerAtributoStr(root, "Total"), System.Globalization.NumberStyles.Any, System.Globalization.CultureInfo.InvariantCulture, out var tot) ? tot : 0m;
                 // Unlike Total, the date is parsed with the server's current culture; a missing or
                 // unparseable Fecha becomes null.
-                fechaEmision = DateTime.TryParse(ObtenerAtributoStr(root, "Fecha"), out var fec) ? fec : (DateTime?)null;
+                fechaEmision = DateTime.TryParse(ObtenerAtributoStr(root, "Fecha"), out var fec) ? fec : null;
                 // The stamp is found by local name anywhere below the root, so its namespace and
                 // depth do not matter; with several matches only the first counts.
                 var complemento = root.Descendants().FirstOrDefault(e => e.Name.LocalName == "TimbreFiscalDigital");

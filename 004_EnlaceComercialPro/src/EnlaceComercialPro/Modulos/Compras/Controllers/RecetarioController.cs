@@ -130,7 +130,7 @@ SELECT
        + @") AS nIns";
                 // One row with three counts is expected; CargarTablaAsync loads it into a table
                 // whose rows are column-name dictionaries.
-                var t = await ((Microsoft.Data.SqlClient.SqlDataReader)await cmd.ExecuteReaderAsync())
+                var t = await (await cmd.ExecuteReaderAsync())
                               .CargarTablaAsync();
                 var f = t.Filas.Count > 0 ? t.Filas[0] : new Dictionary<string, object?>();
                 // Per-recipe index of (total substitutes, ready substitutes); a recipe not in the
@@ -179,7 +179,7 @@ SELECT
         private static Dictionary<string, object?> Fila(object row) => row is System.Data.IDataRecord rd
             ? Enumerable.Range(0, rd.FieldCount).ToDictionary(i => rd.GetName(i), i => rd.IsDBNull(i) ? null : (object?)rd.GetValue(i), StringComparer.OrdinalIgnoreCase) :
             ((IDictionary<string, object?>)row).ToDictionary(
-                k => (k.Key ?? "").Trim(), v => (object?)v.Value,
+                k => (k.Key ?? "").Trim(), v => v.Value,
                 StringComparer.OrdinalIgnoreCase);
         /// <summary>
         /// Exact key lookup first, then a case-insensitive scan; returns null when the column is
@@ -757,7 +757,7 @@ SELECT CAST(SCOPE_IDENTITY() AS INT) AS Id";
                 // The supplier must exist with Vi equal to "S"; a missing supplier yields null and
                 // fails the same test.
                 if ((await db.QueryAsync(@"SELECT TOP 1 Vi FROM dbo.EsProveedores WITH (NOLOCK)
-WHERE IdProveedor=@id", (int)req.IdProveedor, x => (string)x["Vi"])).FirstOrDefault() != "S")
+WHERE IdProveedor=@id", req.IdProveedor, x => (string)x["Vi"])).FirstOrDefault() != "S")
                     return BadRequest(new { ok = false, mensaje = "El proveedor no existe o no está activo." });
 
                 // Un único SKU a comparar; no se acepta nada si no está en EsSal (conexión catálogo).
@@ -1290,7 +1290,7 @@ VALUES (@id, @id, @n, @c, @com, @ay, @t, @usr, SYSUTCDATETIME(), 1)",
                 {
                     // A change to the search text or category writes an extra edit entry in
                     // addition to the closing one.
-                    var busquedaDistinta = textoIng != (string)vTextoBusqueda;
+                    var busquedaDistinta = textoIng != vTextoBusqueda;
                     var categoriaDistinta = vCategoria != req.Categoria;
                     if (busquedaDistinta || categoriaDistinta)
                         await RecetarioAudit.RegistrarAsyncContexto(db, scope, "Receta", id, "EditarReceta",

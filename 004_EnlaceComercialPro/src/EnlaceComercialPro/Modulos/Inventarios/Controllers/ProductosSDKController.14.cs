@@ -94,7 +94,7 @@ public partial class ProductosSDKController : ControllerBase
                         // returns null.
                         return cache.TryGetValue(PrefijoCacheMasivoCaract + tokenPreview, out MasivoPreviewTicket? ticket)
                             && ticket is not null && ticket.Canon == canon
-                            ? (int?)ticket.Total
+                            ? ticket.Total
                             : null;
                     },
                     (connection, tx) => ValidarValoresCaractAsync(connection, tx, req));

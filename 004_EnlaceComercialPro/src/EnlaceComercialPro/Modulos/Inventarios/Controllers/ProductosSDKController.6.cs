@@ -60,8 +60,8 @@ namespace EnlaceComercialPro.Modulos.Inventarios.Controllers
                 // A limit outside 1..nsh.dltr(5351) is replaced rather than capped. Zero, a
                 // negative number, or a value above the maximum all become the default
                 // nsh.dltr(365), not the maximum.
-                if (limit <= 0 || limit > (int)nsh.dltr(5351))
-                    limit = (int)nsh.dltr(365);
+                if (limit <= 0 || limit > nsh.dltr(5351))
+                    limit = nsh.dltr(365);
 
                 // The response reads data.Count, so a null result would throw and end in the catch
                 // block as an error status.
@@ -73,7 +73,7 @@ namespace EnlaceComercialPro.Modulos.Inventarios.Controllers
                 // Logs the exception with an empty argument array. The client gets only the
                 // generic error body.
                 nsg.didq(_logger, ex, nsj.dltz(24415), Array.Empty<object>(), 3);
-                return StatusCode((int)nsh.dltr(5341), new { ok = false, error = nsj.dltz(13002) });
+                return StatusCode(nsh.dltr(5341), new { ok = false, error = nsj.dltz(13002) });
             }
         }
 
@@ -82,8 +82,8 @@ namespace EnlaceComercialPro.Modulos.Inventarios.Controllers
         {
             try
             {
-                if (limit <= 0 || limit > (int)nsh.dltr(5351))
-                    limit = (int)nsh.dltr(365);
+                if (limit <= 0 || limit > nsh.dltr(5351))
+                    limit = nsh.dltr(365);
 
                 var data = await nsg.dkkp(_connectionString, q, limit, _logger, 1);
                 return Ok(new { ok = true, items = data, total = data.Count });
@@ -91,7 +91,7 @@ namespace EnlaceComercialPro.Modulos.Inventarios.Controllers
             catch (Exception ex)
             {
                 nsg.didq(_logger, ex, nsj.dltz(24416), Array.Empty<object>(), 3);
-                return StatusCode((int)nsh.dltr(5341), new { ok = false, error = nsj.dltz(13002) });
+                return StatusCode(nsh.dltr(5341), new { ok = false, error = nsj.dltz(13002) });
             }
         }
 
@@ -112,7 +112,7 @@ namespace EnlaceComercialPro.Modulos.Inventarios.Controllers
                 // Errors here go through nsg.diuk with HttpContext rather than _logger. The error
                 // body also has no ok flag.
                 nsg.diuk(HttpContext, ex, nsj.dltz(24417), nsj.dltz(24418), 0);
-                return StatusCode((int)nsh.dltr(5341), new { error = nsj.dltz(13002) });
+                return StatusCode(nsh.dltr(5341), new { error = nsj.dltz(13002) });
             }
         }
 
@@ -136,7 +136,7 @@ namespace EnlaceComercialPro.Modulos.Inventarios.Controllers
             catch (Exception ex)
             {
                 nsg.didq(_logger, ex, nsj.dltz(24414), new object[] { productId }, 3);
-                return StatusCode((int)nsh.dltr(5341), new { ok = false, error = nsj.dltz(13002) });
+                return StatusCode(nsh.dltr(5341), new { ok = false, error = nsj.dltz(13002) });
             }
         }
 
@@ -153,7 +153,7 @@ namespace EnlaceComercialPro.Modulos.Inventarios.Controllers
             catch (Exception ex)
             {
                 nsg.diuk(HttpContext, ex, nsj.dltz(24419), nsj.dltz(24420), 0);
-                return StatusCode((int)nsh.dltr(5341), new { error = nsj.dltz(13002) });
+                return StatusCode(nsh.dltr(5341), new { error = nsj.dltz(13002) });
             }
         }
 
@@ -172,7 +172,7 @@ namespace EnlaceComercialPro.Modulos.Inventarios.Controllers
                 if (nsg.dhzy(req.PriceList, decimal.Zero, 1) || nsg.dhzy(req.PricePromo, decimal.Zero, 1))
                     return BadRequest(new { ok = false, error = nsj.dltz(24407) });
 
-                if (nsg.dhzy(req.PriceList, new decimal((int)nsh.dltr(5540)), 0) || nsg.dhzy(req.PricePromo, new decimal((int)nsh.dltr(5540)), 0))
+                if (nsg.dhzy(req.PriceList, new decimal(nsh.dltr(5540)), 0) || nsg.dhzy(req.PricePromo, new decimal(nsh.dltr(5540)), 0))
                     return BadRequest(new { ok = false, error = nsj.dltz(24408) });
 
                 // TryDate yields a nullable date, so an absent date travels on as null to nsg.dkkn
@@ -197,12 +197,12 @@ namespace EnlaceComercialPro.Modulos.Inventarios.Controllers
                 // requests skip the Create call.
                 if (SitiosPrecioGeneral.ProductoNuloTest == null)
                 {
-                    SitiosPrecioGeneral.ProductoNuloTest = CallSite<Func<CallSite, object, bool>>.Create(nsg.dhzx(Microsoft.CSharp.RuntimeBinder.CSharpBinderFlags.None, (ExpressionType)(int)nsh.dltr(2901), nsg.dhze(typeof(ProductosSDKController).TypeHandle, 0), new Microsoft.CSharp.RuntimeBinder.CSharpArgumentInfo[] { nsg.dhzf(Microsoft.CSharp.RuntimeBinder.CSharpArgumentInfoFlags.None, null, 0) }, 0));
+                    SitiosPrecioGeneral.ProductoNuloTest = CallSite<Func<CallSite, object, bool>>.Create(nsg.dhzx(Microsoft.CSharp.RuntimeBinder.CSharpBinderFlags.None, (ExpressionType)nsh.dltr(2901), nsg.dhze(typeof(ProductosSDKController).TypeHandle, 0), new Microsoft.CSharp.RuntimeBinder.CSharpArgumentInfo[] { nsg.dhzf(Microsoft.CSharp.RuntimeBinder.CSharpArgumentInfoFlags.None, null, 0) }, 0));
                 }
 
                 if (SitiosPrecioGeneral.ProductoNulo == null)
                 {
-                    SitiosPrecioGeneral.ProductoNulo = CallSite<Func<CallSite, object, object, object>>.Create(nsg.dhzx(Microsoft.CSharp.RuntimeBinder.CSharpBinderFlags.None, (ExpressionType)(int)nsh.dltr(30), nsg.dhze(typeof(ProductosSDKController).TypeHandle, 0), new Microsoft.CSharp.RuntimeBinder.CSharpArgumentInfo[] { nsg.dhzf(Microsoft.CSharp.RuntimeBinder.CSharpArgumentInfoFlags.None, null, 0), nsg.dhzf(Microsoft.CSharp.RuntimeBinder.CSharpArgumentInfoFlags.Constant, null, 0) }, 1));
+                    SitiosPrecioGeneral.ProductoNulo = CallSite<Func<CallSite, object, object, object>>.Create(nsg.dhzx(Microsoft.CSharp.RuntimeBinder.CSharpBinderFlags.None, (ExpressionType)nsh.dltr(30), nsg.dhze(typeof(ProductosSDKController).TypeHandle, 0), new Microsoft.CSharp.RuntimeBinder.CSharpArgumentInfo[] { nsg.dhzf(Microsoft.CSharp.RuntimeBinder.CSharpArgumentInfoFlags.None, null, 0), nsg.dhzf(Microsoft.CSharp.RuntimeBinder.CSharpArgumentInfoFlags.Constant, null, 0) }, 1));
                 }
 
                 // The prior record is combined with a null constant, and the result is converted
@@ -218,12 +218,12 @@ namespace EnlaceComercialPro.Modulos.Inventarios.Controllers
 
                 if (SitiosPrecioGeneral.ReferenciaNulaTest == null)
                 {
-                    SitiosPrecioGeneral.ReferenciaNulaTest = CallSite<Func<CallSite, object, bool>>.Create(nsg.dhzx(Microsoft.CSharp.RuntimeBinder.CSharpBinderFlags.None, (ExpressionType)(int)nsh.dltr(2901), nsg.dhze(typeof(ProductosSDKController).TypeHandle, 0), new Microsoft.CSharp.RuntimeBinder.CSharpArgumentInfo[] { nsg.dhzf(Microsoft.CSharp.RuntimeBinder.CSharpArgumentInfoFlags.None, null, 0) }, 0));
+                    SitiosPrecioGeneral.ReferenciaNulaTest = CallSite<Func<CallSite, object, bool>>.Create(nsg.dhzx(Microsoft.CSharp.RuntimeBinder.CSharpBinderFlags.None, (ExpressionType)nsh.dltr(2901), nsg.dhze(typeof(ProductosSDKController).TypeHandle, 0), new Microsoft.CSharp.RuntimeBinder.CSharpArgumentInfo[] { nsg.dhzf(Microsoft.CSharp.RuntimeBinder.CSharpArgumentInfoFlags.None, null, 0) }, 0));
                 }
 
                 if (SitiosPrecioGeneral.ReferenciaNula == null)
                 {
-                    SitiosPrecioGeneral.ReferenciaNula = CallSite<Func<CallSite, object, object, object>>.Create(nsg.dhzx(Microsoft.CSharp.RuntimeBinder.CSharpBinderFlags.None, (ExpressionType)(int)nsh.dltr(30), nsg.dhze(typeof(ProductosSDKController).TypeHandle, 0), new Microsoft.CSharp.RuntimeBinder.CSharpArgumentInfo[] { nsg.dhzf(Microsoft.CSharp.RuntimeBinder.CSharpArgumentInfoFlags.None, null, 0), nsg.dhzf(Microsoft.CSharp.RuntimeBinder.CSharpArgumentInfoFlags.Constant, null, 0) }, 1));
+                    SitiosPrecioGeneral.ReferenciaNula = CallSite<Func<CallSite, object, object, object>>.Create(nsg.dhzx(Microsoft.CSharp.RuntimeBinder.CSharpBinderFlags.None, (ExpressionType)nsh.dltr(30), nsg.dhze(typeof(ProductosSDKController).TypeHandle, 0), new Microsoft.CSharp.RuntimeBinder.CSharpArgumentInfo[] { nsg.dhzf(Microsoft.CSharp.RuntimeBinder.CSharpArgumentInfoFlags.None, null, 0), nsg.dhzf(Microsoft.CSharp.RuntimeBinder.CSharpArgumentInfoFlags.Constant, null, 0) }, 1));
                 }
 
                 if (SitiosPrecioGeneral.ReferenciaAntes == null)
@@ -287,10 +287,10 @@ namespace EnlaceComercialPro.Modulos.Inventarios.Controllers
                 // already run.
                 await RegistrarBitacoraProductoAsync(nsj.dltz(24411), id, oldReferencia, nsg.dkhk(new ValueTuple<string, object, object>[]
                 {
-                    (nsj.dltz(23427), oldPriceList, (object)req.PriceList),
-                    (nsj.dltz(23465), oldPricePromo, (object)req.PricePromo),
-                    (nsj.dltz(23458), oldFrom, (object)vf),
-                    (nsj.dltz(23459), oldUntil, (object)vu)
+                    (nsj.dltz(23427), oldPriceList, req.PriceList),
+                    (nsj.dltz(23465), oldPricePromo, req.PricePromo),
+                    (nsj.dltz(23458), oldFrom, vf),
+                    (nsj.dltz(23459), oldUntil, vu)
                 }, 0), null);
 
                 // Success returns a fixed message, not the updated values.
@@ -300,7 +300,7 @@ namespace EnlaceComercialPro.Modulos.Inventarios.Controllers
             {
                 // The product id is the only argument logged with the exception.
                 nsg.didq(_logger, ex, nsj.dltz(24413), new object[] { id }, 3);
-                return StatusCode((int)nsh.dltr(5341), new { ok = false, error = nsj.dltz(13002) });
+                return StatusCode(nsh.dltr(5341), new { ok = false, error = nsj.dltz(13002) });
             }
         }
     }

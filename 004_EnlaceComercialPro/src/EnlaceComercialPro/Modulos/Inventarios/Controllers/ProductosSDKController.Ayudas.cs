@@ -100,12 +100,12 @@ public partial class ProductosSDKController
 
     private Task RegistrarBitacoraProductoAsync(string accion, string? skuProducto, long? idProducto,
         IEnumerable<BitacoraProductoCambio> cambios, int idLoteImportacion) =>
-        RegistrarBitacoraProductoAsync(accion, idProducto, skuProducto, cambios, (long?)idLoteImportacion);
+        RegistrarBitacoraProductoAsync(accion, idProducto, skuProducto, cambios, idLoteImportacion);
 
     /// <summary>The log stamps its own time: the UTC ticks the import passes are not stored.</summary>
     private Task RegistrarBitacoraProductoAsync(string accion, long? productId, string? productKey,
         IEnumerable<BitacoraProductoCambio> cambios, object? tsUtcTicks) =>
-        RegistrarBitacoraProductoAsync(accion, productId, productKey, cambios, (long?)null);
+        RegistrarBitacoraProductoAsync(accion, productId, productKey, cambios, null);
 
     /// <summary>Codes named in the JSON import's summary log entry, and products that get their own entry;
     /// the source does not give these limits (0: none).</summary>

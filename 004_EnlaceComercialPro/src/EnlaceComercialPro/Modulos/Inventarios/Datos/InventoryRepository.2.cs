@@ -220,7 +220,7 @@ namespace EnlaceComercialPro.Modulos.Inventarios.Datos
                     // The log entry stores the net value and item count, plus a summary that marks
                     // when costs were estimated.
                     await RegistrarBitacoraAsync(conn, sqlTransaction, "APLICAR_DIFERENCIAS", p.Usuario, depotId, tomaId,
-                        (long?)tomaId, folios, (decimal?)preview.ValorNeto, (int?)preview.Items.Count, p.Motivo,
+                        tomaId, folios, preview.ValorNeto, preview.Items.Count, p.Motivo,
                         $"Entradas: {resultado.TotalEntradas} (doc {resultado.EntradaDocId}, {preview.ValorEntradas:N2}); " +
                         $"Salidas: {resultado.TotalSalidas} (doc {resultado.SalidaDocId}, {preview.ValorSalidas:N2}); " +
                         $"Sin cambio: {resultado.SinCambio}; Valor absoluto: {preview.ValorAbsoluto:N2}; Umbral: {preview.Umbral:N2}" +
