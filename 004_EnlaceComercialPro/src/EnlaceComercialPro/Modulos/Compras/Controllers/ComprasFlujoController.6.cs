@@ -25,7 +25,7 @@ public partial class ComprasFlujoController : ControllerBase
         var carga = JsonLong(body, nsj.dltz(13348));
         var res = await AutorizarPagoCore(body);
 
-        var (ok, _, innerJson) = InfoResultado(res);
+        var (_, _, innerJson) = InfoResultado(res);
         // Resolved after the core step, whatever its result.
         var ocPromovida = await ResolverOcAsync(carga);
 

@@ -176,8 +176,7 @@ WHERE DatAlmaDetGenID = @documentId AND AlmacenId = @DepotID;", new { documentId
             if (existe == null)
                 throw new InventarioNegocioException("El documento no corresponde al almacén de la toma de inventario.");
 
-            var preview = await PreviewAjusteDesdeSPAsync(db, null, documentId, depotId.Value);
-            return preview;
+            return await PreviewAjusteDesdeSPAsync(db, null, documentId, depotId.Value);
         }
 
         /// <summary>
@@ -236,7 +235,7 @@ EXEC dbo.sp_Sistema_AccionProcesos_Append
         {
             // The installation check runs before any connection is opened, so a missing trigger
             // ends in a user-visible exception with nothing changed.
-            var (installed, ok) = await IsTriggerInstalledAndEnabledAsync();
+            var (installed, _) = await IsTriggerInstalledAndEnabledAsync();
             if (!installed)
                 throw new InventarioNegocioException("Falta instalar el trigger dbo.tr_IBC_AjustarInventarioPorExistencias en IBCDIFARADM.", true);
 
