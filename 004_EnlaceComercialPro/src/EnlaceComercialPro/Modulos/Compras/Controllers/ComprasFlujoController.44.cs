@@ -170,7 +170,7 @@ namespace EnlaceComercialPro.Modulos.Compras.Controllers
                 if (string.IsNullOrWhiteSpace(reqClaveProveedor) && string.IsNullOrWhiteSpace(reqRzProveedor) &&
                     string.IsNullOrWhiteSpace(reqDepClave) && string.IsNullOrWhiteSpace(reqProdClave) && !reqFecha.HasValue)
                 {
-                    await db.EliminarRequerimientoFlujoAsync(finOpId, 15);
+                    await db.EliminarRequerimientoFlujoAsync(finOpId, TimeoutSegBridge);
                     return Ok(new { ok = true, removed = true });
                 }
                 // An anonymous caller is recorded with an empty user name.

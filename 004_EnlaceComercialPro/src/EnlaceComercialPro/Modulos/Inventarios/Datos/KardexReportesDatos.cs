@@ -147,7 +147,7 @@ WHERE k.ProductID = @productoId
   AND e.EntityID > 0
 GROUP BY e.EntityName
 ORDER BY SUM(ABS(k.Quantity)) DESC;";
-            var r = await db.QueryAsync<TopClienteProductoDto>(sql, new { productoId, dias, top }, commandTimeout: 60);
+            var r = await db.QueryAsync<TopClienteProductoDto>(sql, new { productoId, dias, top }, commandTimeout: TIMEOUT_PESADO);
             return r.ToList();
         }
     }
