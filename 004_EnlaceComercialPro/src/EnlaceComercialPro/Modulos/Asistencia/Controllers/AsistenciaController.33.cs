@@ -15,7 +15,7 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Controllers
 {
     public partial class AsistenciaController : ControllerBase
     {
-        // ---------------- Descansos/vacaciones (Etapa 3.5) -----------------
+        // ---------------- Descansos/vacaciones -----------------
 
         [HttpPost("descansos")]
         public async Task<IActionResult> CapturarDescanso([FromBody] DescansoDto? d, int expedienteId)
@@ -153,7 +153,7 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Controllers
             catch (Exception ex) { _log.LogError(ex, "Error al guardar dispositivo."); return StatusCode(500, new { error = "Error interno del servidor." }); }
         }
 
-        // ---------------- Administración de encargados (Etapa 3.5) -----------------
+        // ---------------- Administración de encargados -----------------
 
         [HttpPost("encargados")]
         [RequiresPermission(NOMINA, PG_REG, RC_DISP)]

@@ -19,7 +19,7 @@ namespace EnlaceComercialPro.Modulos.Nomina.Controllers;
 
 // ══════════════════════════════════════════════════════════════════════
 // PrestacionesController — cálculo de aguinaldo + vacaciones derivados
-// del historial + Excel para el contador (Fase 2c).
+// del historial + Excel para el contador.
 // ══════════════════════════════════════════════════════════════════════
 [ApiController]
 [Route("api/rrhh/prestaciones")]
@@ -58,7 +58,7 @@ public partial class PrestacionesController : ControllerBase
         try
         {
             int a = Anio(anio);
-            // P0 BP25: el motor reusable completo — Lista solo proyecta a la forma pedida
+            // El motor reusable completo — Lista solo proyecta a la forma pedida
             var (r, ultimoRecibo) = await _svc.CalcularAsync(a);
             // The second tuple element becomes ultimoReciboEmpresa, and the employee list is
             // returned unfiltered. The uma and exentoTope values do not change with the chosen
