@@ -441,7 +441,7 @@ public partial class AsistenciaController : ControllerBase
                 }
                 // The day's collected minutes become one line per key, skipping zeros.
                 foreach (var (clave, min) in minutos)
-                    if (min > 0) fila.Lineas.Add((clave, (decimal)min, d));
+                    if (min > 0) fila.Lineas.Add((clave, min, d));
                 minutos.Clear();
                 // Pending review overrides the cell class and appends "?" to whatever code was
                 // set, e.g. "A?" or "R12?".
@@ -485,12 +485,12 @@ public partial class AsistenciaController : ControllerBase
                         if (dobles > 0 && !Excluida("HE2"))
                         {
                             fila.He2Min += dobles;
-                            fila.Lineas.Add(("HE2", (decimal)dobles, d));
+                            fila.Lineas.Add(("HE2", dobles, d));
                         }
                         if (triples > 0 && !Excluida("HE3"))
                         {
                             fila.He3Min += triples;
-                            fila.Lineas.Add(("HE3", (decimal)triples, d));
+                            fila.Lineas.Add(("HE3", triples, d));
                         }
                     }
                 }

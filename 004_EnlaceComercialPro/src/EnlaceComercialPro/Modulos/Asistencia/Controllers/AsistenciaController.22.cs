@@ -32,9 +32,8 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Controllers
             try
             {
                 using var db = Db();
-                // The connection is opened explicitly before any query; the cast exposes OpenAsync
-                // on what Db() returns.
-                await ((DbConnection)db).OpenAsync();
+                // The connection is opened explicitly before any query.
+                await db.OpenAsync();
 
                 // When the face table is missing, SinTabla's result is returned before any count
                 // or parameter is read.

@@ -47,10 +47,10 @@ public partial class AsistenciaController : ControllerBase
                 departamento = x.Departamento,
                 turnoId = x.TurnoId,
                 turno = x.Turno,
-                horario = x.Turno == null ? (string)null : Hhmm(x.Entrada) + " - " + Hhmm(x.Salida),
+                horario = x.Turno == null ? null : Hhmm(x.Entrada) + " - " + Hhmm(x.Salida),
                 turnoOtroCentro = x.TurnoId != null && x.TurnoCentroId != null && x.TurnoCentroId != x.CentroId,
                 turnoPlanta = x.TurnoPlanta,
-                horarioPlanta = x.TurnoPlanta == null ? (string)null : Hhmm(x.PlantaEntrada) + " - " + Hhmm(x.PlantaSalida),
+                horarioPlanta = x.TurnoPlanta == null ? null : Hhmm(x.PlantaEntrada) + " - " + Hhmm(x.PlantaSalida),
             }));
         }
         catch (Exception ex)

@@ -101,7 +101,7 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Controllers
                 // embedded row, id for the rule's own table.
                 var prev = await db.QueryFirstOrDefaultAsync<string>(q, configId is not null
                     ? new { cid = configId.Value, rk = ruleKey! }
-                    : (object)new { id = d.Id });
+                    : new { id = d.Id });
                 var previos = EnlaceComercialPro.Modulos.Calidad.Servicios.NominaReglasEncargados
                     .LeerEncargadosIds(prev);
                 var prevSet = new HashSet<int>(previos);

@@ -72,7 +72,7 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Controllers
                 (decimal monto, int? con, string etiqueta)[] incentivos =
                 {
                     (ConceptoCalculoService.Monto(d.PuntMonto, d.PuntPct), d.PuntConcepto, "Puntualidad"),
-                    (ConceptoCalculoService.Monto(d.AsisMonto, d.AsisPct), (int?)d.AsisConcepto, "Asistencia"),
+                    (ConceptoCalculoService.Monto(d.AsisMonto, d.AsisPct), d.AsisConcepto, "Asistencia"),
                     (ConceptoCalculoService.Monto(d.DespMonto, d.DespPct), d.DespConcepto, "Despensa"),
                 };
                 foreach (var (monto, con, etiqueta) in incentivos)

@@ -516,8 +516,8 @@ public class AsistenciaUbicacionController : ControllerBase
                 // LugarId sent still validates only CentroId.
                 var a = new AgregarDto
                 {
-                    CentroId = accion == nsj.dltz(33414) ? d.CentroId : (int?)null,
-                    LugarId = accion == nsj.dltz(33415) ? d.LugarId : (int?)null,
+                    CentroId = accion == nsj.dltz(33414) ? d.CentroId : null,
+                    LugarId = accion == nsj.dltz(33415) ? d.LugarId : null,
                     Desde = d.Desde,
                     Hasta = d.Hasta
                 };

@@ -167,9 +167,9 @@ FROM dbo.NomFiniquito ORDER BY Creado DESC"));
         if (emp == null) return ("el trabajador no existe", null);
 
         // Antigüedad: si hubo reingreso posterior al alta original, cuenta desde el reingreso.
-        DateTime? fechaAltaOriginal = emp.FechaAlta == null ? (DateTime?)null : (DateTime)emp.FechaAlta;
+        DateTime? fechaAltaOriginal = emp.FechaAlta == null ? null : (DateTime)emp.FechaAlta;
         // Null database values become null here. A cast on a null dynamic value would throw.
-        DateTime? fechaReingreso = emp.FechaReingreso == null ? (DateTime?)null : (DateTime)emp.FechaReingreso;
+        DateTime? fechaReingreso = emp.FechaReingreso == null ? null : (DateTime)emp.FechaReingreso;
         // A re-entry date counts only if it is after 1900 and later than the original hire date,
         // or if there is no hire date at all. Dates in 1900 or earlier are treated as absent.
         bool huboReingreso = fechaReingreso.HasValue && fechaReingreso.Value.Year > 1900

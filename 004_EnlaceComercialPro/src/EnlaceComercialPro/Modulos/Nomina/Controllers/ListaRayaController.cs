@@ -381,8 +381,8 @@ public class ListaRayaController : Controller
         var d = new Dictionary<string, object?>
         {
             ["Registro"] = codigo, ["Empleado"] = nombre, ["Departamento"] = depto,
-            ["Días pag"] = diasPag.HasValue ? (object)diasPag.Value : "",
-            ["Días trab"] = diasTrab.HasValue ? (object)diasTrab.Value : "",
+            ["Días pag"] = diasPag.HasValue ? diasPag.Value : "",
+            ["Días trab"] = diasTrab.HasValue ? diasTrab.Value : "",
         };
         // Columns are keyed by description, not by concept key, and a concept the row lacks is
         // written as an empty cell, so every row has the same columns in the same order.

@@ -118,7 +118,7 @@ public sealed partial class MotorPrenomina
                 // A new employee starts from an all-zero tuple. The tuple is a copy, so it has to
                 // be written back after the branches.
                 var acumulado = acumuladosPorEmpleado.GetValueOrDefault(id);
-                DateTime? fecha = fila.Fecha == null ? (DateTime?)null : ((DateTime)fila.Fecha).Date;
+                DateTime? fecha = fila.Fecha == null ? null : ((DateTime)fila.Fecha).Date;
 
                 // This branch comes first: on an absence date, the quantity counts as an absence
                 // even for overtime or permission rows.

@@ -69,7 +69,7 @@ namespace EnlaceComercialPro.Modulos.Nomina.Servicios
                     {
                         // If the query returns a Clave twice, this ToDictionary throws and the map
                         // stays empty. The bonus block below keeps the first factor instead.
-                        var factores = (await PrenominaDatos.UmasAsync(Connection, concepto.Value, 0)).ToDictionary(x => x.Clave, x => (decimal)x.Factor);
+                        var factores = (await PrenominaDatos.UmasAsync(Connection, concepto.Value, 0)).ToDictionary(x => x.Clave, x => x.Factor);
                         var catalogo = await PrenominaDatos.CatalogoAsync(Connection, 0);
                         foreach (var jornada in catalogo)
                         {
@@ -99,7 +99,7 @@ namespace EnlaceComercialPro.Modulos.Nomina.Servicios
                     int? concepto = await PrenominaDatos.ConceptoAsync(Connection, TipoNomina, 1);
                     if (concepto.HasValue)
                     {
-                        var factores = (await PrenominaDatos.UmasAsync(Connection, concepto.Value, 1)).GroupBy(x => x.Clave).ToDictionary(g => g.Key, g => (decimal)g.First().Factor);
+                        var factores = (await PrenominaDatos.UmasAsync(Connection, concepto.Value, 1)).GroupBy(x => x.Clave).ToDictionary(g => g.Key, g => g.First().Factor);
                         var catalogo = await PrenominaDatos.CatalogoAsync(Connection, 1);
                         // Maps each catalog-1 code to its first Clave, ignoring case, so catalog-2
                         // entries can be linked by code.

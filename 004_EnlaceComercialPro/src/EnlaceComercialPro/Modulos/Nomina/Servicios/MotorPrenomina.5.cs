@@ -46,7 +46,7 @@ public sealed partial class MotorPrenomina
 
             var configuracion = await ObtenerConfiguracionDiasLaborablesAsync(connection, idPeriodoNomina);
 
-            diasLaborables = (decimal)configuracion.Item1;
+            diasLaborables = configuracion.Item1;
             diasDescanso = configuracion.Item2;
             diasDescansoSemana = new HashSet<int>();
             // For example, "6, 7" yields {6, 7}. Entries that are not numbers, or fall outside

@@ -132,7 +132,7 @@ public sealed partial class NominaRecibosSatMonitor : BackgroundService
             // cancellation status is stored as NULL.
             if (estado.Length > 30) estado = estado[..30];
 
-            var estatusCanc = string.IsNullOrEmpty(res.EstatusCancelacion) ? (string?)null
+            var estatusCanc = string.IsNullOrEmpty(res.EstatusCancelacion) ? null
                 : (res.EstatusCancelacion.Length > 300 ? res.EstatusCancelacion[..300] : res.EstatusCancelacion);
 
             await db.ExecuteAsync(

@@ -118,7 +118,7 @@ public static class NominaRolesConcepto
     public static async Task<List<Concepto>> CatalogoAsync(SqlConnection nom) =>
         (await ConceptosNominaDatos.CatalogoAsync<Concepto>(
             nom,
-            (int?)await nom.ExecuteScalarAsync<int?>(ConceptosNominaSql.ConceptosFelNominaXmlSql) == 1)).ToList();
+            await nom.ExecuteScalarAsync<int?>(ConceptosNominaSql.ConceptosFelNominaXmlSql) == 1)).ToList();
 
     /// <summary>
     /// El concepto que se usa para el ISR en esta empresa: el único automático de los dos
@@ -146,7 +146,7 @@ public static class NominaRolesConcepto
         {
             // Only a scalar of exactly 1 selects Normal; null or any other value moves on to the
             // catalogue check.
-            if ((int?)await nom.ExecuteScalarAsync<int?>(ConceptosNominaSql.IsrFelSql) == 1)
+            if (await nom.ExecuteScalarAsync<int?>(ConceptosNominaSql.IsrFelSql) == 1)
                 return (int)NominaConceptosSincronizador.Percepciones.Normal;
         }
         catch

@@ -392,7 +392,7 @@ namespace EnlaceComercialPro.Modulos.Nomina.Servicios
                     // The next year's entitlement accrues pro rata over 365 days.
                     int diasDesdeAniversario = DiasAnioNatural(aniversario, corte) - 1;
                     item.DiasVacProporcional = Math.Round(
-                        (decimal)(DiasVacaciones(item.AniosCumplidos + 1) * Math.Max(0, diasDesdeAniversario)) / 365m, 2);
+                        (DiasVacaciones(item.AniosCumplidos + 1) * Math.Max(0, diasDesdeAniversario)) / 365m, 2);
                     // Saldo days × daily wage × 1.25. For example, 4 × 500 × 1.25 = 2500.00.
                     item.ValorSaldoVac = Redondear2(item.SaldoVac * sd * 1.25m);
 

@@ -285,7 +285,7 @@ public partial class AsistenciaController : ControllerBase
         // Rotating shifts show only their name with " (rotativo)"; fixed shifts add entry and exit
         // times.
         var turDet = t == null
-            ? (string?)null
+            ? null
             : t.EsRotativo
                 ? t.Nombre + " (rotativo)"
                 : $"{t.Nombre} {t.HoraEntrada:hhmm}-{t.HoraSalida:hhmm}";
