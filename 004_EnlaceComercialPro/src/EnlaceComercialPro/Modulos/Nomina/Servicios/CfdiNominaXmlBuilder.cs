@@ -1339,8 +1339,6 @@ public class CfdiNominaXmlBuilder
     private static string ClaveMovimiento(CfdiMovimientoFila m)
     {
         string a = Limpiar(m.TipoInterno);
-        string obj = ((a.Length != 0) ? a : "X");
-        int numero = m.Numero;
-        return obj + numero.ToString("D2", CultureInfo.InvariantCulture);
+        return (a.Length != 0 ? a : "X") + m.Numero.ToString("D2", CultureInfo.InvariantCulture);
     }
 }

@@ -31,8 +31,7 @@ public sealed partial class MotorPrenomina
         await proceso.RecalcularPreviaAsync();
         await proceso.AplicarMovimientosAsync();
         await proceso.CalcularRecibosAsync();
-        var res = await proceso.TotalizarAsync();
-        return res;
+        return await proceso.TotalizarAsync();
     }
 
     /// <summary>

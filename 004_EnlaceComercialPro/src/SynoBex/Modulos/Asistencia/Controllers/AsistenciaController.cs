@@ -273,15 +273,7 @@ public partial class AsistenciaController : ControllerBase
     {
         // `indice` is zero-based and must be within `lineas`; the report shows it one-based, and
         // `texto` keeps only the first 9 characters of the line.
-        var numFila = indice + 1;
         var codTruncado = lineas[indice].Length > 9 ? lineas[indice][..9] : lineas[indice];
-        var est = estado;
-        var err = error;
-        var empId = e?.Id;
-        var empNom = e?.Nombre;
-        var proCen = e?.Centro;
-        var proTur = e?.Turno;
-        var turId = t?.Id;
         // Rotating shifts show only their name with " (rotativo)"; fixed shifts add entry and exit
         // times.
         var turDet = t == null
@@ -291,15 +283,15 @@ public partial class AsistenciaController : ControllerBase
                 : $"{t.Nombre} {t.HoraEntrada:hhmm}-{t.HoraSalida:hhmm}";
         return new
         {
-            linea = numFila,
+            linea = indice + 1,
             texto = codTruncado,
-            estado = est,
-            error = err,
-            expedienteId = empId,
-            nombre = empNom,
-            centro = proCen,
-            actual = proTur,
-            turnoId = turId,
+            estado,
+            error,
+            expedienteId = e?.Id,
+            nombre = e?.Nombre,
+            centro = e?.Centro,
+            actual = e?.Turno,
+            turnoId = t?.Id,
             turno = turDet,
         };
     }
