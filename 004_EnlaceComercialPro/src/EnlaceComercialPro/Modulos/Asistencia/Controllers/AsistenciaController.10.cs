@@ -131,7 +131,7 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Controllers {
                     // A record is dropped when its employee is unlinked or its tipo is not a key
                     // of TiposJustificante.
                     if (ctIdx.TryGetValue(expId, out var v) && TiposJustificante.ContainsKey(tipo))
-                        justif.Add(new JustRow { Id = -1, ExpedienteId = v.ExpId, Tipo = tipo, FechaInicio = fecha, FechaFin = fecha, Estado = "Aprobado", CentroTrabajoId = v.Ct });
+                        justif.Add(new JustRow { Id = IdOrigenBritevex, ExpedienteId = v.ExpId, Tipo = tipo, FechaInicio = fecha, FechaFin = fecha, Estado = "Aprobado", CentroTrabajoId = v.Ct });
                 }
                 // Inserting at index 0 places the payroll entries ahead of the existing
                 // justifications.

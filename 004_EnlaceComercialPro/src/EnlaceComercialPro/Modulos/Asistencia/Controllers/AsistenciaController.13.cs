@@ -235,7 +235,7 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Controllers
                 // The named lock, with a timeout argument of 10000, serializes concurrent runs
                 // before the shifts are reread inside the transaction, so a shift created by
                 // another run is reused instead of duplicated.
-                await NominaRepo.BloqueoAsync(conn, tx, "AsistenciaTurnos", 10000);
+                await NominaRepo.BloqueoAsync(conn, tx, "AsistenciaTurnos", TimeoutBloqueoMs);
 
                 // centro + nombre + horario EXACTO. Mismo horario en dos depas: un solo turno, compartido.
                 sim.delCentro = await TurnosDelCentroAsync(conn, d.CentroId, tx);

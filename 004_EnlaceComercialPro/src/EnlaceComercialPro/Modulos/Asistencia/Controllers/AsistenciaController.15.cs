@@ -227,7 +227,7 @@ public partial class AsistenciaController : ControllerBase
                         par.Texto += $" · {tipoMnElig}";
                         // Id -1 marks an unlinked justification: it shows in this view but never
                         // gets a payroll line in the switch below.
-                        if (jus.Id == -1) s.Avisos.Add($"{fila.Nombre} · {d:yyyy-MM-dd}: «{tipoMnElig}» solo en esta vista (sin ID, tipo sin vincular): no cuenta en reportes hasta vincularlo y sincronizar.");
+                        if (jus.Id == IdOrigenBritevex) s.Avisos.Add($"{fila.Nombre} · {d:yyyy-MM-dd}: «{tipoMnElig}» solo en esta vista (sin ID, tipo sin vincular): no cuenta en reportes hasta vincularlo y sincronizar.");
                     }
                     else if (verJus != "omitir")
                     {
@@ -333,7 +333,7 @@ public partial class AsistenciaController : ControllerBase
                         {
                             celda.Codigo = jus.Tipo == "VAC" ? "V" : jus.Tipo == "INC" ? "I" : jus.Tipo.Length > 3 ? "J" : jus.Tipo;
                             celda.Clase = "asis-cel-just";
-                            if (jus.Id == -1) celda.Texto += " · sin vincular";
+                            if (jus.Id == IdOrigenBritevex) celda.Texto += " · sin vincular";
                             else fila.Lineas.Add((jus.Tipo, 1m, d));
                             fila.Incidencias[jus.Tipo] = fila.Incidencias.GetValueOrDefault(jus.Tipo) + 1;
                             break;

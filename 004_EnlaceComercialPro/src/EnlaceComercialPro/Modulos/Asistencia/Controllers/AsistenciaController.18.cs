@@ -128,7 +128,7 @@ public partial class AsistenciaController : ControllerBase
         if (!await HayCfgCIAsync(db)) return cfg;
         var c = await CargarConfiAsync(db);
         cfg.PuntMonto    = CfgDec(nameof(CfgCierre.PuntMonto), ref c);
-        cfg.PuntConcepto = CfgInt(nameof(CfgCierre.PuntConcepto), ref c) ?? 32;
+        cfg.PuntConcepto = CfgInt(nameof(CfgCierre.PuntConcepto), ref c) ?? Esquema.Concepto.Puntualidad;
         cfg.PuntTolerancia = CfgInt(nameof(CfgCierre.PuntTolerancia), ref c) ?? 0;
         cfg.CptFestivo   = CfgInt(nameof(CfgCierre.CptFestivo), ref c) ?? 1360;
         cfg.CptDescanso  = CfgInt(nameof(CfgCierre.CptDescanso), ref c) ?? 1359;
@@ -137,7 +137,7 @@ public partial class AsistenciaController : ControllerBase
         // A missing key makes PrimaDomActivo false, whatever the argument to ToDbBool.
         cfg.PrimaDomActivo = c.TryGetValue(nameof(CfgCierre.PrimaDomActivo), out var pdv)
                               && pdv.ToDbBool(true);
-        cfg.CptPrimaDom  = CfgInt(nameof(CfgCierre.CptPrimaDom), ref c) ?? 18;
+        cfg.CptPrimaDom  = CfgInt(nameof(CfgCierre.CptPrimaDom), ref c) ?? Esquema.Concepto.PrimaDom;
         // The percentage is accepted only if it parses with invariant culture and lies from 50 to
         // 200; "150" is applied, while "40" leaves the default.
         if (c.TryGetValue(nameof(CfgCierre.PrimaDomPct), out var pdpct)
@@ -158,7 +158,7 @@ public partial class AsistenciaController : ControllerBase
 
         cfg.DespMonto     = CfgDec(nameof(CfgCierre.DespMonto), ref c);
         cfg.DespPct       = Acotar(CfgDec(nameof(CfgCierre.DespPct), ref c), 0m, 200m);
-        cfg.DespConcepto  = CfgInt(nameof(CfgCierre.DespConcepto), ref c) ?? 1292;
+        cfg.DespConcepto  = CfgInt(nameof(CfgCierre.DespConcepto), ref c) ?? Esquema.Concepto.Despensa;
         // Pipe-separated lists are trimmed and empty entries dropped: "A| B||C" becomes {A, B, C}.
         if (c.TryGetValue(nameof(CfgCierre.DespPierde), out var dp))
             cfg.DespPierde = dp.Split('|', StringSplitOptions.RemoveEmptyEntries | StringSplitOptions.TrimEntries).ToHashSet();

@@ -38,7 +38,7 @@ public partial class AsistenciaController : ControllerBase
     /// <paramref name="d"/>?
     /// </summary>
     private static bool DeBritevex(ContextoGestion ctx, int expedienteId, DateTime d)
-        => ctx.Justificantes.Any(j => j.Id == -1 && j.ExpedienteId == expedienteId && j.FechaInicio <= d && j.FechaFin >= d);
+        => ctx.Justificantes.Any(j => j.Id == IdOrigenBritevex && j.ExpedienteId == expedienteId && j.FechaInicio <= d && j.FechaFin >= d);
 
     public AsistenciaController(IConnectionStringAccessor cs, ICompanyContext empresa, IPersonalContext personal,
         Microsoft.Extensions.Configuration.IConfiguration config, ILogger<AsistenciaController> log)

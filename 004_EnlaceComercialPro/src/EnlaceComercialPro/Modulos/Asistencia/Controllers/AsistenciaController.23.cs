@@ -75,7 +75,7 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Controllers
                 // An Id of -1 marks an absence already recorded by the checker; unpaid days show
                 // the type's label from TiposJustificante, falling back to the raw Tipo code.
                 string msg = (d2 == "JUSTIFICAR")
-                    ? "Día justificado" + (just?.Id == -1 ? " (ausente ya registrado en checador)" : "")
+                    ? "Día justificado" + (just?.Id == IdOrigenBritevex ? " (ausente ya registrado en checador)" : "")
                     : (d2 == "SIN_PAGO")
                         ? "Día registrado Sin pago: "
                             + (just is null ? "incidencia" : AsistenciaCalculo.TiposJustificante.GetValueOrDefault(just.Tipo, just.Tipo).ToLowerInvariant())

@@ -64,7 +64,7 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Controllers
 
                 // A negative result means the named lock was not obtained within 5000, so nothing
                 // is written.
-                if (await CandadoPermutaAsync(cn, tx, "asistencia_permuta", 5000) < 0)
+                if (await CandadoPermutaAsync(cn, tx, "asistencia_permuta", AppLockTimeout) < 0)
                 {
                     tx.Rollback();
                     return Conflict(new { mensaje = "Otra permuta se está registrando; intenta de nuevo." });

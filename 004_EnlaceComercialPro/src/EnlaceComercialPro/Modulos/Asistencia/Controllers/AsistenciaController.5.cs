@@ -31,7 +31,7 @@ public partial class AsistenciaController : ControllerBase
     public sealed class CfgCierreDto
     {
         public decimal PuntMonto { get; set; }
-        public int PuntConcepto { get; set; } = 32;
+        public int PuntConcepto { get; set; } = Esquema.Concepto.Puntualidad;
         public int PuntTolerancia { get; set; }
         public decimal AsisMonto { get; set; }
         /// <summary>
@@ -48,7 +48,7 @@ public partial class AsistenciaController : ControllerBase
         public decimal PuntPct { get; set; }
         public decimal DespMonto { get; set; }
         public decimal DespPct { get; set; }
-        public int DespConcepto { get; set; } = 1292;
+        public int DespConcepto { get; set; } = Esquema.Concepto.Despensa;
         public List<string>? DespPierde { get; set; }
         public string? IncompletaModo { get; set; }
         public bool PrimaDomActivo { get; set; }

@@ -34,7 +34,7 @@ public partial class AsistenciaController
 
     /// <summary>Bloqueo de aplicación dentro de la transacción: un solo cierre de asistencia a la vez.</summary>
     private static async Task<bool> BloqueoAsync(IDbConnection db, IDbTransaction tx)
-        => await SynoBex.Data.Sql.DbSql.BloqueoAplicacionAsync(db, tx, "AsistenciaCierre", 10000) >= 0;
+        => await SynoBex.Data.Sql.DbSql.BloqueoAplicacionAsync(db, tx, "AsistenciaCierre", TimeoutBloqueoMs) >= 0;
 
     private static Task<int> InsertarLoteAsync(IDbConnection db, IDbTransaction tx, DateTime ini, DateTime fin, int? centro,
         string? nominaDb, int? ejercicio, int? periodo, string dh, string? pd, string resumen, int empleados, string usuario)

@@ -16,7 +16,7 @@ public static class NominaSbc
 
     /// <summary>Factor de integración.</summary>
     public static decimal FactorIntegracion(decimal diasAguinaldo, decimal diasVacaciones, decimal primaPct)
-        => (365 + diasAguinaldo + (primaPct / 100 * diasVacaciones)) / 365;
+        => (DiasBase + diasAguinaldo + (primaPct / 100 * diasVacaciones)) / DiasBase;
 
     /// <summary>Salario diario integrado.</summary>
     public static decimal Sbc(decimal sueldoDiario, decimal diasAguinaldo, decimal diasVacaciones, decimal primaPct)
