@@ -56,11 +56,11 @@ public partial class PedidosController : ControllerBase
             DocumentId            = rd.IsDBNull(0) ? null : rd.GetInt64(0),
             DocSerie              = rd.IsDBNull(1) ? "" : rd.GetString(1),
             DocNumero             = rd.IsDBNull(2) ? "" : rd.GetString(2),
-            // [v1.2.522] TipoDocumento que el worker usó → decide comportamiento de "Re-facturar" en el frontend
+            // TipoDocumento que el worker usó → decide comportamiento de "Re-facturar" en el frontend
             TipoDocumento         = tipo,
             YaRefacturado         = tipo.Equals(DocumentTypes.SYNC_KEY_RE_FACTURA, StringComparison.OrdinalIgnoreCase)
                                     || tipo.Equals(DocumentTypes.SYNC_KEY_RE_FACTURA_INGRESO, StringComparison.OrdinalIgnoreCase),
-            // [v1.2.522] Path del PDF (BriteVex lo genera) para preview inline en modal de re-facturar
+            // Path del PDF (BriteVex lo genera) para preview inline en modal de re-facturar
             DocImpresionPath      = rd.IsDBNull(4) ? "" : rd.GetString(4),
         };
     }

@@ -571,7 +571,7 @@ namespace EnlaceComercialPro.Modulos.Ventas.Controllers
             }
         }
 
-        // ==================== TIMELINE FASE D ====================
+        // ==================== TIMELINE ====================
         [HttpGet("timeline/{idPedido}")]
         public async Task<IActionResult> GetTimeline(int idPedido)
         {
