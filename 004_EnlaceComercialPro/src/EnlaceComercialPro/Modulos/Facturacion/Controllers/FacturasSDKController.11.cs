@@ -322,8 +322,7 @@ public partial class FacturasSDKController : ControllerBase
             }
 
             // The bridge's JSON body is returned to the caller unchanged.
-            var resultado = JsonSerializer.Deserialize<object>(responseBody);
-            return Ok(resultado);
+            return Ok(JsonSerializer.Deserialize<object>(responseBody));
         }
         catch (Exception ex)
         {

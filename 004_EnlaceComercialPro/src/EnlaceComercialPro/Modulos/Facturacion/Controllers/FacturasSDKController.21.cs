@@ -57,8 +57,7 @@ namespace EnlaceComercialPro.Modulos.Facturacion.Controllers
             try
             {
                 await using var connection = new SqlConnection(_connectionString);
-                var response = await QueryConsumoTokensAsync(connection);
-                return Ok(response);
+                return Ok(await QueryConsumoTokensAsync(connection));
             }
             catch (Exception ex)
             {
@@ -134,8 +133,7 @@ namespace EnlaceComercialPro.Modulos.Facturacion.Controllers
                         return Forbid();
                     }
                 }
-                var rows = await QueryDatosExtraidosAsync(connection, documentId);
-                return Ok(rows);
+                return Ok(await QueryDatosExtraidosAsync(connection, documentId));
             }
             catch (Exception ex)
             {
@@ -181,8 +179,7 @@ namespace EnlaceComercialPro.Modulos.Facturacion.Controllers
             try
             {
                 await using var connection = new SqlConnection(_connectionString);
-                var response = await QueryHistorialAsync(connection);
-                return Ok(response);
+                return Ok(await QueryHistorialAsync(connection));
             }
             catch (Exception ex)
             {

@@ -174,8 +174,7 @@ namespace EnlaceComercialPro.Modulos.Facturacion.Controllers
                 using var db = new SqlConnection(_connectionString);
                 // The 8-character cid is passed on so the helper's work and the failure log below
                 // share one tag.
-                var result = await ResyncPolizaInternalAsync(db, polizaId, cid);
-                return Ok(result);
+                return Ok(await ResyncPolizaInternalAsync(db, polizaId, cid));
             }
             catch (Exception ex)
             {

@@ -770,8 +770,7 @@ namespace EnlaceComercialPro.Modulos.Facturacion.Controllers
             }
 
             // The bridge's JSON is returned as-is, not a response shaped by this controller.
-            var dynResponse = JsonSerializer.Deserialize<object>(respuestaBruta);
-            return Ok(dynResponse);
+            return Ok(JsonSerializer.Deserialize<object>(respuestaBruta));
         }
         catch (Exception ex)
         {

@@ -756,8 +756,7 @@ namespace EnlaceComercialPro.Modulos.Facturacion.Controllers
         {
             // Always answers 200. Whether validation passed is carried in the success field of the
             // returned object.
-            var result = await ValidarPretimbreAsync(id);
-            return Ok(result);
+            return Ok(await ValidarPretimbreAsync(id));
         }
 
         private async Task<object> ValidarPretimbreAsync(long docId)

@@ -496,8 +496,7 @@ public class BuzonOCController : ControllerBase
         {
             // Parameters are forwarded unchanged; with no query string the call is TableroAsync(2,
             // 0, 0).
-            var t = await _svc.TableroAsync(dias, anio, mes);
-            return Ok(t);
+            return Ok(await _svc.TableroAsync(dias, anio, mes));
         }
         catch (Exception ex)
         {

@@ -24,9 +24,6 @@ namespace EnlaceComercialPro.Modulos.Ventas.Controllers
         [HttpPost("crear-pedido-sdk")]
         public async Task<IActionResult> CrearPedidoSDK([FromBody] SolicitudPedidoRobot request)
         {
-            string? usuario = User.Identity?.Name;
-            string? ip = HttpContext.Connection.RemoteIpAddress?.ToString();
-
             try
             {
                 if (request == null || request.Productos == null || request.Productos.Count == 0)
