@@ -26,7 +26,7 @@ public partial class PedidosController : ControllerBase
         if (request == null || request.IdPedido <= 0 || string.IsNullOrWhiteSpace(request.DetalleJSON))
             return BadRequest(new { success = false, message = "Datos incompletos." });
         // The limit counts characters of the raw JSON text, checked before anything is parsed.
-        if (request.DetalleJSON.Length > 200000)
+        if (request.DetalleJSON.Length > MaxPedidoJsonLength)
             return BadRequest(new { success = false, message = "Detalle demasiado grande." });
         try
         {
@@ -116,7 +116,7 @@ public partial class PedidosController : ControllerBase
                 {
                     var observaciones = StrNodoPartida(nodoObservaciones).Trim();
                     // The 500-character limit applies after trimming.
-                    if (observaciones.Length > 500)
+                    if (observaciones.Length > MaxComentariosLength)
                         return BadRequest(new { success = false, message = "Las observaciones son demasiado largas." });
                     detalleActual["observaciones"] = observaciones;
                 }
@@ -150,7 +150,7 @@ public partial class PedidosController : ControllerBase
             var detalleCompleto = detalleActual.ToJsonString();
             // Rechecked on the merged document, because keys kept from the stored detail can push
             // it past the limit even when the request was small.
-            if (detalleCompleto.Length > 200000)
+            if (detalleCompleto.Length > MaxPedidoJsonLength)
                 return BadRequest(new { success = false, message = "Detalle demasiado grande." });
             // Saving and recalculation use the same connection and run while the lock is still
             // held.
