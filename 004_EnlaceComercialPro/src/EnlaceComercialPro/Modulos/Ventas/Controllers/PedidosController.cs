@@ -282,7 +282,7 @@ VALUES (@Codigo, @Descripcion, @Cantidad, @Precio, @Comentario, @Producto, @Clie
                 // 63 in the price history, while the dictionary row keeps the original 100.
                 if (esAbcde && char.IsLetter(data.Codigo[0]))
                 {
-                    precioDescuento = data.Precio - (data.Precio * (decimal)0.37); // Codigo comienza con letra
+                    precioDescuento = data.Precio - (data.Precio * 0.37m); // Codigo comienza con letra
                 }
                 else if (!string.IsNullOrEmpty(data.Codigo) && char.IsDigit(data.Codigo[0]))
                 {
