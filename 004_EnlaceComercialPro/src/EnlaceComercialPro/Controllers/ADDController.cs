@@ -430,7 +430,7 @@ namespace EnlaceComercialPro.Controllers
             return rfc.Trim().ToUpperInvariant();
         }
 
-        // ── F0-ADD-02: Carga de XMLs (proxy al Bridge) ──────────
+        // ── Carga de XMLs (proxy al Bridge) ──────────
         /// <summary>
         /// Recibe uno o varios XMLs CFDI y los reenvía al Bridge
         /// (POST /api/xml-upload). Devuelve el resultado por archivo.
@@ -511,7 +511,7 @@ namespace EnlaceComercialPro.Controllers
             return Ok(new { resultados });
         }
 
-        // ── ADD-ATT-M3: exportar emitidas en bloque → proxy al Bridge ZIP ──
+        // ── Exportar emitidas en bloque → proxy al Bridge ZIP ──
         [RequiresPermission("ADD.Explorador")]
         [ModuloActivo("MOD_ADD_EXPLORADOR", "MOD_ADD")]
         [HttpPost("enviar-emitidas")]

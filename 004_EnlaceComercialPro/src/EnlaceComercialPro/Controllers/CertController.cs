@@ -7,7 +7,7 @@ using Microsoft.AspNetCore.Mvc;
 namespace EnlaceComercialPro.Controllers
 {
     /// <summary>
-    /// H4.2 — Endpoint publico para que el usuario descargue el certificado de
+    /// Endpoint publico para que el usuario descargue el certificado de
     /// confianza local e instale en su maquina. Sin esto el navegador sigue
     /// mostrando "Aviso: conexion no confiable" aunque el cert exista.
     /// Sin auth: el cert PUBLICO no es secreto (la llave privada esta aparte).

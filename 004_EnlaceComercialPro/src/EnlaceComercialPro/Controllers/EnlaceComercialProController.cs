@@ -167,7 +167,7 @@ namespace EnlaceComercialPro.Controllers
         }
 
         /// <summary>
-        /// Gate F4: resumen fiscal COMPLETO de un cliente para mostrar al capturar un pedido.
+        /// Resumen fiscal COMPLETO de un cliente para mostrar al capturar un pedido.
         /// Permite detectar antes de timbrar problemas comunes:
         ///  - RFC inválido o genérico (XEXX/XAXX)
         ///  - Falta Uso CFDI / Método Pago / Forma Pago

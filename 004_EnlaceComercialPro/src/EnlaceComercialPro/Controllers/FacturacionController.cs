@@ -18,7 +18,7 @@ namespace EnlaceComercialPro.Controllers
         {
             _fiscalRepository = fiscalRepository;
             _bridgeFactory = bridgeFactory;
-            // Puerto del puente Lcv3 = 5001. Config: AppSettings:BridgeUrl (M311: sin default oculto divergente).
+            // Puerto del puente Lcv3 = 5001. Config: AppSettings:BridgeUrl (sin default oculto divergente).
             _bridgeUrl = (configuration["AppSettings:BridgeUrl"] ?? "http://localhost:5001").TrimEnd('/') + "/";
         }
 

@@ -21,7 +21,7 @@ public partial class FacturasSDKController : ControllerBase
             docId = body.GetProperty("documentId").GetInt64();
             var password = body.GetProperty("password").GetString();
 
-            // PRE-TIMBRADO (P0.2): validar ANTES de mandar al SDK.
+            // PRE-TIMBRADO: validar ANTES de mandar al SDK.
             // Si el Uso CFDI no es compatible con el Régimen del receptor, timbrar devolvería
             // CFDI40161 del SAT (BriteVex lo timbra igual y cobra el timbre aunque sea
             // "de prueba" — daño real). Los errores devuelven 400 y NO llegan al bridge.

@@ -5,7 +5,7 @@ using Microsoft.AspNetCore.Mvc;
 namespace EnlaceComercialPro.Controllers
 {
     /// <summary>
-    /// SPEC-007 T2a — wrapper REST del <see cref="SqlBootstrapService"/>.
+    /// Wrapper REST del <see cref="SqlBootstrapService"/>.
     ///
     /// Endpoints (solo Administrador autenticado):
     ///   GET  /api/admin/sql-bootstrap/status      → estado del login ECP (existe? cuándo se rotó? ventana?)
@@ -34,7 +34,7 @@ namespace EnlaceComercialPro.Controllers
             _service = service;
         }
 
-        // ECP-BOOTSTRAP-003: GET /status devuelve metadata del login actual de la conexión
+        // GET /status devuelve metadata del login actual de la conexión
         // (LoginName, Server, Database) así la UI pre-llena "Tu login actual" y "Login y BD" sin
         // requerir al admin re-tipear lo que ya está en la conexión.
         [HttpGet("status")]

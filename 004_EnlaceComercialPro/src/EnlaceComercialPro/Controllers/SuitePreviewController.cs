@@ -4,7 +4,7 @@ using Microsoft.AspNetCore.Mvc;
 namespace EnlaceComercialPro.Controllers;
 
 /// <summary>
-/// INT-WEB-301 — Preview visual del Suite Theme ECP (página de prueba interna).
+/// Preview visual del Suite Theme ECP (página de prueba interna).
 /// Solo para validación humana visual. NO consume backend, NO inventa módulos.
 /// </summary>
 [Authorize]

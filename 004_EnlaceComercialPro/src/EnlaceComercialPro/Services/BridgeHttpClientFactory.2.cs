@@ -7,8 +7,6 @@ namespace EnlaceComercialPro.Services;
 /// <summary>
 /// BridgeHttpClientFactory — Factory multi-tenant para llamar al Bridge .NET 8.
 ///
-/// <para>FASE F4 plan multiempresa reactivado 28-may-2026.</para>
-///
 /// <para>
 /// Comportamiento:
 /// <list type="bullet">
@@ -70,9 +68,9 @@ public class BridgeHttpClientFactory
         }
         catch (InvalidOperationException ex)
         {
-            // BT-9.3: pool vacio (Persistent.json faltante o sin BridgePool[]).
+            // Pool vacio (Persistent.json faltante o sin BridgePool[]).
             // Devolvemos null — Create entrega un HttpClient sentinel que responde 503.
-            // Antes (BT-9.2) lanzaba y abortaba el request entero.
+            // Antes lanzaba y abortaba el request entero.
             _logger?.LogCritical(ex,
                 "[BridgePool] Resolve fallo: registry vacio/sin default. tenantId='{TenantId}'. Caller recibira HttpClient sentinel con header {Header}=true.",
                 tenantId, BridgePoolEmptyHeader);
@@ -110,7 +108,7 @@ public class BridgeHttpClientFactory
         // of a refused connection.
         if (endpoint == null)
         {
-            // BT-10: Backstop — BridgePoolEmptyBackstopMiddleware detecta el
+            // Backstop — BridgePoolEmptyBackstopMiddleware detecta el
             // response header y reescribe response del controller a 503. Con esto el
             // cliente SIEMPRE recibe respuesta coherente (503 JSON), nunca un false
             // success ni un connection-refused del Portal.
@@ -127,7 +125,7 @@ public class BridgeHttpClientFactory
                 BaseAddress = new Uri(BridgePoolEmptySentinelUrl),
                 Timeout = TimeSpan.FromMilliseconds(50),
             };
-            // BT-10.1: marker header que el backstop middleware detecta para rewrite a 503.
+            // Marker header que el backstop middleware detecta para rewrite a 503.
             // El Add es no-fatal — si el handler dispara antes, igual la response sera 503.
             try { stub.DefaultRequestHeaders.Add(BridgePoolEmptyHeader, "true"); } catch { }
             return stub;
@@ -181,7 +179,7 @@ public class BridgeHttpClientFactory
         // Headers con la BD y el tenant del endpoint resuelto.
         try
         {
-            // F4: cada request del Bridge-T incluye el target DB explicito via header.
+            // Cada request del Bridge-T incluye el target DB explicito via header.
             if (!string.IsNullOrEmpty(endpoint.DbName))
                 client.DefaultRequestHeaders.Add("X-Portal-DbName", endpoint.DbName);
             if (!string.IsNullOrEmpty(endpoint.DataSource))
@@ -205,7 +203,7 @@ public class BridgeHttpClientFactory
     /// <summary>
     /// <see cref="DelegatingHandler"/> stub que responde HttpStatusCode.ServiceUnavailable
     /// inmediatamente. Usado por <see cref="BridgeHttpClientFactory.Create"/> cuando
-    /// el pool del registry esta vacio (BT-9.4 —  antes lanzaba InvalidOperationException).
+    /// el pool del registry esta vacio (antes lanzaba InvalidOperationException).
     /// No establece red — corta de raiz el ConnectionRefused hacia :5001.
     /// </summary>
     internal sealed class BridgePoolEmptyHandler : DelegatingHandler
@@ -222,7 +220,7 @@ public class BridgeHttpClientFactory
                 RequestMessage = request,
                 ReasonPhrase = "Bridge Pool Empty",
             };
-            // BT-10.1: header marker para que el backstop middleware detecte el 503
+            // Header marker para que el backstop middleware detecte el 503
             // y lo reescriba a la response del Controller. Idempotente / no-throw.
             try { response.Headers.Add(BridgePoolEmptyHeader, "true"); } catch { }
             return Task.FromResult(response);

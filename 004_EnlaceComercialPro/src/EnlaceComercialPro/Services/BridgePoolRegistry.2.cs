@@ -10,8 +10,6 @@ namespace EnlaceComercialPro.Services;
 /// BridgePoolRegistry — registro de empresas disponibles en el pool de Bridge .NET 8 (Code-T)
 /// y su endpoint correspondiente.
 ///
-/// <para>FASE B del plan multiempresa reactivado 28-may-2026.</para>
-///
 /// <para>
 /// Antecedente: en v1.3.97 el Pool en monoexe abria UNA conexion ADO.NET
 /// hardcodeada al path build del .exe — la BD abierta era la de esa carpeta
@@ -21,7 +19,7 @@ namespace EnlaceComercialPro.Services;
 /// </para>
 ///
 /// <para>
-/// Fix arquitectonico F4: el Bridge .NET 8 (Bridge T) ES el target operativo per-empresa.
+/// Fix arquitectonico: el Bridge .NET 8 (Bridge T) ES el target operativo per-empresa.
 /// El Portal Code-F llama APIs <c>Bridge_*_port</c> propias. Cada Bridge_X_port corre con
 /// su propio LocalDB connection string apuntando a su BD respectiva, eliminando el
 /// backdoor del fallback hardcodeado en monoexe.
@@ -226,7 +224,7 @@ public class BridgePoolRegistry
 
     private void LoadInitialPool()
     {
-        // F4.0 AUTO-DETECT SINGLE-TENANT — leer state\currentCompany.json para detectar
+        // AUTO-DETECT SINGLE-TENANT — leer state\currentCompany.json para detectar
         // la empresa actual. Cualquier instalacion single-tenant ya cuenta con este
         // archivo seteado por el desktop app, asi que el setup es: cero config.
         var currentCompanyPath = Path.Combine(

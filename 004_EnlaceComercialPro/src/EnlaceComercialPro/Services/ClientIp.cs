@@ -34,7 +34,7 @@ public static class ClientIp
     }
 
     /// <summary>
-    /// IP canónica para el bucket del rate-limit (Sprint 6 Pack Final R1).
+    /// IP canónica para el bucket del rate-limit.
     /// Si se usara la dirección IPv6 completa, un atacante podría rotar dentro de su
     /// rango y evadir LoginRateLimiter. Para v6 normalizamos al /64 (rango habitual de una interfaz).
     /// Para v4, usamos la dirección tal cual.

@@ -13,7 +13,7 @@ namespace EnlaceComercialPro.Services;
 /// <summary>
 /// Helper de validación de ownership para endpoints del portal cliente.
 /// 
-/// Sprint Fix endpoints #4 (Sprint 7 D5): garantiza que un usuario con rol "cliente" 
+/// Garantiza que un usuario con rol "cliente" 
 /// solo pueda operar sobre SU propio clienteId — nunca sobre el de otro cliente.
 /// 
 /// Roles operativos (admin / ventas / supervisor / contaduria / operador) conservan

@@ -96,7 +96,7 @@ public class CompanyContext : ICompanyContext
 
             var empresaId = context.GetEmpresaId();
 
-            // BS-2: Fail-closed in production — if empresaId is missing (blocked by TenantResolutionMiddleware
+            // Fail-closed in production — if empresaId is missing (blocked by TenantResolutionMiddleware
             // for DB-backed requests, but guard here as defense-in-depth), return a sentinel connection
             // string that will fail closed at query time rather than silently using the default DB.
             // In dev (when TenantDev:Enabled=true) we still allow the fallback to preserve local DX.
@@ -118,7 +118,7 @@ public class CompanyContext : ICompanyContext
                 return InvalidTenantConnectionString;
             }
 
-            // BS-F1: Cross-check — the tenant claim of the JWT must match the tenant (subdomain) of the request.
+            // Cross-check — the tenant claim of the JWT must match the tenant (subdomain) of the request.
             var user = context.User;
             // Only a claim that is present and differs counts; a missing claim or an anonymous
             // user passes this gate.
@@ -130,7 +130,7 @@ public class CompanyContext : ICompanyContext
                 return InvalidTenantConnectionString;
             }
 
-            // BS-006: If non-admin user has a list of allowed empresa IDs, verify the current tenant
+            // If non-admin user has a list of allowed empresa IDs, verify the current tenant
             // is in that list. Admin roles bypass this check.
             if (user?.Identity?.IsAuthenticated == true
                 && !user.IsInRole(RoleConstants.Admin)
@@ -213,7 +213,7 @@ public class CompanyContext : ICompanyContext
     public string? EmpresaActual => _httpContextAccessor.HttpContext?.GetEmpresaId();
 
     /// <summary>
-    /// BS-F1: Cross-check the tenant claim in the JWT; it must match the tenant (subdomain) that the request belongs to.
+    /// Cross-check the tenant claim in the JWT; it must match the tenant (subdomain) that the request belongs to.
     /// Users without a tenant claim are not considered a mismatch.
     /// </summary>
     private static bool IsClaimMismatchForTenant(
@@ -260,7 +260,7 @@ public class CompanyContext : ICompanyContext
         // and only the registry check applies.
         var user = _httpContextAccessor.HttpContext?.User;
 
-        // BS-F1: Cross-check the claim before.
+        // Cross-check the claim before.
         if (IsClaimMismatchForTenant(user, empresaId))
         {
             _logger?.LogWarning(
@@ -269,7 +269,7 @@ public class CompanyContext : ICompanyContext
             return InvalidTenantConnectionString;
         }
 
-        // BS-006: For non-admin users with an explicit allowed-tenant list, verify access to the target tenant.
+        // For non-admin users with an explicit allowed-tenant list, verify access to the target tenant.
         if (user?.Identity?.IsAuthenticated == true
             && !user.IsInRole(RoleConstants.Admin)
             && !user.IsInRole(RoleConstants.ADMIN_JEFE)

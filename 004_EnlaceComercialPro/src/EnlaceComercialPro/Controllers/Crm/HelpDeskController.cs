@@ -15,7 +15,7 @@ using EnlaceComercialPro.Services.Crm.HelpDesk.Vinculos;
 namespace EnlaceComercialPro.Controllers.Crm
 {
     /// <summary>
-    /// Mini-helpdesk interno (Fase 26).
+    /// Mini-helpdesk interno.
     /// </summary>
     [Authorize]
     [Route("Crm/HelpDesk")]
@@ -71,7 +71,7 @@ namespace EnlaceComercialPro.Controllers.Crm
             return 1000000 + hash % 1000000;
         }
 
-        /// <summary>Página principal del HelpDesk interno (Fase 26).</summary>
+        /// <summary>Página principal del HelpDesk interno.</summary>
         [HttpGet("")]
         public async Task<IActionResult> Index()
         {
@@ -193,10 +193,10 @@ namespace EnlaceComercialPro.Controllers.Crm
                 // regardless of how the client spelled it. The repository receives req.Estado as
                 // sent.
                 var estadoNuevo = req.Estado.Trim().ToUpperInvariant();
-                // Fase C — disparar CSAT automático si el ticket pasa a cerrado/resuelto.
+                // Disparar CSAT automático si el ticket pasa a cerrado/resuelto.
                 if (ok && csatTrigger != null && (estadoNuevo == "CERRADO" || estadoNuevo == "RESUELTO" || estadoNuevo == "CANCELADO"))
                     _ = csatTrigger.EnviarEncuestaAlCerrarAsync(id);
-                // Fase D — disparar trigger del motor de automatizaciones.
+                // Disparar trigger del motor de automatizaciones.
                 if (ok && engine != null)
                 {
                     var ctx = new Dictionary<string, object?>
@@ -325,7 +325,7 @@ namespace EnlaceComercialPro.Controllers.Crm
             catch (Exception ex) { return StatusCode(500, new { ok = false, mensaje = ex.Message }); }
         }
 
-        // ---------- Fase F — Póliza y Licencias del cliente vinculado ----------
+        // ---------- Póliza y Licencias del cliente vinculado ----------
         [HttpGet("api/ticket/{id:int}/poliza")]
         public async Task<IActionResult> ApiPolizaCliente(int id)
         {
@@ -348,7 +348,7 @@ namespace EnlaceComercialPro.Controllers.Crm
             catch (Exception ex) { return StatusCode(500, new { ok = false, mensaje = ex.Message }); }
         }
 
-        // ---------- Fase E — Cronómetro de tiempo ----------
+        // ---------- Cronómetro de tiempo ----------
         [HttpGet("api/tiempo/tipos")]
         public async Task<IActionResult> ApiTiempoTipos()
         {
@@ -411,7 +411,7 @@ namespace EnlaceComercialPro.Controllers.Crm
             catch (Exception ex) { return BadRequest(new { ok = false, mensaje = ex.Message }); }
         }
 
-        // ---------- Fase G — Adjuntos ----------
+        // ---------- Adjuntos ----------
         [HttpGet("api/ticket/{id:int}/adjuntos")]
         public async Task<IActionResult> ApiAdjuntosListar(int id)
         {
@@ -454,7 +454,7 @@ namespace EnlaceComercialPro.Controllers.Crm
             return PhysicalFile(path, meta.ContentType, meta.NombreOriginal);
         }
 
-        // ---------- Fase H — Vínculos ----------
+        // ---------- Vínculos ----------
         [HttpGet("api/ticket/{id:int}/vinculos")]
         public async Task<IActionResult> ApiVinculosListar(int id)
         {
@@ -504,7 +504,7 @@ namespace EnlaceComercialPro.Controllers.Crm
             }
         }
 
-        // ---------- Fase 4.2: Plantillas ----------
+        // ---------- Plantillas ----------
         [HttpPost("api/plantillas")]
         public async Task<IActionResult> GuardarPlantilla([FromBody] HelpDeskPlantillaDto p)
         {
@@ -530,7 +530,7 @@ namespace EnlaceComercialPro.Controllers.Crm
             return Json(new { ok = true, items = lista });
         }
 
-        // ---------- Fase 4.3: Reporte de tiempo por agente ----------
+        // ---------- Reporte de tiempo por agente ----------
         [HttpGet("api/reportes/tiempo-agente")]
         public async Task<IActionResult> ReporteTiempoAgente([FromQuery] DateTime? desde, [FromQuery] DateTime? hasta)
         {
@@ -542,7 +542,7 @@ namespace EnlaceComercialPro.Controllers.Crm
             return Json(new { ok = true, desde = d, hasta = h, items = lista });
         }
 
-        // ---------- Fase 4.4: Equipos y Skills ----------
+        // ---------- Equipos y Skills ----------
         [HttpGet("api/equipos")]
         public async Task<IActionResult> Equipos()
         {
@@ -565,7 +565,7 @@ namespace EnlaceComercialPro.Controllers.Crm
             return Json(new { ok = true });
         }
 
-        // ---------- Fase 4.2: Tickets similares ----------
+        // ---------- Tickets similares ----------
         [HttpGet("api/tickets/similares")]
         public async Task<IActionResult> TicketsSimilares(
             [FromQuery] int? idTicket = null,
@@ -577,7 +577,7 @@ namespace EnlaceComercialPro.Controllers.Crm
             return Json(new { ok = true, items = lista });
         }
 
-        // ---------- Fase 4.2: Merge / Split ----------
+        // ---------- Merge / Split ----------
         [HttpPost("api/ticket/{id:int}/merge")]
         public async Task<IActionResult> Merge(int id, [FromBody] MergeTicketReq req)
         {
@@ -611,7 +611,7 @@ namespace EnlaceComercialPro.Controllers.Crm
             }
         }
 
-        // ---------- Fase 4.2.1: Bandeja de sugerencias IA de merge ----------
+        // ---------- Bandeja de sugerencias IA de merge ----------
         [HttpGet("sugerencias-merge")]
         public IActionResult SugerenciasMergeView() => View("SugerenciasMerge");
 
@@ -630,7 +630,7 @@ namespace EnlaceComercialPro.Controllers.Crm
             return Json(new { ok = true, items = grupos });
         }
 
-        // ---------- Fase 4.2.2: Timeline consolidado ----------
+        // ---------- Timeline consolidado ----------
         [HttpGet("api/ticket/{id:int}/timeline-consolidado")]
         public async Task<IActionResult> TimelineConsolidado(int id)
         {
@@ -657,7 +657,7 @@ namespace EnlaceComercialPro.Controllers.Crm
             public int Nivel { get; set; }
         }
 
-        // ----- Fase 4.5: clientes de LORLEREL -----
+        // ----- Clientes de LORLEREL -----
         [HttpGet("api/clientes-lorlerel")]
         public async Task<IActionResult> BuscarClientesLorlerel([FromQuery] string? q, [FromQuery] int limite = 25)
         {
@@ -691,7 +691,7 @@ namespace EnlaceComercialPro.Controllers.Crm
             }
         }
 
-        // ---------- Fase 4.7: IA clasificación + sugerencia de respuesta ----------
+        // ---------- IA clasificación + sugerencia de respuesta ----------
         [HttpPost("api/ticket/{id:int}/ia/clasificar")]
         public async Task<IActionResult> IaClasificar(int id)
         {

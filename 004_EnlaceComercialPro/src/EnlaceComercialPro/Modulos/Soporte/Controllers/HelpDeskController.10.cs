@@ -45,7 +45,7 @@ namespace EnlaceComercialPro.Modulos.Soporte.Controllers
         }
 
         // ==================================================================
-        // F6 — Merge de duplicados
+        // Merge de duplicados
         // ==================================================================
 
         /// <summary>Artículos de KB sugeridos para responder un ticket.</summary>
@@ -82,7 +82,7 @@ namespace EnlaceComercialPro.Modulos.Soporte.Controllers
         }
 
         // ==================================================================
-        // F5 — Colaboración / vecindad
+        // Colaboración / vecindad
         // ==================================================================
 
         /// <summary>Helpdesk: colaboración catálogo.</summary>
@@ -95,7 +95,7 @@ namespace EnlaceComercialPro.Modulos.Soporte.Controllers
         }
 
         // ==================================================================
-        // F7 — Tickets recientes (banco para tamizar/mergear)
+        // Tickets recientes (banco para tamizar/mergear)
         // ==================================================================
 
         /// <summary>Helpdesk: recientes.</summary>

@@ -61,7 +61,7 @@ namespace EnlaceComercialPro.Modulos.Soporte.Controllers
         public async Task<IActionResult> Similares(int? idTicket, int? idProspecto, string titulo, int limit = 8)
             => Json(new { ok = true, rows = await _extras.SimilaresAsync(idTicket, idProspecto, titulo, limit, User.IsInRole("Admin") ? null : Usuario()) });
 
-        // --- Fase 4: Timeline consolidado + vinculación CRM ---
+        // --- Timeline consolidado + vinculación CRM ---
 
         /// <summary>
         /// Eventos consolidados del timeline del ticket.
@@ -88,7 +88,7 @@ namespace EnlaceComercialPro.Modulos.Soporte.Controllers
             catch (Exception) { return StatusCode(500, new { ok = false, error = "Error interno." }); }
         }
 
-        // --- Fase 5: Relacionar cotización(es) a tickets (muchos a muchos) ---
+        // --- Relacionar cotización(es) a tickets (muchos a muchos) ---
         public class VincularCotizacionReq
         {
             public int IdCotizacion { get; set; }

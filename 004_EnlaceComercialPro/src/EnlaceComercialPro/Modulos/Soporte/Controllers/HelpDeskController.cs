@@ -36,7 +36,7 @@ namespace EnlaceComercialPro.Modulos.Soporte.Controllers
         //  API — DML y reabrir requieren autor o write
         // ───────────────────────────────────────────
 
-        /// <summary>P7: cambiar estado de un ticket por Id. Espera CambioEstadoRequest en el body.</summary>
+        /// <summary>Cambiar estado de un ticket por Id. Espera CambioEstadoRequest en el body.</summary>
         [HttpPost("api/ticket/{id:int}/estado")]
         [ValidateAntiForgeryToken]
         public async Task<IActionResult> ApiEstado(
@@ -44,29 +44,29 @@ namespace EnlaceComercialPro.Modulos.Soporte.Controllers
             [FromBody] CambioEstadoRequest req,
             [FromServices] EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Csat.ICsatTriggerService? csatTrigger = null) { if (!await EsAutorOWriteAsync(id)) return Forbid(); if (req == null) return BadRequest(new { error = "Body inválido." }); var a = await _tickets.CambiarEstadoAsync(id, req, User); var esResuelto = string.Equals(req.Estado, EstadosTicket.Resuelto, StringComparison.OrdinalIgnoreCase); if (!esResuelto) return Ok(new { exito = a.Exito,error = a.Error}); if (csatTrigger != null) await csatTrigger.DispararAsync(id,User.Identity?.Name ?? "Sistema"); return Ok(new { exito = a.Exito,error = a.Error }); }
 
-        /// <summary>P12: re-invitar al cliente a evaluar su ticket (token nuevo).</summary>
+        /// <summary>Re-invitar al cliente a evaluar su ticket (token nuevo).</summary>
         [HttpPost("api/ticket/{id:int}/csat/invitar")]
         [ValidateAntiForgeryToken]
         public async Task<IActionResult> ApiCsatInvitar(int id) {if (!await EsAutorOWriteAsync(id)) return Forbid(); var r = await _reencuestas.InvitarManualAsync(id); return Ok(new { exito = r.Exito, error = r.Error,tipo = r.TipoInvitacion }); }
 
-        /// <summary>P12: estado CSAT del ticket (límites, invitaciones, última voz).</summary>
+        /// <summary>Estado CSAT del ticket (límites, invitaciones, última voz).</summary>
         [HttpGet("api/ticket/{id:int}/csat")]
         public async Task<IActionResult> ApiCsatEstado(int id) {if (!await EsAutorOWriteAsync(id)) return Forbid(); var e = await _reencuestas.ObtenerEstadoAsync(id); return Ok(e); }
 
-        /// <summary>P12: reenviar el último token no vigente (sin consumir cuota).</summary>
+        /// <summary>Reenviar el último token no vigente (sin consumir cuota).</summary>
         [HttpPost("api/ticket/{id:int}/csat/reenviar")]
         [ValidateAntiForgeryToken]
         public async Task<IActionResult> ApiCsatReenviar(
             int id,
             [FromServices] EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Csat.ICsatTriggerService csatTrigger) {if (!await EsAutorOWriteAsync(id)) return Forbid(); var r = await csatTrigger.ReenviarUltimoAsync(id); return Ok(new { exito = r.Exito, error = r.Error }); }
 
-        /// <summary>P7: el cliente autenticado acepta la solución de su ticket (Resuelto → Cerrado).</summary>
+        /// <summary>El cliente autenticado acepta la solución de su ticket (Resuelto → Cerrado).</summary>
         [HttpPost("api/ticket/{id:int}/confirmar-aceptacion")]
         [ValidateAntiForgeryToken]
         public async Task<IActionResult> ApiConfirmarAceptacion(int id) { if (!await EsAutorOWriteAsync(id)) return Forbid(); var a = await _tickets.ConfirmarAceptacionAsync(id, User); return Ok(new { exito = a.Exito, error = a.Error }); }
 
         // ───────────────────────────────────────────
-        //  API - RECIENTES (P23)
+        //  API - RECIENTES
         // ───────────────────────────────────────────
 
         /// <summary>Retorna los N tickets más recientes.</summary>
@@ -75,7 +75,7 @@ namespace EnlaceComercialPro.Modulos.Soporte.Controllers
         public async Task<IActionResult> Recientes([FromQuery] int top = 8)    { var r = await _tickets.ListarRecientesAsync(User, top); return Json(r); }
 
         // ───────────────────────────────────────────
-        //  API - REPORTE (P20)
+        //  API - REPORTE
         // ───────────────────────────────────────────
 
         /// <summary>Reporte de cumplimiento y tiempo de resolución por agente en el rango [desde, hasta].</summary>
@@ -110,28 +110,28 @@ namespace EnlaceComercialPro.Modulos.Soporte.Controllers
         }
 
         // ───────────────────────────────────────────
-        //  API - AGENTES (P18)
+        //  API - AGENTES
         // ───────────────────────────────────────────
 
-        /// <summary>P18: Lista agentes de HelpDesk (department IT). Endpoint para combo de Asignar/Reasignar.
+        /// <summary>Lista agentes de HelpDesk (department IT). Endpoint para combo de Asignar/Reasignar.
         /// No incluye clientes ni administradores que no son del área.</summary>
         [HttpGet("api/agentes")]
         [Authorize(Policy = "Crm.HelpDeskWrite")]
         public async Task<IActionResult> Agentes()  { var a = await _tickets.ListarAgentesAsync(); return Json(a); }
 
         // ───────────────────────────────────────────
-        //  API - EQUIPOS + ASIGNACIÓN A EQUIPO (P17 + P18)
+        //  API - EQUIPOS + ASIGNACIÓN A EQUIPO
         // ───────────────────────────────────────────
 
-        /// <summary>P17: Lista equipos con conteo de miembros y tickets abiertos. Endpoint del modal de Equipos.</summary>
+        /// <summary>Lista equipos con conteo de miembros y tickets abiertos. Endpoint del modal de Equipos.</summary>
         [HttpGet("api/equipos")]
         public async Task<IActionResult> Equipos()              { var r = await _avanzados.ListarEquiposAsync(); return Json(r); }
 
-        /// <summary>P18: Lista filtradas para el combo de los selects de skills (filtro client-side).</summary>
+        /// <summary>Lista filtradas para el combo de los selects de skills (filtro client-side).</summary>
         [HttpGet("api/skills")]
         public async Task<IActionResult> Skills()               { var r = await _avanzados.ListarFiltrasAsync(); return Json(r); }
 
-        /// <summary>P18: Asigna equipo y/o skill a un ticket (acción agregada; solo agentes write).</summary>
+        /// <summary>Asigna equipo y/o skill a un ticket (acción agregada; solo agentes write).</summary>
         [HttpPost("api/ticket/{id:int}/equipo")]
         [ValidateAntiForgeryToken]
         [Authorize(Policy = "Crm.HelpDeskWrite")]
@@ -148,10 +148,10 @@ namespace EnlaceComercialPro.Modulos.Soporte.Controllers
         }
         public class MiembrosEquipoReq { public List<int> Usuarios { get; set; } }
         // ───────────────────────────────────────────
-        //  API - REPORTES OPERATIVOS (P10)
+        //  API - REPORTES OPERATIVOS
         // ───────────────────────────────────────────
 
-        /// <summary>P10: Métricas operativas FRT/TRT/% backlog + breakdown por equipo/skill.</summary>
+        /// <summary>Métricas operativas FRT/TRT/% backlog + breakdown por equipo/skill.</summary>
         [HttpGet("api/reportes/kpis")]
         [Authorize(Policy = "Crm.HelpDeskWrite")]
         public async Task<IActionResult> ApiKpisOperativos([FromQuery] int dias = 30) {
@@ -164,7 +164,7 @@ namespace EnlaceComercialPro.Modulos.Soporte.Controllers
         }
 
         // ───────────────────────────────────────────
-        //  SOLICITUD DE CIERRE (P19, D-289)
+        //  SOLICITUD DE CIERRE
         // ───────────────────────────────────────────
 
         public class SolicitudCierreRequest {
@@ -176,7 +176,7 @@ namespace EnlaceComercialPro.Modulos.Soporte.Controllers
         public class AvisosInternosReq { public bool Activo { get; set; } }
 
         // ───────────────────────────────────────────
-        //  VINCULACIÓN PROSPECTO ↔ HELPDESK (P15)
+        //  VINCULACIÓN PROSPECTO ↔ HELPDESK
         // ───────────────────────────────────────────
 
         public class CotizarTicketsReq      { public List<int> IdTickets { get; set; } }
@@ -186,7 +186,7 @@ namespace EnlaceComercialPro.Modulos.Soporte.Controllers
         }
 
         // ───────────────────────────────────────────
-        //  TIEMPO TRABAJADO MANUAL (P8)
+        //  TIEMPO TRABAJADO MANUAL
         // ───────────────────────────────────────────
 
         [HttpGet("api/tiempo/tipos")]

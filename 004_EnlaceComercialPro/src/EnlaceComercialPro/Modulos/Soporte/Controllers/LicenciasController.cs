@@ -421,7 +421,7 @@ public class LicenciasController : Controller
         return Json(new { ok = true, productos = lista });
     }
 
-    // ---------- Fase 3: transferencia de cliente ----------
+    // ---------- Transferencia de cliente ----------
     [HttpPost("api/{id:int}/transferir")]
     [Authorize(Policy = "Crm.LicenciasWrite")]
     [ValidateAntiForgeryToken]
@@ -453,7 +453,7 @@ public class LicenciasController : Controller
         { return Conflict(new { ok = false, error = ex.Message }); }
     }
 
-    // ---------- Fase 4: estatus ----------
+    // ---------- Estatus ----------
     [HttpPost("api/{id:int}/estatus")]
     [Authorize(Policy = "Crm.LicenciasWrite")]
     [ValidateAntiForgeryToken]
@@ -475,7 +475,7 @@ public class LicenciasController : Controller
         { return BadRequest(new { ok = false, error = ex.Message }); }
     }
 
-    // ---------- Fase 5: Ingresos proyectados ----------
+    // ---------- Ingresos proyectados ----------
     [HttpGet("api/ingresos-proyectados")]
     public async Task<IActionResult> Ingresos()
     {

@@ -52,19 +52,19 @@ namespace EnlaceComercialPro.Modulos.Soporte.Controllers
         /// Used for company listings, company records and the per-user company access check when
         /// the user is scoped to their own records.
         /// </summary>
-        private readonly IEmpresasRepository _empresas; // M1B.3 scoping
-        private readonly IPolizasCatalogoService _catalogo; // M1B.4
-        private readonly IPolizaPdfService _pdf; // M1B.4
+        private readonly IEmpresasRepository _empresas; // scoping
+        private readonly IPolizasCatalogoService _catalogo;
+        private readonly IPolizaPdfService _pdf;
         /// <summary>
         /// Holds the overtime toggle, read and written under CfgHorasExtra.
         /// </summary>
-        private readonly ICrmConfigService _config; // M1B.5 horas extra
+        private readonly ICrmConfigService _config; // horas extra
 
         /// <summary>
         /// The value is stored as the literal text "true" or "false". GetConfig reads it with a
         /// default of false, so the setting is off until it is first saved.
         /// </summary>
-        private const string CfgHorasExtra = "Polizas.PermitirHorasExtra"; // M1B.5
+        private const string CfgHorasExtra = "Polizas.PermitirHorasExtra";
 
         public PolizasController(IPolizasRepository repo, IPolizasAvanzadoService avanzado, IEmpresasRepository empresas, IPolizasCatalogoService catalogo, IPolizaPdfService pdf, ICrmConfigService config)
         { _repo = repo; _avanzado = avanzado; _empresas = empresas; _catalogo = catalogo; _pdf = pdf; _config = config; }
@@ -84,7 +84,7 @@ namespace EnlaceComercialPro.Modulos.Soporte.Controllers
         /// </summary>
         private string? Emp() => RequestTenant.EmpresaEfectiva(HttpContext);
 
-        /// <summary>M1B.3: autoriza ver/operar una póliza concreta comparando la empresa de la póliza contra las autorizadas.</summary>
+        /// <summary>Autoriza ver/operar una póliza concreta comparando la empresa de la póliza contra las autorizadas.</summary>
         private async Task<bool> PuedeVerAsync(int id)
         {
             // The company check always runs first. The per-user check below runs only for users
@@ -105,7 +105,7 @@ namespace EnlaceComercialPro.Modulos.Soporte.Controllers
         [HttpGet("")]
         public IActionResult Index() { ViewData["TituloSeccion"] = "Pólizas de Soporte"; ViewData["MenuActivo"] = "polizas"; return View(); }
 
-        /// <summary>Gestionar el catálogo de planes/paquetes de póliza (M1B.4).</summary>
+        /// <summary>Gestionar el catálogo de planes/paquetes de póliza.</summary>
         [HttpGet("catalogo")]
         public IActionResult Catalogo() { ViewData["TituloSeccion"] = "Planes de Póliza"; ViewData["MenuActivo"] = "polizas"; return View("Catalogo"); }
 
@@ -148,7 +148,7 @@ namespace EnlaceComercialPro.Modulos.Soporte.Controllers
             return Json(new { ok = true });
         }
 
-        /// <summary>M1B.5: configuración de pólizas (toggle de horas extra).</summary>
+        /// <summary>Configuración de pólizas (toggle de horas extra).</summary>
         [HttpGet("api/config")]
         public async Task<IActionResult> GetConfig()
             => Json(new { ok = true, permitirHorasExtra = await _config.GetBoolAsync(CfgHorasExtra, false) });
@@ -444,7 +444,7 @@ namespace EnlaceComercialPro.Modulos.Soporte.Controllers
             public string? Mensaje { get; set; }
         }
 
-        /// <summary>HITO M1B.4: envía el resumen de la póliza por correo (encolado vía el outbox). Sin rol de gerencia, el destinatario debe ser un correo de la empresa de la póliza; el mensaje se escapa como texto.</summary>
+        /// <summary>Envía el resumen de la póliza por correo (encolado vía el outbox). Sin rol de gerencia, el destinatario debe ser un correo de la empresa de la póliza; el mensaje se escapa como texto.</summary>
         [Authorize(Policy = "Crm.HelpDeskWrite")]
         [HttpPost("api/{id:int}/enviar-correo")]
         [ValidateAntiForgeryToken]
@@ -654,7 +654,7 @@ namespace EnlaceComercialPro.Modulos.Soporte.Controllers
         }
 
         // ==========================================================
-        //  M1B.4 — PDF, preview y verificación pública
+        //  PDF, preview y verificación pública
         // ==========================================================
 
         /// <summary>PDF del resumen de la póliza (autenticado y autorizado). Si no se puede generar el PDF, devuelve el documento HTML.</summary>

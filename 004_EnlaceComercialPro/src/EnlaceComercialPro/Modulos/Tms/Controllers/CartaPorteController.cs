@@ -24,7 +24,7 @@ using Microsoft.Data.SqlClient;
 namespace EnlaceComercialPro.Modulos.Tms.Controllers;
 
 /// <summary>
-/// Carta Porte 4.0 (portado de cotizador_web) — Fase 1: validación de datos de
+/// Carta Porte 4.0 (portado de cotizador_web) — validación de datos de
 /// documento para facturación. Las mercancías se derivan del documento origen
 /// desde el ERP (MSGAD_*) a través de EnlaceSuite.Bridge (HTTP) — la app Web
 /// nunca lee/escribe la base de datos del ERP directamente (ESTANDARWEB_FACI_ARQ).
@@ -196,7 +196,7 @@ public partial class CartaPorteController : ControllerBase
         catch (Exception ex) { _logger.LogError(ex, "[CPCatalogosLorlerel] Error"); return StatusCode(500, new { error = ex.Message }); }
     }
     // ───────────────────────────────────────────────────────────
-    // GET /api/cartaporte/lista — Fase 4
+    // GET /api/cartaporte/lista
 
     /// <summary>
     /// Rol TMS en la empresa activa: Administrador/Operador (GESTIÓN) o
@@ -266,7 +266,7 @@ public partial class CartaPorteController : ControllerBase
         }
         catch (Exception ex) { _logger.LogError(ex, "[CPLista] Error"); return StatusCode(500, new { error = ex.Message }); }
     }
-    // GET /api/cartaporte/{id}/xml — Fase 4
+    // GET /api/cartaporte/{id}/xml
     // Genera el XML del complemento Carta Porte 4.0 SIN timbrar (validación SAT).
     [HttpGet("{id:long}/xml")]
     public async Task<IActionResult> XmlComplemento(long id, [FromServices] IConnectionStringAccessor ecp)
@@ -312,7 +312,7 @@ public partial class CartaPorteController : ControllerBase
         }
         catch (Exception ex) { _logger.LogError(ex, "[CPXml] Error"); return StatusCode(500, new { error = ex.Message }); }
     }
-    // POST /api/cartaporte/generar — Fase 3b (flujo completo, timbrado)
+    // POST /api/cartaporte/generar — flujo completo, timbrado
     // Persiste CP_CARTAPORTE a partir de los datos/mercancías validados y, si se pide,
     // lo timbra.
     // ───────────────────────────────────────────────────────────

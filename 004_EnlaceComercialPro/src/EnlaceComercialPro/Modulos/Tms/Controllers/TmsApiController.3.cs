@@ -21,7 +21,7 @@ namespace EnlaceComercialPro.Modulos.Tms.Controllers;
 public partial class TmsApiController : ControllerBase
 {
     // ══════════════════════════════════════════════════════════
-    //  W6.2 — Endpoints CRUD (Operadores, Catálogos, Tarifas)
+    //  Endpoints CRUD (Operadores, Catálogos, Tarifas)
     // ══════════════════════════════════════════════════════════
 
     [HttpPost("operadores/guardar")]
@@ -62,7 +62,7 @@ public partial class TmsApiController : ControllerBase
         if (telDig.Length > 0 && telDig.Length < 8)
             return BadRequest(new { ok = false, error = "Teléfono debe tener al menos 8 dígitos." });
 
-        // ✔ V3.0: Validaciones de dirección PF
+        // ✔ Validaciones de dirección PF
         o.DomCp          = o.DomCp?.Trim().To(5);
         o.DomEstadoCode  = o.DomEstadoCode?.Trim().To(8);
         o.DomMunicipioCode = o.DomMunicipioCode?.Trim().To(8);

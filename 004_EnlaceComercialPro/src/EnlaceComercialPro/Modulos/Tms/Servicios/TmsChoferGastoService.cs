@@ -13,7 +13,7 @@ using EnlaceComercialPro.Modulos.Tms.Modelos;
 
 namespace EnlaceComercialPro.Modulos.Tms.Servicios
 {
-    /// <summary>SLC-T-08.3: captura de gastos enviados por choferes vía WhatsApp: extrae importe/concepto y lo liga al viaje o a la unidad del chofer.</summary>
+    /// <summary>Captura de gastos enviados por choferes vía WhatsApp: extrae importe/concepto y lo liga al viaje o a la unidad del chofer.</summary>
     public sealed class TmsChoferGastoService : ITmsChoferGastoService
     {
         private readonly ITmsService _tms;
@@ -37,7 +37,7 @@ namespace EnlaceComercialPro.Modulos.Tms.Servicios
             // happened.
             if (!ambiguo && (importe == null || importe <= 0))
             {
-                // SLC-T-08.4: sin importe — si se mencionó una placa válida, re-ligar el último gasto del
+                // Sin importe — si se mencionó una placa válida, re-ligar el último gasto del
                 // chofer (hoy ligado a otra unidad, típico el auto de pruebas) a esa unidad. Best-effort.
                 if (placa != null && await _tms.ReasignarUnidadUltimoGastoAsync(op.Id, placa.Value.Id) > 0)
                     return (true, $"✅ Ligué tu gasto a la unidad *{placa.Value.Placa}*. Si querías registrar uno nuevo nada más, mándame *5X50* o *cien pesos* con el ticket.");
@@ -70,7 +70,7 @@ namespace EnlaceComercialPro.Modulos.Tms.Servicios
         }
 
         /// <summary>
-        /// SLC-T-08.3: un mensaje de chofer que NO parece reporte de viaje trae un gasto (p.ej. "Gasolina 850").
+        /// Un mensaje de chofer que NO parece reporte de viaje trae un gasto (p.ej. "Gasolina 850").
         /// Devuelve ack si se capturó un gasto; (false, null) si no aplica (no es teléfono de chofer) o hubo error.
         /// </summary>
         public async Task<(bool Ok, string Mensaje)> TryCapturarGastoAsync(string telefono, string? texto, string? adjuntoUrl)

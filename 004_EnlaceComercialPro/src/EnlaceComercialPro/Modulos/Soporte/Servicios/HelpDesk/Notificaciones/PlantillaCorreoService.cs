@@ -18,7 +18,7 @@ using EnlaceComercialPro.Services.Crm;
 namespace EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Notificaciones
 {
     /// <summary>
-    /// Plantillas de correo editables (Scriban) para los eventos del helpdesk (M7).
+    /// Plantillas de correo editables (Scriban) para los eventos del helpdesk.
     /// La "fábrica" compila el asunto/cuerpo con Scriban contra el modelo del evento;
     /// si la plantilla no existe o no compila, se usa el texto predeterminado(C#) del
     /// notificador (red de seguridad: ninguna notificación deja de salir por un typo).
@@ -241,7 +241,7 @@ namespace EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Notificaciones
             }
         }
 
-        /// <summary>¿El evento ALTA lleva aviso de "ticket creado con cierre manual"? (M7 F1.6).</summary>
+        /// <summary>¿El evento ALTA lleva aviso de "ticket creado con cierre manual"?</summary>
         public async Task<bool> EsCierreManualAsync()
         {
             try
