@@ -110,8 +110,7 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
 
         private static async Task<(string? Estado, string? Nombre, string? NumeroRecepcion)> ResolverDocumentoAsync(SqlConnection db, long docId)
         {
-            var fila = await db.QueryFirstOrDefaultAsync<(string?, string?, string?)>(FinanzasControladoresSql.ResolverDocumentoConciliacion, new { docId });
-            return fila;
+            return await db.QueryFirstOrDefaultAsync<(string?, string?, string?)>(FinanzasControladoresSql.ResolverDocumentoConciliacion, new { docId });
         }
     }
 

@@ -312,10 +312,9 @@ WHEN NOT MATCHED THEN INSERT(Id,SueldoBase,CuotaSemanal,DiasCicloNomina,Mantenim
             // On the SQL side, only '+', spaces and hyphens are stripped from WhatsApp before
             // taking its last ten characters. When several operators match, the first row returned
             // wins.
-            var row = await cn.QueryFirstOrDefaultAsync<(int Id, string Nombre)?>(
+            return await cn.QueryFirstOrDefaultAsync<(int Id, string Nombre)?>(
                 @"SELECT CONVERT(INT, id) AS Id, Nombre FROM Nomina_Operadores WHERE RIGHT(REPLACE(REPLACE(REPLACE(ISNULL(WhatsApp,''),'+',''),' ',''),'-',''),10)=@ult10",
                 new { ult10 });
-            return row;
         }
 
         /// <summary>Quita los acentos (marcas diacríticas) de una cadena.
