@@ -252,7 +252,7 @@ namespace EnlaceComercialPro.Controllers
                                 fechaPago = Regex.Match(textoLimpio, @"(?:Fecha\s*y\s*hora\s*de\s*liquidaci[oó]n|Fecha\s*de\s*operaci[oó]n|Fecha\s*de\s*liquidaci[oó]n|Liquidaci[oó]n)[:\s]*([0-9]{2}[-/\s][0-9]{2}[-/\s][0-9]{2,4})", RegexOptions.IgnoreCase).Groups[1].Value;
                             }
 
-                            string nombreEmpresaDef = listaCRsAgrupados.Any() ? listaCRsAgrupados.First().cliente : (string)(nombreClienteReal ?? "Cliente");
+                            string nombreEmpresaDef = listaCRsAgrupados.Any() ? listaCRsAgrupados.First().cliente : nombreClienteReal ?? "Cliente";
                             return Ok(new {
                                 exito = true,
                                 montoValidado = montoEncontrado,

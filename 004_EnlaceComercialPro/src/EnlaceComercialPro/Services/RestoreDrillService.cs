@@ -119,8 +119,8 @@ public static class RestoreDrillService
             int k = 0;
             foreach (var f in files)
             {
-                var ln = (string)((dynamic)f).LogicalName;
-                var isLog = ((string?)((dynamic)f).Type0)?.ToUpperInvariant() == "L";
+                var ln = (string)f.LogicalName;
+                var isLog = ((string?)f.Type0)?.ToUpperInvariant() == "L";
                 var ext = isLog ? "ldf" : "mdf";
                 var physical = Path.Combine(tmp, $"{tmpDb}_{k}.{ext}");
                 fisicos.Add(physical);

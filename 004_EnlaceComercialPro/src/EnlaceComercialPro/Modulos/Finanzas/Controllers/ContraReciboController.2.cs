@@ -177,7 +177,7 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
                 cmd.Parameters.AddWithValue("@fr", fechaCorte);
                 cmd.Parameters.AddWithValue("@ruta", (object)req.RutaComprobante ?? DBNull.Value);
                 cmd.Parameters.AddWithValue("@nroParcial", req.NumeroPagoParcial);
-                cmd.Parameters.AddWithValue("@montoOrig", req.MontoPagadoOriginal > 0 ? req.MontoPagadoOriginal : (object)DBNull.Value);
+                cmd.Parameters.AddWithValue("@montoOrig", req.MontoPagadoOriginal > 0 ? req.MontoPagadoOriginal : DBNull.Value);
                 cmd.Parameters.AddWithValue("@user", ""); // CreadoPor ya no se usa para fecha
 
                 var rdr = await cmd.ExecuteReaderAsync();
@@ -367,8 +367,8 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
                     }
                     if (chunk == "VP8X")
                     {
-                        ancho = (int)((d[24] | (d[25]<<8) | (d[26]<<16)) + 1);
-                        alto  = (int)((d[27] | (d[28]<<8) | (d[29]<<16)) + 1);
+                        ancho = (d[24] | (d[25]<<8) | (d[26]<<16)) + 1;
+                        alto  = (d[27] | (d[28]<<8) | (d[29]<<16)) + 1;
                         return true;
                     }
                     return false;

@@ -79,7 +79,7 @@ public partial class ContraReciboController : Controller
 
         // Internal callers pass null and portal callers pass their parsed claim id, so the query
         // helper decides the list's extent from that argument.
-        var clientes = await connection.ObtenerSelectorClientesAsync(esCliente ? int.Parse(claimIdCliente!) : (int?)null);
+        var clientes = await connection.ObtenerSelectorClientesAsync(esCliente ? int.Parse(claimIdCliente!) : null);
 
         var lista = System.Linq.Enumerable.ToList(System.Linq.Enumerable.Select(clientes, x => (System.Collections.Generic.IDictionary<string, object?>)x));
         return Ok(SinCamposInternos(lista));

@@ -86,7 +86,7 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
                         ruta    = $"/api/EnlaceComercialPro/descargar-evidencia-cr/{id}/{rutaRel}",
                         thumb   = (extensionesImagen.Contains(extension) && System.IO.File.Exists(thumbPath))
                                     ? basePath.Replace(".", "_thumb.")
-                                    : null as string,
+                                    : null,
                     };
                 })
                 .ToList();
@@ -500,14 +500,14 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
             {
                 var parametros = new DynamicParameters();
                 clienteId = ScopeClienteId(clienteId ?? -1);
-                parametros.Add("@ClienteId", (clienteId == null || clienteId == -1) ? (object)DBNull.Value : clienteId);
-                parametros.Add("@Inicio",    string.IsNullOrEmpty(inicio) ? DBNull.Value : (object)DateTime.Parse(inicio));
-                parametros.Add("@Fin",       string.IsNullOrEmpty(fin)    ? DBNull.Value : (object)DateTime.Parse(fin));
-                parametros.Add("@Folio",     string.IsNullOrEmpty(folio)  ? DBNull.Value : (object)folio);
-                parametros.Add("@Estatus",   string.IsNullOrEmpty(estatus) ? DBNull.Value : (object)estatus);
+                parametros.Add("@ClienteId", (clienteId == null || clienteId == -1) ? DBNull.Value : clienteId);
+                parametros.Add("@Inicio",    string.IsNullOrEmpty(inicio) ? DBNull.Value : DateTime.Parse(inicio));
+                parametros.Add("@Fin",       string.IsNullOrEmpty(fin)    ? DBNull.Value : DateTime.Parse(fin));
+                parametros.Add("@Folio",     string.IsNullOrEmpty(folio)  ? DBNull.Value : folio);
+                parametros.Add("@Estatus",   string.IsNullOrEmpty(estatus) ? DBNull.Value : estatus);
                 parametros.Add("@Offset",    offset);
                 parametros.Add("@Limit",     limit);
-                parametros.Add("@RutFiltro", EsInterno() ? DBNull.Value : (object)(ResourceAuthorization.RutDelUsuario(User, HttpContext.Session.GetString("RutEmpresa")) ?? (object)DBNull.Value));
+                parametros.Add("@RutFiltro", EsInterno() ? DBNull.Value : (ResourceAuthorization.RutDelUsuario(User, HttpContext.Session.GetString("RutEmpresa")) ?? (object)DBNull.Value));
 
                 using var connection = new SqlConnection(_connectionString);
                 var registros = await connection.QueryAsync("SP_EnlaceComercialPro_BuscarRegistrosContraRecibo", parametros, commandType: CommandType.StoredProcedure);
@@ -710,7 +710,7 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
                 using var connection = new SqlConnection(_connectionString);
                 var parametros = new DynamicParameters();
                 parametros.Add("@MostrarTodos", mostrarTodos);
-                parametros.Add("@RutUsuario", EsInterno() ? (string)null : (ResourceAuthorization.RutDelUsuario(User, HttpContext.Session.GetString("RutEmpresa")) ?? (object)DBNull.Value));
+                parametros.Add("@RutUsuario", EsInterno() ? null : (ResourceAuthorization.RutDelUsuario(User, HttpContext.Session.GetString("RutEmpresa")) ?? (object)DBNull.Value));
                 var clientes = await connection.QueryAsync("SP_EnlaceComercialPro_ObtenerClientesContraReciboDDL", parametros, commandType: CommandType.StoredProcedure);
                 return Json(new { success = true, clientes });
             }
@@ -727,8 +727,8 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
                 using var db = new SqlConnection(_connectionString);
                 var parametros = new DynamicParameters();
                 parametros.Add("@ClienteID", clienteId);
-                parametros.Add("@Inicio",    string.IsNullOrEmpty(inicio) ? DBNull.Value : (object)DateTime.Parse(inicio));
-                parametros.Add("@Fin",       string.IsNullOrEmpty(fin)    ? DBNull.Value : (object)DateTime.Parse(fin));
+                parametros.Add("@Inicio",    string.IsNullOrEmpty(inicio) ? DBNull.Value : DateTime.Parse(inicio));
+                parametros.Add("@Fin",       string.IsNullOrEmpty(fin)    ? DBNull.Value : DateTime.Parse(fin));
                 parametros.Add("@RutFiltro", rutFiltro);
                 var facturas = await db.QueryAsync("erp.SP_EnlaceComercialPro_ObtenerFacturasPendientesPago", parametros, commandType: CommandType.StoredProcedure);
                 return Ok(new { success = true, data = facturas });

@@ -324,7 +324,7 @@ public class LicenciasController : Controller
 
         // When editing, the licence's own id is excluded so it does not count as its own
         // duplicate; 0 or null means a new licence.
-        int? idLicExcluir = req.IdLicencia is int idX && idX > 0 ? idX : (int?)null;
+        int? idLicExcluir = req.IdLicencia is int idX && idX > 0 ? idX : null;
         // First rejects the same product and serial within the target company, then the same
         // serial anywhere; both give 409.
         if (await _repo.ExisteDuplicadoAsync(idEmpNueva, req.IdProductoCatalogo, req.Producto, req.NumeroSerie, idLicExcluir))

@@ -97,7 +97,7 @@ public class TmsChoferAppController : ControllerBase
             // carrying the service's message.
             if (!r.Ok)
                 return r.Conflicto
-                    ? (IActionResult)Conflict(new { ok = false, error = r.Mensaje })
+                    ? Conflict(new { ok = false, error = r.Mensaje })
                     : BadRequest(new { ok = false, error = r.Mensaje });
             // On success the caller receives the phone and PIN the driver will use, plus the
             // service's message.

@@ -205,7 +205,7 @@ public partial class CartaPorteController : Microsoft.AspNetCore.Mvc.ControllerB
                             destino = r.Destino ?? "",
                             error = ""
                         }
-                        : (object)new { ok = false, error = string.IsNullOrWhiteSpace(r.Error) ? "Sin respuesta de tarifas ahora." : r.Error };
+                        : new { ok = false, error = string.IsNullOrWhiteSpace(r.Error) ? "Sin respuesta de tarifas ahora." : r.Error };
                 }
             }
 
