@@ -22,7 +22,7 @@ public static class EstadoCuentaServicio
         // have run.
         await using var conn = new SqlConnection(conexion);
 
-        object? cliente = await sp.ESTADO_CUENTA_ClientePorId(conn, clienteId);
+        object? cliente = await EstadoCuentaLecturas.ESTADO_CUENTA_ClientePorId(conn, clienteId);
         // An unknown client ends the build early with null, before any other query runs.
         if (cliente == null) return null;
 
@@ -31,12 +31,12 @@ public static class EstadoCuentaServicio
 
         // The invoice query receives the exclusive end, which is the day after the last date
         // shown.
-        IEnumerable<object> facturas = await sp.ESTADO_CUENTA_Facturas(
+        IEnumerable<object> facturas = await EstadoCuentaLecturas.ESTADO_CUENTA_Facturas(
             conn, clienteId, periodo.Inicio, periodo.FinExclusivo, dias);
 
         // Los contrarrecibos sólo se piden en el modo detallado.
         IEnumerable<object>? cr = detallado
-            ? await sp.ESTADO_CUENTA_Contrarrecibos(conn, clienteId)
+            ? await EstadoCuentaLecturas.ESTADO_CUENTA_Contrarrecibos(conn, clienteId)
             : null;
 
         // La cabecera del documento es la empresa emisora.
@@ -45,7 +45,7 @@ public static class EstadoCuentaServicio
             Cliente = cliente,
             Facturas = facturas,
             ContraRecibos = cr,
-            MiEmpresa = await sp.cfg_ObtenerEmpresaEmisora(conn),
+            MiEmpresa = await EstadoCuentaLecturas.cfg_ObtenerEmpresaEmisora(conn),
             Periodo = periodo,
             DiasCredito = dias,
             Detallado = detallado,

@@ -1,8 +1,9 @@
 /*
  * The customer's own account statement (EstadoCuentaClienteController), written from its callers:
  * the statement is EstadoCuentaServicio's document ("detallado" asks for the counter-receipts too),
- * answered as JSON. sp names the statement's reads as the service calls them (EstadoCuentaDatos and
- * the issuing company's EmpresaEmisoraDto), and D reads a column of a Dapper row.
+ * answered as JSON. EstadoCuentaLecturas names the statement's reads as the service calls them
+ * (EstadoCuentaDatos and the issuing company's EmpresaEmisoraDto), and D reads a column of a Dapper
+ * row.
  */
 using System.Data;
 using EnlaceComercialPro.Models;
@@ -30,7 +31,7 @@ public static class EstadoCuentaSql
     });
 }
 
-internal static class sp
+internal static class EstadoCuentaLecturas
 {
     internal static Task<dynamic?> ESTADO_CUENTA_ClientePorId(IDbConnection conn, int clienteId) => EstadoCuentaDatos.ClienteAsync(conn, clienteId);
 
