@@ -348,7 +348,7 @@ internal static partial class nsg {
             case 225: return SynoBex.Modulos.Finanzas.Servicios.ReglasContraReciboCorreo.MsgTipoNoPermitido(a);
             case 226: return SynoBex.Modulos.Finanzas.Servicios.ReglasContraReciboCorreo.MsgNoCoincide(a);
             case 227: return SynoBex.Modulos.Finanzas.Servicios.ReglasContraReciboFormato.LlavePlanta(a);
-            case 228: return EnlaceComercialPro.Modulos.Finanzas.Servicios.MercadoPago.MpCobroService.cfg(a);
+            case 228: return EnlaceComercialPro.Modulos.Finanzas.Servicios.MercadoPago.MpCobroService.Recortar(a);
             case 229: return EnlaceComercialPro.Modulos.Finanzas.Servicios.MercadoPago.MpRegistroCobro.FormaPorMetodo(a);
             case 230: return EnlaceComercialPro.Modulos.Finanzas.Datos.FinanzasSql.TotalExigibleFactura(a);
             case 231: return EnlaceComercialPro.Modulos.Finanzas.Datos.FinanzasSql.PagosVivosFactura(a);

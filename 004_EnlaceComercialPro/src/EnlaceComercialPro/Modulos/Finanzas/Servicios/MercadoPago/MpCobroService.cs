@@ -847,6 +847,6 @@ WHERE fi.DocID = @doc", new { doc = cobro.DocumentID });
         /// <summary>
         /// Returns the trimmed text, or an empty string for null.
         /// </summary>
-        internal static string cfg(string? s) => (s ?? "").Trim();
+        internal static string Recortar(string? s) => (s ?? "").Trim();
     }
 }
