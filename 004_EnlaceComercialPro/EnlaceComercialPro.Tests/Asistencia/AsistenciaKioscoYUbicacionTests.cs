@@ -46,8 +46,8 @@ public class AsistenciaKioscoYUbicacionTests
     {
         var empresa = new UbicacionChecada.ReglasEmpresa(false, false, 150, 100);
 
-        Assert.True(nsg.dlky("bloquear", empresa, 0).Bloquear);
-        Assert.True(nsg.dlky("NO_VALIDAR", empresa, 0).SinValidar);
-        Assert.False(nsg.dlky(null, empresa, 0).GpsObligatorio);
+        Assert.True(Despacho.ReglaUbicacionEfectiva("bloquear", empresa, 0).Bloquear);
+        Assert.True(Despacho.ReglaUbicacionEfectiva("NO_VALIDAR", empresa, 0).SinValidar);
+        Assert.False(Despacho.ReglaUbicacionEfectiva(null, empresa, 0).GpsObligatorio);
     }
 }

@@ -10,7 +10,7 @@ public class DespachadoresNsg4y5Tests
         var fila = new ValueTuple<string, string, short, byte, byte, bool, bool, ValueTuple<object, object, string, string, string>>(
             "Nombre", "nvarchar", 100, 0, 0, true, false, new ValueTuple<object, object, string, string, string>(null!, null!, null!, null!, null!));
 
-        Assert.Equal("nvarchar(50)", nsg.dilg(fila, 0));
+        Assert.Equal("nvarchar(50)", Despacho.TipoSqlDeColumna(fila, 0));
     }
 
     [Fact]
@@ -21,17 +21,17 @@ public class DespachadoresNsg4y5Tests
         clave[0] = 7; iv[0] = 3;
         var datos = System.Text.Encoding.UTF8.GetBytes("respaldo");
 
-        var cifrado = nsg.dicz(datos, clave, iv, 1);
+        var cifrado = Despacho.CifradoRespaldo(datos, clave, iv, 1);
 
         Assert.NotEqual(datos, cifrado);
-        Assert.Equal(datos, nsg.dicz(cifrado, clave, iv, 0));
+        Assert.Equal(datos, Despacho.CifradoRespaldo(cifrado, clave, iv, 0));
     }
 
     [Fact]
     public void LaReglaDeCodigoPostalDeCartaPortePideCincoDigitos()
     {
-        Assert.True(nsg.dhzi("01234", 17));
-        Assert.False(nsg.dhzi("1234", 17));
+        Assert.True(Despacho.ReglaTexto("01234", 17));
+        Assert.False(Despacho.ReglaTexto("1234", 17));
     }
 
     [Fact]

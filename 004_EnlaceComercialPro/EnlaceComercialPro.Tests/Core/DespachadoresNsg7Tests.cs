@@ -7,11 +7,11 @@ public class DespachadoresNsg7Tests
     [Fact]
     public void CadaSelectorLlegaASuDestino()
     {
-        Assert.Equal("FAC-CFDI-5", nsg.djdw(5, 1));
-        Assert.Equal("RepLibroBanco:5", nsg.djdw(5, 2));
-        Assert.True(nsg.djeu(new DirectoryInfo(Path.Combine(Path.GetTempPath(), "bin")), 1));
-        Assert.False(nsg.djeu(new DirectoryInfo(Path.Combine(Path.GetTempPath(), "obj")), 1));
-        Assert.StartsWith("Baja rechazada por el IMSS", nsg.djer(false, "NSS inválido", 2));
+        Assert.Equal("FAC-CFDI-5", Despacho.TextoDeIdLargo(5, 1));
+        Assert.Equal("RepLibroBanco:5", Despacho.TextoDeIdLargo(5, 2));
+        Assert.True(Despacho.ReglaCarpeta(new DirectoryInfo(Path.Combine(Path.GetTempPath(), "bin")), 1));
+        Assert.False(Despacho.ReglaCarpeta(new DirectoryInfo(Path.Combine(Path.GetTempPath(), "obj")), 1));
+        Assert.StartsWith("Baja rechazada por el IMSS", Despacho.TextoDeBanderaYTexto(false, "NSS inválido", 2));
     }
 
     [Fact]

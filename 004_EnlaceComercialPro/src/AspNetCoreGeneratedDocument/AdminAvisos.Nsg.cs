@@ -1,5 +1,5 @@
 /*
- * Compile-only piece of the precompiled AdminAvisos view for the dispatcher nsg.DispatchString
+ * Compile-only piece of the precompiled AdminAvisos view for the dispatcher Despacho.DispatchString
  * (selector 1), written from that call. What the hidden-name helper aiwm does is not in the source,
  * so it answers "".
  */

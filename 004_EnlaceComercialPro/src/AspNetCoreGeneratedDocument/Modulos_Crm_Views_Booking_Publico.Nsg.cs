@@ -1,7 +1,7 @@
 /*
- * Compile-only holder for the helper the dispatcher nsg.dhzt names on the precompiled view
+ * Compile-only holder for the helper the dispatcher Despacho.DoubleVistaReservas names on the precompiled view
  * Modulos/Crm/Views/Booking/Publico, written from that call. That view is not in the repository, no
- * built action asks for it and nothing calls nsg.dhzt, so what afuy computes is not known: it
+ * built action asks for it and nothing calls Despacho.DoubleVistaReservas, so what afuy computes is not known: it
  * answers 0. It is no view (no RazorCompiledItem).
  */
 namespace AspNetCoreGeneratedDocument

@@ -1,5 +1,5 @@
 /*
- * Piece of the precompiled TableroFinanciero view for the dispatcher nsg.diah (default arm),
+ * Piece of the precompiled TableroFinanciero view for the dispatcher Despacho.TextoDeDecimalNulo (default arm),
  * written from that call: ahpn is the view's static local function GrowthClass (the CSS class of a
  * growth figure; the non-static FormatGrowth captures the page culture and can't be it), which
  * can't be called from outside its method, so its body stands here. Its class names come from the

@@ -1,5 +1,5 @@
 /*
- * Piece of the precompiled Usuarios/Index view for the dispatcher nsg.diat (default arm), written
+ * Piece of the precompiled Usuarios/Index view for the dispatcher Despacho.TextoDeObjeto (default arm), written
  * from that call. The view holds no helper that turns a value into text, and nothing shows what
  * akgb does: compile-only, it answers "".
  */

@@ -1,6 +1,6 @@
 /*
  * Resolves the ADD account of a company (its metadata and content databases) by the company's RFC,
- * written from its callers (ComprasFlujoController piece .11; nsg.4 also names it). The statement is
+ * written from its callers (ComprasFlujoController piece .11; Despacho.Sistema also names it). The statement is
  * not in the source: it is compile-only (""), so the lookup does not run here.
  */
 using Dapper;
@@ -21,6 +21,6 @@ public static class AddStoreResolver
     public static Task<AddStore?> GetAddStoreAsync(SqlConnection cn, string rfc) =>
         cn.QueryFirstOrDefaultAsync<AddStore?>(SqlCuentaPorRfc, new { rfc = (rfc ?? "").Trim().ToUpperInvariant() });
 
-    /// <summary>The name nsg.dibu calls the same lookup by.</summary>
+    /// <summary>The name Despacho.ResolverAddStoreAsync calls the same lookup by.</summary>
     public static Task<AddStore?> ResolverAsync(SqlConnection cn, string rfc) => GetAddStoreAsync(cn, rfc);
 }

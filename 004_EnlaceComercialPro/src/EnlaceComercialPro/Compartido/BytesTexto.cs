@@ -1,5 +1,5 @@
 /*
- * Written from its caller (nsg.dicf, selector 0 and its default arm): the bytes read as UTF-8 text,
+ * Written from its caller (Despacho.TextoDeBytes, selector 0 and its default arm): the bytes read as UTF-8 text,
  * beside the Base64, hex and Base32 arms of the same dispatcher.
  */
 internal static class BytesTexto

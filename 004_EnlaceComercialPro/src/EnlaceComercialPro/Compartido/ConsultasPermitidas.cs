@@ -1,5 +1,5 @@
 /*
- * Compile-only stand-in for ConsultasPermitidas (used by nsg.didt, selector 3): where the
+ * Compile-only stand-in for ConsultasPermitidas (used by Despacho.ValorConfiguracion, selector 3): where the
  * registered connection strings are kept is not in the source, so CadenaRegistrada answers "".
  */
 internal static class ConsultasPermitidas

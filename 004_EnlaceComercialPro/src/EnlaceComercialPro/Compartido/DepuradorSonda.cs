@@ -1,5 +1,5 @@
 /*
- * Written from its caller (nsg.dibv, selectors 0 and 3): probes for a debugger. Detectar asks the
+ * Written from its caller (Despacho.BanderaSistema, selectors 0 and 3): probes for a debugger. Detectar asks the
  * runtime; DetectarAlterno asks the operating system whether a tracer is attached to the process
  * (TracerPid in /proc/self/status on Linux; false where that file does not exist).
  */

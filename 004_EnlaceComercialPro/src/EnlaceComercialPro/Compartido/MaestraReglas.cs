@@ -1,5 +1,5 @@
 /*
- * Compile-only stand-in for MaestraReglas (used by nsg.diby, selector 1): the value of
+ * Compile-only stand-in for MaestraReglas (used by Despacho.ConstanteEntera, selector 1): the value of
  * ExpectedToken is not in the source, so it answers 0.
  */
 internal static class MaestraReglas

@@ -1,5 +1,5 @@
 /*
- * Written from its caller (nsg.dicz: selector 1 encrypts, the others decrypt; the three arrays come
+ * Written from its caller (Despacho.CifradoRespaldo: selector 1 encrypts, the others decrypt; the three arrays come
  * in the order data, key, IV): AES in CBC mode with PKCS7 padding over the given key and IV.
  */
 internal static class ReglasRespaldoCifrado

@@ -1,5 +1,5 @@
 /*
- * Compile-only stand-in for TareaArchivo (used by nsg.dicp): what ProcesarAsync does with the file
+ * Compile-only stand-in for TareaArchivo (used by Despacho.ProcesarTareaArchivoAsync): what ProcesarAsync does with the file
  * is not in the source, so it does nothing.
  */
 internal static class TareaArchivo

@@ -1,5 +1,5 @@
 /*
- * Compile-only stand-in for the hidden-name class fhd (used by nsg.djdt). What amsm runs is not in
+ * Compile-only stand-in for the hidden-name class fhd (used by Despacho.TareaConsolaAsync). What amsm runs is not in
  * the source: it answers a completed task, so nothing runs.
  */
 internal static class fhd

@@ -1,5 +1,5 @@
 /*
- * Compile-only stand-in for the hidden-name class fhn (used by nsg.diar, selector 1), written from
+ * Compile-only stand-in for the hidden-name class fhn (used by Despacho.TextoDeEntorno, selector 1), written from
  * that call. What amux answers is not in the source: it answers "".
  */
 internal static class fhn

@@ -1,5 +1,5 @@
 /*
- * Compile-only stand-in for the hidden-name class fjw (used by nsg.diix, diiy, diiz). What its
+ * Compile-only stand-in for the hidden-name class fjw (used by Despacho.ColumnasTablaAsync, ResultadoOcultoFjwAsync, AccionOcultaFjw). What its
  * members do and what fjx holds are not in the source: they answer empty or default values.
  */
 internal static class fjw

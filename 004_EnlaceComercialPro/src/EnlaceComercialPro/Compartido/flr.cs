@@ -1,5 +1,5 @@
 /*
- * Compile-only stand-in for the hidden-name class flr (used by nsg.diiv). What aoap does and what
+ * Compile-only stand-in for the hidden-name class flr (used by Despacho.TareaOcultaFlrAsync). What aoap does and what
  * its result flt holds are not in the source: it answers the default value.
  */
 internal static class flr

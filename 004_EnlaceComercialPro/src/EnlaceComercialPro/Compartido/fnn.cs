@@ -6,6 +6,6 @@ internal static class fnn
 {
     internal static bool aoqa(string password, out string motivo) => PasswordHashingService.ValidatePassword(password, out motivo);
 
-    // nsg.DispatchString selector 9: nothing shows what aoqb makes of the text; compile-only, it answers "".
+    // Despacho.DispatchString selector 9: nothing shows what aoqb makes of the text; compile-only, it answers "".
     internal static string aoqb(string a) => "";
 }

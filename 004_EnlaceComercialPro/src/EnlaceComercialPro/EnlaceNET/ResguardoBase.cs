@@ -33,12 +33,12 @@ internal static class ResguardoBase
     /// </summary>
     internal static bool EsArchivoDeResguardo(string fileName, string? baseContable = null)
     {
-        if (nsg.dhzi(fileName, 0) || nsg.dhza(fileName, Path.GetFileName(fileName), 0))
+        if (Despacho.ReglaTexto(fileName, 0) || Despacho.TextosDistintos(fileName, Path.GetFileName(fileName), 0))
             return false;
 
         string patronBase = baseContable is null
             ? nsj.dltz(8973)
-            : nsg.dhzj(baseContable, (int)nsh.dltr(31));
+            : Despacho.RecortarTexto(baseContable, (int)nsh.dltr(31));
 
         return Regex.IsMatch(fileName, nsj.dltz(8974) + patronBase + nsj.dltz(8975),
             (RegexOptions)(int)nsh.dltr(5386));
@@ -52,7 +52,7 @@ internal static class ResguardoBase
     {
         string? nombreCitado = await db.QueryFirstOrDefaultAsync<string>(
             nsj.dltz(8995), new { n = baseContable });
-        if (nsg.dhzi(nombreCitado, 0))
+        if (Despacho.ReglaTexto(nombreCitado, 0))
             return null;
 
         try
@@ -87,7 +87,7 @@ internal static class ResguardoBase
             string[] disponibles = [nsj.dltz(8991), nsj.dltz(8992), nsj.dltz(8993), nsj.dltz(8994)];
             foreach (var col in disponibles)
             {
-                string prefijo = nsg.diat(Valor(r, col), 1) ?? "";
+                string prefijo = Despacho.TextoDeObjeto(Valor(r, col), 1) ?? "";
                 if (prefijo.Length > 0 &&
                     !extra.Contains(prefijo, StringComparer.OrdinalIgnoreCase))
                     extra.Add(prefijo);
@@ -130,7 +130,7 @@ internal static class ResguardoBase
     {
         string? nombreCitado = await db.QueryFirstOrDefaultAsync<string>(
             nsj.dltz(8995), new { n = baseContable });
-        if (nsg.dhzi(nombreCitado, 0))
+        if (Despacho.ReglaTexto(nombreCitado, 0))
             throw new Exception(nsj.dltz(9005) + baseContable + nsj.dltz(9006));
 
         Directory.CreateDirectory(carpetaDestino);
@@ -204,9 +204,9 @@ internal static class ResguardoBase
                 foreach (var u in await db.QueryAsync(nsj.dltz(9016), new { GuidCompany = guidAdd }))
                 {
                     IDictionary<string, object> fila = u;
-                    string nombre = nsg.diat(Valor(fila, nsj.dltz(9017)), 1) ?? "";
+                    string nombre = Despacho.TextoDeObjeto(Valor(fila, nsj.dltz(9017)), 1) ?? "";
                     if (nombre.Length > 0)
-                        valoresPorBase[nombre] = nsg.diff(Valor(fila, nsj.dltz(9018)), nsg.diad(0), 0) ?? "";
+                        valoresPorBase[nombre] = Despacho.TextoDeObjetoConFormato(Valor(fila, nsj.dltz(9018)), Despacho.CulturaInvariante(0), 0) ?? "";
                 }
             }
             catch { }
@@ -216,7 +216,7 @@ internal static class ResguardoBase
             {
                 var fila = (await db.QueryAsync(nsj.dltz(9019)))
                     .Cast<IDictionary<string, object>>().FirstOrDefault();
-                versionApp = nsg.diat(fila is null ? null : Valor(fila, nsj.dltz(9020)), 1) ?? "";
+                versionApp = Despacho.TextoDeObjeto(fila is null ? null : Valor(fila, nsj.dltz(9020)), 1) ?? "";
             }
             catch
             {
@@ -252,7 +252,7 @@ internal static class ResguardoBase
             var basesVistas = new HashSet<string>(StringComparer.OrdinalIgnoreCase);
             foreach (var par in pares)
             {
-                string nombreBase = nsg.diat(Valor(empresa, par.Columna), 1) ?? "";
+                string nombreBase = Despacho.TextoDeObjeto(Valor(empresa, par.Columna), 1) ?? "";
                 if (nombreBase.Length == 0) continue;
                 // If two columns name the same database, it is backed up once, under the first
                 // matching row's origin and type.
@@ -261,7 +261,7 @@ internal static class ResguardoBase
                     nsj.dltz(8995), new { n = nombreBase });
                 // Unlike the GUID and company lookups, a linked database that cannot be resolved
                 // aborts the run, which removes both output files.
-                if (nsg.dhzi(citado, 0))
+                if (Despacho.ReglaTexto(citado, 0))
                     throw new Exception(nsj.dltz(9027) + nombreBase + nsj.dltz(9006));
                 string entrada = Path.Combine(tmp, nombreBase + nsj.dltz(9008));
                 await DescargarBakAsync(db, citado!, entrada, nombreBase);
@@ -295,7 +295,7 @@ internal static class ResguardoBase
             {
                 string carpetaAdd = Path.Combine(rutaIndexAdd, guidAdd + nsj.dltz(9036),
                     origen + nsj.dltz(8897) + guidAdd);
-                if (Directory.Exists(carpetaAdd) && nsg.difi(carpetaAdd, 0).Any())
+                if (Directory.Exists(carpetaAdd) && Despacho.EntradasCarpeta(carpetaAdd, 0).Any())
                 {
                     string nombreZip = origen + nsj.dltz(8897) + guidAdd + nsj.dltz(9009);
                     string rutaZip = Path.Combine(tmp, nombreZip);
@@ -317,23 +317,23 @@ internal static class ResguardoBase
             // becomes "" rather than failing the run.
             var json = new Dictionary<string, object>
             {
-                [nsj.dltz(9039)] = DateTime.Now.ToString(nsj.dltz(8979), (IFormatProvider)nsg.diad(0)),
+                [nsj.dltz(9039)] = DateTime.Now.ToString(nsj.dltz(8979), (IFormatProvider)Despacho.CulturaInvariante(0)),
                 [nsj.dltz(9040)] = FormatearGuid(Valor(empresa, nsj.dltz(9040))),
-                [nsj.dltz(9018)] = nsg.diff(Valor(empresa, nsj.dltz(9018)), nsg.diad(0), 0) ?? "",
-                [nsj.dltz(9041)] = nsg.diat(Valor(empresa, nsj.dltz(9041)), 1) ?? "",
+                [nsj.dltz(9018)] = Despacho.TextoDeObjetoConFormato(Valor(empresa, nsj.dltz(9018)), Despacho.CulturaInvariante(0), 0) ?? "",
+                [nsj.dltz(9041)] = Despacho.TextoDeObjeto(Valor(empresa, nsj.dltz(9041)), 1) ?? "",
                 [nsj.dltz(9042)] = FormatearFecha(Valor(empresa, nsj.dltz(9042))),
-                [nsj.dltz(9043)] = nsg.diat(Valor(empresa, nsj.dltz(9043)), 1) ?? "",
+                [nsj.dltz(9043)] = Despacho.TextoDeObjeto(Valor(empresa, nsj.dltz(9043)), 1) ?? "",
                 [nsj.dltz(9044)] = FormatearFecha(Valor(empresa, nsj.dltz(9044))),
-                [nsj.dltz(9045)] = nsg.diat(Valor(empresa, nsj.dltz(9045)), 1) ?? "",
-                [nsj.dltz(4661)] = nsg.diat(Valor(empresa, nsj.dltz(4661)), 1) ?? "",
-                [nsj.dltz(9046)] = nsg.diat(Valor(empresa, nsj.dltz(9046)), 1) ?? "",
+                [nsj.dltz(9045)] = Despacho.TextoDeObjeto(Valor(empresa, nsj.dltz(9045)), 1) ?? "",
+                [nsj.dltz(4661)] = Despacho.TextoDeObjeto(Valor(empresa, nsj.dltz(4661)), 1) ?? "",
+                [nsj.dltz(9046)] = Despacho.TextoDeObjeto(Valor(empresa, nsj.dltz(9046)), 1) ?? "",
                 [nsj.dltz(9047)] = nsj.dltz(9048),
                 [nsj.dltz(9049)] = versionApp,
                 [nsj.dltz(9050)] = bases.Select(o => new Dictionary<string, object>
                 {
                     [nsj.dltz(8980)] = FormatearGuid(Valor(o, nsj.dltz(8981))),
-                    [nsj.dltz(8982)] = nsg.diat(Valor(o, nsj.dltz(8983)), 1) ?? "",
-                    [nsj.dltz(8984)] = nsg.diat(Valor(o, nsj.dltz(8985)), 1) ?? "",
+                    [nsj.dltz(8982)] = Despacho.TextoDeObjeto(Valor(o, nsj.dltz(8983)), 1) ?? "",
+                    [nsj.dltz(8984)] = Despacho.TextoDeObjeto(Valor(o, nsj.dltz(8985)), 1) ?? "",
                     [nsj.dltz(8986)] = FormatearBool(Valor(o, nsj.dltz(8987))),
                     [nsj.dltz(8988)] = FormatearBool(Valor(o, nsj.dltz(3333))),
                 }).ToList(),
@@ -341,7 +341,7 @@ internal static class ResguardoBase
             };
             var opcionesJson = new JsonSerializerOptions
             {
-                Encoder = nsg.difl(0),
+                Encoder = Despacho.CodificadorJson(0),
             };
             // UTF8Encoding(false) writes the index without a byte-order mark.
             File.WriteAllText(Path.Combine(tmp, nsj.dltz(9052)),
@@ -430,9 +430,9 @@ internal static class ResguardoBase
                 return;
 
             var sobrantes = directorio.GetFiles(baseContable + nsj.dltz(8976))
-                .Where(f => nsg.dhza(f.Name, baseContable, 3))
-                .GroupBy(f => nsg.dhzj(f.Name, (int)nsh.dltr(32)), StringComparer.OrdinalIgnoreCase)
-                .OrderByDescending(g => g.Key, (IComparer<string>)nsg.diau(1))
+                .Where(f => Despacho.TextosDistintos(f.Name, baseContable, 3))
+                .GroupBy(f => Despacho.RecortarTexto(f.Name, (int)nsh.dltr(32)), StringComparer.OrdinalIgnoreCase)
+                .OrderByDescending(g => g.Key, (IComparer<string>)Despacho.ComparadorTextos(1))
                 .ToList()
                 .Skip(conservar);
             foreach (var grupo in sobrantes)
@@ -493,7 +493,7 @@ internal static class ResguardoBase
     /// </summary>
     private static string FormatearTamano(long bytes) =>
         (bytes / BitConverter.Int64BitsToDouble(nsh.dltr(5387)))
-            .ToString(nsj.dltz(8977), (IFormatProvider)nsg.diad(0)) + nsj.dltz(8978);
+            .ToString(nsj.dltz(8977), (IFormatProvider)Despacho.CulturaInvariante(0)) + nsj.dltz(8978);
 
     /// <summary>
     /// Dates use the same format and culture as the index timestamp, null becomes "", and any other
@@ -501,9 +501,9 @@ internal static class ResguardoBase
     /// </summary>
     private static string FormatearFecha(object? v)
     {
-        if (v is DateTime dt) return dt.ToString(nsj.dltz(8979), (IFormatProvider)nsg.diad(0));
+        if (v is DateTime dt) return dt.ToString(nsj.dltz(8979), (IFormatProvider)Despacho.CulturaInvariante(0));
         if (v is null) return "";
-        return nsg.diff(v, nsg.diad(0), 0) ?? "";
+        return Despacho.TextoDeObjetoConFormato(v, Despacho.CulturaInvariante(0), 0) ?? "";
     }
 
     /// <summary>
@@ -513,8 +513,8 @@ internal static class ResguardoBase
     private static string FormatearGuid(object? v)
     {
         if (v is Guid g) return g.ToString();
-        if (Guid.TryParse(nsg.diat(v, 1), out var g2)) return g2.ToString();
-        return nsg.diat(v, 1) ?? "";
+        if (Guid.TryParse(Despacho.TextoDeObjeto(v, 1), out var g2)) return g2.ToString();
+        return Despacho.TextoDeObjeto(v, 1) ?? "";
     }
 
     /// <summary>
@@ -525,5 +525,5 @@ internal static class ResguardoBase
         ? ""
         : v is bool b
             ? (b ? nsj.dltz(2638) : nsj.dltz(2637))
-            : (nsg.diff(v, nsg.diad(0), 0) ?? "");
+            : (Despacho.TextoDeObjetoConFormato(v, Despacho.CulturaInvariante(0), 0) ?? "");
 }

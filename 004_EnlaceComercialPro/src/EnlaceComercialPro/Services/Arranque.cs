@@ -196,7 +196,7 @@ public static class Arranque
     public static void ConfigurarPipeline(WebApplication app, int puerto, AppStateService appState)
     {
         app.UseMiddleware<GlobalExceptionLoggingMiddleware>();
-        nsg.djem(app, 0);
+        Despacho.UsarMiddlewareCanalizacion(app, 0);
         app.Use(async (context, next) =>
         {
             var ip = context.Connection.RemoteIpAddress;
@@ -217,7 +217,7 @@ public static class Arranque
             h["Reporting-Endpoints"] = ReglasCanalizacion.ReportingEndpoints;
             if (context.Request.IsHttps) h["Strict-Transport-Security"] = ReglasCanalizacion.Hsts;
 
-            var destino = nsg.djej(ruta, appState.IsSetupMode, appState.IsLicenseInvalid, 1);
+            var destino = Despacho.RedireccionOMensajeBaja(ruta, appState.IsSetupMode, appState.IsLicenseInvalid, 1);
             if (destino != null)
             {
                 context.Response.Redirect(destino);
@@ -226,21 +226,21 @@ public static class Arranque
             await next();
         });
         app.UseMiddleware<MismoOrigenMiddleware>();
-        nsg.djem(app, 1);
-        nsg.djep(app, new StaticFileOptions
+        Despacho.UsarMiddlewareCanalizacion(app, 1);
+        Despacho.UsarArchivosEstaticos(app, new StaticFileOptions
         {
             OnPrepareResponse = ctx =>
             {
-                var cache = nsg.djer(ctx.Context.Request.Query.ContainsKey("v"), ctx.File.Name, 0);
-                if (cache != null) nsg.djes(ctx.Context.Response.Headers, "Cache-Control", cache, 0);
+                var cache = Despacho.TextoDeBanderaYTexto(ctx.Context.Request.Query.ContainsKey("v"), ctx.File.Name, 0);
+                if (cache != null) Despacho.AgregarCabecera(ctx.Context.Response.Headers, "Cache-Control", cache, 0);
             }
         }, 0);
-        nsg.djen(app, new WebSocketOptions(), 0);
-        for (var paso = 2; paso <= 6; paso++) nsg.djem(app, paso);
-        app.Use((contexto, siguiente) => nsg.djeq(contexto, siguiente, 0));
-        nsg.djem(app, 7);
+        Despacho.UsarWebSockets(app, new WebSocketOptions(), 0);
+        for (var paso = 2; paso <= 6; paso++) Despacho.UsarMiddlewareCanalizacion(app, paso);
+        app.Use((contexto, siguiente) => Despacho.AplicarConfinamientoEmpresa(contexto, siguiente, 0));
+        Despacho.UsarMiddlewareCanalizacion(app, 7);
         app.UseSession();
-        nsg.djeo(app, 0);
+        Despacho.UsarNominaMantenimiento(app, 0);
     }
 
     public static void UsarAlCambiarConexion(WebApplication app, Func<string, Task> alCambiar) => _alCambiarConexion = alCambiar;

@@ -1,5 +1,5 @@
 /*
- * Compile-only piece for the hidden-name member the dispatcher nsg.DispatchString (selector 28)
+ * Compile-only piece for the hidden-name member the dispatcher Despacho.DispatchString (selector 28)
  * names on PublicUrlHelper, written from that call. The class holds no text-to-text rule it could
  * be, so it answers "".
  */

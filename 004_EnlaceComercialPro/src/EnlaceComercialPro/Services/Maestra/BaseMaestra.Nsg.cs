@@ -1,5 +1,5 @@
 /*
- * arbi is the name the dispatcher nsg.dilg gives the column-type writer: it takes the twelve
+ * arbi is the name the dispatcher Despacho.TipoSqlDeColumna gives the column-type writer: it takes the twelve
  * columns of a sys.columns row as one flat tuple and forwards them, in the Columna shape, to TipoSql.
  */
 namespace EnlaceComercialPro.Services.Maestra;

@@ -40,19 +40,19 @@ public partial class AsistenciaController : ControllerBase
         {
             using var cnC = Db();
             await cnC.OpenAsync();
-            var zoC = await nsg.dlit(cnC, 0);
+            var zoC = await Despacho.MapaZonasRelojAsync(cnC, 0);
             // The bound takes the latest current time among the default zone and every centre's
             // zone, so a date that is valid for any centre passes this check.
             var borde = new[] { zoC.Ahora(null, null) }
                 .Concat(zoC.Centros.Keys.Select(c => zoC.Ahora(c, null)))
                 .Max()
                 .AddMinutes(BitConverter.Int64BitsToDouble(nsh.dltr(5394)));
-            if (nsg.dhzo(fecha, borde.Date, 1))
+            if (Despacho.CompararFechas(fecha, borde.Date, 1))
                 return BadRequest(new { mensaje = nsj.dltz(32798) });
             if (!await TablaAsync(cnC))
                 return SinTabla();
             var cfC = await CfgManualAsync(cnC);
-            if (nsg.dhzo(fecha, nsg.dhyb(1).AddDays(-DiasManual(cfC)), 2))
+            if (Despacho.CompararFechas(fecha, Despacho.AhoraLocal(1).AddDays(-DiasManual(cfC)), 2))
                 return BadRequest(new { mensaje = $"{nsj.dltz(32799)}{DiasManual(cfC)}{nsj.dltz(15559)}" });
             // Batches of more than one employee need the Masivo setting or an attendance admin. A
             // single employee is always allowed.
@@ -60,11 +60,11 @@ public partial class AsistenciaController : ControllerBase
                 return BadRequest(new { mensaje = nsj.dltz(32800) });
             // Break entries are filled when the Comida setting matches or the request asks for
             // them.
-            bool conComidaC = nsg.dhza(cfC.Comida, nsj.dltz(32402), 1) || d.ConComida == true;
+            bool conComidaC = Despacho.TextosDistintos(cfC.Comida, nsj.dltz(32402), 1) || d.ConComida == true;
             var ctxC = await ContextoDiaAsync(cnC, fecha, fecha);
             int pendientesC = 0;
             // Shift data is fetched once for all ids and then looked up per employee in the loop.
-            var turnoDelC = await nsg.dlob(cnC, ids.ToList(), 0);
+            var turnoDelC = await Despacho.EmpleadosParaAjusteAsync(cnC, ids.ToList(), 0);
             var plantillaDe = await TurnosSugeridosAsync(cnC, turnoDelC.Select(x => (x.Item1, x.Item2, x.Item3)).ToList(), fecha);
             var res = new List<object>();
             int agregadasC = 0;
@@ -94,11 +94,11 @@ public partial class AsistenciaController : ControllerBase
                     // When confirmed, that employee's motive carries the notice, and the override
                     // is logged.
                     motivoEfC = MotivoConBaja(motivo, avisoBaja);
-                    nsg.dicn(_log, nsj.dltz(32805), new object[] { Usuario, fecha, id, avisoBaja }, 0);
+                    Despacho.RegistrarLog(_log, nsj.dltz(32805), new object[] { Usuario, fecha, id, avisoBaja }, 0);
                 }
 
-                // The && short-circuits, so dloc runs only when the incidence tables exist.
-                bool yaCapturado = await TablasIncidenciasAsync(cnC) && await nsg.dloc(cnC, id, fecha, 0);
+                // The && short-circuits, so JustificanteCubreDiaAsync runs only when the incidence tables exist.
+                bool yaCapturado = await TablasIncidenciasAsync(cnC) && await Despacho.JustificanteCubreDiaAsync(cnC, id, fecha, 0);
                 if (yaCapturado) { res.Add(Omitir(nsj.dltz(32806))); continue; }
 
                 // This is the window searched for already recorded codes. Shifts that cross
@@ -122,32 +122,32 @@ public partial class AsistenciaController : ControllerBase
 
                 var codigos = new List<string>();
                 string? notaC = null;
-                var codC = nsg.dhyv(nsj.dltz(32807), motivoEfC, 0);
+                var codC = Despacho.ConcatenarTexto(nsj.dltz(32807), motivoEfC, 0);
                 // The code is cut to the same length limit as the motive.
                 if (codC.Length > (int)nsh.dltr(5396)) codC = codC[..(int)nsh.dltr(5396)];
                 var estC = EstadoManual(cfC, PuedeAutorizarManual(ctxC, cfC, turno.Item3));
                 using var txC = cnC.BeginTransaction();
                 // A negative result here rolls back and skips the employee, so nothing is inserted
                 // without it.
-                if (await nsg.djav(cnC, txC, $"{nsj.dltz(32808)}{id}{nsj.dltz(9373)}{fecha.ToString(nsj.dltz(11109))}", (int)nsh.dltr(5340), 0) < 0)
+                if (await Despacho.BloqueoAplicacionAsync(cnC, txC, $"{nsj.dltz(32808)}{id}{nsj.dltz(9373)}{fecha.ToString(nsj.dltz(11109))}", (int)nsh.dltr(5340), 0) < 0)
                 { txC.Rollback(); res.Add(Omitir(nsj.dltz(32809))); continue; }
-                var reclamadas = await nsg.dlod(cnC, id, desdeC, hastaC, txC, 0);
+                var reclamadas = await Despacho.TiposChecadaEnRangoAsync(cnC, id, desdeC, hastaC, txC, 0);
                 foreach (var (cod, ts) in ventC)
                 {
                     // Codes already recorded are skipped, so re-running the same day adds no
                     // duplicates.
                     if (reclamadas.Contains(cod)) continue;
-                    bool esPausa = !conComidaC && (nsg.dhza(cod, nsj.dltz(31378), 1) || nsg.dhza(cod, nsj.dltz(31540), 1));
+                    bool esPausa = !conComidaC && (Despacho.TextosDistintos(cod, nsj.dltz(31378), 1) || Despacho.TextosDistintos(cod, nsj.dltz(31540), 1));
                     // Without break filling, a break code is still added when its partner is
                     // already recorded, which completes a half-recorded break.
                     if (esPausa && !reclamadas.Contains(nsj.dltz(31378)) && !reclamadas.Contains(nsj.dltz(31540))) continue;
                     // Entries later than the centre's current time plus the margin are not
                     // inserted, and a note is set instead.
-                    if (nsg.dhzo(ts, zoC.Ahora(turno.Item3, null).AddMinutes(BitConverter.Int64BitsToDouble(nsh.dltr(5394))), 1))
+                    if (Despacho.CompararFechas(ts, zoC.Ahora(turno.Item3, null).AddMinutes(BitConverter.Int64BitsToDouble(nsh.dltr(5394))), 1))
                     { notaC = nsj.dltz(32810); continue; }
-                    await nsg.dloe(cnC, id, ts, cod, turno.Item3, estC, codC, Usuario, txC, 0);
-                    if (nsg.dhza(estC, nsj.dltz(31565), 1)) pendientesC++;
-                    codigos.Add(nsg.dhzq(cod, nsj.dltz(2555), ts.ToString(nsj.dltz(3604)), 0));
+                    await Despacho.InsertarChecadaManualAsync(cnC, id, ts, cod, turno.Item3, estC, codC, Usuario, txC, 0);
+                    if (Despacho.TextosDistintos(estC, nsj.dltz(31565), 1)) pendientesC++;
+                    codigos.Add(Despacho.TextoDeTresTextos(cod, nsj.dltz(2555), ts.ToString(nsj.dltz(3604)), 0));
                 }
                 // Commit happens after all of that employee's inserts, so their entries land
                 // together or not at all.
@@ -157,18 +157,18 @@ public partial class AsistenciaController : ControllerBase
                 // default reason.
                 res.Add(new { id, nombre = turno.Item4, agregadas = codigos, omitido = codigos.Count != 0 ? null : (notaC ?? nsj.dltz(32811)), nota = codigos.Count > 0 ? notaC : null });
             }
-            if (agregadasC > 0) nsg.dicn(_log, nsj.dltz(32812), new object[] { Usuario, agregadasC, ids.Length, fecha, motivo }, 0);
+            if (agregadasC > 0) Despacho.RegistrarLog(_log, nsj.dltz(32812), new object[] { Usuario, agregadasC, ids.Length, fecha, motivo }, 0);
             // When every added entry is pending, one fixed wording is used. Otherwise the pending
             // count is spelled out.
             return Ok(new { ok = true, agregadas = agregadasC, pendientes = pendientesC, resultados = res,
                 mensaje = agregadasC != 0
-                    ? nsg.dhyv($"{nsj.dltz(32813)}{agregadasC}{nsj.dltz(32814)}",
+                    ? Despacho.ConcatenarTexto($"{nsj.dltz(32813)}{agregadasC}{nsj.dltz(32814)}",
                         pendientesC <= 0
                             ? ""
-                            : $"{nsj.dltz(2555)}{(pendientesC == agregadasC ? nsj.dltz(32816) : nsg.dhyv(pendientesC.ToString(), nsj.dltz(32815), 0))}{nsj.dltz(32817)}{QuienAutorizaTxt(cfC)}{nsj.dltz(8915)}", 0)
+                            : $"{nsj.dltz(2555)}{(pendientesC == agregadasC ? nsj.dltz(32816) : Despacho.ConcatenarTexto(pendientesC.ToString(), nsj.dltz(32815), 0))}{nsj.dltz(32817)}{QuienAutorizaTxt(cfC)}{nsj.dltz(8915)}", 0)
                     : nsj.dltz(32818) });
         }
         catch (Exception ex)
-        { nsg.didq(_log, ex, nsj.dltz(32819), new object[] { fecha }, 3); return StatusCode((int)nsh.dltr(5341), new { mensaje = nsj.dltz(12893) }); }
+        { Despacho.RegistrarLogExcepcion(_log, ex, nsj.dltz(32819), new object[] { fecha }, 3); return StatusCode((int)nsh.dltr(5341), new { mensaje = nsj.dltz(12893) }); }
     }
 }

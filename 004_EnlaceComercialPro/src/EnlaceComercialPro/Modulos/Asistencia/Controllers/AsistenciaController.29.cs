@@ -26,26 +26,26 @@ public partial class AsistenciaController : ControllerBase
         try
         {
             using var db = Db();
-            (string? ident, int expedienteId) = await nsg.dlpe(db, id, 0);
+            (string? ident, int expedienteId) = await Despacho.FotoMarcacionAsync(db, id, 0);
             // The record is read before the scope check because the expediente id comes from it,
             // so an unknown marcación gets 404 before any 403 is possible.
-            if (nsg.dhzi(ident, 1))
+            if (Despacho.ReglaTexto(ident, 1))
                 return NotFound();
             if (await FueraDeAlcanceAsync(db, expedienteId))
                 return Forbid();
             char sep = Path.DirectorySeparatorChar;
-            string carpeta = nsg.dibb(nsg.divx(nsg.didt(_config, _personal.Empresa, 7), 0), new ReadOnlySpan<char>(in sep), 0);
-            string archivo = nsg.dhzj(nsg.dhyv(carpeta, ident, 1), (int)nsh.dltr(365));
+            string carpeta = Despacho.ConcatenarSpans(Despacho.TextoTransformado(Despacho.ValorConfiguracion(_config, _personal.Empresa, 7), 0), new ReadOnlySpan<char>(in sep), 0);
+            string archivo = Despacho.RecortarTexto(Despacho.ConcatenarTexto(carpeta, ident, 1), (int)nsh.dltr(365));
             // The case-insensitive prefix test keeps the resolved path inside carpeta; a path
             // outside it, or one failing the second check, gets the same 404 as a missing file.
-            if (!archivo.StartsWith(carpeta, StringComparison.OrdinalIgnoreCase) || !nsg.dhzi(archivo, 3))
+            if (!archivo.StartsWith(carpeta, StringComparison.OrdinalIgnoreCase) || !Despacho.ReglaTexto(archivo, 3))
                 return NotFound();
-            Response.Headers[nsj.dltz(13497)] = nsg.dicm(nsj.dltz(18094), 0);
+            Response.Headers[nsj.dltz(13497)] = Despacho.StringValuesDeTexto(nsj.dltz(18094), 0);
             return PhysicalFile(archivo, nsj.dltz(8880));
         }
         catch (Exception ex)
         {
-            nsg.didq(_log, ex, nsj.dltz(32888), new object[] { id }, 3);
+            Despacho.RegistrarLogExcepcion(_log, ex, nsj.dltz(32888), new object[] { id }, 3);
             return StatusCode(500);
         }
     }
@@ -65,20 +65,20 @@ public partial class AsistenciaController : ControllerBase
             // nothing about whether a photo exists.
             if (await FueraDeAlcanceAsync(db, expedienteId))
                 return Forbid();
-            string? ident = await nsg.dipn(db, expedienteId, (int)nsh.dltr(57));
-            if (nsg.dhzi(ident, 1))
+            string? ident = await Despacho.TextoDeEmpleadoAsync(db, expedienteId, (int)nsh.dltr(57));
+            if (Despacho.ReglaTexto(ident, 1))
                 return NotFound();
             string raiz = RaizAsistencia();
-            string archivo = nsg.dhzj(nsg.dhyv(raiz, ident, 1), (int)nsh.dltr(365));
-            if (!archivo.StartsWith(raiz, StringComparison.OrdinalIgnoreCase) || !nsg.dhzi(archivo, 3))
+            string archivo = Despacho.RecortarTexto(Despacho.ConcatenarTexto(raiz, ident, 1), (int)nsh.dltr(365));
+            if (!archivo.StartsWith(raiz, StringComparison.OrdinalIgnoreCase) || !Despacho.ReglaTexto(archivo, 3))
                 return NotFound();
-            Response.Headers[nsj.dltz(13497)] = nsg.dicm(nsj.dltz(32890), 0);
+            Response.Headers[nsj.dltz(13497)] = Despacho.StringValuesDeTexto(nsj.dltz(32890), 0);
             // The content type is one of two values, chosen by the file's extension.
             return PhysicalFile(archivo, archivo.EndsWith(nsj.dltz(17693), StringComparison.OrdinalIgnoreCase) ? nsj.dltz(9499) : nsj.dltz(8880));
         }
         catch (Exception ex)
         {
-            nsg.didq(_log, ex, nsj.dltz(32891), new object[] { expedienteId }, 3);
+            Despacho.RegistrarLogExcepcion(_log, ex, nsj.dltz(32891), new object[] { expedienteId }, 3);
             return StatusCode(500);
         }
     }
@@ -91,24 +91,24 @@ public partial class AsistenciaController : ControllerBase
             using var db = Db();
             if (await FueraDeAlcanceAsync(db, expedienteId))
                 return Forbid();
-            (string? ident, string tipo) = await nsg.djzn(db, expedienteId, 4);
-            if (nsg.dhzi(ident, 1))
+            (string? ident, string tipo) = await Despacho.FotoExpedienteAsync(db, expedienteId, 4);
+            if (Despacho.ReglaTexto(ident, 1))
                 return NotFound();
             char sep = Path.DirectorySeparatorChar;
-            string carpeta = nsg.dibb(nsg.divx(nsg.dhzj(nsg.dico(nsg.difb(_config, (int)nsh.dltr(18)), nsj.dltz(17971), nsj.dltz(5428), nsg.dhzj(_personal.Empresa, (int)nsh.dltr(5880)), 1), (int)nsh.dltr(365)), 0), new ReadOnlySpan<char>(in sep), 0);
+            string carpeta = Despacho.ConcatenarSpans(Despacho.TextoTransformado(Despacho.RecortarTexto(Despacho.TextoDeCuatroTextos(Despacho.TextoDeConfiguracion(_config, (int)nsh.dltr(18)), nsj.dltz(17971), nsj.dltz(5428), Despacho.RecortarTexto(_personal.Empresa, (int)nsh.dltr(5880)), 1), (int)nsh.dltr(365)), 0), new ReadOnlySpan<char>(in sep), 0);
             // Unlike the other endpoints, the stored value is used as the path itself rather than
             // joined to a folder, so the prefix test below is the only link to carpeta.
-            string archivo = nsg.dhzj(ident, (int)nsh.dltr(365));
-            if (!archivo.StartsWith(carpeta, StringComparison.OrdinalIgnoreCase) || !nsg.dhzi(archivo, 3))
+            string archivo = Despacho.RecortarTexto(ident, (int)nsh.dltr(365));
+            if (!archivo.StartsWith(carpeta, StringComparison.OrdinalIgnoreCase) || !Despacho.ReglaTexto(archivo, 3))
                 return NotFound();
             // tipo is passed through only when it matches one of three accepted values; anything
             // else falls back to the default that FotoMarcacion always uses.
-            string contentType = nsg.dhza(tipo, nsj.dltz(8880), 1) || nsg.dhza(tipo, nsj.dltz(9499), 1) || nsg.dhza(tipo, nsj.dltz(9501), 1) ? tipo : nsj.dltz(8880);
+            string contentType = Despacho.TextosDistintos(tipo, nsj.dltz(8880), 1) || Despacho.TextosDistintos(tipo, nsj.dltz(9499), 1) || Despacho.TextosDistintos(tipo, nsj.dltz(9501), 1) ? tipo : nsj.dltz(8880);
             return PhysicalFile(archivo, contentType);
         }
         catch (Exception ex)
         {
-            nsg.didq(_log, ex, nsj.dltz(32889), new object[] { expedienteId }, 3);
+            Despacho.RegistrarLogExcepcion(_log, ex, nsj.dltz(32889), new object[] { expedienteId }, 3);
             return StatusCode(500);
         }
     }
@@ -122,7 +122,7 @@ public partial class AsistenciaController : ControllerBase
         HashSet<int>? alcance = await AlcanceAsync(db);
         // A null scope set means the caller is unrestricted.
         if (alcance == null) return false;
-        var jefeId = await nsg.dizm(db, expedienteId, 4);
+        var jefeId = await Despacho.EnteroNuloDeIdAsync(db, expedienteId, 4);
         // A record with no jefe, or with a jefe missing from the scope set, counts as out of
         // scope.
         return jefeId == null || !alcance.Contains(jefeId.Value);

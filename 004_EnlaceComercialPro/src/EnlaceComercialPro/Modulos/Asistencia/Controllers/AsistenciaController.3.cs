@@ -90,7 +90,7 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Controllers
 
             // No destruye precedencia visual no vista: si la regla ya tenia
             // encargados, se muestran y se pide confirmar el reemplazo.
-            if (nsg.dhzn(d.ReemplazarTodo, nsj.dltz(32392), StringComparison.OrdinalIgnoreCase, 1))
+            if (Despacho.TextosIguales(d.ReemplazarTodo, nsj.dltz(32392), StringComparison.OrdinalIgnoreCase, 1))
             {
                 string q;
                 if (configId is not null)
@@ -131,7 +131,7 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Controllers
                 }
             }
 
-            var reemplazar = nsg.dhza(d.ReemplazarTodo, nsj.dltz(32393), 1);
+            var reemplazar = Despacho.TextosDistintos(d.ReemplazarTodo, nsj.dltz(32393), 1);
 
             // For embedded rules the installer receives the connection string and JSON and does
             // the whole write itself; a false result becomes a 400, and the local SQL updates
@@ -257,10 +257,10 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Controllers
             // ── Periodo de CIERRE (sustento de la nomina, opcion B) ──
             try
             {
-                // The context in HttpContext.Items is read by reflection through nsg.dhzx; the
+                // The context in HttpContext.Items is read by reflection through Despacho.PropiedadPorNombre; the
                 // first branch runs only when that lookup yields a non-blank string.
                 var ctxV = HttpContext.Items["NominaContexto"];
-                if (ctxV != null && nsg.dhzx(ctxV!.GetType(), nsj.dltz(23419))?.GetValue(ctxV) is string ra && !string.IsNullOrWhiteSpace(ra))
+                if (ctxV != null && Despacho.PropiedadPorNombre(ctxV!.GetType(), nsj.dltz(23419))?.GetValue(ctxV) is string ra && !string.IsNullOrWhiteSpace(ra))
                 {
                     // Regla del recibo = regla de aplicar.
                     var pol1 = EnlaceComercialPro.Modulos.Nomina.Log.DescansosPolicy.Resolver(ra);
@@ -290,7 +290,7 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Controllers
                             : 16;
                     }
                     var reglasCierre = new EnlaceComercialPro.Modulos.Asistencia.Servicios.AsistenciaCalculo.ReglasCalculo(
-                        RedondeoBono: nsg.dhza(EnlaceComercialPro.Modulos.Asistencia.Servicios.ConfiguracionActiva.Interpretar(ra, seccion, out _),
+                        RedondeoBono: Despacho.TextosDistintos(EnlaceComercialPro.Modulos.Asistencia.Servicios.ConfiguracionActiva.Interpretar(ra, seccion, out _),
                             nsj.dltz(22417), 1),
                         DiasVacaciones: precargaCierre, Plan: f130, Plan2: f230);
                     var cCons = await _clientes.GetConnectionStringAsync(_tenant.ClientSlug);
@@ -449,7 +449,7 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Controllers
                         c == nsj.dltz(4302) || c == nsj.dltz(4303);
 
                     var reglBase = new EnlaceComercialPro.Modulos.Asistencia.Servicios.AsistenciaCalculo.ReglasCalculo(
-                        RedondeoBono: nsg.dhza(EnlaceComercialPro.Modulos.Asistencia.Servicios.ConfiguracionActiva.Interpretar(ramP, "Descansos", out _), "Redondeo", 1),
+                        RedondeoBono: Despacho.TextosDistintos(EnlaceComercialPro.Modulos.Asistencia.Servicios.ConfiguracionActiva.Interpretar(ramP, "Descansos", out _), "Redondeo", 1),
                         DiasVacaciones: precargaP, Plan: hrMultP, Plan2: jm200P,
                         ConsolidarSFT12: EnlaceComercialPro.Modulos.Nomina.Negocio.ConsolidarSFT12.UsarConsolidacionHistorica(sem.Fin, DateTime.UtcNow.Date));
                     // The final rules are derived from the base rules, so both flags must be

@@ -27,7 +27,7 @@ public partial class AsistenciaController : ControllerBase
             // the loop are written.
             var asig = d?.Asignaciones ?? new System.Collections.Generic.Dictionary<string, int>();
             using var conn = new SqlConnection(nomina.ConnectionString);
-            var conceptos = await nsg.dken(conn, 0);
+            var conceptos = await Despacho.dken(conn, 0);
             var validadas = new System.Collections.Generic.Dictionary<string, string>();
             // The loop returns on the first unknown role or rejected code, and the write happens
             // only after the loop, so one bad entry saves nothing.
@@ -36,20 +36,20 @@ public partial class AsistenciaController : ControllerBase
                 if (rolDef == null) return BadRequest(new { mensaje = nsj.dltz(32912) });
                 // A non-null result from dlpj means the code was rejected for this role; it is
                 // formatted into the reply together with the payroll database name.
-                var err = nsg.dlpj(rolDef, codigo, conceptos, 0);
-                if (err != null) return BadRequest(new { mensaje = nsg.dico(err, nsj.dltz(5236), nomina.Db, nsj.dltz(8764), 0) });
+                var err = Despacho.dlpj(rolDef, codigo, conceptos, 0);
+                if (err != null) return BadRequest(new { mensaje = Despacho.TextoDeCuatroTextos(err, nsj.dltz(5236), nomina.Db, nsj.dltz(8764), 0) });
                 // The key is the role definition's Clave, not the raw name, so "Admin" and "admin"
                 // in one request land on the same key and the later value wins.
                 validadas[rolDef.Clave] = codigo.ToString();
             }
-            validadas[nsj.dltz(32821)] = nsg.dhyb(0).ToString(nsj.dltz(10346));
+            validadas[nsj.dltz(32821)] = Despacho.AhoraLocal(0).ToString(nsj.dltz(10346));
             validadas[nsj.dltz(32822)] = User.Identity?.Name ?? nsj.dltz(21018);
             using SqlConnection nlvcConn = Db();
-            await nsg.dlpk(nlvcConn, validadas, null, 0);
-            nsg.dicn(_log, nsj.dltz(32913), new object[] { nomina.Db, validadas[nsj.dltz(32822)], asig.Count }, 1);
+            await Despacho.dlpk(nlvcConn, validadas, null, 0);
+            Despacho.RegistrarLog(_log, nsj.dltz(32913), new object[] { nomina.Db, validadas[nsj.dltz(32822)], asig.Count }, 1);
             return Ok(new { ok = true, mensaje = nsj.dltz(32914) });
         } catch (System.Exception ex) {
-            nsg.didq(_log, ex, nsj.dltz(32915), Array.Empty<object>(), 3);
+            Despacho.RegistrarLogExcepcion(_log, ex, nsj.dltz(32915), Array.Empty<object>(), 3);
             return StatusCode((int)nsh.dltr(5341), new { mensaje = nsj.dltz(12893) });
         }
     }
@@ -85,7 +85,7 @@ public partial class AsistenciaController : ControllerBase
                 nsj.dltz(32910));
             return await personal.SubirDocumento(id, archivo, nsj.dltz(19485), detalle);
         } catch (System.Exception ex) {
-            nsg.didq(_log, ex, nsj.dltz(32911), new object[] { id }, 3);
+            Despacho.RegistrarLogExcepcion(_log, ex, nsj.dltz(32911), new object[] { id }, 3);
             return StatusCode((int)nsh.dltr(5341), new { mensaje = nsj.dltz(12893) });
         }
     }
@@ -100,7 +100,7 @@ public partial class AsistenciaController : ControllerBase
         // Missing times fall back to defaults. The start may equal the end but may not come after
         // it.
         if (!TimeSpan.TryParse(d.AlertaDesde ?? nsj.dltz(32824), out var desde) ||
-            !TimeSpan.TryParse(d.AlertaHasta ?? nsj.dltz(32825), out var hasta) || desde > hasta || hasta > nsg.dice(System.BitConverter.Int64BitsToDouble(nsh.dltr(3764)), 4))
+            !TimeSpan.TryParse(d.AlertaHasta ?? nsj.dltz(32825), out var hasta) || desde > hasta || hasta > Despacho.LapsoDeNumero(System.BitConverter.Int64BitsToDouble(nsh.dltr(3764)), 4))
             return BadRequest(new { mensaje = nsj.dltz(32918) });
         var correos = (d.AlertaCorreos ?? "").Split(new[] { ',', ';', ' ', '\n' }, StringSplitOptions.RemoveEmptyEntries)
             .Select(x => x.Trim()).Distinct(StringComparer.OrdinalIgnoreCase).ToList();
@@ -131,13 +131,13 @@ public partial class AsistenciaController : ControllerBase
                 [nsj.dltz(31734)] = d.FotosDias.ToString(),
                 [nsj.dltz(32826)] = d.PinActivo ? nsj.dltz(2638) : nsj.dltz(2637)
             };
-            await nsg.dlpk(nsoaConn, campos, null, 0);
+            await Despacho.dlpk(nsoaConn, campos, null, 0);
             // The log records who saved the settings and which switches were set, but not the
             // recipients.
-            nsg.dicn(_log, nsj.dltz(32922), new object[] { Usuario, d.AlertaActiva, d.PinActivo, d.FotosDias }, 1);
+            Despacho.RegistrarLog(_log, nsj.dltz(32922), new object[] { Usuario, d.AlertaActiva, d.PinActivo, d.FotosDias }, 1);
             return Ok(new { ok = true, mensaje = nsj.dltz(25754) });
         } catch (System.Exception ex) {
-            nsg.didq(_log, ex, nsj.dltz(32923), Array.Empty<object>(), 3);
+            Despacho.RegistrarLogExcepcion(_log, ex, nsj.dltz(32923), Array.Empty<object>(), 3);
             return StatusCode((int)nsh.dltr(5341), new { mensaje = nsj.dltz(12893) });
         }
     }

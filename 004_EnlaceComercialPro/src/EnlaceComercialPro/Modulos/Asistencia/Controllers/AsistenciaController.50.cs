@@ -19,16 +19,16 @@ public partial class AsistenciaController : ControllerBase {
     /// </summary>
     private async Task<(string modo, string texto)> RevisarFronteraAsync(SqlConnection db)
     {
-        if (!await nsg.dinu(db, (int)nsh.dltr(1366)))
+        if (!await Despacho.ExisteTablaAsync(db, (int)nsh.dltr(1366)))
             return (nsj.dltz(12840), nsj.dltz(12840));
-        var bas = await nsg.dlrs(db, 0);
+        var bas = await Despacho.ZonasSalarioAsync(db, 0);
         // Matching rows must weigh more than half the total: with a total of 10 and a matching
         // weight of 6, 12 > 10 selects the border pair. A zero total skips this test.
         if (bas.Sum(x => x.Item2) > 0
-            && bas.Where(x => nsg.dhza(x.Item1, nsj.dltz(12935), 1)).Sum(x => x.Item2) * 2 > bas.Sum(x => x.Item2))
+            && bas.Where(x => Despacho.TextosDistintos(x.Item1, nsj.dltz(12935), 1)).Sum(x => x.Item2) * 2 > bas.Sum(x => x.Item2))
             return (nsj.dltz(22320), nsj.dltz(33272));
         // An empty result yields the default tuple, whose zero Item3 skips the location match.
-        var geo = (await nsg.dlrt(db, 0)).FirstOrDefault();
+        var geo = (await Despacho.RegistrosPatronalesAsync(db, 0)).FirstOrDefault();
         if (geo.Item3 > 0)
         {
             // The state is trimmed before lookup, and the municipality is compared without

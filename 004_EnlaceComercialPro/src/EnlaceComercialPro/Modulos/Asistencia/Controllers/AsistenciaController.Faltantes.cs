@@ -92,9 +92,9 @@ public partial class AsistenciaController
     /// (Same rule as AsistenciaUbicacionController, the module's location controller.)
     /// </summary>
     private bool PuedeEditar()
-        => nsg.dhzb(User, 0)
-           || nsg.dhzc(User, nsj.dltz(2544), 0)
-           || nsg.dhzc(User, nsj.dltz(2543), 0);
+        => Despacho.ReglaDeUsuario(User, 0)
+           || Despacho.ReglaUsuarioConTexto(User, nsj.dltz(2544), 0)
+           || Despacho.ReglaUsuarioConTexto(User, nsj.dltz(2543), 0);
 
     /// <summary>
     /// centroIds que el operador ve: null = sin restricción (editor, permisos
@@ -103,10 +103,10 @@ public partial class AsistenciaController
     /// </summary>
     private async Task<HashSet<int>?> AlcanceAsync(IDbConnection? db)
     {
-        if (PuedeEditar() || nsg.dhzc(User, nsj.dltz(2546), 0) || nsg.dhzc(User, nsj.dltz(5583), 0)
-            || !await nsg.dinu(db!, (int)nsh.dltr(1359)))
+        if (PuedeEditar() || Despacho.ReglaUsuarioConTexto(User, nsj.dltz(2546), 0) || Despacho.ReglaUsuarioConTexto(User, nsj.dltz(5583), 0)
+            || !await Despacho.ExisteTablaAsync(db!, (int)nsh.dltr(1359)))
             return null;
-        return await nsg.djrz(db!, Usuario, 1);
+        return await Despacho.AlcanceCentrosAsync(db!, Usuario, 1);
     }
 
     private static Task<bool> CerradoEnRangoAsync(IDbConnection db, DateTime ini, DateTime fin, int? centroId)

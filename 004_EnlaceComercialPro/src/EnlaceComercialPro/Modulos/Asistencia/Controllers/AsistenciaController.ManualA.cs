@@ -11,7 +11,7 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Controllers
 {
     public partial class AsistenciaController
     {
-        private bool EsAdminAsist() => nsg.dhzb(User, 0);
+        private bool EsAdminAsist() => Despacho.ReglaDeUsuario(User, 0);
 
         /// <summary>
         /// Produces the manual-edit configuration for the current tenant scope. Every path ends in
@@ -27,16 +27,16 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Controllers
             // RegionalAutoJson.
             var ya = await db.QueryFirstOrDefaultAsync<string>(
                 "SELECT RegionalAutoJson FROM NominaConfig WHERE Id=1;");
-            if (!nsg.dhzi(
+            if (!Despacho.ReglaTexto(
                     EnlaceComercialPro.Modulos.Plataforma.Servicios.ParametrosControlService
                         .GetInScope(ya, nsj.dltz(4931), scope), 0))
             {
                 // One-time copy: when the scope has no section, ModifManualConfig from
                 // AsistenciaConfig Id=1 is merged into RegionalAutoJson under $.ManualCfg, and
-                // only if that source passes the same nsg.dhzi test.
+                // only if that source passes the same Despacho.ReglaTexto test.
                 var j = await db.QueryFirstOrDefaultAsync<string>(
                     "SELECT ModifManualConfig FROM AsistenciaConfig WHERE Id=1;");
-                if (!nsg.dhzi(j, 0))
+                if (!Despacho.ReglaTexto(j, 0))
                     await db.ExecuteAsync(
                         "UPDATE NominaConfig SET RegionalAutoJson=JSON_MODIFY(ISNULL(RegionalAutoJson,'{}'),'$.ManualCfg',JSON_QUERY(@j)) WHERE Id=1;", new { j });
             }
@@ -132,13 +132,13 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Controllers
                 // When Propia is off, a non-bypass user whose name matches capturo
                 // (case-insensitive) gets a refusal message for reviewing their own capture.
                 if (!cfg.Propia && !SinAutorizacionManual()
-                    && !nsg.dhzi(capturo, 0)
+                    && !Despacho.ReglaTexto(capturo, 0)
                     && string.Equals(capturo, Usuario, StringComparison.OrdinalIgnoreCase))
                     return nsj.dltz(32372);
                 return null;
             }
-            // The refusal text is built by nsg.dhzq from fixed parts plus who may authorize.
-            return nsg.dhzq(nsj.dltz(32371), QuienAutorizaTxt(cfg), nsj.dltz(8915), 0);
+            // The refusal text is built by Despacho.TextoDeTresTextos from fixed parts plus who may authorize.
+            return Despacho.TextoDeTresTextos(nsj.dltz(32371), QuienAutorizaTxt(cfg), nsj.dltz(8915), 0);
         }
         private sealed partial class ContextoGestion
         {

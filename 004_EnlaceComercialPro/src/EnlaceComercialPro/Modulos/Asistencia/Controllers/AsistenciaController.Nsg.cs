@@ -1,5 +1,5 @@
 /*
- * Compile-only piece for the hidden-name members the dispatcher nsg.dlrl names: the standard
+ * Compile-only piece for the hidden-name members the dispatcher Despacho.HorariosStdAsync names: the standard
  * schedules keyed by name and their row type ngb. Neither stands in any piece of the controller
  * and what they read is not in the source, so HorariosStdAsync answers an empty dictionary.
  */

@@ -1,6 +1,6 @@
 /*
- * Compile-only piece for the members the dispatchers nsg.DispatchString (selectors 293 to 297) and
- * nsg.dibg (selector 13) name on AsistenciaController, written from those calls: the hidden-name
+ * Compile-only piece for the members the dispatchers Despacho.DispatchString (selectors 293 to 297) and
+ * Despacho.TextoDeEntero (selector 13) name on AsistenciaController, written from those calls: the hidden-name
  * text rules dcnn, dcnq, dcnm, dcnh, the rule DiasXl and the hidden nested class nfq. Many text
  * helpers of the controller could be them and nothing shows which, so they answer "".
  */

@@ -33,7 +33,7 @@ public partial class AsistenciaController
     {
         desde = desde.Date; hasta = hasta.Date;
         if (hasta < desde) (desde, hasta) = (hasta, desde);
-        var ctx = new ContextoGestion { Usuario = Usuario, Admin = nsg.dhzb(User, 0), Rh = PuedeEditar() };
+        var ctx = new ContextoGestion { Usuario = Usuario, Admin = Despacho.ReglaDeUsuario(User, 0), Rh = PuedeEditar() };
         ctx.Justificantes = await JustificantesDatos.VigentesAsync(db, desde, hasta);
         if (HorasExtraSql.Rango.Length > 0) ctx.HorasExtra = await HorasExtraDatos.RangoAsync(db, desde, hasta);
         if (FestivosSql.RangoAsync.Length > 0)

@@ -156,9 +156,9 @@ public partial class AsistenciaController
             r.Centro = f.Centro ?? r.Centro;
             r.Turno = f.Turno ?? r.Turno;
             // Only days whose Clase matches one of three fixed classes count as attendances.
-            r.Asistencias += f.Dias.Count(c => nsg.dhza(c.Clase, nsj.dltz(14288), 1)
-                || nsg.dhza(c.Clase, nsj.dltz(32482), 1)
-                || nsg.dhza(c.Clase, nsj.dltz(32483), 1));
+            r.Asistencias += f.Dias.Count(c => Despacho.TextosDistintos(c.Clase, nsj.dltz(14288), 1)
+                || Despacho.TextosDistintos(c.Clase, nsj.dltz(32482), 1)
+                || Despacho.TextosDistintos(c.Clase, nsj.dltz(32483), 1));
             r.Faltas += f.Faltas;
             r.Retardos += f.Retardos;
             r.RetardoMin += f.RetardoMin;
@@ -166,10 +166,10 @@ public partial class AsistenciaController
             r.He3Min += f.He3Min;
             r.SalidasAnt += f.SalidasAnt;
             r.ExcesosComida += f.ExcesosComida;
-            r.EnRevision += f.Dias.Count(c => nsg.dhza(c.Clase, nsj.dltz(32480), 1));
-            // Only incidence keys that pass the nsg.dhza test are added; each key's count
+            r.EnRevision += f.Dias.Count(c => Despacho.TextosDistintos(c.Clase, nsj.dltz(32480), 1));
+            // Only incidence keys that pass the Despacho.TextosDistintos test are added; each key's count
             // accumulates across rows, starting at zero.
-            foreach (var inc in f.Incidencias.Where(k => nsg.dhza(k.Key, nsj.dltz(32389), 0)))
+            foreach (var inc in f.Incidencias.Where(k => Despacho.TextosDistintos(k.Key, nsj.dltz(32389), 0)))
                 r.Incidencias[inc.Key] = r.Incidencias.GetValueOrDefault(inc.Key) + inc.Value;
         }
     }

@@ -71,9 +71,9 @@ public class AsistenciaUbicacionController : ControllerBase
     /// administrador o de los permisos de edición de asistencia.
     /// </summary>
     private bool PuedeEditar()
-        => nsg.dhzb(User, 0)
-           || nsg.dhzc(User, nsj.dltz(2544), 0)
-           || nsg.dhzc(User, nsj.dltz(2543), 0);
+        => Despacho.ReglaDeUsuario(User, 0)
+           || Despacho.ReglaUsuarioConTexto(User, nsj.dltz(2544), 0)
+           || Despacho.ReglaUsuarioConTexto(User, nsj.dltz(2543), 0);
 
     /// <summary>
     /// centroIds que el operador ve: null = sin restricción (editor, permisos
@@ -83,12 +83,12 @@ public class AsistenciaUbicacionController : ControllerBase
     {
         // The || chain short-circuits, so the scope-table existence query runs only when none of
         // the permission checks grants unrestricted access. A missing scope table also yields
-        // null, which means no restriction. Otherwise nsg.djrz returns the user's centre set,
+        // null, which means no restriction. Otherwise Despacho.AlcanceCentrosAsync returns the user's centre set,
         // which may be empty.
-        if (PuedeEditar() || nsg.dhzc(User, nsj.dltz(2546), 0) || nsg.dhzc(User, nsj.dltz(5583), 0)
-            || !await nsg.dinu(db, (int)nsh.dltr(1359)))
+        if (PuedeEditar() || Despacho.ReglaUsuarioConTexto(User, nsj.dltz(2546), 0) || Despacho.ReglaUsuarioConTexto(User, nsj.dltz(5583), 0)
+            || !await Despacho.ExisteTablaAsync(db, (int)nsh.dltr(1359)))
             return null;
-        return await nsg.djrz(db, Usuario, 1);
+        return await Despacho.AlcanceCentrosAsync(db, Usuario, 1);
     }
 
     /// <summary>¿El centro está dentro del alcance? Sin restricción siempre entra.</summary>
@@ -100,7 +100,7 @@ public class AsistenciaUbicacionController : ControllerBase
     /// different table instead.
     /// </summary>
     private static Task<bool> TablasAsync(IDbConnection db)
-        => nsg.dinu(db, (int)nsh.dltr(1353));
+        => Despacho.ExisteTablaAsync(db, (int)nsh.dltr(1353));
 
     /// <summary>
     /// Builds the validity text for log entries. Each bound contributes a prefix plus the date only
@@ -154,7 +154,7 @@ public class AsistenciaUbicacionController : ControllerBase
             if (!await TablasAsync(db)) return Ok(new { disponible = false });
             // The employee query returns a sequence; the first row is the employee, or null when
             // the id does not exist.
-            var e = (await nsg.dlsx(db, id, 0)).FirstOrDefault();
+            var e = (await Despacho.EmpleadosParaUbicacionAsync(db, id, 0)).FirstOrDefault();
             if (e == null) return NotFound(new { mensaje = nsj.dltz(32724) });
             // The existence check runs before the scope check, so an unknown id gets 404 and a
             // known id outside the scope gets 403.
@@ -162,25 +162,25 @@ public class AsistenciaUbicacionController : ControllerBase
             if (!Dentro(alcance, e.CentroTrabajoId)) return Forbid();
             // hoy is the date returned for the employee's own centre, with the time dropped. The
             // vigente, vencido and futuro flags below are judged against it.
-            var hoy = (await nsg.dlmw(db, e.CentroTrabajoId, 0)).Date;
-            var reglas = await nsg.dlso(db, 0);
-            var val = await nsg.dipn(db, id, (int)nsh.dltr(56));
+            var hoy = (await Despacho.AhoraEnCentroAsync(db, e.CentroTrabajoId, 0)).Date;
+            var reglas = await Despacho.ReglasUbicacionEmpresaAsync(db, 0);
+            var val = await Despacho.TextoDeEmpleadoAsync(db, id, (int)nsh.dltr(56));
             // The effective settings come from combining the employee's stored validation value
             // with the company rules.
-            var efectiva = nsg.dlky(val, reglas, 0);
+            var efectiva = Despacho.ReglaUbicacionEfectiva(val, reglas, 0);
             var puedeEditar = PuedeEditar();
-            var asignaciones = (await nsg.dllm(db, id, 0)).Select(a => Asig(a, hoy));
-            var bitacora = (await nsg.dltb(db, id, 10, 0))
+            var asignaciones = (await Despacho.LugaresDeEmpleadoAsync(db, id, 0)).Select(a => Asig(a, hoy));
+            var bitacora = (await Despacho.BitacoraUbicacionAsync(db, id, 10, 0))
                 .Select(b => new { accion = b.Item1, usuario = b.Item2, fecha = b.Item3.ToString(nsj.dltz(3100)) });
             // The employee's principal centre is left out because Agregar rejects assigning it.
             // Non-editors get null here, so no pickers are sent to them.
             var centros = puedeEditar
-                ? (await nsg.dldq(db, 5)).Where(c => c.Item1 != e.CentroTrabajoId).Select(c => new { id = c.Item1, nombre = c.Item2 })
+                ? (await Despacho.CentrosActivosAsync(db, 5)).Where(c => c.Item1 != e.CentroTrabajoId).Select(c => new { id = c.Item1, nombre = c.Item2 })
                 : null;
             // Only active places are offered, matching ValidarAgregarAsync, which rejects inactive
             // ones.
             var lugares = puedeEditar
-                ? (await nsg.dltc(db, 0)).Where(l => l.Activo).Select(l => new { id = l.Id, nombre = l.Nombre, tipo = l.Tipo })
+                ? (await Despacho.TodosLosLugaresAsync(db, 0)).Where(l => l.Activo).Select(l => new { id = l.Id, nombre = l.Nombre, tipo = l.Tipo })
                 : null;
             // The principal centre's radius falls back to the company default when the centre has
             // none of its own.
@@ -188,8 +188,8 @@ public class AsistenciaUbicacionController : ControllerBase
             {
                 disponible = true,
                 puedeEditar,
-                validacion = nsg.dhzj(val, (int)nsh.dltr(5911)),
-                validacionTexto = nsg.dhzj(val, (int)nsh.dltr(5940)),
+                validacion = Despacho.RecortarTexto(val, (int)nsh.dltr(5911)),
+                validacionTexto = Despacho.RecortarTexto(val, (int)nsh.dltr(5940)),
                 empresa = new { gpsObligatorio = reglas.GpsObligatorio, bloquear = reglas.Bloquear, radio = reglas.RadioDefault },
                 efectiva = new { efectiva.GpsObligatorio, efectiva.Bloquear, efectiva.SinValidar },
                 principal = new
@@ -249,7 +249,7 @@ public class AsistenciaUbicacionController : ControllerBase
             await using var db = Db();
             await db.OpenAsync();
             if (!await TablasAsync(db)) return SinTabla();
-            var e = (await nsg.dlsx(db, id, 0)).FirstOrDefault();
+            var e = (await Despacho.EmpleadosParaUbicacionAsync(db, id, 0)).FirstOrDefault();
             if (e == null) return NotFound(new { mensaje = nsj.dltz(32724) });
             var alcance = await AlcanceAsync(db);
             if (!Dentro(alcance, e.CentroTrabajoId)) return Forbid();
@@ -282,9 +282,9 @@ public class AsistenciaUbicacionController : ControllerBase
         // The write call stores the new value and returns the previous one. A log entry is written
         // only when the normalised old and new values differ, so saving the same value again
         // leaves no trace.
-        var antes = await nsg.dlta(db, id, valor, Usuario, 0);
-        if (nsg.dhzj(antes, (int)nsh.dltr(5911)) != nsg.dhzj(valor, (int)nsh.dltr(5911)))
-            await nsg.dlsz(db, id, nsj.dltz(33396) + nsg.dhzj(antes, (int)nsh.dltr(5940)) + nsj.dltz(4054) + nsg.dhzj(valor, (int)nsh.dltr(5940)), Usuario, 0);
+        var antes = await Despacho.GuardarValidacionUbicacionAsync(db, id, valor, Usuario, 0);
+        if (Despacho.RecortarTexto(antes, (int)nsh.dltr(5911)) != Despacho.RecortarTexto(valor, (int)nsh.dltr(5911)))
+            await Despacho.AnotarBitacoraUbicacionAsync(db, id, nsj.dltz(33396) + Despacho.RecortarTexto(antes, (int)nsh.dltr(5940)) + nsj.dltz(4054) + Despacho.RecortarTexto(valor, (int)nsh.dltr(5940)), Usuario, 0);
     }
 
     /// <summary>
@@ -310,12 +310,12 @@ public class AsistenciaUbicacionController : ControllerBase
         {
             // The centre list holds value tuples, so FirstOrDefault returns a default tuple with
             // Item1 = 0 when nothing matches. That is why 0 means "not found".
-            var c = (await nsg.dldq(db, 5)).FirstOrDefault(x => x.Item1 == d.CentroId);
+            var c = (await Despacho.CentrosActivosAsync(db, 5)).FirstOrDefault(x => x.Item1 == d.CentroId);
             return c.Item1 == 0 ? (null, nsj.dltz(33432)) : (c.Item2, null);
         }
         // This line is reached only when CentroId is not positive, and the exactly-one rule then
         // guarantees that LugarId is positive.
-        var l = await nsg.dltd(db, d.LugarId.Value, 0);
+        var l = await Despacho.LugarPorIdAsync(db, d.LugarId.Value, 0);
         return l == null || !l.Activo ? (null, nsj.dltz(33433)) : (l.Nombre, null);
     }
 
@@ -333,7 +333,7 @@ public class AsistenciaUbicacionController : ControllerBase
             await using var db = Db();
             await db.OpenAsync();
             if (!await TablasAsync(db)) return SinTabla();
-            var e = (await nsg.dlsx(db, id, 0)).FirstOrDefault();
+            var e = (await Despacho.EmpleadosParaUbicacionAsync(db, id, 0)).FirstOrDefault();
             if (e == null) return NotFound(new { mensaje = nsj.dltz(32724) });
             var alcance = await AlcanceAsync(db);
             if (!Dentro(alcance, e.CentroTrabajoId)) return Forbid();
@@ -364,9 +364,9 @@ public class AsistenciaUbicacionController : ControllerBase
         var cId = d.CentroId is > 0 ? d.CentroId : null;
         var lId = d.LugarId is > 0 ? d.LugarId : null;
         // The match uses the centre id when a centre is given, and the place id otherwise.
-        var actual = (await nsg.dllm(db, id, 0)).FirstOrDefault(a =>
+        var actual = (await Despacho.LugaresDeEmpleadoAsync(db, id, 0)).FirstOrDefault(a =>
             cId != null ? a.CentroTrabajoId == cId : a.LugarId == lId);
-        await nsg.dlsy(db, id, cId, lId, d.Desde, d.Hasta, Usuario, 0);
+        await Despacho.AgregarLugarEmpleadoAsync(db, id, cId, lId, d.Desde, d.Hasta, Usuario, 0);
         var tipo = cId != null ? nsj.dltz(33393) : nsj.dltz(33392);
         var vigencia = Vigencia(d.Desde?.Date, d.Hasta?.Date);
         // An existing assignment logs an "old → new" validity change. Otherwise the entry records
@@ -375,7 +375,7 @@ public class AsistenciaUbicacionController : ControllerBase
             ? nsj.dltz(33394) + tipo + nsj.dltz(11718) + nombre + nsj.dltz(32600)
               + Vigencia(actual.Desde?.Date, actual.Hasta?.Date) + nsj.dltz(4054) + vigencia
             : nsj.dltz(33395) + tipo + nsj.dltz(11718) + nombre + nsj.dltz(10223) + vigencia + nsj.dltz(8764);
-        await nsg.dlsz(db, id, texto, Usuario, 0);
+        await Despacho.AnotarBitacoraUbicacionAsync(db, id, texto, Usuario, 0);
     }
 
     /// <summary>Quita la asignación (centro o lugar) del empleado y lo registra en la bitácora.</summary>
@@ -389,17 +389,17 @@ public class AsistenciaUbicacionController : ControllerBase
             await using var db = Db();
             await db.OpenAsync();
             if (!await TablasAsync(db)) return SinTabla();
-            var a = await nsg.dlth(db, asignacionId, 0);
+            var a = await Despacho.AsignacionPorIdAsync(db, asignacionId, 0);
             if (a == null) return NotFound(new { mensaje = nsj.dltz(33427) });
             var alcance = await AlcanceAsync(db);
             // The scope check uses the centre looked up for the assignment's employee, not the
             // centre being removed.
-            var ca = await nsg.dizm(db, a.ExpedienteId, 4);
+            var ca = await Despacho.EnteroNuloDeIdAsync(db, a.ExpedienteId, 4);
             if (!Dentro(alcance, ca)) return Forbid();
-            await nsg.dioh(db, asignacionId, (int)nsh.dltr(1340));
+            await Despacho.LimpiarIntentosLoginAsync(db, asignacionId, (int)nsh.dltr(1340));
             // The log entry is filed under the assignment's employee and says whether it was a
             // centre or a place.
-            await nsg.dlsz(db, a.ExpedienteId, nsj.dltz(33422) + (a.CentroTrabajoId.HasValue ? nsj.dltz(33393) : nsj.dltz(33392)) + nsj.dltz(11718) + a.Nombre + nsj.dltz(6950), Usuario, 0);
+            await Despacho.AnotarBitacoraUbicacionAsync(db, a.ExpedienteId, nsj.dltz(33422) + (a.CentroTrabajoId.HasValue ? nsj.dltz(33393) : nsj.dltz(33392)) + nsj.dltz(11718) + a.Nombre + nsj.dltz(6950), Usuario, 0);
             return Ok(new { ok = true });
         }
         catch (Exception ex)
@@ -420,16 +420,16 @@ public class AsistenciaUbicacionController : ControllerBase
             if (!await TablasAsync(db)) return Ok(new { disponible = false });
             var alcance = await AlcanceAsync(db);
             // A null centre is passed, so one date applies to the whole list.
-            var hoy = (await nsg.dlmw(db, null, 0)).Date;
+            var hoy = (await Despacho.AhoraEnCentroAsync(db, null, 0)).Date;
             // Employees outside the operator's scope are dropped here, before any per-employee
             // data is built.
-            var emps = (await nsg.dlsx(db, null, 0)).Where(e => Dentro(alcance, e.CentroTrabajoId)).ToList();
+            var emps = (await Despacho.EmpleadosParaUbicacionAsync(db, null, 0)).Where(e => Dentro(alcance, e.CentroTrabajoId)).ToList();
             // Validation values are keyed by employee id. Employees without one get the default,
             // which is then normalised like any other value.
-            var vals = await nsg.dljh(db, 2);
+            var vals = await Despacho.ModosValidacionUbicacionAsync(db, 2);
             // Indexing the lookup with an employee that has no assignments yields an empty
             // sequence, so those employees get empty centre and place lists instead of an error.
-            var asig = (await nsg.dltf(db, hoy, 0)).ToLookup(a => a.ExpedienteId);
+            var asig = (await Despacho.AsignacionesVigentesAsync(db, hoy, 0)).ToLookup(a => a.ExpedienteId);
             var editar = PuedeEditar();
             var empleados = emps.Select(e => new
             {
@@ -442,14 +442,14 @@ public class AsistenciaUbicacionController : ControllerBase
                 centro = e.Centro,
                 turnoId = e.TurnoId,
                 turno = e.Turno,
-                validacion = nsg.dhzj(vals.GetValueOrDefault(e.Id), (int)nsh.dltr(5911)),
+                validacion = Despacho.RecortarTexto(vals.GetValueOrDefault(e.Id), (int)nsh.dltr(5911)),
                 centros = asig[e.Id].Where(a => a.CentroTrabajoId != null).Select(a => Asig(a, hoy)),
                 lugares = asig[e.Id].Where(a => a.LugarId != null).Select(a => Asig(a, hoy))
             });
             // Centres are limited to the operator's scope here, unlike the detail endpoint, which
             // lists every centre for editors.
-            var centros = (await nsg.dldq(db, 5)).Where(c => Dentro(alcance, c.Item1)).Select(c => new { id = c.Item1, nombre = c.Item2 });
-            var lugares = (await nsg.dltc(db, 0)).Where(l => l.Activo).Select(l => new { id = l.Id, nombre = l.Nombre, tipo = l.Tipo });
+            var centros = (await Despacho.CentrosActivosAsync(db, 5)).Where(c => Dentro(alcance, c.Item1)).Select(c => new { id = c.Item1, nombre = c.Item2 });
+            var lugares = (await Despacho.TodosLosLugaresAsync(db, 0)).Where(l => l.Activo).Select(l => new { id = l.Id, nombre = l.Nombre, tipo = l.Tipo });
             return Ok(new { disponible = true, puedeEditar = editar, empleados, centros, lugares });
         }
         catch (Exception ex)
@@ -493,7 +493,7 @@ public class AsistenciaUbicacionController : ControllerBase
             await db.OpenAsync();
             if (!await TablasAsync(db)) return SinTabla();
             var alcance = await AlcanceAsync(db);
-            var todos = await nsg.dlsx(db, null, 0);
+            var todos = await Despacho.EmpleadosParaUbicacionAsync(db, null, 0);
             // Ids that do not exist or fall outside the scope are never touched and count as
             // omitted from the start. Example: 10 ids with 7 visible start with omitidos = 3.
             var visibles = todos.Where(e => ids.Contains(e.Id) && Dentro(alcance, e.CentroTrabajoId)).ToList();
@@ -544,16 +544,16 @@ public class AsistenciaUbicacionController : ControllerBase
                     return BadRequest(new { mensaje = accion == nsj.dltz(33416) ? nsj.dltz(33419) : nsj.dltz(33418) });
                 string nombre;
                 if (cId != null)
-                    nombre = (await nsg.dldq(db, 5)).FirstOrDefault(x => x.Item1 == cId).Item2 ?? nsj.dltz(33420) + cId;
+                    nombre = (await Despacho.CentrosActivosAsync(db, 5)).FirstOrDefault(x => x.Item1 == cId).Item2 ?? nsj.dltz(33420) + cId;
                 else
-                    nombre = (await nsg.dltd(db, lId!.Value, 0))?.Nombre ?? nsj.dltz(33421) + lId;
+                    nombre = (await Despacho.LugarPorIdAsync(db, lId!.Value, 0))?.Nombre ?? nsj.dltz(33421) + lId;
                 foreach (var e in visibles)
                 {
                     // The result is used as the number of rows removed. Zero means the employee
                     // had no such assignment, so nothing is logged and the employee counts as
                     // omitted.
-                    if (await nsg.dixd(db, e.Id, cId, lId, 1) == 0) { omitidos++; continue; }     // no traía esa asignación
-                    await nsg.dlsz(db, e.Id, nsj.dltz(33422) + (cId != null ? nsj.dltz(33393) : nsj.dltz(33392)) + nsj.dltz(11718) + nombre + nsj.dltz(33423), Usuario, 0);
+                    if (await Despacho.QuitarLugarEmpleadoAsync(db, e.Id, cId, lId, 1) == 0) { omitidos++; continue; }     // no traía esa asignación
+                    await Despacho.AnotarBitacoraUbicacionAsync(db, e.Id, nsj.dltz(33422) + (cId != null ? nsj.dltz(33393) : nsj.dltz(33392)) + nsj.dltz(11718) + nombre + nsj.dltz(33423), Usuario, 0);
                     aplicados++;
                 }
             }
@@ -582,16 +582,16 @@ public class AsistenciaUbicacionController : ControllerBase
             await using var db = Db();
             await db.OpenAsync();
             // The place catalogue checks its own table, independent of the employee-level tables.
-            if (!await nsg.dinu(db, (int)nsh.dltr(1368))) return Ok(new { disponible = false });
-            var reglas = await nsg.dlso(db, 0);
+            if (!await Despacho.ExisteTablaAsync(db, (int)nsh.dltr(1368))) return Ok(new { disponible = false });
+            var reglas = await Despacho.ReglasUbicacionEmpresaAsync(db, 0);
             var editar = PuedeEditar();
             var alcance = await AlcanceAsync(db);
-            var r = await nsg.dltc(db, 0);
+            var r = await Despacho.TodosLosLugaresAsync(db, 0);
             // A restricted operator sees only places linked to the centres in scope. An empty
             // scope gives an empty set without querying.
             if (alcance != null)
             {
-                var suyos = alcance.Count == 0 ? new HashSet<int>() : await nsg.dltg(db, alcance, 0);
+                var suyos = alcance.Count == 0 ? new HashSet<int>() : await Despacho.LugaresDeCentrosAsync(db, alcance, 0);
                 r = r.Where(l => suyos.Contains(l.Id)).ToList();
             }
             // The address and coordinates are sent only to editors. Radius, status and assignment
@@ -629,13 +629,13 @@ public class AsistenciaUbicacionController : ControllerBase
     private static readonly string[] TiposLugar = new[] { nsj.dltz(33388), nsj.dltz(33389), nsj.dltz(7698), nsj.dltz(19485) };
 
     /// <summary>
-    /// Trims the input and passes it through nsg.dhzq with two fixed texts. It then returns null
+    /// Trims the input and passes it through Despacho.TextoDeTresTextos with two fixed texts. It then returns null
     /// when nothing remains, or cuts the result to max characters. Example: 200 characters with max
     /// = 150 keeps the first 150.
     /// </summary>
     private static string Limpio(string s, int max)
     {
-        s = nsg.dhzq((s ?? "").Trim(), nsj.dltz(11766), nsj.dltz(2555), 2);
+        s = Despacho.TextoDeTresTextos((s ?? "").Trim(), nsj.dltz(11766), nsj.dltz(2555), 2);
         if (s.Length == 0) return null;
         return s.Length <= max ? s : s.Substring(0, max);
     }
@@ -695,25 +695,25 @@ public class AsistenciaUbicacionController : ControllerBase
         {
             await using var db = Db();
             await db.OpenAsync();
-            if (!await nsg.dinu(db, (int)nsh.dltr(1368))) return SinTabla();
+            if (!await Despacho.ExisteTablaAsync(db, (int)nsh.dltr(1368))) return SinTabla();
             // An edit first loads the stored place so the log can list the differences from it.
             if (entidad.Id > 0)
             {
-                var antes = await nsg.dltd(db, entidad.Id, 0);
+                var antes = await Despacho.LugarPorIdAsync(db, entidad.Id, 0);
                 if (antes == null) return NotFound(new { mensaje = nsj.dltz(33404) });
                 // When editing, the result of the save call is ignored. In the new-place branch
                 // below, the same call's result becomes the new id.
-                await nsg.dlte(db, entidad, Usuario, 0);
+                await Despacho.GuardarLugarAsync(db, entidad, Usuario, 0);
                 var detalle = nsj.dltz(33405) + entidad.Nombre + nsj.dltz(32600) + CambiosLugar(antes, entidad);
                 // The change log entry has no employee. The same detail text is also passed to
-                // nsg.diou together with the place id.
-                await nsg.dlsz(db, null, detalle, Usuario, 0);
-                await nsg.diou(db, entidad.Id, detalle, Usuario, 8);
+                // Despacho.AnotarAsignadosLugarAsync together with the place id.
+                await Despacho.AnotarBitacoraUbicacionAsync(db, null, detalle, Usuario, 0);
+                await Despacho.AnotarAsignadosLugarAsync(db, entidad.Id, detalle, Usuario, 8);
             }
             else
             {
-                entidad.Id = await nsg.dlte(db, entidad, Usuario, 1);
-                await nsg.dlsz(db, null, nsj.dltz(33406) + entidad.Nombre + nsj.dltz(33407) + entidad.RadioM + nsj.dltz(31914), Usuario, 0);
+                entidad.Id = await Despacho.GuardarLugarAsync(db, entidad, Usuario, 1);
+                await Despacho.AnotarBitacoraUbicacionAsync(db, null, nsj.dltz(33406) + entidad.Nombre + nsj.dltz(33407) + entidad.RadioM + nsj.dltz(31914), Usuario, 0);
             }
             return Ok(new { ok = true, id = entidad.Id });
         }
@@ -726,7 +726,7 @@ public class AsistenciaUbicacionController : ControllerBase
 
     /// <summary>
     /// Lists the differences between the stored place and the edited one. The move distance comes
-    /// from nsg.dlih over the old and new coordinates, rounded to a whole number, and is reported
+    /// from Despacho.MetrosEntrePuntos over the old and new coordinates, rounded to a whole number, and is reported
     /// only when greater than zero. An address change is noted without its text.
     /// </summary>
     private static string CambiosLugar(LugaresDatos.Lugar a, LugaresDatos.Lugar n)
@@ -734,7 +734,7 @@ public class AsistenciaUbicacionController : ControllerBase
         var items = new List<string>();
         if (a.Nombre != n.Nombre) items.Add(nsj.dltz(33380) + a.Nombre + nsj.dltz(33381) + n.Nombre + nsj.dltz(6950));
         if (a.Tipo != n.Tipo) items.Add(nsj.dltz(33382) + a.Tipo + nsj.dltz(4054) + n.Tipo);
-        var dist = (int)Math.Round(nsg.dlih((double)a.Latitud,
+        var dist = (int)Math.Round(Despacho.MetrosEntrePuntos((double)a.Latitud,
             (double)a.Longitud, (double)n.Latitud, (double)n.Longitud, 0));
         if (dist > 0) items.Add(nsj.dltz(33383) + dist.ToString(nsj.dltz(5242)) + nsj.dltz(31586));
         if (a.RadioM != n.RadioM) items.Add(nsj.dltz(33384) + a.RadioM.ToString(nsj.dltz(5242)) + nsj.dltz(4054) + n.RadioM.ToString(nsj.dltz(5242)) + nsj.dltz(31586));
@@ -755,13 +755,13 @@ public class AsistenciaUbicacionController : ControllerBase
     {
         // The query text is normalised first. A null result means there is no usable query, and
         // the request gets a 400.
-        var query = nsg.dhzj(q, (int)nsh.dltr(5705));
+        var query = Despacho.RecortarTexto(q, (int)nsh.dltr(5705));
         if (query == null) return BadRequest(new { mensaje = nsj.dltz(21070) });
         try
         {
             // The request's abort token is passed on, so a client that disconnects stops the
             // outside lookup.
-            var r = await nsg.djxr(http, query, HttpContext.RequestAborted, 0);
+            var r = await Despacho.BuscarDireccionAsync(http, query, HttpContext.RequestAborted, 0);
             return Ok(r.Select(x => new { nombre = x.Nombre, lat = x.Lat, lng = x.Lng, tipo = x.Tipo }));
         }
         catch (OperationCanceledException) when (HttpContext.RequestAborted.IsCancellationRequested)

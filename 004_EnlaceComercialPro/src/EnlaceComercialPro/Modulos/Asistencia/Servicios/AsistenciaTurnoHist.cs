@@ -33,7 +33,7 @@ public static class AsistenciaTurnoHist
         // Non-positive and duplicate ids are dropped, so [5, 0, 5, -2, 7] becomes [5, 7]. An empty
         // list, or a failed availability check, returns an empty dictionary without querying.
         var ids = expedientes.Where(x => x > 0).Distinct().ToList();
-        if (ids.Count == 0 || !await nsg.dinu(db, (int)nsh.dltr(1348))) return resultado;
+        if (ids.Count == 0 || !await Despacho.ExisteTablaAsync(db, (int)nsh.dltr(1348))) return resultado;
 
         // 1) base propia
         foreach (var f in ids.Chunk((int)nsh.dltr(5343)))
@@ -60,8 +60,8 @@ public static class AsistenciaTurnoHist
                     // Inicio equal to Fin.
                     lista.Insert(0, new TurnoPeriodo(
                     r.PeriodoIni.Date, r.PeriodoIni.Date, r.TurnoId,
-                    nsg.dhzq(nsj.dltz(31694), r.Nombre ?? nsj.dltz(31695),
-                    nsg.dhzi(r.Msg, 1) ? "" : nsg.dhzq(nsj.dltz(5236), r.Msg, nsj.dltz(8764), 0), 0)));
+                    Despacho.TextoDeTresTextos(nsj.dltz(31694), r.Nombre ?? nsj.dltz(31695),
+                    Despacho.ReglaTexto(r.Msg, 1) ? "" : Despacho.TextoDeTresTextos(nsj.dltz(5236), r.Msg, nsj.dltz(8764), 0), 0)));
                 }
         return resultado;
     }
@@ -72,7 +72,7 @@ public static class AsistenciaTurnoHist
         if (!hist.TryGetValue(expedienteId, out var periodos)) return null;
         var dia = fecha.Date;
         foreach (var p in periodos)
-            if (p.Nota != null && nsg.dhzo(p.Inicio, dia, 5)) return p.Nota;
+            if (p.Nota != null && Despacho.CompararFechas(p.Inicio, dia, 5)) return p.Nota;
         return null;
     }
 
@@ -82,7 +82,7 @@ public static class AsistenciaTurnoHist
         if (!hist.TryGetValue(expedienteId, out var h)) return actual;
         var f = fecha.Date;
         foreach (var p in h)
-            if (nsg.dhzo(p.Inicio, f, 0) && (!p.Fin.HasValue || nsg.dhzo(p.Fin.Value, f, 3)))
+            if (Despacho.CompararFechas(p.Inicio, f, 0) && (!p.Fin.HasValue || Despacho.CompararFechas(p.Fin.Value, f, 3)))
                 return p.TurnoId;
         return actual; // ningún periodo cubre la fecha: turno actual
     }

@@ -1,6 +1,6 @@
 /*
  * Piece of RostroSolicitud moved out of RostroSolicitud.cs, which is still out of the build: whether
- * face enrollment by link can run (used by nsg.djdu).
+ * face enrollment by link can run (used by Despacho.CondicionSqlAsync).
  */
 using EnlaceComercialPro.Modulos.Personal.Servicios;
 using Microsoft.Data.SqlClient;

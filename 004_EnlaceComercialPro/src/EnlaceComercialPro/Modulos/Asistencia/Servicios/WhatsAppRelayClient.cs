@@ -55,7 +55,7 @@ public sealed class WhatsAppRelayClient
     {
         get
         {
-            return nsg.dico(nsg.dicg((System.Environment.SpecialFolder)(int)nsh.dltr((long)1340), 0), nsj.dltz(8502), nsj.dltz(2512), nsj.dltz(31981), 1);
+            return Despacho.TextoDeCuatroTextos(Despacho.CarpetaEspecial((System.Environment.SpecialFolder)(int)nsh.dltr((long)1340), 0), nsj.dltz(8502), nsj.dltz(2512), nsj.dltz(31981), 1);
         }
     }
 
@@ -87,12 +87,12 @@ public sealed class WhatsAppRelayClient
     {
         get
         {
-            if (nsg.dhzi(this._config[nsj.dltz(10739)], 1))
+            if (Despacho.ReglaTexto(this._config[nsj.dltz(10739)], 1))
             {
                 return false;
             }
 
-            return !nsg.dhzi(this._config[nsj.dltz(10740)], 1);
+            return !Despacho.ReglaTexto(this._config[nsj.dltz(10740)], 1);
         }
     }
 
@@ -115,7 +115,7 @@ public sealed class WhatsAppRelayClient
                 return false;
             }
 
-            return !nsg.dhzn(this._config[nsj.dltz(31983)], nsj.dltz(2821), System.StringComparison.OrdinalIgnoreCase, 0);
+            return !Despacho.TextosIguales(this._config[nsj.dltz(31983)], nsj.dltz(2821), System.StringComparison.OrdinalIgnoreCase, 0);
         }
     }
 
@@ -167,14 +167,14 @@ public sealed class WhatsAppRelayClient
             this._cargado = true;
             try
             {
-                if (nsg.dhzi(WhatsAppRelayClient.Archivo, 3))
+                if (Despacho.ReglaTexto(WhatsAppRelayClient.Archivo, 3))
                 {
-                    this._activacion = System.Text.Json.JsonSerializer.Deserialize<WhatsAppRelayClient.ActivacionRelay>(nsg.dhzj(WhatsAppRelayClient.Archivo, (int)nsh.dltr((long)18)), (System.Text.Json.JsonSerializerOptions)null);
+                    this._activacion = System.Text.Json.JsonSerializer.Deserialize<WhatsAppRelayClient.ActivacionRelay>(Despacho.RecortarTexto(WhatsAppRelayClient.Archivo, (int)nsh.dltr((long)18)), (System.Text.Json.JsonSerializerOptions)null);
                 }
             }
             catch (System.Exception ex)
             {
-                nsg.dicn(this._log, nsj.dltz(31985), new object[] { ex.Message }, 0);
+                Despacho.RegistrarLog(this._log, nsj.dltz(31985), new object[] { ex.Message }, 0);
                 this._activacion = null;
             }
 
@@ -184,7 +184,7 @@ public sealed class WhatsAppRelayClient
         {
             if (tomado)
             {
-                nsg.dibx(bloqueo, 0);
+                Despacho.SalirMonitor(bloqueo, 0);
             }
         }
     }
@@ -197,7 +197,7 @@ public sealed class WhatsAppRelayClient
     private string ClaveVigente()
     {
         WhatsAppRelayClient.ActivacionRelay activacion = this.LeerActivacion();
-        if (activacion == null || nsg.dhzi(activacion.Clave, 0) || !nsg.dhzn(activacion.Hwid, this._license.GetHWID(), System.StringComparison.OrdinalIgnoreCase, 0))
+        if (activacion == null || Despacho.ReglaTexto(activacion.Clave, 0) || !Despacho.TextosIguales(activacion.Hwid, this._license.GetHWID(), System.StringComparison.OrdinalIgnoreCase, 0))
         {
             return null;
         }
@@ -206,8 +206,8 @@ public sealed class WhatsAppRelayClient
         // with the rejected prefix all give null instead of a key.
         try
         {
-            string clave = nsg.dhzj(activacion.Clave, (int)nsh.dltr((long)29));
-            return nsg.dhzi(clave, 0) || clave.StartsWith(nsj.dltz(10484)) ? null : clave;
+            string clave = Despacho.RecortarTexto(activacion.Clave, (int)nsh.dltr((long)29));
+            return Despacho.ReglaTexto(clave, 0) || clave.StartsWith(nsj.dltz(10484)) ? null : clave;
         }
         catch
         {
@@ -226,12 +226,12 @@ public sealed class WhatsAppRelayClient
         try
         {
             System.Threading.Monitor.Enter(bloqueo, ref tomado);
-            nsg.dicd(nsg.dhzj(WhatsAppRelayClient.Archivo, (int)nsh.dltr((long)368)), 0);
+            Despacho.CrearCarpeta(Despacho.RecortarTexto(WhatsAppRelayClient.Archivo, (int)nsh.dltr((long)368)), 0);
             // The JSON goes to a second path derived from the activation file path, and that path
             // is then passed with the activation file path to a helper with a true flag.
-            string temporal = nsg.dhyv(WhatsAppRelayClient.Archivo, nsj.dltz(16186), 0);
-            nsg.dhyc(temporal, System.Text.Json.JsonSerializer.Serialize<WhatsAppRelayClient.ActivacionRelay>(activacion, (System.Text.Json.JsonSerializerOptions)null), 1);
-            nsg.dicj(temporal, WhatsAppRelayClient.Archivo, true, 1);
+            string temporal = Despacho.ConcatenarTexto(WhatsAppRelayClient.Archivo, nsj.dltz(16186), 0);
+            Despacho.EscribirTextoArchivo(temporal, System.Text.Json.JsonSerializer.Serialize<WhatsAppRelayClient.ActivacionRelay>(activacion, (System.Text.Json.JsonSerializerOptions)null), 1);
+            Despacho.CopiarOMoverArchivo(temporal, WhatsAppRelayClient.Archivo, true, 1);
             this._activacion = activacion;
             this._cargado = true;
         }
@@ -239,7 +239,7 @@ public sealed class WhatsAppRelayClient
         {
             if (tomado)
             {
-                nsg.dibx(bloqueo, 0);
+                Despacho.SalirMonitor(bloqueo, 0);
             }
         }
     }
@@ -258,9 +258,9 @@ public sealed class WhatsAppRelayClient
             System.Threading.Monitor.Enter(bloqueo, ref tomado);
             try
             {
-                if (nsg.dhzi(WhatsAppRelayClient.Archivo, 3))
+                if (Despacho.ReglaTexto(WhatsAppRelayClient.Archivo, 3))
                 {
-                    nsg.dhyw(WhatsAppRelayClient.Archivo, 2);
+                    Despacho.BorrarArchivo(WhatsAppRelayClient.Archivo, 2);
                 }
             }
             catch
@@ -274,7 +274,7 @@ public sealed class WhatsAppRelayClient
         {
             if (tomado)
             {
-                nsg.dibx(bloqueo, 0);
+                Despacho.SalirMonitor(bloqueo, 0);
             }
         }
 
@@ -291,7 +291,7 @@ public sealed class WhatsAppRelayClient
     private void RegistrarError(string mensaje)
     {
         this._estado.UltimoError = mensaje;
-        this._estado.UltimoErrorEl = new System.Nullable<System.DateTime>(nsg.dhyb(0));
+        this._estado.UltimoErrorEl = new System.Nullable<System.DateTime>(Despacho.AhoraLocal(0));
     }
 
     /// <summary>
@@ -301,12 +301,12 @@ public sealed class WhatsAppRelayClient
     /// </summary>
     private async System.Threading.Tasks.Task<System.ValueTuple<int, System.Nullable<System.Text.Json.JsonElement>>> PostAsync(string ruta, object cuerpo, string clave, System.Threading.CancellationToken ct = default, int timeoutSeg = 15)
     {
-        System.Net.Http.HttpClient cliente = nsg.dihh(this._http, 0);
+        System.Net.Http.HttpClient cliente = Despacho.CrearClienteHttp(this._http, 0);
         // The timeout is set on each client taken from the factory, so every call can use its own
         // limit.
-        cliente.Timeout = nsg.dice(timeoutSeg, 0);
-        using System.Net.Http.HttpRequestMessage peticion = new System.Net.Http.HttpRequestMessage(nsg.dieq(0), nsg.dhyv(this.Url, ruta, 0));
-        peticion.Content = new System.Net.Http.StringContent(System.Text.Json.JsonSerializer.Serialize<object>(cuerpo, (System.Text.Json.JsonSerializerOptions)null), nsg.dici(0), nsj.dltz(8505));
+        cliente.Timeout = Despacho.LapsoDeNumero(timeoutSeg, 0);
+        using System.Net.Http.HttpRequestMessage peticion = new System.Net.Http.HttpRequestMessage(Despacho.MetodoHttp(0), Despacho.ConcatenarTexto(this.Url, ruta, 0));
+        peticion.Content = new System.Net.Http.StringContent(System.Text.Json.JsonSerializer.Serialize<object>(cuerpo, (System.Text.Json.JsonSerializerOptions)null), Despacho.CodificacionTexto(0), nsj.dltz(8505));
         // The activation request passes null here because it has no key yet; every later call
         // sends the key in this header.
         if (clave != null)
@@ -321,7 +321,7 @@ public sealed class WhatsAppRelayClient
         {
             // A body that is not JSON leaves json null while the status code is still returned.
             // Clone gives an element that does not depend on the parsed document.
-            json = nsg.dies(texto, default(System.Text.Json.JsonDocumentOptions), 0).RootElement.Clone();
+            json = Despacho.ParsearJson(texto, default(System.Text.Json.JsonDocumentOptions), 0).RootElement.Clone();
         }
         catch
         {
@@ -394,7 +394,7 @@ public sealed class WhatsAppRelayClient
         }
 
         string envelope = this._license.GetRawLicenseEnvelope();
-        if (nsg.dhzi(envelope, 1))
+        if (Despacho.ReglaTexto(envelope, 1))
         {
             return (false, false, nsj.dltz(31989));
         }
@@ -408,12 +408,12 @@ public sealed class WhatsAppRelayClient
             {
                 hwid = hwid,
                 envelope = envelope,
-                licenseKey = nsg.dhzi(licenseKey, 1) ? null : licenseKey.Trim()
+                licenseKey = Despacho.ReglaTexto(licenseKey, 1) ? null : licenseKey.Trim()
             }, (string)null, default(System.Threading.CancellationToken), (int)nsh.dltr((long)32));
             string clave = WhatsAppRelayClient.LeerTexto(json, nsj.dltz(13131));
             // Success needs both the expected status code and a non-empty key in the body; a
             // success code without a key is handled as a failure.
-            if (codigo == (int)nsh.dltr((long)5351) && !nsg.dhzi(clave, 0))
+            if (codigo == (int)nsh.dltr((long)5351) && !Despacho.ReglaTexto(clave, 0))
             {
                 // The key is stored after passing through a helper, and ClaveVigente applies the
                 // reverse helper when reading it; the hardware id saved here is what later calls
@@ -421,22 +421,22 @@ public sealed class WhatsAppRelayClient
                 this.GuardarActivacion(new WhatsAppRelayClient.ActivacionRelay()
                 {
                     Hwid = hwid,
-                    Clave = nsg.dhzj(clave, (int)nsh.dltr((long)56)),
+                    Clave = Despacho.RecortarTexto(clave, (int)nsh.dltr((long)56)),
                     Numero = WhatsAppRelayClient.LeerTexto(json, nsj.dltz(15377)),
-                    Activado = new System.Nullable<System.DateTime>(nsg.dhyb(0))
+                    Activado = new System.Nullable<System.DateTime>(Despacho.AhoraLocal(0))
                 });
                 this.Estado.UltimoError = (string)null;
-                nsg.dicn(this._log, nsj.dltz(31991), System.Array.Empty<object>(), 0);
+                Despacho.RegistrarLog(this._log, nsj.dltz(31991), System.Array.Empty<object>(), 0);
                 return (true, false, (string)null);
             }
 
             // The failure message prefers the server's error text and otherwise is built from the
             // status code, for example a code of 403 wrapped in fixed text.
-            return (false, WhatsAppRelayClient.LeerBool(json, nsj.dltz(31992)), WhatsAppRelayClient.LeerTexto(json, nsj.dltz(3977)) ?? nsg.dhzq(nsj.dltz(31993), codigo.ToString(), nsj.dltz(8915), 0));
+            return (false, WhatsAppRelayClient.LeerBool(json, nsj.dltz(31992)), WhatsAppRelayClient.LeerTexto(json, nsj.dltz(3977)) ?? Despacho.TextoDeTresTextos(nsj.dltz(31993), codigo.ToString(), nsj.dltz(8915), 0));
         }
         catch (System.Exception ex)
         {
-            nsg.didq(this._log, ex, nsj.dltz(31994), System.Array.Empty<object>(), 0);
+            Despacho.RegistrarLogExcepcion(this._log, ex, nsj.dltz(31994), System.Array.Empty<object>(), 0);
             return (false, false, nsj.dltz(31995));
         }
     }
@@ -466,12 +466,12 @@ public sealed class WhatsAppRelayClient
             if (codigo == (int)nsh.dltr((long)5351))
             {
                 this.Estado.Celulares = WhatsAppRelayClient.LeerEntero(json, nsj.dltz(12070));
-                this.Estado.UltimaSync = new System.Nullable<System.DateTime>(nsg.dhyb(0));
+                this.Estado.UltimaSync = new System.Nullable<System.DateTime>(Despacho.AhoraLocal(0));
                 string numero = WhatsAppRelayClient.LeerTexto(json, nsj.dltz(15377));
-                if (!nsg.dhzi(numero, 0))
+                if (!Despacho.ReglaTexto(numero, 0))
                 {
                     WhatsAppRelayClient.ActivacionRelay activacion = this.LeerActivacion();
-                    if (activacion != null && nsg.dhza(activacion.Numero, numero, 0))
+                    if (activacion != null && Despacho.TextosDistintos(activacion.Numero, numero, 0))
                     {
                         activacion.Numero = numero;
                         this.GuardarActivacion(activacion);
@@ -482,7 +482,7 @@ public sealed class WhatsAppRelayClient
             }
 
             // Server or status-code errors are both recorded in Estado and returned.
-            string error = WhatsAppRelayClient.LeerTexto(json, nsj.dltz(3977)) ?? nsg.dhyv(nsj.dltz(32003), codigo.ToString(), 0);
+            string error = WhatsAppRelayClient.LeerTexto(json, nsj.dltz(3977)) ?? Despacho.ConcatenarTexto(nsj.dltz(32003), codigo.ToString(), 0);
             this.RegistrarError(error);
             return (false, 0, error);
         }
@@ -491,7 +491,7 @@ public sealed class WhatsAppRelayClient
             // A thrown exception records a fixed message in Estado, but the caller receives the
             // exception's own text.
             this.RegistrarError(nsj.dltz(31999));
-            nsg.didq(this._log, ex, nsj.dltz(32004), System.Array.Empty<object>(), 2);
+            Despacho.RegistrarLogExcepcion(this._log, ex, nsj.dltz(32004), System.Array.Empty<object>(), 2);
             return (false, 0, ex.Message);
         }
     }
@@ -516,10 +516,10 @@ public sealed class WhatsAppRelayClient
                 hwid = this._license.GetHWID()
             }, clave, ct, (int)nsh.dltr((long)46));
             // The poll time is stamped whenever a response arrives, even one with an error status.
-            this.Estado.UltimoBuzon = new System.Nullable<System.DateTime>(nsg.dhyb(0));
+            this.Estado.UltimoBuzon = new System.Nullable<System.DateTime>(Despacho.AhoraLocal(0));
             if (codigo != (int)nsh.dltr((long)5351))
             {
-                this.RegistrarError(WhatsAppRelayClient.LeerTexto(json, nsj.dltz(3977)) ?? nsg.dhzq(nsj.dltz(31997), codigo.ToString(), nsj.dltz(8915), 0));
+                this.RegistrarError(WhatsAppRelayClient.LeerTexto(json, nsj.dltz(3977)) ?? Despacho.TextoDeTresTextos(nsj.dltz(31997), codigo.ToString(), nsj.dltz(8915), 0));
                 return mensajes;
             }
 
@@ -551,8 +551,8 @@ public sealed class WhatsAppRelayClient
             if (this.Estado.UltimoError != null)
             {
                 System.Nullable<System.DateTime> errorEl = this.Estado.UltimoErrorEl;
-                System.DateTime limite = nsg.dhyb(0).AddMinutes(System.BitConverter.Int64BitsToDouble(nsh.dltr((long)5684)));
-                if (errorEl.HasValue && nsg.dhzo(errorEl.GetValueOrDefault(), limite, 2))
+                System.DateTime limite = Despacho.AhoraLocal(0).AddMinutes(System.BitConverter.Int64BitsToDouble(nsh.dltr((long)5684)));
+                if (errorEl.HasValue && Despacho.CompararFechas(errorEl.GetValueOrDefault(), limite, 2))
                 {
                     this.Estado.UltimoError = (string)null;
                 }
@@ -567,7 +567,7 @@ public sealed class WhatsAppRelayClient
         catch (System.Exception ex)
         {
             this.RegistrarError(nsj.dltz(31999));
-            nsg.didq(this._log, ex, nsj.dltz(32000), System.Array.Empty<object>(), 2);
+            Despacho.RegistrarLogExcepcion(this._log, ex, nsj.dltz(32000), System.Array.Empty<object>(), 2);
         }
 
         return mensajes;
@@ -621,11 +621,11 @@ public sealed class WhatsAppRelayClient
                 return (true, false, (string)null);
             }
 
-            return (false, WhatsAppRelayClient.LeerBool(json, nsj.dltz(32008)), WhatsAppRelayClient.LeerTexto(json, nsj.dltz(3977)) ?? nsg.dhyv(nsj.dltz(32003), codigo.ToString(), 0));
+            return (false, WhatsAppRelayClient.LeerBool(json, nsj.dltz(32008)), WhatsAppRelayClient.LeerTexto(json, nsj.dltz(3977)) ?? Despacho.ConcatenarTexto(nsj.dltz(32003), codigo.ToString(), 0));
         }
         catch (System.Exception ex)
         {
-            nsg.dicn(this._log, nsj.dltz(32009), new object[] { ex.Message }, 0);
+            Despacho.RegistrarLog(this._log, nsj.dltz(32009), new object[] { ex.Message }, 0);
             return (false, false, nsj.dltz(31999));
         }
     }
@@ -636,7 +636,7 @@ public sealed class WhatsAppRelayClient
     /// </summary>
     public string UrlPublica()
     {
-        return nsg.dhzj(this._config[nsj.dltz(31986)], (int)nsh.dltr((long)5914)) ?? nsg.dhzj(this._config[nsj.dltz(10235)], (int)nsh.dltr((long)5914)) ?? System.Linq.Enumerable.FirstOrDefault<string>(System.Linq.Enumerable.Select<Microsoft.Extensions.Configuration.IConfigurationSection, string>(this._config.GetSection(nsj.dltz(8941)).GetChildren(), (Microsoft.Extensions.Configuration.IConfigurationSection c) => nsg.dhzj(c.Value, (int)nsh.dltr((long)5914))), (string x) => x != null);
+        return Despacho.RecortarTexto(this._config[nsj.dltz(31986)], (int)nsh.dltr((long)5914)) ?? Despacho.RecortarTexto(this._config[nsj.dltz(10235)], (int)nsh.dltr((long)5914)) ?? System.Linq.Enumerable.FirstOrDefault<string>(System.Linq.Enumerable.Select<Microsoft.Extensions.Configuration.IConfigurationSection, string>(this._config.GetSection(nsj.dltz(8941)).GetChildren(), (Microsoft.Extensions.Configuration.IConfigurationSection c) => Despacho.RecortarTexto(c.Value, (int)nsh.dltr((long)5914))), (string x) => x != null);
     }
 
     /// <summary>
@@ -654,17 +654,17 @@ public sealed class WhatsAppRelayClient
 
         if (!u.Contains(nsj.dltz(14498)))
         {
-            u = nsg.dhyv(nsj.dltz(6744), u, 0);
+            u = Despacho.ConcatenarTexto(nsj.dltz(6744), u, 0);
         }
 
         System.Uri uri;
-        if (!System.Uri.TryCreate(u, System.UriKind.Absolute, out uri) || nsg.dhza(uri.Scheme, System.Uri.UriSchemeHttps, 0))
+        if (!System.Uri.TryCreate(u, System.UriKind.Absolute, out uri) || Despacho.TextosDistintos(uri.Scheme, System.Uri.UriSchemeHttps, 0))
         {
             return null;
         }
 
         string host = uri.Host.ToLowerInvariant();
-        if (nsg.dhza(host, nsj.dltz(8712), 1) || host.StartsWith(nsj.dltz(31751)) || !host.Contains((char)(int)nsh.dltr((long)1351)))
+        if (Despacho.TextosDistintos(host, nsj.dltz(8712), 1) || host.StartsWith(nsj.dltz(31751)) || !host.Contains((char)(int)nsh.dltr((long)1351)))
         {
             return null;
         }

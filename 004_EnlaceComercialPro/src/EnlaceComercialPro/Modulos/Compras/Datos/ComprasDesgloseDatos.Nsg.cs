@@ -1,5 +1,5 @@
 /*
- * Written from nsg.6.cs (dizu): whether an id is a purchase order (CatOrdComp, any state, unlike
+ * Written from Despacho.DatosTms.cs (ComprobarIdLargoAsync): whether an id is a purchase order (CatOrdComp, any state, unlike
  * ComprasAddDatos.EsOcVivaAsync) or a goods receipt (dbo.Compras_Recepciones, as the recipe engine
  * reads it).
  */

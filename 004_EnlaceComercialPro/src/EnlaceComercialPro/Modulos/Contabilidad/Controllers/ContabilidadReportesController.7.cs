@@ -37,20 +37,20 @@ public partial class ContabilidadReportesController : Microsoft.AspNetCore.Mvc.C
             // above.
             if (!DbNameOk(dbName)) return this.Ok(new { ok = false, error = nsj.dltz(29723) });
             var instanceConn = InstanceConn();
-            var pointAccount = await nsg.djhp(instanceConn, instance, 3);
+            var pointAccount = await Despacho.TextoPorCadenaConexionAsync(instanceConn, instance, 3);
             if (!DbNameOk(pointAccount)) return this.Ok(new { ok = false, error = nsj.dltz(29783) });
             int anchoAntes = 0;
             List<object> items;
-            // When alcance matches, dlag counts the universe and dlah applies tope in the query.
-            // Otherwise dkzx loads everything and the list is trimmed below.
-            if (nsg.dhzn(alcance, nsj.dltz(22329), System.StringComparison.OrdinalIgnoreCase, 0))
+            // When alcance matches, CfdisEjercicioTotalAsync counts the universe and CfdisDelEjercicioAsync applies tope in the query.
+            // Otherwise CfdisContabilizadosAsync loads everything and the list is trimmed below.
+            if (Despacho.TextosIguales(alcance, nsj.dltz(22329), System.StringComparison.OrdinalIgnoreCase, 0))
             {
-                int num = await nsg.dlag(instanceConn, pointAccount, instance, anio, 0); anchoAntes = num;
-                items = await nsg.dlah(instanceConn, pointAccount, instance, anio, tope, 0);
+                int num = await Despacho.CfdisEjercicioTotalAsync(instanceConn, pointAccount, instance, anio, 0); anchoAntes = num;
+                items = await Despacho.CfdisDelEjercicioAsync(instanceConn, pointAccount, instance, anio, tope, 0);
             }
             else
             {
-                items = await nsg.dkzx(instanceConn, dbName, pointAccount, anio, 1);
+                items = await Despacho.CfdisContabilizadosAsync(instanceConn, dbName, pointAccount, anio, 1);
                 anchoAntes = items.Count;
                 if (items.Count > tope) items = System.Linq.Enumerable.ToList(System.Linq.Enumerable.Take(items, tope));
             }
@@ -67,14 +67,14 @@ public partial class ContabilidadReportesController : Microsoft.AspNetCore.Mvc.C
             for (int i = 0; i < array.Length; i++)
             {
                 var (d, estado, estadoCancel, esCancelable, efos) = (array[i].d, array[i].estado, array[i].estatusCancel, array[i].esCancelable, array[i].efos);
-                string s = nsg.diat(d[nsj.dltz(9341)], 1);
+                string s = Despacho.TextoDeObjeto(d[nsj.dltz(9341)], 1);
                 var cfdis = d[nsj.dltz(29784)];
-                string archRaw = nsg.diat(cfdis, 1);
+                string archRaw = Despacho.TextoDeObjeto(cfdis, 1);
                 // The same text is compared against the authority status and against the start of
                 // the recorded value. A match on the first but not the second is a discrepancy.
                 bool canceladoHist = estado.Equals(nsj.dltz(11243), System.StringComparison.OrdinalIgnoreCase);
                 bool trasMigr = archRaw.StartsWith(nsj.dltz(11243), System.StringComparison.OrdinalIgnoreCase);
-                bool reuso = nsg.dhza(efos, nsj.dltz(29785), 1) || nsg.dhza(efos, nsj.dltz(29786), 1);
+                bool reuso = Despacho.TextosDistintos(efos, nsj.dltz(29785), 1) || Despacho.TextosDistintos(efos, nsj.dltz(29786), 1);
                 bool canceladoManual = canceladoHist && !trasMigr;
                 // Each item lands in exactly one of these three counters. They are reported as
                 // cancelados, vigentes and noEncontrados respectively.
@@ -84,13 +84,13 @@ public partial class ContabilidadReportesController : Microsoft.AspNetCore.Mvc.C
                 if (reuso) cnt_conCfdi++;
                 if (canceladoManual) cnt_colgadoManual++;
                 // A failed update is logged and skipped, so the remaining items are still
-                // processed and actualizados counts only what dlai returned.
+                // processed and actualizados counts only what MarcarCanceladoEnAddAsync returned.
                 if (canceladoManual && actualizar)
                 {
-                    try { cnt_canceladoManual += await nsg.dlai(instanceConn, pointAccount, s, 0); }
+                    try { cnt_canceladoManual += await Despacho.MarcarCanceladoEnAddAsync(instanceConn, pointAccount, s, 0); }
                     catch (System.Exception ex)
                     {
-                        nsg.didq(_logger, ex, nsj.dltz(29787), System.Array.Empty<object>(), 0);
+                        Despacho.RegistrarLogExcepcion(_logger, ex, nsj.dltz(29787), System.Array.Empty<object>(), 0);
                     }
                 }
                 itemsOut.Add(new
@@ -104,7 +104,7 @@ public partial class ContabilidadReportesController : Microsoft.AspNetCore.Mvc.C
                     estatusCancel = estadoCancel,
                     efos,
                     esEfos = reuso,
-                    estadoAdd = nsg.dhzi(archRaw, 0) ? nsj.dltz(29788) : archRaw,
+                    estadoAdd = Despacho.ReglaTexto(archRaw, 0) ? nsj.dltz(29788) : archRaw,
                     discrepancia = canceladoManual
                 });
             }
@@ -133,7 +133,7 @@ public partial class ContabilidadReportesController : Microsoft.AspNetCore.Mvc.C
         catch (System.Exception ex)
         {
             // Any unexpected failure is logged and answered with a generic error status.
-            nsg.didq(_logger, ex, nsj.dltz(29789), System.Array.Empty<object>(), 3);
+            Despacho.RegistrarLogExcepcion(_logger, ex, nsj.dltz(29789), System.Array.Empty<object>(), 3);
             return StatusCode((int)nsh.dltr(5341), new { ok = false, error = nsj.dltz(13002) });
         }
     }

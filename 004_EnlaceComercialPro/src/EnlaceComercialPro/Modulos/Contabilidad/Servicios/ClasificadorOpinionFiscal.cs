@@ -19,7 +19,7 @@ public const int VigenciaOpinionDias = 30;
 private static readonly string[] TiposOpinion = new string[3] { nsj.dltz(19743), nsj.dltz(19744), nsj.dltz(19476) };
 private static readonly Regex PatronOpinion = new Regex(nsj.dltz(29126), RegexOptions.Compiled);
 private static readonly Regex PatronRfc = new Regex(nsj.dltz(29127), RegexOptions.Compiled);
-private static readonly HashSet<string> RfcsIgnorados = new HashSet<string>(nsg.diau(1))
+private static readonly HashSet<string> RfcsIgnorados = new HashSet<string>(Despacho.ComparadorTextos(1))
 {
 nsj.dltz(29128),
 nsj.dltz(29129),
@@ -58,11 +58,11 @@ public static string EtiquetaEstatus(string e)
 {
 	// The checks run in a fixed order and the first match decides the label; a value that matches
 	// none of them gets the final fallback label.
-	if (!nsg.dhza(e, nsj.dltz(19720), 1))
+	if (!Despacho.TextosDistintos(e, nsj.dltz(19720), 1))
 	{
-		if (!nsg.dhza(e, nsj.dltz(19719), 1))
+		if (!Despacho.TextosDistintos(e, nsj.dltz(19719), 1))
 		{
-			if (nsg.dhza(e, nsj.dltz(3844), 1))
+			if (Despacho.TextosDistintos(e, nsj.dltz(3844), 1))
 			{
 				return nsj.dltz(29089);
 			}
@@ -80,7 +80,7 @@ string source = (s ?? "").ToUpperInvariant().Normalize(NormalizationForm.FormD);
 StringBuilder stringBuilder = new StringBuilder();
 foreach (char item in source)
 {
-	if (nsg.dikl(item, 0) != UnicodeCategory.NonSpacingMark)
+	if (Despacho.CategoriaUnicode(item, 0) != UnicodeCategory.NonSpacingMark)
 	{
 		stringBuilder.Append(item);
 	}
@@ -92,7 +92,7 @@ public static (string Estatus, string Detalle, DateTime? Vigencia) Clasificar(st
 (string, string, DateTime?) tuple = ClasificarTexto(texto, tipo);
 // The identifier check runs only when rfcEsperado passes this guard; otherwise the text
 // classification is returned as is.
-if (!nsg.dhzi(rfcEsperado, 0))
+if (!Despacho.ReglaTexto(rfcEsperado, 0))
 {
 string val = (texto ?? "").ToUpperInvariant();
 Match match = PatronOpinion.Match(val);
@@ -110,7 +110,7 @@ if (list.Count > 0 && !list.Contains(rfcEsperado))
 	string item = nsj.dltz(19718);
 	DefaultInterpolatedStringHandler handler = new DefaultInterpolatedStringHandler((int)nsh.dltr(3581), 2);
 	handler.AppendLiteral(nsj.dltz(29092));
-	handler.AppendFormatted(nsg.dhzw(nsj.dltz(3701), list.Take(3), 0));
+	handler.AppendFormatted(Despacho.UnirTextos(nsj.dltz(3701), list.Take(3), 0));
 	handler.AppendLiteral(nsj.dltz(29093));
 	handler.AppendFormatted(rfcEsperado);
 	handler.AppendLiteral(nsj.dltz(29094));
@@ -118,10 +118,10 @@ if (list.Count > 0 && !list.Contains(rfcEsperado))
 }
 // When no identifier is found at all, the status is kept and only a note is appended to the
 // detail.
-if (list.Count == 0 && nsg.dhzi(tipo, (int)nsh.dltr(3578)))
+if (list.Count == 0 && Despacho.ReglaTexto(tipo, (int)nsh.dltr(3578)))
 {
 	ref string item2 = ref tuple.Item2;
-	item2 = nsg.dhyv(item2, nsj.dltz(29095), 0);
+	item2 = Despacho.ConcatenarTexto(item2, nsj.dltz(29095), 0);
 }
 }
 return tuple;
@@ -130,7 +130,7 @@ private static (string, string, DateTime?) ClasificarTexto(string texto, string 
 {
 string s = QuitarAcentos(texto);
 string text = (tipo ?? "").Trim().ToUpperInvariant();
-if (nsg.dhzi(text, (int)nsh.dltr(3578)))
+if (Despacho.ReglaTexto(text, (int)nsh.dltr(3578)))
 {
 	// Groups 3, 4 and 5 hold day, month and year, and group 6 holds the verdict word.
 	Match match = PatronOpinion.Match((texto ?? "").ToUpperInvariant());
@@ -141,7 +141,7 @@ if (nsg.dhzi(text, (int)nsh.dltr(3578)))
 		{
 			// An impossible combination such as month 13 makes the constructor throw, and the
 			// catch leaves the validity null instead of failing the classification.
-			DateTime? nullable = new DateTime(nsg.diis(match.Groups[5].Value, 0), nsg.diis(match.Groups[4].Value, 0), nsg.diis(match.Groups[3].Value, 0));
+			DateTime? nullable = new DateTime(Despacho.EnteroDeTexto(match.Groups[5].Value, 0), Despacho.EnteroDeTexto(match.Groups[4].Value, 0), Despacho.EnteroDeTexto(match.Groups[3].Value, 0));
 			nullable2 = nullable;
 		}
 		catch
@@ -167,15 +167,15 @@ if (nsg.dhzi(text, (int)nsh.dltr(3578)))
 		string value = match.Groups[6].Value;
 		// The verdict word is tested in a fixed order, and any value that matches neither test
 		// falls through to the unclear status.
-		if (!nsg.dhza(value, nsj.dltz(22134), 1))
+		if (!Despacho.TextosDistintos(value, nsj.dltz(22134), 1))
 		{
-			if (nsg.dhza(value, nsj.dltz(8614), 1))
+			if (Despacho.TextosDistintos(value, nsj.dltz(8614), 1))
 			{
-				return (nsj.dltz(19719), nsg.dhyv(nsj.dltz(29098), text2, 0), vigencia);
+				return (nsj.dltz(19719), Despacho.ConcatenarTexto(nsj.dltz(29098), text2, 0), vigencia);
 			}
-			return (nsj.dltz(19718), s.Contains(nsj.dltz(29099)) ? nsg.dhyv(nsj.dltz(29102), text2, 0) : nsg.dico(nsj.dltz(29100), match.Groups[6].Value, nsj.dltz(29101), text2, 0), vigencia);
+			return (nsj.dltz(19718), s.Contains(nsj.dltz(29099)) ? Despacho.ConcatenarTexto(nsj.dltz(29102), text2, 0) : Despacho.TextoDeCuatroTextos(nsj.dltz(29100), match.Groups[6].Value, nsj.dltz(29101), text2, 0), vigencia);
 		}
-		return (nsj.dltz(19720), nsg.dhyv(nsj.dltz(29097), text2, 0), vigencia);
+		return (nsj.dltz(19720), Despacho.ConcatenarTexto(nsj.dltz(29097), text2, 0), vigencia);
 	}
 	string source = s;
 	string[] array = new string[3]
@@ -197,8 +197,8 @@ if (nsg.dhzi(text, (int)nsh.dltr(3578)))
 	}
 	// flag and flag2 are opposing indicators; flag2 can also be raised by an extra keyword that is
 	// accepted only for one document type.
-	bool flag = nsg.dhza(source, nsj.dltz(29106), 2);
-	bool flag2 = nsg.dhza(source, nsj.dltz(29107), 2) || nsg.dhza(text, nsj.dltz(19476), 1) && nsg.dhza(source, nsj.dltz(29108), 2);
+	bool flag = Despacho.TextosDistintos(source, nsj.dltz(29106), 2);
+	bool flag2 = Despacho.TextosDistintos(source, nsj.dltz(29107), 2) || Despacho.TextosDistintos(text, nsj.dltz(19476), 1) && Despacho.TextosDistintos(source, nsj.dltz(29108), 2);
 	// The plain substring fallback applies only when neither pattern matched, and it decides only
 	// when exactly one of the two substrings is present.
 	if (!flag && !flag2)
@@ -217,25 +217,25 @@ if (nsg.dhzi(text, (int)nsh.dltr(3578)))
 	// Conflicting indicators give the same status that Clasificar uses for an identifier mismatch.
 	if (flag && flag2)
 	{
-		return (nsj.dltz(19718), nsj.dltz(29109), nsg.djrj(texto, 1));
+		return (nsj.dltz(19718), nsj.dltz(29109), Despacho.FechaDeTexto(texto, 1));
 	}
 	if (flag)
 	{
-		return (nsj.dltz(19719), (!s.Contains(nsj.dltz(29110))) ? (nsj.dltz(29111)) : (nsj.dltz(29112)), nsg.djrj(texto, 1));
+		return (nsj.dltz(19719), (!s.Contains(nsj.dltz(29110))) ? (nsj.dltz(29111)) : (nsj.dltz(29112)), Despacho.FechaDeTexto(texto, 1));
 	}
 	// These checks run in order, so the keyword tests below are reached only when no earlier
 	// branch has returned.
 	if (!flag2 && source.Contains(nsj.dltz(29099)))
 	{
-		return (nsj.dltz(19718), nsj.dltz(29113), nsg.djrj(texto, 1));
+		return (nsj.dltz(19718), nsj.dltz(29113), Despacho.FechaDeTexto(texto, 1));
 	}
-	if (nsg.dhza(source, nsj.dltz(29114), 2))
+	if (Despacho.TextosDistintos(source, nsj.dltz(29114), 2))
 	{
-		return (nsj.dltz(19718), nsj.dltz(29115), nsg.djrj(texto, 1));
+		return (nsj.dltz(19718), nsj.dltz(29115), Despacho.FechaDeTexto(texto, 1));
 	}
 	if (flag2)
 	{
-		DateTime? nullable = nsg.djrj(texto, 1);
+		DateTime? nullable = Despacho.FechaDeTexto(texto, 1);
 		string text3 = ((!source.Contains(nsj.dltz(19716))) ? (nsj.dltz(29116)) : (nsj.dltz(29117)));
 		// When a date is found, the detail shows the range from that date to its computed end, and
 		// the validity is truncated to the date part.
@@ -252,7 +252,7 @@ if (nsg.dhzi(text, (int)nsh.dltr(3578)))
 			string value3 = handler.ToStringAndClear();
 			return (item, value3, nullable.Value.Date);
 		}
-		return (nsj.dltz(19720), nsg.dhyv(text3, nsj.dltz(29118), 0), (DateTime?)null);
+		return (nsj.dltz(19720), Despacho.ConcatenarTexto(text3, nsj.dltz(29118), 0), (DateTime?)null);
 	}
 	if (s.Contains(nsj.dltz(29119)))
 	{
@@ -283,31 +283,31 @@ if (mo >= 1 && mo <= (int)nsh.dltr(29) && d >= 1 && d <= (int)nsh.dltr(1291))
 	}
 }
 }
-foreach (Match item in nsg.dihb(text, nsj.dltz(29123), 0))
+foreach (Match item in Despacho.CoincidenciasRegex(text, nsj.dltz(29123), 0))
 {
-AgregarCandidato(nsg.diis(item.Groups[1].Value, 0), nsg.diis(item.Groups[2].Value, 0), nsg.diis(item.Groups[3].Value, 0));
+AgregarCandidato(Despacho.EnteroDeTexto(item.Groups[1].Value, 0), Despacho.EnteroDeTexto(item.Groups[2].Value, 0), Despacho.EnteroDeTexto(item.Groups[3].Value, 0));
 }
-foreach (Match item2 in nsg.dihb(text, nsj.dltz(29124), 0))
+foreach (Match item2 in Despacho.CoincidenciasRegex(text, nsj.dltz(29124), 0))
 {
 // This format lists day, month and year, so the groups are passed in reverse order compared with
 // the first format.
-AgregarCandidato(nsg.diis(item2.Groups[3].Value, 0), nsg.diis(item2.Groups[2].Value, 0), nsg.diis(item2.Groups[1].Value, 0));
+AgregarCandidato(Despacho.EnteroDeTexto(item2.Groups[3].Value, 0), Despacho.EnteroDeTexto(item2.Groups[2].Value, 0), Despacho.EnteroDeTexto(item2.Groups[1].Value, 0));
 }
 string input = QuitarAcentos(text);
-foreach (Match item3 in nsg.dihb(input, nsj.dltz(29125), 0))
+foreach (Match item3 in Despacho.CoincidenciasRegex(input, nsj.dltz(29125), 0))
 {
 // Array.IndexOf matches exactly, which works here because the input is already upper-cased and
 // stripped of accents; an unknown month name is skipped.
 int num = Array.IndexOf(Meses, item3.Groups[2].Value);
 if (num >= 0)
 {
-	AgregarCandidato(nsg.diis(item3.Groups[3].Value, 0), num + 1, nsg.diis(item3.Groups[1].Value, 0));
+	AgregarCandidato(Despacho.EnteroDeTexto(item3.Groups[3].Value, 0), num + 1, Despacho.EnteroDeTexto(item3.Groups[1].Value, 0));
 }
 }
-DateTime hoy = nsg.dhyb(1);
+DateTime hoy = Despacho.AhoraLocal(1);
 // Only candidates that pass the comparison with the current date are kept, and the latest of them
 // wins; with none left the result is null.
-List<DateTime> list = cands.Where((DateTime d) => nsg.dhzo(d, hoy, 0)).ToList();
+List<DateTime> list = cands.Where((DateTime d) => Despacho.CompararFechas(d, hoy, 0)).ToList();
 return (list.Count <= 0) ? ((DateTime?)null) : list.Max();
 }
 }

@@ -16,13 +16,13 @@ public static List<string> Candidatos(string numCta, string numCtaAlias)
 List<string> l = new List<string>();
 Agregar(numCta, ref l);
 Agregar(numCtaAlias, ref l);
-Agregar(nsg.dhzj(numCtaAlias, (int)nsh.dltr(5354)), ref l);
-Agregar(nsg.dhzj(numCta, (int)nsh.dltr(5354)), ref l);
+Agregar(Despacho.RecortarTexto(numCtaAlias, (int)nsh.dltr(5354)), ref l);
+Agregar(Despacho.RecortarTexto(numCta, (int)nsh.dltr(5354)), ref l);
 return l;
 }
 public static string? Resolver(string numCta, string numCtaAlias, ICollection<string> codigosExistentes)
 {
-return nsg.diiw(numCta, numCtaAlias, 1).FirstOrDefault(codigosExistentes.Contains);
+return Despacho.ListaCuentas(numCta, numCtaAlias, 1).FirstOrDefault(codigosExistentes.Contains);
 }
 private static void Agregar(string? s, ref List<string> l)
 {

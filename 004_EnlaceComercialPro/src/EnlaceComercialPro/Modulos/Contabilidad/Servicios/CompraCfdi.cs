@@ -36,5 +36,5 @@ public decimal BaseTotal => Lineas.Sum((LineaCompra l) => l.Base);
 /// VAT is derived and adjusted for each line separately before the sum, so the total can differ
 /// slightly from a calculation made once on BaseTotal.
 /// </summary>
-public decimal IvaTotal => Lineas.Sum((LineaCompra l) => nsg.dibl(nsg.dhzz(nsg.dhzz(l.Base, l.TasaIva, 0), new decimal((int)nsh.dltr(2949)), 3), 2, 0));
+public decimal IvaTotal => Lineas.Sum((LineaCompra l) => Despacho.RedondearDecimal(Despacho.OperarDecimales(Despacho.OperarDecimales(l.Base, l.TasaIva, 0), new decimal((int)nsh.dltr(2949)), 3), 2, 0));
 }

@@ -1,5 +1,5 @@
 /*
- * Compile-only piece for the two hidden-name members the dispatcher nsg.diat (selectors 7, 8) names
+ * Compile-only piece for the two hidden-name members the dispatcher Despacho.TextoDeObjeto (selectors 7, 8) names
  * on FacturasSDKController, written from those calls. Three value-to-text helpers of the controller
  * could be them and nothing shows which, so both answer "".
  */

@@ -1,5 +1,5 @@
 /*
- * Written from nsg.6.cs (dizq, dizu): release of the sync lock of one journal entry (the session
+ * Written from Despacho.DatosTms.cs (AccionConIdLargoAsync, ComprobarIdLargoAsync): release of the sync lock of one journal entry (the session
  * application lock on RecursoSincronizar, as FacturasCandadoDatos releases its own), and whether the
  * entry is marked synchronized already (accPoliza.SynchronizedOn, as ContabilidadController reads it).
  */

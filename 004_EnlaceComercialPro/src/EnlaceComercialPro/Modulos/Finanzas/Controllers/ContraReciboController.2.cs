@@ -477,7 +477,7 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
             }
             catch (Exception ex)
             {
-                nsg.didq(_logger, ex, nsj.dltz(25250), Array.Empty<object>(), 0);
+                Despacho.RegistrarLogExcepcion(_logger, ex, nsj.dltz(25250), Array.Empty<object>(), 0);
                 return StatusCode(500, new { error = ex.Message });
             }
         }
@@ -490,20 +490,20 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
             if (file == null || file.Length < 5) return false;
             using var br = new System.IO.BinaryReader(file.OpenReadStream());
             var header   = br.ReadBytes(5);
-            return nsg.dkoe(new System.ReadOnlySpan<byte>(header), 0);
+            return Despacho.EsFormatoArchivo(new System.ReadOnlySpan<byte>(header), 0);
         }
 
         private string CarpetaDePagos(string rfc, string nombreCliente)
         {
-            string carpetaCliente = nsg.dhzq(nsg.dhzq(rfc, nsj.dltz(8897), nombreCliente, 0), nsj.dltz(9190), nsj.dltz(8897), 2);
-            string empresaActual  = nsg.dhzq(_companyContext.EmpresaActual ?? nsj.dltz(9189), nsj.dltz(9190), nsj.dltz(8897), 2);
-            string rutaCarpeta    = nsg.dhyd(new[] { _rutaDocumentosXml, nsj.dltz(9743), empresaActual, carpetaCliente, nsg.dhyb(0).Year.ToString() }, 2);
-            if (!nsg.dhzi(rutaCarpeta, 5)) nsg.dicd(rutaCarpeta, 0);
+            string carpetaCliente = Despacho.TextoDeTresTextos(Despacho.TextoDeTresTextos(rfc, nsj.dltz(8897), nombreCliente, 0), nsj.dltz(9190), nsj.dltz(8897), 2);
+            string empresaActual  = Despacho.TextoDeTresTextos(_companyContext.EmpresaActual ?? nsj.dltz(9189), nsj.dltz(9190), nsj.dltz(8897), 2);
+            string rutaCarpeta    = Despacho.CombinarRuta(new[] { _rutaDocumentosXml, nsj.dltz(9743), empresaActual, carpetaCliente, Despacho.AhoraLocal(0).Year.ToString() }, 2);
+            if (!Despacho.ReglaTexto(rutaCarpeta, 5)) Despacho.CrearCarpeta(rutaCarpeta, 0);
             return rutaCarpeta;
         }
 
         private string UsuarioActual() =>
-            this.User?.Claims?.FirstOrDefault(c => nsg.dhza(c.Type, nsj.dltz(6182), 1))?.Value
+            this.User?.Claims?.FirstOrDefault(c => Despacho.TextosDistintos(c.Type, nsj.dltz(6182), 1))?.Value
             ?? this.User?.Identity?.Name
             ?? nsj.dltz(3182);
 
@@ -512,10 +512,10 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
         // ============================================================
         private void BorrarPdfHuerfano(string ruta)
         {
-            if (nsg.dhzi(ruta, 0) || nsg.dhza(ruta, nsj.dltz(25324), 1)) return;
+            if (Despacho.ReglaTexto(ruta, 0) || Despacho.TextosDistintos(ruta, nsj.dltz(25324), 1)) return;
             if (!RutaDentroDeDocumentos(ruta)) return;
-            try { if (nsg.dhzi(ruta, 3)) nsg.dhyw(ruta, 2); }
-            catch (Exception ex) { nsg.didq(_logger, ex, nsj.dltz(25325), Array.Empty<object>(), 0); }
+            try { if (Despacho.ReglaTexto(ruta, 3)) Despacho.BorrarArchivo(ruta, 2); }
+            catch (Exception ex) { Despacho.RegistrarLogExcepcion(_logger, ex, nsj.dltz(25325), Array.Empty<object>(), 0); }
         }
 
         private bool RutaDentroDeDocumentos(string ruta)

@@ -51,7 +51,7 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
         private bool PermitirEvidenciaLegada() => EsInterno();
 
         private static bool EsPdf(string extension, byte[] bytes)
-            => extension != ".pdf" || nsg.dkoe(new ReadOnlySpan<byte>(bytes, 0, Math.Min(bytes.Length, 5)), 0);
+            => extension != ".pdf" || Despacho.EsFormatoArchivo(new ReadOnlySpan<byte>(bytes, 0, Math.Min(bytes.Length, 5)), 0);
 
         private static bool EsPdfValido(byte[] bytes) => EsPdf(".pdf", bytes);
 

@@ -1,5 +1,5 @@
 /*
- * Compile-only piece for the five hidden-name members the dispatcher nsg.DispatchString (selectors
+ * Compile-only piece for the five hidden-name members the dispatcher Despacho.DispatchString (selectors
  * 234 to 238) names on FinanzasController. Five helpers of the controller have their shape and
  * nothing shows which is which, so each answers the empty value.
  */

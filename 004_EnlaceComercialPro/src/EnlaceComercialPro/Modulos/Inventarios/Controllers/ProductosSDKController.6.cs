@@ -3,7 +3,7 @@
  * The two product searches reset an out-of-range limit, then return the items with their count.
  * The catalogue search and the client list return the callee's data unwrapped. The per-product
  * price read answers an empty list instead of 404. SetPrecioGeneral validates the body, writes
- * through nsg.dkkn, and reads the prior values from the returned record via cached dynamic call
+ * through Despacho.GuardarPrecioGeneralAsync, and reads the prior values from the returned record via cached dynamic call
  * sites. It then sends old/new pairs to RegistrarBitacoraProductoAsync. Every endpoint catches all
  * exceptions and answers the nsh.dltr(5341) status with a generic nsj.dltz(13002) message, never
  * exception details.
@@ -49,7 +49,7 @@ namespace EnlaceComercialPro.Modulos.Inventarios.Controllers
         }
 
         /// <summary>
-        /// Matches BuscarProductosSdk except for the final argument passed to nsg.dkkp (0 here, 1
+        /// Matches BuscarProductosSdk except for the final argument passed to Despacho.BuscarProductosSdkAsync (0 here, 1
         /// there) and the log message. Both endpoints share the same limit rule and response shape.
         /// </summary>
         [NonAction] // its route is in the hidden table nsj
@@ -65,14 +65,14 @@ namespace EnlaceComercialPro.Modulos.Inventarios.Controllers
 
                 // The response reads data.Count, so a null result would throw and end in the catch
                 // block as an error status.
-                var data = await nsg.dkkp(_connectionString, q, limit, _logger, 0);
+                var data = await Despacho.BuscarProductosSdkAsync(_connectionString, q, limit, _logger, 0);
                 return Ok(new { ok = true, items = data, total = data.Count });
             }
             catch (Exception ex)
             {
                 // Logs the exception with an empty argument array. The client gets only the
                 // generic error body.
-                nsg.didq(_logger, ex, nsj.dltz(24415), Array.Empty<object>(), 3);
+                Despacho.RegistrarLogExcepcion(_logger, ex, nsj.dltz(24415), Array.Empty<object>(), 3);
                 return StatusCode(nsh.dltr(5341), new { ok = false, error = nsj.dltz(13002) });
             }
         }
@@ -85,12 +85,12 @@ namespace EnlaceComercialPro.Modulos.Inventarios.Controllers
                 if (limit <= 0 || limit > nsh.dltr(5351))
                     limit = nsh.dltr(365);
 
-                var data = await nsg.dkkp(_connectionString, q, limit, _logger, 1);
+                var data = await Despacho.BuscarProductosSdkAsync(_connectionString, q, limit, _logger, 1);
                 return Ok(new { ok = true, items = data, total = data.Count });
             }
             catch (Exception ex)
             {
-                nsg.didq(_logger, ex, nsj.dltz(24416), Array.Empty<object>(), 3);
+                Despacho.RegistrarLogExcepcion(_logger, ex, nsj.dltz(24416), Array.Empty<object>(), 3);
                 return StatusCode(nsh.dltr(5341), new { ok = false, error = nsj.dltz(13002) });
             }
         }
@@ -102,16 +102,16 @@ namespace EnlaceComercialPro.Modulos.Inventarios.Controllers
             {
                 // A null q becomes an empty string. The callee receives both EscLikeSat's escaped
                 // form and the trimmed raw text, plus the optional exclude id.
-                var data = await nsg.dkkq(_connectionString, EscLikeSat(q ?? ""), (q ?? "").Trim(), exclude, 0);
+                var data = await Despacho.BuscarCatalogoSdkAsync(_connectionString, EscLikeSat(q ?? ""), (q ?? "").Trim(), exclude, 0);
                 // Unlike the product searches, the data is returned without the ok/items/total
                 // envelope, so clients must handle both shapes.
                 return Ok(data);
             }
             catch (Exception ex)
             {
-                // Errors here go through nsg.diuk with HttpContext rather than _logger. The error
+                // Errors here go through Despacho.RegistrarErrorAccion with HttpContext rather than _logger. The error
                 // body also has no ok flag.
-                nsg.diuk(HttpContext, ex, nsj.dltz(24417), nsj.dltz(24418), 0);
+                Despacho.RegistrarErrorAccion(HttpContext, ex, nsj.dltz(24417), nsj.dltz(24418), 0);
                 return StatusCode(nsh.dltr(5341), new { error = nsj.dltz(13002) });
             }
         }
@@ -125,7 +125,7 @@ namespace EnlaceComercialPro.Modulos.Inventarios.Controllers
                 if (productId <= 0)
                     return BadRequest(new { ok = false, error = nsj.dltz(23602) });
 
-                var data = await nsg.dkko(_connectionString, productId, 0);
+                var data = await Despacho.PreciosCatalogoProductoAsync(_connectionString, productId, 0);
                 // A null result is answered with 200 and an empty items array, so an unknown
                 // product does not produce NotFound.
                 if (data == null)
@@ -135,7 +135,7 @@ namespace EnlaceComercialPro.Modulos.Inventarios.Controllers
             }
             catch (Exception ex)
             {
-                nsg.didq(_logger, ex, nsj.dltz(24414), new object[] { productId }, 3);
+                Despacho.RegistrarLogExcepcion(_logger, ex, nsj.dltz(24414), new object[] { productId }, 3);
                 return StatusCode(nsh.dltr(5341), new { ok = false, error = nsj.dltz(13002) });
             }
         }
@@ -145,14 +145,14 @@ namespace EnlaceComercialPro.Modulos.Inventarios.Controllers
         {
             try
             {
-                // No filter or limit is applied here; the whole result from nsg.dita is returned
+                // No filter or limit is applied here; the whole result from Despacho.CatalogoClientesSdkAsync is returned
                 // as-is.
-                var data = await nsg.dita(_connectionString, 1);
+                var data = await Despacho.CatalogoClientesSdkAsync(_connectionString, 1);
                 return Ok(data);
             }
             catch (Exception ex)
             {
-                nsg.diuk(HttpContext, ex, nsj.dltz(24419), nsj.dltz(24420), 0);
+                Despacho.RegistrarErrorAccion(HttpContext, ex, nsj.dltz(24419), nsj.dltz(24420), 0);
                 return StatusCode(nsh.dltr(5341), new { error = nsj.dltz(13002) });
             }
         }
@@ -169,40 +169,40 @@ namespace EnlaceComercialPro.Modulos.Inventarios.Controllers
                 // Both prices are checked against zero here and against the nsh.dltr(5540) bound
                 // on the next check. Each check has its own error message, and both must pass
                 // before any date is parsed.
-                if (nsg.dhzy(req.PriceList, decimal.Zero, 1) || nsg.dhzy(req.PricePromo, decimal.Zero, 1))
+                if (Despacho.CompararDecimales(req.PriceList, decimal.Zero, 1) || Despacho.CompararDecimales(req.PricePromo, decimal.Zero, 1))
                     return BadRequest(new { ok = false, error = nsj.dltz(24407) });
 
-                if (nsg.dhzy(req.PriceList, new decimal(nsh.dltr(5540)), 0) || nsg.dhzy(req.PricePromo, new decimal(nsh.dltr(5540)), 0))
+                if (Despacho.CompararDecimales(req.PriceList, new decimal(nsh.dltr(5540)), 0) || Despacho.CompararDecimales(req.PricePromo, new decimal(nsh.dltr(5540)), 0))
                     return BadRequest(new { ok = false, error = nsj.dltz(24408) });
 
-                // TryDate yields a nullable date, so an absent date travels on as null to nsg.dkkn
+                // TryDate yields a nullable date, so an absent date travels on as null to Despacho.GuardarPrecioGeneralAsync
                 // and the audit entry.
                 var vf = TryDate(req.ValidFrom);
                 var vu = TryDate(req.ValidUntil);
 
-                // A date is rejected only when nsg.dhzi returns false for its raw text and TryDate
+                // A date is rejected only when Despacho.ReglaTexto returns false for its raw text and TryDate
                 // produced no value. A value that parses always passes this check.
-                if ((!nsg.dhzi(req.ValidFrom, 1) && !vf.HasValue) || (!nsg.dhzi(req.ValidUntil, 1) && !vu.HasValue))
+                if ((!Despacho.ReglaTexto(req.ValidFrom, 1) && !vf.HasValue) || (!Despacho.ReglaTexto(req.ValidUntil, 1) && !vu.HasValue))
                     return BadRequest(new { ok = false, error = nsj.dltz(24409) });
 
                 // The order check runs only when both dates parsed, and it compares the Date
                 // parts, so times of day are ignored.
-                if (vf.HasValue && vu.HasValue && nsg.dhzo(vu.Value.Date, vf.Value.Date, 2))
+                if (vf.HasValue && vu.HasValue && Despacho.CompararFechas(vu.Value.Date, vf.Value.Date, 2))
                     return BadRequest(new { ok = false, error = nsj.dltz(24410) });
 
                 // The write is issued before the existence checks. Both NotFound answers below
                 // depend on the prior record and row count this call returns.
-                var (oldProducto, affected) = await nsg.dkkn(_connectionString, id, req.PriceList, req.PricePromo, vf, vu, 0);
+                var (oldProducto, affected) = await Despacho.GuardarPrecioGeneralAsync(_connectionString, id, req.PriceList, req.PricePromo, vf, vu, 0);
                 // Each call site is created on first use and kept in SitiosPrecioGeneral, so later
                 // requests skip the Create call.
                 if (SitiosPrecioGeneral.ProductoNuloTest == null)
                 {
-                    SitiosPrecioGeneral.ProductoNuloTest = CallSite<Func<CallSite, object, bool>>.Create(nsg.dhzx(Microsoft.CSharp.RuntimeBinder.CSharpBinderFlags.None, (ExpressionType)nsh.dltr(2901), nsg.dhze(typeof(ProductosSDKController).TypeHandle, 0), new Microsoft.CSharp.RuntimeBinder.CSharpArgumentInfo[] { nsg.dhzf(Microsoft.CSharp.RuntimeBinder.CSharpArgumentInfoFlags.None, null, 0) }, 0));
+                    SitiosPrecioGeneral.ProductoNuloTest = CallSite<Func<CallSite, object, bool>>.Create(Despacho.BinderOperacion(Microsoft.CSharp.RuntimeBinder.CSharpBinderFlags.None, (ExpressionType)nsh.dltr(2901), Despacho.TipoDeHandle(typeof(ProductosSDKController).TypeHandle, 0), new Microsoft.CSharp.RuntimeBinder.CSharpArgumentInfo[] { Despacho.InfoArgumentoDinamico(Microsoft.CSharp.RuntimeBinder.CSharpArgumentInfoFlags.None, null, 0) }, 0));
                 }
 
                 if (SitiosPrecioGeneral.ProductoNulo == null)
                 {
-                    SitiosPrecioGeneral.ProductoNulo = CallSite<Func<CallSite, object, object, object>>.Create(nsg.dhzx(Microsoft.CSharp.RuntimeBinder.CSharpBinderFlags.None, (ExpressionType)nsh.dltr(30), nsg.dhze(typeof(ProductosSDKController).TypeHandle, 0), new Microsoft.CSharp.RuntimeBinder.CSharpArgumentInfo[] { nsg.dhzf(Microsoft.CSharp.RuntimeBinder.CSharpArgumentInfoFlags.None, null, 0), nsg.dhzf(Microsoft.CSharp.RuntimeBinder.CSharpArgumentInfoFlags.Constant, null, 0) }, 1));
+                    SitiosPrecioGeneral.ProductoNulo = CallSite<Func<CallSite, object, object, object>>.Create(Despacho.BinderOperacion(Microsoft.CSharp.RuntimeBinder.CSharpBinderFlags.None, (ExpressionType)nsh.dltr(30), Despacho.TipoDeHandle(typeof(ProductosSDKController).TypeHandle, 0), new Microsoft.CSharp.RuntimeBinder.CSharpArgumentInfo[] { Despacho.InfoArgumentoDinamico(Microsoft.CSharp.RuntimeBinder.CSharpArgumentInfoFlags.None, null, 0), Despacho.InfoArgumentoDinamico(Microsoft.CSharp.RuntimeBinder.CSharpArgumentInfoFlags.Constant, null, 0) }, 1));
                 }
 
                 // The prior record is combined with a null constant, and the result is converted
@@ -218,31 +218,31 @@ namespace EnlaceComercialPro.Modulos.Inventarios.Controllers
 
                 if (SitiosPrecioGeneral.ReferenciaNulaTest == null)
                 {
-                    SitiosPrecioGeneral.ReferenciaNulaTest = CallSite<Func<CallSite, object, bool>>.Create(nsg.dhzx(Microsoft.CSharp.RuntimeBinder.CSharpBinderFlags.None, (ExpressionType)nsh.dltr(2901), nsg.dhze(typeof(ProductosSDKController).TypeHandle, 0), new Microsoft.CSharp.RuntimeBinder.CSharpArgumentInfo[] { nsg.dhzf(Microsoft.CSharp.RuntimeBinder.CSharpArgumentInfoFlags.None, null, 0) }, 0));
+                    SitiosPrecioGeneral.ReferenciaNulaTest = CallSite<Func<CallSite, object, bool>>.Create(Despacho.BinderOperacion(Microsoft.CSharp.RuntimeBinder.CSharpBinderFlags.None, (ExpressionType)nsh.dltr(2901), Despacho.TipoDeHandle(typeof(ProductosSDKController).TypeHandle, 0), new Microsoft.CSharp.RuntimeBinder.CSharpArgumentInfo[] { Despacho.InfoArgumentoDinamico(Microsoft.CSharp.RuntimeBinder.CSharpArgumentInfoFlags.None, null, 0) }, 0));
                 }
 
                 if (SitiosPrecioGeneral.ReferenciaNula == null)
                 {
-                    SitiosPrecioGeneral.ReferenciaNula = CallSite<Func<CallSite, object, object, object>>.Create(nsg.dhzx(Microsoft.CSharp.RuntimeBinder.CSharpBinderFlags.None, (ExpressionType)nsh.dltr(30), nsg.dhze(typeof(ProductosSDKController).TypeHandle, 0), new Microsoft.CSharp.RuntimeBinder.CSharpArgumentInfo[] { nsg.dhzf(Microsoft.CSharp.RuntimeBinder.CSharpArgumentInfoFlags.None, null, 0), nsg.dhzf(Microsoft.CSharp.RuntimeBinder.CSharpArgumentInfoFlags.Constant, null, 0) }, 1));
+                    SitiosPrecioGeneral.ReferenciaNula = CallSite<Func<CallSite, object, object, object>>.Create(Despacho.BinderOperacion(Microsoft.CSharp.RuntimeBinder.CSharpBinderFlags.None, (ExpressionType)nsh.dltr(30), Despacho.TipoDeHandle(typeof(ProductosSDKController).TypeHandle, 0), new Microsoft.CSharp.RuntimeBinder.CSharpArgumentInfo[] { Despacho.InfoArgumentoDinamico(Microsoft.CSharp.RuntimeBinder.CSharpArgumentInfoFlags.None, null, 0), Despacho.InfoArgumentoDinamico(Microsoft.CSharp.RuntimeBinder.CSharpArgumentInfoFlags.Constant, null, 0) }, 1));
                 }
 
                 if (SitiosPrecioGeneral.ReferenciaAntes == null)
                 {
-                    SitiosPrecioGeneral.ReferenciaAntes = CallSite<Func<CallSite, object, object>>.Create(nsg.dhzg(Microsoft.CSharp.RuntimeBinder.CSharpBinderFlags.None, nsj.dltz(12406), nsg.dhze(typeof(ProductosSDKController).TypeHandle, 0), new Microsoft.CSharp.RuntimeBinder.CSharpArgumentInfo[] { nsg.dhzf(Microsoft.CSharp.RuntimeBinder.CSharpArgumentInfoFlags.None, null, 0) }, 0));
+                    SitiosPrecioGeneral.ReferenciaAntes = CallSite<Func<CallSite, object, object>>.Create(Despacho.BinderLeerMiembro(Microsoft.CSharp.RuntimeBinder.CSharpBinderFlags.None, nsj.dltz(12406), Despacho.TipoDeHandle(typeof(ProductosSDKController).TypeHandle, 0), new Microsoft.CSharp.RuntimeBinder.CSharpArgumentInfo[] { Despacho.InfoArgumentoDinamico(Microsoft.CSharp.RuntimeBinder.CSharpArgumentInfoFlags.None, null, 0) }, 0));
                 }
 
                 string oldReferencia;
                 // Reads member nsj.dltz(12406) of the prior record. Only when that value is not
-                // null is it read again and passed through nsg.diat; otherwise oldReferencia stays
+                // null is it read again and passed through Despacho.TextoDeObjeto; otherwise oldReferencia stays
                 // null.
                 if (!SitiosPrecioGeneral.ReferenciaNulaTest.Target(SitiosPrecioGeneral.ReferenciaNulaTest, SitiosPrecioGeneral.ReferenciaNula.Target(SitiosPrecioGeneral.ReferenciaNula, SitiosPrecioGeneral.ReferenciaAntes.Target(SitiosPrecioGeneral.ReferenciaAntes, oldProducto), null)))
                 {
                     if (SitiosPrecioGeneral.Referencia == null)
                     {
-                        SitiosPrecioGeneral.Referencia = CallSite<Func<CallSite, object, object>>.Create(nsg.dhzg(Microsoft.CSharp.RuntimeBinder.CSharpBinderFlags.None, nsj.dltz(12406), nsg.dhze(typeof(ProductosSDKController).TypeHandle, 0), new Microsoft.CSharp.RuntimeBinder.CSharpArgumentInfo[] { nsg.dhzf(Microsoft.CSharp.RuntimeBinder.CSharpArgumentInfoFlags.None, null, 0) }, 0));
+                        SitiosPrecioGeneral.Referencia = CallSite<Func<CallSite, object, object>>.Create(Despacho.BinderLeerMiembro(Microsoft.CSharp.RuntimeBinder.CSharpBinderFlags.None, nsj.dltz(12406), Despacho.TipoDeHandle(typeof(ProductosSDKController).TypeHandle, 0), new Microsoft.CSharp.RuntimeBinder.CSharpArgumentInfo[] { Despacho.InfoArgumentoDinamico(Microsoft.CSharp.RuntimeBinder.CSharpArgumentInfoFlags.None, null, 0) }, 0));
                     }
 
-                    oldReferencia = nsg.diat(SitiosPrecioGeneral.Referencia.Target(SitiosPrecioGeneral.Referencia, oldProducto), 1);
+                    oldReferencia = Despacho.TextoDeObjeto(SitiosPrecioGeneral.Referencia.Target(SitiosPrecioGeneral.Referencia, oldProducto), 1);
                 }
                 else
                 {
@@ -254,7 +254,7 @@ namespace EnlaceComercialPro.Modulos.Inventarios.Controllers
                 // with its old and new value.
                 if (SitiosPrecioGeneral.PrecioLista == null)
                 {
-                    SitiosPrecioGeneral.PrecioLista = CallSite<Func<CallSite, object, object>>.Create(nsg.dhzg(Microsoft.CSharp.RuntimeBinder.CSharpBinderFlags.None, nsj.dltz(23427), nsg.dhze(typeof(ProductosSDKController).TypeHandle, 0), new Microsoft.CSharp.RuntimeBinder.CSharpArgumentInfo[] { nsg.dhzf(Microsoft.CSharp.RuntimeBinder.CSharpArgumentInfoFlags.None, null, 0) }, 0));
+                    SitiosPrecioGeneral.PrecioLista = CallSite<Func<CallSite, object, object>>.Create(Despacho.BinderLeerMiembro(Microsoft.CSharp.RuntimeBinder.CSharpBinderFlags.None, nsj.dltz(23427), Despacho.TipoDeHandle(typeof(ProductosSDKController).TypeHandle, 0), new Microsoft.CSharp.RuntimeBinder.CSharpArgumentInfo[] { Despacho.InfoArgumentoDinamico(Microsoft.CSharp.RuntimeBinder.CSharpArgumentInfoFlags.None, null, 0) }, 0));
                 }
 
                 // The old values stay dynamic objects and go into the audit pairs as read, without
@@ -263,29 +263,29 @@ namespace EnlaceComercialPro.Modulos.Inventarios.Controllers
 
                 if (SitiosPrecioGeneral.PrecioPromo == null)
                 {
-                    SitiosPrecioGeneral.PrecioPromo = CallSite<Func<CallSite, object, object>>.Create(nsg.dhzg(Microsoft.CSharp.RuntimeBinder.CSharpBinderFlags.None, nsj.dltz(23465), nsg.dhze(typeof(ProductosSDKController).TypeHandle, 0), new Microsoft.CSharp.RuntimeBinder.CSharpArgumentInfo[] { nsg.dhzf(Microsoft.CSharp.RuntimeBinder.CSharpArgumentInfoFlags.None, null, 0) }, 0));
+                    SitiosPrecioGeneral.PrecioPromo = CallSite<Func<CallSite, object, object>>.Create(Despacho.BinderLeerMiembro(Microsoft.CSharp.RuntimeBinder.CSharpBinderFlags.None, nsj.dltz(23465), Despacho.TipoDeHandle(typeof(ProductosSDKController).TypeHandle, 0), new Microsoft.CSharp.RuntimeBinder.CSharpArgumentInfo[] { Despacho.InfoArgumentoDinamico(Microsoft.CSharp.RuntimeBinder.CSharpArgumentInfoFlags.None, null, 0) }, 0));
                 }
 
                 var oldPricePromo = SitiosPrecioGeneral.PrecioPromo.Target(SitiosPrecioGeneral.PrecioPromo, oldProducto);
 
                 if (SitiosPrecioGeneral.VigenciaDesde == null)
                 {
-                    SitiosPrecioGeneral.VigenciaDesde = CallSite<Func<CallSite, object, object>>.Create(nsg.dhzg(Microsoft.CSharp.RuntimeBinder.CSharpBinderFlags.None, nsj.dltz(23458), nsg.dhze(typeof(ProductosSDKController).TypeHandle, 0), new Microsoft.CSharp.RuntimeBinder.CSharpArgumentInfo[] { nsg.dhzf(Microsoft.CSharp.RuntimeBinder.CSharpArgumentInfoFlags.None, null, 0) }, 0));
+                    SitiosPrecioGeneral.VigenciaDesde = CallSite<Func<CallSite, object, object>>.Create(Despacho.BinderLeerMiembro(Microsoft.CSharp.RuntimeBinder.CSharpBinderFlags.None, nsj.dltz(23458), Despacho.TipoDeHandle(typeof(ProductosSDKController).TypeHandle, 0), new Microsoft.CSharp.RuntimeBinder.CSharpArgumentInfo[] { Despacho.InfoArgumentoDinamico(Microsoft.CSharp.RuntimeBinder.CSharpArgumentInfoFlags.None, null, 0) }, 0));
                 }
 
                 var oldFrom = SitiosPrecioGeneral.VigenciaDesde.Target(SitiosPrecioGeneral.VigenciaDesde, oldProducto);
 
                 if (SitiosPrecioGeneral.VigenciaHasta == null)
                 {
-                    SitiosPrecioGeneral.VigenciaHasta = CallSite<Func<CallSite, object, object>>.Create(nsg.dhzg(Microsoft.CSharp.RuntimeBinder.CSharpBinderFlags.None, nsj.dltz(23459), nsg.dhze(typeof(ProductosSDKController).TypeHandle, 0), new Microsoft.CSharp.RuntimeBinder.CSharpArgumentInfo[] { nsg.dhzf(Microsoft.CSharp.RuntimeBinder.CSharpArgumentInfoFlags.None, null, 0) }, 0));
+                    SitiosPrecioGeneral.VigenciaHasta = CallSite<Func<CallSite, object, object>>.Create(Despacho.BinderLeerMiembro(Microsoft.CSharp.RuntimeBinder.CSharpBinderFlags.None, nsj.dltz(23459), Despacho.TipoDeHandle(typeof(ProductosSDKController).TypeHandle, 0), new Microsoft.CSharp.RuntimeBinder.CSharpArgumentInfo[] { Despacho.InfoArgumentoDinamico(Microsoft.CSharp.RuntimeBinder.CSharpArgumentInfoFlags.None, null, 0) }, 0));
                 }
 
                 var oldUntil = SitiosPrecioGeneral.VigenciaHasta.Target(SitiosPrecioGeneral.VigenciaHasta, oldProducto);
 
                 // The audit runs only after the update succeeded and both checks passed. If it
-                // throws, the catch below answers with the error status although nsg.dkkn has
+                // throws, the catch below answers with the error status although Despacho.GuardarPrecioGeneralAsync has
                 // already run.
-                await RegistrarBitacoraProductoAsync(nsj.dltz(24411), id, oldReferencia, nsg.dkhk(new ValueTuple<string, object, object>[]
+                await RegistrarBitacoraProductoAsync(nsj.dltz(24411), id, oldReferencia, Despacho.CambiosBitacoraProducto(new ValueTuple<string, object, object>[]
                 {
                     (nsj.dltz(23427), oldPriceList, req.PriceList),
                     (nsj.dltz(23465), oldPricePromo, req.PricePromo),
@@ -299,7 +299,7 @@ namespace EnlaceComercialPro.Modulos.Inventarios.Controllers
             catch (Exception ex)
             {
                 // The product id is the only argument logged with the exception.
-                nsg.didq(_logger, ex, nsj.dltz(24413), new object[] { id }, 3);
+                Despacho.RegistrarLogExcepcion(_logger, ex, nsj.dltz(24413), new object[] { id }, 3);
                 return StatusCode(nsh.dltr(5341), new { ok = false, error = nsj.dltz(13002) });
             }
         }

@@ -35,11 +35,11 @@ public partial class ImportFitController : Controller
         if (filas.Count > 0)
         {
             using SqlConnection dbLectura = Ecp();
-            if (await nsg.dinu(dbLectura, (int)nsh.dltr(1291))) incaps = (await AsistenciaLecturaDatos.IncapacidadesConFolioAsync<AusenciaFila>(dbLectura, TiposTarjeta, c.FechaInicio, c.FechaFin, filas.Keys.ToList())).ToList();
+            if (await Despacho.ExisteTablaAsync(dbLectura, (int)nsh.dltr(1291))) incaps = (await AsistenciaLecturaDatos.IncapacidadesConFolioAsync<AusenciaFila>(dbLectura, TiposTarjeta, c.FechaInicio, c.FechaFin, filas.Keys.ToList())).ToList();
         }
         // When several entries share a type name, the first id wins, so duplicates cannot make
         // ToDictionary throw.
-        Dictionary<string, int> tiposFolio = (await nsg.djul(db, tx, 2)).GroupBy(x => x.Item2).ToDictionary(g => g.Key, g => g.First().Item1);
+        Dictionary<string, int> tiposFolio = (await Despacho.TiposTarjetaPorMnemonicoAsync(db, tx, 2)).GroupBy(x => x.Item2).ToDictionary(g => g.Key, g => g.First().Item1);
         foreach (AusenciaFila i in incaps)
         {
             // A certificate whose file, employee or type cannot be mapped is skipped without any
@@ -53,10 +53,10 @@ public partial class ImportFitController : Controller
             string text = (i.Folio ?? "").Trim().ToUpperInvariant();
             if (text.Length > (int)nsh.dltr(46))
             {
-                errores.Add(nsg.dico(filaExp, nsj.dltz(23060), text, nsj.dltz(23061), 0));
+                errores.Add(Despacho.TextoDeCuatroTextos(filaExp, nsj.dltz(23060), text, nsj.dltz(23061), 0));
                 continue;
             }
-            int? registroExistente = await nsg.dkgl(db, tx, idEmp, text, 0);
+            int? registroExistente = await Despacho.TarjetaPorFolioAsync(db, tx, idEmp, text, 0);
             // A folio already stored for this employee is listed with Aplicado false and writes
             // nothing.
             if (registroExistente.HasValue)
@@ -68,9 +68,9 @@ public partial class ImportFitController : Controller
             // partial rows.
             List<(DateTime Fecha, int Vigente)> dias = new List<(DateTime, int)>();
             string text2 = null;
-            for (DateTime dt = i.FechaInicio.Date; nsg.dhzo(dt, i.FechaFin.Date, 0); dt = dt.AddDays(System.BitConverter.Int64BitsToDouble(nsh.dltr(3764))))
+            for (DateTime dt = i.FechaInicio.Date; Despacho.CompararFechas(dt, i.FechaFin.Date, 0); dt = dt.AddDays(System.BitConverter.Int64BitsToDouble(nsh.dltr(3764))))
             {
-                var (num2, flag) = await nsg.dkgm(db, tx, idEmp, dt, 0);
+                var (num2, flag) = await Despacho.PeriodoDelDiaAsync(db, tx, idEmp, dt, 0);
                 if (num2 == 0)
                 {
                     text2 = $"{nsj.dltz(23062)}{dt:dd/MM}";
@@ -88,18 +88,18 @@ public partial class ImportFitController : Controller
                 errores.Add($"{filaExp} ({text}): {text2}{nsj.dltz(23067)}");
                 continue;
             }
-            // The continuation check feeds dkgo, whose three values are stored on the header.
-            bool esContinuacion = await nsg.dkgn(db, tx, idEmp, tipoFolio, i.FechaInicio.Date, 0);
-            var (text3, text4, c2) = nsg.dkgo(i.Tipo, esContinuacion, 0);
+            // The continuation check feeds RamoRiesgoControlTarjeta, whose three values are stored on the header.
+            bool esContinuacion = await Despacho.TarjetaEsSubsecuenteAsync(db, tx, idEmp, tipoFolio, i.FechaInicio.Date, 0);
+            var (text3, text4, c2) = Despacho.RamoRiesgoControlTarjeta(i.Tipo, esContinuacion, 0);
             // The header's returned id links every per-day row inserted below.
-            int creado = await nsg.dkgp(db, tx, tipoFolio, idEmp, text, dias.Count, i.FechaInicio.Date, nsg.dhyv(nsj.dltz(23068), i.Id.ToString(), 0), text3, text4, c2.ToString(), 0);
+            int creado = await Despacho.CrearTarjetaIncapacidadAsync(db, tx, tipoFolio, idEmp, text, dias.Count, i.FechaInicio.Date, Despacho.ConcatenarTexto(nsj.dltz(23068), i.Id.ToString(), 0), text3, text4, c2.ToString(), 0);
             foreach (var (date, num3) in dias)
             {
-                await nsg.dkgq(db, tx, num3, idEmp, tipoFolio, creado, date, 0);
+                await Despacho.InsertarDiaTarjetaAsync(db, tx, num3, idEmp, tipoFolio, creado, date, 0);
             }
             aplicados.Add((i.Id, creado, true));
         }
-        return (new HashSet<(int ExtRef, DateTime Fecha)>((await nsg.dkgr(db, tx, idPer, 0)).Select(x => (x.Item1, x.Item2.Date))), errores, aplicados);
+        return (new HashSet<(int ExtRef, DateTime Fecha)>((await Despacho.DiasCubiertosTarjetasAsync(db, tx, idPer, 0)).Select(x => (x.Item1, x.Item2.Date))), errores, aplicados);
     }
 
     /// <summary>
@@ -113,13 +113,13 @@ public partial class ImportFitController : Controller
             return (null, BadRequest(new { mensaje = nsj.dltz(23069) }));
         }
         using SqlConnection db = Ecp();
-        if (!await nsg.dinu(db, (int)nsh.dltr(1292))) return (null, NotFound(new { mensaje = nsj.dltz(23070) }));
+        if (!await Despacho.ExisteTablaAsync(db, (int)nsh.dltr(1292))) return (null, NotFound(new { mensaje = nsj.dltz(23070) }));
         ImportacionFila c = await LeerCierreAsync(db, idCierre);
         if (c == null) return (null, NotFound(new { mensaje = nsj.dltz(23071) }));
-        if (nsg.dhza(c.Estado, nsj.dltz(6636), 0)) return (null, BadRequest(new { mensaje = nsj.dltz(23072) }));
+        if (Despacho.TextosDistintos(c.Estado, nsj.dltz(6636), 0)) return (null, BadRequest(new { mensaje = nsj.dltz(23072) }));
         // The close's payroll database must match the tenant's, ignoring case, so a batch is never
         // applied to another database.
-        if (!nsg.dhzn(c.NominaDb, T.Db, System.StringComparison.OrdinalIgnoreCase, 0))
+        if (!Despacho.TextosIguales(c.NominaDb, T.Db, System.StringComparison.OrdinalIgnoreCase, 0))
         {
             return (null, BadRequest(new { mensaje = $"{nsj.dltz(23073)}{c.NominaDb}{nsj.dltz(23074)}{T.Db}{nsj.dltz(23075)}" }));
         }

@@ -1,5 +1,5 @@
 /*
- * The hidden-name members the dispatchers nsg.DispatchString (selector 208) and nsg.dibj (selector
+ * The hidden-name members the dispatchers Despacho.DispatchString (selector 208) and Despacho.TextoDeFechaNula (selector
  * 1) name on PrestacionesController, written from those calls: each is the controller's only
  * helper of its shape, Trunc (text) and FechaIso (nullable date).
  */

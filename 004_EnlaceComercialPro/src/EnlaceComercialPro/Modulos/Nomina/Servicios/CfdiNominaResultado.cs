@@ -95,9 +95,9 @@ public class CfdiNominaResultado
                 return false;
             }
 
-            // With zero errors, validity rests solely on the negated result of nsg.dhzi applied to
+            // With zero errors, validity rests solely on the negated result of Despacho.ReglaTexto applied to
             // Xml with 0.
-            return !nsg.dhzi(Xml, 0);
+            return !Despacho.ReglaTexto(Xml, 0);
         }
     }
 

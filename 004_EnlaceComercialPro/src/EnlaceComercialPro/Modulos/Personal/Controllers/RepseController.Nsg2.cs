@@ -1,5 +1,5 @@
 /*
- * Members of RepseController that the dispatcher nsg.DispatchString (selector 206) and
+ * Members of RepseController that the dispatcher Despacho.DispatchString (selector 206) and
  * AccesoModulos name, written from those calls, all compile-only. The first commit holds no
  * RepseController, so nothing shows what the text rule btwv does (Plano, the one text helper here,
  * was written for the pasted folio list): it answers "". The SISUB acknowledgement's PDF layout and

@@ -1,5 +1,5 @@
 /*
- * Compile-only piece for the two hidden-name members the dispatcher nsg.DispatchString (selectors
+ * Compile-only piece for the two hidden-name members the dispatcher Despacho.DispatchString (selectors
  * 200, 201) names on RecibosNominaDatos, written from those calls. The class holds one text rule of
  * that shape (SatDesc) for two names, and nothing shows which is which, so both answer "".
  */

@@ -1,5 +1,5 @@
 /*
- * Members of IdseEmisionService that the dispatcher nsg.DispatchString (selector 181) and
+ * Members of IdseEmisionService that the dispatcher Despacho.DispatchString (selector 181) and
  * Intermediarios name, written from those calls. The IDSE portal's HTML, the layout of an IDSE
  * file and the e.firma connection rule are not in the source, so they are compile-only: empty text,
  * and an empty reading of a file.

@@ -1,5 +1,5 @@
 /*
- * HuellaPasswordAsync, called by nsg.8.cs (djhp, selector 1) with the connection string and the
+ * HuellaPasswordAsync, called by Despacho.PlataformaCuentas.cs (TextoPorCadenaConexionAsync, selector 1) with the connection string and the
  * user: a fingerprint of the user's stored password hash (CuentaTotpDatos.HashPasswordAsync), so a
  * remembered device stops counting once the password changes. An empty hash gives null.
  */

@@ -1,5 +1,5 @@
 /*
- * Compile-only piece for the member the dispatcher nsg.DispatchString (selector 120) names on
+ * Compile-only piece for the member the dispatcher Despacho.DispatchString (selector 120) names on
  * DispositivoConfianza, written from that call. How the trusted-device cookie is named is not in
  * the source, so NombreCookie answers "".
  */

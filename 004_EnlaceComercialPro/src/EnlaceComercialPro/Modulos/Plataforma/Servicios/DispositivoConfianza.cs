@@ -1,6 +1,6 @@
 /*
  * "Remember this device" of the second factor, written from its callers (CuentaServicio through
- * nsg). Dias is the LoginSeguridad:DiasRecordar setting (0 = off). The store of remembered devices
+ * Despacho). Dias is the LoginSeguridad:DiasRecordar setting (0 = off). The store of remembered devices
  * (BD.Login2FA of AccountTotpController) is declared nowhere, so no device counts as trusted and the
  * second factor is always asked for.
  */

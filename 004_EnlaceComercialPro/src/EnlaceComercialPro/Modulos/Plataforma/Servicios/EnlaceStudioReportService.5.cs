@@ -33,7 +33,7 @@ public partial class EnlaceStudioReportService
             try
             {
                 var cols = await ColumnasDeFuenteAsync(p.Fuente);
-                string columnas = cols == null ? "" : nsg.dhzw(nsj.dltz(3701), cols.Take(nsh.dltr(1345)).Select(x => x.Nombre));
+                string columnas = cols == null ? "" : Despacho.UnirTextos(nsj.dltz(3701), cols.Take(nsh.dltr(1345)).Select(x => x.Nombre));
                 string prompt = $"""
 Fuente de datos del ERP Enlace ({p.Fuente}), categoría "{p.Categoria}".
 Columnas: {columnas}
@@ -49,9 +49,9 @@ Devuelve SOLO el texto, sin comillas ni explicación.
                 evaluados++;
 
                 // Si la IA está colgada (sin Foundry u Ollama) lo detectamos en la 1ª y abortamos.
-                if (nsg.dhzi(r, 1) || r.StartsWith(nsj.dltz(5220), StringComparison.OrdinalIgnoreCase))
+                if (Despacho.ReglaTexto(r, 1) || r.StartsWith(nsj.dltz(5220), StringComparison.OrdinalIgnoreCase))
                 {
-                    nsg.dicn(biab, nsj.dltz(16846), [p.Fuente, r]);
+                    Despacho.RegistrarLog(biab, nsj.dltz(16846), [p.Fuente, r]);
                     ultimoError = nsj.dltz(16847);
                     break;
                 }
@@ -64,7 +64,7 @@ Devuelve SOLO el texto, sin comillas ni explicación.
 
                 // Each update uses a fresh connection, and a null userId is sent as DBNull.Value.
                 using var cx2 = new SqlConnection(biap());
-                await nsg.didg(cx2,
+                await Despacho.EjecutarSqlAsync(cx2,
                     nsj.dltz(16848),
                     new { d = texto, f = p.Fuente, uid = (object?)userId ?? DBNull.Value });
                 enriquecidos++;
@@ -72,13 +72,13 @@ Devuelve SOLO el texto, sin comillas ni explicación.
             catch (Exception ex)
             {
                 ultimoError = nsj.dltz(16849);
-                nsg.didq(biab, ex, nsj.dltz(16850), [p.Fuente]);
+                Despacho.RegistrarLogExcepcion(biab, ex, nsj.dltz(16850), [p.Fuente]);
             }
         }
 
         // Marca de 'revisado' para TODOS, con o sin enriquecer.
         using (var cx3 = new SqlConnection(biap()))
-            await nsg.didg(cx3, nsj.dltz(16851));
+            await Despacho.EjecutarSqlAsync(cx3, nsj.dltz(16851));
 
         // The error is reported only when nothing was evaluated. With three sources evaluated and
         // a fourth failing, the result is (3, enriched count, null).
@@ -87,8 +87,8 @@ Devuelve SOLO el texto, sin comillas ni explicación.
 
     public async Task<(bool ok, string msg, string appKey)> GuardarReporteAsync(GuardarReporteDto dto, int? userId)
     {
-        if (nsg.dhzi(dto.AppKey, 1)) return (false, nsj.dltz(16852), "");
-        if (nsg.dhzi(dto.Nombre, 1)) return (false, nsj.dltz(16853), "");
+        if (Despacho.ReglaTexto(dto.AppKey, 1)) return (false, nsj.dltz(16852), "");
+        if (Despacho.ReglaTexto(dto.Nombre, 1)) return (false, nsj.dltz(16853), "");
         var (esValido, errMsg) = Validar(dto.SourceText);
         if (!esValido) return (false, nsj.dltz(16854) + errMsg, "");
 
@@ -134,10 +134,10 @@ Devuelve SOLO el texto, sin comillas ni explicación.
             int order = 0;
             foreach (var p in dto.Params ?? [])
             {
-                if (nsg.dhzi(p.Nombre, 1)) continue;
+                if (Despacho.ReglaTexto(p.Nombre, 1)) continue;
                 // A name that does not start with nsj.dltz(2779) is combined with it through
-                // nsg.dhyv. A DataType of 0 is stored as 5.
-                string pName = p.Nombre.StartsWith(nsj.dltz(2779)) ? p.Nombre : nsg.dhyv(nsj.dltz(2779), p.Nombre);
+                // Despacho.ConcatenarTexto. A DataType of 0 is stored as 5.
+                string pName = p.Nombre.StartsWith(nsj.dltz(2779)) ? p.Nombre : Despacho.ConcatenarTexto(nsj.dltz(2779), p.Nombre);
                 await cx.ExecuteAsync(nsj.dltz(16859),
                     new { rid = headerId, nom = pName, dt = p.DataType == 0 ? (byte)5/*String*/ : p.DataType, def = p.DefaultValue, req = p.Requerido, ord = order++ }, tx);
             }
@@ -146,10 +146,10 @@ Devuelve SOLO el texto, sin comillas ni explicación.
             order = 0;
             foreach (var col in dto.Columns ?? [])
             {
-                if (nsg.dhzi(col.FieldName, 1)) continue;
-                // A caption for which nsg.dhzi is true falls back to the field name.
+                if (Despacho.ReglaTexto(col.FieldName, 1)) continue;
+                // A caption for which Despacho.ReglaTexto is true falls back to the field name.
                 await cx.ExecuteAsync(nsj.dltz(16860),
-                    new { rid = headerId, fn = col.FieldName, cap = nsg.dhzi(col.Caption, 1) ? col.FieldName : col.Caption, ord = order++ }, tx);
+                    new { rid = headerId, fn = col.FieldName, cap = Despacho.ReglaTexto(col.Caption, 1) ? col.FieldName : col.Caption, ord = order++ }, tx);
             }
 
             tx.Commit();
@@ -160,7 +160,7 @@ Devuelve SOLO el texto, sin comillas ni explicación.
             // Rollback errors are swallowed so that the original exception is still logged and the
             // failure tuple is returned.
             try { tx.Rollback(); } catch { }
-            nsg.didq(biab, ex, nsj.dltz(16862), [dto.AppKey]);
+            Despacho.RegistrarLogExcepcion(biab, ex, nsj.dltz(16862), [dto.AppKey]);
             return (false, nsj.dltz(16863), "");
         }
     }
@@ -168,7 +168,7 @@ Devuelve SOLO el texto, sin comillas ni explicación.
     public async Task<bool> CambiarEstadoAsync(string fuente, string? descripcion,
         bool? habilitado, bool? destacado, int? userId)
     {
-        if (!biaj || nsg.dhzi(fuente, 1)) return false;
+        if (!biaj || Despacho.ReglaTexto(fuente, 1)) return false;
         using var cx = new SqlConnection(biap());
 
         // These three clauses are always added, so sets is never empty, even when every optional
@@ -188,16 +188,16 @@ Devuelve SOLO el texto, sin comillas ni explicación.
             sets.Add(nsj.dltz(16869));
 
         // The clauses are joined with nsj.dltz(3701) and placed between two fixed fragments by
-        // nsg.dhzq.
-        string joinedSets = nsg.dhzw(nsj.dltz(3701), sets);
-        string sql = nsg.dhzq(nsj.dltz(16870), joinedSets, nsj.dltz(16871));
+        // Despacho.TextoDeTresTextos.
+        string joinedSets = Despacho.UnirTextos(nsj.dltz(3701), sets);
+        string sql = Despacho.TextoDeTresTextos(nsj.dltz(16870), joinedSets, nsj.dltz(16871));
         // hab and dest take fallbacks (true and false), so the parameter object has the same shape
-        // whatever clauses were added. desc becomes null when nsg.dhzi is true; otherwise it is
+        // whatever clauses were added. desc becomes null when Despacho.ReglaTexto is true; otherwise it is
         // the trimmed text.
-        int n = await nsg.didg(cx,
+        int n = await Despacho.EjecutarSqlAsync(cx,
             sql,
-            new { f = fuente, desc = nsg.dhzi(descripcion, 1) ? null : descripcion!.Trim(), hab = habilitado ?? true, dest = destacado ?? false, uid = (object?)userId ?? DBNull.Value });
-        // Returns true only when nsg.didg reports a positive count.
+            new { f = fuente, desc = Despacho.ReglaTexto(descripcion, 1) ? null : descripcion!.Trim(), hab = habilitado ?? true, dest = destacado ?? false, uid = (object?)userId ?? DBNull.Value });
+        // Returns true only when Despacho.EjecutarSqlAsync reports a positive count.
         return n > 0;
     }
 }

@@ -1,5 +1,5 @@
 /*
- * Guardar and Buscar, the names nsg.8.cs (djht, djhu) calls, written from that file: Guardar stores
+ * Guardar and Buscar, the names Despacho.PlataformaCuentas.cs (GuardarEstadoOAuth, BuscarEstadoOAuth) calls, written from that file: Guardar stores
  * a pending state at the given time and returns its nonce; Buscar hands it back once, judged at the
  * given time.
  */

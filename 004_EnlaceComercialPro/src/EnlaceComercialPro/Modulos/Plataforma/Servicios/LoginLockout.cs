@@ -1,7 +1,7 @@
 /*
  * Failed-attempt control of the mobile sign-in, written from its caller (MovilLoginServicio): the
  * same per-account attempt procedures as the web sign-in (BloqueoCuentaDatos, reached there through
- * nsg.diwm/djgw/dioh), the security stamp of dbo.Usuario that the mobile profile and token carry,
+ * Despacho.ApartarIntentoLoginAsync/ConfirmarFalloLoginAsync/LimpiarIntentosLoginAsync), the security stamp of dbo.Usuario that the mobile profile and token carry,
  * and the in-memory session caches of the user (web revalidation state, mobile tokens).
  */
 using Dapper;

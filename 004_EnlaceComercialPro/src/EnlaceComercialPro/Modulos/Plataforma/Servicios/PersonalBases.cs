@@ -152,7 +152,7 @@ public sealed class PersonalBases
     {
         try
         {
-            var nominaDb = nsg.dhzj(new SqlConnectionStringBuilder(connString).InitialCatalog, (int)nsh.dltr(5439));
+            var nominaDb = Despacho.RecortarTexto(new SqlConnectionStringBuilder(connString).InitialCatalog, (int)nsh.dltr(5439));
             if (Existe(nominaDb))
             {
                 using SqlConnection cn = new SqlConnection(connString);
@@ -185,10 +185,10 @@ public sealed class PersonalBases
     }
 
     /// <summary>
-    /// If nsg.dibs(0) returns null, the inactivity check is treated as passed, because null is not
+    /// If Despacho.CentroEmpresasInstancia(0) returns null, the inactivity check is treated as passed, because null is not
     /// equal to true.
     /// </summary>
-    public bool Existe(string db) => !string.IsNullOrWhiteSpace(db) && _catalogo.IsValid(db) && nsg.dibs(0)?.EsInactiva("Nomina", db) != true;
+    public bool Existe(string db) => !string.IsNullOrWhiteSpace(db) && _catalogo.IsValid(db) && Despacho.CentroEmpresasInstancia(0)?.EsInactiva("Nomina", db) != true;
 
     public string ConnectionStringFor(string db, bool paraChecadas = false)
     {
@@ -197,11 +197,11 @@ public sealed class PersonalBases
             return null;
         }
 
-        // On this path the database is never validated with nsg.dile; a null server aborts the
+        // On this path the database is never validated with Despacho.AplicarEsquemaPersonal; a null server aborts the
         // call with NominaEnMantenimientoException instead of returning null.
-        if (paraChecadas && nsg.dhzi(db, (int)nsh.dltr(365)))
+        if (paraChecadas && Despacho.ReglaTexto(db, (int)nsh.dltr(365)))
         {
-            string server = nsg.dhzj(db, (int)nsh.dltr(5627));
+            string server = Despacho.RecortarTexto(db, (int)nsh.dltr(5627));
             if (server == null)
             {
                 throw new NominaEnMantenimientoException(db);
@@ -212,14 +212,14 @@ public sealed class PersonalBases
 
         string cs = _conexion.For(db);
         // With paraChecadas set, null is returned only when both checks fail.
-        if (paraChecadas && !nsg.dhzi(db, (int)nsh.dltr(1360)) && !nsg.dhzi(cs, (int)nsh.dltr(368)))
+        if (paraChecadas && !Despacho.ReglaTexto(db, (int)nsh.dltr(1360)) && !Despacho.ReglaTexto(cs, (int)nsh.dltr(368)))
         {
             return null;
         }
 
         // Unlike ConPersonal, an exception from this validation is not caught and reaches the
         // caller.
-        nsg.dile(db, cs, _log, 2);
+        Despacho.AplicarEsquemaPersonal(db, cs, _log, 2);
         return cs;
     }
 
@@ -243,13 +243,13 @@ public sealed class PersonalBases
         {
             // Inactive databases are skipped, as are those matching the condition under which
             // ConnectionStringFor switches to another server.
-            if (nsg.dibs(0)?.EsInactiva("Nomina", e.Db) == true || nsg.dhzi(e.Db, (int)nsh.dltr(365)))
+            if (Despacho.CentroEmpresasInstancia(0)?.EsInactiva("Nomina", e.Db) == true || Despacho.ReglaTexto(e.Db, (int)nsh.dltr(365)))
             {
                 continue;
             }
 
             var cs = _conexion.For(e.Db);
-            if (!nsg.dhzi(cs, (int)nsh.dltr(368)))
+            if (!Despacho.ReglaTexto(cs, (int)nsh.dltr(368)))
             {
                 continue;
             }
@@ -258,7 +258,7 @@ public sealed class PersonalBases
             {
                 // A database is added only if validation succeeds; failures are logged and
                 // skipped, so catalog order is kept for the rest.
-                nsg.dile(e.Db, cs, _log, 2);
+                Despacho.AplicarEsquemaPersonal(e.Db, cs, _log, 2);
                 res.Add((e.Db, cs));
             }
             catch (Exception x)
@@ -294,7 +294,7 @@ public sealed class RequierePersonalAttribute : Attribute, IAsyncActionFilter
 
         try
         {
-            nsg.dile(pc.Empresa, pc.ConnectionString, null, 2);
+            Despacho.AplicarEsquemaPersonal(pc.Empresa, pc.ConnectionString, null, 2);
         }
         catch (Exception x) when (!(x is PersonalSinEmpresaException))
         {

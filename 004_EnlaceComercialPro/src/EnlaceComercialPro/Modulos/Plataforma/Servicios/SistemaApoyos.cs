@@ -78,7 +78,7 @@ public static class LicenciaReglas
     public static bool AccesoAbierto(HttpContext ctx) =>
         ctx.RequestServices.GetService<IConfiguration>()?.GetValue<bool>("Licencia:AccesoAbierto") == true;
 
-    /// <summary>Compile-only (nsg.diby, selector 2): the licence cache lifetime is not in the source; 0.</summary>
+    /// <summary>Compile-only (Despacho.ConstanteEntera, selector 2): the licence cache lifetime is not in the source; 0.</summary>
     public const int TtlSegundos = 0;
 }
 

@@ -33,7 +33,7 @@ public partial class HelpDeskController : Controller
     {
         // A null body is replaced by a default EnviarResumenReq, so the service never receives
         // null. If the returned tuple reports failure, its error text is sent back with a 500.
-        var (ok, error) = await _resumen.EnviarAsync(id, req ?? new EnviarResumenReq(), Usuario(), nsg.dhzb(User, 1));
+        var (ok, error) = await _resumen.EnviarAsync(id, req ?? new EnviarResumenReq(), Usuario(), Despacho.ReglaDeUsuario(User, 1));
         if (!ok)
             return StatusCode(StatusCodes.Status500InternalServerError, new { ok = false, error });
 
@@ -54,7 +54,7 @@ public partial class HelpDeskController : Controller
     [RequiresPermission("CrmHelpDesk.Catalogo.Categorias")]
     public async Task<IActionResult> GuardarCategorias([FromBody] HdCategoriaDto c)
     {
-        if (nsg.dhzi(c.Nombre, 1))
+        if (Despacho.ReglaTexto(c.Nombre, 1))
             return BadRequest(new { ok = false, error = nsj.dltz(15932) });
 
         // Trimming happens only after the name passed the check above, so the stored name has no
@@ -75,7 +75,7 @@ public partial class HelpDeskController : Controller
     [RequiresPermission("CrmHelpDesk.Catalogo.Equipos")]
     public async Task<IActionResult> GuardarEquipo([FromBody] HdEquipoDto e)
     {
-        if (nsg.dhzi(e.Nombre, 1))
+        if (Despacho.ReglaTexto(e.Nombre, 1))
             return BadRequest(new { ok = false, error = nsj.dltz(15932) });
 
         e.Nombre = e.Nombre.Trim();
@@ -99,7 +99,7 @@ public partial class HelpDeskController : Controller
     [RequiresPermission("CrmHelpDesk.Catalogo.Skills")]
     public async Task<IActionResult> GuardarSkill([FromBody] HdSkillDto s)
     {
-        if (nsg.dhzi(s.Nombre, 1))
+        if (Despacho.ReglaTexto(s.Nombre, 1))
             return BadRequest(new { ok = false, error = nsj.dltz(15932) });
 
         s.Nombre = s.Nombre.Trim();
@@ -113,7 +113,7 @@ public partial class HelpDeskController : Controller
         }
         catch (SqlException dup) when (dup.Number == nsh.dltr(5488) || dup.Number == nsh.dltr(5487))
         {
-            return BadRequest(new { ok = false, error = nsg.dhzq(nsj.dltz(15934), s.Nombre, nsj.dltz(9003), 0) });
+            return BadRequest(new { ok = false, error = Despacho.TextoDeTresTextos(nsj.dltz(15934), s.Nombre, nsj.dltz(9003), 0) });
         }
     }
 
@@ -131,18 +131,18 @@ public partial class HelpDeskController : Controller
     [RequiresPermission("CrmHelpDesk.Catalogo.TiposAct")]
     public async Task<IActionResult> GuardarTipo([FromBody] HdTipoActividadDto t)
     {
-        if (nsg.dhzi(t.Codigo, 1))
+        if (Despacho.ReglaTexto(t.Codigo, 1))
             return BadRequest(new { ok = false, error = nsj.dltz(15935) });
-        if (nsg.dhzi(t.Nombre, 1))
+        if (Despacho.ReglaTexto(t.Nombre, 1))
             return BadRequest(new { ok = false, error = nsj.dltz(15932) });
 
         // Codes are normalized to trimmed upper case, for example " ab " becomes "AB". The
         // response returns this normalized code, not the one that was sent.
         t.Codigo = t.Codigo.Trim().ToUpperInvariant();
         t.Nombre = t.Nombre.Trim();
-        // A color that nsg.dhzi flags is replaced with the default from nsj.dltz instead of being
+        // A color that Despacho.ReglaTexto flags is replaced with the default from nsj.dltz instead of being
         // rejected.
-        if (nsg.dhzi(t.Color, 1))
+        if (Despacho.ReglaTexto(t.Color, 1))
             t.Color = nsj.dltz(14677);
 
         await _catAdmin.GuardarTipoActividadAsync(t);
@@ -165,7 +165,7 @@ public partial class HelpDeskController : Controller
     {
         // Unlike the other save actions, this one also checks the body for null and does not trim
         // Nombre. The template is saved together with the current user.
-        if (p == null || nsg.dhzi(p.Nombre, 1) || nsg.dhzi(p.Cuerpo, 1))
+        if (p == null || Despacho.ReglaTexto(p.Nombre, 1) || Despacho.ReglaTexto(p.Cuerpo, 1))
             return BadRequest(new { ok = false, error = nsj.dltz(15933) });
 
         var id = await _extras.GuardarPlantillaAsync(p, Usuario());

@@ -1,6 +1,6 @@
 /*
- * Compile-only piece for the hidden-name helpers the dispatchers nsg.DispatchString (selectors 91,
- * 92) and nsg.diah (selector 1) name on PolizasController, written from those calls. What they do
+ * Compile-only piece for the hidden-name helpers the dispatchers Despacho.DispatchString (selectors 91,
+ * 92) and Despacho.TextoDeDecimalNulo (selector 1) name on PolizasController, written from those calls. What they do
  * is not in the source, so they answer "".
  */
 namespace EnlaceComercialPro.Modulos.Soporte.Controllers

@@ -1,7 +1,7 @@
 /*
  * Runs the support area's read-only queries, each on its own connection opened from the shared
  * context and disposed when the method ends. Scalar and typed results are read straight through
- * Dapper, while the reports and the per-company lists come back as untyped rows from nsg.difg.
+ * Dapper, while the reports and the per-company lists come back as untyped rows from Despacho.ConsultarFilasAsync.
  * Several methods wrap individual queries in empty catch blocks, so a failing query leaves its
  * fields at their defaults or yields an empty list instead of failing the whole call. Methods
  * share no state beyond the context and need no particular call order.
@@ -84,19 +84,19 @@ public sealed class SoporteConsultasService : ISoporteConsultasService
         using var cn = _db.OpenConnection();
         // The dates are passed through unchanged, including null, so any open-ended range handling
         // is left to the query.
-        return await nsg.difg(cn, nsj.dltz(14551), new { desde, hasta, soloDe }, null, null, null, 0);
+        return await Despacho.ConsultarFilasAsync(cn, nsj.dltz(14551), new { desde, hasta, soloDe }, null, null, null, 0);
     }
 
     public async Task<IEnumerable<object>> ReporteTicketsPorNivelEstadoAsync(string? soloDe)
     {
         using var cn = _db.OpenConnection();
-        return await nsg.difg(cn, nsj.dltz(14552), new { soloDe }, null, null, null, 0);
+        return await Despacho.ConsultarFilasAsync(cn, nsj.dltz(14552), new { soloDe }, null, null, null, 0);
     }
 
     public async Task<IEnumerable<object>> ReporteLicenciasPorVencerAsync(int diasUmbral, string? soloDe)
     {
         using var cn = _db.OpenConnection();
-        return await nsg.difg(cn, nsj.dltz(14550), new { dias = diasUmbral, soloDe }, null, null, null, 0);
+        return await Despacho.ConsultarFilasAsync(cn, nsj.dltz(14550), new { dias = diasUmbral, soloDe }, null, null, null, 0);
     }
 
     public async Task<decimal?> CsatPromedioAsync(int dias, string? soloDe)
@@ -137,7 +137,7 @@ public sealed class SoporteConsultasService : ISoporteConsultasService
     public async Task<IReadOnlyDictionary<string, DateTime>> UltimoCorreoRecibidoPorRemitenteAsync(
         IReadOnlyCollection<string> correos)
     {
-        var emails = (correos ?? Array.Empty<string>()).Where(x => !nsg.dhzi(x, 1))
+        var emails = (correos ?? Array.Empty<string>()).Where(x => !Despacho.ReglaTexto(x, 1))
             .Select(x => x.Trim().ToLowerInvariant()).Distinct().ToArray();
         var resultado = new Dictionary<string, DateTime>();
         if (emails.Length == 0)
@@ -267,7 +267,7 @@ public sealed class SoporteConsultasService : ISoporteConsultasService
     public async Task<IEnumerable<object>> LicenciasDeEmpresaAsync(int idEmpresa)
     {
         using var cn = _db.OpenConnection();
-        return await nsg.difg(cn, nsj.dltz(14546), new { id = idEmpresa }, null, null, null, 0);
+        return await Despacho.ConsultarFilasAsync(cn, nsj.dltz(14546), new { id = idEmpresa }, null, null, null, 0);
     }
 
     public async Task<IEnumerable<object>> PolizasDeEmpresaAsync(int idEmpresa)
@@ -277,7 +277,7 @@ public sealed class SoporteConsultasService : ISoporteConsultasService
         try
         {
             // Any exception from the query becomes an empty list.
-            return await nsg.difg(cn, nsj.dltz(14548), new { id = idEmpresa }, null, null, null, 0);
+            return await Despacho.ConsultarFilasAsync(cn, nsj.dltz(14548), new { id = idEmpresa }, null, null, null, 0);
         }
         catch
         {
@@ -293,7 +293,7 @@ public sealed class SoporteConsultasService : ISoporteConsultasService
         {
             // Any exception from the query becomes an empty list, the same pattern used for
             // policies.
-            return await nsg.difg(cn, nsj.dltz(14557), new { id = idEmpresa }, null, null, null, 0);
+            return await Despacho.ConsultarFilasAsync(cn, nsj.dltz(14557), new { id = idEmpresa }, null, null, null, 0);
         }
         catch
         {

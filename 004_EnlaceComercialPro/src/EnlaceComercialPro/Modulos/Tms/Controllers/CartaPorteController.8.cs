@@ -38,8 +38,8 @@ public partial class CartaPorteController
                 bool esTraslado;
                 using var cn = new SqlConnection(ecp.GetConexionIBC());
                 await cn.OpenAsync();
-                int moduloTraslado = await nsg.diyn(cn, 4);
-                var orig = await nsg.djaq(cn, req.DocumentId, 0);
+                int moduloTraslado = await Despacho.EnteroDeConexionAsync(cn, 4);
+                var orig = await Despacho.CfdiOriginalCartaPorteAsync(cn, req.DocumentId, 0);
                 if (orig == null) return NotFound(new { ok = false, error = nsj.dltz(14316) });
 
                 // A nonpositive module value makes esTraslado false, so the document can then
@@ -63,13 +63,13 @@ public partial class CartaPorteController
                 string candado = nsj.dltz(14321) + orig.DocumentId;
                 // A negative result answers Conflict and leaves candadoTomado null, so nothing is
                 // released afterwards.
-                if (await nsg.dinw(cnLock, candado, 12) < 0)
+                if (await Despacho.TomarSesionCartaPorteAsync(cnLock, candado, 12) < 0)
                     return Conflict(new { ok = false, error = nsj.dltz(14322) });
                 candadoTomado = candado;
 
                 // The replacement check runs after the lock is taken, so two concurrent requests
                 // cannot both pass it and each create a replacement.
-                var existente = await nsg.dizt(cnLock, orig.DocumentId, 1);
+                var existente = await Despacho.DocumentoCartaPorteAsync(cnLock, orig.DocumentId, 1);
                 if (existente != null)
                     return Conflict(new
                     {
@@ -79,7 +79,7 @@ public partial class CartaPorteController
                         error = nsj.dltz(11348) + orig.Folio + nsj.dltz(14323) + existente.Folio + nsj.dltz(14324)
                     });
 
-                var items = await nsg.djar(cn, orig.DocumentId, 0);
+                var items = await Despacho.PartidasCfdiOriginalAsync(cn, orig.DocumentId, 0);
                 if (items.Count == 0)
                     return BadRequest(new { ok = false, error = nsj.dltz(14325) });
 
@@ -120,8 +120,8 @@ public partial class CartaPorteController
                 // response after the new document already exists.
                 if (esTraslado)
                     await AjustarTrasladoAsync(cn, nuevoId);
-                await nsg.djas(cn, nuevoId, orig.DocumentId, orig.Uuid, 0);
-                string folio = await nsg.divt(cn, nuevoId, 3);
+                await Despacho.RelacionarSustitucionAsync(cn, nuevoId, orig.DocumentId, orig.Uuid, 0);
+                string folio = await Despacho.FolioCartaPorteAsync(cn, nuevoId, 3);
 
                 _logger.LogInformation(nsj.dltz(14328), nuevoId, orig.DocumentId, esTraslado ? nsj.dltz(14234) : nsj.dltz(14233));
                 return Ok(new
@@ -150,7 +150,7 @@ public partial class CartaPorteController
                     // Release errors are swallowed so they cannot replace the response already
                     // chosen; the connection is disposed either way.
                     if (candadoTomado != null)
-                        await nsg.disl(cnLock, candadoTomado, 1);
+                        await Despacho.LiberarSesionCartaPorteAsync(cnLock, candadoTomado, 1);
                 }
                 catch
                 {
@@ -170,7 +170,7 @@ public partial class CartaPorteController
         try
         {
             using var cn = new SqlConnection(ecp.GetConexionIBC());
-            var del = await nsg.diuh(cn, req.Id, 3);
+            var del = await Despacho.BajaUbicacionCartaPorteAsync(cn, req.Id, 3);
             // A zero count means no row matched the Id; the success log records the user name, or
             // an empty string when there is none.
             if (del == 0) return NotFound(new { ok = false, error = nsj.dltz(14332) });

@@ -1,5 +1,5 @@
 /*
- * azhg is the name the dispatcher nsg.dhzi (selector 17) gives the controller's one yes/no rule
+ * azhg is the name the dispatcher Despacho.ReglaTexto (selector 17) gives the controller's one yes/no rule
  * on a single string: it forwards to EsCodigoPostal.
  */
 namespace EnlaceComercialPro.Modulos.Tms.Controllers;

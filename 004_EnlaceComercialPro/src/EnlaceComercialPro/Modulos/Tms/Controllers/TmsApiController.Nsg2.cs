@@ -1,5 +1,5 @@
 /*
- * The hidden-name member the dispatcher nsg.DispatchString (selector 75) names on TmsApiController,
+ * The hidden-name member the dispatcher Despacho.DispatchString (selector 75) names on TmsApiController,
  * written from that call: it is the controller's only text-to-text helper, SoloDigitos.
  */
 namespace EnlaceComercialPro.Modulos.Tms.Controllers

@@ -61,7 +61,7 @@ public static class TmsChoferMovilDatos
             + nsr.Tdg(0x504f) + nsr.Mca(0x02) + T("7IenhjbUCQPDezoMgkiJg17pxXam7TqsG+kUS0WYatVl5YFPsqIVGVC1FpKgC18aMpvke26mnoTK"), new { v = viajeId, op = operadorId, t = tipo, lat, lng, pr = precisionM, f = fechaDispositivo });
 
     public static Task<int> GastoPorClaveAsync(System.Data.IDbConnection db, int operadorId, string clave) =>
-        db.ExecuteScalarAsync<int>(T("5Akn6+bU/GnSlU/PSECWCYNE6wVVwcGtnTnbvqSb18qbKA4chk8h9H2CTrJPhW/WYx/DwCEXjGrO1LMaNuWRWYUow1LV7p9SWG8YdbOh5VuYKZ3ZHNpTn8+/5vZwvdWSTWLg6OF/eF3c8YKhrn0b8pOSBV4FI32lMhKSok3YYzv08IcsHSc2qtH8MOK3qwkUhgajKAmUH7g="), new { op = operadorId, n = nsg.dhzq(T("Gi9zrseN/ttaqmM0r8X1n/z0UKNueAmw60q/pNIk6XCx5A40dXFW0rk5SpWgOaHojBx4p88JB/Hk"), clave, T("oUa4UEkBwxBHuMACvyZoTVkdSaLhXUSrBbw/yc5f4vHlNZ1GZoRLRG0rElmunVEx"), 0) });
+        db.ExecuteScalarAsync<int>(T("5Akn6+bU/GnSlU/PSECWCYNE6wVVwcGtnTnbvqSb18qbKA4chk8h9H2CTrJPhW/WYx/DwCEXjGrO1LMaNuWRWYUow1LV7p9SWG8YdbOh5VuYKZ3ZHNpTn8+/5vZwvdWSTWLg6OF/eF3c8YKhrn0b8pOSBV4FI32lMhKSok3YYzv08IcsHSc2qtH8MOK3qwkUhgajKAmUH7g="), new { op = operadorId, n = Despacho.TextoDeTresTextos(T("Gi9zrseN/ttaqmM0r8X1n/z0UKNueAmw60q/pNIk6XCx5A40dXFW0rk5SpWgOaHojBx4p88JB/Hk"), clave, T("oUa4UEkBwxBHuMACvyZoTVkdSaLhXUSrBbw/yc5f4vHlNZ1GZoRLRG0rElmunVEx"), 0) });
 
     /// <summary>
     /// The unit is active exactly when the scalar is greater than zero. Because a missing or NULL

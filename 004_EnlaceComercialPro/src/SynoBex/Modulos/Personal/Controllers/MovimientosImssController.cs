@@ -1,8 +1,8 @@
 /*
  * Serves the recorded IMSS movements through an internal API, with access gated by the policy,
  * module, permission and personnel filters on the class. Tabla opens a connection and checks that
- * the table exists. It then derives two flags from nsg.dinu and passes them, with the connection,
- * to nsg.dkad, returning whatever rows come back; it is [NonAction] because the fuller Tabla of
+ * the table exists. It then derives two flags from Despacho.ExisteTablaAsync and passes them, with the connection,
+ * to Despacho.MovimientosImssAsync, returning whatever rows come back; it is [NonAction] because the fuller Tabla of
  * MovimientosImssController.5.cs serves GET tabla. The nested classes define the DTO, row and
  * summary shapes.
  */
@@ -57,14 +57,14 @@ public partial class MovimientosImssController : ControllerBase
             if (!await TablaAsync(cn))
                 return Ok(Array.Empty<object>());
 
-            var firmadosRemoto = await nsg.dinu(cn, (int)nsh.dltr(45));
+            var firmadosRemoto = await Despacho.ExisteTablaAsync(cn, (int)nsh.dltr(45));
             bool firmadosLocal = firmadosRemoto;
             // The second check runs only when the first returns true, so firmadosLocal is true
             // only when both calls are; a false first result skips the second call and leaves both
             // flags false.
             if (firmadosLocal)
-                firmadosLocal = await nsg.dinu(cn, (int)nsh.dltr(46));
-            var filas = await nsg.dkad(cn, firmadosRemoto, firmadosLocal, 0);
+                firmadosLocal = await Despacho.ExisteTablaAsync(cn, (int)nsh.dltr(46));
+            var filas = await Despacho.MovimientosImssAsync(cn, firmadosRemoto, firmadosLocal, 0);
             return Ok(filas);
         }
         catch (Exception ex)

@@ -292,11 +292,11 @@ public static class SincroniaPersonal
 
             // Compared only when accounting has a department. The HR side uses the linked CPQ
             // department and falls back to the HR department, both filtered through AlNulo. Both
-            // sides are compared after the same nsg.dhzj call.
+            // sides are compared after the same Despacho.RecortarTexto call.
             if (e != null && c != null && c.Departamento.Length > 0)
             {
                 var depto = AlNulo(e.CpqLigado ? e.CpqDepto : "") ?? AlNulo(e.Departamento);
-                if (depto != null && nsg.dhzj(c.Departamento, (int)nsh.dltr(5468)) != nsg.dhzj(depto, (int)nsh.dltr(5468)))
+                if (depto != null && Despacho.RecortarTexto(c.Departamento, (int)nsh.dltr(5468)) != Despacho.RecortarTexto(depto, (int)nsh.dltr(5468)))
                     Hallazgo(nsj.dltz(6645), nsj.dltz(20130),
                         $"{nsj.dltz(20131)}{c.Departamento}{nsj.dltz(20132)}{(e.CpqLigado && AlNulo(e.CpqDepto) != null ? nsj.dltz(20134) : nsj.dltz(20133))}{nsj.dltz(4863)}{depto}{nsj.dltz(8915)}",
                         nsj.dltz(20135));
@@ -359,9 +359,9 @@ public static class SincroniaPersonal
                         else
                         {
                             // Mismatch between the CPQ department and the HR department, compared
-                            // after the same nsg.dhzj call.
+                            // after the same Despacho.RecortarTexto call.
                             var deptoPortal = AlNulo(e.Departamento);
-                            if (deptoPortal != null && nsg.dhzj(cpqDepto, (int)nsh.dltr(5468)) != nsg.dhzj(deptoPortal, (int)nsh.dltr(5468)))
+                            if (deptoPortal != null && Despacho.RecortarTexto(cpqDepto, (int)nsh.dltr(5468)) != Despacho.RecortarTexto(deptoPortal, (int)nsh.dltr(5468)))
                                 Hallazgo(nsj.dltz(6646), nsj.dltz(20163),
                                     $"{nsj.dltz(20164)}{cpqDepto}{nsj.dltz(20165)}{deptoPortal}{nsj.dltz(8915)}",
                                     nsj.dltz(20166));
@@ -416,7 +416,7 @@ public static class SincroniaPersonal
     public static async Task<List<SincExpediente>> ExpedientesAsync(SqlConnection db)
     {
         var hay = await db.QueryFirstAsync<(int, int, int, int)>(
-            $"{nsj.dltz(20189)}{nsg.dhzj(nsj.dltz(19778), (int)nsh.dltr(5686))}{nsj.dltz(20190)}{nsg.dhzj(nsj.dltz(20191), (int)nsh.dltr(5686))}{nsj.dltz(20190)}{nsg.dhzj(nsj.dltz(20192), (int)nsh.dltr(5686))}{nsj.dltz(20193)}{nsg.dhyv(nsj.dltz(20192), nsj.dltz(20194), (int)nsh.dltr(47))}{nsj.dltz(20195)}{nsg.dhzj(nsj.dltz(20196), (int)nsh.dltr(5686))}{nsj.dltz(20190)}{nsg.dhyv(nsj.dltz(19778), nsj.dltz(20197), (int)nsh.dltr(47))}{nsj.dltz(20198)}");
+            $"{nsj.dltz(20189)}{Despacho.RecortarTexto(nsj.dltz(19778), (int)nsh.dltr(5686))}{nsj.dltz(20190)}{Despacho.RecortarTexto(nsj.dltz(20191), (int)nsh.dltr(5686))}{nsj.dltz(20190)}{Despacho.RecortarTexto(nsj.dltz(20192), (int)nsh.dltr(5686))}{nsj.dltz(20193)}{Despacho.ConcatenarTexto(nsj.dltz(20192), nsj.dltz(20194), (int)nsh.dltr(47))}{nsj.dltz(20195)}{Despacho.RecortarTexto(nsj.dltz(20196), (int)nsh.dltr(5686))}{nsj.dltz(20190)}{Despacho.ConcatenarTexto(nsj.dltz(19778), nsj.dltz(20197), (int)nsh.dltr(47))}{nsj.dltz(20198)}");
 
         var columnas1 = hay.Item1 == 1 ? nsj.dltz(20199) : "";
         var uniones1 = hay.Item1 == 1 ? nsj.dltz(20200) : "";
@@ -433,7 +433,7 @@ public static class SincroniaPersonal
 
     public static async Task<(Dictionary<string, SincImss> Imss, string? UltimoLoteIdse, string? Emision)> ImssAsync(SqlConnection db)
     {
-        List<MovimientoConstancia> movimientos = await nsg.djte(db, 0);
+        List<MovimientoConstancia> movimientos = await Despacho.MovimientosConstanciaAsync(db, 0);
         var porNss = new Dictionary<string, SincImss>();
 
         // Builds one SincImss per NSS from that person's movements.
@@ -495,7 +495,7 @@ public static class SincroniaPersonal
             if (!string.IsNullOrWhiteSpace(archivo.Ruta) && File.Exists(archivo.Ruta))
             {
                 using var fs = File.OpenRead(archivo.Ruta);
-                foreach (var w in nsg.djvh(fs, nsg.dhzj(archivo.Ruta, 3), 0).Ema)
+                foreach (var w in Despacho.LeerEmisionImss(fs, Despacho.RecortarTexto(archivo.Ruta, 3), 0).Ema)
                 {
                     // Salaries are set only for NSS values already in porNss and above a
                     // threshold, rounded to 2 decimals.

@@ -53,7 +53,7 @@ public class ContratosService : IContratosService
         // Truncates the description to the fixed maximum so the stored text never exceeds that
         // length.
         if (descripcion.Length > (int)nsh.dltr(5379)) descripcion = descripcion.Substring(0, (int)nsh.dltr(5379));
-        return nsg.didg(c, nsj.dltz(28152), new { id, tipo, anterior, nuevo, descripcion, usuario }, tx);
+        return Despacho.EjecutarSqlAsync(c, nsj.dltz(28152), new { id, tipo, anterior, nuevo, descripcion, usuario }, tx);
     }
 
     // ---------------- Contratos ---------------------------------
@@ -63,8 +63,8 @@ public class ContratosService : IContratosService
         // Blank estatus or texto is sent as null so the query can skip that filter. The like
         // parameter surrounds texto with the same fragment on both sides and is built even when
         // texto is blank.
-        return await Dapper.SqlMapper.QueryAsync<Contrato>(c, nsg.dhzq(nsj.dltz(28188), nsg.dhzj(nsj.dltz(28189), (int)nsh.dltr(5447)), nsj.dltz(28190), 0),
-            new { estatus = nsg.dhzi(estatus, 1) ? null : estatus, texto = nsg.dhzi(texto, 1) ? null : texto, like = nsg.dhzq(nsj.dltz(3912), texto, nsj.dltz(3912), 0), soloDe, empOrigen });
+        return await Dapper.SqlMapper.QueryAsync<Contrato>(c, Despacho.TextoDeTresTextos(nsj.dltz(28188), Despacho.RecortarTexto(nsj.dltz(28189), (int)nsh.dltr(5447)), nsj.dltz(28190), 0),
+            new { estatus = Despacho.ReglaTexto(estatus, 1) ? null : estatus, texto = Despacho.ReglaTexto(texto, 1) ? null : texto, like = Despacho.TextoDeTresTextos(nsj.dltz(3912), texto, nsj.dltz(3912), 0), soloDe, empOrigen });
     }
 
     public async Task<ContratoDetalle?> GetDetalleAsync(int id)
@@ -103,19 +103,19 @@ public class ContratosService : IContratosService
             }
             // Estatus válido: si no cambia se acepta; si cambia, debe estar en la
             // lista fija (la validación es dura para no dejar nacer estatus libres).
-            bool legacyOk = anterior != null && nsg.dhza(estatus, anterior, 1);
+            bool legacyOk = anterior != null && Despacho.TextosDistintos(estatus, anterior, 1);
             // On creation anterior is null, so legacyOk is false and a new contract must use a
             // listed status. On update, keeping an unlisted current status unchanged is accepted.
             if (!legacyOk)
             {
                 // Runs before the list check: a current status that passes either terminal check
                 // blocks any status change, whatever the target.
-                if (nsg.dhza(anterior, nsj.dltz(6637), 1) || nsg.dhza(anterior, nsj.dltz(3982), 1)) throw new InvalidOperationException(nsj.dltz(28171));
+                if (Despacho.TextosDistintos(anterior, nsj.dltz(6637), 1) || Despacho.TextosDistintos(anterior, nsj.dltz(3982), 1)) throw new InvalidOperationException(nsj.dltz(28171));
                 if (System.Array.IndexOf(EstatusValidos, estatus) < 0)
                 {
                     // Only the error message depends on this; a terminal target is rejected here
                     // either way, since CancelarAsync is the path that accepts those statuses.
-                    bool esTerminal = nsg.dhza(estatus, nsj.dltz(6637), 1) || nsg.dhza(estatus, nsj.dltz(3982), 1);
+                    bool esTerminal = Despacho.TextosDistintos(estatus, nsj.dltz(6637), 1) || Despacho.TextosDistintos(estatus, nsj.dltz(3982), 1);
                     throw new InvalidOperationException(esTerminal ? nsj.dltz(28173) : nsj.dltz(28172));
                 }
             }
@@ -150,7 +150,7 @@ public class ContratosService : IContratosService
             int idContrato;
             if (req.IdContrato is > 0)
             {
-                var afectadas = await nsg.didg(c, nsj.dltz(28174), parametros, tx);
+                var afectadas = await Despacho.EjecutarSqlAsync(c, nsj.dltz(28174), parametros, tx);
                 // Zero affected rows (for example, the row vanished after the status read) throws
                 // and rolls everything back.
                 if (afectadas == 0) throw new InvalidOperationException(nsj.dltz(28175));
@@ -170,12 +170,12 @@ public class ContratosService : IContratosService
                 {
                     // The default order counts every clause, including those with their own order.
                     // For example, orders [0, 5, 0] are stored as 1, 5 and 3.
-                    await nsg.didg(c, nsj.dltz(28178), new { IdContrato = idContrato, Orden = cl.Orden > 0 ? cl.Orden : ordenDefecto, cl.Titulo, cl.Contenido }, tx);
+                    await Despacho.EjecutarSqlAsync(c, nsj.dltz(28178), new { IdContrato = idContrato, Orden = cl.Orden > 0 ? cl.Orden : ordenDefecto, cl.Titulo, cl.Contenido }, tx);
                     ordenDefecto++;
                 }
             }
             // Trazabilidad: clasificar crear / (re)numerar / cambio de estatus.
-            string nroFinal = !nsg.dhzi(req.NumeroContrato, 1) ? req.NumeroContrato.Trim() : nsj.dltz(4052) + idContrato.ToString(nsj.dltz(4053));
+            string nroFinal = !Despacho.ReglaTexto(req.NumeroContrato, 1) ? req.NumeroContrato.Trim() : nsj.dltz(4052) + idContrato.ToString(nsj.dltz(4053));
             // The number in the history text falls back to a fixed prefix plus the id in a fixed
             // format when the request had no number.
             if (anterior == null)
@@ -186,7 +186,7 @@ public class ContratosService : IContratosService
             else
             {
                 // Every update writes this entry, even when nothing but the number changed.
-                await RegistrarHistorialAsync(c, tx, idContrato, nsj.dltz(23431), null, null, nsg.dhzq(nsj.dltz(21851), nroFinal, nsj.dltz(28180), 0), usuario);
+                await RegistrarHistorialAsync(c, tx, idContrato, nsj.dltz(23431), null, null, Despacho.TextoDeTresTextos(nsj.dltz(21851), nroFinal, nsj.dltz(28180), 0), usuario);
                 // A second entry, with old and new status, is added only when the status actually
                 // changed.
                 if (!legacyOk) await RegistrarHistorialAsync(c, tx, idContrato, nsj.dltz(14685), anterior, estatus, nsj.dltz(28181) + anterior + nsj.dltz(3682) + estatus + nsj.dltz(8915), usuario);
@@ -206,7 +206,7 @@ public class ContratosService : IContratosService
     {
         // estatus = destino ELEGIDO por el usuario; solo se admiten los dos terminales.
         estatus = (estatus ?? "").Trim().ToUpperInvariant();
-        if (nsg.dhza(estatus, nsj.dltz(6637), 0) && nsg.dhza(estatus, nsj.dltz(3982), 0)) throw new System.ArgumentException(nsj.dltz(28154)); // el backend manda: no hay cierre directo a un estatus no terminal
+        if (Despacho.TextosDistintos(estatus, nsj.dltz(6637), 0) && Despacho.TextosDistintos(estatus, nsj.dltz(3982), 0)) throw new System.ArgumentException(nsj.dltz(28154)); // el backend manda: no hay cierre directo a un estatus no terminal
         motivo = (motivo ?? "").Trim();
         // A null motive becomes empty; a long one is cut to the fixed maximum.
         if (motivo.Length > (int)nsh.dltr(5341)) motivo = motivo.Substring(0, (int)nsh.dltr(5341));
@@ -221,7 +221,7 @@ public class ContratosService : IContratosService
             if (anterior == null) { tx.Rollback(); return false; }
             // The description text depends on the target status, and the motive is appended only
             // when it is not empty.
-            await RegistrarHistorialAsync(c, tx, id, nsj.dltz(14685), anterior, estatus, nsg.dico(nsj.dltz(21851), nsg.dhza(estatus, nsj.dltz(6637), 1) ? nsj.dltz(13622) : nsj.dltz(28156), nsj.dltz(8915), motivo.Length > 0 ? nsg.dhyv(nsj.dltz(14884), motivo, 0) : "", 0), usuario);
+            await RegistrarHistorialAsync(c, tx, id, nsj.dltz(14685), anterior, estatus, Despacho.TextoDeCuatroTextos(nsj.dltz(21851), Despacho.TextosDistintos(estatus, nsj.dltz(6637), 1) ? nsj.dltz(13622) : nsj.dltz(28156), nsj.dltz(8915), motivo.Length > 0 ? Despacho.ConcatenarTexto(nsj.dltz(14884), motivo, 0) : "", 0), usuario);
             tx.Commit();
             return true;
         }
@@ -247,7 +247,7 @@ public class ContratosService : IContratosService
                 if (docs > 0) throw new InvalidOperationException(nsj.dltz(28159));
                 return;
             }
-            string nro = !nsg.dhzi(shadow.num, 1) ? shadow.num! : nsj.dltz(4052) + id.ToString(nsj.dltz(4053));
+            string nro = !Despacho.ReglaTexto(shadow.num, 1) ? shadow.num! : nsj.dltz(4052) + id.ToString(nsj.dltz(4053));
             // The removed contract's status is logged as the old value, with no new value.
             await RegistrarHistorialAsync(c, tx, id, nsj.dltz(28160), shadow.est, null, nsj.dltz(21851) + nro + nsj.dltz(5236) + shadow.tipo + nsj.dltz(28161), usuario);
             tx.Commit();
@@ -261,13 +261,13 @@ public class ContratosService : IContratosService
     /// <summary>
     /// soloActivos adds a fixed filter fragment; otherwise the query runs unfiltered.
     /// </summary>
-    public async Task<IEnumerable<ContratoTipoDto>> ListarTiposAdminAsync(bool soloActivos = false) { using var c = _db.OpenConnection(); var w = soloActivos ? nsj.dltz(15662) : ""; return await Dapper.SqlMapper.QueryAsync<ContratoTipoDto>(c, nsg.dhzq(nsj.dltz(28192), w, nsj.dltz(15666), 0)); }
+    public async Task<IEnumerable<ContratoTipoDto>> ListarTiposAdminAsync(bool soloActivos = false) { using var c = _db.OpenConnection(); var w = soloActivos ? nsj.dltz(15662) : ""; return await Dapper.SqlMapper.QueryAsync<ContratoTipoDto>(c, Despacho.TextoDeTresTextos(nsj.dltz(28192), w, nsj.dltz(15666), 0)); }
     /// <summary>
     /// A positive IdTipo updates and returns the same id; otherwise the insert returns the new id.
     /// There is no transaction or history.
     /// </summary>
-    public async Task<int> GuardarTipoAsync(ContratoTipoDto t) { using var c = _db.OpenConnection(); if (t.IdTipo > 0) { await nsg.didg(c, nsj.dltz(28186), t); return t.IdTipo; } return await Dapper.SqlMapper.ExecuteScalarAsync<int>(c, nsj.dltz(28187), t); }
-    public async Task EliminarTipoAsync(int id) { using var c = _db.OpenConnection(); await nsg.didg(c, nsj.dltz(28164), new { id }); }
+    public async Task<int> GuardarTipoAsync(ContratoTipoDto t) { using var c = _db.OpenConnection(); if (t.IdTipo > 0) { await Despacho.EjecutarSqlAsync(c, nsj.dltz(28186), t); return t.IdTipo; } return await Dapper.SqlMapper.ExecuteScalarAsync<int>(c, nsj.dltz(28187), t); }
+    public async Task EliminarTipoAsync(int id) { using var c = _db.OpenConnection(); await Despacho.EjecutarSqlAsync(c, nsj.dltz(28164), new { id }); }
 
     // ---------------- Partes y plantillas ---------------------------------
     public async Task<ContratoParteDto?> AutollenarClienteAsync(int idEmpresa)
@@ -324,7 +324,7 @@ public class ContratosService : IContratosService
             int? idPlant = req.IdPlantilla;
             if (idPlant is > 0)
             {
-                await nsg.didg(c, nsj.dltz(28182), new { req.Nombre, req.IdTipo, req.Descripcion, req.AlcanceLegalDefault, IdPlantilla = idPlant.Value }, tx);
+                await Despacho.EjecutarSqlAsync(c, nsj.dltz(28182), new { req.Nombre, req.IdTipo, req.Descripcion, req.AlcanceLegalDefault, IdPlantilla = idPlant.Value }, tx);
                 idp = idPlant.Value;
                 // Runs on update only, before the request's clauses are inserted.
                 await Dapper.SqlMapper.ExecuteAsync(c, nsj.dltz(28183), new { id = idp }, tx);
@@ -340,7 +340,7 @@ public class ContratosService : IContratosService
                 {
                     // Same default ordering as contract clauses: the counter advances for every
                     // clause.
-                    await nsg.didg(c, nsj.dltz(28185), new { IdPlantilla = idp, Orden = cl.Orden > 0 ? cl.Orden : ordenDefecto, cl.Titulo, cl.Contenido }, tx);
+                    await Despacho.EjecutarSqlAsync(c, nsj.dltz(28185), new { IdPlantilla = idp, Orden = cl.Orden > 0 ? cl.Orden : ordenDefecto, cl.Titulo, cl.Contenido }, tx);
                     ordenDefecto++;
                 }
             }
@@ -356,6 +356,6 @@ public class ContratosService : IContratosService
     public async Task EliminarPlantillaAsync(int id)
     {
         using var c = _db.OpenConnection();
-        await nsg.didg(c, nsj.dltz(28163), new { id });
+        await Despacho.EjecutarSqlAsync(c, nsj.dltz(28163), new { id });
     }
 }

@@ -1,5 +1,5 @@
 /*
- * Compile-only piece for the two hidden-name members the dispatcher nsg.DispatchString (selectors 81
+ * Compile-only piece for the two hidden-name members the dispatcher Despacho.DispatchString (selectors 81
  * and 82) names on LicenciasRepository. Two helpers of the class have their shape and nothing shows
  * which is which, so both answer the empty value.
  */

@@ -18,7 +18,7 @@ public partial class BuzonOCService : IBuzonOCService
 	/// </summary>
 	private static async Task<bool> BuzonDisponibleAsync(SqlConnection c, SqlTransaction? tx)
 	{
-		return await nsg.dipi(c, tx, 0);
+		return await Despacho.EsquemaSeguimientoOcAsync(c, tx, 0);
 	}
 
 	public async Task<List<BuzonFacturaCandidata>> ListarCandidatasAsync(int idEntrante)
@@ -31,18 +31,18 @@ public partial class BuzonOCService : IBuzonOCService
 				return new List<BuzonFacturaCandidata>();
 			}
 			// This result is passed as the option argument of the next query.
-			bool opcion = await nsg.diot(c, null, 0);
-			(string, int?, string, decimal?, DateTime, long?, decimal?) tuple = await nsg.dipj(c, opcion, idEntrante, 0);
+			bool opcion = await Despacho.ExtrasBuzonOcListoAsync(c, null, 0);
+			(string, int?, string, decimal?, DateTime, long?, decimal?) tuple = await Despacho.EntradaCandidatasOcAsync(c, opcion, idEntrante, 0);
 			// Returns empty when the first tuple value is null, when the second has no value, or
 			// when both checks on the first value hold.
-			if (tuple.Item1 == null || !tuple.Item2.HasValue || (nsg.dhza(tuple.Item1, nsj.dltz(11814), 0) && nsg.dhza(tuple.Item1, nsj.dltz(11808), 0)))
+			if (tuple.Item1 == null || !tuple.Item2.HasValue || (Despacho.TextosDistintos(tuple.Item1, nsj.dltz(11814), 0) && Despacho.TextosDistintos(tuple.Item1, nsj.dltz(11808), 0)))
 			{
 				return new List<BuzonFacturaCandidata>();
 			}
 			int value = tuple.Item2.Value;
 			// A null Item3 becomes an empty string before trimming, and Item5 is reduced to its
 			// date, so any time of day is dropped.
-			return (await nsg.dipk(c, value, (int)nsh.dltr(47), (tuple.Item3 ?? "").Trim(), tuple.Item6, tuple.Item7, tuple.Item4, tuple.Item5.Date, 0)).ToList<BuzonFacturaCandidata>();
+			return (await Despacho.FacturasCandidatasOcAsync(c, value, (int)nsh.dltr(47), (tuple.Item3 ?? "").Trim(), tuple.Item6, tuple.Item7, tuple.Item4, tuple.Item5.Date, 0)).ToList<BuzonFacturaCandidata>();
 		}
 	}
 
@@ -52,8 +52,8 @@ public partial class BuzonOCService : IBuzonOCService
 		{
 			return new List<BuzonFacturaSeguimiento>();
 		}
-		bool flag1 = await nsg.dipi(c, tx, 1);
-		bool flag = await nsg.dipi(c, tx, 2);
+		bool flag1 = await Despacho.EsquemaSeguimientoOcAsync(c, tx, 1);
+		bool flag = await Despacho.EsquemaSeguimientoOcAsync(c, tx, 2);
 		// A null ids means no filter, and duplicates are removed; a non-null but empty set returns
 		// empty before querying.
 		List<int>? list = ids?.Distinct().ToList();
@@ -61,16 +61,16 @@ public partial class BuzonOCService : IBuzonOCService
 		{
 			return new List<BuzonFacturaSeguimiento>();
 		}
-		List<BuzonFacturaSeguimiento> list2 = (await nsg.dipl(c, list, flag1, flag, tx, 0)).ToList<BuzonFacturaSeguimiento>();
+		List<BuzonFacturaSeguimiento> list2 = (await Despacho.FacturasDeEntradasOcAsync(c, list, flag1, flag, tx, 0)).ToList<BuzonFacturaSeguimiento>();
 		foreach (BuzonFacturaSeguimiento fila in list2)
 		{
 			// Only rows that are both Timbrada and Viva get a computed Cobrado; all others get
 			// zero.
-			fila.Cobrado = ((fila.Timbrada && fila.Viva) ? nsg.dhzz(decimal.Zero, nsg.dhzz(fila.Total, fila.Saldo, 2), 5) : decimal.Zero);
+			fila.Cobrado = ((fila.Timbrada && fila.Viva) ? Despacho.OperarDecimales(decimal.Zero, Despacho.OperarDecimales(fila.Total, fila.Saldo, 2), 5) : decimal.Zero);
 			// The first match wins: deleted or cancelled, then cancellation in progress, then not
 			// stamped; for stamped rows, Saldo is tested against 0.01 before Cobrado, and
 			// EnviadaEn decides the last two stages.
-			fila.Etapa = ((fila.Eliminada || fila.Cancelada) ? nsj.dltz(3616) : (fila.CancelacionEnProceso ? nsj.dltz(11779) : (fila.Timbrada ? (nsg.dhzy(fila.Saldo, 0.01m, 3) ? nsj.dltz(11806) : (nsg.dhzy(fila.Cobrado, 0.01m, 0) ? nsj.dltz(11805) : ((!fila.EnviadaEn.HasValue) ? nsj.dltz(11804) : nsj.dltz(3843)))) : nsj.dltz(11803))));
+			fila.Etapa = ((fila.Eliminada || fila.Cancelada) ? nsj.dltz(3616) : (fila.CancelacionEnProceso ? nsj.dltz(11779) : (fila.Timbrada ? (Despacho.CompararDecimales(fila.Saldo, 0.01m, 3) ? nsj.dltz(11806) : (Despacho.CompararDecimales(fila.Cobrado, 0.01m, 0) ? nsj.dltz(11805) : ((!fila.EnviadaEn.HasValue) ? nsj.dltz(11804) : nsj.dltz(3843)))) : nsj.dltz(11803))));
 		}
 		return list2;
 	}
@@ -84,13 +84,13 @@ public partial class BuzonOCService : IBuzonOCService
 		BuzonResultadoFactura result = buzonResultadoFactura;
 		if (result.Ok)
 		{
-			await this.askl(idEntrante, nsj.dltz(11855), nsg.dhyd(new string[5]
+			await this.askl(idEntrante, nsj.dltz(11855), Despacho.CombinarRuta(new string[5]
 			{
 				nsj.dltz(11583),
-				result.Folio ?? nsg.dhyv(nsj.dltz(3871), result.DocumentId.ToString(), 0),
+				result.Folio ?? Despacho.ConcatenarTexto(nsj.dltz(3871), result.DocumentId.ToString(), 0),
 				nsj.dltz(11856),
-				(result.Impuesto != null) ? nsg.dhyv(nsj.dltz(11857), result.Impuesto, 0) : "",
-				(result.Avisos.Count > 0) ? nsg.dhyv(nsj.dltz(6672), nsg.dhzw(nsj.dltz(2555), result.Avisos, 0), 0) : ""
+				(result.Impuesto != null) ? Despacho.ConcatenarTexto(nsj.dltz(11857), result.Impuesto, 0) : "",
+				(result.Avisos.Count > 0) ? Despacho.ConcatenarTexto(nsj.dltz(6672), Despacho.UnirTextos(nsj.dltz(2555), result.Avisos, 0), 0) : ""
 			}, 1), usuario);
 		}
 		else

@@ -1,5 +1,5 @@
 /*
- * Compile-only piece for the hidden-name member the dispatcher nsg.DispatchString (selector 48)
+ * Compile-only piece for the hidden-name member the dispatcher Despacho.DispatchString (selector 48)
  * names on BuzonOCService, written from that call. Several text helpers of the service could be it
  * and nothing shows which, so it answers "".
  */

@@ -1,5 +1,5 @@
 /*
- * Compile-only piece for the hidden-name member cvnh (called through nsg.dhzi, selector 93): no
+ * Compile-only piece for the hidden-name member cvnh (called through Despacho.ReglaTexto, selector 93): no
  * yes/no rule on one string stands in RecetarioCalculo, and what cvnh checks is not in the source,
  * so it answers false.
  */

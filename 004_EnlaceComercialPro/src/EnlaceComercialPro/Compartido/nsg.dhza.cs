@@ -1,8 +1,0 @@
-/*
- * Piece of nsg written from its callers (CuentaServicio), found in no nsg file: true when the two
- * texts differ (a new password and its confirmation; a user name and the reserved one).
- */
-internal static partial class nsg
-{
-    internal static bool dhza(string? a, string? b, int c) => c switch { _ => !string.Equals(a, b, System.StringComparison.Ordinal) };
-}

@@ -1,9 +1,0 @@
-/*
- * Member of nsg missing from every nsg file, written from its caller (ProductosSDKController.6):
- * the binder that reads a member of a dynamic value.
- */
-internal static partial class nsg
-{
-    internal static System.Runtime.CompilerServices.CallSiteBinder dhzg(Microsoft.CSharp.RuntimeBinder.CSharpBinderFlags a, string b, System.Type c, System.Collections.Generic.IEnumerable<Microsoft.CSharp.RuntimeBinder.CSharpArgumentInfo> d, int e)
-        => Microsoft.CSharp.RuntimeBinder.Binder.GetMember(a, b, c, d);
-}

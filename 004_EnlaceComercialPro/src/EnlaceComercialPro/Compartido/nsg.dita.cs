@@ -1,9 +1,0 @@
-/*
- * Compile-only member of nsg (the customer catalogue of ProductosSDKController.6, whose route is in
- * the hidden table): its query is not in the source, so it answers an empty list.
- */
-internal static partial class nsg
-{
-    internal static System.Threading.Tasks.Task<System.Collections.Generic.List<object>> dita(string a, int b)
-        => System.Threading.Tasks.Task.FromResult(new System.Collections.Generic.List<object>());
-}

@@ -1,9 +1,0 @@
-/*
- * Member of nsg missing from every nsg file, written from its callers (ProductosSDKController.6):
- * logs an exception an action caught, with its area and action, through RegistroErrores.
- */
-internal static partial class nsg
-{
-    internal static void diuk(Microsoft.AspNetCore.Http.HttpContext a, System.Exception b, string c, string d, int e)
-        => EnlaceComercialPro.RegistroErrores.RegistrarError(a, b, c, d);
-}

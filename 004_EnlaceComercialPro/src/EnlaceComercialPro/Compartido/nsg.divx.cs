@@ -1,8 +1,0 @@
-/*
- * Piece of nsg written from its callers (Asistencia's attendance controller), found in no nsg file: a
- * dispatcher chosen by a hidden selector whose rule is not in the source, so it answers the empty value.
- */
-internal static partial class nsg
-{
-    internal static string divx(string a, int b) => "";
-}

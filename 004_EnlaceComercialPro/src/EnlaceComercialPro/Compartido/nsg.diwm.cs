@@ -1,9 +1,0 @@
-/*
- * Piece of nsg written from its callers (CuentaServicio), found in no nsg file: reserves one sign-in
- * attempt of the account before its password is checked (BloqueoCuentaDatos); false refuses it.
- */
-internal static partial class nsg
-{
-    internal static System.Threading.Tasks.Task<bool> diwm(Microsoft.Data.SqlClient.SqlConnection a, int b, int c)
-        => c switch { _ => EnlaceComercialPro.Modulos.Plataforma.Datos.BloqueoCuentaDatos.ApartarIntentoAsync(a, b) };
-}

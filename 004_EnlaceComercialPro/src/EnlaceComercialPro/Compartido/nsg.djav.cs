@@ -1,9 +1,0 @@
-/*
- * Piece of nsg written from its caller (AsistenciaController.20, admin/completar), found in no nsg
- * file: the application lock of the employee's day, held by the transaction (below zero: not granted). The selector is hidden; the one target its call shows is called directly.
- */
-internal static partial class nsg
-{
-    internal static System.Threading.Tasks.Task<int> djav(System.Data.IDbConnection a, System.Data.IDbTransaction b, string c, int d, int e)
-        => SynoBex.Data.Sql.DbSql.BloqueoAplicacionAsync(a, b, c, d);
-}

@@ -1,8 +1,0 @@
-/*
- * Piece of nsg written from its callers (ImportFitController.12: the card an employee already has for a folio), found in no nsg file;
- * joined to TarjetasIncapacidadDatos.PorFolioAsync, which does that step.
- */
-internal static partial class nsg
-{
-    internal static System.Threading.Tasks.Task<int?> dkgl(System.Data.IDbConnection a, System.Data.IDbTransaction b, int c, string d, int e) => e switch { _ => EnlaceComercialPro.Modulos.Nomina.Datos.TarjetasIncapacidadDatos.PorFolioAsync(a, b, c, d) };
-}

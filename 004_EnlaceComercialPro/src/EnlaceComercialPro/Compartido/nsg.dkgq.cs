@@ -1,8 +1,0 @@
-/*
- * Piece of nsg written from its callers (ImportFitController.12: adds one day of a card to a period), found in no nsg file;
- * joined to TarjetasIncapacidadDatos.InsertarDiaAsync, which does that step.
- */
-internal static partial class nsg
-{
-    internal static System.Threading.Tasks.Task<int> dkgq(System.Data.IDbConnection a, System.Data.IDbTransaction b, int c, int d, int e, int f, System.DateTime g, int h) => h switch { _ => EnlaceComercialPro.Modulos.Nomina.Datos.TarjetasIncapacidadDatos.InsertarDiaAsync(a, b, c, d, e, f, g) };
-}

@@ -1,8 +1,0 @@
-/*
- * Piece of nsg written from its callers (ImportFitController.12: the days of a period already covered by cards), found in no nsg file;
- * joined to TarjetasIncapacidadDatos.DiasCubiertosAsync, which does that step.
- */
-internal static partial class nsg
-{
-    internal static async System.Threading.Tasks.Task<System.Collections.Generic.IEnumerable<(int, System.DateTime)>> dkgr(System.Data.IDbConnection a, System.Data.IDbTransaction b, int c, int d) => d switch { _ => await EnlaceComercialPro.Modulos.Nomina.Datos.TarjetasIncapacidadDatos.DiasCubiertosAsync(a, b, c) };
-}

@@ -1,9 +1,0 @@
-/*
- * Member of nsg missing from every nsg file, written from its callers (ProductosSDKController.6):
- * the product log's change records from (field, old, new) tuples, through BitacoraProducto.Diff.
- */
-internal static partial class nsg
-{
-    internal static System.Collections.Generic.List<EnlaceComercialPro.Modulos.Inventarios.Controllers.BitacoraProductoCambio> dkhk(System.ValueTuple<string, object, object>[] a, int b)
-        => EnlaceComercialPro.Modulos.Inventarios.Controllers.BitacoraProducto.Diff(System.Linq.Enumerable.ToArray(System.Linq.Enumerable.Select(a, t => (t.Item1, (object?)t.Item2, (object?)t.Item3))));
-}

@@ -1,9 +1,0 @@
-/*
- * Compile-only member of nsg (a product's catalogue prices in ProductosSDKController.6, whose route
- * is in the hidden table): its query is not in the source, so it answers null (no rows).
- */
-internal static partial class nsg
-{
-    internal static System.Threading.Tasks.Task<System.Collections.Generic.List<object>?> dkko(string a, long b, int c)
-        => System.Threading.Tasks.Task.FromResult<System.Collections.Generic.List<object>?>(null);
-}

@@ -1,9 +1,0 @@
-/*
- * Compile-only member of nsg (the catalogue search of ProductosSDKController.6, whose route is in
- * the hidden table): its query is not in the source, so it answers an empty list.
- */
-internal static partial class nsg
-{
-    internal static System.Threading.Tasks.Task<System.Collections.Generic.List<object>> dkkq(string a, string b, string c, long? d, int e)
-        => System.Threading.Tasks.Task.FromResult(new System.Collections.Generic.List<object>());
-}

@@ -1,9 +1,0 @@
-/*
- * Piece of nsg written from its caller (AsistenciaUbicacionController), found in no nsg file:
- * metres between two coordinates (UbicacionChecada). The selector is hidden; the one target its
- * call shows is called directly.
- */
-internal static partial class nsg
-{
-    internal static double dlih(double a, double b, double c, double d, int e) => EnlaceComercialPro.Modulos.Asistencia.Servicios.UbicacionChecada.Metros(a, b, c, d);
-}

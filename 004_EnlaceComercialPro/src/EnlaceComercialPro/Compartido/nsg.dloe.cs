@@ -1,9 +1,0 @@
-/*
- * Piece of nsg written from its caller (AsistenciaController.20, admin/completar), found in no nsg
- * file: a punch entered by hand, inside the transaction. The selector is hidden; the one target its call shows is called directly.
- */
-internal static partial class nsg
-{
-    internal static System.Threading.Tasks.Task dloe(System.Data.IDbConnection a, int b, System.DateTime c, string d, int? e, string f, string g, string h, System.Data.IDbTransaction i, int j)
-        => EnlaceComercialPro.Modulos.Asistencia.Datos.ChecadasDatos.InsertarManualAsync(a, b, c, d, e, f, g, h, i);
-}

@@ -1,9 +1,0 @@
-/*
- * Piece of nsg written from its caller (AsistenciaUbicacionController), found in no nsg file: the
- * place catalogue (Reenvios). The selector is hidden; the one target its call shows is called
- * directly.
- */
-internal static partial class nsg
-{
-    internal static System.Threading.Tasks.Task<System.Collections.Generic.List<EnlaceComercialPro.Modulos.Asistencia.Datos.LugaresDatos.Lugar>> dltc(System.Data.IDbConnection a, int b) => EnlaceComercialPro.Modulos.Asistencia.Controllers.Reenvios.TodosLosLugaresAsync(a, b);
-}
