@@ -314,7 +314,7 @@ internal static partial class Despacho
     /// This is the only method here that requires a SqlConnection rather than an IDbConnection. Its
     /// target is a static method on AsistenciaController, and the result is keyed by string.
     /// </summary>
-    internal static global::System.Threading.Tasks.Task<global::System.Collections.Generic.Dictionary<string, global::EnlaceComercialPro.Modulos.Asistencia.Controllers.AsistenciaController.ngb>> HorariosStdAsync(global::Microsoft.Data.SqlClient.SqlConnection conexion, int variante)
+    internal static global::System.Threading.Tasks.Task<global::System.Collections.Generic.Dictionary<string, global::EnlaceComercialPro.Modulos.Asistencia.Controllers.AsistenciaController.HorarioStd>> HorariosStdAsync(global::Microsoft.Data.SqlClient.SqlConnection conexion, int variante)
     { return global::EnlaceComercialPro.Modulos.Asistencia.Controllers.AsistenciaController.HorariosStdAsync(conexion); }
     /// <summary>
     /// Takes no filter; IdRefCentro and IdTurno may be null in each row.

@@ -349,7 +349,7 @@ internal static partial class Despacho
             case 1: return EnlaceComercialPro.Modulos.Plataforma.Datos.CentroEmpresasDatos.PuedeVerSesionesAsync(a);
             case 2: return EnlaceComercialPro.Modulos.Plataforma.Datos.RespaldosDatos.HistorialMigradoAsync(a);
             case 3: return EnlaceComercialPro.Modulos.Plataforma.Datos.EmpresaActivaDatos.TieneComercialAsync(a);
-            case 4: return EnlaceComercialPro.Modulos.Nomina.Servicios.NominaRecibosSatMonitor.bwjb(a);
+            case 4: return EnlaceComercialPro.Modulos.Nomina.Servicios.NominaRecibosSatMonitor.SatVigenteAsync(a);
             case 5: return EnlaceComercialPro.Modulos.Finanzas.Servicios.MercadoPago.MpRegistroCobro.ListoAsync(a);
             case 6: return EnlaceComercialPro.Modulos.Asistencia.Servicios.RostroSolicitud.DisponibleAsync(a);
         }
@@ -714,7 +714,7 @@ internal static partial class Despacho
         System.IO.FileSystemAclExtensions.Create(a, b);
     }
     /// <summary>
-    /// Selector 1 asks ReglasHostPortal.bkds about directory a. Every other value asks
+    /// Selector 1 asks ReglasHostPortal.EsCarpetaBin about directory a. Every other value asks
     /// CarpetaActualizacion.Privada.
     /// </summary>
     internal static bool ReglaCarpeta(System.IO.DirectoryInfo a, int b)
@@ -723,7 +723,7 @@ internal static partial class Despacho
         {
             case 0:
                 break;
-            case 1: return EnlaceComercialPro.Modulos.Plataforma.Servicios.ReglasHostPortal.bkds(a);
+            case 1: return EnlaceComercialPro.Modulos.Plataforma.Servicios.ReglasHostPortal.EsCarpetaBin(a);
         }
         return EnlaceComercialPro.Modulos.Plataforma.Servicios.CarpetaActualizacion.Privada(a);
     }
@@ -766,7 +766,7 @@ internal static partial class Despacho
         return a != b;
     }
     /// <summary>
-    /// The directory and the string sequence go to CarpetaProtegida.bhcv, and its string is
+    /// The directory and the string sequence go to CarpetaProtegida.ProtegerAcl, and its string is
     /// returned. The selector c is ignored.
     /// </summary>
     internal static string TextoCarpetaProtegida(System.IO.DirectoryInfo a, System.Collections.Generic.IEnumerable<string> b, int c)
@@ -776,7 +776,7 @@ internal static partial class Despacho
             case 0:
                 break;
         }
-        return EnlaceComercialPro.Modulos.Plataforma.Servicios.CarpetaProtegida.bhcv(a, b);
+        return EnlaceComercialPro.Modulos.Plataforma.Servicios.CarpetaProtegida.ProtegerAcl(a, b);
     }
     /// <summary>
     /// The result is typed as object, so callers receive whatever view

@@ -40,9 +40,9 @@ internal static partial class Despacho {
             // stands for its own routine and they cannot be swapped for one another.
             case 7: return EnlaceComercialPro.Services.ActiveSessionService.HashToken(a);
             case 8: return EnlaceComercialPro.Services.Maestra.BaseMaestra.Tabla(a);
-            // Selectors 9, 12, 26, 32 and 156 reach members of fnn, fpl (twice, through aplr and
+            // Selectors 9, 12, 26, 32 and 156 reach members of ReglasContrasena, fpl (twice, through aplr and
             // aplq), fig and hyb. The dispatcher only forwards a to them and returns their result.
-            case 9: return fnn.aoqb(a);
+            case 9: return ReglasContrasena.aoqb(a);
             // Reads the whole file named by a into one string. A relative path resolves against
             // the process's current directory. The encoding comes from a byte-order mark when one
             // is present and is UTF-8 otherwise. A missing file throws FileNotFoundException
@@ -163,7 +163,7 @@ internal static partial class Despacho {
             case 72: return EnlaceComercialPro.Modulos.Tms.Servicios.ReglasMovilChofer.TipoEvento(a);
             case 73: return EnlaceComercialPro.Modulos.Tms.Servicios.ReglasMovilChofer.LimpiarClave(a);
             case 74: return EnlaceComercialPro.Modulos.Tms.Servicios.ReglasMovilChofer.ConceptoApp(a);
-            case 75: return EnlaceComercialPro.Modulos.Tms.Controllers.TmsApiController.azxw(a);
+            case 75: return EnlaceComercialPro.Modulos.Tms.Controllers.TmsApiController.Digitos(a);
             case 76: return EnlaceComercialPro.Modulos.Soporte.Servicios.ReglasExtensionCotizador.SecretoDeServido(a);
             case 77: return EnlaceComercialPro.Modulos.Soporte.Servicios.ReglasExtensionCotizador.PsLit(a);
             // CrmTenantScope is reached through four selectors (78, 79, 86 and 252), spread across
@@ -187,7 +187,7 @@ internal static partial class Despacho {
             case 89: return EnlaceComercialPro.Modulos.Soporte.Controllers.CotizadorBritevexController.Sanitizar(a);
             case 90: return EnlaceComercialPro.Modulos.Integraciones.Servicios.BritevexMarketplaceLicenciaService.Ultimos4(a);
             case 91: return EnlaceComercialPro.Modulos.Soporte.Controllers.PolizasController.bgck(a);
-            case 92: return EnlaceComercialPro.Modulos.Soporte.Controllers.PolizasController.bgcn(a);
+            case 92: return EnlaceComercialPro.Modulos.Soporte.Controllers.PolizasController.TextoDeTipo(a);
             case 93: return EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.TicketEstados.ClaseCliente(a);
             case 94: return EnlaceComercialPro.Services.Movil.MovilAuthDefaults.UsuarioChofer(a);
             case 95: return EnlaceComercialPro.Modulos.Plataforma.Servicios.ReglasAccesoInternet.Accion(a);
@@ -328,7 +328,7 @@ internal static partial class Despacho {
             case 205: return SynoBex.Modulos.Personal.Servicios.ReglasMovilPersonal.ErrorRespuestaIa(a);
             case 206: return EnlaceComercialPro.Modulos.Personal.Controllers.RepseController.btwv(a);
             case 207: return EnlaceComercialPro.Modulos.Nomina.Servicios.CfdiNominaRepresentacionImpresa.SoloAlfanumerico(a);
-            case 208: return EnlaceComercialPro.Modulos.Nomina.Controllers.PrestacionesController.byuv(a);
+            case 208: return EnlaceComercialPro.Modulos.Nomina.Controllers.PrestacionesController.TruncarTexto(a);
             case 209: return EnlaceComercialPro.Modulos.Marketing.Servicios.LandingPageService.ValidarUrlGracias(a);
             case 210: return EnlaceComercialPro.Modulos.Marketing.Servicios.LandingPageService.SanitizarHtmlPublico(a);
             case 211: return EnlaceComercialPro.Modulos.Marketing.Servicios.LandingPageService.SanitizarCssPublico(a);

@@ -274,14 +274,14 @@ internal static partial class Despacho
         };
 
     /// <summary>
-    /// 1 routes the nullable amount to PolizasController.bgcl, and any other value to the view
-    /// helper ahpn.
+    /// 1 routes the nullable amount to PolizasController.TextoDeDecimal, and any other value to the view
+    /// helper ClaseCrecimiento.
     /// </summary>
     internal static string TextoDeDecimalNulo(System.Nullable<decimal> a, int b)
         => b switch
         {
-            1 => EnlaceComercialPro.Modulos.Soporte.Controllers.PolizasController.bgcl(a),
-            _ => AspNetCoreGeneratedDocument.Modulos_Finanzas_Views_TableroFinanciero.ahpn(a),
+            1 => EnlaceComercialPro.Modulos.Soporte.Controllers.PolizasController.TextoDeDecimal(a),
+            _ => AspNetCoreGeneratedDocument.Modulos_Finanzas_Views_TableroFinanciero.ClaseCrecimiento(a),
         };
 
     /// <summary>
@@ -578,7 +578,7 @@ internal static partial class Despacho
 
     /// <summary>
     /// Maps an int to a string through one of thirteen module rules or, by default, the view helper
-    /// alba.
+    /// TextoDeEntero.
     /// </summary>
     internal static string TextoDeEntero(int a, int b)
         => b switch
@@ -596,7 +596,7 @@ internal static partial class Despacho
             11 => EnlaceComercialPro.Modulos.Inventarios.Servicios.ReglasCatalogoProductos.UnidadPorOmision(a),
             12 => EnlaceComercialPro.Modulos.Asistencia.Servicios.ActaFaltasFormato.Blanco(a),
             13 => EnlaceComercialPro.Modulos.Asistencia.Controllers.AsistenciaController.nfq.dcnx(a),
-            _ => AspNetCoreGeneratedDocument.Modulos_Soporte_Views_Kb_Publico.alba(a),
+            _ => AspNetCoreGeneratedDocument.Modulos_Soporte_Views_Kb_Publico.TextoDeEntero(a),
         };
 
     /// <summary>
@@ -621,13 +621,13 @@ internal static partial class Despacho
         };
 
     /// <summary>
-    /// 1 formats with PrestacionesController.byuw and other selectors with the view helper alcg;
+    /// 1 formats with PrestacionesController.FormatoFechaIso and other selectors with the view helper alcg;
     /// both receive the nullable date unchanged.
     /// </summary>
     internal static string TextoDeFechaNula(System.Nullable<System.DateTime> a, int b)
         => b switch
         {
-            1 => EnlaceComercialPro.Modulos.Nomina.Controllers.PrestacionesController.byuw(a),
+            1 => EnlaceComercialPro.Modulos.Nomina.Controllers.PrestacionesController.FormatoFechaIso(a),
             _ => AspNetCoreGeneratedDocument.Modulos_Soporte_Views_Licencias_Detalle.alcg(a),
         };
 

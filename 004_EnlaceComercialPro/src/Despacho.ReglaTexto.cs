@@ -28,7 +28,7 @@ internal static partial class Despacho
         14 => EnlaceComercialPro.Modulos.Ventas.Servicios.ReglasMovilVendedor.SoloVencidos(a),
         15 => EnlaceComercialPro.Modulos.Ventas.Servicios.ReglasMovilVendedor.PushTokenValido(a),
         16 => EnlaceComercialPro.Modulos.Ventas.Servicios.ReglasPantallasVentas.EsClientePedidos(a),
-        17 => EnlaceComercialPro.Modulos.Tms.Controllers.CartaPorteController.azhg(a),
+        17 => EnlaceComercialPro.Modulos.Tms.Controllers.CartaPorteController.CodigoPostalValido(a),
         18 => EnlaceComercialPro.Modulos.Tms.Servicios.ReglasMovilChofer.RutaPdfAceptable(a),
         19 => EnlaceComercialPro.Modulos.Tms.Servicios.ReglasMovilChofer.ViajeCerrado(a),
         20 => EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.TicketEstados.ClientePuedeResponder(a),

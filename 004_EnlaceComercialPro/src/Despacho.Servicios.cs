@@ -531,7 +531,7 @@ internal static partial class Despacho
     /// items plus a rest.
     /// </summary>
     internal static string TipoSqlDeColumna(System.ValueTuple<string, string, short, byte, byte, bool, bool, System.ValueTuple<object, object, string, string, string>> row, int selector)
-    => EnlaceComercialPro.Services.Maestra.BaseMaestra.arbi(row);
+    => EnlaceComercialPro.Services.Maestra.BaseMaestra.TipoSqlDeFila(row);
 
     /// <summary>
     /// Returns a delegate bound to ContarComerciales without calling it. The count is computed anew

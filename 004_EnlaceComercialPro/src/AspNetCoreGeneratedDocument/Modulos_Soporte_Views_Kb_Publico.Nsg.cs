@@ -10,6 +10,6 @@ namespace AspNetCoreGeneratedDocument
     {
         internal static string alaz(string a) => "";
 
-        internal static string alba(int a) => "";
+        internal static string TextoDeEntero(int a) => "";
     }
 }

@@ -83,7 +83,7 @@ public partial class AsistenciaController : ControllerBase
     /// <summary>
     /// Ini and Fin bound a date range, which IdTipo, Tipo, Numero and Ejercicio label.
     /// </summary>
-    internal sealed class nfx
+    internal sealed class PeriodoCierreFechas
     {
         public int IdTipo { get; set; }
         public string Tipo { get; set; } = "";
@@ -94,7 +94,7 @@ public partial class AsistenciaController : ControllerBase
         public bool EsSemanal { get; set; }
     }
 
-    internal sealed class nfy
+    internal sealed class TipoPeriodoResumen
     {
         public int Id { get; set; }
         public string Nombre { get; set; } = "";
@@ -137,7 +137,7 @@ public partial class AsistenciaController : ControllerBase
     /// Being private, only AsistenciaController can use it. PeriodoNumero, EnviadoIdPeriodo and
     /// CentroTrabajoId are nullable ints, so absent values stay null instead of zero.
     /// </summary>
-    private sealed class nga
+    private sealed class CierreFila
     {
         public int Id { get; set; }
         public DateTime FechaInicio { get; set; }

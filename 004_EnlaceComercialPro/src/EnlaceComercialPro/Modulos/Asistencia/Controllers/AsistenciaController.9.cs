@@ -8,7 +8,7 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Controllers
 {
     public partial class AsistenciaController : ControllerBase
     {
-        private sealed partial class ngm
+        private sealed partial class FiltroCentros
         {
             /// <summary>
             /// When alcance is set, a record without centroTrabajoId always fails, even if centro

@@ -22,10 +22,10 @@ public partial class AsistenciaController
 {
     public sealed partial class FilaSemana
     {
-        private string dcpi = "";
+        private string _nombre = "";
     }
 
-    private sealed partial class ngm
+    private sealed partial class FiltroCentros
     {
         public HashSet<int>? alcance;
         public int? centro;

@@ -65,12 +65,12 @@ public static class AsistConfigDatos
     /// <summary>
     /// Updates the row when the key exists and inserts it otherwise.
     /// </summary>
-    private const string dbtm = "IF EXISTS (SELECT 1 FROM ECP_AsistConfig WHERE Clave = @k) UPDATE ECP_AsistConfig SET Valor = @v WHERE Clave = @k ELSE INSERT INTO ECP_AsistConfig (Clave, Valor) VALUES (@k, @v)";
+    private const string GuardarSql = "IF EXISTS (SELECT 1 FROM ECP_AsistConfig WHERE Clave = @k) UPDATE ECP_AsistConfig SET Valor = @v WHERE Clave = @k ELSE INSERT INTO ECP_AsistConfig (Clave, Valor) VALUES (@k, @v)";
 
     /// <summary>UPSERT (insert-or-update).</summary>
     public static Task GuardarAsync(IDbConnection db, string clave, string valor, IDbTransaction? tx = null) =>
         db.ExecuteAsync(new CommandDefinition(
-            dbtm,
+            GuardarSql,
             new { k = clave, v = valor }, tx));
 
     /// <summary>UPSERT en lote (misma transacción opcional).</summary>
@@ -81,7 +81,7 @@ public static class AsistConfigDatos
         // own, so a failure partway leaves the earlier pairs saved.
         foreach (var kv in valores)
             await db.ExecuteAsync(new CommandDefinition(
-                dbtm,
+                GuardarSql,
                 new { k = kv.Key, v = kv.Value }, tx));
     }
 }

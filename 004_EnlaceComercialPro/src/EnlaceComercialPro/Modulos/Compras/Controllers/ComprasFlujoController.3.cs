@@ -56,9 +56,9 @@ namespace EnlaceComercialPro.Modulos.Compras.Controllers
                 /// </summary>
                 internal static string LeerAtributoXml(XElement elemento, string nombre) => elemento?.Attribute(nombre)?.Value ?? ""; internal static decimal LeerDecimalXml(string valor) => decimal.TryParse(valor, NumberStyles.Any, CultureInfo.InvariantCulture, out var d) ? d : 0m;
         /// <summary>
-        /// Null is turned into "" before the call to ComprasService.cvnz with argument 3.
+        /// Null is turned into "" before the call to ComprasService.Normalizar with argument 3.
         /// </summary>
-        internal static string NormalizarTexto(string? texto) => Servicios.ComprasService.cvnz(texto ?? "", 3);
+        internal static string NormalizarTexto(string? texto) => Servicios.ComprasService.Normalizar(texto ?? "", 3);
         // Validación de rango genérica reutilizable (compras programadas, flujos).
         internal static bool PeriodoValido(int anio, int mes) => anio >= 2024 && anio <= 2100 && mes >= 1 && mes <= 12;
         /// <summary>
@@ -98,7 +98,7 @@ namespace EnlaceComercialPro.Modulos.Compras.Controllers
                 /// Both look up keys ignoring case and take the first match. When no key matches,
                 /// ConfigValor returns null while ConfigTexto returns "".
                 /// </summary>
-                private static string ConfigValor(string k, ref mog ctx) { return ctx.cfg.FirstOrDefault(c => string.Equals(c.Clave, k, StringComparison.OrdinalIgnoreCase))?.Valor; } private static string ConfigTexto(string k, ref moj ctx) { return ctx.cfg.FirstOrDefault(c => string.Equals(c.Clave, k, StringComparison.OrdinalIgnoreCase))?.Valor ?? ""; }
+                private static string ConfigValor(string k, ref ContextoConfigValor ctx) { return ctx.cfg.FirstOrDefault(c => string.Equals(c.Clave, k, StringComparison.OrdinalIgnoreCase))?.Valor; } private static string ConfigTexto(string k, ref ContextoConfigTexto ctx) { return ctx.cfg.FirstOrDefault(c => string.Equals(c.Clave, k, StringComparison.OrdinalIgnoreCase))?.Valor ?? ""; }
         private sealed class SugerenciaProducto
         {
             public long? productId { get; set; }

@@ -95,8 +95,8 @@ public partial class ComprasFlujoController
     }
 
     // Contextos de configuración (clave/valor) que leen ConfigValor y ConfigTexto.
-    private struct mog { public List<Modelos.ConfigClaveValor> cfg; }
-    private struct moj { public List<Modelos.ConfigClaveValor> cfg; }
+    private struct ContextoConfigValor { public List<Modelos.ConfigClaveValor> cfg; }
+    private struct ContextoConfigTexto { public List<Modelos.ConfigClaveValor> cfg; }
 
     // Marcas de rastro técnico que MensajeNegocioSeguro no deja llegar al cliente.
     private static readonly string[] _rastrosTecnicos =

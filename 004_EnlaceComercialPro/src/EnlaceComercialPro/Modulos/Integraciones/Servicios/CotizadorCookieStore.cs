@@ -14,16 +14,16 @@ namespace EnlaceComercialPro.Modulos.Integraciones.Servicios
     /// </summary>
     public class CotizadorCookieStore : ICotizadorCookieStore
     {
-        private readonly Microsoft.Extensions.Configuration.IConfiguration         cdjd;
+        private readonly Microsoft.Extensions.Configuration.IConfiguration         _config;
         /// <summary>
         /// Marked volatile so that a cookie saved during one request is seen by reads on other
         /// threads.
         /// </summary>
-        private volatile string?                cdje;
-        private DateTime?               cdjf;
-        private string?                cdjg;
+        private volatile string?                _cookie;
+        private DateTime?               _actualizadaUtc;
+        private string?                _origen;
 
-        public CotizadorCookieStore(Microsoft.Extensions.Configuration.IConfiguration config) => cdjd = config;
+        public CotizadorCookieStore(Microsoft.Extensions.Configuration.IConfiguration config) => _config = config;
 
         /// <summary>
         /// Cookie activa. Prioridad: memoria (guardado manual) > configuración
@@ -33,9 +33,9 @@ namespace EnlaceComercialPro.Modulos.Integraciones.Servicios
         {
             // The field is read once into a local, so the check and the return use the same value
             // even if SetCookie runs at the same time.
-            var mem = cdje;
+            var mem = _cookie;
             if (!string.IsNullOrWhiteSpace(mem)) return mem;
-            var viaSql = cdjd["Britevex:Marketplace:SessionCookie"];
+            var viaSql = _config["Britevex:Marketplace:SessionCookie"];
             if (!string.IsNullOrWhiteSpace(viaSql)) return viaSql;
             // A blank environment value is treated as absent, so the method returns null and not
             // whitespace.
@@ -49,12 +49,12 @@ namespace EnlaceComercialPro.Modulos.Integraciones.Servicios
             // The value is not checked: saving a blank cookie makes GetCookie fall back to
             // configuration and TieneCookieEnMemoria false, but the time and origin are still
             // updated.
-            cdje = cookie; cdjf = DateTime.UtcNow; cdjg = origen;
+            _cookie = cookie; _actualizadaUtc = DateTime.UtcNow; _origen = origen;
         }
 
-        public bool TieneCookieEnMemoria => !string.IsNullOrWhiteSpace(cdje);
+        public bool TieneCookieEnMemoria => !string.IsNullOrWhiteSpace(_cookie);
 
-        public DateTime? UltimaActualizacionUtc => cdjf;
-        public string?  Origen                 => cdjg;
+        public DateTime? UltimaActualizacionUtc => _actualizadaUtc;
+        public string?  Origen                 => _origen;
     }
 }

@@ -7,7 +7,7 @@ namespace EnlaceComercialPro.Modulos.Nomina.Controllers;
 
 public partial class PrestacionesController
 {
-    internal static string byuv(string? s) => Trunc(s);
+    internal static string TruncarTexto(string? s) => Trunc(s);
 
-    internal static string byuw(DateTime? d) => FechaIso(d);
+    internal static string FormatoFechaIso(DateTime? d) => FechaIso(d);
 }

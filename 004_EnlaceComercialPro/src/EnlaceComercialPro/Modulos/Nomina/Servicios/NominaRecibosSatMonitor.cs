@@ -65,7 +65,7 @@ public sealed partial class NominaRecibosSatMonitor : BackgroundService
     }
 
     /// <summary>Indica si la consulta SAT está habilitada para la base de la empresa.</summary>
-    internal static Task<bool> bwjb(SqlConnection db) => VigenteAsync(db);
+    internal static Task<bool> SatVigenteAsync(SqlConnection db) => VigenteAsync(db);
 
     internal static async Task<bool> VigenteAsync(SqlConnection db)
     {

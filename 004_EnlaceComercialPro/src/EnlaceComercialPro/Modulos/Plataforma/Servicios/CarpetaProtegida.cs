@@ -114,7 +114,7 @@ public static class CarpetaProtegida
         return ProtectAclImpl(di, cuentasSql);
     }
 
-    internal static string bhcv(DirectoryInfo di, IEnumerable<string> cuentasSql) => ProtectAclImpl(di, cuentasSql);
+    internal static string ProtegerAcl(DirectoryInfo di, IEnumerable<string> cuentasSql) => ProtectAclImpl(di, cuentasSql);
 
     [System.Runtime.Versioning.SupportedOSPlatform("windows")]
     internal static string ProtectAclImpl(DirectoryInfo di, IEnumerable<string> cuentasSql)

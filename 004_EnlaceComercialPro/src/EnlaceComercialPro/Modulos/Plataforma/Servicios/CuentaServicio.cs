@@ -303,7 +303,7 @@ public sealed class CuentaServicio
         string nueva, string confirmacion, string ip)
     {
         // Strength and confirmation are checked before any connection is opened.
-        if (!fnn.aoqa(nueva, out var motivo))
+        if (!ReglasContrasena.EsValida(nueva, out var motivo))
             return (EstadoClave.Rechazada, motivo);
         // Rejected when Despacho.TextosDistintos holds for the new value and its confirmation.
         if (Despacho.TextosDistintos(nueva, confirmacion, 0))
@@ -435,7 +435,7 @@ public sealed class CuentaServicio
         // for a weak password.
         if (t == null || !Despacho.ReglaFechaVigente(t.ResetTokenExpiry, Despacho.AhoraLocal(0), 0))
             return (EstadoClave.SinAutorizacion, nsj.dltz(16667));
-        if (!fnn.aoqa(password, out var motivo))
+        if (!ReglasContrasena.EsValida(password, out var motivo))
             return (EstadoClave.Rechazada, motivo);
         // The update takes both the user id and the transformed token, and anything other than one
         // row changed returns the same message as an expired link.

@@ -15,18 +15,18 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Servicios;
 
 public partial class EnlaceStudioReportService
 {
-    private sealed partial class hsb : TSqlFragmentVisitor
+    private sealed partial class DetectorExternoVisitor : TSqlFragmentVisitor
     {
         /// <summary>
         /// Only the first match is kept: a name with more than two parts (Otra.dbo.Tabla has three
-        /// identifiers) or with a database or server part sets bidp, and bidp stops later matches
-        /// from overwriting bidq.
+        /// identifiers) or with a database or server part sets Detectado, and Detectado stops later matches
+        /// from overwriting Objeto.
         /// </summary>
         public override void Visit(SchemaObjectName node)
         {
             if ((node.Identifiers != null && node.Identifiers.Count > 2)
                 || node.DatabaseIdentifier != null || node.ServerIdentifier != null)
-            { if (!bidp) { bidp = true; bidq = string.Join(".", node.Identifiers?.Select(i => i.Value) ?? Enumerable.Empty<string>()); } }
+            { if (!Detectado) { Detectado = true; Objeto = string.Join(".", node.Identifiers?.Select(i => i.Value) ?? Enumerable.Empty<string>()); } }
             // Calling the base visit keeps the walk going through the child nodes.
             base.Visit(node);
         }

@@ -2,8 +2,8 @@
  * Runs three catalog operations for a report studio: it asks an AI service for a short
  * recommendation for each pending data source and stores it, it saves a report header with its
  * parameters and columns in one SQL transaction, and it updates chosen state fields of one catalog
- * entry. Each operation opens its own SqlConnection from biap(). The recommendation and state
- * operations return early when biaj is false. SQL text comes from nsj.dltz calls, so the
+ * entry. Each operation opens its own SqlConnection from CadenaConexionEmpresa(). The recommendation and state
+ * operations return early when CatalogoDisponible is false. SQL text comes from nsj.dltz calls, so the
  * statements are not visible here.
  */
 using Microsoft.Data.SqlClient;
@@ -17,9 +17,9 @@ public partial class EnlaceStudioReportService
     public async Task<(int evaluados, int enriquecidos, string? ultimoError)> EnriquecerRecomendacionesAsync(
         IAIService? ai, int max, int? userId)
     {
-        if (!biaj) return (0, 0, nsj.dltz(16839));
+        if (!CatalogoDisponible) return (0, 0, nsj.dltz(16839));
         if (ai == null) return (0, 0, nsj.dltz(16840));
-        using var cx = new SqlConnection(biap());
+        using var cx = new SqlConnection(CadenaConexionEmpresa());
         // Loads at most max pending sources. An empty result returns (0, 0, null) before any AI
         // call and before the final marking step.
         var pendientes = (await cx.QueryAsync<CatalogoFuente>(
@@ -51,7 +51,7 @@ Devuelve SOLO el texto, sin comillas ni explicación.
                 // Si la IA está colgada (sin Foundry u Ollama) lo detectamos en la 1ª y abortamos.
                 if (Despacho.ReglaTexto(r, 1) || r.StartsWith(nsj.dltz(5220), StringComparison.OrdinalIgnoreCase))
                 {
-                    Despacho.RegistrarLog(biab, nsj.dltz(16846), [p.Fuente, r]);
+                    Despacho.RegistrarLog(RegistroLog, nsj.dltz(16846), [p.Fuente, r]);
                     ultimoError = nsj.dltz(16847);
                     break;
                 }
@@ -63,7 +63,7 @@ Devuelve SOLO el texto, sin comillas ni explicación.
                 if (texto.Length > nsh.dltr(5341)) texto = texto[..nsh.dltr(5341)];
 
                 // Each update uses a fresh connection, and a null userId is sent as DBNull.Value.
-                using var cx2 = new SqlConnection(biap());
+                using var cx2 = new SqlConnection(CadenaConexionEmpresa());
                 await Despacho.EjecutarSqlAsync(cx2,
                     nsj.dltz(16848),
                     new { d = texto, f = p.Fuente, uid = (object?)userId ?? DBNull.Value });
@@ -72,12 +72,12 @@ Devuelve SOLO el texto, sin comillas ni explicación.
             catch (Exception ex)
             {
                 ultimoError = nsj.dltz(16849);
-                Despacho.RegistrarLogExcepcion(biab, ex, nsj.dltz(16850), [p.Fuente]);
+                Despacho.RegistrarLogExcepcion(RegistroLog, ex, nsj.dltz(16850), [p.Fuente]);
             }
         }
 
         // Marca de 'revisado' para TODOS, con o sin enriquecer.
-        using (var cx3 = new SqlConnection(biap()))
+        using (var cx3 = new SqlConnection(CadenaConexionEmpresa()))
             await Despacho.EjecutarSqlAsync(cx3, nsj.dltz(16851));
 
         // The error is reported only when nothing was evaluated. With three sources evaluated and
@@ -98,10 +98,10 @@ Devuelve SOLO el texto, sin comillas ni explicación.
         using (var sha = System.Security.Cryptography.SHA256.Create())
             hash = sha.ComputeHash(System.Text.Encoding.UTF8.GetBytes(dto.SourceText));
 
-        int timeout = biar(dto.TimeoutMs);
-        int maxRows = biaq(dto.MaxRows);
+        int timeout = TimeoutAcotado(dto.TimeoutMs);
+        int maxRows = FilasMaximas(dto.MaxRows);
 
-        using var cx = new SqlConnection(biap());
+        using var cx = new SqlConnection(CadenaConexionEmpresa());
         await cx.OpenAsync();
         // Every header, parameter and column write passes tx, so a failure at any step leaves no
         // partial report.
@@ -160,7 +160,7 @@ Devuelve SOLO el texto, sin comillas ni explicación.
             // Rollback errors are swallowed so that the original exception is still logged and the
             // failure tuple is returned.
             try { tx.Rollback(); } catch { }
-            Despacho.RegistrarLogExcepcion(biab, ex, nsj.dltz(16862), [dto.AppKey]);
+            Despacho.RegistrarLogExcepcion(RegistroLog, ex, nsj.dltz(16862), [dto.AppKey]);
             return (false, nsj.dltz(16863), "");
         }
     }
@@ -168,8 +168,8 @@ Devuelve SOLO el texto, sin comillas ni explicación.
     public async Task<bool> CambiarEstadoAsync(string fuente, string? descripcion,
         bool? habilitado, bool? destacado, int? userId)
     {
-        if (!biaj || Despacho.ReglaTexto(fuente, 1)) return false;
-        using var cx = new SqlConnection(biap());
+        if (!CatalogoDisponible || Despacho.ReglaTexto(fuente, 1)) return false;
+        using var cx = new SqlConnection(CadenaConexionEmpresa());
 
         // These three clauses are always added, so sets is never empty, even when every optional
         // argument is null.

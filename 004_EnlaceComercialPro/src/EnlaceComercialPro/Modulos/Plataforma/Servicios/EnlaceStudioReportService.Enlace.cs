@@ -1,10 +1,10 @@
 /*
  * Joins the pieces of the report studio. The pieces come from three generations and name the same
- * helper differently (Cs/biap/CadenaConexionSistema for the company connection, LeerCelda and
+ * helper differently (Cs/CadenaConexionEmpresa/CadenaConexionSistema for the company connection, LeerCelda and
  * ColValueWindowsAsync for LeerValorAsync, RegistrarLog/RegistrarEjecucionAsync for AuditarAsync,
  * ...): each such name is joined here to the member that does the work. The members the controller
  * and EstudioIaServicio call and no piece declares are written from those callers.
- * TablasPrincipales and the blocked function and hint lists (biak, bial) are not in the source:
+ * TablasPrincipales and the blocked function and hint lists (FuncionesSistemaProhibidas, HintsProhibidos) are not in the source:
  * they stay empty.
  */
 using System.Collections.Concurrent;
@@ -74,10 +74,10 @@ public partial class EnlaceStudioReportService
 
     private sealed class ValidacionFallida : Exception { }
 
-    private sealed partial class hsb
+    private sealed partial class DetectorExternoVisitor
     {
-        public bool bidp;
-        public string? bidq;
+        public bool Detectado;
+        public string? Objeto;
     }
 
     /// <summary>Rejects what writes: INSERT/UPDATE/DELETE/MERGE, SELECT ... INTO and EXEC.</summary>
@@ -93,14 +93,14 @@ public partial class EnlaceStudioReportService
         public override void Visit(SelectStatement node) { if (node.Into != null) Marcar(node); base.Visit(node); }
     }
 
-    /// <summary>The object checks of CustomVisitor, then names that reach another database or server (hsb).</summary>
+    /// <summary>The object checks of CustomVisitor, then names that reach another database or server (DetectorExternoVisitor).</summary>
     private sealed class ValidadorObjetosVisitor : TSqlFragmentVisitor
     {
         private readonly CustomVisitor _objetos = new();
-        private readonly hsb _externos = new();
+        private readonly DetectorExternoVisitor _externos = new();
 
         public string? Error => _objetos.Violation
-            ?? (_externos.bidp ? "No se permite consultar otra base de datos o servidor: '" + _externos.bidq + "'." : null);
+            ?? (_externos.Detectado ? "No se permite consultar otra base de datos o servidor: '" + _externos.Objeto + "'." : null);
 
         public override void ExplicitVisit(TSqlScript node)
         {
@@ -112,19 +112,19 @@ public partial class EnlaceStudioReportService
     private static readonly ConcurrentDictionary<string, DateTime> _esquemaVerificado = new();
     private static bool _catalogoDisponible = true;
     private static readonly List<string> TablasPrincipales = new();
-    private static readonly HashSet<string> biak = new(StringComparer.OrdinalIgnoreCase);
-    private static readonly HashSet<TableHintKind> bial = new();
+    private static readonly HashSet<string> FuncionesSistemaProhibidas = new(StringComparer.OrdinalIgnoreCase);
+    private static readonly HashSet<TableHintKind> HintsProhibidos = new();
     private static readonly HashSet<string> OperadoresSql = new() { "=", "<>", "!=", ">", ">=", "<", "<=", "LIKE", "NOT LIKE" };
     internal const int CatalogoCompactoMax = 16;
 
     private ILogger _logger => _log;
-    private ILogger biab => _log;
-    private bool biaj => _catalogoDisponible;
+    private ILogger RegistroLog => _log;
+    private bool CatalogoDisponible => _catalogoDisponible;
 
     private static bool IsBlockedSchema(string? esquema) => EsEsquemaSistema(esquema);
 
     private string Cs() => ObtenerCadenaConexion();
-    private string biap() => ObtenerCadenaConexion();
+    private string CadenaConexionEmpresa() => ObtenerCadenaConexion();
     private string CadenaConexionSistema() => ObtenerCadenaConexion();
     private string ConexionEnlaceStudioConfigurada() => ObtenerCadenaConexion();
     private string ConexionEsquemaPersonalizado() => CadenaConexionEstudio();
@@ -132,10 +132,10 @@ public partial class EnlaceStudioReportService
     private Task<SqlConnection> AbrirConexionAlmacenAsync() => AbrirEsquemaPersonalizadoAsync();
 
     private static int MaximoFilasConfigurado(int v) => AcotarFilas(v);
-    private static int biaq(int? v) => AcotarFilas(v ?? 0);
+    private static int FilasMaximas(int? v) => AcotarFilas(v ?? 0);
     private static int TimeoutConfigurado(int v) => AcotarTimeout(v);
     private static int ParseTimeoutMs(int v) => AcotarTimeout(v);
-    private static int biar(int v) => AcotarTimeout(v);
+    private static int TimeoutAcotado(int v) => AcotarTimeout(v);
 
     private static object ConvertirArgumento(byte dataType, string? raw) => ConvertirValor(dataType, raw);
     private static object WindowsAdoNetProvider(byte dataType, string? raw) => ConvertirValor(dataType, raw);

@@ -202,7 +202,7 @@ public partial class EnlaceStudioReportService
             {
                 ReportarViolacion($"No se permite hacer referencia a '{baseName}' ni al prefijo de scripts locales '{baseName}' en la base de datos compartida SQL Server.");
             }
-            else if (biak.Contains(baseName))
+            else if (FuncionesSistemaProhibidas.Contains(baseName))
             {
                 ReportarViolacion($"Funcion sistema Prohibida '{baseName}'.");
             }
@@ -265,11 +265,11 @@ public partial class EnlaceStudioReportService
         }
 
         /// <summary>
-        /// Only hint kinds listed in bial are rejected; any other hint passes.
+        /// Only hint kinds listed in HintsProhibidos are rejected; any other hint passes.
         /// </summary>
         public override void Visit(TableHint node)
         {
-            if (bial.Contains(node.HintKind))
+            if (HintsProhibidos.Contains(node.HintKind))
             {
                 // The message shows the enum member name in upper case, so a hint kind named
                 // NoLock would appear as NOLOCK.

@@ -105,7 +105,7 @@ public static class ReglasHostPortal
     /// Null yields false, which lets RaizProyecto test Parent chains that run off the top of the
     /// tree; the match ignores case, so Bin also counts.
     /// </summary>
-    internal static bool bkds(DirectoryInfo? d) => EsCarpetaSalida(d);
+    internal static bool EsCarpetaBin(DirectoryInfo? d) => EsCarpetaSalida(d);
 
     internal static bool EsCarpetaSalida(DirectoryInfo? d)
         => d != null && d.Name.Equals("bin", StringComparison.OrdinalIgnoreCase);

@@ -9,8 +9,8 @@ namespace EnlaceComercialPro.Modulos.Soporte.Controllers
     {
         internal static string bgck(string? s) => "";
 
-        internal static string bgcl(decimal? d) => "";
+        internal static string TextoDeDecimal(decimal? d) => "";
 
-        internal static string bgcn(string? tp) => "";
+        internal static string TextoDeTipo(string? tp) => "";
     }
 }

@@ -1,10 +1,10 @@
 /*
- * azhg is the name the dispatcher Despacho.ReglaTexto (selector 17) gives the controller's one yes/no rule
+ * CodigoPostalValido is the name the dispatcher Despacho.ReglaTexto (selector 17) gives the controller's one yes/no rule
  * on a single string: it forwards to EsCodigoPostal.
  */
 namespace EnlaceComercialPro.Modulos.Tms.Controllers;
 
 public partial class CartaPorteController
 {
-    internal static bool azhg(string? c) => EsCodigoPostal(c);
+    internal static bool CodigoPostalValido(string? c) => EsCodigoPostal(c);
 }

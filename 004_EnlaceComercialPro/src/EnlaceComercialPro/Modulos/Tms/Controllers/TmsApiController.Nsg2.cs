@@ -6,6 +6,6 @@ namespace EnlaceComercialPro.Modulos.Tms.Controllers
 {
     public partial class TmsApiController
     {
-        internal static string azxw(string t) => SoloDigitos(t);
+        internal static string Digitos(string t) => SoloDigitos(t);
     }
 }

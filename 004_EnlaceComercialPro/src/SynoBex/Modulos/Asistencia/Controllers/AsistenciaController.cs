@@ -428,8 +428,8 @@ public partial class AsistenciaController
 
         public string Nombre
         {
-            get => dcpi;
-            set => dcpi = value;
+            get => _nombre;
+            set => _nombre = value;
         }
 
         public string? Centro { get; set; }

@@ -1,9 +1,9 @@
 /*
  * Turns already-loaded employee, filing and receipt data into dashboard alerts, checks termination
  * and hiring input, and reads ID details from document text or an AI reply, without touching
- * storage. Each dashboard method builds AvisoTableroMovil entries through bplj, and returns null
+ * storage. Each dashboard method builds AvisoTableroMovil entries through NuevoAviso, and returns null
  * or an empty list when there is nothing to show. ValidarBaja and FaltanParaAlta produce error
- * text or missing items, and the message builders wrap that text, with bplk appending an optional
+ * text or missing items, and the message builders wrap that text, with SufijoDetalle appending an optional
  * detail. ErrorRespuestaIa must approve a reply before DesdeRespuestaIa slices it, and Parsear is
  * the regex path for plain text. The Leer* helpers serialize any response object to JSON and read
  * one property, giving null, false or empty on any failure.
@@ -49,7 +49,7 @@ public static class ReglasMovilPersonal
     /// Every dashboard alert entry is built here, so Id, Nombre and Detalle are always filled the
     /// same way.
     /// </summary>
-    private static EmpleadoAvisoMovil bplj(int id, string nombre, string detalle)
+    private static EmpleadoAvisoMovil NuevoAviso(int id, string nombre, string detalle)
         => new() { Id = id, Nombre = nombre, Detalle = detalle };
 
     /// <summary>Avisos de constancias por NSS del empleado activo: sin constancia (o con la última
@@ -77,19 +77,19 @@ public static class ReglasMovilPersonal
             // Null becomes empty and spaces are trimmed; only exactly 11 digits pass, so a
             // 10-digit or empty NSS is flagged without a lookup.
             var nss = (e.Nss ?? "").Trim();
-            if (!Regex.IsMatch(nss, @"^\d{11}$")) { sinConst.Add(bplj(e.Id, e.Nombre, "NSS inválido o faltante")); continue; }
+            if (!Regex.IsMatch(nss, @"^\d{11}$")) { sinConst.Add(NuevoAviso(e.Id, e.Nombre, "NSS inválido o faltante")); continue; }
             if (!conFecha.TryGetValue(nss, out var c))
             {
-                sinConst.Add(bplj(e.Id, e.Nombre, "Sin constancia"));
+                sinConst.Add(NuevoAviso(e.Id, e.Nombre, "Sin constancia"));
                 continue;
             }
             // Type B is matched case-insensitively, and those employees never get the salary
             // comparison.
             if (string.Equals(c.Tipo, "B", StringComparison.OrdinalIgnoreCase))
-                sinConst.Add(bplj(e.Id, e.Nombre, $"alta marcada baja el {c.Fecha:dd/MM/yyyy}"));
+                sinConst.Add(NuevoAviso(e.Id, e.Nombre, $"alta marcada baja el {c.Fecha:dd/MM/yyyy}"));
             else if (e.Sdi is > 0m and var sdi && c.Salario is > 0m and var sal
                      && Math.Abs(sdi - sal) > 0.5m)
-                inconsist.Add(bplj(e.Id, e.Nombre,
+                inconsist.Add(NuevoAviso(e.Id, e.Nombre,
                     $"captura ${sdi:0.##} vs aviso ${sal:0.##}"));
         }
         // When both buckets have entries, sin-constancia comes before alta-inconsistente in the
@@ -124,7 +124,7 @@ public static class ReglasMovilPersonal
         return new AvisoTableroMovil
         {
             Clave = "por-presentar", Titulo = "Movimientos IMSS sin presentar", Nivel = "warning",
-            Empleados = pend.Select(p => bplj(
+            Empleados = pend.Select(p => NuevoAviso(
                 porNss.TryGetValue(p.Nss, out var id) ? id : 0,
                 p.Nombre,
                 $"{DispmagFormato.Tipos.GetValueOrDefault(p.Tipo, p.Tipo)} del {p.Fecha:dd/MM/yyyy}"
@@ -141,7 +141,7 @@ public static class ReglasMovilPersonal
         var sinDocs = activos
             .Select(e => (e, faltan: DocumentosBasicos.Where(d => !(e.Docs ?? "").Split('/').Contains(d)).ToArray()))
             .Where(x => x.faltan.Length > 0)
-            .Select(x => bplj(x.Item1.Id, x.Item1.Nombre, "Falta: " + string.Join(", ", x.faltan)))
+            .Select(x => NuevoAviso(x.Item1.Id, x.Item1.Nombre, "Falta: " + string.Join(", ", x.faltan)))
             .ToList();
         if (sinDocs.Count == 0) return null;
         return new AvisoTableroMovil
@@ -161,7 +161,7 @@ public static class ReglasMovilPersonal
         {
             Clave = "cancelados", Titulo = "Recibos cancelados", Nivel = "danger",
             Empleados = canc.Select(c =>
-                     bplj(c.Id, c.Nombre, $"{c.N}: recibo cancelado, pero no se pagó"))
+                     NuevoAviso(c.Id, c.Nombre, $"{c.N}: recibo cancelado, pero no se pagó"))
                 .ToList()
         };
     }
@@ -201,7 +201,7 @@ public static class ReglasMovilPersonal
 
     /// <summary>Mensaje del resultado de la baja ante el IMSS.</summary>
     public static string MensajeImssBaja(bool ok, string msg)
-        => ok ? "Expediente dado de baja en el IMSS" + bplk(msg) : "Baja rechazada por el IMSS: " + msg;
+        => ok ? "Expediente dado de baja en el IMSS" + SufijoDetalle(msg) : "Baja rechazada por el IMSS: " + msg;
 
     /// <summary>Datos mínimos para crear un expediente: NSS, nombre y apellido paterno, fecha de
     /// ingreso y salario.</summary>
@@ -226,7 +226,7 @@ public static class ReglasMovilPersonal
 
     /// <summary>Mensaje de afiliación exitosa con el detalle del IMSS cuando lo hay.</summary>
     public static string MensajeAltaOk(string msg)
-        => "Afiliación creada y registrada en el IMSS" + bplk(msg);
+        => "Afiliación creada y registrada en el IMSS" + SufijoDetalle(msg);
 
     /// <summary>Mensaje cuando el IMSS rechazó la alta: la afiliación no se creó.</summary>
     public static string MensajeAltaError(string msg)
@@ -236,7 +236,7 @@ public static class ReglasMovilPersonal
     /// Turns an optional detail into a ": detail" suffix, or nothing when empty; msg is expected to
     /// be non-null because its Length is read.
     /// </summary>
-    private static string bplk(string msg)
+    private static string SufijoDetalle(string msg)
     {
         if (msg.Length > 0) return ": " + msg;
         return "";
@@ -329,12 +329,12 @@ public static class ReglasMovilPersonal
         using var j = JsonDocument.Parse(o);
         return new DocumentoEmpleadoTexto
         {
-            TipoDoc = TipoDe(bpll("tipo_documento", j)),
-            Nombre = bpll("nombre_completo", j).ToUpperInvariant(),
-            Rfc = bpll("rfc", j).ToUpperInvariant().Replace("-", ""),
-            Curp = bpll("curp", j).ToUpperInvariant().Replace("-", ""),
-            Nss = new string(bpll("nss", j).Where(char.IsDigit).ToArray()),
-            Cp = new string(bpll("cp", j).Where(char.IsDigit).ToArray())
+            TipoDoc = TipoDe(TextoJson("tipo_documento", j)),
+            Nombre = TextoJson("nombre_completo", j).ToUpperInvariant(),
+            Rfc = TextoJson("rfc", j).ToUpperInvariant().Replace("-", ""),
+            Curp = TextoJson("curp", j).ToUpperInvariant().Replace("-", ""),
+            Nss = new string(TextoJson("nss", j).Where(char.IsDigit).ToArray()),
+            Cp = new string(TextoJson("cp", j).Where(char.IsDigit).ToArray())
         };
     }
 
@@ -410,7 +410,7 @@ public static class ReglasMovilPersonal
     /// Missing or non-string properties give an empty string and strings come back trimmed, so the
     /// fields DesdeRespuestaIa builds are never null.
     /// </summary>
-    private static string bpll(string k, JsonDocument a)
+    private static string TextoJson(string k, JsonDocument a)
         => a.RootElement.TryGetProperty(k, out var v) && v.ValueKind == JsonValueKind.String
             ? (v.GetString() ?? "").Trim()
             : "";

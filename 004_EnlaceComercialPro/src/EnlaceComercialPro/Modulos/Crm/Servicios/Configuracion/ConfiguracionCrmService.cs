@@ -20,13 +20,13 @@ public partial class ConfiguracionCrmService : IConfiguracionCrmService
     /// <summary>
     /// Shared context; only connections and CambioSaveChange are taken from it.
     /// </summary>
-    private readonly ICrmDbContext cobb;
-    public ConfiguracionCrmService(ICrmDbContext db) { cobb = db; }
+    private readonly ICrmDbContext _db;
+    public ConfiguracionCrmService(ICrmDbContext db) { _db = db; }
 
     // ============================= ETAPAS =============================
     public async Task<IEnumerable<EtapaCrmDto>> ListarEtapasAsync(bool soloActivas = true)
     {
-        using var c = cobb.OpenConnection();
+        using var c = _db.OpenConnection();
         // The active-stage filter is appended only when soloActivas is true, so false returns
         // every stage.
         string sql = $@"SELECT {COLS_ETAPA} FROM {TABLA_ETAPA}{(soloActivas ? EtapaActiva : "")} ORDER BY {ORDER_ETAPAS}";
@@ -35,7 +35,7 @@ public partial class ConfiguracionCrmService : IConfiguracionCrmService
 
     public async Task<int> GuardarEtapaAsync(EtapaCrmDto e)
     {
-        using var c = cobb.OpenConnection();
+        using var c = _db.OpenConnection();
         if (e.IdEtapa <= 0)
         {
             // La clave de negocio se genera automáticamente a partir del nombre,
@@ -51,7 +51,7 @@ public partial class ConfiguracionCrmService : IConfiguracionCrmService
             // The generated key is sent as the Estatus parameter; the user never supplies it.
             int nuevoId = await c.ExecuteScalarAsync<int>(InsertarEtapaSql, new { e.Nombre, e.Probabilidad, e.Orden, e.EsGanada, e.EsPerdida, e.ColorHex, e.Activo, Estatus = claveUnica, e.SlaDias });
             // Stage writes report change code 5 after the insert or update succeeds.
-            cobb.CambioSaveChange(cobb.DatabaseName, 5);
+            _db.CambioSaveChange(_db.DatabaseName, 5);
             return nuevoId;
         }
         // The opportunity check runs only when the stage is being deactivated, and before the
@@ -59,7 +59,7 @@ public partial class ConfiguracionCrmService : IConfiguracionCrmService
         if (!e.Activo)
             await ValidarEtapaSinOportunidadesAsync(c, e.IdEtapa);
         await c.ExecuteAsync(ActualizarEtapaSql, e);
-        cobb.CambioSaveChange(cobb.DatabaseName, 5);
+        _db.CambioSaveChange(_db.DatabaseName, 5);
         return e.IdEtapa;   // En actualización se devuelve el mismo Id.
     }
 
@@ -90,11 +90,11 @@ public partial class ConfiguracionCrmService : IConfiguracionCrmService
 
     public async Task EliminarEtapaAsync(int id)
     {
-        using var c = cobb.OpenConnection();
+        using var c = _db.OpenConnection();
         // No se permite borrar una etapa que todavía tiene oportunidades.
         await ValidarEtapaSinOportunidadesAsync(c, id);
         await c.ExecuteAsync(ELIMINAR_ETAPA, new { id });
-        cobb.CambioSaveChange(cobb.DatabaseName, 5);
+        _db.CambioSaveChange(_db.DatabaseName, 5);
     }
 
     private static async Task ValidarEtapaSinOportunidadesAsync(System.Data.IDbConnection c, int idEtapa)
@@ -109,7 +109,7 @@ public partial class ConfiguracionCrmService : IConfiguracionCrmService
     // ============================ MOTIVOS =============================
     public async Task<IEnumerable<MotivoCierreDto>> ListarMotivosAsync(string? tipo = null, bool soloActivos = true)
     {
-        using var c = cobb.OpenConnection();
+        using var c = _db.OpenConnection();
         // The type condition is added only when tipo is non-empty. The tipo parameter is still
         // always passed to the query.
         string sql = $@"SELECT {COLS_MOTIVO} FROM {TABLA_MOTIVO}{(soloActivos ? " WHERE Activo = 1" : "")}{(string.IsNullOrEmpty(tipo) ? "" : condicionTipo)};";
@@ -118,37 +118,37 @@ public partial class ConfiguracionCrmService : IConfiguracionCrmService
 
     public async Task<int> GuardarMotivoAsync(MotivoCierreDto m)
     {
-        using var c = cobb.OpenConnection();
+        using var c = _db.OpenConnection();
         if (m.IdMotivo <= 0)
         {
             int nuevoId = await c.ExecuteScalarAsync<int>(INSERTAR_MOTIVO, m);
             // Closing-reason writes report change code 6.
-            cobb.CambioSaveChange(cobb.DatabaseName, 6);
+            _db.CambioSaveChange(_db.DatabaseName, 6);
             return nuevoId;
         }
         await c.ExecuteAsync(UPDATE_MOTIVO, m);
-        cobb.CambioSaveChange(cobb.DatabaseName, 6);
+        _db.CambioSaveChange(_db.DatabaseName, 6);
         return m.IdMotivo;
     }
 
     public async Task EliminarMotivoAsync(int id)
     {
-        using var c = cobb.OpenConnection();
+        using var c = _db.OpenConnection();
         await c.ExecuteAsync(DELETE_MOTIVO, new { id });
-        cobb.CambioSaveChange(cobb.DatabaseName, 6);
+        _db.CambioSaveChange(_db.DatabaseName, 6);
     }
 
     // ============================ PLANTILLAS ==========================
     public async Task<IEnumerable<PlantillaActividadDto>> ListarPlantillasActividadAsync(bool soloActivas = true)
     {
-        using var c = cobb.OpenConnection();
+        using var c = _db.OpenConnection();
         string sql = $@"SELECT {COLS_PLANTILLA} FROM {TABLA_PLANTILLA}{(soloActivas ? " WHERE Activo = 1" : "")} ORDER BY {ORDER_PLANTILLA};";
         return await c.QueryAsync<PlantillaActividadDto>(sql);
     }
 
     public async Task<int> GuardarPlantillaActividadAsync(PlantillaActividadDto p)
     {
-        using var c = cobb.OpenConnection();
+        using var c = _db.OpenConnection();
         if (p.IdPlantilla <= 0)
         {
             int nuevoId = await c.ExecuteScalarAsync<int>(INSERTAR_PLANTILLA, p);
@@ -160,14 +160,14 @@ public partial class ConfiguracionCrmService : IConfiguracionCrmService
 
     public async Task EliminarPlantillaActividadAsync(int id)
     {
-        using var c = cobb.OpenConnection();
+        using var c = _db.OpenConnection();
         await c.ExecuteAsync(DELETE_PLANTILLA, new { id });
     }
 
     // ============================== REGLAS ============================
     public async Task<IEnumerable<AprobacionReglaDto>> ListarReglasAprobacionAsync(bool soloActivas = false)
     {
-        using var c = cobb.OpenConnection();
+        using var c = _db.OpenConnection();
         // Unlike the other lists, rules default to soloActivas false, so inactive rules are
         // included unless asked otherwise.
         string sql = $@"SELECT {COLS_REGLA} FROM {TABLA_REGLA}{(soloActivas ? " WHERE Activo = 1" : "")} ORDER BY {ORDER_REGLA};";
@@ -176,7 +176,7 @@ public partial class ConfiguracionCrmService : IConfiguracionCrmService
 
     public async Task<int> GuardarReglaAprobacionAsync(AprobacionReglaDto r)
     {
-        using var c = cobb.OpenConnection();
+        using var c = _db.OpenConnection();
         if (r.IdRegla <= 0)
         {
             int nuevoId = await c.ExecuteScalarAsync<int>(INSERTAR_REGLA, r);
@@ -188,7 +188,7 @@ public partial class ConfiguracionCrmService : IConfiguracionCrmService
 
     public async Task EliminarReglaAprobacionAsync(int id)
     {
-        using var c = cobb.OpenConnection();
+        using var c = _db.OpenConnection();
         await c.ExecuteAsync(DELETE_REGLA, new { id });
     }
 }

@@ -18,20 +18,20 @@ namespace EnlaceComercialPro.Modulos.Crm.Servicios.Configuracion
     /// </summary>
     public class CrmConfigService : ICrmConfigService
     {
-        private readonly ICrmDbContext cody;
+        private readonly ICrmDbContext _db;
 
         public CrmConfigService(ICrmDbContext db)
         {
-            cody = db;
+            _db = db;
         }
 
         public async Task<string> GetAsync(string clave)
         {
             // The single value is wrapped in a one-element string array, and that element is null
             // when no row matches the key.
-            var resultado = await CrmCache.GetOrAddCatalogoAsync<string[]>(cody.DatabaseName, "CrmConfig:" + clave, async () =>
+            var resultado = await CrmCache.GetOrAddCatalogoAsync<string[]>(_db.DatabaseName, "CrmConfig:" + clave, async () =>
             {
-                using var conn = cody.OpenConnection();
+                using var conn = _db.OpenConnection();
                 var valor = await conn.QueryFirstOrDefaultAsync<string>(
                     "SELECT [valor] FROM [Crm_Config] WHERE [Clave] = @Clave", new { clave });
                 return new[] { valor };
@@ -58,7 +58,7 @@ namespace EnlaceComercialPro.Modulos.Crm.Servicios.Configuracion
 
         public async Task SetAsync(string clave, string valor, string usuario)
         {
-            using var conn = cody.OpenConnection();
+            using var conn = _db.OpenConnection();
             // MERGE updates the row for the key or inserts one, so repeated calls keep one row per
             // key, and only the update path sets Actualizado.
             await conn.ExecuteAsync(@"
@@ -71,7 +71,7 @@ WHEN NOT MATCHED THEN
   VALUES (@Clave, @valor, @usuario);",
                 new { clave, valor, usuario });
             // If ExecuteAsync throws, this line never runs and the old cached value stays.
-            CrmCache.Invalidar(cody.DatabaseName, "CrmConfig:" + clave);
+            CrmCache.Invalidar(_db.DatabaseName, "CrmConfig:" + clave);
         }
     }
 }

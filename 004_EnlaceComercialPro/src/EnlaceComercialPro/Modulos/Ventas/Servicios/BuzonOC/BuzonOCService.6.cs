@@ -23,7 +23,7 @@ public partial class BuzonOCService : IBuzonOCService
 
 	public async Task<List<BuzonFacturaCandidata>> ListarCandidatasAsync(int idEntrante)
 	{
-		await using (SqlConnection c = new SqlConnection(this.asjg.GetConexionIBC()))
+		await using (SqlConnection c = new SqlConnection(this.CadenasConexion.GetConexionIBC()))
 		{
 			await c.OpenAsync();
 			if (!(await BuzonOCService.BuzonDisponibleAsync(c, null)))
@@ -80,11 +80,11 @@ public partial class BuzonOCService : IBuzonOCService
 		// Either outcome is logged under the same idEntrante and usuario, and the result is
 		// returned unchanged. On success, a null Folio falls back to DocumentId, and the tax and
 		// warning parts become empty strings when they are absent.
-		BuzonResultadoFactura buzonResultadoFactura = await this.asju(idEntrante, productoPorLinea, descripcionPorLinea, usuario, cfdi, cantidadPorLinea, taxTypeId, confirmarPrecios);
+		BuzonResultadoFactura buzonResultadoFactura = await this.FacturarLineasAsync(idEntrante, productoPorLinea, descripcionPorLinea, usuario, cfdi, cantidadPorLinea, taxTypeId, confirmarPrecios);
 		BuzonResultadoFactura result = buzonResultadoFactura;
 		if (result.Ok)
 		{
-			await this.askl(idEntrante, nsj.dltz(11855), Despacho.CombinarRuta(new string[5]
+			await this.AnotarEventoAsync(idEntrante, nsj.dltz(11855), Despacho.CombinarRuta(new string[5]
 			{
 				nsj.dltz(11583),
 				result.Folio ?? Despacho.ConcatenarTexto(nsj.dltz(3871), result.DocumentId.ToString(), 0),
@@ -95,7 +95,7 @@ public partial class BuzonOCService : IBuzonOCService
 		}
 		else
 		{
-			await this.askl(idEntrante, nsj.dltz(11858), result.Error, usuario);
+			await this.AnotarEventoAsync(idEntrante, nsj.dltz(11858), result.Error, usuario);
 		}
 		return result;
 	}

@@ -1,6 +1,6 @@
 /*
  * Joins of the PO inbox service's pieces: the pieces name the one connection accessor, logger and
- * helper steps under their own names (_adm, _config, _conexionZALSAZO, asjg, askl, ...); here each
+ * helper steps under their own names (_adm, _config, _conexionZALSAZO, CadenasConexion, AnotarEventoAsync, ...); here each
  * points at the main piece's member or at the Ventas data class that holds the step. Also the
  * interface members the controllers call under the names the pieces implement them.
  */
@@ -23,7 +23,7 @@ namespace EnlaceComercialPro.Modulos.Ventas.Servicios.BuzonOC
         internal const string UsuarioDemonio = "BuzonOC.Correo";
 
         private IConnectionStringAccessor _config => _cs;
-        private IConnectionStringAccessor asjg => _cs;
+        private IConnectionStringAccessor CadenasConexion => _cs;
         private ILogger<BuzonOCService> _logger => _log;
         private BuzonOCService _conexionZALSAZO => this;
         private SqlConnection GetConexionZALSAZO() => new(_cs.GetConexionIBC());
@@ -63,10 +63,10 @@ namespace EnlaceComercialPro.Modulos.Ventas.Servicios.BuzonOC
             }
         }
 
-        private Task<BuzonResultadoFactura> asju(int idEntrante, IReadOnlyDictionary<int, int> productoPorLinea, IReadOnlyDictionary<int, string>? descripcionPorLinea, string usuario, BuzonCfdi? cfdi, IReadOnlyDictionary<int, decimal>? cantidadPorLinea, int? taxTypeId, bool confirmarPrecios) =>
+        private Task<BuzonResultadoFactura> FacturarLineasAsync(int idEntrante, IReadOnlyDictionary<int, int> productoPorLinea, IReadOnlyDictionary<int, string>? descripcionPorLinea, string usuario, BuzonCfdi? cfdi, IReadOnlyDictionary<int, decimal>? cantidadPorLinea, int? taxTypeId, bool confirmarPrecios) =>
             FacturarAsync(idEntrante, cantidadPorLinea!, descripcionPorLinea ?? new Dictionary<int, string>(), productoPorLinea, confirmarPrecios, usuario, cfdi!, taxTypeId);
 
-        private Task askl(int idEntrante, string accion, string? detalle, string? usuario) =>
+        private Task AnotarEventoAsync(int idEntrante, string accion, string? detalle, string? usuario) =>
             RegistrarEventoAsync(idEntrante, accion, detalle, usuario);
 
         private static Task RegistrarAuditoriaAsync(SqlConnection c, BuzonBitacora a, SqlTransaction? tx) =>
