@@ -1,5 +1,5 @@
 /*
- * Pieces of Despacho written from their callers (EnlaceStudioReportService.5.cs), which call these
+ * Pieces of Despacho written from their callers (EnlaceStudioReportService.GuardarYRecomendar.cs), which call these
  * members without the selector argument: each takes the default arm of the member with a selector.
  */
 internal static partial class Despacho

@@ -1,5 +1,5 @@
 /*
- * What ActualizadorEmpresasService asks of the schema installer (built from EcpSchemaInstaller.2.cs):
+ * What ActualizadorEmpresasService asks of the schema installer (built from EcpSchemaInstaller.Instalar.cs):
  * the CentroEmpresas system names it records each database's result under, and the install of one
  * database. Written from the caller. The build embeds no seed scripts, so the seed flag selects
  * nothing yet.

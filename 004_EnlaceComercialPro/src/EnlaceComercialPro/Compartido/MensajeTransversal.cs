@@ -1,7 +1,7 @@
 /*
  * Compile-only stand-in for the code's table of user messages looked up by key
  * (Transversal.Mensajes.MensajeTransversal._g("MOVIMIENTOSIMSS-G3-B01") and the like), written from its
- * caller MovimientosImssController.4.cs. The texts behind the keys are not in the source: every key
+ * caller MovimientosImssController.Guardar.cs. The texts behind the keys are not in the source: every key
  * answers "", so those responses carry an empty message here.
  */
 namespace Transversal.Mensajes;

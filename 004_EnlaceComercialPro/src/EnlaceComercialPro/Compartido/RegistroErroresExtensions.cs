@@ -1,5 +1,5 @@
 /*
- * InsertarRegistroError, written from its callers (ProductosSDKController.15.cs): logs an exception an
+ * InsertarRegistroError, written from its callers (ProductosSDKController.PreciosMasivo.cs): logs an exception an
  * action caught, with its module and message, through the program's RegistroErrores.
  */
 using EnlaceComercialPro;

@@ -1,5 +1,5 @@
 /*
- * SqlConnectionFactory, written from its callers (ProductosSDKController.11.cs): an opened connection
+ * SqlConnectionFactory, written from its callers (ProductosSDKController.ImportacionEjecutar.cs): an opened connection
  * for the given connection string; the caller owns and disposes it.
  */
 using Microsoft.Data.SqlClient;

@@ -2111,7 +2111,7 @@ public partial class ProductosSDKController : ControllerBase
         }
     }
 
-    // Carried from the module's copy (Modulos/Inventarios/Controllers/ProductosSDKController.13.cs).
+    // Carried from the module's copy (Modulos/Inventarios/Controllers/ProductosSDKController.ListaExistencias.cs).
     [HttpGet("{id:long}/bitacora")]
     public async Task<IActionResult> Bitacora(long id, [FromQuery] int limit = 50)
     {
@@ -2129,7 +2129,7 @@ public partial class ProductosSDKController : ControllerBase
         }
     }
 
-    // Carried from the module's copy (Modulos/Inventarios/Controllers/ProductosSDKController.14.cs).
+    // Carried from the module's copy (Modulos/Inventarios/Controllers/ProductosSDKController.MasivoCaractAplicar.cs).
     [HttpPost("masivo-caract/undo/{idLote:int}")]
     public async Task<IActionResult> UndoMasivoCaractAsync(int idLote)
     {

@@ -1,5 +1,5 @@
 /*
- * The closing settings as AsistenciaController.31.cs stores them (ECP_AsistConfig, its keys); a
+ * The closing settings as AsistenciaController.GuardarConfig.cs stores them (ECP_AsistConfig, its keys); a
  * key with no row, or no table, keeps CfgCierre's default.
  */
 using System.Data;

@@ -1,7 +1,7 @@
 /*
  * The helpers the product pieces call, written from their callers: the user's warehouse scope
- * (carried from ProductosSDKController.15.cs, read through SucursalesAutorizadas), the type filter
- * (carried from ProductosSDKController.cs), the SAT-key check (carried from ProductosSDKController.16.cs),
+ * (carried from ProductosSDKController.PreciosMasivo.cs, read through SucursalesAutorizadas), the type filter
+ * (carried from ProductosSDKController.cs), the SAT-key check (carried from ProductosSDKController.Documentos.cs),
  * the product audit log (BitacoraProducto) and thin joins
  * to the module's data classes.
  */
@@ -229,7 +229,7 @@ public partial class ProductosSDKController
     private static Task<int> ActualizarMatrixConfigProductoAsync(string cs, long id, bool esMatriz, long criterio1, long criterio2) =>
         ProductosKitMatrizDatos.GuardarMatrizAsync(cs, id, esMatriz, criterio1, criterio2);
 
-    // Carried from ProductosSDKController.16.cs, which stays out of the build.
+    // Carried from ProductosSDKController.Documentos.cs, which stays out of the build.
     /// <summary>
     /// Valida formato y existencia en catálogo de las claves SAT. Devuelve un mensaje de error o null.
     /// </summary>

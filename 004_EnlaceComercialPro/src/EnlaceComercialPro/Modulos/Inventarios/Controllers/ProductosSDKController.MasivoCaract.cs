@@ -1,7 +1,7 @@
 /*
  * The request check, canonical form and SET builder of a bulk characteristic change, moved from the
  * module's ProductosSDKController.cs (another-generation copy, out of the build) for the token-based
- * bulk characteristics of ProductosSDKController.14.cs.
+ * bulk characteristics of ProductosSDKController.MasivoCaractAplicar.cs.
  */
 using Dapper;
 

@@ -1,5 +1,5 @@
 /*
- * The two tool pages of the product module (moved here from ProductosSDKController.16.cs, whose
+ * The two tool pages of the product module (moved here from ProductosSDKController.Documentos.cs, whose
  * other members don't compile yet): each asks for its precompiled view by the path it is
  * registered under.
  */

@@ -1,5 +1,5 @@
 /*
- * Compile-only stand-in for the statements of the combined-photo article (InventoryRepository.4.cs):
+ * Compile-only stand-in for the statements of the combined-photo article (InventoryRepository.SucursalesFotoCombinada.cs):
  * its source, the last printed item, the delete and insert of the article and the structure steps.
  * Their text is not in the source: every member answers "", so that job does not run here.
  */

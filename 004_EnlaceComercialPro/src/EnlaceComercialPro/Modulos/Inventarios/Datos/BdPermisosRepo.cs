@@ -1,5 +1,5 @@
 /*
- * Compile-only stand-in for the delete of the support view's derived rows that InventoryRepository.4.cs
+ * Compile-only stand-in for the delete of the support view's derived rows that InventoryRepository.SucursalesFotoCombinada.cs
  * runs. Its text is not in the source: the member answers "", so that step does not run here.
  */
 namespace EnlaceComercialPro.Modulos.Inventarios.Datos;

@@ -1,5 +1,5 @@
 /*
- * The helpers InventoryRepository.4.cs (branches and the combined-photo article) calls, written from
+ * The helpers InventoryRepository.SucursalesFotoCombinada.cs (branches and the combined-photo article) calls, written from
  * its calls. The log and movement entries join the class's adjustment log. The source tables of the
  * article, the manual sources, the folio series and the module/folio-type ids are not in the source:
  * the source-table name answers "" (so the build stops with "no disponible"), the ids 0, and the

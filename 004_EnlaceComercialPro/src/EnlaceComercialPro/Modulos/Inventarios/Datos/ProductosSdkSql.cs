@@ -1,9 +1,9 @@
 /*
  * Compile-only stand-in for the statements of the plug-in's catalogue reads (classes, departments,
- * child warehouses and the warehouses that use a product), read by ProductosSDKController.7.cs, and of
- * a product's document list and the bulk characteristic write (ProductosSDKController.16.cs), and of
- * a product's price history (ProductosSDKService, for ProductosSDKController.13.cs), and the price
- * lists, a product with its variants and its family (SdkProductosRepository, for ProductosSDKController.15.cs).
+ * child warehouses and the warehouses that use a product), read by ProductosSDKController.CatalogosMatriz.cs, and of
+ * a product's document list and the bulk characteristic write (ProductosSDKController.Documentos.cs), and of
+ * a product's price history (ProductosSDKService, for ProductosSDKController.ListaExistencias.cs), and the price
+ * lists, a product with its variants and its family (SdkProductosRepository, for ProductosSDKController.PreciosMasivo.cs).
  * Their text and table names are not in the source: every member answers "", so these reads do
  * not run here.
  */

@@ -1,5 +1,5 @@
 /*
- * SdkProductosRepository, written from its caller (ProductosSDKController.15.cs). The bulk price
+ * SdkProductosRepository, written from its caller (ProductosSDKController.PreciosMasivo.cs). The bulk price
  * preview and run join ProductosMasivosDatos (PreviewPreciosAsync, EjecutarPreciosAsync: lock, token,
  * recount, update and batch in one transaction). The price lists, a product's detail with its
  * variants and its family read ProductosSdkSql members whose text is not in the source

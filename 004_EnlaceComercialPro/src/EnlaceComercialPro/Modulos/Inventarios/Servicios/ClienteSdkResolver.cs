@@ -1,5 +1,5 @@
 /*
- * The data calls of the plug-in's product actions (ProductosSDKController.8.cs), written from
+ * The data calls of the plug-in's product actions (ProductosSDKController.Eliminar.cs), written from
  * their callers: each one is the module's data class that does that step.
  */
 using EnlaceComercialPro.Modulos.Inventarios.Datos;

@@ -1,5 +1,5 @@
 /*
- * Compile-only stand-in for the import's limits read by ProductosSDKController.11.cs. Their values
+ * Compile-only stand-in for the import's limits read by ProductosSDKController.ImportacionEjecutar.cs. Their values
  * are not in the source: each answers 0, so the JSON import returns no per-row warnings here (it
  * still counts the skipped rows).
  */

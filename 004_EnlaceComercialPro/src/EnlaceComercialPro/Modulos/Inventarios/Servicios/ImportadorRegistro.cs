@@ -1,5 +1,5 @@
 /*
- * ImportadorRegistro, written from its caller (ProductosSDKController.11.cs, the JSON product import):
+ * ImportadorRegistro, written from its caller (ProductosSDKController.ImportacionEjecutar.cs, the JSON product import):
  * each step joins the module's spreadsheet-import engine, which holds them under other names
  * (ProductosImportDatos for the reads and writes inside the import's transaction, ImportExcelReglas
  * for a row's defaults and checks, ProductoImportActualizacion for merging a row into the product).

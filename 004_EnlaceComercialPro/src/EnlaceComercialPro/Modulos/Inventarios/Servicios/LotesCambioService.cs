@@ -1,5 +1,5 @@
 /*
- * LotesCambioService, written from its caller (ProductosSDKController.14.cs): the run of a bulk
+ * LotesCambioService, written from its caller (ProductosSDKController.MasivoCaractAplicar.cs): the run of a bulk
  * characteristic change under lock, with the preview token, recount, value check, update and batch
  * record in one transaction, joins ProductosMasivosDatos.EjecutarCaractAsync.
  */

@@ -1,5 +1,5 @@
 /*
- * ProductoCrudHelpers, written from its caller (ProductosSDKController.11.cs): the SAT product/service
+ * ProductoCrudHelpers, written from its caller (ProductosSDKController.ImportacionEjecutar.cs): the SAT product/service
  * and unit keys of the rows that the catalogues hold, read by the import engine's
  * ProductosImportDatos.ClavesSatValidasAsync inside the import's transaction.
  */

@@ -1,6 +1,6 @@
 /*
  * The data steps of the volume-tier preview and the warehouse-scoped id search
- * (ProductosSDKController.10.cs), written from their callers.
+ * (ProductosSDKController.EscalasVolumen.cs), written from their callers.
  */
 using Dapper;
 using EnlaceComercialPro.Modulos.Inventarios.Datos;

@@ -1,5 +1,5 @@
 /*
- * ProductosSDKExcelParser, written from its caller (ProductosSDKController.12.cs): reads the workbook
+ * ProductosSDKExcelParser, written from its caller (ProductosSDKController.ImportacionPrevia.cs): reads the workbook
  * through the module's ImportExcelLector. The mode is "simple" when no row brings a product key (a
  * list of names: the preview fills the defaults and makes each key from the name), else "completo".
  */

@@ -1,5 +1,5 @@
 /*
- * ProductosSDKService, written from its caller (ProductosSDKController.13.cs): the paged list joins
+ * ProductosSDKService, written from its caller (ProductosSDKController.ListaExistencias.cs): the paged list joins
  * ProductosConsultasDatos.ListarAsync (same filters, order and warehouse scope). The price history
  * reads ProductosSdkSql.HistorialPrecios, whose text is not in the source (compile-only, so it does
  * not run here). No import in the source records its batch, so an import batch to undo is never

@@ -1,5 +1,5 @@
 /*
- * Compile-only stand-in for the constants of the volume-tier preview (ProductosSDKController.10.cs).
+ * Compile-only stand-in for the constants of the volume-tier preview (ProductosSDKController.EscalasVolumen.cs).
  * Their values are not in the source: each member answers the empty value of its type, so the
  * preview refuses any non-empty tier list here.
  */

@@ -1,5 +1,5 @@
 /*
- * SdkProductImportHelper, written from its caller (ProductosSDKController.12.cs, the spreadsheet
+ * SdkProductImportHelper, written from its caller (ProductosSDKController.ImportacionPrevia.cs, the spreadsheet
  * import preview): each step joins the module's spreadsheet-import engine, which holds them under
  * other names (ProductosImportDatos for the reads, ImportExcelReglas for keys, defaults and checks,
  * ProductoImportActualizacion for merging a row into the product). The "unidades" the preview passes

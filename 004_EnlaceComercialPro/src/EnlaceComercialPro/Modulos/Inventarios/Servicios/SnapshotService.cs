@@ -1,5 +1,5 @@
 /*
- * SnapshotService, written from its caller (ProductosSDKController.14.cs): change tracking is active
+ * SnapshotService, written from its caller (ProductosSDKController.MasivoCaractAplicar.cs): change tracking is active
  * when the batch tables that keep each bulk change's before/after values exist.
  */
 using EnlaceComercialPro.Modulos.Inventarios.Datos;

@@ -1,5 +1,5 @@
 /*
- * SqlSchemaConnectionHelper, written from its caller (ProductosSDKController.12.cs): an opened
+ * SqlSchemaConnectionHelper, written from its caller (ProductosSDKController.ImportacionPrevia.cs): an opened
  * connection for the given connection string; the caller owns and disposes it.
  */
 using EnlaceComercialPro.Modulos.Inventarios.Datos;

@@ -1,5 +1,5 @@
 /*
- * ColumnasAsync, which PeriodoCierre (ImportFitController.11.cs) calls and no piece defines,
+ * ColumnasAsync, which PeriodoCierre (ImportFitController.Restaurar.cs) calls and no piece defines,
  * written from those calls: the column names of a table, read from the catalogue with the table's
  * name as a parameter, on the caller's connection and transaction.
  */

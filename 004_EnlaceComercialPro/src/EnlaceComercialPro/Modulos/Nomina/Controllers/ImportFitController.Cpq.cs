@@ -1,5 +1,5 @@
 /*
- * ErrorHtml, which the CPQ actions (ImportFitController.2.cs) return on failure and no piece
+ * ErrorHtml, which the CPQ actions (ImportFitController.EnviosCpq.cs) return on failure and no piece
  * defines, written from those calls: an HTML fragment for the page (htmx swaps it in) with the
  * message and its detail, both encoded.
  */

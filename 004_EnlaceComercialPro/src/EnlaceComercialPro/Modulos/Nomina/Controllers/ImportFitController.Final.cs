@@ -1,5 +1,5 @@
 /*
- * What Final (ImportFitController.7.cs) calls and no piece defines, written from those calls and
+ * What Final (ImportFitController.VistaPreviaFinal.cs) calls and no piece defines, written from those calls and
  * joined to PrenominaDatos, PeriodoNomina and CfdiTimbradoDatos where the step stands there: the
  * period's dates and posted mark, whether it has stamped receipts, the employees by code, the
  * incident types, the concepts by type and number, and the counts of employees with incidents in

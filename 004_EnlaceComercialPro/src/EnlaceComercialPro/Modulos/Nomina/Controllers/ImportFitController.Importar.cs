@@ -1,5 +1,5 @@
 /*
- * The names under which Importar (ImportFitController.6.cs) calls the steps the other pieces of
+ * The names under which Importar (ImportFitController.ImportarCierre.cs) calls the steps the other pieces of
  * this controller already do: the close's employee codes (FilasDelCierre), the payroll period of
  * the close (VerificarPeriodoEditableAsync, .10), the close combined with its sent siblings
  * (CalcularFitAsync, .8) and the incapacity cards of the close (AplicarIncapacidadesAsync, .12).

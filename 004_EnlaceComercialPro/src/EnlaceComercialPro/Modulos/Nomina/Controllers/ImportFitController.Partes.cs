@@ -1,9 +1,9 @@
 /*
- * ParteDe, which CalcularFitAsync (ImportFitController.8.cs) calls and no piece defines, written
+ * ParteDe, which CalcularFitAsync (ImportFitController.BorrarImportacion.cs) calls and no piece defines, written
  * from that call: the part of one attendance close that CierresCombinados combines, read from the
  * close's summary (the Asistencia week, AsistenciaController.Semana, as JSON): its employee codes,
  * late arrivals, the dated incidents of each day and the bonuses each row earned. Also
- * FilasDelCierre (ImportFitController.12.cs): the close's employee files and their codes, from
+ * FilasDelCierre (ImportFitController.Incapacidades.cs): the close's employee files and their codes, from
  * the same summary; and TiposTarjeta, the incapacity card types, which are not in the source.
  */
 using System.Text.Json;

@@ -1,6 +1,6 @@
 /*
  * CpqRegistroDatos, the register of the payroll sends to CPQ that the FIT import page keeps
- * (ImportFitController.2.cs), written from its calls. The sends are the export files (export.xml /
+ * (ImportFitController.EnviosCpq.cs), written from its calls. The sends are the export files (export.xml /
  * export.dat) kept in the internal sends folder; the register is a JSON list beside them with each
  * send's id, file, date, state and the tables (the XML root's child elements) it carries. The
  * robot that fetches the sends from the network is not in the source: the pending sends are the

@@ -1,5 +1,5 @@
 /*
- * The names under which ImportFitController.Importar (ImportFitController.6.cs) calls the CPQ send
+ * The names under which ImportFitController.Importar (ImportFitController.ImportarCierre.cs) calls the CPQ send
  * log, joined to the members of EnvioCpqRegistroDatos that do each step: the log's prefix
  * (PrefijoAsync), the employees with logged rows (ConRegistroAsync), their rows (FilasAsync),
  * taking a logged row back out of the period (QuitarAsync) and rewriting the log with this send

@@ -1,5 +1,5 @@
 /*
- * ImportFitDatos, the reads and writes ImportFitController.Importar (ImportFitController.6.cs)
+ * ImportFitDatos, the reads and writes ImportFitController.Importar (ImportFitController.ImportarCierre.cs)
  * calls, written from those calls. Where the step stands in PrenominaDatos it is joined there
  * (period state, employees and incident types by code, concepts by type and number, clearing the
  * import, inserting incidents, summing movements, incapacity days and types); the rest runs the

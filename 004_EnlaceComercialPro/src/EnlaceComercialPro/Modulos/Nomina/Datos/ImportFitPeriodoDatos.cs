@@ -1,5 +1,5 @@
 /*
- * The period steps ImportFitController.Procesar and CalcularFitAsync (ImportFitController.8.cs)
+ * The period steps ImportFitController.Procesar and CalcularFitAsync (ImportFitController.BorrarImportacion.cs)
  * call, written from those calls. The calculated mark and the FIT movements and incidents are the
  * ones PrenominaDatos and MotorPrenominaDatos already handle (WC_Tperiodos.WC_CALCULADO,
  * MovimientoFit, IncidenciaFit); the rest runs the statements of ImportFitSql with the values as

@@ -1,5 +1,5 @@
 /*
- * The period steps ImportFitController.PeriodoCierre (ImportFitController.11.cs) calls on
+ * The period steps ImportFitController.PeriodoCierre (ImportFitController.Restaurar.cs) calls on
  * NominaDatos, joined to the NominaDatos of Asistencia and written from those calls: whether the
  * period stands in a table, its closed marks, removing a period's earlier loads by type, copying a
  * table's rows of the period, updating the period and recording its state. Their statements are

@@ -1,5 +1,5 @@
 /*
- * The time-clock steps ImportFitController.Confirmar (ImportFitController.9.cs) calls, written
+ * The time-clock steps ImportFitController.Confirmar (ImportFitController.ConfirmarFaltantes.cs) calls, written
  * from those calls: the period's attendance configuration, whether the period still admits an
  * import and the process may operate, the generation of missing attendance below the threshold,
  * the period's recalculation and the approval action. Each runs one statement of NominaRelojSql

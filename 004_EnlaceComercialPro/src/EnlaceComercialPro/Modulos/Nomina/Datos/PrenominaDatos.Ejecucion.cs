@@ -1,5 +1,5 @@
 /*
- * The reads MotorPrenomina.Ejecucion.CargarDatosPrenominaAsync (MotorPrenomina.4.cs) calls on
+ * The reads MotorPrenomina.Ejecucion.CargarDatosPrenominaAsync (MotorPrenomina.CargaPrenomina.cs) calls on
  * PrenominaDatos, written from those calls: the UMA count check, the Sunday-premium and year-end
  * bonus concepts with their factors and catalogues, the bonus days, the error-level setting, the
  * absence characterization, the absence columns and the validity records. Their statements are

@@ -1,8 +1,8 @@
 /*
- * Compile-only stand-in for the statements of the prenómina source data (MotorPrenomina.2.cs):
+ * Compile-only stand-in for the statements of the prenómina source data (MotorPrenomina.DatosFuente.cs):
  * employees' hire and leave dates, employees (EmpleadoId, Clave, NombreEmpleado, RegIMSS), a
- * period's absences, its incapacity notices and its working-day configuration (MotorPrenomina.5.cs),
- * and a batch's salaries, absences and incidents (MotorPrenomina.3.cs).
+ * period's absences, its incapacity notices and its working-day configuration (MotorPrenomina.CargaPeriodo.cs),
+ * and a batch's salaries, absences and incidents (MotorPrenomina.IncidenciasLote.cs).
  * Their contents are not in the source: every member answers "", so these reads do not run against
  * a database here.
  */

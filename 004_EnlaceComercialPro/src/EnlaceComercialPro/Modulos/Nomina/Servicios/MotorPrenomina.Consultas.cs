@@ -1,5 +1,5 @@
 /*
- * The reads MotorPrenomina.CargarDatosFuenteAsync (MotorPrenomina.2.cs) calls and no piece
+ * The reads MotorPrenomina.CargarDatosFuenteAsync (MotorPrenomina.DatosFuente.cs) calls and no piece
  * defines, written from those calls: each runs one statement of ConsultaPrenomina on the payroll
  * company's connection, the period ones with the period's values as parameters.
  */

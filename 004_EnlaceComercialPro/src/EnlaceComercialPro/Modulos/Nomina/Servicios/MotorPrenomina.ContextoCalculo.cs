@@ -1,5 +1,5 @@
 /*
- * What ContextoCalculo.CalcularEmpleadoAsync (MotorPrenomina.6.cs) reads and no piece declares,
+ * What ContextoCalculo.CalcularEmpleadoAsync (MotorPrenomina.CalculoEmpleado.cs) reads and no piece declares,
  * written from that method: the run's connection, period and dates, the per-employee lookups it
  * reads and the state it fills, 003's calculators (ISR, IMSS, overtime, Infonavit) and the writes
  * of each line, joined to MotorPrenominaDatos (InsertarCalculadoAsync, InsertarHorasExtraAsync).

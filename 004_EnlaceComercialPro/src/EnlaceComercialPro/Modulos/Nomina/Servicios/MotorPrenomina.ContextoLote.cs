@@ -1,5 +1,5 @@
 /*
- * What ContextoLote.CargarIncidenciasAsync (MotorPrenomina.3.cs) reads and no piece declares,
+ * What ContextoLote.CargarIncidenciasAsync (MotorPrenomina.IncidenciasLote.cs) reads and no piece declares,
  * written from that method: the batch's connection, filter and period, the per-employee lookups it
  * fills, the incident codes it sorts by (the attendance states the Asistencia module writes:
  * FALTA, PERMISO, DESCANSO_LABORADO, FESTIVO_LABORADO and the HE overtime prefix) and its three

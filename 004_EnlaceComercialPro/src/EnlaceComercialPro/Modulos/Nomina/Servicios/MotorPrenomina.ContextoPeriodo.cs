@@ -1,5 +1,5 @@
 /*
- * What ContextoPeriodo.CargarPeriodoAsync (MotorPrenomina.5.cs) reads and no piece declares,
+ * What ContextoPeriodo.CargarPeriodoAsync (MotorPrenomina.CargaPeriodo.cs) reads and no piece declares,
  * written from that method: the period's connection, id and engine, the fields it fills, the
  * engine's schema step (acceso, the provisioner MotorPrenomina already holds) and the period's
  * working-day configuration, whose statement is not in the source (ConsultaPrenomina).

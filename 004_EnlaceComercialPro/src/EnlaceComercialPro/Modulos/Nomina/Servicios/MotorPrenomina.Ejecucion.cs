@@ -1,5 +1,5 @@
 /*
- * What Ejecucion.CargarDatosPrenominaAsync (MotorPrenomina.4.cs) reads and fills and no piece
+ * What Ejecucion.CargarDatosPrenominaAsync (MotorPrenomina.CargaPrenomina.cs) reads and fills and no piece
  * declares, written from that method: the run's engine, connection, year, month and payroll type,
  * the calculators and factors it loads, and the absence settings; the engine's Connection is the
  * payroll company whose connection string the fiscal loader reads. FaltaEsDelDia accepts a

@@ -1,6 +1,6 @@
 /*
- * What MotorPrenomina.EjecutarAsync (MotorPrenomina.8.cs) and CalcularConceptosPeriodoAsync
- * (MotorPrenomina.9.cs) call and no piece defines, written from those calls: the formula contexts
+ * What MotorPrenomina.EjecutarAsync (MotorPrenomina.VariablesAlias.cs) and CalcularConceptosPeriodoAsync
+ * (MotorPrenomina.ConceptosPrestamo.cs) call and no piece defines, written from those calls: the formula contexts
  * they hand to 003's FormulaEvaluator (FiscalRowContext for the ALIAS variables of a movement,
  * EvalVars for the loan concepts of an employee), the safe evaluation, the error log (the capped
  * warning list of AgregarAviso) and the reads and writes of the loan concepts, whose statements are

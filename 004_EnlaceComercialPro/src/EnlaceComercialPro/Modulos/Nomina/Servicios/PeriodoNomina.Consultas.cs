@@ -1,5 +1,5 @@
 /*
- * The period reads ContextoPeriodo.CargarPeriodoAsync (MotorPrenomina.5.cs) calls on PeriodoNomina,
+ * The period reads ContextoPeriodo.CargarPeriodoAsync (MotorPrenomina.CargaPeriodo.cs) calls on PeriodoNomina,
  * written from those calls over the period table the module's own SQL reads (WC_Tperiodos:
  * IDPERIODO, WC_ID_T_PERIODO, WC_TIPO, EJERCICIO, NUMERO, WC_DESDE, WC_HASTA).
  */

@@ -1,6 +1,6 @@
 /*
- * PreNominaLegacySql, the reads and writes of the ALIAS pre-payroll (MotorPrenomina.8.cs) and of
- * the loan concepts (MotorPrenomina.9.cs), written from their calls. Their statements are not in
+ * PreNominaLegacySql, the reads and writes of the ALIAS pre-payroll (MotorPrenomina.VariablesAlias.cs) and of
+ * the loan concepts (MotorPrenomina.ConceptosPrestamo.cs), written from their calls. Their statements are not in
  * the source: each statement member is a compile-only stand-in answering "", so these steps do
  * not run against a database here; the values go as parameters.
  */

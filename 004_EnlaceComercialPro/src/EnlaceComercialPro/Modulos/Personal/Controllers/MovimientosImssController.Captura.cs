@@ -1,5 +1,5 @@
 /*
- * The data steps of the movement capture (MovimientosImssController.4.cs), written from that caller
+ * The data steps of the movement capture (MovimientosImssController.Guardar.cs), written from that caller
  * and joined to what the module already has: the duplicate check, insert and update of
  * MovimientosImssDatos (the capture's date goes in as FechaMovimiento and a saved or edited movement
  * is 'Pendiente'; that table has no columns for the notes, RFC, postal code, occupation or guía, so

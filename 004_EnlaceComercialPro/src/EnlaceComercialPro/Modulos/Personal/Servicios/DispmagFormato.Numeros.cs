@@ -1,5 +1,5 @@
 /*
- * Written from its caller (MovimientosImssController.4.cs, the capture of a movement): the employer
+ * Written from its caller (MovimientosImssController.Guardar.cs, the capture of a movement): the employer
  * registration, guía and UMF a new movement takes are the ones the module's settings already hold
  * (INT_CONFIG, read by MovimientosImssService.ConfigAsync).
  */

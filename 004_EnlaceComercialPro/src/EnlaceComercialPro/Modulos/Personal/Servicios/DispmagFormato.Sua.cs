@@ -1,5 +1,5 @@
 /*
- * Names the SUA-package piece of the IMSS movements controller (MovimientosImssController.2.cs)
+ * Names the SUA-package piece of the IMSS movements controller (MovimientosImssController.PaqueteSua.cs)
  * calls, written from that caller and joined to where the work is already built: the SUA import
  * records are SuaImportFormato's (worker, affiliation, movement, file), and "already in the SUA"
  * is MovimientosImssService.EstaEnSua.

@@ -1,5 +1,5 @@
 /*
- * Names the IMSS movements controller's pieces (MovimientosImssController.7.cs, .8.cs) call, joined
+ * Names the IMSS movements controller's pieces (MovimientosImssController.Patron.cs, .8.cs) call, joined
  * to where the work is already built: the .sua reading (MovimientosImssService.LeerSuaAsync), the
  * employer's e.firma check and storage (FielPatron, FielDatos), the key/value settings (IntConfig)
  * and the HR log (Bitacora).

@@ -3,7 +3,7 @@
  * module, permission and personnel filters on the class. Tabla opens a connection and checks that
  * the table exists. It then derives two flags from Despacho.ExisteTablaAsync and passes them, with the connection,
  * to Despacho.MovimientosImssAsync, returning whatever rows come back; it is [NonAction] because the fuller Tabla of
- * MovimientosImssController.5.cs serves GET tabla. The nested classes define the DTO, row and
+ * MovimientosImssController.Pendientes.cs serves GET tabla. The nested classes define the DTO, row and
  * summary shapes.
  */
 using EnlaceComercialPro.Filters;

@@ -1,5 +1,5 @@
 /*
- * The payroll services AsistenciaController.31.cs names (another generation's), pointed at the
+ * The payroll services AsistenciaController.GuardarConfig.cs names (another generation's), pointed at the
  * module's built readers: the concept and hour-key checks at NominaLecturaDatos (payroll
  * catalogue), the settings store at AsistConfigDatos (ECP_AsistConfig upsert).
  */

@@ -1,5 +1,5 @@
 /*
- * What AsistenciaController.33.cs calls (rest days, kiosk devices, centre supervisors), written
+ * What AsistenciaController.Administracion.cs calls (rest days, kiosk devices, centre supervisors), written
  * from its calls and joined to the module's data classes: the rest pattern is written by
  * PersonalEscrituraDatos, devices by DispositivosDatos (the token is stored as the kiosk's
  * AsistenciaCalculo.Sha256Hex, so the kiosk finds it), supervisors by EncargadosDatos and the user

@@ -26,7 +26,7 @@ public partial class ProductosSDKController : ControllerBase
     /// Con actualizar=false solo inserta los que no existen.
     /// Con actualizar=true ademas actualiza los que existen.
     /// </summary>
-    [NonAction] // POST importar is served by the fuller spreadsheet import of ProductosSDKController.12.cs
+    [NonAction] // POST importar is served by the fuller spreadsheet import of ProductosSDKController.ImportacionPrevia.cs
     [HttpPost("importar")]
     public async Task<IActionResult> ImportarRegistroPro([FromBody] ImportEjecutarReq req)
     {
