@@ -1,5 +1,5 @@
 /*
- * Readers of the payroll rules' JSON that AsistenciaController part .3 calls, written from that
+ * Readers of the payroll rules' JSON that AsistenciaController's ReglasYPermutas piece calls, written from that
  * caller: the supervisors stored on a rule (EncargadosJson, written by that part as
  * {"encargados":[ids]} or, when added to, as a comma list) and an int setting of a JSON object.
  */

@@ -1,5 +1,5 @@
 /*
- * Members of ComprasFlujoController that piece .46 (CFDI admission rules) calls and that stand in no
+ * Members of ComprasFlujoController that the ValidacionCfdi piece (CFDI admission rules) calls and that stand in no
  * piece, written from their callers and joined to what the built pieces already do: the company's
  * RFCs (ObtenerRfcsEmpresaAsync), the SAT status query (ConsultarEstadoSatAsync), the peso check
  * (MonedaEsPesos) and the requirements the module stores (ComprasCfdiRequisitosDatos: the supplier's

@@ -1,5 +1,5 @@
 /*
- * Members of ComprasFlujoController that piece .23 (analizar-oc) calls and that stand in no piece:
+ * Members of ComprasFlujoController that the AnalizarOcHistorica piece (analizar-oc) calls and that stand in no piece:
  * the row cap of the imported sheet (the cap the source's other sheet imports use) and the two stored
  * settings it reads, whose statements are not in the source (ComprasFlujoSql, compile-only).
  */

@@ -1,5 +1,5 @@
 /*
- * Members of ComprasFlujoController that piece .17 (aprobar / aprobar-oc) calls and that stand in no
+ * Members of ComprasFlujoController that the AprobarOc piece (aprobar / aprobar-oc) calls and that stand in no
  * piece, written from their callers: the pending authorization of a purchase order, its pending
  * levels, the order row, the requisition links and the confirmation. Their statements are not in the
  * source (ComprasFlujoSql, compile-only), so they do not run here.

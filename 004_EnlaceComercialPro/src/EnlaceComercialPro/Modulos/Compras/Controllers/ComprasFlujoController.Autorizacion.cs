@@ -1,5 +1,5 @@
 /*
- * Members of ComprasFlujoController that pieces .33, .42, .44 and .Aut call and that stand in no piece,
+ * Members of ComprasFlujoController that the VencimientoYUuid, Solicitar, ConfigGlobal and AutorizacionVale pieces call and that stand in no piece,
  * written from their callers: the authorization schema check and row lock, the purchase and payment
  * reads and writes of payment authorization, the approval request of a purchase order, and the
  * document's payment term and CFDI UUID. Their statements are not in the source (ComprasFlujoSql,
@@ -37,7 +37,7 @@ public partial class ComprasFlujoController
             : csv.Split(',', StringSplitOptions.RemoveEmptyEntries | StringSplitOptions.TrimEntries)
                 .Select(s => long.TryParse(s, out var v) ? v : 0L).Where(v => v > 0).Distinct().ToList();
 
-    // ── solicitar (.42) ──
+    // ── solicitar (pieza Solicitar) ──
     private static Task<dynamic?> LeerOcSolicitudAsync(SqlConnection cn, SqlTransaction tx, long idOc, string saldoSql) =>
         cn.QueryFirstOrDefaultAsync<dynamic?>(ComprasFlujoSql.OcSolicitud(saldoSql), new { idOc }, tx);
 
@@ -89,7 +89,7 @@ public partial class ComprasFlujoController
         cn.ExecuteAsync(ComprasFlujoSql.AutorizacionPagoGuardar,
             new { cotizacionId, fecha, monto, usuario, comentario, pagoId, pagoCreado, relacionados }, tx);
 
-    // ── término de pago y UUID del documento (.33) ──
+    // ── término de pago y UUID del documento (pieza VencimientoYUuid) ──
     private static async Task<bool> DocumentoExisteAsync(SqlConnection db, long docId) =>
         await db.ExecuteScalarAsync<int?>(ComprasFlujoSql.DocumentoExiste, new { docId }) > 0;
 
@@ -116,7 +116,7 @@ public partial class ComprasFlujoController
 
 public partial class ComprasFlujoController
 {
-    // ── flujo de cobro (.44) ──
+    // ── flujo de cobro (pieza ConfigGlobal) ──
     private const int TimeoutSegBridge = 15;
 
     /// <summary>Guarda una clave de configuración (misma tabla y forma que las demás pantallas de configuración).</summary>

@@ -1,7 +1,7 @@
 /*
- * Members that ComprasFlujoController pieces .32 and .37 call and no piece declares, written from their
+ * Members that the ComprasFlujoController pieces XmlAdjunto and PresupuestoConsulta call and no piece declares, written from their
  * callers and joined to the module's data classes: the payment/note look-ups and the XML store of
- * ComprasXmlArchivoDatos, the flow search of piece .12. The module code of a supplier credit note is not
+ * ComprasXmlArchivoDatos, the flow search of the CfdisProveedor piece. The module code of a supplier credit note is not
  * in the source (compile-only 0), nor is the per-client listing statement (ComprasFlujoPiezasSql).
  */
 using EnlaceComercialPro.Modulos.Compras.Datos;
@@ -44,7 +44,7 @@ public partial class ComprasFlujoController : ControllerBase
     private static async Task<List<dynamic>> ListarPorClienteAsync(SqlConnection cn, int clienteId) =>
         (await Dapper.SqlMapper.QueryAsync(cn, ComprasFlujoPiezasSql.ListarPorCliente, new { clienteId })).ToList();
 
-    // ── .10 procesar-xml / historial ──
+    // ── ProcesarXml: procesar-xml / historial ──
     private static Task<dynamic?> BuscarProveedorPorRfc(SqlConnection cn, string rfc) =>
         Dapper.SqlMapper.QueryFirstOrDefaultAsync(cn,
             @"SELECT TOP (1) CAST(CON_ProveedorID AS bigint) AS Id, CON_RazonSocial AS Nombre
@@ -75,7 +75,7 @@ public partial class ComprasFlujoController : ControllerBase
         return res;
     }
 
-    // ── .25 Captura/Manual ──
+    // ── CapturaManual: Captura/Manual ──
     private const int EstatusOcRecibida = 0;
 
     private static Task<long?> BuscarFacturaPorUuid(SqlConnection cn, string uuidMayus) =>
@@ -98,7 +98,7 @@ public partial class ComprasFlujoController : ControllerBase
     private static Task<BaseRecibidaFila?> ObtenerBaseRecibida(SqlConnection cn, long ocId) =>
         Dapper.SqlMapper.QueryFirstOrDefaultAsync<BaseRecibidaFila?>(cn, ComprasFlujoPiezasSql.BaseRecibidaOrdenCompra, new { oc = ocId });
 
-    // ── capture writes shared by .21 (procesar) and .25 (Captura/Manual) ──
+    // ── capture writes shared by ProcesarCaptura (procesar) and CapturaManual (Captura/Manual) ──
     private async Task RegistrarCapturaFactura(long docId, string origen)
     {
         using var cn = new SqlConnection(_connectionString);
@@ -137,7 +137,7 @@ public partial class ComprasFlujoController : ControllerBase
     }
 
     /// <summary>
-    /// Reglas de admisión del CFDI de compra antes de capturarlo (.21): moneda, receptor, emisor = proveedor
+    /// Reglas de admisión del CFDI de compra antes de capturarlo (ProcesarCaptura): moneda, receptor, emisor = proveedor
     /// y requisitos CFDI del proveedor. La regla de nomenclatura de la acción no está en la fuente.
     /// </summary>
     private async Task<string?> ValidarGatesCompra(SqlConnection db, CfdiLeido cfdi, long proveedorId, string accion,

@@ -1,5 +1,5 @@
 /*
- * Members of ComprasFlujoController that piece .22 calls and that stand in no piece, written from
+ * Members of ComprasFlujoController that the ConfigBootstrap piece calls and that stand in no piece, written from
  * their callers: the flow's CFDI requirement settings and suppliers, the SAT catalogues it offers
  * (c_FormaPago, c_UsoCFDI, c_MetodoPago), the supplier's company, cost history and branches. The
  * statements that are not in the source are compile-only (ComprasFlujoSql), so those do not run here.

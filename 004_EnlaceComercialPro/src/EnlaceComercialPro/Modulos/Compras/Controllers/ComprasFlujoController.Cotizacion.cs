@@ -1,5 +1,5 @@
 /*
- * Members of ComprasFlujoController that piece .31 (CFDI of a sent quotation, CFDI references of a
+ * Members of ComprasFlujoController that the ImportarCfdi piece (CFDI of a sent quotation, CFDI references of a
  * purchase order) calls and that stand in no piece, written from their callers: XML reading without
  * DTDs or outside resolution, attribute and amount reading, the duplicate check (the module's
  * "linked to another" lookup) and the order/CFDI links (QRequests), whose statements are not in the

@@ -1,8 +1,8 @@
 /*
- * Members of ComprasFlujoController that piece .15 (GET cxp) calls and that stand in no piece. The
+ * Members of ComprasFlujoController that the CxpAntiguedad piece (GET cxp) calls and that stand in no piece. The
  * aging buckets are the ones TramoDe gives. The approved authorization state, the two module codes and
  * the labels of the weekly calendar, the document types and the error are not in the source (the
- * approved state is stripped in piece .8 as well): they are compile-only, answering ""/0.
+ * approved state is stripped in the ReenvioBridge piece as well): they are compile-only, answering ""/0.
  */
 using Microsoft.Data.SqlClient;
 

@@ -1,5 +1,5 @@
 /*
- * Members of ComprasFlujoController that piece .7 (oc/{id}/iniciar, oc-estados) calls and that stand
+ * Members of ComprasFlujoController that the IniciarAprobacion piece (oc/{id}/iniciar, oc-estados) calls and that stand
  * in no piece, written from its calls: the recipe costs come from the module's RecetarioMotor and
  * price each cost movement (recipe cost × quantity); the line check is the requisition rule of
  * RequisicionReglas. The PO header, total, transition, cost movements, executor lines and the

@@ -1,6 +1,6 @@
 /*
- * Members of ComprasFlujoController that pieces .13 (generar-oc), .14 (afectar-oc, crear-orden),
- * .40 (the bridge proxy) and .41 (reprogramar-pago) call and that stand in no piece, written from
+ * Members of ComprasFlujoController that the pieces GenerarOrdenes (generar-oc), AfectarOc (afectar-oc, crear-orden),
+ * ProxyBridge (the bridge proxy) and Bitacora (reprogramar-pago) call and that stand in no piece, written from
  * their callers: requisition reads joined to ComprasRequisicionesDatos, the app lock of
  * ComprasAppLockDatos, the plant link of AsignarPlantaCore, and the bridge calls through
  * ProxyAlBridge. The bridge routes of order creation and payment rescheduling, the hidden table
@@ -18,7 +18,7 @@ namespace EnlaceComercialPro.Modulos.Compras.Controllers;
 
 public partial class ComprasFlujoController
 {
-    /// <summary>Tabla de cadenas ocultas de la pieza .14: compile-only, su contenido no está en la fuente.</summary>
+    /// <summary>Tabla de cadenas ocultas de la pieza AfectarOc: compile-only, su contenido no está en la fuente.</summary>
     private static string DLTZ(int n) => "";
 
     /// <summary>Ruta del bridge para crear la OC: no está en la fuente (compile-only).</summary>
@@ -56,7 +56,7 @@ public partial class ComprasFlujoController
         string.Equals(f.AutEstado, CxpEstadoAprobado, StringComparison.OrdinalIgnoreCase)
         && f.AutFechaPago is { } pago && pago.Date < hoy.Date && f.Saldo > 0m;
 
-    // ── Requisición → OC (.13), joined to ComprasRequisicionesDatos ──
+    // ── Requisición → OC (GenerarOrdenes), joined to ComprasRequisicionesDatos ──
     private static Task<int> TomarCandadoAsync(SqlConnection db, string recurso) => ComprasAppLockDatos.TomarAsync(db, recurso);
     private static Task<RecReqRow?> CargarReqAsync(SqlConnection db, int id) => ComprasRequisicionesDatos.ObtenerAsync(db, id);
     private static Task<List<RecReqLinRow>> CargarLineasReqAsync(SqlConnection db, int id) => ComprasRequisicionesDatos.LineasConvertirAsync(db, id);
@@ -70,7 +70,7 @@ public partial class ComprasFlujoController
 
     private static Task<int> InsertarTimbreAsync(SqlConnection db, object timbre) => db.ExecuteAsync(ComprasFlujoPiezasSql.InsertarTimbre, timbre);
 
-    // ── .41 ──
+    // ── Bitacora ──
     /// <summary>Catálogo SAT de la pantalla (clave, nombre) como diccionario, para <see cref="Denorm(Dictionary{string, string}, string?)"/>.</summary>
     private static string Denorm(object[] cat, string? code) =>
         Denorm(cat.Select(o => JsonSerializer.SerializeToElement(o))

@@ -1,8 +1,8 @@
 /*
- * Members of ComprasFlujoController that piece .29 (purchase-order list and supplier payment) calls
+ * Members of ComprasFlujoController that the OrdenesYPago piece (purchase-order list and supplier payment) calls
  * and that stand in no piece, written from their callers: the list is the module's order list
  * (ComprasListadosDatos.OrdenesAsync); the payment core is the built batch payment (POST procesar,
- * piece .30) on the same body ({ montos: [{ docId, monto }], comentario, fechaDocumento, xml }), and the
+ * the PagoFacturas piece) on the same body ({ montos: [{ docId, monto }], comentario, fechaDocumento, xml }), and the
  * trace records the amounts per invoice, the payment document the bridge created and the comment as its
  * reference. The order-status codes the list filters by are not in the source: the set is compile-only
  * and empty, so a status filter is refused.

@@ -1,5 +1,5 @@
 /*
- * Members of ComprasFlujoController that pieces .6, .8 and .16 (payment authorisation and its
+ * Members of ComprasFlujoController that the pieces AutorizarPago, ReenvioBridge and DesautorizarPago (payment authorisation and its
  * withdrawal) and the `Sql` wrapper (Web/Program.cs) call and that stand in no piece, written from
  * their callers: the authorisation core is the built two-level authorisation (AutorizacionVale);
  * the withdrawal undoes what ComprasAutorizacionDatos.MarcarAutorizadaAsync stored (the agenda it

@@ -1,5 +1,5 @@
 /*
- * Members of ComprasFlujoController that piece .5 (receiving plant of a purchase order) calls and that
+ * Members of ComprasFlujoController that the AsignarPlanta piece (receiving plant of a purchase order) calls and that
  * stand in no piece, written from their callers and joined to the module's plant data
  * (ComprasPlantaDatos): the order must be live, the plant comes from the plant catalogue, linking goes
  * through the catalogue's MERGE and unlinking clears the order's plant. The order's flow id and the
@@ -76,7 +76,7 @@ public partial class ComprasFlujoController
         db.ExecuteAsync(ComprasFlujoSql.CantidadPlantaFlujoGuardar, new { idFlujo, plantaId, cantidad, nota });
 }
 
-/// <summary>The ERP connection the receiving-plant actions open (piece .5): the flow's own connection string.</summary>
+/// <summary>The ERP connection the receiving-plant actions open (the AsignarPlanta piece): the flow's own connection string.</summary>
 internal static class TransferirMercanciaController
 {
     internal static SqlConnection OpenErp(string cs) => new(cs);

@@ -1,5 +1,5 @@
 /*
- * Members of ComprasFlujoController that piece .30 (processing a batch of supplier payments,
+ * Members of ComprasFlujoController that the PagoFacturas piece (processing a batch of supplier payments,
  * POST procesar) calls and that stand in no piece, written from their callers and joined to the
  * module's data classes: the invoices, their payment authorisation, their approvers and balances
  * (ComprasPagoProveedorDatos), the release of the per-invoice application lock (ComprasAppLockDatos; it is

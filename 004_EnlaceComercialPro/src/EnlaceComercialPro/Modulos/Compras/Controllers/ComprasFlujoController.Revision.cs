@@ -1,5 +1,5 @@
 /*
- * Members of ComprasFlujoController that piece .9 (checking a supplier CFDI and a payment complement
+ * Members of ComprasFlujoController that the RevisarXml piece (checking a supplier CFDI and a payment complement
  * before capture) calls and that stand in no piece, written from their callers and joined to the
  * module's data classes: the supplier by RFC (ComprasXmlPagoNotaDatos), the received invoice by UUID
  * with its live balance (ComprasCfdiRecibidoDatos), the flow's key/value settings and the supplier's

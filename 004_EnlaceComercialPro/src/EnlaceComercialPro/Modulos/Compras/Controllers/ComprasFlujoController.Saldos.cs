@@ -1,5 +1,5 @@
 /*
- * Members of ComprasFlujoController that piece .19 calls and that stand in no piece, written from
+ * Members of ComprasFlujoController that the RetornoYSaldos piece calls and that stand in no piece, written from
  * their callers: the RFC pattern, the company's CFDI database (cached per RFC) and the folio
  * expression, whose text is not in the source (compile-only).
  */

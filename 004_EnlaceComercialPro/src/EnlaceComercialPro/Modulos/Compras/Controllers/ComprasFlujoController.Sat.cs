@@ -1,5 +1,5 @@
 /*
- * Members of ComprasFlujoController that piece .47 (pending CFDIs, SAT look-ups, open orders,
+ * Members of ComprasFlujoController that the CfdisPendientes piece (pending CFDIs, SAT look-ups, open orders,
  * dashboard) calls and that stand in no piece, written from its calls: the per-request connection
  * on the controller's connection string, the company RFC (AddEmpresaRfc), and the UUID reads over
  * the compile-only holder ComprasFlujoPiezasSql (their statements are not in the source).

@@ -1,6 +1,6 @@
 /*
  * Compile-only stand-in for the statements of ComprasFlujoController pieces brought in with the ninth wave
- * (the helper file ComprasFlujoController.PiezasB.cs) and the tenth (pieces .7, .13, .38, .40, .47) whose text is not in the source and whose tables
+ * (the helper file ComprasFlujoController.CapturaFactura.cs) and the tenth (pieces IniciarAprobacion, GenerarOrdenes, PresupuestoDisponible, ProxyBridge, CfdisPendientes) whose text is not in the source and whose tables
  * can't be seen: every member answers "", so those reads do not run here.
  */
 namespace EnlaceComercialPro.Modulos.Compras;
@@ -21,40 +21,40 @@ internal static class ComprasFlujoPiezasSql
     internal static string MarcarCfdiAprobado => "";
     /// <summary>Estatus (@estatus: 1 factura, 2 nota de crédito) del proveedor @proveedorId.</summary>
     internal static string EstatusProveedor => "";
-    /// <summary>Cuenta los timbres guardados del documento @DocumentID (pieza .13).</summary>
+    /// <summary>Cuenta los timbres guardados del documento @DocumentID (pieza GenerarOrdenes).</summary>
     internal static string ExisteTimbre => "";
-    /// <summary>Inserta el timbre (DocumentID, UUID, RFC, Serie, Folio, UsoCFDI, ... SelloCFD) (pieza .13).</summary>
+    /// <summary>Inserta el timbre (DocumentID, UUID, RFC, Serie, Folio, UsoCFDI, ... SelloCFD) (pieza GenerarOrdenes).</summary>
     internal static string InsertarTimbre => "";
-    /// <summary>Folio, total y vigencia (folio, total, vigente) de la OC @oc (pieza .40).</summary>
+    /// <summary>Folio, total y vigencia (folio, total, vigente) de la OC @oc (pieza ProxyBridge).</summary>
     internal static string CabeceraOc => "";
-    /// <summary>Total facturado de las facturas @facs (pieza .40).</summary>
+    /// <summary>Total facturado de las facturas @facs (pieza ProxyBridge).</summary>
     internal static string TotalFacturado => "";
-    /// <summary>Entradas, entradas en uso y salidas de almacén del envío @submitId (pieza .40).</summary>
+    /// <summary>Entradas, entradas en uso y salidas de almacén del envío @submitId (pieza ProxyBridge).</summary>
     internal static string ConteosAlmacen => "";
-    /// <summary>Registra la operación @tipo del envío @submitId por @usuario (pieza .40).</summary>
+    /// <summary>Registra la operación @tipo del envío @submitId por @usuario (pieza ProxyBridge).</summary>
     internal static string RegistrarOperacion => "";
-    /// <summary>Compras del proveedor @proveedorId que pueden generar CxP (@q opcional) (pieza .38).</summary>
+    /// <summary>Compras del proveedor @proveedorId que pueden generar CxP (@q opcional) (pieza PresupuestoDisponible).</summary>
     internal static string ComprasOrdenFacturacion => "";
-    /// <summary>Recibos del proveedor @proveedorId que pueden generar CxP (@q opcional) (pieza .38).</summary>
+    /// <summary>Recibos del proveedor @proveedorId que pueden generar CxP (@q opcional) (pieza PresupuestoDisponible).</summary>
     internal static string RecibosOrdenFacturacion => "";
-    /// <summary>UUIDs de las facturas @ids (pieza .47).</summary>
+    /// <summary>UUIDs de las facturas @ids (pieza CfdisPendientes).</summary>
     internal static string UuidsDeFacturas => "";
-    /// <summary>Usos del UUID @uuid en otros documentos, sin contar @docPropio ni @finOpPropio (pieza .47).</summary>
+    /// <summary>Usos del UUID @uuid en otros documentos, sin contar @docPropio ni @finOpPropio (pieza CfdisPendientes).</summary>
     internal static string UsosUuid => "";
-    /// <summary>Planta de origen, folio de referencia y requisición (idPlantaOrigen, refFolio, idReq) de la OC @id (pieza .7).</summary>
+    /// <summary>Planta de origen, folio de referencia y requisición (idPlantaOrigen, refFolio, idReq) de la OC @id (pieza IniciarAprobacion).</summary>
     internal static string CabeceraOcIniciar => "";
-    /// <summary>Total de la OC @id (pieza .7).</summary>
+    /// <summary>Total de la OC @id (pieza IniciarAprobacion).</summary>
     internal static string TotalOc => "";
-    /// <summary>Recetas y cantidades (IdReceta, Cantidad) de la requisición @idReq (pieza .7).</summary>
+    /// <summary>Recetas y cantidades (IdReceta, Cantidad) de la requisición @idReq (pieza IniciarAprobacion).</summary>
     internal static string LineasExecutor => "";
-    /// <summary>Pasa la OC @id al estado de @accion por @usuario con su @costoEstimado; cuenta las filas (pieza .7).</summary>
+    /// <summary>Pasa la OC @id al estado de @accion por @usuario con su @costoEstimado; cuenta las filas (pieza IniciarAprobacion).</summary>
     internal static string TransicionOc => "";
-    /// <summary>Borra los movimientos de costo de la OC @id (pieza .7).</summary>
+    /// <summary>Borra los movimientos de costo de la OC @id (pieza IniciarAprobacion).</summary>
     internal static string BorrarMovimientosOc => "";
-    /// <summary>Inserta un movimiento de costo (@idReceta, @cantidad, @costo) de la OC @id (pieza .7).</summary>
+    /// <summary>Inserta un movimiento de costo (@idReceta, @cantidad, @costo) de la OC @id (pieza IniciarAprobacion).</summary>
     internal static string InsertarMovimientoOc => "";
-    /// <summary>Cuenta las columnas de enlace OC–requisiciones (pieza .7).</summary>
+    /// <summary>Cuenta las columnas de enlace OC–requisiciones (pieza IniciarAprobacion).</summary>
     internal static string ColumnasOdcReqs => "";
-    /// <summary>Estados de las órdenes hijas de la OC @ocId (pieza .7).</summary>
+    /// <summary>Estados de las órdenes hijas de la OC @ocId (pieza IniciarAprobacion).</summary>
     internal static string EstadosOdcReq => "";
 }

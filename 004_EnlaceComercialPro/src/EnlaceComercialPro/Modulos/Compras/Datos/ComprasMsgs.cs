@@ -1,6 +1,6 @@
 /*
  * Compile-only stand-ins for the message/field table ComprasMsgs and the statement holder
- * SDKSexyQueries that piece .41 of ComprasFlujoController names: their contents are not in the
+ * SDKSexyQueries that the Bitacora piece of ComprasFlujoController names: their contents are not in the
  * source, so every member answers "" (the audit texts, the reschedule log entry and the CFDI import
  * and status-mirror statements don't run here).
  */

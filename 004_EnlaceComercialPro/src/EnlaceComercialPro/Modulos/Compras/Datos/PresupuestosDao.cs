@@ -1,5 +1,5 @@
 /*
- * The budget panel's reads (`GET api/compras-flujo/presupuesto`, piece .37), written from that caller and
+ * The budget panel's reads (`GET api/compras-flujo/presupuesto`, the PresupuestoConsulta piece), written from that caller and
  * joined to the module's budget data: the axis catalogue and the monthly budgets come from
  * ComprasPresupuestoDatos; consumption is summed over `Compra` as that class sums it (approved purchases,
  * IdEstatus = 4, by invoice date), here per axis id over the half-open period [desde, hasta).

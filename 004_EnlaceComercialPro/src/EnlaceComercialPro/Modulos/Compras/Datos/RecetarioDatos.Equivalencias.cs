@@ -1,5 +1,5 @@
 /*
- * Written from its caller, RecetarioController.3 (POST api/recetario/{id}/equivalencia): the base
+ * Written from its caller, RecetarioController.Equivalencia (POST api/recetario/{id}/equivalencia): the base
  * unit of an insumo, read from the same dbo.Insumos row that InsertarInsumoAsync and
  * ActualizarInsumoAsync write. A packaging equivalence may not be given for that unit itself.
  */

@@ -1,5 +1,5 @@
 /*
- * Compile-only stand-in for SqlCompElectronica, the statements and the tolerance that piece .14 of
+ * Compile-only stand-in for SqlCompElectronica, the statements and the tolerance that the AfectarOc piece of
  * ComprasFlujoController (afectar-oc) names: their text and value are not in the source, so every
  * statement is "" and the tolerance 0 (an invoice that differs from its PO is only logged, never
  * adjusted). The methods run those statements with the values as parameters.

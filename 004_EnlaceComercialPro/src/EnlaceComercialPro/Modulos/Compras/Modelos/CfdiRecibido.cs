@@ -1,5 +1,5 @@
 /*
- * A received CFDI with its concepts as ComprasFlujoController.ImportarCfdiAsync (piece .41) stores
+ * A received CFDI with its concepts as ComprasFlujoController.ImportarCfdiAsync (in the Bitacora piece) stores
  * it, written from that caller in the namespace it names: only the fields it reads.
  */
 namespace EnlaceSuite.Shared.DTOS.Compras;

@@ -1,5 +1,5 @@
 /*
- * The budget axes piece .38 of ComprasFlujoController reads its ceilings under, written from its
+ * The budget axes the PresupuestoDisponible piece of ComprasFlujoController reads its ceilings under, written from its
  * caller: the branch axis is the one ComprasPresupuestoDatos knows (AlcancePresupuestoCompras.Sucursal);
  * the plant axis is named as the caller names it.
  */

@@ -1,5 +1,5 @@
 /*
- * The stamp data of a document that ComprasFlujoController.GuardarTimbreAsync (piece .13) stores,
+ * The stamp data of a document that ComprasFlujoController.GuardarTimbreAsync (in the GenerarOrdenes piece) stores,
  * written from that caller: only the fields it reads.
  */
 namespace EnlaceComercialPro.Modulos.Compras.Modelos;

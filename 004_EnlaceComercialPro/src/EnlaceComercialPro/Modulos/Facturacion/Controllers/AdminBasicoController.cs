@@ -1,5 +1,5 @@
 /*
- * The record that the older FacturasSDKController.16 (reenviar-factura) sends to the bridge, written
+ * The record that the older FacturasSDKController.ClienteYReenvio (reenviar-factura) sends to the bridge, written
  * from that caller: the document's row of the given table as a name/value map (names ignore case);
  * null when the document has no row there. The caller checks the keys it needs (IdDocumentoSaci).
  */

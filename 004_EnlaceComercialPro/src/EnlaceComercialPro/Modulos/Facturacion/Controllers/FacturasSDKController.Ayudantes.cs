@@ -1,5 +1,5 @@
 /*
- * What the main part (and .3) of FacturasSDKController call and no copy holds, written from those
+ * What the main part (and the PartidaDeFila piece) of FacturasSDKController call and no copy holds, written from those
  * callers: the latest stamp state and the issued CFDI of a document (the same dv_Timbre /
  * dvc_Documentos columns the list and e-mail queries read), the client-regime look-ups of the
  * pre-stamp check, the grid-column defaults and the line-discount rule. Statements and values that
@@ -54,7 +54,7 @@ namespace EnlaceComercialPro.Modulos.Facturacion.Controllers
             => string.IsNullOrWhiteSpace(ctaCliente) ? Task.FromResult<string?>(null)
                : cn.QueryFirstOrDefaultAsync<string?>(FacturasSdkSql.RegimenDeFacturasPrevias, new { cta = ctaCliente });
 
-        // The PDF-link request of .24: the invoice's state, and a session applock per invoice taken
+        // The PDF-link request of the PdfBloqueado piece: the invoice's state, and a session applock per invoice taken
         // and released on the caller's connection (sp_getapplock answers < 0 when it is not granted).
         private static Task<dynamic?> ObtenerDatosFacturaAsync(IDbConnection cn, long id)
             => cn.QueryFirstOrDefaultAsync<dynamic?>(FacturasSdkSql.DatosFacturaPdf, new { id });

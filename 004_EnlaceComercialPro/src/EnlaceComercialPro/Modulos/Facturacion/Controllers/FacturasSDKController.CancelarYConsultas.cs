@@ -5,7 +5,7 @@
  * the document detail (.19), payments, balances, banks, counter-receipt invoices and the
  * invoice-number search (.Listar), and the bulk SAT catalogues, salespeople, warehouses, payment
  * terms, customers and an invoice's accounting entry (main part; its SAT catalogue and CFDI-relation
- * actions repeat the built .9). The older copy's class-level role rule stands on each carried action.
+ * actions repeat the built CatalogoSatYRelaciones piece). The older copy's class-level role rule stands on each carried action.
  */
 using System.Text;
 using System.Text.Json;

@@ -1,6 +1,6 @@
 /*
- * Members that FacturasSDKController.23 (the waybill stamping, [NonAction]: POST timbrar is served by
- * .17) calls and that no piece declares, written from that caller. The stamping lock uses
+ * Members that FacturasSDKController.TimbrarCartaPorte (the waybill stamping, [NonAction]: POST timbrar is served by
+ * TimbradoManual) calls and that no piece declares, written from that caller. The stamping lock uses
  * sp_getapplock as the PDF lock does. The waybill reads (UUID, states, transfer routes, transfer
  * state, cooldown) and the PDF record are not in the source: CartaPorteTimbradoSql is a compile-only
  * stand-in (every member ""), and so is the post-stamp state number of the transfer module

@@ -3,7 +3,7 @@ using Microsoft.Extensions.Logging;
 namespace EnlaceComercialPro.Modulos.Facturacion.Controllers
 {
     // The catalogue cache of the parts that call GetCatalogoJsonCacheadoAsync, written from those
-    // callers on the process-wide cache of .2.
+    // callers on the process-wide cache of the JsonYTablas piece.
     public partial class FacturasSDKController
     {
         private const string CatalogoCacheKey = "catalogos-bridge";

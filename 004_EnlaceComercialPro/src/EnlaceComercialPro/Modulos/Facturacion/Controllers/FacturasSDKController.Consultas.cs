@@ -1,6 +1,6 @@
 /*
- * The look-ups of FacturasSDKController.21 (token use, document image, AI-extracted data, documents
- * of a counter-receipt, history) and .16 (the document read next to the bridge's), written from
+ * The look-ups of FacturasSDKController.Lecturas (token use, document image, AI-extracted data, documents
+ * of a counter-receipt, history) and .DocumentoBridge (the document read next to the bridge's), written from
  * those callers. Their statements are not in the source: FacturasSdkConsultasSql is a compile-only
  * stand-in (every member ""), so these reads do not run here.
  */

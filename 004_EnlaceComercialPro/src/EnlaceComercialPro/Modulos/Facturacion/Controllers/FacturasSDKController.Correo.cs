@@ -1,5 +1,5 @@
 /*
- * What the e-mail action of .18 calls and no piece defines, written from those calls and joined to
+ * What the e-mail action of the EnviarEmailFactura piece calls and no piece defines, written from those calls and joined to
  * FacturasEmailDatos (the invoice, the CFDI folders and the send audit row), whose statements are
  * not in the source.
  */

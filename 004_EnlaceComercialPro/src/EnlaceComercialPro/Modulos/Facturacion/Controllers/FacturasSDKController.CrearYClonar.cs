@@ -2,7 +2,7 @@
  * More actions that only the older copy of this controller (Controllers/FacturasSDKController*.cs,
  * left out of the build) has, carried here unchanged so no job is lost: creating and cloning an
  * invoice through the bridge (.3; the clone as .17 and .4 have it, the fuller of the two clones),
- * e-mailing an invoice (.6, [NonAction]: its route and request are served by the module's .18), the
+ * e-mailing an invoice (.6, [NonAction]: its route and request are served by the module's EnviarEmailFactura piece), the
  * print format (.7) and tracking a
  * stamp on the bridge (.12; its stamping and pre-stamp check repeat the built ones).
  * The older copy's class-level role rule stands on each carried action.

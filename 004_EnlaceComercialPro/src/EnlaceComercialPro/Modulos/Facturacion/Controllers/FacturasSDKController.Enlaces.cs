@@ -1,6 +1,6 @@
 /*
- * Members that FacturasSDKController.5, .6, .8, .12, .13, .17, .22 and .26 (and the older .2, .16
- * and .18) call and that no piece declares, written from those callers. The statements of the
+ * Members that the FacturasSDKController pieces Editar, FacturaSdk, EnlazarBancor, ClonarDatosSat, CatalogoYResync, TimbradoManual, PolizaSdk and CatalogoCcc (and the older Contabilizar, ClienteYReenvio
+ * and ImportarLote) call and that no piece declares, written from those callers. The statements of the
  * ERP-side reads (the SDK invoice, the Numcot check, the draft reservation, the caller's database
  * user, the SDK entry, its lines, the PDF path and the stamping state) are not in the source:
  * FacturasSdkEnlacesSql is a compile-only stand-in (every member ""), so those reads do not run here.
@@ -18,7 +18,7 @@ namespace EnlaceComercialPro.Modulos.Facturacion.Controllers
 {
     public partial class FacturasSDKController
     {
-        // The older copy's settings fields, for its carried pieces (.2 and .18).
+        // The older copy's settings fields, for its carried pieces (Contabilizar and ImportarLote).
         private IConfiguration _configuration => _config;
         private long _empresaId => _config.GetValue<long>("Contabilidad:DefaultEmpresaId", 1);
 
@@ -45,7 +45,7 @@ namespace EnlaceComercialPro.Modulos.Facturacion.Controllers
             => tasaIva > 0 && tasaIva <= 1 ? tasaIva * 100 : tasaIva;
 
         // Sends a document record to the bridge's invoice endpoint (sdk/generar-factura, as the create
-        // action does) for reenviar-factura (.16): success needs a 2xx status and no success:false in
+        // action does) for reenviar-factura (ClienteYReenvio): success needs a 2xx status and no success:false in
         // the answer; the message is the bridge's message or error text, or its status.
         private async Task<(bool success, string message)> SendInvoiceToBridgeAsync(Dictionary<string, object?> registro)
         {
@@ -77,7 +77,7 @@ namespace EnlaceComercialPro.Modulos.Facturacion.Controllers
         private static async Task<bool> NumcotValidoAsync(IDbConnection cn, int numcot)
             => await cn.ExecuteScalarAsync<int?>(FacturasSdkEnlacesSql.NumcotValido, new { numcot }) > 0;
 
-        // The quote counters of GET resync-contadores (.13), over the quotes resync-pendientes
+        // The quote counters of GET resync-contadores (CatalogoYResync), over the quotes resync-pendientes
         // walks: invoiced, not voided, last version; Pendientes are those still marked to sync.
         private static Task<dynamic?> GetResyncContadoresAsync(SqlConnection cn)
             => cn.QueryFirstOrDefaultAsync<dynamic?>(@"
@@ -99,7 +99,7 @@ namespace EnlaceComercialPro.Modulos.Facturacion.Controllers
             => cn.QueryFirstOrDefaultAsync<dynamic?>(FacturasSdkEnlacesSql.FacturaSdk, new { documentId });
     }
 
-    // The draft reservation and the audit row of POST timbrar (.17).
+    // The draft reservation and the audit row of POST timbrar (TimbradoManual).
     internal static class FacturasSdkTimbradoConexion
     {
         // Negative when the document is no longer a draft (nothing reserved).
@@ -123,7 +123,7 @@ namespace EnlaceComercialPro.Modulos.Facturacion.Controllers
         public static string? Ip(this HttpContext ctx) => ctx.Connection.RemoteIpAddress?.ToString();
     }
 
-    // The SDK entry of a document and its lines, its lock, the PDF path and the stamping state (.22).
+    // The SDK entry of a document and its lines, its lock, the PDF path and the stamping state (PolizaSdk).
     internal static class FacturasSdkPolizaConexion
     {
         public static Task<dynamic?> ObtenerPolizaSdkAsync(this SqlConnection cn, long id)

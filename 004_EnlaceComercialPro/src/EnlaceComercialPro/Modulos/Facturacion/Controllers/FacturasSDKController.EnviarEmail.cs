@@ -2,7 +2,7 @@
  * POST api/facturas-sdk/enviar-email/{docId}, moved here unchanged from FacturasSDKController.cs so the
  * rest of that part builds: it is written against another generation's mail stack (SendFacturaEmailAsync,
  * EmailTemplateService, FacturaElectronicaController(string), IBuzonOCService.DespacharSDKAsync) that no
- * copy in the repository has. It stays out of the build (see README); the route is served by .18's action,
+ * copy in the repository has. It stays out of the build (see README); the route is served by the EnviarEmailFactura piece's action,
  * whose request (EnviarEmailFacturaRequest) carries this version's Destinatarios and EmpresaNombreEnvio too.
  */
 using System;

@@ -1,6 +1,6 @@
 /*
- * What FacturasSDKController.4 (invoice numbers queued on the bridge, with the TAML query-log as the
- * local fallback) and .25 (the header check before stamping) call and no copy holds, written from
+ * What FacturasSDKController.ConsultarFolios (invoice numbers queued on the bridge, with the TAML query-log as the
+ * local fallback) and .ValidarTimbrado (the header check before stamping) call and no copy holds, written from
  * those callers. The query-log and header statements are not in the source: FacturasSdkFoliosSql is
  * a compile-only stand-in (every member ""), so the local fallbacks and the header check do not run here.
  */

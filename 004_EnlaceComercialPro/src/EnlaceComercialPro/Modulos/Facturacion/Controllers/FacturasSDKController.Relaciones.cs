@@ -1,5 +1,5 @@
 /*
- * What the relation actions of FacturasSDKController.9 call, written from those callers: the lock
+ * What the relation actions of FacturasSDKController.CatalogoSatYRelaciones call, written from those callers: the lock
  * check on the owning document, the sanitised bridge reply, and the owner look-up of a relation
  * (FacturasCatalogosDatos holds the SQL of both reads).
  */

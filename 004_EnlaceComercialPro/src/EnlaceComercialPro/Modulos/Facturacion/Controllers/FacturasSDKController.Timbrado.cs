@@ -1,5 +1,5 @@
 /*
- * What FacturasSDKController.11 (POST {documentId}/timbrar) calls and no copy holds, written from
+ * What FacturasSDKController.TimbrarDocumento (POST {documentId}/timbrar) calls and no copy holds, written from
  * that caller: the reads of the sales document (nv_facturas generation), its currency, CFDI data,
  * lines and customer, the local update after the bridge stamped, and the line-discount rule. The
  * statements are not in the source: FacturasSdkTimbradoSql is a compile-only stand-in (every

@@ -21,7 +21,7 @@ namespace EnlaceComercialPro.Modulos.Facturacion.Controllers
 {
     public partial class FacturasSDKController : ControllerBase
     {
-        [NonAction] // POST timbrar is served by .17
+        [NonAction] // POST timbrar is served by the TimbradoManual piece
         [HttpPost("timbrar")]
         public async Task<IActionResult> TimbrarCartaPorte([FromBody] JsonElement body)
         {

@@ -1,5 +1,5 @@
 /*
- * Reads of the Enlace_Estados rows that FacturasSDKController.8 checks before linking a document,
+ * Reads of the Enlace_Estados rows that FacturasSDKController.EnlazarBancor checks before linking a document,
  * written from that caller. Their statements are not in the source: EnlaceEstadosSql is a
  * compile-only stand-in (every member ""), so these reads do not run here.
  */

@@ -1,5 +1,5 @@
 /*
- * The members that FacturasSDKController.12 (ClonarDatosSatAsync) calls, under the names that part
+ * The members that FacturasSDKController.ClonarDatosSat (ClonarDatosSatAsync) calls, under the names that part
  * uses, joined to the members of this class that do the same work under other names. The client and
  * line reads name the columns that part reads, over the tables this class already uses (Clientes,
  * CFDsFacturacion, PartidasDocumentoSat). The totals recalculation is not in the source:

@@ -1,5 +1,5 @@
 /*
- * The entry reads and writes that FacturasSDKController.14 (generar-polizas) calls, under the names
+ * The entry reads and writes that FacturasSDKController.GenerarPolizas (generar-polizas) calls, under the names
  * it uses, joined to the members that do that work. The next number reads the entry log this class
  * writes (PolizasLog: plTipoPoliza, plAno, plMes, plNumero). The invoice read and the line-to-invoice
  * link name columns that are not in the source: FacturasPolizaGenerarSql is a compile-only stand-in

@@ -1,5 +1,5 @@
 /*
- * The document-number check of FacturasSDKController.7 (POST validar-documentos), written from its
+ * The document-number check of FacturasSDKController.EstadosYValidacion (POST validar-documentos), written from its
  * caller: one parameterised query over the pasted numbers and the caller's client id. Its statement
  * is not in the source (ValidarDocumentosSql is a compile-only stand-in), so the check does not run here.
  */

@@ -1,5 +1,5 @@
 /*
- * The Carta Porte members that FacturasSDKController.23 (the waybill stamping, [NonAction]) calls,
+ * The Carta Porte members that FacturasSDKController.TimbrarCartaPorte (the waybill stamping, [NonAction]) calls,
  * under the names it uses, joined to the Tms members that do that work: the complement check
  * (AsegurarAsync, reporting only when soloValidar) and the waybill's SAT-catalogue input (DesdeBdAsync).
  */

@@ -1,5 +1,5 @@
 /*
- * The accounting look-ups that FacturasSDKController.14 (generar-polizas) calls, under the names it
+ * The accounting look-ups that FacturasSDKController.GenerarPolizas (generar-polizas) calls, under the names it
  * uses, joined to the members that do that work under other names (ObtenerDefinicionAsync,
  * ResolverCuentaCatalogoAsync, FacturasPolizaDatos.PlantillaConceptoAsync). The accounting user, the
  * company parameter and the open-period check read tables that are not in the source:

@@ -1,5 +1,5 @@
 /*
- * Copies one accounting entry (accPoliza) into the accounting database, as FacturasSDKController.22
+ * Copies one accounting entry (accPoliza) into the accounting database, as FacturasSDKController.PolizaSdk
  * asks for it, written from that caller. An entry already marked SynchronizedOn answers
  * YaSincronizada; otherwise the cross-database statement runs and, when it gives the accounting
  * entry, SynchronizedOn is marked. That statement is not in the source: CrossDbSyncSql is a
@@ -44,7 +44,7 @@ internal static class CrossDbSyncSql
     internal static string CopiarPoliza => "";
 }
 
-// The per-entry sync steps of FacturasSDKController.14: the entry lock (sp_getapplock, as .22's),
+// The per-entry sync steps of FacturasSDKController.GenerarPolizas: the entry lock (sp_getapplock, as PolizaSdk's),
 // the already-synced mark and the copy of CrossDbSyncService.
 internal static class CrossDbPolizaSync
 {

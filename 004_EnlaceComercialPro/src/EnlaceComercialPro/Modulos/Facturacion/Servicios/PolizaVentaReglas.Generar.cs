@@ -1,5 +1,5 @@
 /*
- * The sales-entry rules that FacturasSDKController.14 (generar-polizas) calls, under the names it
+ * The sales-entry rules that FacturasSDKController.GenerarPolizas (generar-polizas) calls, under the names it
  * uses, joined to the members that do that work: the live definitions and the default one, the
  * lines of a definition (PolizaDefinitionEngine), the rounding line (ValidarCuadre) and the
  * description template (PolizaConcepto).

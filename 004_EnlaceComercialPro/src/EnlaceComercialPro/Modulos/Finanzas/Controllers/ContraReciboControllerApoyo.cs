@@ -1,7 +1,7 @@
 /*
  * Members the ContraReciboController pieces call and that stand in no piece, written from their
  * callers. Look-ups whose SQL is not in the source read FinanzasControladoresSql (compile-only).
- * SD and AuditoriaController are the names the payment piece (.2) uses for the company connection
+ * SD and AuditoriaController are the names the payment piece (Pagos) uses for the company connection
  * and the audit log; here they are joined to the company context and ECP_LogAuditoria.
  */
 using System.Data;
@@ -88,7 +88,7 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
         private static DateTime ResolverFechaPago(string? fechaManual, string? fechaComprobante)
             => NormalizarFechaPago(fechaManual, fechaComprobante);
 
-        // The receipt readers of the payment upload (.11) are the module's ComprobantePagoPdf rules.
+        // The receipt readers of the payment upload (AnalizarPagos) are the module's ComprobantePagoPdf rules.
         private static List<decimal> ExtraerMontosDelTexto(string texto)
             => Servicios.ComprobantePagoPdf.Importes(Servicios.ComprobantePagoPdf.Limpiar(texto));
 
@@ -98,7 +98,7 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
         private static Servicios.DatosComprobantePago ExtraerDatosComprobante(string texto)
             => Servicios.ComprobantePagoPdf.Extraer(Servicios.ComprobantePagoPdf.Limpiar(texto));
 
-        // The supplier counter-receipt page (.9): its header and the issuing company's name.
+        // The supplier counter-receipt page (Editar): its header and the issuing company's name.
         private static Task<dynamic?> ObtenerCabeceraAsync(SqlConnection conn, int id)
             => conn.QueryFirstOrDefaultAsync(FinanzasControladoresSql.CabeceraContraRecibo, new { id });
 
@@ -201,7 +201,7 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
         }
     }
 
-    /// <summary>Counter-receipt look-ups of the summary and report actions (.7).</summary>
+    /// <summary>Counter-receipt look-ups of the summary and report actions (Resumen).</summary>
     internal static class SetupSchemaHelpers
     {
         internal static Task<IEnumerable<dynamic>> GetRevisoresCatalogoAsync(SqlConnection sql, int clienteId, int horas)
@@ -225,7 +225,7 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
         internal static long? IdClienteDesdeClaims(ClaimsPrincipal user) => user.GetClienteId();
     }
 
-    /// <summary>Counter-receipt reports and payments of the piece without routes (.6).</summary>
+    /// <summary>Counter-receipt reports and payments of the piece without routes (Consultas).</summary>
     internal static class ContraReciboConsultasSql
     {
         internal static Task<IEnumerable<dynamic>> ObtenerReporteContraRecibosAsync(this SqlConnection cn, int clienteId, string? inicio, string? fin)
@@ -250,7 +250,7 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
             => cn.QueryAsync(FinanzasControladoresSql.FichaCfdi, new { folio, clienteId });
     }
 
-    /// <summary>The payment upload's (.11) name for the partial-reconciliation reads of ContraReciboPagosDatos.</summary>
+    /// <summary>The payment upload's (AnalizarPagos) name for the partial-reconciliation reads of ContraReciboPagosDatos.</summary>
     internal static class PagosRepository
     {
         internal static Task<dynamic?> ExistePendienteConMontoAsync(IDbConnection db, decimal monto, int? clienteId) => ContraReciboPagosDatos.CrQueCasaConMontoAsync(db, monto, clienteId);
@@ -306,7 +306,7 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
         internal static long? GetCurrentUserClienteId(ClaimsPrincipal user) => user.GetClienteId();
     }
 
-    /// <summary>Opens the company database for the invoice checks of a counter-receipt (.10).</summary>
+    /// <summary>Opens the company database for the invoice checks of a counter-receipt (ValidarFactura).</summary>
     internal static class AppDb
     {
         internal static IDbConnection Open(string connectionString)
@@ -317,7 +317,7 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
         }
     }
 
-    /// <summary>Invoice look-ups and links of a counter-receipt (.10).</summary>
+    /// <summary>Invoice look-ups and links of a counter-receipt (ValidarFactura).</summary>
     internal static class SolicitudPagoFacturas
     {
         internal static Task<int?> ContraReciboDeFacturaAsync(IDbConnection db, string? folio, string normBase, int? clienteId)
@@ -383,7 +383,7 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
         // Dates handed to the counter-receipt's stored marks: ISO basic form, read the same by any SQL Server language.
         private const string FormatoFechaSP = "yyyyMMdd";
 
-        // The counter-receipt save (.8) resolves each folio as the invoice validation of .10 does; the
+        // The counter-receipt save (Actualizar) resolves each folio as the invoice validation of ValidarFactura does; the
         // main piece's ResolverFacturaCRAsync (amounts of a generated invoice) is another look-up.
         private async Task<FacturaCRResuelta> ResolverFacturaCRAsync(SqlConnection db, SqlTransaction t, string folio, long proveedor)
         {

@@ -116,7 +116,7 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
 
     public partial class FinanzasController
     {
-        // Paths the CFDI zip (.3) takes from the database: kept only when they name a file of the
+        // Paths the CFDI zip (ZipDocumentos) takes from the database: kept only when they name a file of the
         // expected type that exists inside one of the document roots.
         private static bool EstaDentroDeRaices(string ruta, List<string> raices)
         {
@@ -139,7 +139,7 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
                 .FirstOrDefault(c => EstaDentroDeRaices(c, raices) && System.IO.File.Exists(c));
         }
 
-        // Invoice verification (.10) on the table the older finance API keeps (ECP_FacturasVerificacion).
+        // Invoice verification (VerificarFactura) on the table the older finance API keeps (ECP_FacturasVerificacion).
         private static Task<CfdiRef?> BuscarTripletaCoDocAsync(SqlConnection db, string folio, long? id)
             => db.QueryFirstOrDefaultAsync<CfdiRef?>(FinanzasControladoresSql.CfdiPorDocumentoOOperacion, new { folio, id });
 
@@ -159,7 +159,7 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
 
     public partial class FinanzasController
     {
-        // The anti-fraud verdict of a document (.8) is kept as tokens of its request.
+        // The anti-fraud verdict of a document (AntiFraude) is kept as tokens of its request.
         private static Task<dynamic?> CargarDocumentoAsync(SqlConnection cn, long documentId)
             => cn.QueryFirstOrDefaultAsync(FinanzasControladoresSql.DocumentoAntiFraude, new { documentId });
 

@@ -1,5 +1,5 @@
 /*
- * Members that FinanzasController.5 (Print), .7 (unapplied payment, statement PDF) and the
+ * Members that FinanzasController.Imprimir (Print), .Cobranza (unapplied payment, statement PDF) and the
  * CpDocumentoEmitido piece (CFDI 4.0 rebuild from the issued document) call and no piece declares,
  * written from their callers. The issued-document look-ups read FinanzasControladoresSql
  * (compile-only: their tables are not in the source); the unapplied payment writes the tables the
@@ -97,7 +97,7 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
             return rsa.VerifyData(Encoding.UTF8.GetBytes(cadena), sello, HashAlgorithmName.SHA256, RSASignaturePadding.Pkcs1);
         }
 
-        // ---- Print (.5) ----
+        // ---- Print (Imprimir) ----
         // The issued document's issuer and receiver tokens, for a template filled from a stored XML.
         private async Task<Dictionary<string, string>?> ObtenerExtraTokensAsync(long documentId)
         {
@@ -105,7 +105,7 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
             return tags.Count == 0 ? null : tags;
         }
 
-        // ---- Unapplied payment and statement (.7) ----
+        // ---- Unapplied payment and statement (Cobranza) ----
         private static Task<string?> ObtenerClienteRfc(SqlConnection cn, int clienteId)
             => cn.QueryFirstOrDefaultAsync<string?>(
                 "SELECT TOP (1) RFC FROM view_CR_BusinessEntity WHERE BusinessEntityID = @clienteId", new { clienteId });

@@ -1,5 +1,5 @@
 /*
- * The counter-receipt save of ContraReciboController.8 (ActualizarContraRecibo), written from its
+ * The counter-receipt save of ContraReciboController.Actualizar (ActualizarContraRecibo), written from its
  * calls. Header, rows and marks join ContraReciboEscrituraDatos, which writes the same records
  * (tbMaestroContraRecibos, tbCR_MarcasFactura, Paquete_EB.vwParaCR) for the same MaestroContraRecibo.
  * The purchase-side steps whose tables are not in the source (CxP grouping, purchase-order

@@ -50,7 +50,7 @@ public static class FinanzasSql
         $" AND {alias}.DocumentosDigitalTipoId IN (1, 47, 49, 76)" +
         $" AND {alias}.MovimientosEstadoId IN (1, 3)";
 
-    // Read by FinanzasController.2 (reception packages); their text is not in the source (see FinanzasControladoresSql).
+    // Read by FinanzasController.Paquete (reception packages); their text is not in the source (see FinanzasControladoresSql).
     public static string GetPendientes => FinanzasControladoresSql.PendientesPaquetes;
     public static string GetPaqueteFiles => FinanzasControladoresSql.PaqueteFiles;
 }

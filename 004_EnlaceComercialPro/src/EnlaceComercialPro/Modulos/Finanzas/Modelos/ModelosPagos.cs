@@ -53,7 +53,7 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Modelos
         /// </summary>
         public string? FechaPago { get; set; }
 
-        // Confirmation of a partial payment (ContraReciboController.2, confirmar-pago-parcial).
+        // Confirmation of a partial payment (ContraReciboController.Pagos, confirmar-pago-parcial).
         public long? IdDocumento { get; set; }
         public string? NuevoFolioPago { get; set; }
         public decimal MontoPago { get; set; }

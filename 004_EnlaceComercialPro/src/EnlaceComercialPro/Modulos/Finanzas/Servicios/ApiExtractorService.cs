@@ -1,5 +1,5 @@
 /*
- * Reads a bank payment receipt (PDF) for the counter-receipt payment upload (ContraReciboController.2),
+ * Reads a bank payment receipt (PDF) for the counter-receipt payment upload (ContraReciboController.Pagos),
  * written from its callers. ExtraerDatos reads the PDF text with PdfPig through ComprobantePagoPdf;
  * EnviarComprobanteAIAsync is the call to the outside AI extractor, whose address is not in the
  * source, so it answers that the extractor is not configured.

@@ -1,5 +1,5 @@
 /*
- * LogoClienteService, written from its caller (FinanzasController.5, Print): the logo of the
+ * LogoClienteService, written from its caller (FinanzasController.Imprimir, Print): the logo of the
  * business entity with an RFC, read from orgBusinessEntity / orgBusinessEntityCFD as the older
  * factura-pdf action reads the issuer's.
  */

@@ -1,5 +1,5 @@
 /*
- * PlantillasCfdiService, written from its caller (FinanzasController.5, Print): the HTML template
+ * PlantillasCfdiService, written from its caller (FinanzasController.Imprimir, Print): the HTML template
  * of a CFDI's printed form. By document type it reads vwCPPrintFormat as the older factura-pdf
  * action does; the per-module template's SQL is not in the source (FinanzasControladoresSql,
  * compile-only).

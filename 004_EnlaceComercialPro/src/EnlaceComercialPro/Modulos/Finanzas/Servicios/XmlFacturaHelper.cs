@@ -1,5 +1,5 @@
 /*
- * XmlFacturaHelper, written from its caller (FinanzasController.5, Print): the payment receipt
+ * XmlFacturaHelper, written from its caller (FinanzasController.Imprimir, Print): the payment receipt
  * (REP, CFDI 4.0 with Pagos 2.0) rebuilt from its header (PAG_CABCFDI) and its related documents
  * (PAG_DOCDTOS), and the payment tokens of a REP's template. The statements that read those tables
  * are not in the source (FinanzasControladoresSql, compile-only); the rows carry the columns named

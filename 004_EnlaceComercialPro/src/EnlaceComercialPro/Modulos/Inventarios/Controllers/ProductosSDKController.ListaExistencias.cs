@@ -6,7 +6,7 @@
  * ok=true plus the data. Any exception is logged and returned as a 500 with ok=false and a fixed
  * message. The undo endpoint maps the service's ResultadoDeshacer to 404 or 409, and only on
  * success writes a bitacora entry through RegistrarBitacoraProductoAsync.
- * The class attributes, the stock read ({id:long}, served by .7's {id}) and the change log
+ * The class attributes, the stock read ({id:long}, served by the CatalogosMatriz piece's {id}) and the change log
  * ({id:long}/bitacora) repeated the built Controllers/ProductosSDKController.cs: they stand there only.
  */
 using System.Collections.Concurrent;

@@ -1,7 +1,7 @@
 /*
  * The members of IInventoryRepository that the other parts of the class hold under other names or
  * argument orders, joined here (the trigger switch and the adjustment preview come from the piece in
- * SynoBex/Modulos/Inventarios/Datos/InventoryRepository.2.cs), and the helpers and row shapes those
+ * SynoBex/Modulos/Inventarios/Datos/InventoryRepository.SerieFolio.cs), and the helpers and row shapes those
  * parts call. The global inventory reads build on SQL_PROD_BASE / SQL_CURR; the count session rows
  * live in dbo.INV_Toma.
  */
@@ -17,7 +17,7 @@ public partial class InventoryRepository : IInventoryRepository
 {
     private const int TimeoutBloqueoMs = 15000;
     private const int MaxLongitudMotivo = 500;
-    // The trigger that SetInvAutoAjustarIBCAsync (InventoryRepository.2.cs of SynoBex) switches.
+    // The trigger that SetInvAutoAjustarIBCAsync (InventoryRepository.SerieFolio.cs of SynoBex) switches.
     private const string TRIGGER_AJUSTE = "tr_IBC_AjustarInventarioPorExistencias";
 
     private const string SQL_DEPOT_POR_SUCURSAL = "SELECT TOP 1 DepotID FROM dbo.INV_SucursalDepot WHERE SucursalID = @sucursalId";

@@ -52,7 +52,7 @@ public partial class CartaPorteController : ControllerBase
 
     // ───────────────────────────────────────────────────────────
     /// <summary>Catálogos SAT Carta Porte.</summary>
-    // GET catalogos is served by .3's ObtenerCatalogos (vehicles, locations, drivers).
+    // GET catalogos is served by the Catalogos piece's ObtenerCatalogos (vehicles, locations, drivers).
     [NonAction]
     [HttpGet("catalogos")]
     public async Task<IActionResult> Catalogos()

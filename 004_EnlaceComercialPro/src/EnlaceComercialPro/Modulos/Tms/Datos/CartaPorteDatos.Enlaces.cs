@@ -1,5 +1,5 @@
 /*
- * Piece of CartaPorteDatos written from its callers (CartaPorteController.7): the SAT check of the
+ * Piece of CartaPorteDatos written from its callers (CartaPorteController.Timbrar): the SAT check of the
  * goods of a stamping request, the document list's derived fields and the document header and
  * lines read for the goods grid. The header and line SQL is not in the source (CartaPorteSql
  * answers ""), so doc/{documentId} does not run here.

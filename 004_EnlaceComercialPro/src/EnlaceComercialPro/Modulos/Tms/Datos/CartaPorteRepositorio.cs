@@ -1,5 +1,5 @@
 /*
- * Waybill deletion that CartaPorteController.10 calls, written from its caller; its SQL is not in
+ * Waybill deletion that CartaPorteController.ValidarEliminar calls, written from its caller; its SQL is not in
  * the source (CartaPorteSql answers ""), so deleting does not run here.
  */
 using Dapper;

@@ -1,5 +1,5 @@
 /*
- * Small Dapper helpers that CartaPorteController.3 calls (EnlaceSuite.Shared.Odbc.Db), written from
+ * Small Dapper helpers that CartaPorteController.Catalogos calls (EnlaceSuite.Shared.Odbc.Db), written from
  * that caller: a connection from a connection string, a query whose values bind in order as @p0,
  * @p1, ..., a LIKE pattern and an error log line.
  */

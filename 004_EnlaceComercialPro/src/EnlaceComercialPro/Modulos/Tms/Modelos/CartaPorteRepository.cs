@@ -1,5 +1,5 @@
 /*
- * Compile-only stand-in for the catalogue and document queries CartaPorteController.3 reads
+ * Compile-only stand-in for the catalogue and document queries CartaPorteController.Catalogos reads
  * (CartaPorteRepository.SqlSelect*). Their text is not in the source: every member answers "", so
  * GET api/cartaporte/catalogos and documentos answer ok=false / 500 here.
  */

@@ -1,6 +1,6 @@
 /*
  * Members of the TMS models that the service pieces read and that the model files lack, written
- * from their callers (TmsService and its pieces, TmsTarifaRuta's SQL in TmsService.2).
+ * from their callers (TmsService and its pieces, TmsTarifaRuta's SQL in TmsService.Tarifas).
  */
 namespace EnlaceComercialPro.Modulos.Tms.Modelos;
 
@@ -66,7 +66,7 @@ public sealed partial class TmsTarifaMatch
     public decimal? Tarifa2026 { get; set; }
 }
 
-/// <summary>Emisor, timbrado y seguros de la configuración que guarda TmsService.5.</summary>
+/// <summary>Emisor, timbrado y seguros de la configuración que guarda TmsService.ConfigGastos.</summary>
 public sealed partial class TmsConfig
 {
     public string? RfcEmisor { get; set; }
@@ -93,7 +93,7 @@ public sealed partial class TmsConfig
     public string? PolizaSct { get; set; }
 }
 
-/// <summary>Datos de la ruta del tarifario SCT que da de alta TmsService.5.</summary>
+/// <summary>Datos de la ruta del tarifario SCT que da de alta TmsService.ConfigGastos.</summary>
 public sealed partial class TmsTarifaRuta
 {
     public string? Vehiculo { get; set; }

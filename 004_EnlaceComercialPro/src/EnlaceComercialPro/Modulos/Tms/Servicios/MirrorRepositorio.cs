@@ -1,5 +1,5 @@
 /*
- * Names the location save and statistics (CartaPorteController.9) call, written from those callers
+ * Names the location save and statistics (CartaPorteController.Ubicaciones) call, written from those callers
  * over CartaPorteCatalogosDatos, which holds the same statements.
  */
 using System.Data;
@@ -44,7 +44,7 @@ public static class MirrorRepositorio
         => CartaPorteCatalogosDatos.UbicacionesAsync(db);
 }
 
-/// <summary>Vehicle writes of CartaPorteController.11 over CartaPorteCatalogosDatos.</summary>
+/// <summary>Vehicle writes of CartaPorteController.Vehiculo over CartaPorteCatalogosDatos.</summary>
 public static class CpVehSql
 {
     public static Task BloquearAsync(IDbConnection db, IDbTransaction tx, string recurso, int esperaMs)

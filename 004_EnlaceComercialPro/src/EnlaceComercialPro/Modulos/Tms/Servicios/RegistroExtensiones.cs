@@ -1,5 +1,5 @@
 /*
- * Short log calls that CartaPorteController.9 makes (_logger.Trace, _logger.Error), written from
+ * Short log calls that CartaPorteController.Ubicaciones makes (_logger.Trace, _logger.Error), written from
  * that caller over the standard ILogger levels.
  */
 namespace EnlaceComercialPro.Modulos.Tms.Servicios;

@@ -1,5 +1,5 @@
 /*
- * Helpers of TmsService.5 missing from every piece, written from their callers: a text value
+ * Helpers of TmsService.ConfigGastos missing from every piece, written from their callers: a text value
  * trimmed and cut to a length (null when blank, so a blank phone counts as unregistered), and a
  * rate kept as a fraction like the other rates of TmsConfig (16 becomes 0.16).
  */

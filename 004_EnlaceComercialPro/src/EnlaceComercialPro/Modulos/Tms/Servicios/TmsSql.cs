@@ -1,5 +1,5 @@
 /*
- * Compile-only stand-in for the SQL of TmsService.5 (TmsSql). Its contents are not in the source:
+ * Compile-only stand-in for the SQL of TmsService.ConfigGastos (TmsSql). Its contents are not in the source:
  * every member answers "", so the configuration, SCT tariff and expense methods of that piece do not
  * run here.
  */

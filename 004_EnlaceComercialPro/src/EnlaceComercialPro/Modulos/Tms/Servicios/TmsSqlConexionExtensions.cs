@@ -1,5 +1,5 @@
 /*
- * Dapper calls under the names TmsService.5 uses (ConsultarUnoAsync, ConsultarListaAsync, ...),
+ * Dapper calls under the names TmsService.ConfigGastos uses (ConsultarUnoAsync, ConsultarListaAsync, ...),
  * written from that caller.
  */
 using System.Data;

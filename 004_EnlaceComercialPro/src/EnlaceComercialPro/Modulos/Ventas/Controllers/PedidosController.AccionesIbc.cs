@@ -248,7 +248,7 @@ namespace EnlaceComercialPro.Modulos.Ventas.Controllers
         // Nota: la operación no es transaccional — si BriteVex crea el documento pero el UPDATE
         // a ECP_Pedidos falla, el pedido queda pendiente. Se valida la marca facturadoExpress en
         // DetalleJSON antes de procesar.
-        [NonAction] // the fuller facturar of PedidosController.11 serves this route
+        [NonAction] // the fuller facturar of PedidosController.Facturar serves this route
         [HttpPost("facturar/{idPedido}")]
         public async Task<IActionResult> FacturarPedido(int idPedido)
         {

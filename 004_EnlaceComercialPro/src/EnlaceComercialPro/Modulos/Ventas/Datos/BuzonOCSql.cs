@@ -78,7 +78,7 @@ internal static class SqlEBOImpuestos
 }
 
 /*
- * Compile-only stand-in for the statements of the mail-entry steps of BuzonOCService's .3 and .10
+ * Compile-only stand-in for the statements of the mail-entry steps of BuzonOCService's .BusquedaYEliminacion and .AprobarRechazar
  * pieces (delete mark, CFDI values from the mail, linked order, approved entries handed to the ERP).
  * Their contents are not in the source: every member answers "", so those steps do not run here.
  */
@@ -107,7 +107,7 @@ internal static class SqlEBOErp
 
 /*
  * Compile-only stand-in for the statement that marks a historical PO as read when its full detail
- * is opened (BuzonOCService.4). Its contents are not in the source: it answers "".
+ * is opened (BuzonOCService.DetalleCompleto). Its contents are not in the source: it answers "".
  */
 internal static class SqlEBOVisor
 {
@@ -115,7 +115,7 @@ internal static class SqlEBOVisor
 }
 
 /*
- * Compile-only stand-in for the statements of BuzonOCService.12 (creating a sales order from a
+ * Compile-only stand-in for the statements of BuzonOCService.CrearPedidoDesdeOc (creating a sales order from a
  * received XML PO: reading the XML header, inserting the order). Their contents are not in the
  * source: every member answers "", so that step does not run here.
  */
@@ -126,7 +126,7 @@ internal static class SqlEBOPedido
 }
 
 /*
- * Compile-only stand-in for the statements of the bridge invoicing flow (BuzonOCService.7) that
+ * Compile-only stand-in for the statements of the bridge invoicing flow (BuzonOCService.FacturarEntrada) that
  * BuzonOCFacturaDatos does not hold (the entry as the flow reads it, its refresh, the mail's id and
  * total, the invoice already issued for that mail, the total update and the undo of the mark).
  * Their contents are not in the source: every member answers "".

@@ -1,5 +1,5 @@
 /*
- * Order helpers that PedidosController's pieces .4, .5, .7, .10, .16 and .17 call and that stand
+ * Order helpers that PedidosController's pieces ActualizarDetalle, ActualizarEstatus, PedidoInternet, Abaco, Reactivar and ImagenPresupuesto call and that stand
  * nowhere else, written from their callers: each runs one statement on the caller's connection.
  * Where a data class of the module already holds the statement (the order recalculation, the
  * copy history, the status audit), the helper goes through it; the others read the compile-only

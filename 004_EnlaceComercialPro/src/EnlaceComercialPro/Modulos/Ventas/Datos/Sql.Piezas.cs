@@ -1,6 +1,6 @@
 /*
  * Compile-only statements of the Sql table that the order helpers of PedidosController's pieces
- * .4, .5, .7, .10, .11, .15, .16 and .17 read (PedidosPiezasDatos.cs, PedidosController.Apoyos.cs). Their contents are not in the
+ * ActualizarDetalle, ActualizarEstatus, PedidoInternet, Abaco, Facturar, NuevoPedido, Reactivar and ImagenPresupuesto read (PedidosPiezasDatos.cs, PedidosController.Apoyos.cs). Their contents are not in the
  * source: every member answers "", so those statements do not run here.
  */
 namespace EnlaceComercialPro.Utilidades;

@@ -1,5 +1,5 @@
 /*
- * The order-status methods of VentasSql that PedidosController.5 calls, written from that caller
+ * The order-status methods of VentasSql that PedidosController.ActualizarEstatus calls, written from that caller
  * over the module's status data class (PedidosEstatusDatos), which holds the same steps; the
  * document lines and the related order read the compile-only Sql table. The statements are not
  * in the source, so these do not run here.

@@ -1,5 +1,5 @@
 /*
- * Per-customer ordering data for the order portal (read by PedidosController.13): price suggestions,
+ * Per-customer ordering data for the order portal (read by PedidosController.SugerenciasCliente): price suggestions,
  * recommended products and the customer's pending-order tray. Written from its callers; the
  * statements are not in the source: they are compile-only "" (as in Datos/Sql.cs), so these reads
  * do not run here. Values travel as parameters.

@@ -1,6 +1,6 @@
 /*
  * The order statuses the order data classes and PedidosController compare against, written from
- * their callers (PedidosEstatusDatos, PedidosController.2); each constant holds its own name.
+ * their callers (PedidosEstatusDatos, PedidosController.EstatusYMensajes); each constant holds its own name.
  */
 namespace EnlaceComercialPro.Servicios;
 

@@ -1,6 +1,6 @@
 /*
  * The movement log of the sales module (who did what, from which address), written from its caller
- * PedidosController.5 over the status data class that holds the same audit entry.
+ * PedidosController.ActualizarEstatus over the status data class that holds the same audit entry.
  */
 using System.Data;
 using EnlaceComercialPro.Modulos.Ventas.Datos;

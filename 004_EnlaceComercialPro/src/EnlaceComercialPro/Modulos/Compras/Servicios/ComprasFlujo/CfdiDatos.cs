@@ -1,5 +1,5 @@
 /*
- * The supplier CFDI and the company's CFDI requirements as ComprasFlujoController piece .46 checks them
+ * The supplier CFDI and the company's CFDI requirements as ComprasFlujoController's ValidacionCfdi piece checks them
  * (admission rules), written from their callers: only the fields the checks read.
  */
 namespace EnlaceComercialPro.Modulos.Compras.Controllers;

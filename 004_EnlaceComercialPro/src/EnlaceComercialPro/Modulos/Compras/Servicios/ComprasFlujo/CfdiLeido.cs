@@ -1,5 +1,5 @@
 /*
- * The supplier CFDI as ComprasFlujoController pieces .10 (XfCfdi), .21 (CfDiCompraParsed) and .25
+ * The supplier CFDI as ComprasFlujoController pieces ProcesarXml (XfCfdi), ProcesarCaptura (CfDiCompraParsed) and CapturaManual
  * (CfdiLeido) read it, written from those callers: ParseCfdi gives the flow's CfdiPayload, which
  * converts to this reading of its XML (header, issuer, VAT by rate, concepts); it converts back to the
  * payload to register and to CfdiDatos for the admission checks.

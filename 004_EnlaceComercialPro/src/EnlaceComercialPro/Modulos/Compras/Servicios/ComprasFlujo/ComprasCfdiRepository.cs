@@ -1,5 +1,5 @@
 /*
- * The CFDI reads and writes that ComprasFlujoController piece .21 (supplier CFDI capture) calls as
+ * The CFDI reads and writes that ComprasFlujoController's ProcesarCaptura piece (supplier CFDI capture) calls as
  * ComprasCfdiRepository.*, written from that caller: the purchase already holding a UUID is the
  * module's assigned-document look-up (ComprasCfdiRecibidoDatos); the approved mark and the supplier
  * status statements are not in the source (ComprasFlujoPiezasSql, compile-only).

@@ -1,5 +1,5 @@
 /*
- * Reads that ComprasFlujoController piece .18 calls as EventoIngresos.*, ComprasConsultas.* and
+ * Reads that ComprasFlujoController's ArchivoYTrazabilidad piece calls as EventoIngresos.*, ComprasConsultas.* and
  * EfosConsultas.*, written from their callers and joined to the module's data classes where one does
  * the job (stored XML and its file by UUID, the XML folder, live purchase order, EFOS status). The
  * traceability of an order and the receipt reads are not in the source (ComprasFlujoSql,

@@ -1,5 +1,5 @@
 /*
- * Reads of a received CFDI in the company's ADD databases that ComprasFlujoController piece .11 calls
+ * Reads of a received CFDI in the company's ADD databases that ComprasFlujoController's Complementos piece calls
  * (ComprasFlujoData), written from its callers: the flow database of the RFC, the CFDI's header,
  * concepts, transferred and withheld taxes, and its stored XML. The database names reach the
  * statements only after the caller's DbNameOk check. The statements are not in the source

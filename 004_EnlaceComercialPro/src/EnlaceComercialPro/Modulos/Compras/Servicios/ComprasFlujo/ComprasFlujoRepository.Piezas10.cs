@@ -1,5 +1,5 @@
 /*
- * The budget-ceiling and payables reads piece .38 of ComprasFlujoController calls as
+ * The budget-ceiling and payables reads the PresupuestoDisponible piece of ComprasFlujoController calls as
  * ComprasFlujoRepository.*: the ceiling, its name and the month's committed amount joined to
  * ComprasPresupuestoDatos; the supplier purchases and receipts that can become payables over the
  * compile-only holder ComprasFlujoPiezasSql (their statements are not in the source).

@@ -1,6 +1,6 @@
 /*
- * Data routines that ComprasFlujoController piece .19 calls as ConnFactory.* and ComprasFlujoService.*,
- * written from their callers (also piece .46: the supplier price selection and RFC): the return model and strategy of a purchase, the company's RFC row, the
+ * Data routines that ComprasFlujoController's RetornoYSaldos piece calls as ConnFactory.* and ComprasFlujoService.*,
+ * written from their callers (also the ValidacionCfdi piece: the supplier price selection and RFC): the return model and strategy of a purchase, the company's RFC row, the
  * supplier's export rows, the balances list and the supplier's documents. The company RFC row is read
  * through the module's data class; the other statements are not in the source (ComprasFlujoSql,
  * compile-only), so they do not run here.

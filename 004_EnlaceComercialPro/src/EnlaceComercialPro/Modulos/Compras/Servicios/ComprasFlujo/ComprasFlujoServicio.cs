@@ -1,5 +1,5 @@
 /*
- * The look-ups piece .40 of ComprasFlujoController takes through `using static ComprasFlujoServicio`
+ * The look-ups the ProxyBridge piece of ComprasFlujoController takes through `using static ComprasFlujoServicio`
  * (the budget summary of a requisition's POs) and the warehouse-entry steps it names
  * (MigracionEntradas, TrazasHelpers), written from its calls: joined to ComprasRequisicionesDatos
  * where it holds the read; the rest over the compile-only holder ComprasFlujoPiezasSql.

@@ -1,6 +1,6 @@
 /*
  * The concept of a purchase order sent to the ERP bridge for validation, and the bridge's answer for
- * it, as ComprasFlujoController piece .23 builds and reads them.
+ * it, as ComprasFlujoController's AnalizarOcHistorica piece builds and reads them.
  */
 namespace EnlaceComercialPro.Modulos.Compras.Controllers;
 
@@ -19,7 +19,7 @@ internal sealed class ProveedorValidarConceptoOcResponse
 }
 
 /// <summary>
-/// Supplier and product lookups and the price save that piece .23 (analizar-oc) calls on its
+/// Supplier and product lookups and the price save that the AnalizarOcHistorica piece (analizar-oc) calls on its
 /// connection, joined to ComprasPreciosDatos (the supplier's portal id, the product by key, the current
 /// price, the price upsert procedure; that procedure keeps no unit, so the unit is not stored).
 /// </summary>

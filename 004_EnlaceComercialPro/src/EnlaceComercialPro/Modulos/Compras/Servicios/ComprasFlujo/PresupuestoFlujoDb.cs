@@ -1,5 +1,5 @@
 /*
- * The budget helpers that ComprasFlujoController piece .36 (POST presupuesto and the plant month check)
+ * The budget helpers that ComprasFlujoController's PresupuestoGuardar piece (POST presupuesto and the plant month check)
  * calls, written from that caller and joined to the module's budget data: monthly budgets per axis on
  * PresupuestosCompras (ComprasPresupuestoDatos), the plant budget and its purchases (ComprasRequisicionesDatos),
  * the purchase log (ComprasBitacoraDatos) and the program's clock (AppTime). The event code of a saved

@@ -1,5 +1,5 @@
 /*
- * Client of the outside SAT public CFDI-status service that ComprasFlujoController piece .47 calls
+ * Client of the outside SAT public CFDI-status service that ComprasFlujoController's CfdisPendientes piece calls
  * (`new SatPublicClient().ConsultarAsync(uuid)`), written from its callers: a GET of
  * {Sat:ConsultaPublicaUrl}/{uuid} over HttpClient whose JSON reply carries the fields the callers
  * read (SatConsultaResult). The base address comes from the setting; with no setting, or on a

@@ -1,5 +1,5 @@
 /*
- * SqlHelper members that ComprasFlujoController piece .35 calls, written from that caller and joined to
+ * SqlHelper members that ComprasFlujoController's PresupuestoAprobacion piece calls, written from that caller and joined to
  * the module's data classes: the price-submission review (ComprasPrecioSubmitDatos: the submission, its
  * lock, rejecting its pending lines, its notes, the pending list), the monthly budget copy
  * (ComprasPresupuestoDatos, table PresupuestosCompras) and the purchase log (ComprasBitacoraDatos).

@@ -1,10 +1,10 @@
 /*
- * Joins the quote-to-order pieces that are built (this class's first piece, .2: order from a quote,
- * .3: fiscal trace) to the members ICotizacionPedidoService names, written from their callers.
- * SqlCotPedido is the read of dbo.CotizacionPedido that piece .2 writes; SqlInvoice and
+ * Joins the quote-to-order pieces that are built (this class's first piece, GenerarPedido: order from a quote,
+ * TrazaFiscal: fiscal trace) to the members ICotizacionPedidoService names, written from their callers.
+ * SqlCotPedido is the read of dbo.CotizacionPedido that the GenerarPedido piece writes; SqlInvoice and
  * SqlFilaFactura are not in the source: compile-only stand-ins answering "", so the trace stops at
  * "order without invoice" here. ValidarProductosAsync reports the lines whose product is not in the
- * ERP catalogue (dbo.Productos, as piece .2 reads it).
+ * ERP catalogue (dbo.Productos, as the GenerarPedido piece reads it).
  */
 using System.Data;
 using Dapper;

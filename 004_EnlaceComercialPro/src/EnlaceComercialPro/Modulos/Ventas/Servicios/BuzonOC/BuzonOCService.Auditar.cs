@@ -1,6 +1,6 @@
 /*
  * Writes audit entries without ever throwing to the caller. This overload builds its own connection
- * from the configured connection string and calls the connection overload (in the .2 piece) with no
+ * from the configured connection string and calls the connection overload (in the .ConciliacionSeguimiento piece) with no
  * transaction. Any failure is logged with the action and order id.
  */
 using Microsoft.AspNetCore.Mvc;

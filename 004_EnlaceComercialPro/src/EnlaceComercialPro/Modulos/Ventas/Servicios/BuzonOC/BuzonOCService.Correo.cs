@@ -1,6 +1,6 @@
 /*
- * Steps the mail-entry pieces of BuzonOCService (.3: product search, delete mark and the mail's CFDI
- * values; .10: approve and reject) call by name and that stood nowhere, written from those calls:
+ * Steps the mail-entry pieces of BuzonOCService (.BusquedaYEliminacion: product search, delete mark and the mail's CFDI
+ * values; .AprobarRechazar: approve and reject) call by name and that stood nowhere, written from those calls:
  * joins to the Ventas data classes and to the other pieces' members where they hold the step, the
  * rest over the compile-only holder SqlEBOCorreo (their statements are not in the source).
  */
@@ -48,7 +48,7 @@ namespace EnlaceComercialPro.Modulos.Ventas.Servicios.BuzonOC
         private Task RegistrarBitacoraAsync(SqlConnection c, int idEntrante, string accion, string? detalle, string? usuario, SqlTransaction? tx) =>
             AuditarAsync(c, idEntrante, accion, detalle, usuario, tx);
 
-        // ---- aprobar / rechazar (.10) ----
+        // ---- aprobar / rechazar (.AprobarRechazar) ----
         private static Task<bool> TieneEsquemaAprobacionAsync(SqlConnection c, SqlTransaction? tx) => ExisteSchemaAsync(c, tx);
 
         private static Task<bool> EstaSincronizadoAsync(SqlConnection c, SqlTransaction? tx) => BuzonDisponibleAsync(c, tx);

@@ -1,5 +1,5 @@
 /*
- * Steps the bridge invoicing piece of BuzonOCService (.7, FacturarAsync) calls by name and that
+ * Steps the bridge invoicing piece of BuzonOCService (.FacturarEntrada, FacturarAsync) calls by name and that
  * stood nowhere, written from those calls: the connection extensions it names are the steps of
  * BuzonOCFacturaDatos (lines, products, agreed prices, same-PO invoice, per-line balances, status,
  * product link, document total) and of the lock of BuzonOCLigarDatos; the rest run over the

@@ -1,5 +1,5 @@
 /*
- * Steps the homologation, tax and ERP-entry pieces of BuzonOCService (.8, _Procesos, _IngresarErp)
+ * Steps the homologation, tax and ERP-entry pieces of BuzonOCService (.SkuImpuestosExtraccion, .Equivalencias, _IngresarErp)
  * call by name and that stood nowhere, written from those calls: joins to BuzonOCHomologacionDatos,
  * BuzonOCImpuestosDatos and BuzonOCRevisionDatos where they hold the step, the rest over the
  * compile-only holder SqlEBOErp (their statements are not in the source).
@@ -32,7 +32,7 @@ namespace EnlaceComercialPro.Modulos.Ventas.Servicios.BuzonOC
         private static async Task<bool> ExisteFuncionIngresoAsync(SqlConnection c, SqlTransaction? tx) =>
             await c.ExecuteScalarAsync<int?>(SqlEBOErp.ExisteFuncionIngreso, transaction: tx) == 1;
 
-        // ---- homologación SKU (.8) ----
+        // ---- homologación SKU (.SkuImpuestosExtraccion) ----
         private static Task<long?> ObtenerIdClienteDeOcAsync(SqlConnection c, SqlTransaction tx, int beid) =>
             BuzonOCHomologacionDatos.ClienteVivoAsync(c, tx, beid);
 
@@ -56,7 +56,7 @@ namespace EnlaceComercialPro.Modulos.Ventas.Servicios.BuzonOC
 
         private static OcExtraida? ParsearOcExtraida(string respuesta) => OrdenCompraPdfParser.DesdeJsonIa(respuesta);
 
-        // ---- equivalencias por nombre (_Procesos) ----
+        // ---- equivalencias por nombre (.Equivalencias) ----
         private static readonly Regex Espacios = new(@"\s+", RegexOptions.Compiled, TimeSpan.FromSeconds(1));
 
         /// <summary>Código del cliente sin espacios y en mayúsculas; null si viene vacío.</summary>

@@ -1,7 +1,7 @@
 /*
- * Steps the delete and order-from-PO pieces of BuzonOCService (.5, .12) call by name and that stood
- * nowhere, written from those calls: .5 is the delete flow of BuzonOCDatos (transaction lock, the
- * entry read for deletion, the three deletes and the audit line); .12's order steps resolve the
+ * Steps the delete and order-from-PO pieces of BuzonOCService (.MoverCarpeta, .CrearPedidoDesdeOc) call by name and that stood
+ * nowhere, written from those calls: .MoverCarpeta is the delete flow of BuzonOCDatos (transaction lock, the
+ * entry read for deletion, the three deletes and the audit line); .CrearPedidoDesdeOc's order steps resolve the
  * customer through BuzonOCDatos and run the rest over the compile-only holder SqlEBOPedido.
  */
 using Dapper;
@@ -23,7 +23,7 @@ namespace EnlaceComercialPro.Modulos.Ventas.Servicios.BuzonOC
         private IConnectionStringAccessor _configuracion => _cs;
         private IConnectionStringAccessor _inventario => _cs;
 
-        // ---- .5 ----
+        // ---- .MoverCarpeta ----
         private static Task<int> AdquirirBloqueoAsync(SqlConnection c, SqlTransaction tx, string recurso) =>
             BuzonOCDatos.CandadoFacturaTxAsync(c, tx, recurso);
 
@@ -45,7 +45,7 @@ namespace EnlaceComercialPro.Modulos.Ventas.Servicios.BuzonOC
         private static Task<int> RegistrarBitacoraAsync(SqlConnection c, string usuario, string detalle) =>
             BuzonOCDatos.AuditoriaEliminarAsync(c, usuario, detalle);
 
-        // ---- .12 ----
+        // ---- .CrearPedidoDesdeOc ----
         private static Task<(string? Cve, string? Rfc, int? OrdenId, string? Detalles)> LeerXmlHeaderAsync(SqlConnection c, SqlTransaction tx, int idEntrante) =>
             c.QueryFirstOrDefaultAsync<(string?, string?, int?, string?)>(SqlEBOPedido.XmlHeader, new { id = idEntrante }, tx);
 

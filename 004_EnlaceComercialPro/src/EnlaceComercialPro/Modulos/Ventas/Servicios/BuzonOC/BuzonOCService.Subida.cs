@@ -1,7 +1,7 @@
 /*
- * Steps the PDF upload piece of BuzonOCService (.11) calls by name and that stood nowhere, written
+ * Steps the PDF upload piece of BuzonOCService (.SubirPdf) calls by name and that stood nowhere, written
  * from those calls: its repository (BuzonOCRepositorio) is the upload flow of BuzonOCDatos, the PDF
- * reading is OrdenCompraPdfParser and the AI reading is the .8 piece's.
+ * reading is OrdenCompraPdfParser and the AI reading is the .SkuImpuestosExtraccion piece's.
  */
 using EnlaceComercialPro.Modulos.Ventas.Datos;
 using EnlaceComercialPro.Modulos.Ventas.Modelos;

@@ -1,7 +1,7 @@
 /*
  * Steps the tax-suggestion and product-suggestion pieces of BuzonOCService (.Impuestos, .Productos)
  * call by name (RepoBuzonOC, ProductoService, MapearCandidatoSugerido, ...) and that stood nowhere,
- * written from those calls as joins to what holds each step: the .8 piece's tax options, the
+ * written from those calls as joins to what holds each step: the .SkuImpuestosExtraccion piece's tax options, the
  * homologation and follow-up data classes, and the catalogue suggester ProductoSugeridor.
  */
 using EnlaceComercialPro.Modulos.Ventas.Datos;

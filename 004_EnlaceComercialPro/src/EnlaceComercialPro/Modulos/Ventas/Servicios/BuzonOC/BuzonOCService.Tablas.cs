@@ -1,8 +1,8 @@
 /*
- * Names the search and audit pieces of BuzonOCService (_Board, _Helpers) use and that stood nowhere,
+ * Names the search and audit pieces of BuzonOCService (_Board, .Auditar) use and that stood nowhere,
  * written from their calls: the repository they name (_repo) joined to BuzonOCDatos and
  * BuzonOCSeguimientoDatos, the order states they filter on, their log helper and the summary of an
- * entry's invoices (the .2 piece's Resumir).
+ * entry's invoices (the .ConciliacionSeguimiento piece's Resumir).
  */
 using EnlaceComercialPro.Modulos.Ventas.Datos;
 using EnlaceComercialPro.Modulos.Ventas.Modelos;

@@ -1,9 +1,9 @@
 /*
- * Steps the list and full-detail pieces of BuzonOCService (.9, .4) call by name and that stood
+ * Steps the list and full-detail pieces of BuzonOCService (.ListaYArchivos, .DetalleCompleto) call by name and that stood
  * nowhere, written from those calls as joins to what holds each step: BuzonOCDatos (list, header,
  * lines, PDF, closure), BuzonOCEnvioDatos (PO with its invoice), BuzonOCRevisionDatos (last and
- * agreed prices), BuzonOCSeguimientoDatos (line balances) and the other pieces' members (.3 CFDI,
- * .6 invoice follow-up, .8 taxes and log, .2 summary).
+ * agreed prices), BuzonOCSeguimientoDatos (line balances) and the other pieces' members (.BusquedaYEliminacion CFDI,
+ * .FacturasCandidatas invoice follow-up, .SkuImpuestosExtraccion taxes and log, .ConciliacionSeguimiento summary).
  */
 using Dapper;
 using EnlaceComercialPro.Modulos.Ventas.Datos;
@@ -48,7 +48,7 @@ namespace EnlaceComercialPro.Modulos.Ventas.Servicios.BuzonOC
         private static async Task<IEnumerable<(long ProductID, decimal Precio)>> ObtenerPreciosPactadosVigentesAsync(SqlConnection c, int companyId, long[] productIds) =>
             await BuzonOCRevisionDatos.PreciosPactadosAsync(c, companyId, productIds);
 
-        // ---- detalle completo (.4) ----
+        // ---- detalle completo (.DetalleCompleto) ----
         private static Task MarcarOcLeidoHistoricoAsync(SqlConnection c, int idEntrante) =>
             c.ExecuteAsync(SqlEBOVisor.MarcarLeido, new { id = idEntrante });
 

@@ -1,5 +1,5 @@
 /*
- * Compile-only stand-in for Cadenas.Obtener, the hidden string table BuzonOCService.5 reads its
+ * Compile-only stand-in for Cadenas.Obtener, the hidden string table BuzonOCService.MoverCarpeta reads its
  * lock name and messages from, beside its caller. Its contents are not in the
  * source: every id answers "".
  */
