@@ -9,7 +9,7 @@ using EnlaceComercialPro.Services;
 namespace EnlaceComercialPro.Controllers;
 
 /// <summary>
-/// Sesión 25.92 (v1.3.89) — Wizard Admin para auto-detectar SQL instances + enumerar empresas
+/// Wizard Admin para auto-detectar SQL instances + enumerar empresas
 /// BriteVex + agregar/quitar empresas del Bridge Pool sin tocar consola.
 ///
 /// El portal crea, arranca y borra los servicios Windows del Bridge directamente; requiere
@@ -201,7 +201,7 @@ public class BridgePoolAdminController : ControllerBase
         else
         {
             // Path default: ConexionIBC del Portal (ecp_app persistente).
-            // Sesión 25.93.1 (v1.3.92) — Verificar que el valor no sea vacío antes de instalar
+            // Verificar que el valor no sea vacío antes de instalar
             // el schema: GetSecureConnectionString puede devolver string.Empty sin throw.
             var baseConn = Services.ConfigurationExtensions.GetSecureConnectionString(_config, "ConexionIBC");
             if (string.IsNullOrWhiteSpace(baseConn))
@@ -254,7 +254,7 @@ public class BridgePoolAdminController : ControllerBase
             return Ok(new { ok = false, error = "No se pudo verificar existencia de la BD (ver logs server)", correlationId = cid });
         }
 
-        // Sesión 25.108 — usa EcpSchemaInstaller.TryInstall.
+        // Usa EcpSchemaInstaller.TryInstall.
         var installResult = EcpSchemaInstaller.TryInstall(connB.ConnectionString);
         if (installResult.Ok)
         {
@@ -412,7 +412,7 @@ public class BridgePoolAdminController : ControllerBase
                 return Ok(new { ok = false, error = $"Binary Bridge no encontrado en {bridgeBin}", auditSteps });
             }
 
-            // 5.5. Sesión 25.79 — PRIMERO seed el state file para que el Bridge (al iniciar) lo
+            // 5.5. PRIMERO seed el state file para que el Bridge (al iniciar) lo
             // encuentre, evitando la race contra el sc start interno de CreateAsync.
             var seedResult = await _stateSeeder.SeedAsync(new StateFileSeeder.SeedOptions(
                 req.DbName,
@@ -475,7 +475,7 @@ public class BridgePoolAdminController : ControllerBase
             }
             auditSteps.AddRange(addResult.StepsAudit);
 
-            // 7.5. Sesión 25.96 (v1.3.93) — Provision schema ECP_* en la BD.
+            // 7.5. Provision schema ECP_* en la BD.
             // Usa creds del request si vienen (wizard mode); si no, ConexionIBC del Portal.
             bool schemaProvisioned = false;
             string? schemaProvisionError = null;
@@ -533,7 +533,7 @@ public class BridgePoolAdminController : ControllerBase
             // are available. The schema step is then skipped and the empresa remains registered.
             if (!string.IsNullOrWhiteSpace(invocationConnStr))
             {
-                // Sesión 25.96 (v1.3.94) — se instala tanto en BDs nuevas como existentes.
+                // Se instala tanto en BDs nuevas como existentes.
                 var installResult = EcpSchemaInstaller.TryInstall(invocationConnStr);
                 schemaProvisioned = installResult.Ok;
                 schemaScriptCount = installResult.ScriptsApplied;
@@ -553,7 +553,7 @@ public class BridgePoolAdminController : ControllerBase
             }
 
             // 8. Arrancar service nuevo inmediatamente.
-            //    Sesión 25.2 — EnsureRunningAsync con 20 intentos. El binario Bridge tarda en init.
+            //    EnsureRunningAsync con 20 intentos. El binario Bridge tarda en init.
             bool startOk = await _serviceMgr.EnsureRunningAsync(serviceName, timeoutSec: 20);
             auditSteps.Add($"Service start: {(startOk ? "RUNNING" : "FAILED (admin debe arrancar manual)")}");
 
@@ -602,7 +602,7 @@ public class BridgePoolAdminController : ControllerBase
     /// POST /api/admin/bridge-pool/remove-empresa
     /// Body: { dbName, alsoDeleteStateDir?: bool = true, forceKillProcess?: bool = true }
     ///
-    /// Sesión 25.3 — Inverso de add-empresa.
+    /// Inverso de add-empresa.
     ///
     /// Validaciones:
     ///   - DbName match regex SQL Server ident (alfanum + ._- solamente, MAX_IDENT_LEN)
@@ -768,7 +768,7 @@ public class BridgePoolAdminController : ControllerBase
     }
 
     /// <summary>
-    /// Sesión 25.89 — v1.3.90 — canonicaliza root+subdir y verifica que el path resolved cae
+    /// Canonicaliza root+subdir y verifica que el path resolved cae
     /// dentro del root (defensa contra path traversal por subdir con "..\..\..\..\Windows\...").
     /// </summary>
     private static bool TryCanonicalizeUnderRoot(string root, string subdir, out string canonical)

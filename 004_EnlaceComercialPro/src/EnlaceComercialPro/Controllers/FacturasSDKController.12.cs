@@ -10,7 +10,7 @@ namespace EnlaceComercialPro.Controllers;
 public partial class FacturasSDKController : ControllerBase
 {
     [HttpPost("timbrar")]
-    [Idempotency] // S-3: evita timbrados duplicados si el ERP reintenta la llamada
+    [Idempotency] // Evita timbrados duplicados si el ERP reintenta la llamada
     public async Task<IActionResult> Timbrar([FromBody] System.Text.Json.JsonElement body)
     {
         // Declared outside the try so the timeout log and message can name the document. It stays

@@ -12,7 +12,7 @@ using System.Data;
 namespace EnlaceComercialPro.Modulos.Compras.Datos;
 
 /// <summary>
-/// Acceso a datos de Pago a Proveedor (3.4.1, fase 1) sobre SIIWEB/PRO. Solo lecturas. Conexión la aporta la página con el módulo COMPRAS (comprasSiiWeb).
+/// Acceso a datos de Pago a Proveedor sobre SIIWEB/PRO. Solo lecturas. Conexión la aporta la página con el módulo COMPRAS (comprasSiiWeb).
 /// </summary>
 public static class ComprasPagoProveedorDatos
 {
@@ -78,7 +78,7 @@ public static class ComprasPagoProveedorDatos
     public static Task<IEnumerable<FacturaAutorizadorFila>> AutorizadoresAsync(IDbConnection db, List<long> ids)
         => db.QueryAsync<FacturaAutorizadorFila>("SELECT S.FuenteID, S.SisUsuarioID, A.Nombre, A.Username FROM dbo.SisVinculos S INNER JOIN dbo.SisBasesDeDatos P ON P.IDPlanta=S.PlantaID AND P.SiigoExpress_Id=S.BaseDatosID LEFT JOIN dbo.Accesos A ON A.UserID=S.SisUsuarioID WHERE S.FuenteID IN @ids AND S.ModuloOrigen=1 AND S.TipoFuente=3 AND S.TipoDestino=13 AND S.Estatus=1 AND P.Estatus=1 AND S.AnioOperacion=P.SiigoExpress_Year AND S.MesOperacion=P.SiigoExpress_Month", new { ids });
 
-    /// <summary>Saldos actuales (con aplicaciones, 3.4.1 fase 2).</summary>
+    /// <summary>Saldos actuales (con aplicaciones).</summary>
     public static async Task<Dictionary<long, decimal>> SaldosAsync(IDbConnection db, List<long> ids, string saldoRealF)
     {
         var lista = await db.QueryAsync<FacturaSaldoFila>("SELECT DocumentID, CAST(" + saldoRealF + " AS decimal(18,2)) AS Saldo FROM dbo.CpTBDocuments D WHERE DocumentID IN @ids", new { ids });

@@ -128,7 +128,7 @@ WHERE Id_Prod = @ProductoId AND Id_CteProv = @SupplierId";
     public static Task<int> EliminarPrecioProveedorAsync(IDbConnection db, long productoId, long supplierId)
         => db.ExecuteAsync(@"DELETE FROM dbo.Clientes_Proveedores_Productos WHERE Id_Prod=@ProductoId AND Id_CteProv=@SupplierId", new { productoId, supplierId });
 
-    // ----------- MÉTODOS PARA META/HIST (FASE 1) -----------
+    // ----------- MÉTODOS PARA META/HIST -----------
 
     /// <summary>
     /// Upsert en Clientes_Proveedores_Productos_Meta e inserta en Clientes_Proveedores_Productos_Hist.
@@ -213,7 +213,7 @@ END CATCH;
         });
     }
 
-    // ----------- MÉTODOS PARA TX (FASE 1B) -----------
+    // ----------- MÉTODOS PARA TX -----------
 
     /// <summary>
     /// Upsert en Clientes_Proveedores_Productos_Meta y inserta en Clientes_Proveedores_Productos_Hist usando transacción.

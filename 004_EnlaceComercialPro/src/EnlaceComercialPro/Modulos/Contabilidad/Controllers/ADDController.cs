@@ -83,7 +83,7 @@ namespace EnlaceComercialPro.Modulos.Contabilidad.Controllers
             return View("ReporteadorADD");
         }
 
-        // ── F0-ST-A: RFC de la empresa activa ────────────────────────
+        // ── RFC de la empresa activa ────────────────────────
         [HttpGet("empresa-activa")]
         public async Task<IActionResult> EmpresaActiva()
         {
@@ -126,7 +126,7 @@ namespace EnlaceComercialPro.Modulos.Contabilidad.Controllers
             return rfc;
         }
 
-        // ── F0-ST-B: lista de empresas (BBDD Gestion_Nomina disponibles) ──
+        // ── Lista de empresas (BBDD Gestion_Nomina disponibles) ──
         [RequiresPermission("ADD.Explorador")]
         [ModuloActivo("MOD_ADD_EXPLORADOR", "MOD_ADD")]
         [HttpGet("empresas")]
@@ -402,7 +402,7 @@ namespace EnlaceComercialPro.Modulos.Contabilidad.Controllers
             }
         }
 
-        // ── F0-ADD-02: Carga de XMLs (proxy al Bridge) ──────────
+        // ── Carga de XMLs (proxy al Bridge) ──────────
         /// <summary>
         /// Recibe uno o varios XMLs CFDI y los reenvía al Bridge
         /// (POST /api/xml-upload). Devuelve el resultado por archivo.
@@ -483,7 +483,7 @@ namespace EnlaceComercialPro.Modulos.Contabilidad.Controllers
             return Ok(new { resultados });
         }
 
-        // ── ADD-ATT-M3: exportar emitidas en bloque → proxy al Bridge ZIP ──
+        // ── Exportar emitidas en bloque → proxy al Bridge ZIP ──
         [RequiresPermission("ADD.Explorador")]
         [ModuloActivo("MOD_ADD_EXPLORADOR", "MOD_ADD")]
         [HttpPost("enviar-emitidas")]

@@ -57,7 +57,7 @@ public class CumplimientoFiscalController : Controller
     }
 
     // ════════════════════════════════════════════════════════════════════════════
-    //  Expediente fiscal (T1) — soporte documental de cumplimiento fiscal
+    //  Expediente fiscal — soporte documental de cumplimiento fiscal
     // ════════════════════════════════════════════════════════════════════════════
 
     /// <summary>Contexto actual: (connectionString, RFC, DbName) de la empresa para el expediente.</summary>
@@ -101,7 +101,7 @@ public class CumplimientoFiscalController : Controller
     private async Task<string> ConnFiscalAsync()
         => (await CtxFiscalAsync()).ConnStr;
 
-    /// <summary>Expediente mensual de la empresa (T1).</summary>
+    /// <summary>Expediente mensual de la empresa.</summary>
     [ModuloActivo("MOD_CUMPLIMIENTO", "MOD_CUMPLIMIENTO_GRP")]
     [HttpGet("/api/EnlaceComercialPro/expediente-mensual/{id}/{anio}/{mes}")]
     [NonAction]
@@ -366,7 +366,7 @@ public class CumplimientoFiscalController : Controller
     }
 
     // ════════════════════════════════════════════════════════════════════════════
-    //  Dashboard de cumplimiento (T2) — vista agregada de la empresa
+    //  Dashboard de cumplimiento — vista agregada de la empresa
     // ════════════════════════════════════════════════════════════════════════════
 
     [ModuloActivo("MOD_CUMPLIMIENTO", "MOD_CUMPLIMIENTO_GRP")]
@@ -393,7 +393,7 @@ public class CumplimientoFiscalController : Controller
     }
 
     // ════════════════════════════════════════════════════════════════════════════
-    //  Opinión de cumplimiento 32-D del SAT desde la app (D.2)
+    //  Opinión de cumplimiento 32-D del SAT desde la app
     // ════════════════════════════════════════════════════════════════════════════
 
     [EnableRateLimiting("HeavyOpPolicy")]
@@ -479,7 +479,7 @@ public class CumplimientoFiscalController : Controller
         }
     }
 
-    // ── D.3 Opinión de cumplimiento ante el IMSS ──────────────────────────────
+    // ── Opinión de cumplimiento ante el IMSS ──────────────────────────────
     [EnableRateLimiting("HeavyOpPolicy")]
     [ModuloActivo("MOD_CUMPLIMIENTO", "MOD_CUMPLIMIENTO_GRP")]
     [HttpPost("/api/EnlaceComercialPro/obtener-opinion-imss")]

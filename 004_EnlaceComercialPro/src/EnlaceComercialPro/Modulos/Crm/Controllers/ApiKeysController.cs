@@ -21,7 +21,7 @@ using EnlaceComercialPro.Modulos.Crm.Servicios.Api;
 namespace EnlaceComercialPro.Modulos.Crm.Controllers
 {
     /// <summary>
-    /// Fase 10: gestión de múltiples llaves de API por empresa (feed de solo
+    /// Gestión de múltiples llaves de API por empresa (feed de solo
     /// lectura para OtraApp, también multi-empresa). Reutiliza la página
     /// Configuracion/Crm y su pestaña. Versiona/escalable: varias llaves por
     /// empresa con etiqueta e hitos básicos de uso (listar/crear/revocar).
@@ -33,12 +33,12 @@ namespace EnlaceComercialPro.Modulos.Crm.Controllers
     public class ApiKeysController : Controller
     {
         private readonly IApiKeyService _svc;
-        // D19 añ2: reutilizamos el registro de bridges del CRM (el mismo que define el
+        // Reutilizamos el registro de bridges del CRM (el mismo que define el
         // dropdown de empresas) en vez de crear otra fuente de verdad.
         private readonly BridgePoolRegistry _registry;
         public ApiKeysController(IApiKeyService svc, BridgePoolRegistry registry) { _svc = svc; _registry = registry; }
 
-        // D24 añ1.5: scoping de llaves CRM. El listado mata el bypass que devolvía
+        // Scoping de llaves CRM. El listado mata el bypass que devolvía
         // TODAS las llaves aunque el usuario sólo tuviera acceso a una empresa.
         // Modelo (el mismo de todo el CRM, ver FxServicesController.EmpresaPermitida):
         //   admin_global/admin/Administrador → null = acceso a TODAS;
@@ -68,8 +68,8 @@ namespace EnlaceComercialPro.Modulos.Crm.Controllers
         [HttpGet("api/list")]
         public async Task<IActionResult> Listar()
         {
-            // Dropdown instancias: los mismos bridges que /Bridge/Instances (D19 añ2).
-            // D25 añ2.5 refuerzo: el listado de bridges también se scopea a las empresas
+            // Dropdown instancias: los mismos bridges que /Bridge/Instances.
+            // El listado de bridges también se scopea a las empresas
             // que el usuario ve (antes mandaba TODAS las instancias aunque el usuario
             // sólo tuviera una empresa, y el front había dejado de filtrarlas).
             var permitidas = EmpresasPermitidas();
@@ -108,7 +108,7 @@ namespace EnlaceComercialPro.Modulos.Crm.Controllers
             // An anonymous caller is refused before the request body is examined.
             if (!(User.Identity?.IsAuthenticated ?? false)) return Forbid();
             if (string.IsNullOrWhiteSpace(req?.Nombre)) return BadRequest(new { ok = false, error = "Nombre es obligatorio." });
-            // D24 añ1.5: gate de empresa antes de emitir la llave (rol = sólo facilidad;
+            // Gate de empresa antes de emitir la llave (rol = sólo facilidad;
             // la invariante real vive en este bloque).
             if (!EmpresaPermitida(EmpresasPermitidas(), req?.EmpresaId)) return Forbid();
             // La llave debe pertenecer a una instancia del registro de bridges,
@@ -133,7 +133,7 @@ namespace EnlaceComercialPro.Modulos.Crm.Controllers
         public async Task<IActionResult> Revocar(int id)
         {
             if (!(User.Identity?.IsAuthenticated ?? false)) return Forbid();
-            // D24 añ1.5: un usuario acotado sólo revoca llaves de SUS empresas.
+            // Un usuario acotado sólo revoca llaves de SUS empresas.
             var permitidas = EmpresasPermitidas();
             // Admins skip the lookup and revoke any id directly; restricted users must first find
             // the id among all listed keys.

@@ -17,7 +17,7 @@ using Microsoft.AspNetCore.Mvc;
 
 namespace EnlaceComercialPro.Modulos.Crm.Controllers;
 
-// FASE WA — plataforma de chat (CRM + Campañas).
+// Plataforma de chat (CRM + Campañas).
 [Route("Crm/WhatsApp")]
 [Authorize(Policy = "Crm.Read")]
 [ModuloActivo("MOD_CRM")]
@@ -57,7 +57,7 @@ public class WhatsAppChatController : Controller
     /// The single pause span passed to PausarBotAsync by Responder, Plantilla and Bot, so all three
     /// pause the bot for the same three hours.
     /// </summary>
-    private static readonly TimeSpan BotPausaAsesor = TimeSpan.FromHours(3); // FASE WA2 — toma humana
+    private static readonly TimeSpan BotPausaAsesor = TimeSpan.FromHours(3); // Toma humana
 
     private const string MsgSinAcceso = "No tienes acceso a esta conversación: el contacto no está asignado a ti.";
 
@@ -99,7 +99,7 @@ public class WhatsAppChatController : Controller
         return Json(new { ok = true, mensajes = msgs, ventanaAbierta = ventana, optOut, botPausadoHasta = ComoUtc(pausadoHasta) });
     }
 
-    // FASE WA2 — baja SERVER-TO-SERVER: el handler confía en el número del JSON,
+    // Baja SERVER-TO-SERVER: el handler confía en el número del JSON,
     // así que toda ruta que lea `telefono` del cliente debe verificar defensa
     // viva antes de tocarlo (un asesor solo da baja a los suyos).
     [HttpPost("api/optout")]
@@ -133,7 +133,7 @@ public class WhatsAppChatController : Controller
         if (!await _svc.VentanaAbiertaAsync(req.Telefono))
             return Ok(new { ok = false, requierePlantilla = true, error = "La ventana de 24 h está cerrada. Envía una plantilla." });
         var ok = await _wa.SendTextMessageAsync(req.Telefono, req.Texto);
-        // FASE WA2 — al enviar un mensaje humano, la IA se pausa para evitar
+        // Al enviar un mensaje humano, la IA se pausa para evitar
         // respuestas contradictorias del bot.
         if (ok) await _svc.PausarBotAsync(req.Telefono, BotPausaAsesor, User.Identity?.Name);
         return Json(new { ok, error = ok ? null : "No se pudo enviar (¿token/número no configurado?)." });
@@ -173,12 +173,12 @@ public class WhatsAppChatController : Controller
         if (await _svc.EstaOptOutAsync(req.Telefono)) return Ok(new { ok = false, optOut = true, error = "El cliente dio de baja." });
         var ok = await _wa.SendTemplateMessageAsync(req.Telefono, req.Nombre,
             string.IsNullOrWhiteSpace(req.Idioma) ? "es" : req.Idioma, req.Parametros);
-        // FASE WA2 — una campaña saliente también es contacto humano: pausa la IA.
+        // Una campaña saliente también es contacto humano: pausa la IA.
         if (ok) await _svc.PausarBotAsync(req.Telefono, BotPausaAsesor, User.Identity?.Name);
         return Json(new { ok, error = ok ? null : "No se pudo enviar la plantilla." });
     }
 
-    // FASE WA2 — asesor toma o devuelve la conversación al bot.
+    // Asesor toma o devuelve la conversación al bot.
     [HttpPost("api/bot")]
     [ValidateAntiForgeryToken]
     public async Task<IActionResult> Bot([FromBody] BotReq req)

@@ -14,7 +14,7 @@ using EnlaceComercialPro.Modulos.Crm.Modelos;
 namespace EnlaceComercialPro.Modulos.Crm.Datos;
 
 /// <summary>
-/// H7 — Consultas de Comercial (base administrativa "enlace", SQL directo).
+/// Consultas de Comercial (base administrativa "enlace", SQL directo).
 /// Lectura pura.
 /// </summary>
 public static class ComercialCrmDatos

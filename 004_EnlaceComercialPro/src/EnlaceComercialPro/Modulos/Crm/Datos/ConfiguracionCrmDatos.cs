@@ -9,7 +9,7 @@ using Dapper;
 
 namespace EnlaceComercialPro.Modulos.Crm.Datos;
 
-/// <summary>H7 — Reseteo atómico de la config comercial (ecommerce_comercialpro).</summary>
+/// <summary>Reseteo atómico de la config comercial (ecommerce_comercialpro).</summary>
 public static class ConfiguracionCrmDatos
 {
     /// <summary>Tablas de la config CRM. Nunca datos del negocio (ventas, stock).</summary>

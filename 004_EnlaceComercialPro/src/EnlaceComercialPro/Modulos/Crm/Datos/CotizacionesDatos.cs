@@ -11,7 +11,7 @@ using EnlaceComercialPro.Modulos.Crm.Modelos;
 
 namespace EnlaceComercialPro.Modulos.Crm.Datos;
 
-/// <summary>H7 — Acceso a dbo.Cotizaciones y a crm_MapeoProductosViejo.</summary>
+/// <summary>Acceso a dbo.Cotizaciones y a crm_MapeoProductosViejo.</summary>
 public static class CotizacionesDatos
 {
     /// <summary>
@@ -34,7 +34,7 @@ public static class CotizacionesDatos
             "SELECT IdProspecto, FolioWeb, Correo, Nombre FROM dbo.Cotizaciones WHERE IdCotizacion = @id;",
             new { id = idCotizacion });
 
-    /// <summary>N-B4: marca Liberada por pedido cancelado (solo si sigue procesada).</summary>
+    /// <summary>Marca Liberada por pedido cancelado (solo si sigue procesada).</summary>
     public static Task<int> LiberarPorPedidoCanceladoAsync(IDbConnection crm, int idPedido, string empresa) =>
         crm.ExecuteAsync(@"
 UPDATE dbo.Cotizaciones SET IdEstatus=11, Comentarios=N'Liberada por pedido cancelado'

@@ -4,10 +4,10 @@ using Dapper;
 
 namespace EnlaceComercialPro.Modulos.Crm.Datos;
 
-/// <summary>H7 — Acceso a dbo.crm_Prospectos (SQL directo, Dapper).</summary>
+/// <summary>Acceso a dbo.crm_Prospectos (SQL directo, Dapper).</summary>
 public static class ProspectosDatos
 {
-    /// <summary>Agrega un párrafo a las notas (serie N-A1 buzón N.5/N.6).</summary>
+    /// <summary>Agrega un párrafo a las notas.</summary>
     public static Task AgregarNotaAsync(IDbConnection db, int idProspecto, string nota) =>
         db.ExecuteAsync(@"
 UPDATE dbo.crm_Prospectos
@@ -16,7 +16,7 @@ SET Notas = NULLIF(CASE WHEN (ISNULL(Notas,N'') + CHAR(10) + CHAR(10) + @n) = @n
 WHERE IdProspecto = @id;",
             new { n = nota, id = idProspecto });
 
-    /// <summary>Actualiza notas y campaña de un prospecto ligado (serie N-A1).</summary>
+    /// <summary>Actualiza notas y campaña de un prospecto ligado.</summary>
     public static Task NotasYCampaniaAsync(IDbConnection db, int idProspecto,
         string? notas, string? campania) =>
         db.ExecuteAsync(@"
@@ -24,7 +24,7 @@ UPDATE dbo.crm_Prospectos SET Notas=@m, Campana=@camp
 WHERE IdProspecto=@id AND FechaDescarte IS NULL;",
             new { m = notas ?? "", camp = campania ?? "", id = idProspecto });
 
-    /// <summary>Escribe OrigenEmpresa en el prospecto si sigue en 'web' (W.8).</summary>
+    /// <summary>Escribe OrigenEmpresa en el prospecto si sigue en 'web'.</summary>
     public static Task SellarEmpresaOrigenAsync(IDbConnection db, int idProspecto, string origen) =>
         db.ExecuteAsync(
             "UPDATE dbo.crm_Prospectos SET OrigenEmpresa=@o WHERE IdProspecto=@id AND OrigenEmpresa='web';",
@@ -35,7 +35,7 @@ WHERE IdProspecto=@id AND FechaDescarte IS NULL;",
         db.ExecuteScalarAsync<string?>(
             "SELECT AsignadoA FROM dbo.crm_Prospectos WHERE IdProspecto = @id;", new { id = idProspecto });
 
-    /// <summary>Prospecto activo de la empresa a la que pertenece el contacto (serie N-A1).</summary>
+    /// <summary>Prospecto activo de la empresa a la que pertenece el contacto.</summary>
     public static Task<int?> PrimeroDeEmpresaAsync(IDbConnection db, int idEmpresa) =>
         db.ExecuteScalarAsync<int?>(
             "SELECT TOP (1) IdProspecto FROM dbo.crm_Prospectos WHERE IdEmpresa=@ie AND FechaDescarte IS NULL ORDER BY IdProspecto;",

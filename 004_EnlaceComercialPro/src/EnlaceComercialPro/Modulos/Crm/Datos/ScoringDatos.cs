@@ -11,7 +11,7 @@ using EnlaceComercialPro.Modulos.Crm.Modelos;
 
 namespace EnlaceComercialPro.Modulos.Crm.Datos;
 
-/// <summary>H7 — Config de scoring (crm_ScoringRegla).</summary>
+/// <summary>Config de scoring (crm_ScoringRegla).</summary>
 public static class ScoringDatos
 {
     /// <summary>

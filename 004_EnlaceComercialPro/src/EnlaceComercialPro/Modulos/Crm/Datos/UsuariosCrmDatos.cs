@@ -11,7 +11,7 @@ using Dapper;
 
 namespace EnlaceComercialPro.Modulos.Crm.Datos;
 
-/// <summary>H7 — Usuarios/roles CRM desde la base administrativa "enlace".</summary>
+/// <summary>Usuarios/roles CRM desde la base administrativa "enlace".</summary>
 public static class UsuariosCrmDatos
 {
     /// <summary>

@@ -455,7 +455,7 @@ namespace EnlaceComercialPro.Modulos.Facturacion.Controllers
             // Soft-deleted documents count as missing and get 404.
             if (original == null) return NotFound(new { error = "La factura original no existe o fue eliminada." });
 
-            // T16: resolver CurrencyID -> CurrencyKey (CHAR(3)) si la tabla engCurrency existe.
+            // Resolver CurrencyID -> CurrencyKey (CHAR(3)) si la tabla engCurrency existe.
             // Sin resultado se queda en "MXN".
             string currencyKey = "MXN";
             // If the lookup fails or returns blank, the key stays "MXN", and only a debug entry is
@@ -559,7 +559,7 @@ namespace EnlaceComercialPro.Modulos.Facturacion.Controllers
                 ? $"{baseTitle} (Copia {original.FolioPrefix}{original.Folio})"
                 : $"Copia {original.FolioPrefix}{original.Folio}";
 
-            // T16: datos fiscales del destinatario desde orgCustomer/orgBusinessEntity y, si faltan,
+            // Datos fiscales del destinatario desde orgCustomer/orgBusinessEntity y, si faltan,
             // desde el docDocumentCFD original. Si el RFC es generico (XAXX010101000 / XEXX010101000)
             // UsoCFDI pasa a S01 y el Regimen a 616.
             string nuevoUso         = "";
@@ -698,7 +698,7 @@ namespace EnlaceComercialPro.Modulos.Facturacion.Controllers
                 return StatusCode((int)responsePuente.StatusCode, new { error = "Error en el Bridge: " + respuestaBruta });
             }
 
-            // 8) Extraer DocumentID nuevo del JSON de respuesta del bridge (T17).
+            // 8) Extraer DocumentID nuevo del JSON de respuesta del bridge.
             long documentIdNuevo = 0;
             bool exito = true;
             string mensaje = "";

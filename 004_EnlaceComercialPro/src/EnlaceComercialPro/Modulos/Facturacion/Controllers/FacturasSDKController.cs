@@ -69,7 +69,7 @@ namespace EnlaceComercialPro.Modulos.Facturacion.Controllers
 
         // ──────────────────────────────────────────────────────────────────
         // POST api/facturas-sdk/{documentId}/eliminar-borrador
-        // SEC-FA-005: borrar la factura SDK (BORRADOR o CANCELADO) + líneas en SQL Server.
+        // Borrar la factura SDK (BORRADOR o CANCELADO) + líneas en SQL Server.
         // Usado desde la UI cuando la factura quedó sin API-CALE-* (→ la UUID vino
         // del Trio, no de nosotros) o cuando un CANCELADO se quiere re-crear/eliminar.
         // ──────────────────────────────────────────────────────────────────

@@ -10,7 +10,7 @@ using Dapper;
 namespace EnlaceComercialPro.Modulos.Facturacion.Datos
 {
     // Operaciones de datos para catálogos del módulo de Facturación.
-    // Estrictamente SELECT; ningún INSERT/UPDATE/DELETE vive aquí (R1).
+    // Estrictamente SELECT; ningún INSERT/UPDATE/DELETE vive aquí.
     public static class FacturasCatalogosDatos
     {
         /// <summary>

@@ -17,7 +17,7 @@ using System.Threading.Tasks;
 namespace EnlaceComercialPro.Modulos.Facturacion.Datos
 {
     /// <summary>
-    /// Consultas para los reportes del dashboard comercial (Fase 2).
+    /// Consultas para los reportes del dashboard comercial.
     /// </summary>
     public static class ReportesComercialDatos
     {

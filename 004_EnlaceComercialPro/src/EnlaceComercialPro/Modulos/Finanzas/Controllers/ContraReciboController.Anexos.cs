@@ -19,7 +19,7 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
             if (string.IsNullOrWhiteSpace(ruta))
                 return NotFound("SE001");
 
-            // SEGURIDAD: Normalizar ruta para prevenir path traversal (auditoria 3.1)
+            // SEGURIDAD: Normalizar ruta para prevenir path traversal
             string rutaCompleta;
             try { rutaCompleta = System.IO.Path.GetFullPath(ruta); }
             catch { return BadRequest("SE002"); }

@@ -43,7 +43,7 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
         {
             try
             {
-                // Lote 22.2: proteger contra crash cuando req es null
+                // Proteger contra crash cuando req es null
                 // (body vacío / JSON inválido → ASP.NET seteaba req=null → NullReference
                 // en req.IdContraRecibo. Devolvemos 400 limpio).
                 if (req == null)
@@ -263,7 +263,7 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
 
             // Plan_Rol / Rol_Permiso son tablas del modelo de Models/Security.cs que NO
             // existen en la BD (solo Plan_Planes/Roles/Permisos) → Invalid
-            // object name. Lote 22.2: la consulta faltaba en el try y, al reventar,
+            // object name. La consulta faltaba en el try y, al reventar,
             // devolvía false → Forbid para TODO el personal operativo no-portal que
             // iniciara sesión con el login del sistema.
             // El botón Eliminar quedaba ocultado vía _plan.esPortalCliente (PlanHelper).

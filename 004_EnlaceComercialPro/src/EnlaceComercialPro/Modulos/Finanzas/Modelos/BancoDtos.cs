@@ -32,7 +32,7 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Modelos
 
     /// <summary>
     /// Una factura registrada en Enlace candidata a matchear un cargo de estado de cuenta
-    /// (cancelación inteligente — fase 1). Un CFDI se puede facturar de a poco: varias
+    /// (cancelación inteligente). Un CFDI se puede facturar de a poco: varias
     /// BelDocument con el mismo BEL_Source/SourceID y serie. Por eso el cargo completo
     /// se arma con la SUMA de estas, no con una sola.
     /// </summary>

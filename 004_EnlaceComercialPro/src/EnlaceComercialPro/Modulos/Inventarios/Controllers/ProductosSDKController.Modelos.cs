@@ -53,7 +53,7 @@ public partial class ProductosSDKController : ControllerBase
         // Confirmación inmediata sin revisar la previsualización (cambio masivo
         // de riesgo: solo con selección explícita en el modal).
         public bool ConfirmarTodos { get; set; }
-        // Redes de seguridad server-side (auditoría 2026-07): si llegan, el
+        // Redes de seguridad server-side: si llegan, el
         // backend RE-evalúa el filtro y compara filas/firma con el token del
         // preview y rechaza en seco si difieren (stale). Vacíos = sin cheque.
         public string TokenPreview { get; set; }

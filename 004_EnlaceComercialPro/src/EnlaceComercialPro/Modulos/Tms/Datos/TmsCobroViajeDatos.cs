@@ -15,7 +15,7 @@ using EnlaceComercialPro.Modulos.Tms.Modelos;
 namespace EnlaceComercialPro.Modulos.Tms.Datos
 {
     /// <summary>
-    /// [1.4.350 TMS] Opción H: el CFDI que emite el COBRO al cliente (Ingreso) queda ligado al Viaje por el UUID.
+    /// El CFDI que emite el COBRO al cliente (Ingreso) queda ligado al Viaje por el UUID.
     /// </summary>
     public static class TmsCobroViajeDatos
     {
@@ -76,7 +76,7 @@ SELECT TOP 1 v.ViajeId, ISNULL(v.ClienteId,0) AS ClienteId,
  WHERE v.Eliminado = 0 AND UPPER(LTRIM(RTRIM(ISNULL(v.UUIDCobro,'')))) = @u",
                 new { u = uuid });
 
-        // El cliente LIGADO al documento de un viaje = el receptor del CFDI [1.4.387 TMS-151] (Opción C).
+        // El cliente LIGADO al documento de un viaje = el receptor del CFDI.
         private const string SqlClienteDelViaje = "\nSELECT TOP 1 entityReceptor.LBSBusinessEntityID\n  FROM dbo.engViaje v WITH (NOLOCK)\n  JOIN dbo.docDocument d WITH (NOLOCK) ON d.DocumentID = v.DocumentID\n  JOIN dbo.docDocumentCFD c WITH (NOLOCK) ON c.DocumentID = v.DocumentID\n  LEFT JOIN dbo.engEntityCFD entityReceptor WITH (NOLOCK)\n         ON entityReceptor.BusinessEntityID = d.BusinessEntityID AND entityReceptor.UBication = c.SATCFDIReceptorRegimenFiscalID\n WHERE v.ViajeId = @id AND entityReceptor.LBSBusinessEntityID IS NOT NULL";
 
         // El cliente guardado en el viaje; 0 si no hay.
@@ -95,7 +95,7 @@ SELECT TOP 1 v.ViajeId, ISNULL(v.ClienteId,0) AS ClienteId,
             return clienteId.GetValueOrDefault();
         }
 
-        // [1.4.387 TMS-151] el cliente LIGADO al viaje; 0 si no hay.
+        // El cliente LIGADO al viaje; 0 si no hay.
         public static async Task<long> ClienteDelViajeVivoAsync(IDbConnection db, int viajeId)
         {
             // Runs the same SqlClienteDelViaje query with the same parameter, so the client here

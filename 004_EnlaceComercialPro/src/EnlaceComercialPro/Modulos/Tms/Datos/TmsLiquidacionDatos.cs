@@ -13,7 +13,7 @@ using EnlaceComercialPro.Modulos.Tms.Modelos;
 
 namespace EnlaceComercialPro.Modulos.Tms.Datos;
 
-// [1.4.271 TMS] Liquidaciones a operador: pestaña nueva ("Liquidaciones") con la billetera sin tocar. Regla del
+// Liquidaciones a operador: pestaña nueva ("Liquidaciones") con la billetera sin tocar. Regla del
 // PO: «no solo mostrar saldo, aplicarlo»: al pagar, lo que se le debe (viajes de sueldo aún no pagados + gastos reportados del
 // operador) MENOS lo que él debe = NETO; el neto se manda revisar y al marcarse "Pagada" los viajes incluidos quedan Liquidado
 // (ya no cuentan para el próximo corte). Cada concepto escribe LiquidacionId en su línea: así, si una liquidación queda pagada
@@ -157,7 +157,7 @@ SELECT @r;", new { res = $"ECP_TMS_LiquidacionOperador_Operador_{operadorId}" },
     /// </summary>
     public static async Task<string> NombreOperadorAsync(IDbConnection db, IDbTransaction? tx, int operadorId)
     {
-        // [1.4.272 TMS] Sin "Nombre corto" → nombre real (PO).
+        // Sin "Nombre corto" → nombre real (PO).
         return await db.ExecuteScalarAsync<string>("SELECT COALESCE(NULLIF(NombreCorto,''), Nombre) FROM dbo.ECP_TMS_Operador WHERE Id=@id", new { id = operadorId }, tx) ?? "";
     }
 

@@ -28,7 +28,7 @@ using EnlaceComercialPro.Modulos.Plataforma.Servicios;
 namespace EnlaceComercialPro.Modulos.Crm.Controllers;
 
 /// <summary>
-/// Pipeline / Radar de prospectos (CRM-01). Kanban por estatus, cambio de etapa con historial,
+/// Pipeline / Radar de prospectos. Kanban por estatus, cambio de etapa con historial,
 /// importación desde Excel/CSV y scoring de leads.
 /// </summary>
 [Authorize(Policy = "Crm.Read")]
@@ -232,7 +232,7 @@ public class PipelineController : Controller
             // trigger payload and the new-prospect notice.
             await _scoring.CalcularYGuardarAsync(id);
             string? asignado = await _routing.AsignarAutomaticamenteAsync(id, false);
-            // CRM-23: disparador event-driven 'PROSPECTO_CREADO'. No se espera su resultado.
+            // Disparador event-driven 'PROSPECTO_CREADO'. No se espera su resultado.
             _ = _engine.EvaluarTriggerAsync("PROSPECTO_CREADO", new Dictionary<string, object?>
             {
                 ["id_prospecto"] = id,
@@ -253,7 +253,7 @@ public class PipelineController : Controller
     }
 
     /// <summary>
-    /// CRM-09: revisa candidatos muy parecidos al lead antes de guardar. Indica además si hay
+    /// Revisa candidatos muy parecidos al lead antes de guardar. Indica además si hay
     /// duplicados en la cartera de otro agente y si el usuario puede fusionar.
     /// </summary>
     [HttpPost("api/dedup/check")]
@@ -296,7 +296,7 @@ public class PipelineController : Controller
         public string? Rfc { get; set; }
     }
 
-    /// <summary>CRM-09: fusiona el lead duplicado (<paramref name="dupId"/>) en el sobreviviente (<paramref name="destId"/>).</summary>
+    /// <summary>Fusiona el lead duplicado (<paramref name="dupId"/>) en el sobreviviente (<paramref name="destId"/>).</summary>
     [HttpPost("api/{dupId:int}/fusionar/{destId:int}")]
     [ValidateAntiForgeryToken]
     public async Task<IActionResult> Fusionar(int dupId, int destId, [FromServices] IProspectoDedupService dedup)
@@ -312,7 +312,7 @@ public class PipelineController : Controller
         return Json(new { ok = true, sobreviviente = r.SobrevivienteId });
     }
 
-    // ---------------------------------------------------- Scoring y ruteo de leads (CRM-01)
+    // ---------------------------------------------------- Scoring y ruteo de leads
 
     [HttpGet("api/agentes-carga")]
     public async Task<IActionResult> AgentesConCarga()
@@ -467,7 +467,7 @@ public class PipelineController : Controller
         return Json(new { ok = true, analisis });
     }
 
-    // ---------------------------------------------------- Reglas de ruteo de leads (CRM-02)
+    // ---------------------------------------------------- Reglas de ruteo de leads
 
     [HttpGet("api/routing/reglas")]
     public async Task<IActionResult> ListarReglasRouting()
@@ -512,7 +512,7 @@ public class PipelineController : Controller
         return Json(new { ok = true, asignadoA = asig });
     }
 
-    // ---------------------------------------------------- Forecast (CRM-04)
+    // ---------------------------------------------------- Forecast
 
     /// <summary>Resumen de forecast del equipo; supervisor.</summary>
     [HttpGet("api/forecast")]
@@ -594,7 +594,7 @@ public class PipelineController : Controller
     }
 
     /// <summary>
-    /// Importa prospectos desde un .xlsx/.csv con dedupe opcional (CRM-09): guarda los nuevos y a los que
+    /// Importa prospectos desde un .xlsx/.csv con dedupe opcional: guarda los nuevos y a los que
     /// coinciden con uno existente los cuenta como duplicados y los reporta para fusionarlos después.
     /// Usa MiniExcelLibs para leer el archivo y mapear columnas por encabezado (alias castellano/inglés).
     /// </summary>
@@ -665,7 +665,7 @@ public class PipelineController : Controller
 
             try
             {
-                // CRM-09: con dedupe activado, una fila que coincide con un prospecto existente se reporta como duplicada.
+                // Con dedupe activado, una fila que coincide con un prospecto existente se reporta como duplicada.
                 if (dedupear)
                 {
                     // The search ignores ownership (null owner), so a row matching a prospect in

@@ -22,7 +22,7 @@ public interface IActividadesService
     Task<ActividadFull?> GetAsync(int id);
     Task<int> GuardarAsync(ActividadReq req, string usuario);
     Task EliminarAsync(int id);
-    /// <summary>POR-29: completa la actividad y, si se indica, crea en el acto la siguiente
+    /// <summary>Completa la actividad y, si se indica, crea en el acto la siguiente
     /// (los gaps más abandonados). Devuelve el id de la actividad creada (o null).</summary>
     Task<int?> CompletarAsync(int id, CompletarActividadReq req, string usuario);
     Task ReabrirAsync(int id);

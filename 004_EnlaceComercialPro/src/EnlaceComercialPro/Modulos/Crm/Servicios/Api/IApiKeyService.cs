@@ -9,7 +9,7 @@ using System.Threading.Tasks;
 
 namespace EnlaceComercialPro.Modulos.Crm.Servicios.Api;
 
-/// <summary>Gestiona las API keys de integración (POR-154): alta, listado, revocación y
+/// <summary>Gestiona las API keys de integración: alta, listado, revocación y
 /// validación del secreto presentado en una llamada.</summary>
 public interface IApiKeyService
 {

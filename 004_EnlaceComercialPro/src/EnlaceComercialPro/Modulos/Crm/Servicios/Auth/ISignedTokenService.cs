@@ -9,7 +9,7 @@ using System;
 namespace EnlaceComercialPro.Modulos.Crm.Servicios.Auth;
 
 /// <summary>
-/// Autorización normalizada de CRM (A2): políticas con una sola fuente de
+/// Autorización normalizada de CRM: políticas con una sola fuente de
 /// verdad. En desarrollo (Autenticacion.Requerida=false) se conceden todas para
 /// no romper el trabajo local; en producción la ley son los roles del claim
 /// 'Rol' (SuperUsuario = SistemaAdmin; Preventa = escritura; resto solo
@@ -25,9 +25,9 @@ public static class CrmPolicies
     public const string SistemaAdmin = "Crm.SistemaAdmin";
     public const string LicenciasRead = "Crm.LicenciasRead";
     public const string LicenciasWrite = "Crm.LicenciasWrite";
-    // POR-124: lectura del control de licencias (MK/terminales/BD) desde el CRM.
+    // Lectura del control de licencias (MK/terminales/BD) desde el CRM.
     public const string ConfiguracionRead = "Crm.ConfiguracionRead";
-    // D-11: pestaña y API ClientesLorlerel (detalle fiscal LORLEREL).
+    // Pestaña y API ClientesLorlerel (detalle fiscal LORLEREL).
     public const string ClientesLorlerel = "Crm.ClientesLorlerel";
     public const string Read = CrmRead;
     public const string Write = CrmWrite;

@@ -25,10 +25,10 @@ public interface IBookingRepository
     Task<bool> CancelarReservaAsync(int id);
     Task<(int Fecha, int Total)> ContarRecientesAsync(int idPagina, string email);
 
-    // Asignación de dueño (remate booking fase 2). Devuelve el login dueño para
+    // Asignación de dueño. Devuelve el login dueño para
     // que el propietario no-admin pueda acotar la lectura (vacío = nadie asignado).
     Task<string> DuenoDeReservaAsync(int idReserva);
-    // Territorios (remate booking, fase 3).
+    // Territorios.
     Task<IEnumerable<Territorio>> ListarTerritoriosAsync();
     Task<Territorio?> GetTerritorioAsync(int id);
     Task<int> GuardarTerritorioAsync(TerritorioReq req);

@@ -7,7 +7,7 @@ namespace EnlaceComercialPro.Modulos.Crm.Servicios.ClientesLorlerel
 {
     /// <summary>
     /// Un cliente lorlerel importable al CRM. Ya viene clasificado contra los
-    /// prospectos y empresas CRM existentes, para que la pantalla (TPV-135)
+    /// prospectos y empresas CRM existentes, para que la pantalla
     /// pinte cada fila el color/estado correcto sin hacer otra pasada sobre
     /// la respuesta.
     /// </summary>
@@ -49,7 +49,7 @@ namespace EnlaceComercialPro.Modulos.Crm.Servicios.ClientesLorlerel
     /// Error funcional de la importacion de clientes lorlerel (opcion invalida,
     /// nada seleccionado, modo de importacion incoherente con la decision por
     /// cliente): un mensaje claro para el usuario, no un punto a debuggear,
-    /// igual que OportunidadAsignacionException. TPV-135.
+    /// igual que OportunidadAsignacionException.
     /// </summary>
     public sealed class ClientesLorlerelAvisoException : InvalidOperationException
     {

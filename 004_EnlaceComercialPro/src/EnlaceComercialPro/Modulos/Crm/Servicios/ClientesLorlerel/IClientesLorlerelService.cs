@@ -14,14 +14,14 @@ public interface IClientesLorlerelService
     Task<IReadOnlyList<ClienteBriteVextem>> BuscarAsync(string texto, int limite = 25);
 
     /// <summary>Busca clientes LORLEREL por RFC EXACTO canónico, sin matcheo
-    /// por razón social — para el cotejo/autollenado del módulo Empresas (D-30/aud. Sesión 4).</summary>
+    /// por razón social — para el cotejo/autollenado del módulo Empresas.</summary>
     Task<IReadOnlyList<ClienteBriteVextem>> BuscarParaEmpresaAsync(string texto, int limite = 25);
 
-    // D-30 — Remate "fusión segura" del vínculo. Vincula SIEMPRE por BusinessEntityID (estable);
+    // Remate "fusión segura" del vínculo. Vincula SIEMPRE por BusinessEntityID (estable);
     // la clave secundaria es el RFC canónico. Solo MARCA el ID; NUNCA trae/fusiona datos
     // fiscales (el match por RFC solo pre-conoce, la confirmación es humana). Sellan
     // FusionadoPorUsuario/FusionadoEn. Reasignar = mover el ID (2.3). Estrategia de datos
-    // = confirmación humana (D-28): no pisar en silencio.
+    // = confirmación humana: no pisar en silencio.
     Task<int> VincularComoProspectoAsync(int businessEntityId, string usuario);
     /// <summary>
     /// Same contract as VincularComoProspectoAsync but targets a company record; both take the

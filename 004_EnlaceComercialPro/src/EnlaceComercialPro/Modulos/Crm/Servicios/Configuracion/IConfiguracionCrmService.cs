@@ -34,7 +34,7 @@ public interface IConfiguracionCrmService
     Task EliminarReglaAprobacionAsync(int id);
 }
 
-/// <summary>Cache rapida clave-valor del CRM (hoy: el sender del newsletter, ADR-05).</summary>
+/// <summary>Cache rapida clave-valor del CRM (hoy: el sender del newsletter).</summary>
 public interface ICrmConfigService
 {
     /// <summary>

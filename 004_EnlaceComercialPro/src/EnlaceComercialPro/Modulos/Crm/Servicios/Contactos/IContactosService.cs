@@ -30,12 +30,12 @@ public interface IContactosService
     /// </summary>
     Task MarcarPrincipalAsync(int idContacto);
 
-    /// <summary>POR-47 (anti-fuga A2): el contacto visible al operador (soloDe, null = admin).
+    /// <summary>Anti-fuga: el contacto visible al operador (soloDe, null = admin).
     /// Partimos de la definición de "lo suyo": propietario del prospecto padre o vía la
     /// empresa que SÍ verá. Un contacto ajeno no se puede consultar, editar ni borrar.</summary>
     Task<bool> PuedeSobreContactoAsync(int idContacto, string? soloDe);
 
-    /// <summary>POR-47 (anti-fuga A2): el padre destino (empresa/prospecto) es del operador
+    /// <summary>Anti-fuga: el padre destino (empresa/prospecto) es del operador
     /// (soloDe, null = admin). Al guardar, su Usuario NO puede cambiar: solo se reasigna si
     /// el destino sigue siendo suyo — si no, un contacto legítimo se volcaría a otro owner.</summary>
     Task<bool> PuedeSobreDestinoAsync(int? idEmpresa, int? idProspecto, string? soloDe);

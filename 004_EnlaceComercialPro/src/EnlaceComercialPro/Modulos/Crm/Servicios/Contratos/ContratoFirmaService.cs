@@ -41,10 +41,10 @@ namespace EnlaceComercialPro.Modulos.Crm.Servicios.Contratos
         private readonly IEmisorFiscalService _emisor;
         private readonly ILogger<ContratoFirmaService> _logger;
 
-        // C3.05 — copia de respaldo del documento firmado, fuera de la raíz de la webapp.
+        // Copia de respaldo del documento firmado, fuera de la raíz de la webapp.
         private const string RutaBase = @"C:\EnlaceComercialPro\Contratos";
 
-        // C3.06 — topes de tamaño (64 KB).
+        // Topes de tamaño (64 KB).
         public const int MaxBytesArchivo = 65_536;
 
         /// <summary>
@@ -86,7 +86,7 @@ namespace EnlaceComercialPro.Modulos.Crm.Servicios.Contratos
                 @"SELECT COUNT(1) FROM CVC_ContratoFirma WHERE IdContrato = @id;", new { id = idContrato }) > 0;
         }
 
-        // C3.09 — el IdContrato se consulta por el Id de la FIRMA, nunca se toma del formulario.
+        // El IdContrato se consulta por el Id de la FIRMA, nunca se toma del formulario.
         public async Task<int?> ContratoDeFirmaAsync(int idFirma)
         {
             using var cnn = _db.OpenConnection();
@@ -110,7 +110,7 @@ ORDER BY FechaFirma, IdFirma;";
             return await cnn.QueryAsync<ContratoFirmaDto>(sql, new { id = idContrato });
         }
 
-        // C3.13 — un archivo con hash distinto al de su fila no es aceptable.
+        // Un archivo con hash distinto al de su fila no es aceptable.
         private async Task<byte[]?> LeerConHashAsync(string? ruta, byte[]? respaldoBd, string? hashEsperado)
         {
             if (!string.IsNullOrWhiteSpace(ruta) && IFile.Exists(ruta))
@@ -133,7 +133,7 @@ ORDER BY FechaFirma, IdFirma;";
             // An empty or null database copy is skipped, so it never matches a hash.
             if (respaldoBd is { Length: > 0 } && Convert.ToHexString(SHA256.HashData(respaldoBd)).Equals(hashEsperado, StringComparison.OrdinalIgnoreCase))
             {
-                return respaldoBd;          // C3.13/C3.14: respaldo en BD con hash íntegro.
+                return respaldoBd;          // Respaldo en BD con hash íntegro.
             }
 
             return null;
@@ -153,7 +153,7 @@ ORDER BY FechaFirma, IdFirma;";
                 return resultado;
             }
 
-            // C3.12 — la invariante del lote exige una única versión del documento.
+            // La invariante del lote exige una única versión del documento.
             var hashGlobal = resultado.Firmas.Select(f => f.HashDocumento).FirstOrDefault(h => !string.IsNullOrWhiteSpace(h));
             // Signature rows exist but none carries a hash: reported as a missing document rather
             // than serving unverified bytes.
@@ -164,7 +164,7 @@ ORDER BY FechaFirma, IdFirma;";
             }
 
             using var cnn = _db.OpenConnection();
-            // C3.10/C3.11 — se recupera el respaldo en BD y la ruta en disco, y se coteja con el hash.
+            // Se recupera el respaldo en BD y la ruta en disco, y se coteja con el hash.
             var fila = await cnn.QueryFirstOrDefaultAsync<(string? Ruta, byte[]? Rtf)>(
                 @"SELECT Ruta, RtfPrueba FROM CVC_Contrato WHERE IdContrato = @id;", new { id = idContrato });
             // A missing contract row gives a tuple of nulls here, which ends in the
@@ -184,7 +184,7 @@ ORDER BY FechaFirma, IdFirma;";
         /// </summary>
         public async Task<FirmaResultado> FirmarAsync(int idContrato, string parte, byte[] cer, byte[] key, string password, string usuario)
         {
-            // C3.03 — la parte se normaliza y se valida sobre una lista cerrada (no confía en el cliente).
+            // La parte se normaliza y se valida sobre una lista cerrada (no confía en el cliente).
             parte = (parte ?? "").Trim().ToUpperInvariant();
             if (!PartesValidas.Contains(parte))
             {
@@ -209,7 +209,7 @@ ORDER BY FechaFirma, IdFirma;";
                 return Falla("La contraseña del certificado es obligatoria.");
             }
 
-            // C3.09 — --- Validaciones previas (no se lacra nada si alguna falla) ---
+            // --- Validaciones previas (no se lacra nada si alguna falla) ---
             var det = await _svc.GetDetalleAsync(idContrato);
             if (det == null)
             {
@@ -241,7 +241,7 @@ ORDER BY FechaFirma, IdFirma;";
                 }
                 catch (EmisorFiscalNoDisponibleException)
                 {
-                    // C3.21 — no se firma con datos vacíos.
+                    // No se firma con datos vacíos.
                     return Falla("No se pudo identificar el RFC del emisor.");
                 }
                 catch (Exception ex)
@@ -259,7 +259,7 @@ ORDER BY FechaFirma, IdFirma;";
                 rfcEsperado = c.ClienteRFC;
                 if (string.IsNullOrWhiteSpace(rfcEsperado))
                 {
-                    // C3.02 — FC con RFC vacío: nadie podía firmarlo como cliente.
+                    // FC con RFC vacío: nadie podía firmarlo como cliente.
                     return Falla("El cliente no tiene RFC capturado en el contrato.");
                 }
             }
@@ -278,7 +278,7 @@ ORDER BY FechaFirma, IdFirma;";
 
             try
             {
-                // C3.04/C3.05 — la llave se importa en memoria; no vive más que este método.
+                // La llave se importa en memoria; no vive más que este método.
                 using var rsaKey = RSA.Create();
                 try
                 {
@@ -291,7 +291,7 @@ ORDER BY FechaFirma, IdFirma;";
                     return Falla("La contraseña o la llave no corresponden al certificado.");
                 }
 
-                // C3.05 — la llave privada debe corresponder a la clave pública del certificado.
+                // La llave privada debe corresponder a la clave pública del certificado.
                 try
                 {
                     using var rsaPub = cert.GetRSAPublicKey();
@@ -314,7 +314,7 @@ ORDER BY FechaFirma, IdFirma;";
                     return Falla("No se pudo validar la llave pública del certificado.");
                 }
 
-                // C3.05 — vigencia: el certificado debe estar vigente respecto a la fecha del servidor.
+                // Vigencia: el certificado debe estar vigente respecto a la fecha del servidor.
                 var ahora = DateTime.Now;
                 // NotBefore and NotAfter come back in local time, so they are compared against
                 // local DateTime.Now. The same instant is passed to the chain check.
@@ -323,7 +323,7 @@ ORDER BY FechaFirma, IdFirma;";
                     return Falla($"El certificado está fuera de su vigencia ({cert.NotBefore:yyyy-MM-dd} a {cert.NotAfter:yyyy-MM-dd}).");
                 }
 
-                // C3.05 — cadena X.509 verificada con el reloj del servidor.
+                // Cadena X.509 verificada con el reloj del servidor.
                 var cadena = ValidadorEFirmaSat.ValidarCadena(cert, ahora, true);
                 if (!cadena.Ok)
                 {
@@ -364,7 +364,7 @@ ORDER BY FechaFirma, IdFirma;";
                             return Falla("Contrato no encontrado.");
                         }
 
-                        // C3.09 — re-lee el estatus dentro de la transacción y lo revalida antes de lacrar.
+                        // Re-lee el estatus dentro de la transacción y lo revalida antes de lacrar.
                         var estatusTx = fila.Estatus.Trim().ToUpperInvariant();
                         if (estatusTx != "CREADO" && estatusTx != "EMITIDO" && estatusTx != "RENOVADO")
                         {
@@ -379,7 +379,7 @@ ORDER BY FechaFirma, IdFirma;";
                             return Falla("No se puede firmar un contrato vencido.");
                         }
 
-                        // C3.12 — la tabla de firmas manda: las partes ya capturadas deben compartir
+                        // La tabla de firmas manda: las partes ya capturadas deben compartir
                         // hash con el documento; si difieren, el documento se resguardó de nuevo.
                         var hashesPrevios = (await conn.QueryAsync<(string Parte, string HashDocumento)>(
                             @"SELECT Parte, HashDocumento FROM CVC_ContratoFirma WHERE IdContrato = @id;", new { id = idContrato }, tx)).ToList();
@@ -391,7 +391,7 @@ ORDER BY FechaFirma, IdFirma;";
                             return Falla($"La parte '{parte}' ya firmó este contrato.");
                         }
 
-                        // Ruta de respaldo en disco: una carpeta por contrato (C3.05).
+                        // Ruta de respaldo en disco: una carpeta por contrato.
                         var carpeta = IPath.Combine(RutaBase, idContrato.ToString());
                         var rutaCanonica = IPath.Combine(carpeta, $"id_contrato_{idContrato}.rtf");
                         // The first non-empty hash among existing signatures is the frozen version
@@ -421,7 +421,7 @@ ORDER BY FechaFirma, IdFirma;";
                             // empty, so an existing database copy is never overwritten.
                             if (fila.Respaldo == null || fila.Respaldo.Length == 0)
                             {
-                                // C3.13/C3.14 — completa el respaldo en BD con el documento ya congelado.
+                                // Completa el respaldo en BD con el documento ya congelado.
                                 await conn.ExecuteAsync(
                                     @"UPDATE CVC_Contrato SET RtfPrueba = @doc, HashSHA256 = @h WHERE IdContrato = @id;",
                                     new { doc = bytesDoc, h = hashPrevio, id = idContrato }, tx);
@@ -443,7 +443,7 @@ ORDER BY FechaFirma, IdFirma;";
                             bytesDoc = Encoding.UTF8.GetBytes(htmlCanonico);
                             var hashCanonico = Convert.ToHexString(SHA256.HashData(bytesDoc));
 
-                            // C3.13/C3.14 — respalda el documento en disco. Best effort: si no se puede
+                            // Respalda el documento en disco. Best effort: si no se puede
                             // escribir no se aborta la transacción; queda el respaldo en BD.
                             try
                             {
@@ -612,7 +612,7 @@ VALUES (@id, GETDATE(), 'CONTRATO_FIRMADO', @d, @u);",
 
             try
             {
-                // C3.13 — re-lee el documento por ruta/respaldo cotejándolo con el hash de la fila.
+                // Re-lee el documento por ruta/respaldo cotejándolo con el hash de la fila.
                 string hash = (string?)f.HashDocumento ?? "";
                 string? ruta = f.Ruta;
                 byte[]? respaldo = f.RtfPrueba;
@@ -677,7 +677,7 @@ VALUES (@id, GETDATE(), 'CONTRATO_FIRMADO', @d, @u);",
                             firmaValida = rsa.VerifyData(docBytes, Convert.FromBase64String(firmaBase64), HashAlgorithmName.SHA256, RSASignaturePadding.Pkcs1);
                         }
 
-                        // C3.13 — vigencia y cadena contra la FechaFirma.
+                        // Vigencia y cadena contra la FechaFirma.
                         var fechaFirma = dto.FechaFirma;
                         // Validity is judged at FechaFirma, not today, so a certificate that has
                         // since expired still verifies for older signatures.

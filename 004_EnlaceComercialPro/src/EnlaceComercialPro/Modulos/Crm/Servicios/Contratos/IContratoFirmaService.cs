@@ -29,7 +29,7 @@ public interface IContratoFirmaService
     /// <summary>El contrato al que pertenece una firma (para el dueño); null si no existe.</summary>
     Task<int?> ContratoDeFirmaAsync(int idFirma);
 
-    /// <summary>Documento congelado de una e.firma (D-17/P2): bytes canónicos firmados EXACTOS
+    /// <summary>Documento congelado de una e.firma: bytes canónicos firmados EXACTOS
     /// del 1º firmado. 1º = puntero al congelado del contrato (mismos bytes, sin duplicar);
     /// 2º+ = compuesto canónico propio. Para exportar lo firmado con el 1º+2º en .xml. Null
     /// si el contrato no tiene aún congelado.</summary>

@@ -11,7 +11,7 @@ public interface IContratoPdfService
 {
     /// <summary>HTML del documento EN VIVO (preview). Cuando ya está congelado devuelve el
     /// congelado + constancia de firmas. <paramref name="fechaEmision"/> fija la fecha del
-    /// documento (D-17/P2): el vigente la manda en ISO -05:00 y queda en el congelado, así
+    /// documento: el vigente la manda en ISO -05:00 y queda en el congelado, así
     /// re-canonicalizar el XML reproduce estos mismos bytes.</summary>
     Task<string> RenderHtmlAsync(int idContrato, bool interactivo = true, System.DateTime? fechaEmision = null);
 

@@ -44,10 +44,10 @@ public interface IContratosService
     ContratoParteDto DatosEmisor();
 
     /// <summary>Dueño (login con que se guardó) de un contrato, para scope del operador
-    /// (mismo modelo que las cotizaciones de D-08).</summary>
+    /// (mismo modelo que las cotizaciones).</summary>
     Task<string?> DuenoDeAsync(int id);
 
-    // ---- Plantillas CRM (D-18, patrón HelpDesk): materialización al cliente sobre la espiral ----
+    // ---- Plantillas CRM (patrón HelpDesk): materialización al cliente sobre la espiral ----
     Task<IEnumerable<ContratoPlantilla>> ListarPlantillasAsync();
     Task<ContratoPlantillaDetalle?> GetPlantillaAsync(int id);
     /// <summary>

@@ -46,10 +46,10 @@ public interface ICotizacionesRepository
     /// para que el CRM no se mienta al re-cotizar. Null si no resuelve.</summary>
     Task<int?> AceptarAsync(int id);
 
-    // Plantilla de renderizado del PDF/link (remate plantillas por tenant).
+    // Plantilla de renderizado del PDF/link (por tenant).
     Task SetPlantillaAsync(int id, int? idPlantilla, string? soloDe = null);
 
-    // TS-03/P-05: gate de descuento — marca/lee la cotización en aprobación interna.
+    // Gate de descuento — marca/lee la cotización en aprobación interna.
     Task MarcarGatePendienteAsync(int id);
     /// <summary>
     /// A separate flag from MarcarGatePendienteAsync; AprobacionPendienteAsync reads the pending

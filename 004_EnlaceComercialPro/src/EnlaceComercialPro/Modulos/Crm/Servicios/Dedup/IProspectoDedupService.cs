@@ -19,7 +19,7 @@ public interface IProspectoDedupService
     /// de Strong a la misma marca (null/"" u origen sin marca = sin cambios).</param>
     Task<int> ResolverParaIngestaAsync(DedupQuery q, string? empresaOrigen = null);
 
-    /// <summary>Fusiona un duplicado EN un prospecto sobreviviente (§7.10d #10): reapunta
+    /// <summary>Fusiona un duplicado EN un prospecto sobreviviente: reapunta
     /// los hijos (actividades, notas, contactos, licencias, interacciones, relaciones) y archiva
     /// el duplicado (borrado lógico, trazable + un registro en el timeline del sobreviviente).</summary>
     Task<FusionResult> FusionarAsync(int dupId, int sobrevId, string usuario);

@@ -3,7 +3,7 @@ using System.Threading.Tasks;
 namespace EnlaceComercialPro.Modulos.Crm.Servicios.Empresas;
 
 /// <summary>
-/// Hook de detalle (A5 / D-26): GARANTIZA el puente en ambos sentidos. Si la identidad ya
+/// Hook de detalle: GARANTIZA el puente en ambos sentidos. Si la identidad ya
 /// resuelve (por RFC y/o por vínculo), crea lo que falta — la tabla de vínculo o la Empresa —
 /// SIN mover, fusionar ni pisar el dato del origen (mismo invariante no-destructivo que el
 /// backfill). Distinto del normalizador: no corrige lo heredado.

@@ -4,7 +4,7 @@ using System.Threading.Tasks;
 namespace EnlaceComercialPro.Modulos.Crm.Servicios.Empresas;
 
 /// <summary>
-/// Puente CRM ⇄ Empresa BriteVex (decisión A5). Fuente única del hecho de pertenencia: la
+/// Puente CRM ⇄ Empresa BriteVex. Fuente única del hecho de pertenencia: la
 /// tabla ligera CRM_ProspectoEmpresa. Resuelve el "dueño" de un prospecto a un identificador
 /// de Empresas estable y sobrevive a la fusión del repositorio SIN reescribir histórico.
 /// </summary>

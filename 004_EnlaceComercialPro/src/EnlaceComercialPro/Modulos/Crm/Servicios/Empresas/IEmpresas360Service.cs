@@ -39,7 +39,7 @@ public interface IEmpresas360Service
     /// </summary>
     Task<int> EmpresaDeMiembroAsync(int idMiembro);
 
-    /// <summary>OBS-EMP-1 (audit 12-may-2026): timeline unificado del lado de la empresa.
+    /// <summary>Timeline unificado del lado de la empresa.
     /// Empresa es entidad de 1er nivel; su historial CRM se construye sobre los prospectos
     /// ligados via CRM_Prospecto_Maestro.
     /// Mezcla: cambios de estatus de cotización, firmas, eventos de cuenta, lineage,
@@ -47,7 +47,7 @@ public interface IEmpresas360Service
     /// </summary>
     Task<IEnumerable<EventoTimeline>> GetTimelineAsync(int idEmpresa, int limite = 100);
 
-    // ── DELTA-P-01 (audit 12-may-2026, sección 8): ficha de cuenta CRM ──
+    // ── Ficha de cuenta CRM ──
     /// <summary>Devuelve la ficha extendida que vive en CRM_Empresas_Extras
     /// (tipo de cuenta, descripción, sitio web) — o un objeto vacío si la
     /// empresa todavía no la tiene cargada.</summary>

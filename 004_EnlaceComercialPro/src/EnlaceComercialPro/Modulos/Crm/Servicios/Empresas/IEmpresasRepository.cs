@@ -22,7 +22,7 @@ public interface IEmpresasRepository
         string? empresaOrigen = null, string? territorio = null);
 
     /// <summary>
-    /// D-57 (P4.5-A): territorios reales leídos de DB_ComercialEmpresa.dbo.Territorios
+    /// Territorios reales leídos de DB_ComercialEmpresa.dbo.Territorios
     /// (en vivo, nunca tabla CRM). Devuelve (IdTerritorio, Territorio) para que la UI
     /// renderice un select poblado en vez de DropDownList vacío.
     /// </summary>
@@ -34,10 +34,10 @@ public interface IEmpresasRepository
     Task<Empresa?> GetAsync(int id);
 
     /// <summary>
-    /// OBS-EMP-1: agrega al objeto Empresa.Vista360 los datos cruzados entre:
+    /// Agrega al objeto Empresa.Vista360 los datos cruzados entre:
     /// (1) Prospectos hermanos vinculados vía NuevaSolucion_CRM_Prospecto_Maestro,
     /// (2) ActualizacionesDistribuidores via IdVersion,
-    /// (3) Logs de cambios (P-02) sobre versiones.
+    /// (3) Logs de cambios sobre versiones.
     /// Llamada bajo demanda (no se hace en GetAsync porque pesaría 6 queries por visualización).
     /// </summary>
     Task<EmpresaVista360> GetVista360Async(int idEmpresa);
@@ -69,7 +69,7 @@ public interface IEmpresasRepository
     Task EliminarAsync(int id);
 
     /// <summary>
-    /// DELTA-EMP-2 (audit 13-may): valida si una empresa puede eliminarse y
+    /// Valida si una empresa puede eliminarse y
     /// devuelve fotografía de impacto (prospectos/contactos/versiones
     /// vinculadas + hijas + responsables separados). Si puede=false, `motivo`
     /// describe el bloqueo.
@@ -77,11 +77,11 @@ public interface IEmpresasRepository
     Task<(bool OK, string? Detalle)> ValidarEliminarAsync(int id);
 
     /// <summary>True si el operador (soloDe) tiene prospectos vinculados a la empresa vía el puente.
-    /// soloDe null = admin = acceso total. POR-47 (anti-fuga A2).</summary>
+    /// soloDe null = admin = acceso total (anti-fuga).</summary>
     Task<bool> TieneAccesoAsync(int idEmpresa, string? usuario);
 
-    // --- 360 de lectura (D-31 remate vista) ---
-    // Vínculos confirmados (D-26/IEmpresaResolver) agregados por empresa: licencias,
+    // --- 360 de lectura ---
+    // Vínculos confirmados (IEmpresaResolver) agregados por empresa: licencias,
     // cotizaciones y pólizas. SOLO LECTURA; do-no-harm: no consume ni genera nada.
     Task<IEnumerable<object>> LicenciasDeAsync(int idEmpresa);
     /// <summary>
@@ -95,11 +95,11 @@ public interface IEmpresasRepository
     /// </summary>
     Task<IEnumerable<object>> TicketsDeAsync(int idEmpresa);
 
-    // --- POR-44: remate visual del 360 ---
+    // --- Remate visual del 360 ---
     /// <summary>Cifras del encabezado comercial (negocios activos, en curso y ganado).</summary>
     Task<CockpitDto> CockpitDeAsync(int idEmpresa);
 
-    /// <summary>POR-127: la misma métrica de valor comercial que la red de cuentas
+    /// <summary>La misma métrica de valor comercial que la red de cuentas
     /// (<see cref="EnlaceComercialPro.Modulos.Crm.Servicios.Cuentas.IRedCuentasService.GetDetalleAsync"/>)
     /// calcula sobre el árbol jerárquico — un solo cálculo, dos lecturas de la misma verdad.
     /// Usado para atenuar la tarjeta "CRM" de la ficha SQL mientras el uso está en cero por historia.</summary>

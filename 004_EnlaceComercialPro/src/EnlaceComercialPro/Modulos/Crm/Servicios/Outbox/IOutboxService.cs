@@ -13,7 +13,7 @@ using System.Threading.Tasks;
 namespace EnlaceComercialPro.Modulos.Crm.Servicios.Outbox;
 
 /// <summary>
-/// D-14 (decisión 11-may#2). Cola <c>dbo.MensajesSalida</c> para envíos masivos
+/// Cola <c>dbo.MensajesSalida</c> para envíos masivos
 /// (campañas, cotizaciones PDF en lote, etc.). El worker consume el backlog,
 /// envía uno por uno por SMTP, registra exitos/fallos con retries y respeta
 /// el can-spam interno (<c>dbo.MensajesSalida_OptOut</c>).

@@ -3,7 +3,7 @@ using System.Threading.Tasks;
 namespace EnlaceComercialPro.Modulos.Crm.Servicios.Panorama;
 
 /// <summary>
-/// Panorama profesional del CRM (P-07). Tablero visual de vida comercial:
+/// Panorama profesional del CRM. Tablero visual de vida comercial:
 /// embudo por estatus CRM y por categoría, comparación del periodo,
 /// forecast del trimestre, mapa geográfico y agenda — todo sobre los mismos
 /// datos del CRM y respetando usuario/rol.

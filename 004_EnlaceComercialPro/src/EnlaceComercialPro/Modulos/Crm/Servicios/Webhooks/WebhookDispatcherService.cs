@@ -12,7 +12,7 @@ using Microsoft.Extensions.Hosting;
 namespace EnlaceComercialPro.Modulos.Crm.Servicios.Webhooks;
 
 /// <summary>
-/// M9 G.1.b — Background worker que procesa la cola de envíos de webhooks aplicando retry
+/// Background worker que procesa la cola de envíos de webhooks aplicando retry
 /// con backoff. En cada vuelta pide un lote de envíos pendientes y despacha cada
 /// envío al <c>IWebhooksService.EnviarAsync</c>.
 ///

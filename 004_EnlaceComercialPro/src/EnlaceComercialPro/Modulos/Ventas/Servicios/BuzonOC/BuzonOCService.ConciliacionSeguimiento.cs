@@ -15,7 +15,7 @@ using Microsoft.Data.SqlClient;
 
 namespace EnlaceComercialPro.Modulos.Ventas.Servicios.BuzonOC;
 
-/// <summary>Implementación del buzón de órdenes de compra entrantes (HU-88).</summary>
+/// <summary>Implementación del buzón de órdenes de compra entrantes.</summary>
 public partial class BuzonOCService : IBuzonOCService
     {
         // ---- Homologación SKU → producto ----

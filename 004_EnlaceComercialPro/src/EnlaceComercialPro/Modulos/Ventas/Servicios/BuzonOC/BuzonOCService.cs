@@ -21,7 +21,7 @@ namespace EnlaceComercialPro.Modulos.Ventas.Servicios.BuzonOC
 {
     /// <summary>
     /// Buzón de órdenes de compra recibidas por correo. La recepción guarda el PDF literal con
-    /// directo a BD (Regla 4.14), intenta leerlo con la IA del sistema y queda PENDIENTE en el buzón.
+    /// directo a BD, intenta leerlo con la IA del sistema y queda PENDIENTE en el buzón.
     /// </summary>
     public partial class BuzonOCService : IBuzonOCService
     {
