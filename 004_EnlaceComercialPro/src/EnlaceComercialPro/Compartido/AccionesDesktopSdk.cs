@@ -1,5 +1,5 @@
 /*
- * Action letters of the desktop ERP's pseudo-desktop call (FacturasSDKController.8), written from
+ * Action letters of the desktop ERP's pseudo-desktop call (FacturasSDKController.EnlazarBancor.cs), written from
  * that caller. The letters are not in the source: compile-only, each answers "".
  */
 namespace EnlaceSuite.Shared.AccionesDesktop;

@@ -1,5 +1,5 @@
 /*
- * The XML of one accounting entry that the older FacturasSDKController.2 (contabilizar) generates
+ * The XML of one accounting entry that the older FacturasSDKController.Contabilizar.cs (contabilizar) generates
  * after each commit, written from that caller: the entry (accPoliza) and its lines
  * (accPolizaTransaccion), as that caller writes them, in the SAT electronic-accounting entries
  * layout, saved as <PolizaID>.xml under the program's data folder (EnlaceComercialPro_Data/polizas-xml).

@@ -1,6 +1,6 @@
 /*
  * Resolves the ADD account of a company (its metadata and content databases) by the company's RFC,
- * written from its callers (ComprasFlujoController piece .11; Despacho.Sistema also names it). The statement is
+ * written from its callers (ComprasFlujoController.Complementos.cs; Despacho.Sistema also names it). The statement is
  * not in the source: it is compile-only (""), so the lookup does not run here.
  */
 using Dapper;

@@ -11,7 +11,7 @@ public static class AuditoriaHelper
     public static void RegistrarExcepcion(HttpContext context, Exception ex, string area, string accion)
         => context.RegistrarError(ex, area, accion);
 
-    // One audit row of an action (FacturasSDKController.14), in the invoicing log the module writes.
+    // One audit row of an action (FacturasSDKController.GenerarPolizas.cs), in the invoicing log the module writes.
     public static Task RegistrarAsync(System.Data.IDbConnection db, string usuario, string accion, string detalle, string? ip)
         => EnlaceComercialPro.Modulos.Facturacion.Datos.FacturasBitacoraDatos.AuditarAsync(db, usuario, accion, detalle, ip);
 }

@@ -1,6 +1,6 @@
 /*
  * The calling operation and its correlation id for the log lines of one flow (older
- * FacturasSDKController.16, reenviar-factura), written from that caller: SetCallerApp opens a scope
+ * FacturasSDKController.ClienteYReenvio.cs, reenviar-factura), written from that caller: SetCallerApp opens a scope
  * with a new 8-character id that follows the async flow; disposing it restores the outer scope.
  * CorrelationId is "-" outside any scope.
  */

@@ -1,5 +1,5 @@
 /*
- * Piece of Despacho written from its callers (CartaPorteController.8), found in no Despacho file: deactivates a Carta Porte location (CartaPorteCatalogosDatos.BajaUbicacionAsync at 3).
+ * Piece of Despacho written from its callers (CartaPorteController.Sustituir.cs), found in no Despacho file: deactivates a Carta Porte location (CartaPorteCatalogosDatos.BajaUbicacionAsync at 3).
  */
 internal static partial class Despacho
 {

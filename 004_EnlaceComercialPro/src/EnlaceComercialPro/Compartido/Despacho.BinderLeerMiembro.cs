@@ -1,5 +1,5 @@
 /*
- * Member of Despacho missing from every Despacho file, written from its caller (ProductosSDKController.6):
+ * Member of Despacho missing from every Despacho file, written from its caller (ProductosSDKController.PrecioGeneral.cs):
  * the binder that reads a member of a dynamic value.
  */
 internal static partial class Despacho

@@ -1,5 +1,5 @@
 /*
- * Compile-only member of Despacho (the catalogue search of ProductosSDKController.6, whose route is in
+ * Compile-only member of Despacho (the catalogue search of ProductosSDKController.PrecioGeneral.cs, whose route is in
  * the hidden table): its query is not in the source, so it answers an empty list.
  */
 internal static partial class Despacho

@@ -1,5 +1,5 @@
 /*
- * Compile-only member of Despacho (the product searches of ProductosSDKController.6, whose routes are in
+ * Compile-only member of Despacho (the product searches of ProductosSDKController.PrecioGeneral.cs, whose routes are in
  * the hidden table): its query is not in the source, so it answers an empty list.
  */
 internal static partial class Despacho

@@ -1,5 +1,5 @@
 /*
- * Pieces of Despacho written from their callers (BuzonOCService.6, the PO inbox's candidate invoices and
+ * Pieces of Despacho written from their callers (BuzonOCService.FacturasCandidatas.cs, the PO inbox's candidate invoices and
  * invoice follow-up), found in no Despacho file: each is the call of the Ventas data class that holds the step.
  */
 using System.Collections.Generic;

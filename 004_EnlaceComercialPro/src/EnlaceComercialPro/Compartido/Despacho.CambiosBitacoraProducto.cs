@@ -1,5 +1,5 @@
 /*
- * Member of Despacho missing from every Despacho file, written from its callers (ProductosSDKController.6):
+ * Member of Despacho missing from every Despacho file, written from its callers (ProductosSDKController.PrecioGeneral.cs):
  * the product log's change records from (field, old, new) tuples, through BitacoraProducto.Diff.
  */
 internal static partial class Despacho

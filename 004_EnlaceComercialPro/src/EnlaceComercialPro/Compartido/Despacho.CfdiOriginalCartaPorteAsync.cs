@@ -1,5 +1,5 @@
 /*
- * Piece of Despacho written from its callers (CartaPorteController.8), found in no Despacho file: the original CFDI that Sustituir replaces (CartaPorteDocumentoDatos.OriginalAsync).
+ * Piece of Despacho written from its callers (CartaPorteController.Sustituir.cs), found in no Despacho file: the original CFDI that Sustituir replaces (CartaPorteDocumentoDatos.OriginalAsync).
  */
 internal static partial class Despacho
 {

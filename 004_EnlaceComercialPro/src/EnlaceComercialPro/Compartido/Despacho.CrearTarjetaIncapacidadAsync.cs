@@ -1,5 +1,5 @@
 /*
- * Piece of Despacho written from its callers (ImportFitController.12: creates a card), found in no Despacho file;
+ * Piece of Despacho written from its callers (ImportFitController.Incapacidades.cs: creates a card), found in no Despacho file;
  * joined to TarjetasIncapacidadDatos.CrearAsync, which does that step.
  */
 internal static partial class Despacho

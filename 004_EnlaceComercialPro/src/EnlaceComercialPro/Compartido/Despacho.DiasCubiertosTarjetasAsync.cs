@@ -1,5 +1,5 @@
 /*
- * Piece of Despacho written from its callers (ImportFitController.12: the days of a period already covered by cards), found in no Despacho file;
+ * Piece of Despacho written from its callers (ImportFitController.Incapacidades.cs: the days of a period already covered by cards), found in no Despacho file;
  * joined to TarjetasIncapacidadDatos.DiasCubiertosAsync, which does that step.
  */
 internal static partial class Despacho

@@ -1,5 +1,5 @@
 /*
- * Piece of Despacho written from its callers (CartaPorteController.8), found in no Despacho file: the visible folio of a document (CartaPorteDocumentoDatos.FolioAsync at 3).
+ * Piece of Despacho written from its callers (CartaPorteController.Sustituir.cs), found in no Despacho file: the visible folio of a document (CartaPorteDocumentoDatos.FolioAsync at 3).
  */
 internal static partial class Despacho
 {

@@ -1,5 +1,5 @@
 /*
- * Compile-only member of Despacho (the general-price write of ProductosSDKController.6, whose route is
+ * Compile-only member of Despacho (the general-price write of ProductosSDKController.PrecioGeneral.cs, whose route is
  * in the hidden table): its statement is not in the source, so it writes nothing and answers no
  * prior record and 0 rows.
  */

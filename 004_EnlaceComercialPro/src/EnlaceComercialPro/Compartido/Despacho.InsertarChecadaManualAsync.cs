@@ -1,5 +1,5 @@
 /*
- * Piece of Despacho written from its caller (AsistenciaController.20, admin/completar), found in no Despacho
+ * Piece of Despacho written from its caller (AsistenciaController.Completar.cs, admin/completar), found in no Despacho
  * file: a punch entered by hand, inside the transaction. The selector is hidden; the one target its call shows is called directly.
  */
 internal static partial class Despacho

@@ -1,5 +1,5 @@
 /*
- * Piece of Despacho written from its callers (ImportFitController.12: adds one day of a card to a period), found in no Despacho file;
+ * Piece of Despacho written from its callers (ImportFitController.Incapacidades.cs: adds one day of a card to a period), found in no Despacho file;
  * joined to TarjetasIncapacidadDatos.InsertarDiaAsync, which does that step.
  */
 internal static partial class Despacho

@@ -1,5 +1,5 @@
 /*
- * Piece of Despacho written from its callers (CartaPorteController.8), found in no Despacho file: releases the session lock TomarSesionCartaPorteAsync took (sp_releaseapplock).
+ * Piece of Despacho written from its callers (CartaPorteController.Sustituir.cs), found in no Despacho file: releases the session lock TomarSesionCartaPorteAsync took (sp_releaseapplock).
  */
 internal static partial class Despacho
 {

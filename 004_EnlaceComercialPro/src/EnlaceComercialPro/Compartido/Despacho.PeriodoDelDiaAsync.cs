@@ -1,5 +1,5 @@
 /*
- * Piece of Despacho written from its callers (ImportFitController.12: the employee's period holding a day and whether it is settled), found in no Despacho file;
+ * Piece of Despacho written from its callers (ImportFitController.Incapacidades.cs: the employee's period holding a day and whether it is settled), found in no Despacho file;
  * joined to TarjetasIncapacidadDatos.PeriodoDelDiaAsync, which does that step.
  */
 internal static partial class Despacho

@@ -1,5 +1,5 @@
 /*
- * Compile-only member of Despacho (a product's catalogue prices in ProductosSDKController.6, whose route
+ * Compile-only member of Despacho (a product's catalogue prices in ProductosSDKController.PrecioGeneral.cs, whose route
  * is in the hidden table): its query is not in the source, so it answers null (no rows).
  */
 internal static partial class Despacho

@@ -1,5 +1,5 @@
 /*
- * The property lookup by name that AsistenciaController part .3 calls through Despacho.PropiedadPorNombre(Type, string),
+ * The property lookup by name that AsistenciaController.ReglasYPermutas.cs calls through Despacho.PropiedadPorNombre(Type, string),
  * written from that caller.
  */
 internal static partial class Despacho

@@ -1,5 +1,5 @@
 /*
- * Member of Despacho missing from every Despacho file, written from its callers (ProductosSDKController.6):
+ * Member of Despacho missing from every Despacho file, written from its callers (ProductosSDKController.PrecioGeneral.cs):
  * logs an exception an action caught, with its area and action, through RegistroErrores.
  */
 internal static partial class Despacho

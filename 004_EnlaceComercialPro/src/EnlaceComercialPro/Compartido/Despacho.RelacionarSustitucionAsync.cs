@@ -1,5 +1,5 @@
 /*
- * Piece of Despacho written from its callers (CartaPorteController.8), found in no Despacho file: links the substitute to the document and UUID it replaces (CartaPorteDocumentoDatos.RelacionarSustitucionAsync).
+ * Piece of Despacho written from its callers (CartaPorteController.Sustituir.cs), found in no Despacho file: links the substitute to the document and UUID it replaces (CartaPorteDocumentoDatos.RelacionarSustitucionAsync).
  */
 internal static partial class Despacho
 {

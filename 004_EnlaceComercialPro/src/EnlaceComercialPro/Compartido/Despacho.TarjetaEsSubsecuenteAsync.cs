@@ -1,5 +1,5 @@
 /*
- * Piece of Despacho written from its callers (ImportFitController.12: whether a card continues an earlier one of its type), found in no Despacho file;
+ * Piece of Despacho written from its callers (ImportFitController.Incapacidades.cs: whether a card continues an earlier one of its type), found in no Despacho file;
  * joined to TarjetasIncapacidadDatos.EsSubsecuenteAsync, which does that step.
  */
 internal static partial class Despacho

@@ -1,5 +1,5 @@
 /*
- * Piece of Despacho written from its callers (ImportFitController.12: the card an employee already has for a folio), found in no Despacho file;
+ * Piece of Despacho written from its callers (ImportFitController.Incapacidades.cs: the card an employee already has for a folio), found in no Despacho file;
  * joined to TarjetasIncapacidadDatos.PorFolioAsync, which does that step.
  */
 internal static partial class Despacho

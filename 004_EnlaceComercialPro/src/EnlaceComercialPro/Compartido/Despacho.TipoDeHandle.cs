@@ -1,5 +1,5 @@
 /*
- * Member of Despacho missing from every Despacho file, written from its caller (ProductosSDKController.6):
+ * Member of Despacho missing from every Despacho file, written from its caller (ProductosSDKController.PrecioGeneral.cs):
  * the type of a handle, for the dynamic binders that caller builds.
  */
 internal static partial class Despacho

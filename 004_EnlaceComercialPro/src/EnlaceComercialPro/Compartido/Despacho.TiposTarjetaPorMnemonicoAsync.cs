@@ -1,5 +1,5 @@
 /*
- * Piece of Despacho written from its callers (ImportFitController.12: the card types by mnemonic), found in no Despacho file;
+ * Piece of Despacho written from its callers (ImportFitController.Incapacidades.cs: the card types by mnemonic), found in no Despacho file;
  * joined to TarjetasIncapacidadDatos.TiposPorMnemonicoAsync, which does that step.
  */
 internal static partial class Despacho

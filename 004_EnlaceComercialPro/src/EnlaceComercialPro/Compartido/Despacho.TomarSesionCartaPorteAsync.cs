@@ -1,5 +1,5 @@
 /*
- * Piece of Despacho written from its callers (CartaPorteController.8), found in no Despacho file: takes the per-document session lock of Sustituir on its own connection (sp_getapplock); negative when not granted.
+ * Piece of Despacho written from its callers (CartaPorteController.Sustituir.cs), found in no Despacho file: takes the per-document session lock of Sustituir on its own connection (sp_getapplock); negative when not granted.
  */
 internal static partial class Despacho
 {

@@ -1,5 +1,5 @@
 /*
- * Base URL of the Enlace SDK REST service that the older FacturasSDKController.18 (preview, batch
+ * Base URL of the Enlace SDK REST service that the older FacturasSDKController.ImportarLote.cs (preview, batch
  * import, progress) calls, written from that caller: the bridge URL the program's settings give
  * (enlace_bridge_url, as BridgeHttpClientFactory reads it), without a trailing slash.
  */

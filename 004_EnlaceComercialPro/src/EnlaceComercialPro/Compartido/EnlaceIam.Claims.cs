@@ -1,5 +1,5 @@
 /*
- * EnlaceIam.Seguridad.Permisos.Claims, written from its caller (Finanzas Print, FinanzasController.5):
+ * EnlaceIam.Seguridad.Permisos.Claims, written from its caller (Finanzas Print, FinanzasController.Imprimir.cs):
  * the claim type of one granted permission. The login's claim names are hidden, so the value is
  * chosen, as for the payroll claims in EnlaceSuite.Shared.
  */

@@ -1,5 +1,5 @@
 /*
- * EnlaceIam.Seguridad.Permisos.Permiso, written from its caller (Finanzas Print, FinanzasController.5):
+ * EnlaceIam.Seguridad.Permisos.Permiso, written from its caller (Finanzas Print, FinanzasController.Imprimir.cs):
  * the permissions that let a user print any customer's CFDI. Their values are not in the source;
  * they are chosen as their own names.
  */

@@ -1,5 +1,5 @@
 /*
- * The ERP database connection that FacturasSDKController.26 opens (EnlaceSuitePro.Db.ErpDb), written
+ * The ERP database connection that FacturasSDKController.CatalogoCcc.cs opens (EnlaceSuitePro.Db.ErpDb), written
  * from that caller: an open connection on the program's DefaultConnection.
  */
 using EnlaceComercialPro.Services.Maestra;

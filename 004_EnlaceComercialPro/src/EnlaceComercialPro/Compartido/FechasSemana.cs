@@ -1,5 +1,5 @@
 /*
- * The start of a date's week (Monday), as the employee app's week (SynoBex AsistenciaController.14)
+ * The start of a date's week (Monday), as the employee app's week (SynoBex AsistenciaController.AppEmpleado.cs)
  * calls it, written from that caller: the module's own week rule (AsistenciaController.Lunes).
  */
 namespace EnlaceSuite.Shared;

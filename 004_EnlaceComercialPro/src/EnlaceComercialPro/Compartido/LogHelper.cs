@@ -1,5 +1,5 @@
 /*
- * Logs a request's failure (FacturasSDKController.22), written from that caller: the exception with
+ * Logs a request's failure (FacturasSDKController.PolizaSdk.cs), written from that caller: the exception with
  * the origin, the message and the request's method and path, through the request's logger factory
  * under the origin as category; nothing is logged outside a request.
  */

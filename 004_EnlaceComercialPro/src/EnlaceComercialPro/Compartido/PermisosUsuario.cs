@@ -1,6 +1,6 @@
 /*
  * Stand-in for the module-licence check PermisosUsuario.UsuarioTieneModuloAsync, written from its
- * caller (ComprasFlujoController piece .38). No source of module licences is built in this program
+ * caller (ComprasFlujoController.PresupuestoDisponible.cs). No source of module licences is built in this program
  * and a licence check may not pass here: it refuses every module, so the caller answers as for a
  * company without the module.
  */

@@ -1,6 +1,6 @@
 /*
  * Compile-only stand-in for the platform's shared texts that the attendance controller's bulk shift
- * import (part .12) names: the texts are not in the source, so every member answers "".
+ * import (AsistenciaController.AplicarExcelTurnos.cs) names: the texts are not in the source, so every member answers "".
  */
 namespace EnlaceComercialPro.Modulos.Plataforma;
 

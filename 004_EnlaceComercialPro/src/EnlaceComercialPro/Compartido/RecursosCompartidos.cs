@@ -1,5 +1,5 @@
 /*
- * RecursosCompartidos, written from its caller (FinanzasController.7): Texto and Numero are a
+ * RecursosCompartidos, written from its caller (FinanzasController.Cobranza.cs): Texto and Numero are a
  * hidden string/number table (contents not in the source): compile-only, they answer "" and 0.
  * SanitizeToken keeps a value safe as a file-path segment: what the pattern matches is replaced.
  */

@@ -1,5 +1,5 @@
 /*
- * The caller's address for audit rows (FacturasSDKController.14), written from that caller: the
+ * The caller's address for audit rows (FacturasSDKController.GenerarPolizas.cs), written from that caller: the
  * connection's remote IP; null outside a request or when unknown.
  */
 using Microsoft.AspNetCore.Http;

@@ -1,5 +1,5 @@
 /*
- * Role names the finance (FinanzasController.2) and staff-sync controllers test with IsInRole.
+ * Role names the finance (FinanzasController.Paquete.cs) and staff-sync controllers test with IsInRole.
  * Written from their callers: each constant is the role's own name.
  */
 namespace EnlaceComercialPro;

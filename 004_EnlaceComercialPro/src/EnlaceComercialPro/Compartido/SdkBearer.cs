@@ -1,5 +1,5 @@
 /*
- * Authorization of the calls to the Enlace SDK REST service (older FacturasSDKController.18), written
+ * Authorization of the calls to the Enlace SDK REST service (older FacturasSDKController.ImportarLote.cs), written
  * from that caller: the bridge API key the program's settings give (enlace_bridge_api_key, as
  * BridgeHttpClientFactory reads it) as a bearer token; nothing is added when none is set.
  */

@@ -1,6 +1,6 @@
 /*
- * SqlIdentityHelper.EnsureSecurityContextSelfHeal, written from its callers (ComprasFlujoController
- * piece .47: the first step of the pending-CFDI list, the open-orders list and the dashboard). The
+ * SqlIdentityHelper.EnsureSecurityContextSelfHeal, written from its callers (ComprasFlujoController.CfdisPendientes.cs:
+ * the first step of the pending-CFDI list, the open-orders list and the dashboard). The
  * database connection of those actions carries no per-user context in this program, so the step only
  * checks that the request has an authenticated user and logs the action when it has none.
  */

@@ -1,5 +1,5 @@
 /*
- * Hidden constant table ValoresCifrados (caller: ImportFitController.11): its contents are not in
+ * Hidden constant table ValoresCifrados (caller: ImportFitController.Restaurar.cs): its contents are not in
  * the source. Compile-only: each member answers 0.
  */
 namespace EnlaceComercialPro;

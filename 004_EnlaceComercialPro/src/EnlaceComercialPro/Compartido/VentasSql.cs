@@ -1,7 +1,7 @@
 /*
  * Compile-only stand-in for the statement table VentasSql, with the members the Compras data
  * classes read (ComprasXmlArchivo, ComprasXmlPagoNota, ComprasPortal). Its contents are not in the
- * source: every member answers "", so those statements do not run here. Ventas' PedidosController.5
+ * source: every member answers "", so those statements do not run here. Ventas' PedidosController.ActualizarEstatus.cs
  * calls methods of the same class; they are not written here (partial, for that module).
  */
 namespace EnlaceComercialPro.Modulos;

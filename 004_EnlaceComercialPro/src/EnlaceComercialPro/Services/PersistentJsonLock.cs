@@ -1,6 +1,6 @@
 /*
  * PersistentJsonLock and its releaser, moved from the excluded PersistentConfigRotator.cs (the built
- * copy of the rotator is its .2 piece), so that the lock stands in the build.
+ * copy of the rotator is PersistentConfigRotator.ConexionIBC.cs), so that the lock stands in the build.
  */
 namespace EnlaceComercialPro.Services;
 

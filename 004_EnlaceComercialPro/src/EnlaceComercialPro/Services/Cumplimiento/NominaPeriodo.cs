@@ -1,5 +1,5 @@
 /*
- * The payroll-period scope that AsistenciaController part .3 sets before measuring a closed period
+ * The payroll-period scope that AsistenciaController.ReglasYPermutas.cs sets before measuring a closed period
  * ("the clone must run in the close's scope"), written from that caller: the scope of the current
  * flow. Nothing in the source reads it.
  */

@@ -1,10 +1,10 @@
 /*
- * Members of the attendance controller that its standard-shift change (part .11, POST cambiar-turno)
- * and its per-department shift plan (part .13, POST turnos-depto) call and that stand in none of the
+ * Members of the attendance controller that its standard-shift change (the TurnoEstandar piece, POST cambiar-turno)
+ * and its per-department shift plan (the TurnosDepto piece, POST turnos-depto) call and that stand in none of the
  * parts, written from those callers. Most join a member of the module's data classes that does the
  * same job (PersonalDatos, PersonalEscrituraDatos, TurnosDatos, EsquemaDatos, Bitacora, the
  * controller's own lock, hour and closed-payroll helpers); the plan's simulation (SimContext,
- * DecidirTurnoNuevo) follows the apply path of part .13, which reuses a fixed shift of the centre
+ * DecidirTurnoNuevo) follows the apply path of the TurnosDepto piece, which reuses a fixed shift of the centre
  * with the same name and schedule and never edits one. The statements for the charge and payroll
  * rows of another generation (RH_TIEMPO_EXTRA_CARGOS, RH_NOMINA) and the shift-history check are
  * named SqlLoader texts, which the source does not hold.
@@ -24,7 +24,7 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Controllers;
 
 public partial class AsistenciaController
 {
-    // ===== POST cambiar-turno (part .11) =====
+    // ===== POST cambiar-turno (TurnoEstandar) =====
 
     private const int TimeoutBloqueoMs = 10000;
 
@@ -101,7 +101,7 @@ public partial class AsistenciaController
         return dias == null ? null : new TurnoDefinicion(ent.Value, sal.Value, comida, tol, dias);
     }
 
-    // ===== POST turnos-depto (part .13) =====
+    // ===== POST turnos-depto (TurnosDepto) =====
 
     /// <summary>Lectores y reglas de turnos que usa el acomodo por departamento.</summary>
     private static class NominaRepo

@@ -5,7 +5,7 @@ using Microsoft.Data.SqlClient;
 
 namespace EnlaceComercialPro.Modulos.Asistencia.Controllers;
 
-// Members of the controller written from their callers in the piece .16 (shift change with its
+// Members of the controller written from their callers in the CambiosExpediente piece (shift change with its
 // history, rest-day change, incidence cancel).
 public partial class AsistenciaController
 {

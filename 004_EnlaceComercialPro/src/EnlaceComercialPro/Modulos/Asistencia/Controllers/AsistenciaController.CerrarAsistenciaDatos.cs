@@ -1,5 +1,5 @@
 /*
- * Members of the attendance controller that part .18 (closing a period and the Confi loaders) calls
+ * Members of the attendance controller that the CerrarAsistencia piece (closing a period and the Confi loaders) calls
  * and that stand in none of its parts, written from their callers. The closing batch is the
  * AsistenciaCierre row of the module's CierresDatos (overlap check, insert, period type); the lock is
  * the application lock of SynoBex DbSql, as the work-centre periods take it. The Confi readers take
@@ -7,7 +7,7 @@
  * CfgCierre/CfgManual property names). What a close writes into the files it hands to payroll is
  * not in the source: the payroll import reads fixed-width PD and DH files (ImportFitController), but
  * its DH line carries no incidence key, and which files a close splits its incidences into, and how
- * its own reader (AsistenciaController.2) finds the concept in a PD line, do not match that layout.
+ * its own reader (AsistenciaController.Comun.cs) finds the concept in a PD line, do not match that layout.
  * GenerarArchivos is compile-only and answers no file.
  */
 using System.Data;

@@ -1,5 +1,5 @@
 /*
- * Members of the attendance controller that its closing parts (.19, .43) call and that stand in
+ * Members of the attendance controller that its closing parts (PeriodosNomina, HojaFirmaCierre) call and that stand in
  * none of them, written from their callers: the closing read for signing (the row of
  * CierresDatos.EnvioAsync), the payroll period row of the period list, the sent id of a closing and
  * the payroll's state of that period, close of an open closing, the responsible users of each

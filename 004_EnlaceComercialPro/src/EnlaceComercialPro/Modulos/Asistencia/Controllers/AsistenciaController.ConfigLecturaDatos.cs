@@ -1,10 +1,10 @@
 /*
- * Members of the attendance controller that part .21 (settings readers) calls and that stand in
+ * Members of the attendance controller that the ConfigLectura piece (settings readers) calls and that stand in
  * none of its parts, written from their callers. The settings are the Clave/Valor rows of
  * ECP_AsistConfig (AsistConfigDatos); their keys are the ones part .30 writes, which stand only in
  * the hidden string table, so they are compile-only and answer "". The counts are the module's own
- * employee-file readers (SynoBex PersonalDatos). For part .23: the working-day test of the day context
- * and the payroll incidences step, which is part .10's.
+ * employee-file readers (SynoBex PersonalDatos). For the AgregarJustificante piece: the working-day test of the day context
+ * and the payroll incidences step, which is the ActaYRelay piece's.
  */
 using System.Data;
 using Microsoft.Data.SqlClient;
@@ -65,7 +65,7 @@ public partial class AsistenciaController
 
     /// <summary>
     /// Antepone a los justificantes del contexto las incidencias de la nómina (Comercial) del rango
-    /// cuyo tipo es un justificante conocido (Id -1): el paso de la parte .10.
+    /// cuyo tipo es un justificante conocido (Id -1): el paso de la pieza ActaYRelay.
     /// </summary>
     private Task AgregarDeBritevexAsync(SqlConnection db, ContextoGestion ctx, DateTime desde, DateTime hasta)
         => InsertarArtefactosIncidenciasAsync(desde, hasta, db, ctx);

@@ -1,5 +1,5 @@
 /*
- * What part .32 (the camera, location and authorised-zone settings) calls and that stands in no
+ * What the ConfigRostroGeo piece (the camera, location and authorised-zone settings) calls and that stands in no
  * part, written from its calls. The settings go to the module's settings store (ECP_AsistConfig,
  * AsistConfigDatos): the face threshold under the key the kiosk reads ("Asistencia.RostroUmbral",
  * bounded by the kiosk's own clamp 0.3-0.95, flags "1"/"0" as the kiosk compares them). The other

@@ -26,7 +26,7 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Controllers
         /// Estado del registro facial: módulo instalado, activación, umbral y conteos.
         /// </summary>
         [HttpGet]
-        [NonAction] // GET on the root is part .25's list
+        [NonAction] // GET on the root is the Justificar piece's list
         public async Task<IActionResult> Estado()
         {
             try

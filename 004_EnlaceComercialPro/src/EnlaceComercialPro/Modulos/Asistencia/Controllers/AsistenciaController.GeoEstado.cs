@@ -1,5 +1,5 @@
 /*
- * Members of the attendance controller that its face-status and geolocation readers (part .22,
+ * Members of the attendance controller that its face-status and geolocation readers (the EstadoModulo piece,
  * GET geo) call and that stand in none of the parts, written from those callers: the settings read
  * from ECP_AsistConfig, the counts (face alerts and reminders of today, active employees without a
  * phone, centres without a location, active employees and registered faces), the relay's state and

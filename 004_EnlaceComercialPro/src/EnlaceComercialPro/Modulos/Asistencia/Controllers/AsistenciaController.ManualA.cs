@@ -1,6 +1,6 @@
 /*
- * The manual-entry rules of the attendance controller, moved here from part .3 (another generation,
- * still out of the build) so that the parts that call them (.20, .21, .24, .39, .46, SynoBex .11, .14)
+ * The manual-entry rules of the attendance controller, moved here from AsistenciaController.ReglasYPermutas.cs (another generation,
+ * still out of the build) so that the parts that call them (Completar, ConfigLectura, .24, CapturaManual, Supervision, SynoBex RevisarLote, AppEmpleado)
  * can come in: who is admin or staff, the manual-entry configuration of the tenant's scope, the days
  * back allowed, who may authorize and the refusal to review.
  */

@@ -1,8 +1,8 @@
 /*
- * Members of the attendance controller that the manual punch (.39, "manual") and the day filling
- * (.20, "admin/completar") call and that stand in none of its parts, written from their callers over
+ * Members of the attendance controller that the manual punch (CapturaManual, "manual") and the day filling
+ * (Completar, "admin/completar") call and that stand in none of its parts, written from their callers over
  * the module's own data classes: the employee and centre of a file, the centre's current time, the
- * notice of a termination (the record check of SynoBex .4, ValidarExpedienteAsync), the motive that
+ * notice of a termination (the record check of SynoBex CambioTurnoMasivo, ValidarExpedienteAsync), the motive that
  * carries it, the closed-week refusal, the insert, the app employee's cap of pending requests and
  * whether a punch already stands.
  */

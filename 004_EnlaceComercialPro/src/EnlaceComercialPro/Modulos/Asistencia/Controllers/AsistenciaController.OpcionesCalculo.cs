@@ -1,5 +1,5 @@
 /*
- * Members of the attendance controller that parts .10 and SynoBex .7 call and that stand in none of
+ * Members of the attendance controller that the ActaYRelay piece and SynoBex's Hora piece call and that stand in none of
  * the parts, written from their callers: the time zones of the time endpoint (over ZonasHorarias),
  * the active work centres and the kiosks' clocks (over the module's data classes), the incidence-table
  * check on any connection, the readers of the calculation options (holidays, justifications,

@@ -2,9 +2,9 @@
  * Members of the attendance controller that its parts call and that stand in none of them, written
  * from their callers: the day context (ContextoGestion, the parts' shared shape, filled for a date
  * range: approved justifications, overtime, holidays, the centres' responsible users and the
- * caller's rights) and the shift swap of parts .35 and .42 (both employees, the shift each works on
+ * caller's rights) and the shift swap of the Permutar and ValidarPermuta pieces (both employees, the shift each works on
  * a day, the swap's lock, overlap check, insert and days over PermutasDatos). Hor is moved here
- * from part .3.
+ * from AsistenciaController.ReglasYPermutas.cs.
  */
 using System.Data;
 using Dapper;

@@ -3,8 +3,8 @@
  * from their callers: the range calculation (one computed cell per employee and day, through the
  * module's day rules in AsistenciaCalculo over the active employees, their shifts, punches,
  * approved justifications and holidays), the payroll period a close is bound to (chosen as the
- * payroll-period default of the part's ElegirDefaultAsync) and the close calculation over it (part
- * .15's week, ConstruirSemanaAsync), the
+ * payroll-period default of the part's ElegirDefaultAsync) and the close calculation over it (the
+ * ConstruirSemana piece's week, ConstruirSemanaAsync), the
  * full-HR check, the database's current date, the absence dates of a computed row, the load
  * template's reads and the week start. The statement of the Atractiva export is
  * not in the source (compile-only AsistenciaDatosSql.Atractiva).
@@ -53,7 +53,7 @@ public partial class AsistenciaController
     }
 
     /// <summary>
-    /// Cálculo de cierre: la semana de cierre de la parte .15 (ConstruirSemanaAsync) sobre el período
+    /// Cálculo de cierre: la semana de cierre de la pieza ConstruirSemana (ConstruirSemanaAsync) sobre el período
     /// de nómina completo cuando lo hay, si no la semana que empieza en <paramref name="ini"/>.
     /// </summary>
     private Task<Semana> CalcularCierreAsync(IDbConnection db, PeriodoCierre? periodo, DateTime ini, int? centro)

@@ -1,10 +1,10 @@
 /*
- * Members of the attendance controller that part .3 calls and that stand in none of the built parts,
+ * Members of the attendance controller that AsistenciaController.ReglasYPermutas.cs calls and that stand in none of the built parts,
  * written from their callers: the tenant's connection (_clientes/_tenant, the request company's
  * connection, the same one Db() opens), the clock (_tiempo), the payroll-period list
  * (_periodosNomina over NominaLecturaDatos), the swap service (PermutaServicio over PermutasDatos),
  * the employee lookup for a swap, the state parser, the answer helpers (Mal, Rd, Bloque, FechaMx)
- * and the members of .3's DTOs and of the closed week that the built shapes lack. The pre-payroll
+ * and the members of the ReglasYPermutas piece's DTOs and of the closed week that the built shapes lack. The pre-payroll
  * measurement of a closed period (CalcularMedicionSnapshotAsync) and the technical-destination rule
  * (EsTecnicaDestino) show no logic anywhere in the source: compile-only.
  */

@@ -1,5 +1,5 @@
 /*
- * The summary of SynoBex part .10's export (GET exportar), written from its use there over the
+ * The summary of SynoBex's ExportarYHorasExtra piece's export (GET exportar), written from its use there over the
  * module's own summary: the week blocks of the range go through CalcularRangoAsync and Acumular, as
  * ResumenRangoAsync does, and the rows (ResumenFila) also keep the range, the hours worked and the
  * hours to pay (worked hours less overtime still awaiting approval). The export's payroll column is

@@ -1,5 +1,5 @@
 /*
- * What SynoBex part .11 (the batch review of clock-ins and the payroll check of a closing) calls and
+ * What SynoBex's RevisarLote piece (the batch review of clock-ins and the payroll check of a closing) calls and
  * that stands in no part, written from its calls: the day context of the review (today's, for the
  * centre rights it carries), the caller's user id, the text and batch limits (the 250 of a Txt250
  * field is its name; the batch size is chosen) and the amount of a closing's PD text, read from the

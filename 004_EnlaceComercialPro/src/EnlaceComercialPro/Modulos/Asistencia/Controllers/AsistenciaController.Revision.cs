@@ -1,5 +1,5 @@
 /*
- * Members of the attendance controller that its review part (.28) calls and that stand in none of
+ * Members of the attendance controller that its review part (RevisionFaltas) calls and that stand in none of
  * the parts, written from their callers: today by the database clock, the accumulated-absence
  * judgement of a computed row (FaltasAcumuladas), who may file a written report, the row of the
  * review list, the signatures of a closing (FirmasDatos) and the year's holiday calendar (statutory

@@ -1,5 +1,5 @@
 /*
- * Members of the attendance controller that its parts .47 and .20 call and that stand in none of
+ * Members of the attendance controller that its CierrePdf and Completar pieces call and that stand in none of
  * them, written from their callers: an employee's shift and centre, the shift each employee works
  * on a date (with its entry and exit as minutes of the day), the HH:mm text of a minute count, the
  * week start, and the employees a user is in charge of.

@@ -1,5 +1,5 @@
 /*
- * Members of AsistenciaController that the live attendance boards (part .8) call and that the class
+ * Members of AsistenciaController that the live attendance boards (the Tableros piece) call and that the class
  * lacks, written from those calls: the scheme pair, the live week loader, the incidence counts, the
  * closed-fortnight board, the centre list, the week's overtime records, the text formats and the
  * weekly net of a day. The boards open their connections through AsistenciaCalculo.AbrirAsync, so

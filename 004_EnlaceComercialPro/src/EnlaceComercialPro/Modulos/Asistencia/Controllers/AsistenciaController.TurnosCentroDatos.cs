@@ -5,7 +5,7 @@ using SynoBex.Modulos.Asistencia.Datos;
 
 namespace EnlaceComercialPro.Modulos.Asistencia.Controllers;
 
-// Members of the controller written from their callers in the pieces .25 and .48.
+// Members of the controller written from their callers in the Justificar and TurnosCentro pieces.
 public partial class AsistenciaController
 {
     // A change that falls in a week already closed for payroll is refused.

@@ -1,5 +1,5 @@
 /*
- * What SynoBex's AsistenciaController.16.cs (the payroll-shift bridge status) calls, joined to the
+ * What SynoBex's AsistenciaController.EstadoTurnosCpq.cs (the payroll-shift bridge status) calls, joined to the
  * module's readers: the payroll shift catalogue and assignments (NominaLecturaDatos), the local
  * shifts (TurnosDatos). Staff and payroll employees are matched by code (the staff Codigo is the
  * payroll CodigoEmpleado, as the kiosk's number lookup uses it); an assignment names its shift by

@@ -1,5 +1,5 @@
 /*
- * Members of the attendance controller that its bulk shift import (part .12) calls and that stand in
+ * Members of the attendance controller that its bulk shift import (the AplicarExcelTurnos piece) calls and that stand in
  * none of the parts, written from that caller over the module's data classes: the employees to
  * move (PersonalDatos.ParaAsignarTurnoAsync), the centre of each shift, the closed-payroll flag, the
  * transaction's application lock, the centre's shifts and the creation of a shift from an import

@@ -1,6 +1,6 @@
 /*
  * Readers and writers of the attendance list and its justifications, written from their callers
- * (AsistenciaController.25). The justification document is read from AS_Justificantes (DocRel,
+ * (AsistenciaController.Justificar.cs). The justification document is read from AS_Justificantes (DocRel,
  * DocContentType), stored under the attendance folder as the employee app stores it. The list, the
  * absence record and its justified mark have no SQL in the source: their statements come from the
  * compile-only holder AsistenciaHelperSql.

@@ -1,5 +1,5 @@
 /*
- * The clock-in reads and writes of the batch review (SynoBex AsistenciaController.11,
+ * The clock-in reads and writes of the batch review (SynoBex AsistenciaController.RevisarLote.cs,
  * RevisarChecadasAsync), written from its calls over ChecadasDatos: the records under review by id
  * and the review decision. The punches table keeps the reviewer's name only, so the user id the
  * call passes is not stored.

@@ -1,5 +1,5 @@
 /*
- * The member of CierresDatos that the signing part of the attendance controller (.19) calls and
+ * The member of CierresDatos that the signing part of the attendance controller (PeriodosNomina) calls and
  * that the class lacks, written from its caller: which employees of a closing the operator's
  * centres reach.
  */

@@ -1,6 +1,6 @@
 /*
  * Compile-only stand-in for the statements of the incidence requests and of their link to a payroll
- * movement (read by AsistenciaController.16 through AsistenciaController.PiezasB). Their contents
+ * movement (read by AsistenciaController.CambiosExpediente.cs through AsistenciaController.CambiosExpedienteDatos.cs). Their contents
  * are not in the source: every statement answers "" and the link-table check answers false, so
  * cancelling an incidence does not run here and no payroll movement is reverted.
  */

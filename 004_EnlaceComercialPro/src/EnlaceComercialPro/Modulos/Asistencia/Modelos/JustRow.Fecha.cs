@@ -1,5 +1,5 @@
 /*
- * A justification row as parts .23 and .15 of the attendance controller read it, written from those
+ * A justification row as the AgregarJustificante and ConstruirSemana pieces of the attendance controller read it, written from those
  * callers: the day (Fecha, the first day it covers; rows imported from payroll, Id -1, cover one
  * day), the range (Inicio, Fin) and whether it waits for approval (Pendiente: the states
  * JustificantesDatos gives a request before it is resolved).
@@ -13,7 +13,7 @@ public sealed partial class JustRow
 
 public sealed partial class JustRow
 {
-    // Como lo lee el cálculo de la semana (parte .15): el rango y si espera aprobación.
+    // Como lo lee el cálculo de la semana (pieza ConstruirSemana): el rango y si espera aprobación.
     public DateTime Inicio => FechaInicio;
     public DateTime Fin => FechaFin;
     public bool Pendiente => Estado is "Solicitado" or "Enviado";

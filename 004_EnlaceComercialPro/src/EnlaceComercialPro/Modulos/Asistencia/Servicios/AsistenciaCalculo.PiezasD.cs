@@ -1,5 +1,5 @@
 /*
- * Members of AsistenciaCalculo that the attendance controller's expediente detail (part .23) calls
+ * Members of AsistenciaCalculo that the attendance controller's expediente detail (the AgregarJustificante piece) calls
  * and that the class lacks, written from that caller: the expediente's shift keys and own rest
  * pattern, its shift, its temporary shift changes and one day of the detail. They read through the
  * module's own readers (SynoBex PersonalDatos, TurnosDatos, AsistenciaDescanso, AsistenciaTurnoHist).

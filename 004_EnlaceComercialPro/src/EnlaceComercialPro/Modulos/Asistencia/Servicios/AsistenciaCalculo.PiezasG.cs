@@ -1,5 +1,5 @@
 /*
- * The calculation rules that AsistenciaController part .3 builds for a closed period, written from
+ * The calculation rules that AsistenciaController.ReglasYPermutas.cs builds for a closed period, written from
  * that caller: the rule set's fields as the part names them. The working-day factors of a rest-day
  * policy and the pre-payroll variant of the rules show no logic anywhere in the source:
  * compile-only (no factors; the base rules unchanged).

@@ -1,5 +1,5 @@
 /*
- * Members of AsistenciaCalculo that the live attendance boards (controller part .8: semanal,
+ * Members of AsistenciaCalculo that the live attendance boards (the controller's Tableros piece: semanal,
  * quincenal, tablero, tablero-dia, tablero-mensual, tablero-semanal, debug-asistencia) call and that
  * the class lacks, written from those callers. The boards' day list per employee is worked out with
  * the module's own readers (expedientes, shifts, rest rosters, shift history, punches, authorised

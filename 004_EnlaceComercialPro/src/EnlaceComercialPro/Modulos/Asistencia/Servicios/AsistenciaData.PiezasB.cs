@@ -1,5 +1,5 @@
 /*
- * Readers and writers of a supervisor's decisions on a day (AsistenciaController.45), written from
+ * Readers and writers of a supervisor's decisions on a day (AsistenciaController.Autorizaciones.cs), written from
  * their calls and joined to the module's data classes: the employee's file, shift history, shift
  * with its rest roster, punches, the centre's clock, overtime and justification requests.
  */

@@ -1,6 +1,6 @@
 /*
  * Readers of a work centre for the attendance screens, written from their callers
- * (AsistenciaController.48, .13): the centre's name and its active employees with department, shift and hire date.
+ * (AsistenciaController.TurnosCentro.cs, AsistenciaController.TurnosDepto.cs): the centre's name and its active employees with department, shift and hire date.
  */
 using System.Data;
 using Dapper;

@@ -1,5 +1,5 @@
 /*
- * The shift swap's resolution (AsistenciaController.46, "permutas/resolver"), written from its
+ * The shift swap's resolution (AsistenciaController.Supervision.cs, "permutas/resolver"), written from its
  * caller over the swaps table the module's own SQL uses (AsistPermutas, PermutasDatos): the swap's
  * header read under an update lock (id 0 when it does not exist) and its mark as approved or
  * rejected.

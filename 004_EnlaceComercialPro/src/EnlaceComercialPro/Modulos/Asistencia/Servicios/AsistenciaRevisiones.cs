@@ -1,5 +1,5 @@
 /*
- * The review of a flagged day (AsistenciaController.46, "revisar"), written from its caller over the
+ * The review of a flagged day (AsistenciaController.Supervision.cs, "revisar"), written from its caller over the
  * punches' own review reads and writes (ChecadasDatos): the day under review and the decision.
  */
 using System.Data;

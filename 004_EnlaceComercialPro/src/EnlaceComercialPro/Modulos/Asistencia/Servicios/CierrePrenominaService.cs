@@ -1,5 +1,5 @@
 /*
- * The pre-payroll register of a closed period that AsistenciaController part .3 writes after its
+ * The pre-payroll register of a closed period that AsistenciaController.ReglasYPermutas.cs writes after its
  * measurement, written from that caller. Its store shows no logic anywhere in the source:
  * compile-only.
  */

@@ -1,6 +1,6 @@
 /*
  * The table check of ConfigEmpresa, written from its call in the time endpoint (SynoBex
- * AsistenciaController.7): whether dbo.ConfigEmpresa exists, through the platform's schema reader.
+ * AsistenciaController.Hora.cs): whether dbo.ConfigEmpresa exists, through the platform's schema reader.
  */
 using System.Data;
 using EnlaceComercialPro.Modulos.Plataforma.Datos;

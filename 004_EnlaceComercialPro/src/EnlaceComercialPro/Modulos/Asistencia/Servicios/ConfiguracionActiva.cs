@@ -1,5 +1,5 @@
 /*
- * The active settings section that AsistenciaController part .3 reads out of the module's settings
+ * The active settings section that AsistenciaController.ReglasYPermutas.cs reads out of the module's settings
  * JSON (NominaConfig.RegionalAutoJson), written from that caller: the section's JSON, "{}" when the
  * settings lack it.
  */

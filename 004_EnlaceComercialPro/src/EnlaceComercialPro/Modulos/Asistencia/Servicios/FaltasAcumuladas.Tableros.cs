@@ -1,5 +1,5 @@
 /*
- * Members of FaltasAcumuladas that the live attendance boards (controller part .8: tablero-mensual,
+ * Members of FaltasAcumuladas that the live attendance boards (the controller's Tableros piece: tablero-mensual,
  * tablero-semanal) call, written from those calls: the month of a date, the accumulated absences of
  * a list of calculated days (through Evaluar), the month's absences joined with the history, the
  * level of each week's run, and the official absences of the semester (the days decided as unpaid

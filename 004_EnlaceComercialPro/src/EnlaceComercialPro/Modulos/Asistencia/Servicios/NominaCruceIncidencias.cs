@@ -1,5 +1,5 @@
 /*
- * The payroll readers that the attendance record's payroll step (AsistenciaController.10,
+ * The payroll readers that the attendance record's payroll step (AsistenciaController.ActaYRelay.cs,
  * InsertarArtefactosIncidenciasAsync) calls, written from that call over the module's and Personal's
  * built payroll readers: the payroll days with their card in a half-open range (NominaLecturaDatos),
  * the payroll index of codes and fiscal ids (NominaVinculo), and number and code of each payroll

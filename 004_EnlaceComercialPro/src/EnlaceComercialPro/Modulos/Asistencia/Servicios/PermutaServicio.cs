@@ -1,9 +1,9 @@
 /*
- * The shift-swap service that AsistenciaController part .3 hands its swap actions to, written from
+ * The shift-swap service that AsistenciaController.ReglasYPermutas.cs hands its swap actions to, written from
  * its callers: the swap list of a range and the cancellation of an authorized swap over
- * PermutasDatos. The holiday compensation of part .3 (a worked holiday "DiaExtra" given back as
+ * PermutasDatos. The holiday compensation of the ReglasYPermutas piece (a worked holiday "DiaExtra" given back as
  * "DiaDado") has no store and no rule anywhere in the source, so GuardarAsync is compile-only; the
- * swap's resolution is served by part .46 (part .3's copy is [NonAction]), so ResolverAsync is
+ * swap's resolution is served by the Supervision piece (the ReglasYPermutas piece's copy is [NonAction]), so ResolverAsync is
  * compile-only too.
  */
 using System.Data;
@@ -51,7 +51,7 @@ internal sealed class PermutaServicio(Func<SqlConnection> conexion)
         }).ToList();
     }
 
-    /// <summary>Compile-only: part .46 resolves swaps ("permutas/resolver"); part .3's copy is no action.</summary>
+    /// <summary>Compile-only: the Supervision piece resolves swaps ("permutas/resolver"); the ReglasYPermutas piece's copy is no action.</summary>
     public Task<(int status, object body)> ResolverAsync(int id, bool aprobar, string? nota, string usuario,
         Func<IDbConnection, IDbTransaction, int, EmpPerm, EmpPerm, List<Controllers.AsistenciaController.DiaPermuta>, Task> guardarDias)
         => throw new NotSupportedException("Las permutas se resuelven en permutas/resolver (parte .46).");

@@ -1,6 +1,6 @@
 /*
  * Piece of RelojAsistencia written from its caller, the week calculation of the attendance
- * controller (part .15, ConstruirSemanaAsync): the readers of one week (exclusions, centre
+ * controller (the ConstruirSemana piece, ConstruirSemanaAsync): the readers of one week (exclusions, centre
  * assignments, employees, shifts, punches, rest rosters, shift history, first punch, payroll
  * mnemonics, perceptions and weekly period) and the day rules (shift of the day, its rest roster,
  * punch window, reading of the day, shift note). Each joins the module's own reader or rule; the

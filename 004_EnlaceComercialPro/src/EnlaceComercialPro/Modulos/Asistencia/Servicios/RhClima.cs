@@ -1,5 +1,5 @@
 /*
- * HR attendance writes that the attendance controller's part .34 reaches through
+ * HR attendance writes that the attendance controller's FestivoYDecision piece reaches through
  * `using static ...Plataforma.Servicios.RhClima`, written from its calls over the module's data
  * classes: holidays (FestivosDatos), the decisions on a closing (FirmasDatos) and the statutory
  * holidays that are already fixed on paper (AsistenciaCalculo.FestivosLey).

@@ -1,9 +1,9 @@
 /*
- * Helpers of the live attendance boards (controller part .8), written from their calls there with
+ * Helpers of the live attendance boards (the controller's Tableros piece), written from their calls there with
  * only the members called: the per-employee accumulator, the employee row's extra fields, the
  * feature check, the issued-fortnight check, the scheme pair types, the shared week formatter, the
  * payroll-crew adjustment reader and the kardex cycle helpers. Each works over the module's data or
- * the tables part .8's own SQL names (asist_kardex, asist_ajustes).
+ * the tables the Tableros piece's own SQL names (asist_kardex, asist_ajustes).
  */
 using System.Globalization;
 using System.Security.Claims;

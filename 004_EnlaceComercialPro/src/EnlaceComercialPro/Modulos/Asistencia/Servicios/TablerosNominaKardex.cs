@@ -1,8 +1,8 @@
 /*
  * The payroll-crew adjustment reader and the kardex cycle helpers that the live attendance boards
- * (controller part .8) call, written from those calls with only the members called. The crews are
+ * (the controller's Tableros piece) call, written from those calls with only the members called. The crews are
  * the expedientes grouped by position; the adjustments and the cycles are read from and written to
- * the tables part .8's own SQL names (asist_ajustes, asist_kardex), with values as parameters.
+ * the tables the Tableros piece's own SQL names (asist_ajustes, asist_kardex), with values as parameters.
  */
 using Dapper;
 using Microsoft.Data.SqlClient;

@@ -1,6 +1,6 @@
 /*
  * The report of a centre's clocks for VerificadorHora.Evaluar, written from its call in the time
- * endpoint (SynoBex AsistenciaController.7): of the kiosks of the centre (all kiosks when no centre
+ * endpoint (SynoBex AsistenciaController.Hora.cs): of the kiosks of the centre (all kiosks when no centre
  * is given) the one seen last speaks for the centre; no kiosk gives no report.
  */
 namespace EnlaceComercialPro.Modulos.Asistencia.Servicios;

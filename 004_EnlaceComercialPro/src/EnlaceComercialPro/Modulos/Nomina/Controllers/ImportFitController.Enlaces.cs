@@ -1,6 +1,6 @@
 /*
  * What the ImportFitController pieces call and no piece defines, written from those calls: the
- * payroll company context (injected through the constructor of .2, resolved on demand, see
+ * payroll company context (injected through the constructor of the EnviosCpq piece, resolved on demand, see
  * AsegurarTenantAsync), the payroll and attendance connections, the log, and the period checks of Afectar, joined to PrenominaDatos
  * where the query stands there. ParsePD, ParseDH, DecOf and Leer are carried over from the
  * SynoBex piece of this controller (built; its own parsers, over field classes, are dropped as repeats).

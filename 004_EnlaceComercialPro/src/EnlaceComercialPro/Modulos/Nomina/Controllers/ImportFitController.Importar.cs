@@ -1,8 +1,8 @@
 /*
  * The names under which Importar (ImportFitController.ImportarCierre.cs) calls the steps the other pieces of
  * this controller already do: the close's employee codes (FilasDelCierre), the payroll period of
- * the close (VerificarPeriodoEditableAsync, .10), the close combined with its sent siblings
- * (CalcularFitAsync, .8) and the incapacity cards of the close (AplicarIncapacidadesAsync, .12).
+ * the close (VerificarPeriodoEditableAsync, CalculoPrevio), the close combined with its sent siblings
+ * (CalcularFitAsync, BorrarImportacion) and the incapacity cards of the close (AplicarIncapacidadesAsync, Incapacidades).
  */
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.Data.SqlClient;

@@ -1,5 +1,5 @@
 /*
- * Members of the payroll controller that AsistenciaController part .3 (POST encargados/guardar)
+ * Members of the payroll controller that AsistenciaController.ReglasYPermutas.cs (POST encargados/guardar)
  * calls, written from that caller. Whose company owns a payroll rule, how a rule embedded in a preset
  * is found in NominaConfig.RegionalAutoJson and how it is taken out of the preset show no logic
  * anywhere in the source (another generation's payroll-rule tables): compile-only. With no owning

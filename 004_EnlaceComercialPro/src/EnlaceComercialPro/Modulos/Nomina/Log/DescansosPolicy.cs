@@ -1,5 +1,5 @@
 /*
- * The rest-day policy that AsistenciaController part .3 reads, written from that caller. The policy's
+ * The rest-day policy that AsistenciaController.ReglasYPermutas.cs reads, written from that caller. The policy's
  * rules (which Sunday rule applies from when, what a resolved policy holds) show no logic anywhere
  * in the source: compile-only, resolving no policy.
  */

@@ -1,5 +1,5 @@
 /*
- * The SFT12 consolidation switch that AsistenciaController part .3 reads, written from that caller;
+ * The SFT12 consolidation switch that AsistenciaController.ReglasYPermutas.cs reads, written from that caller;
  * its rule shows no logic anywhere in the source: compile-only.
  */
 namespace EnlaceComercialPro.Modulos.Nomina.Negocio;

@@ -1,6 +1,6 @@
 /*
- * Payroll helpers that AsistenciaController part .3 calls, written from that caller: the module's
- * settings JSON (NominaConfig Id=1, RegionalAutoJson, the same row part .3 reads), and two steps that
+ * Payroll helpers that AsistenciaController.ReglasYPermutas.cs calls, written from that caller: the module's
+ * settings JSON (NominaConfig Id=1, RegionalAutoJson, the same row that piece reads), and two steps that
  * show no logic anywhere in the source (compile-only): whether a rule table is the servers' one and
  * the payroll event log.
  */

@@ -40,7 +40,7 @@ public partial class MovimientosImssController
         public List<string> Incluidos { get; } = new();
         public List<string> Pasos { get; } = new();
         public bool Vacio => TotalAltas + TotalMovimientos == 0;
-        // The names the generating (.3) and sending (.5) pieces read the two totals by.
+        // The names the generating (ArchivosSua) and sending (Pendientes) pieces read the two totals by.
         public int TotalSpu => TotalAltas;
         public int TotalSpa => TotalMovimientos;
         public int Altas => TotalAltas;

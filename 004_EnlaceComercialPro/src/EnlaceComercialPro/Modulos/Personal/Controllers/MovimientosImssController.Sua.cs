@@ -1,5 +1,5 @@
 /*
- * Members the SUA-package pieces of the IMSS movements controller (.2.cs, .3.cs, .5.cs) call,
+ * Members the SUA-package pieces of the IMSS movements controller (PaqueteSua, ArchivosSua, Pendientes) call,
  * written from those callers: the fixed names of the SUA import files (chosen: the names are not in
  * the source), their encoding (ANSI as Latin-1 for the SUA files, UTF-8 for the readme), the package
  * step (GenerarPaqueteSuaAsync), the SUA folder and its check, a movement's history, and the row

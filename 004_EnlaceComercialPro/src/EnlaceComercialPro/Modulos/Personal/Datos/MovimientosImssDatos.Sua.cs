@@ -1,5 +1,5 @@
 /*
- * Statements the SUA pieces of the IMSS movements controller (MovimientosImssController.PaqueteSua.cs, .5.cs)
+ * Statements the SUA pieces of the IMSS movements controller (MovimientosImssController.PaqueteSua.cs, MovimientosImssController.Pendientes.cs)
  * call, written from those callers: a JSON query read whole (SQL Server splits FOR JSON output into
  * rows), the file row a cross-check detail is downloaded from (ArchivoImss), and the movements of the
  * same worker as a given movement (its history).

@@ -1,6 +1,6 @@
 /*
  * Classes the SUA-package pieces of the IMSS movements controller (MovimientosImssController.PaqueteSua.cs,
- * .3.cs, .5.cs) call, written from those callers and joined to the work already built: the SUA read
+ * MovimientosImssController.ArchivosSua.cs, MovimientosImssController.Pendientes.cs) call, written from those callers and joined to the work already built: the SUA read
  * and the SUA/IDSE cross-check of MovimientosImssService, the movements table of
  * MovimientosImssDatos and the HR log (Bitacora). Also the "today" in Mexico City the package readme
  * is dated with (ZonasHorarias).

@@ -1,5 +1,5 @@
 /*
- * Writing a versioned parameter section, written from its caller (AsistenciaController part .3, POST
+ * Writing a versioned parameter section, written from its caller (AsistenciaController.ReglasYPermutas.cs, POST
  * config-manual): the section is stored in NominaConfig.RegionalAutoJson under the request company's
  * scope, where ParametrosControlService.GetInScope (and so CfgManualAsync) reads it, with its
  * questions beside it. How a section is normalized under its collaborated key, how questions are

@@ -1,5 +1,5 @@
 /*
- * The regional entitlement (holidays and holiday premium by site) that AsistenciaController part .3
+ * The regional entitlement (holidays and holiday premium by site) that AsistenciaController.ReglasYPermutas.cs
  * reads, written from that caller. How the regional settings are parsed and which entitlement
  * applies to a day or a site show no logic anywhere in the source: compile-only, finding none, so
  * the caller keeps its own default.

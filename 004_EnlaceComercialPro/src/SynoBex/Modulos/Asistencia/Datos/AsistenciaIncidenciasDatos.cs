@@ -1,5 +1,5 @@
 /*
- * The incident data layer's readiness check, written from its caller (AsistenciaController.14,
+ * The incident data layer's readiness check, written from its caller (AsistenciaController.AppEmpleado.cs,
  * TablasIncidenciasAsync): whether the incident tables are ready. The selector is hidden; the check
  * is the module's own (AsistenciaDatosSql.TablasIncidencias, compile-only).
  */

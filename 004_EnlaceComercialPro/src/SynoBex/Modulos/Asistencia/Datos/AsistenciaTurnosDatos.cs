@@ -1,6 +1,6 @@
 /*
  * Reader of the attendance log (ASIST_BITACORA) written from its caller (SynoBex
- * AsistenciaController.14, "centros"): the last changes of an id, as (user, date). The source holds
+ * AsistenciaController.AppEmpleado.cs, "centros"): the last changes of an id, as (user, date). The source holds
  * no SQL over that table, so its statement is a compile-only holder (AsistenciaTurnosSql, text not
  * in the source) and the reader answers an empty list while the holder is empty.
  */

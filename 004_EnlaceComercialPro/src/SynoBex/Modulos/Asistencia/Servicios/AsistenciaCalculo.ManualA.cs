@@ -1,5 +1,5 @@
 /*
- * Members of AsistenciaCalculo that the employee app's week and log (SynoBex AsistenciaController.14)
+ * Members of AsistenciaCalculo that the employee app's week and log (SynoBex AsistenciaController.AppEmpleado.cs)
  * call, written from that caller over the module's own helpers: whether a table exists, the employee
  * file and centre of an app employee, and today in the centre's time zone.
  */

@@ -1,5 +1,5 @@
 /*
- * Members of AsistenciaCalculo that the attendance controller's shift swap (part .42) calls and that
+ * Members of AsistenciaCalculo that the attendance controller's shift swap (AsistenciaController.ValidarPermuta.cs) calls and that
  * the class lacks, written from that caller: the shift history spans and the rest rosters of a few
  * employees over a range.
  */

@@ -28,7 +28,7 @@ public partial class HelpDeskMailService
     private Task<string> ObtenerPieHtmlAsync(int idTicket) => TokenRecuperacionAsync(idTicket);
     private static string BloquePie(string link) => Link(link);
 
-    // Names the pieces .2, .3 and the SynoBex piece give the same fields and helpers.
+    // Names the AcuseCreacion and AvisoSoporte pieces and the SynoBex piece give the same fields and helpers.
     private IPlantillaCorreoService _templatesRepo => _plantillas;
     private ICrmDbContext _conectorLocal => _db;
     private ICrmDbContext _dbManager => _db;
