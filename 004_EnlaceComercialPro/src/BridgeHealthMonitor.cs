@@ -10,7 +10,7 @@ using System.ServiceProcess;
 using EnlaceComercialPro.Services;
 
 /// <summary>
-/// P5-E: Background service que verifica periódicamente la salud de todos los bridges SDK.
+/// Background service que verifica periódicamente la salud de todos los bridges SDK.
 /// Si un bridge no responde al TCP check y el servicio Windows está detenido, lo reinicia automáticamente.
 /// </summary>
 internal sealed class BridgeHealthMonitor : BackgroundService

@@ -8,7 +8,7 @@ namespace EnlaceComercialPro.Filters;
 
 /// <summary>
 /// Captura TODAS las excepciones no manejadas en controllers MVC y API
-/// v1.2.1: separa detección de fallos de conexión a tenant con diagnóstico útil.
+/// Separa detección de fallos de conexión a tenant con diagnóstico útil.
 /// </summary>
 public class GlobalExceptionFilter : IExceptionFilter
 {
@@ -35,7 +35,7 @@ public class GlobalExceptionFilter : IExceptionFilter
             "[ERR-{CorrelationId}] {Method} {Path} usuario={Usuario} tipo={Type} msg={Msg}",
             correlationId, metodo, path, usuario, ex.GetType().Name, ex.Message);
 
-        // v1.2.1: detección dedicada de fallos de tenant / SQL
+        // Detección dedicada de fallos de tenant / SQL
         if (EsFallaConexionTenant(ex))
         {
             var empresa = (context.HttpContext.RequestServices.GetService(typeof(ICompanyContext)) as ICompanyContext)?.EmpresaActual ?? "";

@@ -3,7 +3,7 @@ using System.Security.Claims;
 namespace EnlaceComercialPro.Helpers;
 
 /// <summary>
-/// v1.4.370 (15-may-2026): helper de claims de permiso con semantica jerarquica.
+/// Helper de claims de permiso con semantica jerarquica.
 ///
 /// El claim "Permission" en la cookie auth es un CSV con los tokens que el
 /// usuario puede usar, en formato "ruta.accion" (ej. "expediente.ver",
@@ -77,7 +77,7 @@ public static class PermisoClaims
     }
 
     /// <summary>
-    /// v1.4.370 (16-may-2026): helper publico para validar accion con el patron
+    /// Helper publico para validar accion con el patron
     /// jerarquico. Reemplaza el chequeo `User.HasClaim("Permission", ...)` exact-match.
     /// Uso desde view models y controllers.
     /// </summary>

@@ -3,7 +3,7 @@ using EnlaceComercialPro.Services;
 namespace EnlaceComercialPro.Middleware;
 
 /// <summary>
-/// v1.3.1 — Valida y propaga la cookie <c>ECP_Empresa</c> en cada request.
+/// Valida y propaga la cookie <c>ECP_Empresa</c> en cada request.
 /// Resuelve el tenant contra <see cref="BridgePoolRegistry"/>:
 ///   · Cookie válida + empresa existe en Bridges.ini → se respeta.
 ///   · Cookie con alias conocido → se reescribe al key canónico.

@@ -24,7 +24,7 @@ namespace EnlaceComercialPro.Services;
 /// <para>
 /// Aislamiento fisico: el Bridge target corre con su propio LocalDB connection string
 /// (apuntando a su BD respectiva) — un Portal X solo puede leer/escribir su empresa por diseño
-/// del Bridge target, NO por respaldo del Portal. Esto reemplaza la fuga del BT-34.
+/// del Bridge target, NO por respaldo del Portal. Esto reemplaza la fuga anterior.
 /// </para>
 /// </summary>
 public class BridgeHttpClientFactory
@@ -150,7 +150,7 @@ public class BridgeHttpClientFactory
         }
         catch {}
 
-        // BT-35 fix: NO hardcodear la master key como literal — buscarla en runtime desde
+        // NO hardcodear la master key como literal — buscarla en runtime desde
         // el .dat encriptado via ILicenseService. Si el dat no esta disponible aun (boot fresh
         // o master key no presente), bridgeApiKey queda null y el Bridge responde 401 explicit
         // en lugar de aceptar una clave hardcodeada.

@@ -11,7 +11,7 @@ namespace EnlaceComercialPro.Services;
 /// y su endpoint correspondiente.
 ///
 /// <para>
-/// Antecedente: en v1.3.97 el Pool en monoexe abria UNA conexion ADO.NET
+/// Antecedente: el Pool en monoexe abria UNA conexion ADO.NET
 /// hardcodeada al path build del .exe — la BD abierta era la de esa carpeta
 /// (path build del Portal), NO la BD de la empresa seleccionada en sesion.
 /// Resultado: aunque la sesion y la cookie <c>ECP_EmpresaId</c> indicaran otra empresa,

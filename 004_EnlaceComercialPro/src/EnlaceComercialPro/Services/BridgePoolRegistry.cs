@@ -13,7 +13,7 @@ using System.Text.RegularExpressions;
 namespace EnlaceComercialPro.Services
 {
     /// <summary>
-    /// P5-E: Registro de pool de bridges SDK.
+    /// Registro de pool de bridges SDK.
     /// Cada empresa tiene su propio bridge en puerto dedicado.
     ///
     /// Fuentes:

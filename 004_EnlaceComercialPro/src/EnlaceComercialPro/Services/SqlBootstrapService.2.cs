@@ -3,7 +3,7 @@ using System.Security.Cryptography;
 namespace EnlaceComercialPro.Services;
 
 /// <summary>
-/// CBIA-3.A V1 Gate #1 — Servicio C# para auto-bootstrap del login least-privilege ecp_app.
+/// Servicio C# para auto-bootstrap del login least-privilege ecp_app.
 ///
 /// Dado credenciales SA del cliente (proporcionadas manualmente en UI), el servicio:
 /// 1. Conecta con SA y enumera BDs BriteVex/CRM/Contabilidad

@@ -44,7 +44,7 @@ namespace EnlaceComercialPro.Services.Crm
     public static class CrmServiceCollectionExtensions
     {
         /// <summary>
-        /// Registra los servicios del módulo CRM (HelpDesk Fase 1: tickets/incidencias inbound).
+        /// Registra los servicios del módulo CRM (HelpDesk: tickets/incidencias inbound).
         /// </summary>
         public static IServiceCollection AddCrmModule(this IServiceCollection services)
         {
@@ -68,12 +68,12 @@ namespace EnlaceComercialPro.Services.Crm
             services.AddScoped<ICsatService, CsatService>();
             services.AddScoped<IAdjuntosService, AdjuntosService>();
 
-            // HelpDesk Fase 4 — Cliente 360 + Tiempo + Vínculos
+            // HelpDesk — Cliente 360 + Tiempo + Vínculos
             services.AddScoped<IVinculosService, VinculosService>();
             services.AddScoped<ITiempoService, TiempoService>();
             services.AddScoped<IPolizaLicenciaService, PolizaLicenciaService>();
 
-            // HelpDesk Fase 5 — Notificaciones + Feature flags
+            // HelpDesk — Notificaciones + Feature flags
             services.AddScoped<IHelpDeskMailService, HelpDeskMailService>();
             services.AddScoped<ITotp2FAService, Totp2FAService>();
             // A singleton, so it cannot take scoped services such as the repositories. With scope
@@ -85,20 +85,20 @@ namespace EnlaceComercialPro.Services.Crm
             services.AddScoped<AuditActionFilter>();
             services.AddCrmAuthorizationPolicies();
 
-            // HelpDesk Fase 6 — Escalación automática por inactividad
+            // HelpDesk — Escalación automática por inactividad
             services.AddHostedService<EscalacionAutomaticaService>();
-            // HelpDesk Fase 7 — Extras (mergeador + centro de control + IA preparado)
+            // HelpDesk — Extras (mergeador + centro de control + IA preparado)
             services.AddScoped<IHelpDeskExtrasService, HelpDeskExtrasService>();
 
-            // HelpDesk Fase 8 — Resumen diario para administradores
+            // HelpDesk — Resumen diario para administradores
             services.AddScoped<IHelpDeskResumenService, HelpDeskResumenService>();
 
-            // HelpDesk Fase 9 — IA Assistant (sugerencias de respuesta, triage, similares)
+            // HelpDesk — IA Assistant (sugerencias de respuesta, triage, similares)
             services.AddScoped<IHelpDeskIaService, HelpDeskIaService>();
 
-            // HelpDesk Fase 10 — Validación de clientes one-shot vs catálogo BriteVex
+            // HelpDesk — Validación de clientes one-shot vs catálogo BriteVex
             services.AddScoped<IClientesLorlerelService, ClientesLorlerelService>();
-            // Fase 9 Pipeline inteligente: estadísticas avanzadas
+            // Pipeline inteligente: estadísticas avanzadas
             services.AddScoped<IPipelineRepository, PipelineRepository>();
             services.AddScoped<ILeadScoringService, LeadScoringService>();
             services.AddScoped<ILeadRoutingService, LeadRoutingService>();
@@ -113,17 +113,17 @@ namespace EnlaceComercialPro.Services.Crm
             // Automation Engine (CRM)
             services.AddScoped<IAutomationEngineService, AutomationEngineService>();
 
-            // Fase 10 — Módulo Empresas 360° (corto plazo: gestión interna de clientes/prospectos)
+            // Módulo Empresas 360° (corto plazo: gestión interna de clientes/prospectos)
             services.AddScoped<IEmpresasRepository, EmpresasRepository>();
             services.AddScoped<IEmpresas360Service, Empresas360Service>();
             services.AddScoped<IEmpresasSyncService, EmpresasSyncService>();
 
-            // Fase 11 — Cotizaciones (presupuestos versionados, aprobación, conversión a venta)
+            // Cotizaciones (presupuestos versionados, aprobación, conversión a venta)
             services.AddScoped<ICotizacionesRepository, CotizacionesRepository>();
             services.AddScoped<ICotizacionesAvanzadoService, CotizacionesAvanzadoService>();
             services.AddScoped<ICotizacionPdfService, CotizacionPdfService>();
 
-            // Fase 19 — Pólizas (SLA mensual por cliente)
+            // Pólizas (SLA mensual por cliente)
             services.AddScoped<IPolizasRepository, PolizasRepository>();
 
             // Pólizas — Módulo avanzado
@@ -145,7 +145,7 @@ namespace EnlaceComercialPro.Services.Crm
             // HelpDesk — hook para dispatch de encuestas CSAT tras cerrar/resolver
             services.AddScoped<ICsatTriggerService, CsatTriggerService>();
 
-            // Fase 12 — Alertas próximas a vencer
+            // Alertas próximas a vencer
             services.AddHostedService<PolizasAlertService>();
             // Hosted services are singletons started and stopped with the host. To use the scoped
             // services registered here they must create their own scope.
@@ -172,7 +172,7 @@ namespace EnlaceComercialPro.Services.Crm
             services.AddScoped<IBusquedaGlobalService, BusquedaGlobalService>();
             services.AddScoped<IKbService, KbService>();
 
-            // Reportes avanzados Fase 14 (tendencias, anomalías, exportación, snapshots)
+            // Reportes avanzados (tendencias, anomalías, exportación, snapshots)
             services.AddScoped<IReportesCrmService, ReportesCrmService>();
             services.AddScoped<IReportesAvanzadosService, ReportesAvanzadosService>();
             services.AddHostedService<SnapshotsDiariosService>();

@@ -22,7 +22,7 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Controllers
 
     public partial class AsistenciaController : ControllerBase
     {
-        //  -  -  FESTIVOS (v1.2.213) ------------------------------------
+        //  -  -  FESTIVOS ------------------------------------
         /// <summary>Crea o elimina un festivo del catálogo.</summary>
         [HttpPost("festivo")]
         public async Task<IActionResult> GuardarFestivo([FromBody] FestivoDto d)
@@ -39,7 +39,7 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Controllers
                 return BadRequest(new { mensaje = "El nombre del festivo es obligatorio." });
 
             // No re-registrar ni eliminar un festivo ya firmado en un periodo cerrado
-            // en papel (D-383): invalidaria los partes que incluyen ese dia.
+            // en papel: invalidaria los partes que incluyen ese dia.
             if (FestivosReportado(fecha.Year).ContainsKey(fecha))
                 return BadRequest(new { mensaje = "Ese día está ya firmado en papel como festivo: no se puede modificar." });
 
@@ -59,7 +59,7 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Controllers
             }
         }
 
-        // -----  -  CIERRE UNIFICADO DE HORAS (v1.2.1100, D-858)  ----------
+        // -----  -  CIERRE UNIFICADO DE HORAS  ----------
         /// <summary>
         /// Aprueba o devuelve, por usuario, el cierre semanal de horas. Aprobar =
         /// revisar y dar por valido con permiso de modulo; devolver exige motivo.

@@ -122,7 +122,7 @@ namespace EnlaceComercialPro.Modulos.Asistencia.Controllers
 
         /// <summary>Mensaje de por qué NO puede revisar, o null. Alcance Centro
         /// (Supervisor) = resolución por ASIGNACIÓN AL HORARIO, no por
-        /// EmpleadoId (juntas de correcciones §7.5).</summary>
+        /// EmpleadoId.</summary>
         private string? NoPuedeRevisarManual(ContextoGestion ctx, CfgManual cfg, int? centroId, string capturo)
         {
             // Being allowed to authorize is necessary but not sufficient: self-review is still

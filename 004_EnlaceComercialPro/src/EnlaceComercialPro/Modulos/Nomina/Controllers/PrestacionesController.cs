@@ -25,7 +25,7 @@ namespace EnlaceComercialPro.Modulos.Nomina.Controllers;
 [Route("api/rrhh/prestaciones")]
 [Authorize(Policy = "Interno")]
 [RequiresPermission("Nomina", "Empleados.Prestaciones")]
-// PUNTO 49 — la ruta cuelga de MOD_RRHH_GRP (raíz ES/EF) + MOD_EMPLEADOS (origen).
+// La ruta cuelga de MOD_RRHH_GRP (raíz ES/EF) + MOD_EMPLEADOS (origen).
 [ModuloActivo("MOD_EMPLEADOS", "MOD_RRHH_GRP")]
 public partial class PrestacionesController : ControllerBase
 {

@@ -13,7 +13,7 @@ using Microsoft.AspNetCore.Mvc;
 namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
 {
     /// <summary>
-    /// Logo de la razón social actual (Empresa.LogoUrl, Fase 8e). Sirve
+    /// Logo de la razón social actual (Empresa.LogoUrl). Sirve
     /// /empresa/logo y gestiona el logo propio desde Configuración. Sin
     /// logo: redirige al genérico (no 404: se empotra en img).
     /// </summary>
@@ -43,7 +43,7 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
             return File(l.Value.bytes, l.Value.mime);
         }
 
-        // ── Fase 8e: Configuración → Empresas → Logotipo ──
+        // ── Configuración → Empresas → Logotipo ──
         [HttpGet("/api/configuracion/logo-empresa")]
         [Authorize(Roles = "Admin,SuperAdmin,Administrador")]
         public IActionResult Estado()

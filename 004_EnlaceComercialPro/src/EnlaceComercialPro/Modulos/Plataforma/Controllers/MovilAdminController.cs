@@ -17,7 +17,7 @@ using Microsoft.AspNetCore.Mvc;
 namespace EnlaceComercialPro.Modulos.Plataforma.Controllers;
 
 /// <summary>
-/// Administración del APP MÓVIL (no-sistema v2.1 §3.9): distribución del APK y gestión de usuarios
+/// Administración del APP MÓVIL: distribución del APK y gestión de usuarios
 /// de la app (habilitado + agente + dispositivos). Misma política que el resto: Admin,Administrador,
 /// SuperAdmin + antiforgery en mutaciones + 404 discreto + PII hasheada en bitácora.
 /// </summary>
@@ -66,7 +66,7 @@ public class MovilAdminController : Controller
         => View("~/Modulos/Plataforma/Views/Plataforma/MovilAdmin.cshtml");
 
     /// <summary>
-    /// Descarga el APK firmado (no-sistema §8 punto 5: «APK servido autenticado»). No es
+    /// Descarga el APK firmado («APK servido autenticado»). No es
     /// AllowAnonymous: requiere la misma autorización que el resto del panel.
     /// 404 discreto si no hubo publish firmado.
     /// </summary>
@@ -130,7 +130,7 @@ public class MovilAdminController : Controller
     [HttpGet("/api/movil-admin/agentes")]
     public async Task<IActionResult> Agentes([FromServices] BridgePoolRegistry pool)
     {
-        // Degradación elegante (§7): sin bridge en la empresa, el despliegue MÓVIL no-sistema sigue
+        // Degradación elegante: sin bridge en la empresa, el despliegue MÓVIL no-sistema sigue
         // operativo pero el catálogo de agentes no se puede seleccionar en este momento.
         if (!pool.GetAll().Any())
             return Ok(new { ok = true, sinComercial = true, agentes = Array.Empty<object>(), clientesSinAgente = 0,

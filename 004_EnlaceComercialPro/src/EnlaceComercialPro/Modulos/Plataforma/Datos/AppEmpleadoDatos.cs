@@ -11,7 +11,7 @@ using System.Data;
 
 namespace EnlaceComercialPro.Modulos.Plataforma.Datos;
 
-/// <summary>Acceso a datos de la app móvil del empleado (Etapa C1), sobre la conexión central dinámica.</summary>
+/// <summary>Acceso a datos de la app móvil del empleado, sobre la conexión central dinámica.</summary>
 public static class AppEmpleadoDatos
 {
     /// <summary>

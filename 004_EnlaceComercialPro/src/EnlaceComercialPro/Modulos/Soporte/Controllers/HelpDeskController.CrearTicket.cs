@@ -110,7 +110,7 @@ namespace EnlaceComercialPro.Modulos.Soporte.Controllers
             }
         }
 
-        // Aprobar CSAT desde la vista web del agente (GitHub #52)
+        // Aprobar CSAT desde la vista web del agente
         private async Task<IActionResult> AprobarCsatAgente(
             [FromRoute] int id)
         {
@@ -145,7 +145,7 @@ namespace EnlaceComercialPro.Modulos.Soporte.Controllers
             // blank assignee is left blank for routing.
             if (req == null || req.IdProspecto <= 0 || string.IsNullOrWhiteSpace(req.Titulo))
                 return BadRequest(new { ok = false, error = "IdProspecto y titulo son obligatorios." });
-            // Ownership: el vendedor solo crea tickets sobre clientes propios (GitHub #225)
+            // Ownership: el vendedor solo crea tickets sobre clientes propios
             if (!await _polizaLic.ProspectoPerteneceAsync(req.IdProspecto, Usuario()))
                 return NotFound(new { ok = false, error = "El cliente no pertenece a tu cartera o no existe." });
             // Ownership defense-in-depth sobre el vínculo del prospecto con la cuenta del usuario.
@@ -170,7 +170,7 @@ namespace EnlaceComercialPro.Modulos.Soporte.Controllers
                 // Aviso a Soporte Interno
                 if (mail != null) await mail.EnviarAvisoNuevoTicketInternoAsync(id);
  
-                // GitHub #194: registrar los tickets relacionados elegidos en el picker
+                // Registrar los tickets relacionados elegidos en el picker
                 // "Asociar tickets existentes" como vínculo "relacionado", reusando el
                 // servicio de vínculos. Tolerante a fallos: un vínculo que no se pueda
                 // registrar no degrada la creación del ticket principal.
@@ -190,7 +190,7 @@ namespace EnlaceComercialPro.Modulos.Soporte.Controllers
                     }
                 }
  
-                // Motor de automatizaciones: evento ticket_creado (#211)
+                // Motor de automatizaciones: evento ticket_creado
                 if (engine != null)
                 {
                     try

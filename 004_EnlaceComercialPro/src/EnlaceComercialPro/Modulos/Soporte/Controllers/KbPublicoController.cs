@@ -52,7 +52,7 @@ namespace EnlaceComercialPro.Modulos.Soporte.Controllers
             var art = await _svc.GetArticuloPorSlugAsync(slug);
             if (art == null) return NotFound();
 
-            // Registrar vista (§3.11)
+            // Registrar vista
             var ip = ObtenerIpCliente(HttpContext);
             var ua = Request.Headers["User-Agent"].ToString();
             await _svc.RegistrarVistaAsync(art.IdArticulo, ip, ua);

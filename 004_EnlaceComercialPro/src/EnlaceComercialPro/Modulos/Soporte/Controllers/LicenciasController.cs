@@ -60,7 +60,7 @@ public class LicenciasController : Controller
     // Alcance por propietario:
     private async Task<bool> PuedeVerAsync(int id)
     {
-        // A1: el NUMERO de licencia es secuencial global y este repo no filtra por empresa,
+        // El NUMERO de licencia es secuencial global y este repo no filtra por empresa,
         // asi que un id de OTRA empresa era legible/escribible cambiando el numero en la URL.
         if (!(await _repo.EmpresaDeAsync(id) is int idEmpLic && await RequestTenant.SolicitudTocaEmpresaAsync(HttpContext, idEmpLic)))
             return false;
@@ -302,7 +302,7 @@ public class LicenciasController : Controller
             else if (!await _empresas.TieneAccesoAsync(idEmpNueva, RequestTenant.UsuarioActual(User)))
                 return Forbid();
         }
-        // A1: la licencia editada y la empresa destino deben pertenecer a la empresa de la solicitud.
+        // La licencia editada y la empresa destino deben pertenecer a la empresa de la solicitud.
         if (req.IdLicencia is int idGuard && idGuard > 0 &&
             !(await _repo.EmpresaDeAsync(idGuard) is int idEmpGuard && await RequestTenant.SolicitudTocaEmpresaAsync(HttpContext, idEmpGuard)))
             return NotFound();
@@ -313,7 +313,7 @@ public class LicenciasController : Controller
         // A null status becomes an empty string, so the repository never receives null; "activa "
         // becomes "ACTIVA".
         req.Estatus = (req.Estatus ?? "").Trim().ToUpperInvariant();
-        // A5/H2: las fechas de una licencia deben ser coherentes.
+        // Las fechas de una licencia deben ser coherentes.
         if (req.FechaAdquisicion.HasValue && req.FechaVencimiento.HasValue
             && req.FechaVencimiento.Value.Date < req.FechaAdquisicion.Value.Date)
             return BadRequest(new

@@ -21,7 +21,7 @@ public class HelpDeskTicketCotizacion
     public DateTime FechaCreacion { get; set; }
 }
 
-/// <summary>Fila agregada por ticket para el tab "Cotizar desde Ticket" (C3.2).</summary>
+/// <summary>Fila agregada por ticket para el tab "Cotizar desde Ticket".</summary>
 public class HelpDeskCotizarRow
 {
     public int IdTicket { get; set; }

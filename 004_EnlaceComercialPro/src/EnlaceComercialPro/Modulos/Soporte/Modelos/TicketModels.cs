@@ -58,7 +58,7 @@ namespace EnlaceComercialPro.Modulos.Soporte.Modelos
     }
 
     // ============================================================
-    // Phase 1 additions — typeahead lookup + split ticket dialog
+    // Typeahead lookup + split ticket dialog
     // ============================================================
 
     public class ProspectoLookupItem
@@ -114,7 +114,7 @@ namespace EnlaceComercialPro.Modulos.Soporte.Modelos
     }
 
     // ============================================================
-    // Phase 2 — Time Tracker
+    // Time Tracker
     // ============================================================
 
     public class TiempoLogItem
@@ -178,7 +178,7 @@ namespace EnlaceComercialPro.Modulos.Soporte.Modelos
     }
 
     // ============================================================
-    // Phase 3 — Base de Conocimiento
+    // Base de Conocimiento
     // ============================================================
 
     public class KbCategoriaDto

@@ -21,7 +21,7 @@ using EnlaceComercialPro.Modulos.Personal.Servicios;
 namespace SynoBex.Modulos.Personal.Datos;
 
 /// <summary>
-/// T-13 SINC: acceso a datos de la sincronización BriteVex→EnlaceGH. Las escrituras
+/// Acceso a datos de la sincronización BriteVex→EnlaceGH. Las escrituras
 /// reciben la transacción de la corrida (lote transaccional).
 /// </summary>
 public static partial class SincBritevexDatos
@@ -182,7 +182,7 @@ public static partial class SincBritevexDatos
             SET [cpq] = @codigo, [cpq_link_at] = SYSUTCDATETIME() WHERE [id] = @id",
             new { id, codigo, usuario }, tx);
 
-    /// <summary>EL CENTRO DE COMPAÑEROS (T-21) para un departamento dado como texto:
+    /// <summary>EL CENTRO DE COMPAÑEROS para un departamento dado como texto:
     /// devuelve el id del departamento que gana la coincidencia, o 0 si no hay
     /// un ganador claro.</summary>
     public static async Task<int> CentroDeCompanerosAsync(
@@ -274,7 +274,7 @@ public static partial class SincBritevexDatos
         public DateTime? FechaResolvio { get; set; }
     }
 
-    // Consola de la sincronización (T-20 fase 7): lecturas sin transacción.
+    // Consola de la sincronización: lecturas sin transacción.
 
     /// <summary>Los códigos con eventos pendientes en la bitácora.</summary>
     public static async Task<HashSet<string>> CodigosPendientesAsync(IDbConnection db, IDbTransaction? tx)

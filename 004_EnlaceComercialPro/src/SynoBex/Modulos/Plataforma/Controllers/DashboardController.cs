@@ -275,7 +275,7 @@ namespace SynoBex.Modulos.Plataforma.Controllers
         public async Task<IActionResult> GetSaldosCliente(int clienteId, [FromQuery] int mes, [FromQuery] int anio)
         {
             if (SeccionBloqueada(TablerosCatalogo.Facturas) || SeccionBloqueada(TablerosCatalogo.Pagos)) return SinSeccion();
-            // L-12: consultar un cliente ajeno no devuelve sus saldos
+            // Consultar un cliente ajeno no devuelve sus saldos
             var idCliente = User.FiltroPorCliente(clienteId);
             // When FiltroPorCliente returns null, client 0 is queried instead of the requested id.
             clienteId = idCliente.HasValue ? (int)idCliente.Value : 0;
@@ -298,7 +298,7 @@ namespace SynoBex.Modulos.Plataforma.Controllers
             // The section check runs before the scope filter, so a blocked internal user gets a
             // 403 without the id ever being filtered.
             if (SeccionBloqueada(TablerosCatalogo.Facturas)) return SinSeccion();
-            // L-04: no leer facturas de otro cliente cruzando el id en la query
+            // No leer facturas de otro cliente cruzando el id en la query
             var scoped = User.FiltroPorCliente(idCliente);
             // The same fallback as in GetSaldosCliente: a null result from the filter turns into
             // client 0.

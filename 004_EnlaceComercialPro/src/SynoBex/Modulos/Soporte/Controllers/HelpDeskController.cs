@@ -77,7 +77,7 @@ namespace EnlaceComercialPro.Modulos.Soporte.Controllers
         private readonly IHelpDeskCatalogosAdminService _catAdmin;
 
         /// <summary>
-        /// Guarda o actualiza una plantilla de respuesta (CC-23). Admin.
+        /// Guarda o actualiza una plantilla de respuesta. Admin.
         /// </summary>
         [HttpPost("api/plantillas")]
         [Authorize(Policy = "Crm.HelpDeskAdmin")]
@@ -105,7 +105,7 @@ namespace EnlaceComercialPro.Modulos.Soporte.Controllers
             return Json(new { ok = true });
         }
 
-        /// <summary>Muestra la SPA administrativa de catálogos (CC-24).</summary>
+        /// <summary>Muestra la SPA administrativa de catálogos.</summary>
         [HttpGet("catalogos")]
         public IActionResult Catalogos()
         {
@@ -118,7 +118,7 @@ namespace EnlaceComercialPro.Modulos.Soporte.Controllers
             return View("~/Modulos/Soporte/Views/HelpDesk/HdCatalogosAdmin.cshtml");
         }
 
-        // ── API multi-catálogo (CC-24) ───────────────────────────────────
+        // ── API multi-catálogo ───────────────────────────────────
         [HttpGet("api/cat-admin/categorias")]
         public async Task<IActionResult> CatAdminCategorias([FromQuery] bool soloActivas = false)
             => Json(await _catAdmin.ListarCategoriasAsync(soloActivas));
@@ -263,7 +263,7 @@ namespace EnlaceComercialPro.Modulos.Soporte.Controllers
         public async Task<IActionResult> EliminarSkillHd(int idSkill)
         { await _catAdmin.EliminarSkillAsync(idSkill); return Json(new { ok = true }); }
 
-        // ── Aprobación de cierre (CC-10 Opción A) ───────────────────────
+        // ── Aprobación de cierre ───────────────────────
 
         public sealed class SolicitudCierreRequest
         {
@@ -481,7 +481,7 @@ namespace EnlaceComercialPro.Modulos.Soporte.Controllers
             public int? IdNivel { get; set; }   // null limpia el nivel
         }
 
-        /// <summary>Cambia el nivel técnico de un ticket (CC-18).</summary>
+        /// <summary>Cambia el nivel técnico de un ticket.</summary>
         [HttpPost("api/ticket/{id:int}/nivel")]
         [ValidateAntiForgeryToken]
         [Authorize(Policy = "Crm.HelpDeskWrite")]
@@ -517,9 +517,9 @@ namespace EnlaceComercialPro.Modulos.Soporte.Controllers
         }
 
         /// <summary>
-        /// Asigna un ticket a un usuario de soporte (CC-34), a un equipo
-        /// completo (CC-18) o, con <c>automatica=true</c>, delega la elección
-        /// al motor por reglas (CC-30).
+        /// Asigna un ticket a un usuario de soporte, a un equipo
+        /// completo o, con <c>automatica=true</c>, delega la elección
+        /// al motor por reglas.
         /// </summary>
         [HttpPost("api/ticket/{id:int}/asignar")]
         [ValidateAntiForgeryToken]
@@ -593,7 +593,7 @@ namespace EnlaceComercialPro.Modulos.Soporte.Controllers
                 .GetRequiredService<IHelpDeskCatalogosService>()
                 .ListarTagsAsync());
 
-        // ── Clasificación CRM (CC-26) ───────────────────────────────────
+        // ── Clasificación CRM ───────────────────────────────────
 
         [HttpGet("api/ticket/{id:int}/clasificacion")]
         public async Task<IActionResult> ApiGetClasificacion(int id)
@@ -620,7 +620,7 @@ namespace EnlaceComercialPro.Modulos.Soporte.Controllers
             return new JsonResult(new { ok, msg });
         }
 
-        // ── Póliza activa por cliente (CC-15) ───────────────────────────
+        // ── Póliza activa por cliente ───────────────────────────
 
         [HttpGet("api/ticket/{id:int}/poliza")]
         public async Task<IActionResult> ApiPolizaCliente(int id)
@@ -632,7 +632,7 @@ namespace EnlaceComercialPro.Modulos.Soporte.Controllers
             return Json(await _polizaLic.ObtenerPolizaClienteAsync(id));
         }
 
-        // ── Licencias del ticket (CC-15 Opción A): clientes + prospectos ─
+        // ── Licencias del ticket: clientes + prospectos ─
 
         [HttpGet("api/ticket/{id:int}/licencias-cliente")]
         public async Task<IActionResult> ApiLicenciasCliente(int id)

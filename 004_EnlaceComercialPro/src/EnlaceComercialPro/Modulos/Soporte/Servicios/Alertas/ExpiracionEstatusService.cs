@@ -19,7 +19,7 @@ using EnlaceComercialPro.Services.Crm;
 namespace EnlaceComercialPro.Modulos.Soporte.Servicios.Alertas;
 
 /// <summary>
-/// Job diario (ESPEC-B5-RECORDATORIO-ESTATUS E5): revierte al estatus previo los
+/// Job diario: revierte al estatus previo los
 /// tickets cuyo recordatorio de vencimiento ya se envió (RECORDATORIO_VENCIDO=1)
 /// y donde VENCIMIENTO_ESTATUS+1 &lt;= hoy. Limpia acuses y recordatorio_*.
 /// </summary>

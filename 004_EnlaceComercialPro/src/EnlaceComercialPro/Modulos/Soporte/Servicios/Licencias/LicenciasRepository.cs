@@ -247,7 +247,7 @@ public partial class LicenciasRepository : ILicenciasRepository
         return idDup.HasValue;
     }
 
-    // ===== T4.3-A1 — estatus aprobados =====
+    // ===== Estatus aprobados =====
 
     internal static readonly string[] EstatusAprobados = ["VIGENTE", "PROXIMO_VENCER", "VENCIDO", "SIN_PEDIDO"];
 
@@ -324,7 +324,7 @@ public partial class LicenciasRepository : ILicenciasRepository
                 var estatusAnt = (string?)actual.Estatus;
                 var serieAnt = (string?)actual.NumeroSerie;
 
-                // ===== T4.3-A1 — estatus: el solicitado si es válido; si no, el actual =====
+                // ===== Estatus: el solicitado si es válido; si no, el actual =====
                 req.Estatus = ResolverEstatusPorFecha(req.Estatus, estatusAnt);
                 // req.Estatus was rewritten just above, which changes the caller's object, and an
                 // invalid requested status falls back to the stored one. Binding the request

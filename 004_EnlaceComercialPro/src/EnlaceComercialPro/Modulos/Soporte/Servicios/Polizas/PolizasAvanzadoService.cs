@@ -19,7 +19,7 @@ using EnlaceComercialPro.Services.Crm;
 namespace EnlaceComercialPro.Modulos.Soporte.Servicios.Polizas
 {
     /// <summary>
-    /// Operaciones sobre pólizas introducidas en la Fase 2: kardex de movimientos, ajuste de
+    /// Operaciones sobre pólizas: kardex de movimientos, ajuste de
     /// mesa, cambios de estatus, renovación en un clic e indicadores comerciales.
     ///
     /// Convenciones:

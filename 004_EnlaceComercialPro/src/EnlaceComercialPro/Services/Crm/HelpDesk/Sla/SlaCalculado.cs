@@ -1,7 +1,7 @@
 namespace EnlaceComercialPro.Services.Crm.HelpDesk.Sla;
 
 /// <summary>
-/// Resultado del cálculo de SLA. Tiempos en **minutos** (ADR-096 v2 — granular) +
+/// Resultado del cálculo de SLA. Tiempos en **minutos** (granular) +
 /// rastro de qué regla disparó.
 /// </summary>
 /// <param name="MinutosRespuesta">Tiempo máximo (en minutos) entre creación del ticket y primera respuesta humana del agente.</param>

@@ -264,7 +264,7 @@ public class TiempoService : ITiempoService
                 req.EsFacturable
             });
 
-        // Proyección #36: si es facturable, consumir HH de las pólizas-proyecto del ticket
+        // Si es facturable, consumir HH de las pólizas-proyecto del ticket
         if (req.EsFacturable)
             await ConsumirPolizaPorTiempoAsync(
                 idTicket,
@@ -276,7 +276,7 @@ public class TiempoService : ITiempoService
     }
 
     /// <summary>
-    /// Proyección #36: al guardar tiempo facturable en un ticket, busca la póliza-proyecto
+    /// Al guardar tiempo facturable en un ticket, busca la póliza-proyecto
     /// vinculada y descuenta el tiempo de su saldo de HH.
     /// Si el saldo no alcanza, notifica al usuario (NO bloquea el guardado del tiempo).
     /// </summary>
