@@ -9,7 +9,7 @@ using Microsoft.Extensions.DependencyInjection;
 
 namespace EnlaceComercialPro.Tests.Crm;
 
-/// <summary>The Crm services Soporte waits for, and the Crm routes joined in the second pass.</summary>
+/// <summary>The Crm services Soporte waits for, and the Crm routes of quotes, automations, dashboard and activities.</summary>
 public class ServiciosCrmSoporteTests
 {
     [Fact]

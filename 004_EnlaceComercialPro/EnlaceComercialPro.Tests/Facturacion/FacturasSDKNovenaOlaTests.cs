@@ -7,7 +7,8 @@ using Microsoft.Extensions.Logging.Abstractions;
 
 namespace EnlaceComercialPro.Tests.Facturacion;
 
-/// <summary>The parts of FacturasSDKController that joined in the ninth wave, up to the database and the bridge.</summary>
+/// <summary>FacturasSDKController's editing, SIC link, SDK invoice and policy, resync counters, posting, purchase import,
+/// policy generation, resend and carta porte stamping, up to the database and the bridge.</summary>
 public class FacturasSDKNovenaOlaTests
 {
     private static FacturasSDKController Controlador() => new(NullLogger<FacturasSDKController>.Instance, null!, null!, null!, null!, null!)

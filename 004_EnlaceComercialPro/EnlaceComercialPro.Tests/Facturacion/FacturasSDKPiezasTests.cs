@@ -6,7 +6,8 @@ using Microsoft.Extensions.Logging.Abstractions;
 
 namespace EnlaceComercialPro.Tests.Facturacion;
 
-/// <summary>The parts of FacturasSDKController that joined in the fifth wave, up to the database and the bridge.</summary>
+/// <summary>FacturasSDKController's stamping, update, grid columns, document validation, cancellation, folio search
+/// and bulk SAT catalogue, up to the database and the bridge.</summary>
 public class FacturasSDKPiezasTests
 {
     private static FacturasSDKController Controlador() => new(NullLogger<FacturasSDKController>.Instance, null!, null!, null!, null!, null!)
