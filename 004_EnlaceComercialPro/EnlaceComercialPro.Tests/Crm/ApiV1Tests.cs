@@ -12,7 +12,7 @@ using Microsoft.AspNetCore.Mvc;
 
 namespace EnlaceComercialPro.Tests.Crm;
 
-/// <summary>C20: leads through the API v1 — the key's scope, and a lead already known is not inserted again.</summary>
+/// <summary>Leads through the API v1 — the key's scope, and a lead already known is not inserted again.</summary>
 public class ApiV1Tests
 {
     private static (ApiV1Controller Ctl, Grabadora Repo, Grabadora Dedup) Controlador(string scopes)

@@ -3,7 +3,7 @@ using EnlaceComercialPro.Tests.Marketing;
 
 namespace EnlaceComercialPro.Tests.Crm;
 
-/// <summary>C18: an automation runs only when every condition of its rule holds in the event's context.</summary>
+/// <summary>An automation runs only when every condition of its rule holds in the event's context.</summary>
 public class AutomatizacionCondicionesTests
 {
     private static bool Cumple(string? json, Dictionary<string, object> ctx) =>

@@ -8,7 +8,7 @@ using Microsoft.Extensions.DependencyInjection;
 
 namespace EnlaceComercialPro.Tests.Crm;
 
-/// <summary>C16: the public booking page offers no slots outside the booking window.</summary>
+/// <summary>The public booking page offers no slots outside the booking window.</summary>
 public class BookPublicoTests
 {
     [Theory]

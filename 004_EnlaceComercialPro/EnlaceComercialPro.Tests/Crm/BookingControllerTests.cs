@@ -8,7 +8,7 @@ using Microsoft.AspNetCore.Mvc;
 
 namespace EnlaceComercialPro.Tests.Crm;
 
-/// <summary>C16: booking pages — territories are a supervisor's matter.</summary>
+/// <summary>Booking pages — territories are a supervisor's matter.</summary>
 public class BookingControllerTests
 {
     private static (BookingController Ctl, Grabadora Repo) Controlador(params Claim[] claims)

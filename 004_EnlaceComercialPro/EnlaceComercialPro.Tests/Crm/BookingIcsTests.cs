@@ -4,7 +4,7 @@ using EnlaceComercialPro.Tests.Marketing;
 
 namespace EnlaceComercialPro.Tests.Crm;
 
-/// <summary>C16: the .ics attached to booking notices.</summary>
+/// <summary>The .ics attached to booking notices.</summary>
 public class BookingIcsTests
 {
     private static string Ics(string titulo, string? cliente) => Encoding.UTF8.GetString(

@@ -6,7 +6,7 @@ using EnlaceComercialPro.Tests.Marketing;
 
 namespace EnlaceComercialPro.Tests.Crm;
 
-/// <summary>C15: the checks in front of an e.firma signature and the certificate serial shown.</summary>
+/// <summary>The checks in front of an e.firma signature and the certificate serial shown.</summary>
 public class ContratoFirmaTests
 {
     private static readonly ContratoFirmaService Servicio = new(null!, null!, null!, null!, null!);

@@ -10,7 +10,7 @@ using Microsoft.AspNetCore.Mvc;
 
 namespace EnlaceComercialPro.Tests.Crm;
 
-/// <summary>C15: contracts — who may change the catalogues and see a contract.</summary>
+/// <summary>Contracts — who may change the catalogues and see a contract.</summary>
 public class ContratosControllerTests
 {
     private static (ContratosController Ctl, Grabadora Svc) Controlador(params Claim[] claims)

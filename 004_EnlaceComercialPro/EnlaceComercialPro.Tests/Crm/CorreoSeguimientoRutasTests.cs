@@ -7,7 +7,7 @@ using Microsoft.Extensions.Configuration;
 
 namespace EnlaceComercialPro.Tests.Crm;
 
-/// <summary>C23 controllers: pixel, click and unsubscribe still answer when the token or the CRM database is missing.</summary>
+/// <summary>The mail-tracking controllers: pixel, click and unsubscribe still answer when the token or the CRM database is missing.</summary>
 public class CorreoSeguimientoRutasTests
 {
     private static readonly IConfiguration Config = new ConfigurationBuilder().Build();

@@ -2,7 +2,7 @@ using EnlaceComercialPro.Modulos.Crm.Servicios.Outbox;
 
 namespace EnlaceComercialPro.Tests.Crm;
 
-/// <summary>C23: the signed tokens of the open/click pixel and of the unsubscribe link.</summary>
+/// <summary>The signed tokens of the open/click pixel and of the unsubscribe link.</summary>
 public class CorreoTokensTests
 {
     private const string Secreto = "secreto-de-prueba";

@@ -2,7 +2,7 @@ using EnlaceComercialPro.Modulos.Crm.Servicios.Cotizaciones;
 
 namespace EnlaceComercialPro.Tests.Crm;
 
-/// <summary>C11: the line arithmetic of a quote (also used when a new version re-prices a quote).</summary>
+/// <summary>The line arithmetic of a quote (also used when a new version re-prices a quote).</summary>
 public class CotizacionTotalesTests
 {
     [Fact]

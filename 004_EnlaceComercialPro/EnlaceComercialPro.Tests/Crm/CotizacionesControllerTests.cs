@@ -12,7 +12,7 @@ using Microsoft.Extensions.Logging.Abstractions;
 
 namespace EnlaceComercialPro.Tests.Crm;
 
-/// <summary>C11: the quotes' back office — owner scope, save rules and the approval permission.</summary>
+/// <summary>The quotes' back office — owner scope, save rules and the approval permission.</summary>
 public class CotizacionesControllerTests
 {
     private static (CotizacionesController Ctl, Grabadora Repo, Grabadora Avanzado) Controlador(params Claim[] claims)

@@ -9,7 +9,7 @@ using Microsoft.AspNetCore.Mvc;
 
 namespace EnlaceComercialPro.Tests.Crm;
 
-/// <summary>C8: companies and their 360° view — who reaches a company's hierarchy, and the loop guard.</summary>
+/// <summary>Companies and their 360° view — who reaches a company's hierarchy, and the loop guard.</summary>
 public class EmpresasTests
 {
     private static (EmpresasController Ctl, Grabadora Repo, Grabadora V360) Controlador(params Claim[] claims)

@@ -12,7 +12,7 @@ using Microsoft.AspNetCore.Mvc;
 
 namespace EnlaceComercialPro.Tests.Crm;
 
-/// <summary>C1/C3: the lead pipeline — who sees a lead, the scoring-rule editor and the background recalculation.</summary>
+/// <summary>The lead pipeline — who sees a lead, the scoring-rule editor and the background recalculation.</summary>
 public class PipelineControllerTests
 {
     private static (PipelineController Ctl, Grabadora Repo) Controlador(params Claim[] claims)

@@ -6,7 +6,7 @@ using EnlaceComercialPro.Tests.Marketing;
 
 namespace EnlaceComercialPro.Tests.Crm;
 
-/// <summary>C2-C5: duplicate detection, scoring, routing and forecast rules of the pipeline.</summary>
+/// <summary>Duplicate detection, scoring, routing and forecast rules of the pipeline.</summary>
 public class PipelineReglasTests
 {
     private static dynamic Prospecto(string? tags, string? rfc, string? razon, string? contacto, decimal? incremento, string? origen)

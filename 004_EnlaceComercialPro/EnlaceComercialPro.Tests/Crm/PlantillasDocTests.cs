@@ -8,7 +8,7 @@ using Microsoft.AspNetCore.Mvc;
 
 namespace EnlaceComercialPro.Tests.Crm;
 
-/// <summary>C14: document templates — editing them needs the templates permission.</summary>
+/// <summary>Document templates — editing them needs the templates permission.</summary>
 public class PlantillasDocTests
 {
     private static (PlantillasDocController Ctl, Grabadora Svc) Controlador(params Claim[] claims)

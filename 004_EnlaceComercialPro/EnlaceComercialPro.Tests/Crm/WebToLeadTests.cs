@@ -11,7 +11,7 @@ using Microsoft.Extensions.Configuration;
 
 namespace EnlaceComercialPro.Tests.Crm;
 
-/// <summary>C20: web-to-lead — the campaign QR is drawn only for a signed-in user.</summary>
+/// <summary>Web-to-lead — the campaign QR is drawn only for a signed-in user.</summary>
 public class WebToLeadTests
 {
     private static WebToLeadController Controlador(params Claim[] claims)

@@ -9,7 +9,7 @@ using Microsoft.AspNetCore.Mvc;
 
 namespace EnlaceComercialPro.Tests.Crm;
 
-/// <summary>C19: outbound webhooks, signed with the webhook's secret, and who may change them.</summary>
+/// <summary>Outbound webhooks, signed with the webhook's secret, and who may change them.</summary>
 public class WebhooksTests
 {
     private sealed class Captura : HttpMessageHandler, IHttpClientFactory

@@ -11,7 +11,7 @@ using Microsoft.Extensions.DependencyInjection;
 
 namespace EnlaceComercialPro.Tests.Crm;
 
-/// <summary>C22: an unknown WhatsApp number becomes a lead, routed and announced to its advisor.</summary>
+/// <summary>An unknown WhatsApp number becomes a lead, routed and announced to its advisor.</summary>
 public class WhatsAppLeadCaptureTests
 {
     private static (WhatsAppLeadCaptureService Svc, Grabadora Repo, Grabadora Dedup, Grabadora Routing, Grabadora Notif) Servicio()

@@ -7,7 +7,7 @@ using Microsoft.Extensions.Logging.Abstractions;
 
 namespace EnlaceComercialPro.Tests.Crm;
 
-/// <summary>C23: the inbound WhatsApp webhook — Meta's subscription handshake and the signature on each delivery.</summary>
+/// <summary>The inbound WhatsApp webhook — Meta's subscription handshake and the signature on each delivery.</summary>
 public class WhatsAppWebhookTests
 {
     private static WhatsAppController Controlador(string? cuerpo = null, string? firma = null)
