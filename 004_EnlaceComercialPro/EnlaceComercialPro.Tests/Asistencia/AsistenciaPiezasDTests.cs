@@ -4,7 +4,7 @@ using static EnlaceComercialPro.Tests.Asistencia.AsistenciaPiezasETests;
 
 namespace EnlaceComercialPro.Tests.Asistencia;
 
-/// <summary>Parts .18 (closing a period), .21 (settings readers) and .23 (justifying a day, relay off, expediente detail) of the attendance controller.</summary>
+/// <summary>The CerrarAsistencia (closing a period), ConfigLectura (settings readers) and AgregarJustificante (justifying a day, relay off, expediente detail) pieces of the attendance controller.</summary>
 public class AsistenciaPiezasDTests
 {
     [Fact]

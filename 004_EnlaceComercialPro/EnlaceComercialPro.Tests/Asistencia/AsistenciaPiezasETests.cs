@@ -8,10 +8,10 @@ using Microsoft.Extensions.Logging.Abstractions;
 namespace EnlaceComercialPro.Tests.Asistencia;
 
 /// <summary>
-/// The parts brought in with PiezasE: the absence record and relay activation (.10), the camera,
-/// location and authorised-zone settings (.32), the time endpoint (SynoBex .7), the range export and
-/// the overtime decision (SynoBex .10) and the batch review of clock-ins (SynoBex .11). Each is taken
-/// to a refusal or error path before the database.
+/// The absence record and relay activation (the ActaYRelay piece), the camera, location and
+/// authorised-zone settings (ConfigRostroGeo), the time endpoint (SynoBex Hora), the range export and
+/// the overtime decision (SynoBex ExportarYHorasExtra) and the batch review of clock-ins (SynoBex
+/// RevisarLote). Each is taken to a refusal or error path before the database.
 /// </summary>
 public class AsistenciaPiezasETests
 {

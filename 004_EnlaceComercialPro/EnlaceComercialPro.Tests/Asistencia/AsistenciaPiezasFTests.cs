@@ -8,9 +8,9 @@ using Microsoft.Extensions.Logging.Abstractions;
 namespace EnlaceComercialPro.Tests.Asistencia;
 
 /// <summary>
-/// The action carried with PiezasF: the app employee's own justification (POST mis-justificantes,
-/// from part .41). Its refusals come before the database; with a valid type the pending cap is read
-/// and an unreachable database answers 503.
+/// The MisJustificantes piece: the app employee's own justification (POST mis-justificantes, carried
+/// from the left-out AsistenciaController.41.cs). Its refusals come before the database; with a valid
+/// type the pending cap is read and an unreachable database answers 503.
 /// </summary>
 public class AsistenciaPiezasFTests
 {

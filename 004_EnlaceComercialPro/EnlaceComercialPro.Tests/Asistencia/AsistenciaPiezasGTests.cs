@@ -11,9 +11,9 @@ using ICompanyContext = EnlaceComercialPro.Services.ICompanyContext;
 namespace EnlaceComercialPro.Tests.Asistencia;
 
 /// <summary>
-/// Part .3 of the attendance controller: the rule supervisors' save, the payroll periods, the
-/// closing period and the closed period's pre-payroll, each taken to its refusal or error path
-/// without a database.
+/// The ReglasYPermutas piece of the attendance controller: the rule supervisors' save, the payroll
+/// periods, the closing period and the closed period's pre-payroll, each taken to its refusal or
+/// error path without a database.
 /// </summary>
 public class AsistenciaPiezasGTests
 {

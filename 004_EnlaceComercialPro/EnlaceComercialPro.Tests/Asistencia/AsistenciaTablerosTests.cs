@@ -9,7 +9,7 @@ using Microsoft.Extensions.Logging.Abstractions;
 namespace EnlaceComercialPro.Tests.Asistencia;
 
 /// <summary>
-/// The live attendance boards (part .8): a board reaches the company's base before anything else.
+/// The live attendance boards (the Tableros piece): a board reaches the company's base before anything else.
 /// </summary>
 public class AsistenciaTablerosTests
 {
