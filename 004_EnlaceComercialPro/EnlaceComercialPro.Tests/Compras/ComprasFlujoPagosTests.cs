@@ -8,7 +8,8 @@ using Microsoft.Extensions.Logging.Abstractions;
 
 namespace EnlaceComercialPro.Tests.Compras;
 
-/// <summary>Pieces .5, .6, .16, .29 and .30 of ComprasFlujoController: the checks each runs before the database.</summary>
+/// <summary>The AsignarPlanta, AutorizarPago, DesautorizarPago, OrdenesYPago, PagoFacturas and RevisarXml pieces of
+/// ComprasFlujoController: the checks each runs before the database.</summary>
 public class ComprasFlujoPagosTests
 {
     private sealed class Cadena(string cs) : IConnectionStringAccessor

@@ -59,7 +59,7 @@ public class RecetarioTests
         Assert.Equal("La receta debe tener al menos un ingrediente.", Mensaje(r));
     }
 
-    // POST api/recetario/{id}/equivalencia (piece .3): packaging-unit equivalence of an insumo.
+    // POST api/recetario/{id}/equivalencia (the Equivalencia piece): packaging-unit equivalence of an insumo.
     [Fact]
     public async Task EquivalenciaUnidad_valida_unidad_de_tres_letras_y_factor_solo_al_agregar()
     {
