@@ -4,7 +4,7 @@ using Microsoft.Extensions.Logging.Abstractions;
 
 namespace EnlaceComercialPro.Tests.Facturacion;
 
-/// <summary>The cached catalogues of FacturasSDKController.10.</summary>
+/// <summary>The cached catalogues of FacturasSDKController (its CatalogosBridge piece).</summary>
 public class CatalogosCacheTests
 {
     [Fact]

@@ -6,7 +6,7 @@ using Microsoft.Extensions.Logging.Abstractions;
 
 namespace EnlaceComercialPro.Tests.Facturacion;
 
-/// <summary>enviar-email/{docId}: the one e-mail action (module .18) that serves the route of the older copy.</summary>
+/// <summary>enviar-email/{docId}: the one e-mail action (the module's EnviarEmailFactura piece) that serves the route of the older copy.</summary>
 public class FacturasSDKEnviarEmailTests
 {
     [Fact]

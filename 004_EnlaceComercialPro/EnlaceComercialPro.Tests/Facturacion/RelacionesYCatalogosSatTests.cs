@@ -5,7 +5,7 @@ using Microsoft.Extensions.Logging.Abstractions;
 
 namespace EnlaceComercialPro.Tests.Facturacion;
 
-/// <summary>Relating CFDIs and the SAT catalogues of FacturasSDKController.9, up to the bridge and the database.</summary>
+/// <summary>Relating CFDIs and the SAT catalogues of FacturasSDKController (its CatalogoSatYRelaciones piece), up to the bridge and the database.</summary>
 public class RelacionesYCatalogosSatTests
 {
     private static FacturasSDKController Controlador()
