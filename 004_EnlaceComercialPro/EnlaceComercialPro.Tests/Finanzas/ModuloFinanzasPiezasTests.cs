@@ -16,8 +16,9 @@ using ModuloFinanzas = EnlaceComercialPro.Modulos.Finanzas.Controllers.FinanzasC
 
 namespace EnlaceComercialPro.Tests.Finanzas;
 
-/// <summary>The module pieces .8 (counter-receipt save), .5 (Print), .7 (unapplied payment, statement PDF) and
-/// CpDocumentoEmitido (CFDI rebuild), where they work before the database.</summary>
+/// <summary>The module pieces ContraReciboController.Actualizar (counter-receipt save), FinanzasController.Imprimir
+/// (Print), FinanzasController.Cobranza (unapplied payment, statement PDF) and CpDocumentoEmitido (CFDI rebuild),
+/// where they work before the database.</summary>
 public class ModuloFinanzasPiezasTests
 {
     private sealed class SinEmpresa : ICompanyContext

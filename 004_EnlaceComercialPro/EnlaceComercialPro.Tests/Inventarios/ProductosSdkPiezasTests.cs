@@ -9,7 +9,8 @@ using MiniExcelLibs;
 
 namespace EnlaceComercialPro.Tests.Inventarios;
 
-// The product pieces .6 and .11 to .15 joined to the built controller: each request below is
+// The product pieces PrecioGeneral, ImportacionEjecutar, ImportacionPrevia, ListaExistencias,
+// MasivoCaractAplicar and PreciosMasivo joined to the built controller: each request below is
 // refused before any row is read or written.
 public class ProductosSdkPiezasTests
 {

@@ -5,7 +5,7 @@ using static EnlaceComercialPro.Tests.Personal.MovimientosImssTests;
 
 namespace EnlaceComercialPro.Tests.Personal;
 
-/// <summary>The SUA package, the SUA cross-check and the movements tray of api/movimientos-imss (.2, .3, .5).</summary>
+/// <summary>The SUA package, the SUA cross-check and the movements tray of api/movimientos-imss (its PaqueteSua, ArchivosSua and Pendientes pieces).</summary>
 public class MovimientosImssSuaTests
 {
     private static int? Estado(IActionResult r) => Assert.IsAssignableFrom<ObjectResult>(r).StatusCode;
