@@ -2,7 +2,7 @@
  * Members that the ComprasFlujoController pieces XmlAdjunto and PresupuestoConsulta call and no piece declares, written from their
  * callers and joined to the module's data classes: the payment/note look-ups and the XML store of
  * ComprasXmlArchivoDatos, the flow search of the CfdisProveedor piece. The module code of a supplier credit note is not
- * in the source (compile-only 0), nor is the per-client listing statement (ComprasFlujoPiezasSql).
+ * in the source (compile-only 0), nor is the per-client listing statement (ComprasFlujoOcFacturasSql).
  */
 using EnlaceComercialPro.Modulos.Compras.Datos;
 using EnlaceComercialPro.Modulos.Compras.Modelos;
@@ -42,7 +42,7 @@ public partial class ComprasFlujoController : ControllerBase
     private static Task<List<dynamic>> BuscarRegistrosAsync(SqlConnection cn, string? search) => BuscarItemsAsync(cn, search);
 
     private static async Task<List<dynamic>> ListarPorClienteAsync(SqlConnection cn, int clienteId) =>
-        (await Dapper.SqlMapper.QueryAsync(cn, ComprasFlujoPiezasSql.ListarPorCliente, new { clienteId })).ToList();
+        (await Dapper.SqlMapper.QueryAsync(cn, ComprasFlujoOcFacturasSql.ListarPorCliente, new { clienteId })).ToList();
 
     // ── ProcesarXml: procesar-xml / historial ──
     private static Task<dynamic?> BuscarProveedorPorRfc(SqlConnection cn, string rfc) =>
@@ -60,7 +60,7 @@ public partial class ComprasFlujoController : ControllerBase
         ComprasCfdiRecibidoDatos.TipoDocImportacionAsync(cn, provId);
 
     private static async Task<List<dynamic>> ConsultarHistorial(SqlConnection cn, string? q) =>
-        (await Dapper.SqlMapper.QueryAsync(cn, ComprasFlujoPiezasSql.HistorialCompras, new { q = (q ?? "").Trim() })).ToList();
+        (await Dapper.SqlMapper.QueryAsync(cn, ComprasFlujoOcFacturasSql.HistorialCompras, new { q = (q ?? "").Trim() })).ToList();
 
     /// <summary>El producto del catálogo que corresponde a cada concepto (por posición), del buscador de productos del módulo.</summary>
     private async Task<List<(long? ProductoId, string? Clave, string? NombreProducto, string? Via)?>> HomologarEnBridge(long proveedorId, List<CfdiLeidoConcepto> conceptos)
@@ -82,7 +82,7 @@ public partial class ComprasFlujoController : ControllerBase
         ComprasCfdiRecibidoDatos.DocumentoAsignadoAsync(cn, uuidMayus);
 
     private static Task<int?> ObtenerEstatusOrdenCompra(SqlConnection cn, long ocId) =>
-        Dapper.SqlMapper.QueryFirstOrDefaultAsync<int?>(cn, ComprasFlujoPiezasSql.EstatusOrdenCompra, new { oc = ocId });
+        Dapper.SqlMapper.QueryFirstOrDefaultAsync<int?>(cn, ComprasFlujoOcFacturasSql.EstatusOrdenCompra, new { oc = ocId });
 
     private static Task<long?> ObtenerIdProveedorOrdenCompra(SqlConnection cn, long ocId) =>
         Dapper.SqlMapper.QueryFirstOrDefaultAsync<long?>(cn,
@@ -96,7 +96,7 @@ public partial class ComprasFlujoController : ControllerBase
                 AND ISNULL(r.DeletedOn,'1900-01-01')='1900-01-01' AND r.CancelledOn IS NULL;", new { oc = ocId });
 
     private static Task<BaseRecibidaFila?> ObtenerBaseRecibida(SqlConnection cn, long ocId) =>
-        Dapper.SqlMapper.QueryFirstOrDefaultAsync<BaseRecibidaFila?>(cn, ComprasFlujoPiezasSql.BaseRecibidaOrdenCompra, new { oc = ocId });
+        Dapper.SqlMapper.QueryFirstOrDefaultAsync<BaseRecibidaFila?>(cn, ComprasFlujoOcFacturasSql.BaseRecibidaOrdenCompra, new { oc = ocId });
 
     // ── capture writes shared by ProcesarCaptura (procesar) and CapturaManual (Captura/Manual) ──
     private async Task RegistrarCapturaFactura(long docId, string origen)
@@ -123,7 +123,7 @@ public partial class ComprasFlujoController : ControllerBase
                 if (doc.RootElement.TryGetProperty(n, out var v) && v.ValueKind == JsonValueKind.Number) { id = v.GetInt64(); break; }
         if (id <= 0) return;
         using var cn = new SqlConnection(_connectionString);
-        await Dapper.SqlMapper.ExecuteAsync(cn, ComprasFlujoPiezasSql.ReferenciaDocumento,
+        await Dapper.SqlMapper.ExecuteAsync(cn, ComprasFlujoOcFacturasSql.ReferenciaDocumento,
             new { id, referencia = (serie ?? "").Trim() + (folio ?? "").Trim(), uuid = (uuid ?? "").Trim().ToUpperInvariant() });
     }
 

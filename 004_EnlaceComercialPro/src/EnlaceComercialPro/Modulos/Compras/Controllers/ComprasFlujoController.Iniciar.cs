@@ -3,7 +3,7 @@
  * in no piece, written from its calls: the recipe costs come from the module's RecetarioMotor and
  * price each cost movement (recipe cost × quantity); the line check is the requisition rule of
  * RequisicionReglas. The PO header, total, transition, cost movements, executor lines and the
- * order-state list read statements that are not in the source: compile-only ComprasFlujoPiezasSql.
+ * order-state list read statements that are not in the source: compile-only ComprasFlujoOcFacturasSql.
  */
 using Dapper;
 using EnlaceComercialPro.Modulos.Compras.Modelos;
@@ -17,16 +17,16 @@ public partial class ComprasFlujoController
     private static SqlConnection NC(string cs) => new(cs);
 
     private static Task<(int idPlantaOrigen, string? refFolio, int? idReq)> ObtenerCabeceraAsync(SqlConnection db, int id) =>
-        db.QueryFirstOrDefaultAsync<(int, string?, int?)>(ComprasFlujoPiezasSql.CabeceraOcIniciar, new { id });
+        db.QueryFirstOrDefaultAsync<(int, string?, int?)>(ComprasFlujoOcFacturasSql.CabeceraOcIniciar, new { id });
 
     /// <summary>Motivo por el que las líneas no se pueden comprar (mismo criterio que la requisición); null si están bien.</summary>
     private static string? ValidarLovs(List<RecReqLinRow> lineas) => MotivoBloqueoLineas(lineas);
 
     private static async Task<decimal> TotalOcAsync(SqlConnection db, int id) =>
-        await db.ExecuteScalarAsync<decimal?>(ComprasFlujoPiezasSql.TotalOc, new { id }) ?? 0m;
+        await db.ExecuteScalarAsync<decimal?>(ComprasFlujoOcFacturasSql.TotalOc, new { id }) ?? 0m;
 
     private static async Task<List<(int IdReceta, int Cantidad)>> ObtenerLineasExecutorAsync(SqlConnection db, int idReq) =>
-        (await db.QueryAsync<(int, int)>(ComprasFlujoPiezasSql.LineasExecutor, new { idReq })).ToList();
+        (await db.QueryAsync<(int, int)>(ComprasFlujoOcFacturasSql.LineasExecutor, new { idReq })).ToList();
 
     // Costo de cada receta de la petición en curso, que llena el motor y lee LineaMov.
     private readonly Dictionary<int, decimal> _costoRecetaOc = new();
@@ -48,20 +48,20 @@ public partial class ComprasFlujoController
         (idReceta, cantidad, _costoRecetaOc.TryGetValue(idReceta, out var c) ? Math.Round(c * cantidad, 2) : null);
 
     private static Task<int> TransicionOcAsync(SqlConnection db, SqlTransaction tx, int id, string usuario, string accion, decimal costoEstimado) =>
-        db.ExecuteAsync(ComprasFlujoPiezasSql.TransicionOc, new { id, usuario, accion, costoEstimado }, tx);
+        db.ExecuteAsync(ComprasFlujoOcFacturasSql.TransicionOc, new { id, usuario, accion, costoEstimado }, tx);
 
     private static async Task ReemplazarMovimientosAsync(SqlConnection db, SqlTransaction tx, int id, List<(int idReceta, int cantidad, decimal? costo)> movimientos)
     {
-        await db.ExecuteAsync(ComprasFlujoPiezasSql.BorrarMovimientosOc, new { id }, tx);
+        await db.ExecuteAsync(ComprasFlujoOcFacturasSql.BorrarMovimientosOc, new { id }, tx);
         foreach (var m in movimientos)
-            await db.ExecuteAsync(ComprasFlujoPiezasSql.InsertarMovimientoOc, new { id, m.idReceta, m.cantidad, m.costo }, tx);
+            await db.ExecuteAsync(ComprasFlujoOcFacturasSql.InsertarMovimientoOc, new { id, m.idReceta, m.cantidad, m.costo }, tx);
     }
 
     private static async Task<bool> TieneColumnasOdcReqsAsync(SqlConnection db) =>
-        await db.ExecuteScalarAsync<int?>(ComprasFlujoPiezasSql.ColumnasOdcReqs) > 0;
+        await db.ExecuteScalarAsync<int?>(ComprasFlujoOcFacturasSql.ColumnasOdcReqs) > 0;
 
     private static async Task<List<dynamic>> ListarEstadosOdcReqAsync(SqlConnection db, long ocId) =>
-        (await db.QueryAsync(ComprasFlujoPiezasSql.EstadosOdcReq, new { ocId })).ToList();
+        (await db.QueryAsync(ComprasFlujoOcFacturasSql.EstadosOdcReq, new { ocId })).ToList();
 
     private Task RegistrarBitacoraAsync(string accion, long? ocId, long? documentId, decimal? monto, bool ok, string? detalle) =>
         RegistrarBitacoraAsync(accion, ocId ?? 0L, documentId ?? 0L, monto, ok, detalle);

@@ -66,9 +66,9 @@ public partial class ComprasFlujoController
     private static Task<int> MarcarReqSurtidaAsync(SqlConnection db, int id, string usuario) => ComprasRequisicionesDatos.MarcarConvertidaAsync(db, id, usuario);
 
     private static async Task<bool> ExisteTimbreAsync(SqlConnection db, long docId) =>
-        await db.ExecuteScalarAsync<int?>(ComprasFlujoPiezasSql.ExisteTimbre, new { DocumentID = docId }) > 0;
+        await db.ExecuteScalarAsync<int?>(ComprasFlujoOcFacturasSql.ExisteTimbre, new { DocumentID = docId }) > 0;
 
-    private static Task<int> InsertarTimbreAsync(SqlConnection db, object timbre) => db.ExecuteAsync(ComprasFlujoPiezasSql.InsertarTimbre, timbre);
+    private static Task<int> InsertarTimbreAsync(SqlConnection db, object timbre) => db.ExecuteAsync(ComprasFlujoOcFacturasSql.InsertarTimbre, timbre);
 
     // ── Bitacora ──
     /// <summary>Catálogo SAT de la pantalla (clave, nombre) como diccionario, para <see cref="Denorm(Dictionary{string, string}, string?)"/>.</summary>

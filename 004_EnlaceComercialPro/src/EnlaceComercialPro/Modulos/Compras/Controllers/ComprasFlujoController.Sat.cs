@@ -2,7 +2,7 @@
  * Members of ComprasFlujoController that the CfdisPendientes piece (pending CFDIs, SAT look-ups, open orders,
  * dashboard) calls and that stand in no piece, written from its calls: the per-request connection
  * on the controller's connection string, the company RFC (AddEmpresaRfc), and the UUID reads over
- * the compile-only holder ComprasFlujoPiezasSql (their statements are not in the source).
+ * the compile-only holder ComprasFlujoOcFacturasSql (their statements are not in the source).
  */
 using System.Security.Claims;
 using System.Text.RegularExpressions;
@@ -29,11 +29,11 @@ public partial class ComprasFlujoController
     private static Task<string> ObtenerRfcContribuyenteAsync(SqlConnection db) => AddEmpresaRfc(db);
 
     private static async Task<HashSet<string>> ObtenerUuidsFacturasAsync(SqlConnection db, List<long> ids) =>
-        (await db.QueryAsync<string>(ComprasFlujoPiezasSql.UuidsDeFacturas, new { ids }))
+        (await db.QueryAsync<string>(ComprasFlujoOcFacturasSql.UuidsDeFacturas, new { ids }))
             .Where(u => !string.IsNullOrWhiteSpace(u)).Select(u => u.Trim().ToUpperInvariant()).ToHashSet();
 
     private static Task<int> ContarUsosUuidAsync(SqlConnection db, string uuid, long docPropio, long finOpPropio) =>
-        db.ExecuteScalarAsync<int>(ComprasFlujoPiezasSql.UsosUuid, new { uuid, docPropio, finOpPropio });
+        db.ExecuteScalarAsync<int>(ComprasFlujoOcFacturasSql.UsosUuid, new { uuid, docPropio, finOpPropio });
 
     private static readonly Regex _uuidEnTexto = new(@"[0-9A-Fa-f]{8}-[0-9A-Fa-f]{4}-[0-9A-Fa-f]{4}-[0-9A-Fa-f]{4}-[0-9A-Fa-f]{12}", RegexOptions.Compiled);
 

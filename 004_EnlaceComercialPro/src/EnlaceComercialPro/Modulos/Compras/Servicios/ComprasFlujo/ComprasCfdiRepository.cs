@@ -2,7 +2,7 @@
  * The CFDI reads and writes that ComprasFlujoController's ProcesarCaptura piece (supplier CFDI capture) calls as
  * ComprasCfdiRepository.*, written from that caller: the purchase already holding a UUID is the
  * module's assigned-document look-up (ComprasCfdiRecibidoDatos); the approved mark and the supplier
- * status statements are not in the source (ComprasFlujoPiezasSql, compile-only).
+ * status statements are not in the source (ComprasFlujoOcFacturasSql, compile-only).
  */
 using Dapper;
 using EnlaceComercialPro.Modulos.Compras.Datos;
@@ -16,8 +16,8 @@ internal static class ComprasCfdiRepository
         ComprasCfdiRecibidoDatos.DocumentoAsignadoAsync(conn, uuidMayus);
 
     internal static Task<int> MarcarCfdiAprobadoAsync(SqlConnection conn, string uuidMayus) =>
-        conn.ExecuteAsync(ComprasFlujoPiezasSql.MarcarCfdiAprobado, new { uuid = uuidMayus });
+        conn.ExecuteAsync(ComprasFlujoOcFacturasSql.MarcarCfdiAprobado, new { uuid = uuidMayus });
 
     internal static Task<int> ActualizarEstatusProveedorAsync(SqlConnection conn, int estatus, long proveedorId) =>
-        conn.ExecuteAsync(ComprasFlujoPiezasSql.EstatusProveedor, new { estatus, proveedorId });
+        conn.ExecuteAsync(ComprasFlujoOcFacturasSql.EstatusProveedor, new { estatus, proveedorId });
 }

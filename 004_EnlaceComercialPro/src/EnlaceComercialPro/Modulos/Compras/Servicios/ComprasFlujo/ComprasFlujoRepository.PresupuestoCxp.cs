@@ -2,7 +2,7 @@
  * The budget-ceiling and payables reads the PresupuestoDisponible piece of ComprasFlujoController calls as
  * ComprasFlujoRepository.*: the ceiling, its name and the month's committed amount joined to
  * ComprasPresupuestoDatos; the supplier purchases and receipts that can become payables over the
- * compile-only holder ComprasFlujoPiezasSql (their statements are not in the source).
+ * compile-only holder ComprasFlujoOcFacturasSql (their statements are not in the source).
  */
 using Dapper;
 using EnlaceComercialPro.Modulos.Compras.Datos;
@@ -23,8 +23,8 @@ internal static partial class ComprasFlujoRepository
         ComprasPresupuestoDatos.ConsumoPorEjeAsync(con, eje, desde, hasta, id);
 
     internal static async Task<List<dynamic>> ObtenerComprasOrdenFacturacionAsync(SqlConnection con, string? q, long proveedorId) =>
-        (await con.QueryAsync(ComprasFlujoPiezasSql.ComprasOrdenFacturacion, new { q, proveedorId })).ToList();
+        (await con.QueryAsync(ComprasFlujoOcFacturasSql.ComprasOrdenFacturacion, new { q, proveedorId })).ToList();
 
     internal static async Task<List<dynamic>> ObtenerRecibosOrdenFacturacionAsync(SqlConnection con, long proveedorId, string? q) =>
-        (await con.QueryAsync(ComprasFlujoPiezasSql.RecibosOrdenFacturacion, new { proveedorId, q })).ToList();
+        (await con.QueryAsync(ComprasFlujoOcFacturasSql.RecibosOrdenFacturacion, new { proveedorId, q })).ToList();
 }

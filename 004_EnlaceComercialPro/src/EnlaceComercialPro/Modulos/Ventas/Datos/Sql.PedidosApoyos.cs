@@ -1,6 +1,6 @@
 /*
  * Compile-only statements of the Sql table that the order helpers of PedidosController's pieces
- * ActualizarDetalle, ActualizarEstatus, PedidoInternet, Abaco, Facturar, NuevoPedido, Reactivar and ImagenPresupuesto read (PedidosPiezasDatos.cs, PedidosController.Apoyos.cs). Their contents are not in the
+ * ActualizarDetalle, ActualizarEstatus, PedidoInternet, Abaco, Facturar, NuevoPedido, Reactivar and ImagenPresupuesto read (PedidosApoyosDatos.cs, PedidosController.Apoyos.cs). Their contents are not in the
  * source: every member answers "", so those statements do not run here.
  */
 namespace EnlaceComercialPro.Utilidades;

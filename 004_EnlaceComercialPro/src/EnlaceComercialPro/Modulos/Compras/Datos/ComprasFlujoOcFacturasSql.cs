@@ -5,7 +5,7 @@
  */
 namespace EnlaceComercialPro.Modulos.Compras;
 
-internal static class ComprasFlujoPiezasSql
+internal static class ComprasFlujoOcFacturasSql
 {
     /// <summary>Registros del flujo de un cliente (@clienteId).</summary>
     internal static string ListarPorCliente => "";
