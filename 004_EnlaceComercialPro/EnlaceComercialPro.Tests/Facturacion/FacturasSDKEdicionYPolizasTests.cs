@@ -9,7 +9,7 @@ namespace EnlaceComercialPro.Tests.Facturacion;
 
 /// <summary>FacturasSDKController's editing, SIC link, SDK invoice and policy, resync counters, posting, purchase import,
 /// policy generation, resend and carta porte stamping, up to the database and the bridge.</summary>
-public class FacturasSDKNovenaOlaTests
+public class FacturasSDKEdicionYPolizasTests
 {
     private static FacturasSDKController Controlador() => new(NullLogger<FacturasSDKController>.Instance, null!, null!, null!, null!, null!)
     {

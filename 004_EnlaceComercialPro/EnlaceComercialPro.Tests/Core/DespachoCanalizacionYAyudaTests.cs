@@ -2,7 +2,7 @@ using EnlaceComercialPro.Modulos.Plataforma.Servicios;
 
 namespace EnlaceComercialPro.Tests.Core;
 
-public class DespachadoresNsg7Tests
+public class DespachoCanalizacionYAyudaTests
 {
     [Fact]
     public void CadaSelectorLlegaASuDestino()

@@ -8,7 +8,7 @@ using Microsoft.Extensions.Logging.Abstractions;
 namespace EnlaceComercialPro.Tests.Compras;
 
 // No SQL Server and no bridge here: the bridge factory is missing, so every forwarded call fails.
-public class ComprasFlujoPiezas10Tests
+public class ComprasFlujoSinServiciosTests
 {
     private sealed class Cadena(string cs) : IConnectionStringAccessor
     {

@@ -8,7 +8,7 @@ using Microsoft.Extensions.Logging.Abstractions;
 
 namespace EnlaceComercialPro.Tests.Compras;
 
-public class ComprasFlujoPiezasTests
+public class ComprasFlujoValidacionesTests
 {
     private sealed class Cadena(string cs) : IConnectionStringAccessor
     {

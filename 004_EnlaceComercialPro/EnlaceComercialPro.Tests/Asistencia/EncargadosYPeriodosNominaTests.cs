@@ -15,7 +15,7 @@ namespace EnlaceComercialPro.Tests.Asistencia;
 /// periods, the closing period and the closed period's pre-payroll, each taken to its refusal or
 /// error path without a database.
 /// </summary>
-public class AsistenciaPiezasGTests
+public class EncargadosYPeriodosNominaTests
 {
     private static AsistenciaController Controlador() =>
         new(null!, Grabadora.Crear<ICompanyContext>().Falso,

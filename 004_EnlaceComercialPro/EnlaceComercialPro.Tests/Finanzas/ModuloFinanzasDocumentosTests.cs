@@ -19,7 +19,7 @@ namespace EnlaceComercialPro.Tests.Finanzas;
 /// <summary>The module pieces ContraReciboController.Actualizar (counter-receipt save), FinanzasController.Imprimir
 /// (Print), FinanzasController.Cobranza (unapplied payment, statement PDF) and CpDocumentoEmitido (CFDI rebuild),
 /// where they work before the database.</summary>
-public class ModuloFinanzasPiezasTests
+public class ModuloFinanzasDocumentosTests
 {
     private sealed class SinEmpresa : ICompanyContext
     {

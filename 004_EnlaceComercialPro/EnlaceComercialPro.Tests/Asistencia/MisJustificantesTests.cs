@@ -12,7 +12,7 @@ namespace EnlaceComercialPro.Tests.Asistencia;
 /// from the left-out AsistenciaController.41.cs). Its refusals come before the database; with a valid
 /// type the pending cap is read and an unreachable database answers 503.
 /// </summary>
-public class AsistenciaPiezasFTests
+public class MisJustificantesTests
 {
     [Fact]
     public async Task Mis_justificantes_solo_de_la_app_con_tipo_valido_y_503_sin_base()

@@ -10,7 +10,7 @@ using EnlaceComercialPro.Modulos.Plataforma.Servicios;
 
 namespace EnlaceComercialPro.Tests.Asistencia;
 
-public class AsistenciaPiezasCTests
+public class DispositivosYConfigChecadorTests
 {
     private static AsistenciaController Controlador(string empresa = "DEMO") =>
         new(null!, null!, new PersonalFijo(empresa, "Demo", "Server=127.0.0.1,1;Database=demo;Connect Timeout=1"),

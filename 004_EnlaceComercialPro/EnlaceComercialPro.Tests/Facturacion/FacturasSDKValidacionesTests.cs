@@ -8,7 +8,7 @@ namespace EnlaceComercialPro.Tests.Facturacion;
 
 /// <summary>FacturasSDKController's stamping, update, grid columns, document validation, cancellation, folio search
 /// and bulk SAT catalogue, up to the database and the bridge.</summary>
-public class FacturasSDKPiezasTests
+public class FacturasSDKValidacionesTests
 {
     private static FacturasSDKController Controlador() => new(NullLogger<FacturasSDKController>.Instance, null!, null!, null!, null!, null!)
     {

@@ -17,7 +17,7 @@ using Microsoft.Extensions.DependencyInjection;
 namespace EnlaceComercialPro.Tests.Plataforma;
 
 /// <summary>Pinned tabs, the internet switch, remote desktop, off-site backup and the role rules, through the program's container.</summary>
-public class PlataformaNovenaTests
+public class PlataformaEnContenedorTests
 {
     private static IServiceProvider Programa => PortalHost.Instancia.Fabrica.Services;
 

@@ -2,7 +2,7 @@ using System.Text.Json;
 
 namespace EnlaceComercialPro.Tests.Core;
 
-public class DespachadoresNsg4y5Tests
+public class DespachoSistemaYServiciosTests
 {
     [Fact]
     public void ElTipoDeColumnaNvarcharSeEscribeEnCaracteres()

@@ -12,7 +12,7 @@ namespace EnlaceComercialPro.Tests.Inventarios;
 // The product pieces PrecioGeneral, ImportacionEjecutar, ImportacionPrevia, ListaExistencias,
 // MasivoCaractAplicar and PreciosMasivo joined to the built controller: each request below is
 // refused before any row is read or written.
-public class ProductosSdkPiezasTests
+public class ProductosSdkMasivoEImportarTests
 {
     private static ProductosSDKController Controlador() => new(new SinConexion(), NullLogger<ProductosSDKController>.Instance);
 

@@ -1,6 +1,6 @@
 namespace EnlaceComercialPro.Tests.Core;
 
-public class DespachadoresNsg8Tests
+public class EstadoOAuthTests
 {
     [Fact]
     public void UnEstadoOAuthGuardadoSeEntregaUnaSolaVez()

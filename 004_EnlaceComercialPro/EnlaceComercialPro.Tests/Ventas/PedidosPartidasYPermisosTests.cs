@@ -10,7 +10,7 @@ using Microsoft.Extensions.Logging.Abstractions;
 
 namespace EnlaceComercialPro.Tests.Ventas;
 
-public class PedidosPiezasTests
+public class PedidosPartidasYPermisosTests
 {
     private sealed class VisionFija(string respuesta) : IAIService
     {

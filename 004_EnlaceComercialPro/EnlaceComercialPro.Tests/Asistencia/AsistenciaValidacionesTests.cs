@@ -13,7 +13,7 @@ namespace EnlaceComercialPro.Tests.Asistencia;
 /// the overtime decision (SynoBex ExportarYHorasExtra) and the batch review of clock-ins (SynoBex
 /// RevisarLote). Each is taken to a refusal or error path before the database.
 /// </summary>
-public class AsistenciaPiezasETests
+public class AsistenciaValidacionesTests
 {
     internal static AsistenciaController Controlador() =>
         new(null!, null!, new PersonalFijo("DEMO", "Demo", "Server=127.0.0.1,1;Database=demo;Connect Timeout=2"),

@@ -1,11 +1,11 @@
 using EnlaceComercialPro.Modulos.Asistencia.Controllers;
 using Microsoft.AspNetCore.Mvc;
-using static EnlaceComercialPro.Tests.Asistencia.AsistenciaPiezasETests;
+using static EnlaceComercialPro.Tests.Asistencia.AsistenciaValidacionesTests;
 
 namespace EnlaceComercialPro.Tests.Asistencia;
 
 /// <summary>The CerrarAsistencia (closing a period), ConfigLectura (settings readers) and AgregarJustificante (justifying a day, relay off, expediente detail) pieces of the attendance controller.</summary>
-public class AsistenciaPiezasDTests
+public class CierreYJustificarDiaTests
 {
     [Fact]
     public async Task Cerrar_periodo_sin_fecha_se_rechaza_antes_de_abrir_la_base()

@@ -8,7 +8,7 @@ using Microsoft.Extensions.Logging.Abstractions;
 
 namespace EnlaceComercialPro.Tests.Compras;
 
-public class ComprasFlujoPiezasBTests
+public class ComprasFlujoCfdiYPresupuestoTests
 {
     private sealed class Cadena(string cs) : IConnectionStringAccessor
     {

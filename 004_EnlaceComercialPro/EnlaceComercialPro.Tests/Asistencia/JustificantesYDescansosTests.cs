@@ -10,7 +10,7 @@ using Microsoft.Extensions.Logging.Abstractions;
 
 namespace EnlaceComercialPro.Tests.Asistencia;
 
-public class AsistenciaPiezasBTests
+public class JustificantesYDescansosTests
 {
     [Fact]
     public void Justificante_se_sirve_de_la_carpeta_donde_la_app_del_empleado_lo_guarda()

@@ -3,7 +3,7 @@ using System.Security.Cryptography.X509Certificates;
 
 namespace EnlaceComercialPro.Tests.Core;
 
-public class DespachadoresNsg2y3Tests
+public class VigenciaCertificadoTests
 {
     [Fact]
     public void VigenciaCertificado_es_el_fin_del_certificado()
