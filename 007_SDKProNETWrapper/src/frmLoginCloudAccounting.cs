@@ -77,7 +77,7 @@ namespace SDKProNETWrapper
                 {
                     return;
                 }                
-                eAuthenticated((Object)this, new AuthorizationCodeArgs() { Code = code, OwnedBusinessEntityID = OwnedBusinessEntityID });
+                eAuthenticated(this, new AuthorizationCodeArgs() { Code = code, OwnedBusinessEntityID = OwnedBusinessEntityID });
                 return;
             }
             else 

@@ -92,7 +92,7 @@ namespace WELROFEN.XEngineNETWrapper
                 string fontColor = cellElement.Attribute("FontColor") != null ? cellElement.Attribute("FontColor").Value : null;
                 // The size is parsed as an integer, so it must be a whole number like "11". Text
                 // such as "10.5" makes Convert throw a FormatException.
-                double? fontSize = cellElement.Attribute("FontSize") != null ? (double?)System.Convert.ToInt32(cellElement.Attribute("FontSize").Value) : null;
+                double? fontSize = cellElement.Attribute("FontSize") != null ? System.Convert.ToInt32(cellElement.Attribute("FontSize").Value) : null;
                 int? horizontalAlignment = null;
 
                 if (cellElement.Attribute("HorizontalAlignment") != null)
@@ -139,8 +139,8 @@ namespace WELROFEN.XEngineNETWrapper
             // two rows visible while scrolling; an absent attribute leaves that axis unfrozen.
             if (freezeElement != null)
             {
-                int? rows = freezeElement.Attribute("Rows") != null ? (int?)System.Convert.ToInt32(freezeElement.Attribute("Rows").Value) : null;
-                int? columns = freezeElement.Attribute("Columns") != null ? (int?)System.Convert.ToInt32(freezeElement.Attribute("Columns").Value) : null;
+                int? rows = freezeElement.Attribute("Rows") != null ? System.Convert.ToInt32(freezeElement.Attribute("Rows").Value) : null;
+                int? columns = freezeElement.Attribute("Columns") != null ? System.Convert.ToInt32(freezeElement.Attribute("Columns").Value) : null;
                 this.SetFreezeRowsColumns(worksheet, rows, columns);
             }
 

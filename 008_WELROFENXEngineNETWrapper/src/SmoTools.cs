@@ -307,7 +307,7 @@ namespace WELROFEN.XEngineNETWrapper
                 DriveInfo driveInfo = new DriveInfo(driveName);
 
                 // Válida que se tenga el espacio mínimo requerido (en KB) en la unidad
-                if (((double)(driveInfo.AvailableFreeSpace / 1024) < 602931.2d))
+                if (((driveInfo.AvailableFreeSpace / 1024) < 602931.2d))
                 {
                     throw new Exception("Espacio insuficiente en disco para crear base de datos");
                 }

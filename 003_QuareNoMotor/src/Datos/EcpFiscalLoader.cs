@@ -158,6 +158,6 @@ public sealed class EcpFiscalLoader
         cmd.Parameters.AddWithValue("@tipo", tipo);
         cmd.Parameters.AddWithValue("@fecha", fecha);
         var v = cmd.ExecuteScalar();
-        return v == null || v == DBNull.Value ? (int?)null : Convert.ToInt32(v);
+        return v == null || v == DBNull.Value ? null : Convert.ToInt32(v);
     }
 }
