@@ -167,7 +167,7 @@ Partial Public Class clsMain
     ''' <returns>Objeto tipo Customer</returns>
     Public Function ObtenerClientePorIdEmpresa(IdEmpresa As Long) As Customer
         Dim objCliente As Customer = Nothing
-        objCliente = K.GetCatalogItem(Of Customer)($"BusinessEntityID=" & CStr(IdEmpresa) & " AND OwnedBusinessEntityID=" & Xengine.OwnedBusinessEntityID)
+        objCliente = K.GetCatalogItem(Of Customer)($"BusinessEntityID=" & IdEmpresa & " AND OwnedBusinessEntityID=" & Xengine.OwnedBusinessEntityID)
         Return objCliente
     End Function
 

@@ -381,7 +381,7 @@ Partial Public Class clsMain
         ' On failure the response text is also returned as the error message.
         If Not PUTRequest(Uri, PUTData, OutResponse) Then
             bResult = False
-            OutError = CStr(OutResponse)
+            OutError = OutResponse
         End If
 
         Return bResult

@@ -1671,9 +1671,7 @@ Public Class clsMain
                 .ProductKey = astProducto.cCodigoProducto
                 .ProductName = astProducto.cNombreProducto
                 .ProductDescription = astProducto.cDescripcionProducto
-                ' CLng fails on a non-numeric product type, ending the call with -1 before
-                ' anything is inserted.
-                .ProductCategoryID = CLng(astProducto.cTipoProducto)
+                .ProductCategoryID = astProducto.cTipoProducto
                 .ProductTypeID = 1 'será default
                 ' The currency is the system default, not part of the input.
                 .CurrencyID = CLng(SDKPro.GetDefaultParameter("CurrencyID"))
