@@ -611,9 +611,7 @@ namespace WELROFEN.XEngineNETWrapper
 				}
 			}
 
-			int[] sorted = tsorter.Sort();
-
-			return sorted;
+			return tsorter.Sort();
 		}
 
 		/// <summary>

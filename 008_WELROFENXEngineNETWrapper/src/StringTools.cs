@@ -21,14 +21,10 @@ namespace WELROFEN.XEngineNETWrapper
         {
             if (string.IsNullOrEmpty(stringToConvert)) return stringToConvert;
 
-            var sQrCode = string.Empty;
-
             var stringdata = Encoding.Default.GetString(Convert.FromBase64String(stringToConvert));
 
             var qrCode = new QRCodeGenerator().CreateQrCode(stringdata, QRCodeGenerator.ECCLevel.M);
-            sQrCode = Convert.ToBase64String(new PngByteQRCode(qrCode).GetGraphic(5));
-
-            return sQrCode;
+            return Convert.ToBase64String(new PngByteQRCode(qrCode).GetGraphic(5));
         }
 
         /// <summary>
@@ -59,8 +55,7 @@ namespace WELROFEN.XEngineNETWrapper
                 xtw?.Close();
             }
             // Turns any &#xA; character references in the written text back into CRLF line breaks.
-            var result = sb.ToString().Replace("&#xA;", "\r\n");
-            return result;
+            return sb.ToString().Replace("&#xA;", "\r\n");
         }
         /// <summary>
         /// The time is not converted to UTC; zzz appends the local machine offset, such as -06:00,

@@ -483,8 +483,7 @@ namespace DraroTix.XEngineNETWrapperV2
 
             // Only the token's email is lowercased, so a sender with any uppercase letter never
             // matches. A token without metadata.email throws to the caller.
-            var result = model.metadata.email.ToString().ToLower().Equals(from);
-            return result;
+            return model.metadata.email.ToString().ToLower().Equals(from);
         }
     }
 
