@@ -1015,9 +1015,7 @@ Public Class Document
         Return 0
     End Function
     Public Function AsignarSerieFolio() As String
-        Dim SerieFolio As String = String.Empty
-
-        Return SerieFolio
+        Return String.Empty
     End Function
     Public Function AsignarIDSalesRep() As Long
         Return 0

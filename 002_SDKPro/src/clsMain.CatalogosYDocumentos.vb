@@ -43,22 +43,14 @@ Partial Public Class clsMain
     ''' <remarks></remarks>
     ''' <history>13/10/2016</history>
     Public Function ObtenerCloudAccountingByRFC(ByVal RFC As String) As orgCloudAccounting
-        Dim CloudAccounting As orgCloudAccounting = Nothing
-
         ' The search is limited to the owned business entity. Single quotes in RFC are doubled so
         ' the value stays inside its literal.
-        CloudAccounting = K.GetCatalogItem(Of orgCloudAccounting)("BusinessEntityID=" & Xengine.OwnedBusinessEntityID & " AND RFC='" & Replace(RFC, "'", "''") & "'")
-
-        Return CloudAccounting
+        Return K.GetCatalogItem(Of orgCloudAccounting)("BusinessEntityID=" & Xengine.OwnedBusinessEntityID & " AND RFC='" & Replace(RFC, "'", "''") & "'")
     End Function
 
     Public Function ObtenerCloudAccountingByInstanceId(ByVal InstanceId As String) As orgCloudAccounting
-        Dim CloudAccounting As orgCloudAccounting = Nothing
-
         ' Same rule as the RFC lookup, by InstanceId and limited to the owned business entity.
-        CloudAccounting = K.GetCatalogItem(Of orgCloudAccounting)("BusinessEntityID=" & Xengine.OwnedBusinessEntityID & " AND InstanceId='" & Replace(InstanceId, "'", "''") & "'")
-
-        Return CloudAccounting
+        Return K.GetCatalogItem(Of orgCloudAccounting)("BusinessEntityID=" & Xengine.OwnedBusinessEntityID & " AND InstanceId='" & Replace(InstanceId, "'", "''") & "'")
     End Function
 
 #End Region
@@ -77,38 +69,25 @@ Partial Public Class clsMain
     End Function
 
     Public Function ObtenerCanalComunicacionPrincipalPorBusinessEntityID(ByVal BusinessEntityID As Long, ByVal ChannelTypeID As Integer, ByVal ChannelName As String) As OrgCommunicationChannel
-        Dim Objeto As OrgCommunicationChannel = Nothing
-
-
         ' Only the main channel matches, and type, name and entity must all agree. Quotes in
         ' ChannelName are doubled.
-        Objeto = K.GetCatalogItem(Of OrgCommunicationChannel)("BusinessEntityID=" & BusinessEntityID & " AND ChannelTypeId=" & ChannelTypeID & " AND ChannelName='" & Replace(ChannelName, "'", "''") & "' AND IsMainChannel=1")
-
-        Return Objeto
+        Return K.GetCatalogItem(Of OrgCommunicationChannel)("BusinessEntityID=" & BusinessEntityID & " AND ChannelTypeId=" & ChannelTypeID & " AND ChannelName='" & Replace(ChannelName, "'", "''") & "' AND IsMainChannel=1")
     End Function
 
     Public Function CrearCommunicationChannel() As OrgCommunicationChannel
-        Dim objReturn As OrgCommunicationChannel = K.Create(Of OrgCommunicationChannel)
-
-        Return objReturn
+        Return K.Create(Of OrgCommunicationChannel)
     End Function
 #End Region
 
 
 #Region "Centro de Costos"
     Public Function CrearCostCenter() As CostCenter
-        Dim objReturn As CostCenter = K.Create(Of CostCenter)
-
-        Return objReturn
+        Return K.Create(Of CostCenter)
     End Function
     Public Function ObtenerCostCenterPorSegmento(ByVal Segmento As String) As CostCenter
-        Dim Objeto As CostCenter = Nothing
-
         ' Quotes in Segmento are doubled, and the lookup is not restricted to an owned business
         ' entity.
-        Objeto = K.GetCatalogItem(Of CostCenter)("Segmento='" & Replace(Segmento, "'", "''") & "'")
-
-        Return Objeto
+        Return K.GetCatalogItem(Of CostCenter)("Segmento='" & Replace(Segmento, "'", "''") & "'")
     End Function
 
 
@@ -140,26 +119,16 @@ Partial Public Class clsMain
 
 #Region "Moneda"
     Public Function CrearMoneda() As Currency
-        Dim objReturn As Currency = K.Create(Of Currency)
-
-        Return objReturn
+        Return K.Create(Of Currency)
     End Function
 
     Public Function ObtenerMonedaPorId(ByVal IdMoneda As Long) As Currency
-        Dim objReturn As Currency = Nothing
-
-        objReturn = K.GetCatalogItem(Of Currency)("CurrencyID=" & IdMoneda)
-
-        Return objReturn
+        Return K.GetCatalogItem(Of Currency)("CurrencyID=" & IdMoneda)
     End Function
 
     Public Function ObtenerMonedaPorSimbolo(ByVal Simbolo As String) As Currency
-        Dim objReturn As Currency = Nothing
-
         ' The symbol is compared with IntlSymbol, and quotes are doubled.
-        objReturn = K.GetCatalogItem(Of Currency)("IntlSymbol='" & Replace(Simbolo, "'", "''") & "'")
-
-        Return objReturn
+        Return K.GetCatalogItem(Of Currency)("IntlSymbol='" & Replace(Simbolo, "'", "''") & "'")
     End Function
 #End Region
 
@@ -170,9 +139,7 @@ Partial Public Class clsMain
     ''' <remarks></remarks>
     ''' <history>12/06/2015</history>
     Public Function CrearCliente() As Customer
-        Dim objReturn As Customer = K.Create(Of Customer)
-
-        Return objReturn
+        Return K.Create(Of Customer)
     End Function
 
     ''' <summary>
@@ -264,19 +231,13 @@ Partial Public Class clsMain
     ''' <remarks></remarks>
     ''' <history>28/08/2015-06/10/2015</history>
     Public Function CrearDocumentCFD() As DocumentCFD
-        Dim objReturn As DocumentCFD = K.Create(Of DocumentCFD)
-
-        Return objReturn
+        Return K.Create(Of DocumentCFD)
     End Function
 
 
     Public Function ObtenerListaDocumentosCFD(ByVal Filtros As String) As List(Of DocumentCFD)
-        Dim Documents As List(Of DocumentCFD) = Nothing
-
         ' Filtros is passed through unchanged. Quoting of embedded values is up to the caller.
-        Documents = K.GetCatalogList(Of DocumentCFD)(Filtros)
-
-        Return Documents
+        Return K.GetCatalogList(Of DocumentCFD)(Filtros)
     End Function
 #End Region
 
@@ -287,49 +248,31 @@ Partial Public Class clsMain
     ''' <remarks></remarks>
     ''' <history>28/08/2015-06/10/2015</history>
     Public Function CrearDocumentItem() As DocumentItem
-        Dim objReturn As DocumentItem = K.Create(Of DocumentItem)
-
-        Return objReturn
+        Return K.Create(Of DocumentItem)
     End Function
 
     Public Function ObtenerListaMovimientos(ByVal DocumentID As Long) As List(Of DocumentItem)
-        Dim Movimientos As List(Of DocumentItem) = Nothing
-
-        Movimientos = K.GetCatalogList(Of DocumentItem)("DocumentID=" & DocumentID)
-
-        Return Movimientos
+        Return K.GetCatalogList(Of DocumentItem)("DocumentID=" & DocumentID)
     End Function
 
     Public Function ObtenerMovimiento(ByVal DocumentItemID As Long) As DocumentItem
-        Dim Movimiento As DocumentItem = Nothing
-
-        Movimiento = K.GetCatalogItem(Of DocumentItem)("DocumentItemID=" & DocumentItemID)
-
-        Return Movimiento
+        Return K.GetCatalogItem(Of DocumentItem)("DocumentItemID=" & DocumentItemID)
     End Function
 
     Public Function ObtenerMovimiento(ByVal DocumentID As Long, ByVal DocumentItemID As Long) As DocumentItem
-        Dim Movimiento As DocumentItem = Nothing
-
         ' Matching on both IDs returns the item only when it belongs to the given document.
-        Movimiento = K.GetCatalogItem(Of DocumentItem)("DocumentID=" & DocumentID & " AND DocumentItemID=" & DocumentItemID)
-
-        Return Movimiento
+        Return K.GetCatalogItem(Of DocumentItem)("DocumentID=" & DocumentID & " AND DocumentItemID=" & DocumentItemID)
     End Function
 #End Region
 #Region "Lotes y Series"
     Public Function CrearMovimientoConLote() As DocumentLot
-        Dim objReturn As DocumentLot = K.Create(Of DocumentLot)
-
-        Return objReturn
+        Return K.Create(Of DocumentLot)
     End Function
 
 #End Region
 #Region "Pedimentos"
     Public Function CrearMovimientoConPedimento() As DocumentProductImport
-        Dim objReturn As DocumentProductImport = K.Create(Of DocumentProductImport)
-
-        Return objReturn
+        Return K.Create(Of DocumentProductImport)
     End Function
 
 
@@ -349,11 +292,7 @@ Partial Public Class clsMain
     Public Function CrearDocumento(Of T As {Document, New})() As T
         ' The constraint lets any Document subclass with a parameterless constructor be created
         ' directly, without the type Select.
-        Dim objReturn As T
-
-        objReturn = K.Create(Of T)()
-
-        Return objReturn
+        Return K.Create(Of T)()
     End Function
 
     ''' <summary>

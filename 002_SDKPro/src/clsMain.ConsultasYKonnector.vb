@@ -94,23 +94,19 @@ Partial Public Class clsMain
     ''' <param name="ID">Id de la empresa a consultar </param>
     ''' <returns>Devuelve un objeto BusinessEntity</returns>
     Public Function ObtenerEmpresaPorID(ID As Long) As BusinessEntity
-        Dim obj As BusinessEntity = K.GetCatalogItem(Of BusinessEntity)($"BusinessEntityID={CStr(ID)}")
-        Return obj
+        Return K.GetCatalogItem(Of BusinessEntity)($"BusinessEntityID={CStr(ID)}")
     End Function
 
     ''' <summary>
     ''' Obtiene una lista de Empresas.
     ''' </summary>
     Function BusinessEntityList() As List(Of BusinessEntity)
-        Dim lstEmpresa As List(Of BusinessEntity) = K.GetCatalogList(Of BusinessEntity)($"DeletedOn is null")
-        Return lstEmpresa
+        Return K.GetCatalogList(Of BusinessEntity)($"DeletedOn is null")
 
     End Function
 
     Function ObtenUSOCFDI(BusinessEntityID As Long) As String
-        Dim Value As String
-        Value = K.LookUp("ReceptorUsoCFDI", "orgCustomer", "DeletedOn is Null AND OwnedBusinessEntityID=" & Xengine.OwnedBusinessEntityID & " AND BusinessEntityID=" & BusinessEntityID)
-        Return Value
+        Return K.LookUp("ReceptorUsoCFDI", "orgCustomer", "DeletedOn is Null AND OwnedBusinessEntityID=" & Xengine.OwnedBusinessEntityID & " AND BusinessEntityID=" & BusinessEntityID)
     End Function
     Function ObtenMetodoPago(BusinessEntityID As Long) As String
         Dim Value As String
@@ -135,9 +131,7 @@ Partial Public Class clsMain
     ''' <param name="BusinessEntityID">Id de la empresa a consultar </param>
     ''' <returns>Devuelve un objeto tipo orgBusinessEntityMainInfo</returns>
     Public Function ObtenerEmpresaMainInfoPorID(BusinessEntityID As Long) As orgBusinessEntityMainInfo
-        Dim ent As orgBusinessEntityMainInfo = Nothing
-        ent = K.GetCatalogItem(Of orgBusinessEntityMainInfo)($"BusinessEntityID={CStr(BusinessEntityID)}")
-        Return ent
+        Return K.GetCatalogItem(Of orgBusinessEntityMainInfo)($"BusinessEntityID={CStr(BusinessEntityID)}")
     End Function
 
     ''' <summary>
@@ -146,9 +140,7 @@ Partial Public Class clsMain
     ''' <param name="BusinessEntityID">Id de la empresa que desa consultar</param>
     ''' <returns>Retorna un objeto tipo BusinessEntityMainInfo</returns>
     Public Function ObtenerInformacionPrincipalPorIDEmpresa(BusinessEntityID As Long) As orgBusinessEntityMainInfo
-        Dim ent As orgBusinessEntityMainInfo = Nothing
-        ent = K.GetCatalogItem(Of orgBusinessEntityMainInfo)($"BusinessEntityID={CStr(BusinessEntityID)}")
-        Return ent
+        Return K.GetCatalogItem(Of orgBusinessEntityMainInfo)($"BusinessEntityID={CStr(BusinessEntityID)}")
     End Function
 
     ''' <summary>
@@ -166,9 +158,7 @@ Partial Public Class clsMain
     ''' <param name="IdEmpresa">ID de la empresa</param>
     ''' <returns>Objeto tipo Customer</returns>
     Public Function ObtenerClientePorIdEmpresa(IdEmpresa As Long) As Customer
-        Dim objCliente As Customer = Nothing
-        objCliente = K.GetCatalogItem(Of Customer)($"BusinessEntityID=" & IdEmpresa & " AND OwnedBusinessEntityID=" & Xengine.OwnedBusinessEntityID)
-        Return objCliente
+        Return K.GetCatalogItem(Of Customer)($"BusinessEntityID=" & IdEmpresa & " AND OwnedBusinessEntityID=" & Xengine.OwnedBusinessEntityID)
     End Function
 
 
@@ -430,8 +420,7 @@ Partial Public Class clsMain
     End Sub
 
     Function ObtenerIdentificacionPorIDEmpresa(IDEmpresa As Long) As OrgIdentificationKey
-        Dim ent As OrgIdentificationKey = K.GetCatalogItem(Of OrgIdentificationKey)($"BusinessEntityID={CStr(IDEmpresa)}")
-        Return ent
+        Return K.GetCatalogItem(Of OrgIdentificationKey)($"BusinessEntityID={CStr(IDEmpresa)}")
     End Function
 #End Region
 #Region "Manejo de transacciones"

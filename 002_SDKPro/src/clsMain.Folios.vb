@@ -60,9 +60,7 @@ Partial Public Class clsMain
     End Function
 
     Public Function ObtenerListaDocumentos(Filtros As String) As List(Of Document)
-        Dim list As List(Of Document) = Nothing
-        list = K.GetCatalogList(Of Document)(Filtros)
-        Return list
+        Return K.GetCatalogList(Of Document)(Filtros)
     End Function
 
     ''' <summary>

@@ -333,9 +333,7 @@ Partial Public Class clsMain
   End Function
 
   Public Function ObtenerProveedorPorIdEmpresa(ByVal IdEmpresa As Long) As Supplier
-    Dim empleado As Supplier = Nothing
-    empleado = K.GetCatalogItem(Of Supplier)("BusinessEntityID=" & IdEmpresa)
-    Return empleado
+    Return K.GetCatalogItem(Of Supplier)("BusinessEntityID=" & IdEmpresa)
   End Function
 
 #End Region

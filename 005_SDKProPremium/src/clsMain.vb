@@ -1248,8 +1248,7 @@ Public Class clsMain
     End Function
 
     Private Function fAltaMovimientoSeriesCapas_Param(ByVal aIdMovimiento As String, ByVal aUnidades As String, ByVal aTipoCambio As String, ByVal aSeries As String, ByVal aPedimento As String, ByVal aAgencia As String, ByVal aFechaPedimento As String, ByVal aNumeroLote As String, ByVal aFechaFabricacion As String, ByVal aFechaCaducidad As String) As Integer
-        Dim Resp As Integer = 0
-        Return Resp
+        Return 0
     End Function
 
     ''' <summary>
