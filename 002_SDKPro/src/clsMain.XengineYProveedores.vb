@@ -359,7 +359,7 @@ Partial Public Class clsMain
         ' This matches the window title exactly.
         winHandle = FindWindow(vbNullString, "LORLEREL_I_ComercialSP")
         If winHandle <> IntPtr.Zero Then
-          SendMessage(New HandleRef(Nothing, winHandle), 16UI, IntPtr.Zero, IntPtr.Zero)
+          SendMessage(New HandleRef(Nothing, winHandle), WM_CLOSE, IntPtr.Zero, IntPtr.Zero)
         End If
       End If
     Loop
