@@ -19,8 +19,8 @@ namespace DormeZa.WopenConfiguration
                         var (key, value, rest) = txt.Split(new[] { '=' }, 2);
                         if (key.Equals("Password"))
                         {
-                            string dencrpted = string.Format("Password={0}", Decrypt(Encoding.Default.GetString(System.Convert.FromBase64String(value))));
-                            result += string.Format("{0};", dencrpted);
+                            string decrypted = string.Format("Password={0}", Decrypt(Encoding.Default.GetString(System.Convert.FromBase64String(value))));
+                            result += string.Format("{0};", decrypted);
                         }
                         else
                         {

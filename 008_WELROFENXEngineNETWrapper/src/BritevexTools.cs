@@ -42,21 +42,21 @@ namespace WELROFEN.XEngineNETWrapper
 				XmlSerializer xsSubmit = null;
 				// Body holds base64 XML whose root type is chosen by DataType; an unknown DataType
 				// leaves req.Body null and the request is still sent.
-				using (var sww = new MemoryStream(Convert.FromBase64String(wprequest.Body)))
+				using (var bodyStream = new MemoryStream(Convert.FromBase64String(wprequest.Body)))
 				{
 					switch (wprequest.DataType)
 					{
 						case "RFC":
 							xsSubmit = new XmlSerializer(typeof(RFCVerificationRequest));
-							req.Body = (RFCVerificationRequest) xsSubmit.Deserialize(sww);
+							req.Body = (RFCVerificationRequest) xsSubmit.Deserialize(bodyStream);
 							break;
 						case "EXCHANGE_RATE":
 							xsSubmit = new XmlSerializer(typeof(ExchangeRateRequest));
-							req.Body = (ExchangeRateRequest) xsSubmit.Deserialize(sww);
+							req.Body = (ExchangeRateRequest) xsSubmit.Deserialize(bodyStream);
 							break;
 						case "DATE":
 							xsSubmit = new XmlSerializer(typeof(DateRequest));
-							req.Body = (DateRequest) xsSubmit.Deserialize(sww);
+							req.Body = (DateRequest) xsSubmit.Deserialize(bodyStream);
 							break;
 					}
 				}
