@@ -432,7 +432,7 @@ internal static class ResguardoBase
             var sobrantes = directorio.GetFiles(baseContable + nsj.dltz(8976))
                 .Where(f => Despacho.TextosDistintos(f.Name, baseContable, 3))
                 .GroupBy(f => Despacho.RecortarTexto(f.Name, (int)nsh.dltr(32)), StringComparer.OrdinalIgnoreCase)
-                .OrderByDescending(g => g.Key, (IComparer<string>)Despacho.ComparadorTextos(1))
+                .OrderByDescending(g => g.Key, Despacho.ComparadorTextos(1))
                 .ToList()
                 .Skip(conservar);
             foreach (var grupo in sobrantes)

@@ -273,9 +273,9 @@ public static partial class ContabilidadPolizaHelpers
 
         return new DefinicionPolizaInfo
         {
-            Id = Convert.ToInt32(((dynamic)row).Id),
+            Id = Convert.ToInt32(row.Id),
             Nombre = descr,
-            TipoPolizaID = Convert.ToInt32((object?)((dynamic)row).TipoPolizaID ?? 0),
+            TipoPolizaID = Convert.ToInt32((object?)row.TipoPolizaID ?? 0),
             EsCancelacion = esCancelacion,
             AplicaFacturaCliente = aplicaFacturaCliente
         };
@@ -303,9 +303,9 @@ public static partial class ContabilidadPolizaHelpers
 
         return new PolizaDefinitionEngine.PolizaLinea
         {
-            CatalogID = Convert.ToInt32(((dynamic)row).CatalogID),
-            Cuenta = (string?)((dynamic)row).CODIGO ?? alias.Trim(),
-            NombreCta = (string?)((dynamic)row).NOMBRE ?? string.Empty
+            CatalogID = Convert.ToInt32(row.CatalogID),
+            Cuenta = (string?)row.CODIGO ?? alias.Trim(),
+            NombreCta = (string?)row.NOMBRE ?? string.Empty
         };
     }
 

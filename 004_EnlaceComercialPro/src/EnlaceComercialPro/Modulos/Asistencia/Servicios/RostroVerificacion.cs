@@ -73,8 +73,8 @@ public static class RostroVerificacion
             double umbral = double.TryParse(thr, System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture, out var v1) ? v1 : 40;
             double giroMin = await GiroMinAsync(db);
             var viva = await rostro.AnalizarAsync(foto);
-            if (viva.Error is not null) return new Veredicto("error", null as decimal?, null);
-            if (viva.Rasgos is null) return new Veredicto("sin_rostro", null as decimal?, "no se detectó rostro");
+            if (viva.Error is not null) return new Veredicto("error", null, null);
+            if (viva.Rasgos is null) return new Veredicto("sin_rostro", null, "no se detectó rostro");
             decimal scoreVivo = Math.Round(Convert.ToDecimal(RostroServicio.Distancia(viva.Rasgos, f)), 3);
             if ((double)scoreVivo < umbral) return new Veredicto("rechaza", scoreVivo, $"score {scoreVivo:0.000} < umbral");
             if (foto2 is null) return new Veredicto("coincide", scoreVivo, "sin segunda foto");

@@ -104,7 +104,7 @@ public static partial class UbicacionChecada
             // Tolerance is the reported accuracy capped at PrecisionMax, or uncapped for
             // SinPrecision sites. Example: radius 100, accuracy 80, PrecisionMax 50 gives
             // tolerance 50, so 150 m still counts as inside.
-            int tol = (int)Math.Min(prec ?? 0, s.SinPrecision ? int.MaxValue / 4 : emp.PrecisionMax);
+            int tol = Math.Min(prec ?? 0, s.SinPrecision ? int.MaxValue / 4 : emp.PrecisionMax);
             return (s, radio, dist, dentro: dist <= radio + tol);
         }).ToList();
 

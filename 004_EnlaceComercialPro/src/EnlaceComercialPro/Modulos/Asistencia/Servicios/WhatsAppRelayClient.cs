@@ -425,9 +425,9 @@ public sealed class WhatsAppRelayClient
                     Numero = WhatsAppRelayClient.LeerTexto(json, nsj.dltz(15377)),
                     Activado = new System.Nullable<System.DateTime>(Despacho.AhoraLocal(0))
                 });
-                this.Estado.UltimoError = (string)null;
+                this.Estado.UltimoError = null;
                 Despacho.RegistrarLog(this._log, nsj.dltz(31991), System.Array.Empty<object>(), 0);
-                return (true, false, (string)null);
+                return (true, false, null);
             }
 
             // The failure message prefers the server's error text and otherwise is built from the
@@ -478,7 +478,7 @@ public sealed class WhatsAppRelayClient
                     }
                 }
 
-                return (true, this.Estado.Celulares, (string)null);
+                return (true, this.Estado.Celulares, null);
             }
 
             // Server or status-code errors are both recorded in Estado and returned.
@@ -554,7 +554,7 @@ public sealed class WhatsAppRelayClient
                 System.DateTime limite = Despacho.AhoraLocal(0).AddMinutes(System.BitConverter.Int64BitsToDouble(nsh.dltr((long)5684)));
                 if (errorEl.HasValue && Despacho.CompararFechas(errorEl.GetValueOrDefault(), limite, 2))
                 {
-                    this.Estado.UltimoError = (string)null;
+                    this.Estado.UltimoError = null;
                 }
             }
         }
@@ -618,7 +618,7 @@ public sealed class WhatsAppRelayClient
             {
                 // Only successful sends increase the served count.
                 this.Estado.Atendidos++;
-                return (true, false, (string)null);
+                return (true, false, null);
             }
 
             return (false, WhatsAppRelayClient.LeerBool(json, nsj.dltz(32008)), WhatsAppRelayClient.LeerTexto(json, nsj.dltz(3977)) ?? Despacho.ConcatenarTexto(nsj.dltz(32003), codigo.ToString(), 0));

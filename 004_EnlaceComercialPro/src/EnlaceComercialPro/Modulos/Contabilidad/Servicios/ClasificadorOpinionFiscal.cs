@@ -308,6 +308,6 @@ DateTime hoy = Despacho.AhoraLocal(1);
 // Only candidates that pass the comparison with the current date are kept, and the latest of them
 // wins; with none left the result is null.
 List<DateTime> list = cands.Where((DateTime d) => Despacho.CompararFechas(d, hoy, 0)).ToList();
-return (list.Count <= 0) ? ((DateTime?)null) : list.Max();
+return (list.Count <= 0) ? null : list.Max();
 }
 }

@@ -72,7 +72,7 @@ public class WhatsAppChatController : Controller
     /// for the browser. A null value stays null.
     /// </summary>
     private static DateTime? ComoUtc(DateTime? fecha) =>
-        fecha.HasValue ? DateTime.SpecifyKind(fecha.Value, DateTimeKind.Utc) : (DateTime?)null;
+        fecha.HasValue ? DateTime.SpecifyKind(fecha.Value, DateTimeKind.Utc) : null;
 
     [HttpGet("api/conversaciones")]
     public async Task<IActionResult> Conversaciones()

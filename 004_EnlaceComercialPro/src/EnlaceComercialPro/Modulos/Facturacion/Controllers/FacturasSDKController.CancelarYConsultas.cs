@@ -274,7 +274,7 @@ namespace EnlaceComercialPro.Modulos.Facturacion.Controllers
                 // other line goes as a credit (1) for the Haber amount. Example: Debe 0, Haber
                 // 150.00 gives Naturaleza 1, Importe 150.0.
                 CuentaSAT = (string)t.NumCta,
-                Naturaleza = (int)(((decimal)t.Debe) > 0 ? -1 : 1), // -1=Cargo, 1=Abono (convencion SDK)
+                Naturaleza = ((decimal)t.Debe) > 0 ? -1 : 1, // -1=Cargo, 1=Abono (convencion SDK)
                 Importe = (double)((decimal)t.Debe > 0 ? (decimal)t.Debe : (decimal)t.Haber),
                 Concepto = (string)(t.Referencia ?? ""),
                 RefComprobante = (string)(t.Concepto ?? pol.Concepto ?? "")

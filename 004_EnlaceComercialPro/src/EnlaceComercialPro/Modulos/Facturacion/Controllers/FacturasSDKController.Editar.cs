@@ -69,7 +69,7 @@ public partial class FacturasSDKController : ControllerBase
             LeerLongNullable(request, "condicionesPagoId"),
             coercedClienteId,
             LeerString(request, "lineaCredito"),
-            decimal.TryParse(LeerString(request, "tipoCambio"), NumberStyles.Float, CultureInfo.InvariantCulture, out var tipoCambioParsed) ? tipoCambioParsed : (decimal?)null,
+            decimal.TryParse(LeerString(request, "tipoCambio"), NumberStyles.Float, CultureInfo.InvariantCulture, out var tipoCambioParsed) ? tipoCambioParsed : null,
             LeerString(request, "emailReceptor"),
             LeerString(request, "ccReceptor"),
             LeerString(request, "notasInternas"),

@@ -295,7 +295,7 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Controllers
                 // A JSON number that fits in 32 bits, such as 7, is passed on. A missing property,
                 // 7.5 or an out-of-range number gives null, and the service receives no specific
                 // source.
-                int? fid = body.TryGetProperty("fuenteId", out var fe) && fe.TryGetInt32(out var fn) ? fn : (int?)null;
+                int? fid = body.TryGetProperty("fuenteId", out var fe) && fe.TryGetInt32(out var fn) ? fn : null;
                 var r = await ia.GenerarDescripcionesAsync(fid, CurrentUserId());
                 return StatusCode(r.Estado, r.Cuerpo);
             }

@@ -90,7 +90,7 @@ public class AccesoInternetServicio(
             "ALLOW" => "ALLOW",
             "DENY"  => "DENY",
             "BATCH" => "BATCH",
-            _       => (string?)null
+            _       => null
         };
         if (proc == null)
             return (null, $"Acción no soportada: {accion}.");

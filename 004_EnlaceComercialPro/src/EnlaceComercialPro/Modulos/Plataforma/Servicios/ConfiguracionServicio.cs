@@ -163,7 +163,7 @@ namespace EnlaceComercialPro.Modulos.Plataforma.Servicios
             // that comes with an activo still goes on to GuardarFila.
             if (antes!.Existe != 1 && nuevo == null) return false;   // clave inexistente
             await cn.ExecuteAsync(Comun.Modulos.Sql.ModulosConfiguracionSql.GuardarFila, new {
-                k = req.Clave, nuevo, nombre = string.IsNullOrWhiteSpace(req.Nombre) ? (string?)null : req.Nombre.Trim(),
+                k = req.Clave, nuevo, nombre = string.IsNullOrWhiteSpace(req.Nombre) ? null : req.Nombre.Trim(),
                 pin = req.RequierePin.HasValue ? (req.RequierePin.Value ? 1 : 0) : (int?)null });
             // Only activo changes are audited. For example, Valor "0" with nuevo "1" is logged,
             // while nuevo null, or a request that edits only the name or PIN, leaves no entry.

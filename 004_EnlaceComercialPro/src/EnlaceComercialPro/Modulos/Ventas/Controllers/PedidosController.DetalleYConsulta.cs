@@ -70,7 +70,7 @@ namespace EnlaceComercialPro.Modulos.Ventas.Controllers
                     "1M"    => DateTime.Today.AddMonths(-1),
                     "6M"    => DateTime.Today.AddMonths(-6),
                     "1Y"    => DateTime.Today.AddYears(-1),
-                    _       => (DateTime?)null   // ALL → sin filtro de fecha
+                    _       => null   // ALL → sin filtro de fecha
                 };
 
                 // Texto para filtro LIKE en SP

@@ -217,7 +217,7 @@ public static class CompraDesdeCfdi
         // Total of 1160.02 passes, while 1160.05 fails. This is the only rejection built with true
         // as its last argument.
         var tolerancia = 0.01m * c.Lineas.Count;
-        if (Math.Abs((c.BaseTotal + c.IvaTotal) - (decimal)c.Total) > tolerancia)
+        if (Math.Abs((c.BaseTotal + c.IvaTotal) - c.Total) > tolerancia)
             return new RechazoCompraCfdi(502, "Los conceptos del CFDI no cuadran con el Total del comprobante; deben registrarse en BriteVex.", true);
 
         // Por coherencia con el flujo actual, el RFC del proveedor es obligatorio.

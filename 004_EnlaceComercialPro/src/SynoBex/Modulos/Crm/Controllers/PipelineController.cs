@@ -682,7 +682,7 @@ public class PipelineController : Controller
                         // generic notice.
                         bool visiblePara = usuario == null || string.Equals(dup.AsignadoA, usuario, StringComparison.OrdinalIgnoreCase);
                         if (resumen.DetalleDuplicados.Count < 50) resumen.DetalleDuplicados.Add(visiblePara
-                            ? new { fila, nombre, existenteId = (int?)dup.IdProspecto, existente = (string?)dup.Nombre, motivo = (string?)dup.Motivo }
+                            ? new { fila, nombre, existenteId = (int?)dup.IdProspecto, existente = dup.Nombre, motivo = (string?)dup.Motivo }
                             : new { fila, nombre, existenteId = (int?)null, existente = (string?)null, motivo = (string?)"Ya existe el prospecto - avisá al responsable para fusionar" });
                         continue;
                     }

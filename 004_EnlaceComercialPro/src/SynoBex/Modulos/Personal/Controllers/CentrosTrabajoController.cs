@@ -191,7 +191,7 @@ public class CentrosTrabajoController : ControllerBase
             // Coordinates are rounded to six decimals before being stored.
             var datos = new
             {
-                id = d.Id, nombre, clienteId = d.ClienteId is > 0 ? d.ClienteId : (int?)null, clienteNombre = cliente,
+                id = d.Id, nombre, clienteId = d.ClienteId is > 0 ? d.ClienteId : null, clienteNombre = cliente,
                 direccion = Limpio(d.Direccion, 300), responsable = Limpio(d.Responsable, 150),
                 telefono = Limpio(d.Telefono, 30), turno = Limpio(d.Turno, 200),
                 rp = reg, notas = Limpio(d.Notas, 500), activo = d.Activo, u = Usuario,

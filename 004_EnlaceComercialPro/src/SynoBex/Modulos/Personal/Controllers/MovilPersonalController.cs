@@ -304,7 +304,7 @@ public class MovilPersonalController : ControllerBase
             // A 423 means the period is locked and gets its own guidance. Other object results
             // return their Message or a generic hint.
             if (po.StatusCode == StatusCodes.Status423Locked) return (false, "El periodo está bloqueado; desbloquéelo o use una fecha posterior.");
-            var det = (po.Value as object).JsonString("Message") ?? "Revise los datos e intente de nuevo.";
+            var det = po.Value.JsonString("Message") ?? "Revise los datos e intente de nuevo.";
             return (false, det);
         }
         return (false, "Revise los datos e intente de nuevo.");

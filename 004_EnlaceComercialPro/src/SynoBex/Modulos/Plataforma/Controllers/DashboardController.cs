@@ -233,7 +233,7 @@ namespace SynoBex.Modulos.Plataforma.Controllers
                 ? alcanceIdCliente
                 : (alcance == DashboardScopeResolver.Alcance.Denegado
                     ? 0
-                    : (int?)null);
+                    : null);
 
             // With a client id every section is allowed; otherwise each section follows
             // SeccionPermitida.
@@ -278,7 +278,7 @@ namespace SynoBex.Modulos.Plataforma.Controllers
             // Consultar un cliente ajeno no devuelve sus saldos
             var idCliente = User.FiltroPorCliente(clienteId);
             // When FiltroPorCliente returns null, client 0 is queried instead of the requested id.
-            clienteId = idCliente.HasValue ? (int)idCliente.Value : 0;
+            clienteId = idCliente.HasValue ? idCliente.Value : 0;
             // Only five fields of the result are returned; the Año-named properties appear as
             // ventasAnio and pagosAnio in the JSON.
             var metricas = await _dashboardRepository.ObtenerDashboardInteligenteAsync(mes, anio, clienteId);
@@ -302,7 +302,7 @@ namespace SynoBex.Modulos.Plataforma.Controllers
             var scoped = User.FiltroPorCliente(idCliente);
             // The same fallback as in GetSaldosCliente: a null result from the filter turns into
             // client 0.
-            idCliente = scoped.HasValue ? (int)scoped.Value : 0;
+            idCliente = scoped.HasValue ? scoped.Value : 0;
             var facturas = await _dashboardRepository.ObtenerFacturasClienteAsync(idCliente, mes, anio);
             return Json(facturas);
         }

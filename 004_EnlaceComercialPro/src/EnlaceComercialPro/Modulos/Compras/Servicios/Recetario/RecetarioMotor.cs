@@ -132,7 +132,7 @@ public sealed class RecetarioMotor
             m.Precios[i.InsumoID] = ResolverPrecio(
                 i.FactorCompra, precio, prov,
                 hUlt, provUlt,
-                fu.InsumoId > 0 ? fu.Precio : (decimal?)null, fu.Proveedor,
+                fu.InsumoId > 0 ? fu.Precio : null, fu.Proveedor,
                 fu.InsumoId > 0 && i.ProductID is { } cp && provMap.TryGetValue(cp, out var cq) && cq.ProveedorID == fu.ProveedorID);
         }
 

@@ -23,11 +23,11 @@ namespace EnlaceComercialPro.Modulos.Crm.Servicios.Cotizaciones
                 {
                     // A missing discount skips the item. Values above 1 are treated as percentages
                     // and scaled to fractions, so 15 becomes 0.15, while 0.15 stays unchanged.
-                    decimal? maxPct = p.D_PorcDescuento == null ? (decimal?)null : (decimal?)Convert.ToDecimal(p.D_PorcDescuento);
+                    decimal? maxPct = p.D_PorcDescuento == null ? null : (decimal?)Convert.ToDecimal(p.D_PorcDescuento);
                     if (!maxPct.HasValue) continue;
                     if (maxPct.HasValue && maxPct.Value > 1) maxPct = maxPct.Value / 100m;
 
-                    int? idProducto = p.I_IdProducto == null ? (int?)null : (int?)Convert.ToInt32(p.I_IdProducto);
+                    int? idProducto = p.I_IdProducto == null ? null : (int?)Convert.ToInt32(p.I_IdProducto);
                     string codigo = ((string)p.C_CodigoProducto ?? "").Trim();
 
                     // Matches on either the id or the code, so one identifier is enough. If

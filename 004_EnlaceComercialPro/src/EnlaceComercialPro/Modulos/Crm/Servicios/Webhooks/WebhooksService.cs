@@ -111,7 +111,7 @@ public class WebhooksService : IWebhooksService
         // JsonElement values go through ToString so JSON numbers and numeric strings both parse.
         // For example, 42 gives 42, "0" gives null, and "abc" throws FormatException, which is
         // caught and gives null.
-        try { object valor = v is JsonElement j ? j.ToString() : v; int x = Convert.ToInt32(valor, CultureInfo.InvariantCulture); return x > 0 ? x : (int?)null; }
+        try { object valor = v is JsonElement j ? j.ToString() : v; int x = Convert.ToInt32(valor, CultureInfo.InvariantCulture); return x > 0 ? x : null; }
         catch { return null; }
     }
 

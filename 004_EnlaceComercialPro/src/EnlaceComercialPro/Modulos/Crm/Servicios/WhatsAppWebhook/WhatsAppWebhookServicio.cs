@@ -75,11 +75,11 @@ namespace EnlaceComercialPro.Modulos.Crm.Servicios.WhatsAppWebhook
                 }
                 // Each pass overwrites these entries, so while the calls below run they hold the
                 // current number's company and phone.
-                http.Items[(object)"WA_IdEmpresa"] = (object)IdEmp;
+                http.Items["WA_IdEmpresa"] = IdEmp;
                 // The key is removed for an empty phone so that an earlier number's phone is not
                 // left attached to this message.
                 if (Telefono.Length > 0)
-                    http.Items[(object)"WA_Telefono"] = (object)Telefono; else http.Items.Remove((object)"WA_Telefono");
+                    http.Items["WA_Telefono"] = Telefono; else http.Items.Remove("WA_Telefono");
                 string InsertJson = p.Item2;
                 // Parsing throws on malformed JSON, which ends the loop and skips the remaining
                 // numbers. The root element is only valid until the document is disposed, so every

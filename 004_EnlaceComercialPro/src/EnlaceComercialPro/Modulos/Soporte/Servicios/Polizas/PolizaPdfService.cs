@@ -437,7 +437,7 @@ public class PolizaPdfService : IPolizaPdfService
 
         // The renamer returns each member's own name, so the template must use the model's names
         // exactly as declared, such as folio or qr_data_uri.
-        var html = await tpl.RenderAsync((object)data, member => member.Name);
+        var html = await tpl.RenderAsync(data, member => member.Name);
         // The footer is injected after rendering, into the final HTML string.
         return _logos.InyectarPieGeneradoPor(html);
     }

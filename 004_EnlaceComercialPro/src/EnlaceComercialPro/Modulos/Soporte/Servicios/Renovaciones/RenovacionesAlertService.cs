@@ -356,7 +356,7 @@ public class RenovacionesAlertService : BackgroundService
                         """;
 
                     await smtpSvc.EnviarConCuentaOSistemaAsync(
-                        engineAccountId > 0 ? engineAccountId : (int?)null,
+                        engineAccountId > 0 ? engineAccountId : null,
                         alertFrom, titulo, cuerpo, null, null, null, false, false);
                     canal = "email";
                 }

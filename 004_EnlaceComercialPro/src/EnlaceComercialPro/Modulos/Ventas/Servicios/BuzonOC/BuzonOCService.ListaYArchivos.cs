@@ -98,7 +98,7 @@ namespace EnlaceComercialPro.Modulos.Ventas.Servicios.BuzonOC
 
             foreach (var l in lineas)
             {
-                if (l.ProductID != null && ultimosPrecios.TryGetValue((long)l.ProductID.Value, out var ult))
+                if (l.ProductID != null && ultimosPrecios.TryGetValue(l.ProductID.Value, out var ult))
                 {
                     l.UltimoPrecio      = ult.Precio;
                     l.UltimoPrecioFolio = ult.Folio;
@@ -110,7 +110,7 @@ namespace EnlaceComercialPro.Modulos.Ventas.Servicios.BuzonOC
             var precios = (await ObtenerPreciosPactadosVigentesAsync(cn, companyId, productIds)).ToDictionary(p => p.ProductID, p => p.Precio);
             foreach (var l in lineas)
             {
-                if (l.ProductID != null && precios.TryGetValue((long)l.ProductID.Value, out var p))
+                if (l.ProductID != null && precios.TryGetValue(l.ProductID.Value, out var p))
                     l.PrecioPactado = p;
             }
         }

@@ -80,7 +80,7 @@ namespace EnlaceComercialPro.Modulos.Ventas.Servicios.BuzonOC
             }
 
             _logger.LogInformation(Cadenas.Obtener(11854), new object[2] { detalle, usuario });
-            return (ok: true, error: (string?)null);
+            return (ok: true, error: null);
         }
     }
 }

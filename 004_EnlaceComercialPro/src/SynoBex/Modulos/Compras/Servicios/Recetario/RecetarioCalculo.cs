@@ -220,7 +220,7 @@ namespace SynoBex.Modulos.Compras.Servicios.Recetario
             // of zero or less, PorPorcion is null.
             return new CostoReceta {
                 Total = Math.Round(total, 2),
-                PorPorcion = rendimiento > 0 ? Math.Round(total / rendimiento, 4) : (decimal?)null,
+                PorPorcion = rendimiento > 0 ? Math.Round(total / rendimiento, 4) : null,
                 Lineas = lineas.Count,
                 Faltantes = lineas.Count(l => l.Importe is null),
                 Estimados = lineas.Count(l => l.Importe is not null && l.Estimado),

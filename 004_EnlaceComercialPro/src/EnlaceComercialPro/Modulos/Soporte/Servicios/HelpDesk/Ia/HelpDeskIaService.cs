@@ -92,7 +92,7 @@ namespace EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Ia
             }
 
             // 3) NivelSugerido → escalabilidad_nivel (1..4).
-            int? nivel = (clasif.NivelSugerido >= 1 && clasif.NivelSugerido <= 4) ? clasif.NivelSugerido : (int?)null;
+            int? nivel = (clasif.NivelSugerido >= 1 && clasif.NivelSugerido <= 4) ? clasif.NivelSugerido : null;
             // Levels such as 0 or 5 leave nivel null and the escalation level unchanged.
             if (nivel.HasValue)
                 aplicado.Add($"NivelSugerido={nivel.Value}");

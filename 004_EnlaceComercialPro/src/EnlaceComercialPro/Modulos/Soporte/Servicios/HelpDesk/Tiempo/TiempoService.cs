@@ -291,7 +291,7 @@ public class TiempoService : ITiempoService
             if (polTicket == null) return;
 
             // Solo descontar si el tiempo equivale a horas > 0
-            var horasRequeridas = Math.Round((decimal)minutos / 60m, 2);
+            var horasRequeridas = Math.Round(minutos / 60m, 2);
             if (horasRequeridas <= 0) return;
 
             // Consumir HORAS DETALLE de la póliza.
