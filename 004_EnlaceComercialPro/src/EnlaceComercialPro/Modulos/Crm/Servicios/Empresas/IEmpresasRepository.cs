@@ -53,7 +53,7 @@ public interface IEmpresasRepository
     Task<int?> BuscarIdPorRfcAsync(string rfc);
 
     /// <summary>
-    /// ISSUE 5: distingue errores de carátula master. Devuelve la empresa "dueña" del RFC
+    /// Distingue errores de carátula master. Devuelve la empresa "dueña" del RFC
     /// (otra distinta a idEmpresa si idEmpresa != null) + un flag esDeOtroCliente cuando el
     /// registro que ganó el match pertenece a otro CreadoPor (operador distinto del actual).
     /// IdEmpresaConflictiva == null si no hay conflicto.
@@ -62,7 +62,7 @@ public interface IEmpresasRepository
         ConflictoRfcAsync(int? idEmpresa, string rfc, string? soloDe);
 
     /// <summary>
-    /// ISSUE 5: borrado lógico — SET Activo=0. Las carátulas master y subcentros
+    /// Borrado lógico — SET Activo=0. Las carátulas master y subcentros
     /// quedan inactivas, se mantienen para auditoría pero no aparecen en las listas
     /// ni en el selector de matriz.
     /// </summary>
