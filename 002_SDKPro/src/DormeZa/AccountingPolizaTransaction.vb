@@ -15,7 +15,7 @@ Public Class AccountingPolizaTransaction
 
     Public Overrides ReadOnly Property PrimaryKey As String
         Get
-            Return "PolizaID"
+            Return "PolizaTransaccionID"
         End Get
     End Property
 
