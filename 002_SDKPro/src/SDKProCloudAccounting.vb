@@ -157,6 +157,7 @@ Public Class SDKProCloudAccounting : Implements IDisposable
                     Dim iExpired As Boolean = DateDiff(DateInterval.Second, Now, .CreatedOn.AddSeconds(.RefreshTokenExpiresIn)) < 0
                     If iExpired Then
                         .Delete()
+                        clsActiveItem = Nothing
                         Throw New Exception("La sesión de contabiliza nube expiró desde la última vez, inicie sesión desde opciones/contabilidad/sincronizar contabilidad") With {.Source = "SDKProCloudAccounting.GetAccountsAsync"}
                     End If
                 End With
@@ -211,7 +212,7 @@ Public Class SDKProCloudAccounting : Implements IDisposable
         Dim clsToken As SDKPro.Models.CloudAccounting.ResponseToken = Nothing
         Dim sRespuesta As String = String.Empty
         Dim sResponse As String = String.Empty
-        Dim CloudAccountingUrlLogin As String = "https://ctinubeqas.b2clogin.com/ctinubeqas.onmicrosoft.com/oauth2/v2.0/token?p=b2c_1a_signup_signin"
+        Dim CloudAccountingUrlLogin As String = GetCloudAccountingUrlParameter("CloudAccountingUrlLogin")
 
         Dim httpClient As HttpClient = New HttpClient()
         Dim request As HttpRequestMessage = New HttpRequestMessage(HttpMethod.Post, CloudAccountingUrlLogin)
@@ -526,7 +527,7 @@ Public Class SDKProCloudAccounting : Implements IDisposable
 
                 ' Accounts is assigned only on success; every failure path throws before the count
                 ' below is read.
-                If clsMain.GetRequest(Endpoint, httpHeaders, RespuestaHttp, "application/x-www-form-urlencoded") Then
+                If clsMain.GetRequest(Endpoint & Code, httpHeaders, RespuestaHttp, "application/x-www-form-urlencoded") Then
                     Accounts = clsMain.JSONSerializer.Deserialize(Of List(Of SDKPro.Models.CloudAccounting.GET.Account))(RespuestaHttp)
                     ProccessAccounts(Accounts)
                 Else
@@ -597,10 +598,10 @@ Public Class SDKProCloudAccounting : Implements IDisposable
         Dim AccountResult As IEnumerable(Of AccountingCatalog) = Nothing
         Dim bModified As Boolean = False
         ' Static local that keeps its value across the recursive calls, so progress counts every
-        ' node of the tree rather than one level. It belongs to this instance and nothing here
-        ' sets it back to zero, so a second download on the same instance continues counting from
-        ' where the first one stopped.
+        ' node of the tree rather than one level. It belongs to this instance and is set back to
+        ' zero at the top level, so each download counts from the start.
         Static iCounter As Integer = 0
+        If level = 1 Then iCounter = 0
 
         For Each it As ParentChild(Of SDKPro.Models.CloudAccounting.GET.Account) In CloudAccounts
             bModified = False
@@ -706,7 +707,10 @@ Public Class SDKProCloudAccounting : Implements IDisposable
                 If Endpoint = "" Then
                     Throw New Exception("No fue posible obtener la URL para obtener las cuentas contables, verifica que existe el valor de la URL en la base de datos") With {.Source = "SDKProCloudAccounting.GetAccountsAsync"}
                 End If
-                ' The optional "?Code=" filter is appended to the URL only here.
+                Using clsMain As New clsMain(ConnectionString)
+                    _FormatAccountAlias = clsMain.GetDefaultParameter("AccountingCatalogFormatAlias")
+                End Using
+                ' The optional "?Code=" filter is appended to the URL here.
                 Dim httpRequest As HttpRequestMessage = New HttpRequestMessage(HttpMethod.Get, Endpoint & Code)
                 With OrgCatalogActive
                     Dim iExpired As Boolean = DateDiff(DateInterval.Second, Now, .CreatedOn.AddSeconds(.RefreshTokenExpiresIn)) < 0
@@ -762,8 +766,8 @@ Public Class SDKProCloudAccounting : Implements IDisposable
     End Sub
 
     ''' <summary>
-    ''' Alias number format, set by GetAccounts and read by IsAccountsFormatDifferent and
-    ''' SetAccountsTree.
+    ''' Alias number format, set by GetAccounts and GetAccountsAsync and read by
+    ''' IsAccountsFormatDifferent and SetAccountsTree.
     ''' </summary>
     Private _FormatAccountAlias As String = String.Empty
 
@@ -1252,10 +1256,13 @@ Public Class SDKProCloudAccounting : Implements IDisposable
                             If Not String.IsNullOrEmpty(pol.CloudAccountingID) Then
                                 If clsMain.DELETERequest(Endpoint & "/" & pol.CloudAccountingID, httpHeadersDelete, "{}", sJournals, "application/json") Then
                                     clsMain.RegistrarEventoEnBitacora(PROCESS_NAME, "Poliza #" & pol.Num & " fue eliminada de contabilidad nube satisfactoriamente", 1)
+                                    pol.CloudAccountingID = Nothing
+                                    pol.Update()
                                 Else
                                     sJournals = sJournals.Split(vbCr)(1)
                                     Dim err = clsMain.JSONSerializer.Deserialize(Of SDKPro.Models.CloudAccounting.BadRequest)(sJournals)
                                     clsMain.RegistrarEventoEnBitacora(PROCESS_NAME, $"Error al eliminar la poliza num.{pol.Num}, detalle='{err.Detail}','{err.Title}'", 1)
+                                    FolioTipoPoliza -= 1
                                     Continue For
                                 End If
                             Else
@@ -1272,7 +1279,7 @@ Public Class SDKProCloudAccounting : Implements IDisposable
                                 httpJournalEntryTypesRequestHeader.Add("CompanyId", OrgCatalogActive.CompanyId)
 
                                 If clsMain.GetRequest(httpNextFolioRequest, httpJournalEntryTypesRequestHeader, sJournals, "application/x-www-form-urlencoded") Then
-                                    Dim NextFolio As Integer
+                                    Dim NextFolio As Integer = 0
                                     'Obtenemos el último folio
                                     Dim lst As List(Of SDKPro.Models.CloudAccounting.JournalEntryType) = clsMain.JSONSerializer.Deserialize(Of List(Of SDKPro.Models.CloudAccounting.JournalEntryType))(sJournals)
                                     If lst IsNot Nothing Then
@@ -1296,7 +1303,7 @@ Public Class SDKProCloudAccounting : Implements IDisposable
                             Dim lstMovement As New List(Of SDKPro.Models.CloudAccounting.POST.Movement)
                             For Each dts As AccountingPolizaTransaction In PolizaTransaction
                                 Dim sDebeHaber As String = String.Empty
-                                Dim dTotal As Double
+                                Dim dTotal As Double = 0
                                 ' Debit lines are sent with Type "0" and credit lines with Type
                                 ' "1". A line with both Debe and Haber at zero gets an empty Type.
                                 If dts.Debe > 0 Then
@@ -1533,6 +1540,8 @@ Public Class SDKProCloudAccounting : Implements IDisposable
                         RaiseEvent eProgress($"Eliminando poliza número {pol.Num}", iCount, lstPolizas.Count)
                         If clsMain.DELETERequest(Endpoint & "/" & pol.CloudAccountingID, httpHeaders, "{}", RespuestaHttp, "application/json") Then
                             clsMain.RegistrarEventoEnBitacora(PROCESS_NAME, "Poliza #" & pol.Num & " fue eliminada de contabilidad nube satisfactoriamente", 1)
+                            pol.CloudAccountingID = Nothing
+                            pol.Update()
                         Else
 
                             ' As in PostAccount, the status line is dropped and the JSON error
@@ -1734,9 +1743,9 @@ Public Class SDKProCloudAccounting : Implements IDisposable
                     .IdToken = clsToken.ID_Token
                     .IdTokenExpiresIn = clsToken.ID_Token_Expires_In
                     .RefreshToken = clsToken.Refresh_Token
-                    ' In this variant, a company is active only when the app lists exactly one
-                    ' company.
-                    .IsActive = miApp.Companies.Count = 1
+                    ' In this variant, a company is activated when the app lists exactly one
+                    ' company; otherwise each row keeps its IsActive value.
+                    If miApp.Companies.Count = 1 Then .IsActive = True
                     .RefreshTokenExpiresIn = clsToken.Refresh_Token_Expires_In
                 End With
 
@@ -1754,9 +1763,9 @@ Public Class SDKProCloudAccounting : Implements IDisposable
             RaiseEvent eCompaniesDownloaded()
         Catch ex As Exception
             RaiseEvent eError(ex)
-            SDKProMain.RegistrarEventoEnBitacora(PROCESS_NAME, ex.Message, 3, ex.HResult)
+            SDKProMain?.RegistrarEventoEnBitacora(PROCESS_NAME, ex.Message, 3, ex.HResult)
         Finally
-            SDKProMain.Dispose()
+            SDKProMain?.Dispose()
         End Try
     End Sub
 
