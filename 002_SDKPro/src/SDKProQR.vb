@@ -80,7 +80,7 @@ Public Class SDKProQR
                 If SDKProMain.LookUpValue("count(1)", "orgQRInvoice", "BusinessEntityID = " & OwnedBusinessEntityID) > 0 Then
                     If String.IsNullOrEmpty(_QRUser) Then Throw New Exception("No se ha configurado ningún usuario en las opciones de configuración de QR")
                     If String.IsNullOrEmpty(_QRPwd) Then Throw New Exception("No se ha configurado el password en las opciones de configuración de QR")
-                    If String.IsNullOrEmpty(_QRProductID) Then Throw New Exception("No se ha configurado ningún producto en las opciones de configuración de QR")
+                    If _QRProductID = 0 Then Throw New Exception("No se ha configurado ningún producto en las opciones de configuración de QR")
                 End If
             End Using
         Catch ex As Exception
@@ -126,15 +126,12 @@ Public Class SDKProQR
     ''' Finds the customer by RFC and updates it, or creates the entity and customer. All of this
     ''' happens in one transaction. Returns True only when an entity ID above zero results.
     ''' </summary>
-    Private Function CreateCustomer(UUID As String, ByVal RfcReceptor As String, ByVal RazonSocial As String, ByVal CodigoPostal As String, ByVal UsoCFDI As String, ByVal RegimenFiscal As String, Email As String, FormaPago As String, ByRef outBusinessEntityID As Int64, Optional ByRef outError As String = "") As Boolean
+    Private Function CreateCustomer(SDKProMain As clsMain, UUID As String, ByVal RfcReceptor As String, ByVal RazonSocial As String, ByVal CodigoPostal As String, ByVal UsoCFDI As String, ByVal RegimenFiscal As String, Email As String, FormaPago As String, ByRef outBusinessEntityID As Int64, Optional ByRef outError As String = "") As Boolean
 
         Dim bRes As Boolean = True
         Dim outIDCliente As Int64 = 0
-        Dim SDKProMain As clsMain = Nothing
 
         Try
-            SDKProMain = New clsMain(Me.ConnectionString)
-            SDKProMain.OwnedBusinessEntityID = Me.OwnedBusinessEntityID
             SDKProMain.IniciarTransaccion()
             outBusinessEntityID = SDKProMain.ObtenerIDEmpresaPorRFC(RfcReceptor)
 
@@ -269,7 +266,7 @@ Public Class SDKProQR
                 SDKProMain.TerminarTransaccion()
             End If
 
-            If outBusinessEntityID > 0 Then Return True
+            bRes = outBusinessEntityID > 0
         Catch ex As Exception
             If SDKProMain.gKonnector IsNot Nothing Then
                 SDKProMain.RollbackTransaccion()
@@ -300,7 +297,7 @@ Public Class SDKProQR
             Dim ReqLogin = New With {.peticion = New With {.proceso = "FACTURAS_LOGIN_EMAIL", .datos = New With {.usuario = usuario, .identidad = QRIdentidad, .password = pwd}, .token = "Appcontrol"}}
 
             If Not clsMain.PostRequest(_QREndpoint, Nothing, JSSerializer.Serialize(ReqLogin), strResponse, "application/json") Then
-                Throw New Exception(outError)
+                Throw New Exception(strResponse)
             Else
                 ResLogin = JSSerializer.Deserialize(Of ResponseLogin)(strResponse)
                 ' A missing header or any codError other than "0" counts as a failed login. The
@@ -403,11 +400,11 @@ Public Class SDKProQR
 
                                 RaiseEvent eProgress("Procesando solicitud #" & solicitud.SolId, i, solicitudes.Count)
 
-                                ' CreateCustomer commits its own transaction on a separate
-                                ' connection. The customer, email and address changes stay even if
-                                ' building the document below fails. Its errors are raised through
-                                ' eError inside the call, so only a short message is sent here.
-                                If Not CreateCustomer(_QRIdentidad, solicitud.RfcReceptor.ToUpper(), solicitud.RazonSocial, solicitud.CodigoPostal, solicitud.UsoCfdi, solicitud.RegimenFiscal, solicitud.EmailReceptor, solicitud.FormaPago, RFCEmpresaPelrero, outError) Then
+                                ' CreateCustomer commits its own transaction. The customer, email
+                                ' and address changes stay even if building the document below
+                                ' fails. Its errors are raised through eError inside the call, so
+                                ' only a short message is sent here.
+                                If Not CreateCustomer(qrSDKProMain, _QRIdentidad, solicitud.RfcReceptor.ToUpper(), solicitud.RazonSocial, solicitud.CodigoPostal, solicitud.UsoCfdi, solicitud.RegimenFiscal, solicitud.EmailReceptor, solicitud.FormaPago, RFCEmpresaPelrero, outError) Then
                                     RaiseEvent eMessage("Error al crear el cliente")
                                     Continue For
                                 End If
