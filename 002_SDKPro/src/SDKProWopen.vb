@@ -71,8 +71,12 @@ Public Class SDKProWopen
                         sdkMain.WopenUrl = row.Item("URL").ToString()
                         wopenUser = row.Item("WOpenUser").ToString()
                         wopenPassword = row.Item("WOpenPassword").ToString()
-                        ' A NULL PeriodSync cannot convert to Integer, and the exception ends the
-                        ' run for every remaining company and database.
+                        ' A NULL PeriodSync is logged as a configuration error and only this company
+                        ' is skipped; the remaining companies and databases still run.
+                        If IsDBNull(row.Item("PeriodSync")) Then
+                            SyncErrorHandler(New Exception(String.Format("Error de configuración Wopen: El periodo de sincronización no está definido en la empresa: {0}", row.Item("OfficialName"))))
+                            Continue For
+                        End If
                         wopenPeriodSync = row.Item("PeriodSync")
                         ' --- VALIDACIÓN DE LOS DATOS DE ACCESO A WOPEN ---
                         If String.IsNullOrEmpty(sdkMain.WopenUrl) Then SyncErrorHandler(New Exception(String.Format("Error de configuración: La URL de acceso a Wopen no está definida en la empresa: {0}.", row.Item("OfficialName"))))
@@ -117,23 +121,25 @@ Public Class SDKProWopen
                                 .IsSyncronizing = True
                                 If .IsValidData Then oWopenTransaction.Update()
                             End With
-                            ' --- INICIA EL PROCESO DE SINCRONIZACIÓN DE PRODUCTOS Y CATEGORÍAS A WOPEN ---
-                            If Not bDataPerformed Then
-                                ' --- LOS PRODUCTOS SOLO SE CARGAN/ACTUALIZAN UNA VEZ POR PROCESO EN TODAS LAS EMPRESAS PORQUE SON COMPLETAMENTE LOCALES
-                                WopenSyncronizationCategoriesAndProductsUpload()
-                                bDataPerformed = True
-                            End If
-                            ' --- INICIA EL PROCESO DE SINCRONIZACIÓN DE PEDIDOS DE VENTA HACIA WOPEN ---
-                            WopenSyncronizationOrdersDownload()
-                            ' --- ACTUALIZACIONES DEL REGISTRO SINCRONIZACIÓN ---
-                            With oWopenTransaction
-                                ' Not reached if the upload or download throws. The outer Catch
-                                ' takes over and IsSyncronizing stays True, so scheduled runs keep
-                                ' skipping this record until the on-demand path clears it.
-                                .SyncronizedDate = Date.Now
-                                .IsSyncronizing = False
-                                If .IsValidData Then oWopenTransaction.Update()
-                            End With
+                            Try
+                                ' --- INICIA EL PROCESO DE SINCRONIZACIÓN DE PRODUCTOS Y CATEGORÍAS A WOPEN ---
+                                If Not bDataPerformed Then
+                                    ' --- LOS PRODUCTOS SOLO SE CARGAN/ACTUALIZAN UNA VEZ POR PROCESO EN TODAS LAS EMPRESAS PORQUE SON COMPLETAMENTE LOCALES
+                                    WopenSyncronizationCategoriesAndProductsUpload()
+                                    bDataPerformed = True
+                                End If
+                                ' --- INICIA EL PROCESO DE SINCRONIZACIÓN DE PEDIDOS DE VENTA HACIA WOPEN ---
+                                WopenSyncronizationOrdersDownload()
+                                oWopenTransaction.SyncronizedDate = Date.Now
+                            Finally
+                                ' --- ACTUALIZACIONES DEL REGISTRO SINCRONIZACIÓN ---
+                                With oWopenTransaction
+                                    ' Runs even if the upload or download throws, so IsSyncronizing
+                                    ' is cleared; SyncronizedDate only advances on success.
+                                    .IsSyncronizing = False
+                                    If .IsValidData Then oWopenTransaction.Update()
+                                End With
+                            End Try
                         End If
                         ' --- FIN DEL PROCESO DE SINCRONIZACIÓN DE PRODUCTOS, CATEGORÍAS Y PEDIDOS CON WOPEN ---
                     Next
@@ -177,7 +183,7 @@ Public Class SDKProWopen
                     sdkMain.WopenUrl = row.Item("URL").ToString()
                     wopenUser = row.Item("WOpenUser").ToString()
                     wopenPassword = row.Item("WOpenPassword").ToString()
-                    wopenPeriodSync = row.Item("PeriodSync")
+                    If Not IsDBNull(row.Item("PeriodSync")) Then wopenPeriodSync = row.Item("PeriodSync")
                     ' --- VALIDACIÓN DE LOS DATOS DE ACCESO A WOPEN ---
                     If String.IsNullOrEmpty(sdkMain.WopenUrl) Then SyncErrorHandler(New Exception(String.Format("Error de configuración: La URL de acceso a Wopen no está definida en la empresa: {0}.", row.Item("OfficialName"))))
                     If sdkMain.WopenUrl.Contains("/api/v1/") Then sdkMain.WopenUrl = sdkMain.WopenUrl.Replace("/api/v1/", String.Empty)
@@ -210,11 +216,11 @@ Public Class SDKProWopen
                             oWopenTransaction = sdkMain.ObtenerTransaccionWopenPorModuloId(PRODUCTS_MODULEID)
                             iAttempts += 1
                         Loop
-                        ' Exit Sub leaves the remaining companies unprocessed too, not only this
-                        ' one.
-                        If iAttempts > 5 Then
+                        ' Only this company is skipped; the remaining companies are still
+                        ' processed.
+                        If oWopenTransaction.IsSyncronizing Then
                             SyncMessageHandler("Se está llevando a cabo un proceso de sincronización previo, intente más tarde")
-                            Exit Sub
+                            Continue For
                         End If
                     End If
                     ' --- SE REQUIERE PROBAR LA AUTENTICACIÓN PARA PODER SINCRONIZAR PRODUCTOS Y PEDIDOS ---
@@ -224,16 +230,19 @@ Public Class SDKProWopen
                             .IsSyncronizing = True
                             If .IsValidData Then oWopenTransaction.Update()
                         End With
-                        ' --- INICIA EL PROCESO DE SINCRONIZACIÓN DE PRODUCTOS Y CATEGORÍAS A WOPEN ---
-                        WopenSyncronizationCategoriesAndProductsUpload()
-                        ' --- INICIA EL PROCESO DE SINCRONIZACIÓN DE PEDIDOS DE VENTA HACIA WOPEN ---
-                        WopenSyncronizationOrdersDownload()
-                        ' --- ACTUALIZACIONES DEL REGISTRO SINCRONIZACIÓN ---
-                        With oWopenTransaction
-                            .SyncronizedDate = Date.Now
-                            .IsSyncronizing = False
-                            If .IsValidData Then oWopenTransaction.Update()
-                        End With
+                        Try
+                            ' --- INICIA EL PROCESO DE SINCRONIZACIÓN DE PRODUCTOS Y CATEGORÍAS A WOPEN ---
+                            WopenSyncronizationCategoriesAndProductsUpload()
+                            ' --- INICIA EL PROCESO DE SINCRONIZACIÓN DE PEDIDOS DE VENTA HACIA WOPEN ---
+                            WopenSyncronizationOrdersDownload()
+                            oWopenTransaction.SyncronizedDate = Date.Now
+                        Finally
+                            ' --- ACTUALIZACIONES DEL REGISTRO SINCRONIZACIÓN ---
+                            With oWopenTransaction
+                                .IsSyncronizing = False
+                                If .IsValidData Then oWopenTransaction.Update()
+                            End With
+                        End Try
                     End If
                     ' --- FIN DEL PROCESO DE SINCRONIZACIÓN DE PRODUCTOS, CATEGORÍAS Y PEDIDOS CON WOPEN ---
                 Next
