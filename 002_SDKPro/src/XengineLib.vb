@@ -41,11 +41,11 @@ Public Class XengineLib
 			' True.
 			If Not String.IsNullOrEmpty(ConnectionString) Then
 				If ConnectionString.ToLower.Contains("provider=sqlncli") Then
-					' Only for the sqlncli provider, "database" and "user" are renamed
-					' case-insensitively wherever they occur, so "Database=D;User=U" becomes
+					' Only for the sqlncli provider, the keys "database" and "user" are renamed
+					' case-insensitively, so "Database=D;User=U" becomes
 					' "Initial Catalog=D;User Id=U".
-					_cs = Regex.Replace(ConnectionString, "database", "Initial Catalog", RegexOptions.IgnoreCase)
-					_cs = Regex.Replace(_cs, "user", "User Id", RegexOptions.IgnoreCase)
+					_cs = Regex.Replace(ConnectionString, "(?<=(^|;)\s*)database(?=\s*=)", "Initial Catalog", RegexOptions.IgnoreCase)
+					_cs = Regex.Replace(_cs, "(?<=(^|;)\s*)user(?=\s*=)", "User Id", RegexOptions.IgnoreCase)
 				Else
 					_cs = ConnectionString
 
