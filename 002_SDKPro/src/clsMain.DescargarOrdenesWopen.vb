@@ -211,7 +211,7 @@ Partial Public Class clsMain
                             .ClaveUnidad = productoKnet.UnitWeightMeasureSat
                         End If
 
-                        .ProductDescription = productoKnet.ProductShortDescription.Replace("'", "''")
+                        .ProductDescription = If(productoKnet.ProductShortDescription, "").Replace("'", "''")
                         ' Checked after the 50-character truncation, so only an exact match
                         ' changes the product type from 1 to 4.
                         If .SKUCode = "ENVIOS_MX" Then
@@ -340,8 +340,8 @@ Partial Public Class clsMain
                     Producto.AltID = productoKnet.ProductId
                     Producto.SKUCode = Left(productoKnet.ProductSku, 50)
                     Producto.ProductKey = Left(productoKnet.ProductSku, 50)
-                    Producto.ProductShortName = Left(productoKnet.ProductShortDescription.Replace("'", "''"), 255)
-                    Producto.ProductName = Left(productoKnet.ProductName.Replace("'", "''"), 255)
+                    Producto.ProductShortName = Left(If(productoKnet.ProductShortDescription, "").Replace("'", "''"), 255)
+                    Producto.ProductName = Left(If(productoKnet.ProductName, "").Replace("'", "''"), 255)
 
                     ' The configured SAT key fills only an empty value. The unit below is
                     ' replaced only when it is exactly "0".
