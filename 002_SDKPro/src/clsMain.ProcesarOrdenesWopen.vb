@@ -324,8 +324,8 @@ Partial Public Class clsMain
                 ' Concatenating with "" turns DBNull columns into empty strings.
                 Dim request As String = serializer.Serialize(New With {
                 .stamp_date = String.Format("{0:yyyy-MM-ddTHH:mm:ss}", Now),
-                .document_number = row("Serie") & "",
-                .document_type = If(row("Serie") & "" = "", "ID" & row("DocumentID") & "", row("Folio") & ""),
+                .document_number = If(row("Serie") & "" = "", "ID" & row("DocumentID") & "", row("Folio") & ""),
+                .document_type = row("Serie") & "",
                 .order_id = row("AltID"),
                 .emitter_rfc = emitter_rfc,
                 .receptor_rfc = row("RFC") & "",
@@ -455,6 +455,7 @@ Partial Public Class clsMain
             result = K.GetCatalogList(Of ProductCategoryItem)(Filtros)
         Catch ex As Exception
             result = Nothing
+            RaiseEvent eError(ex)
         End Try
 
         Return result
