@@ -41,8 +41,8 @@ Partial Public Class clsMain : Implements IDisposable
             Dim responseC As String = String.Empty
 
             ' Both catalogs are cached in instance fields and fetched only while they are Nothing.
-            ' Later runs on the same instance reuse the first snapshot, so categories and products
-            ' created by earlier runs are not in it.
+            ' Later runs on the same instance reuse the first snapshot, to which only the categories
+            ' created below are added, so products created by earlier runs are not in it.
             If wopenCategoriesCatalog Is Nothing And Not String.IsNullOrEmpty(WopenUrl) Then
                 wopenCategoriesCatalog = ObtenerCatalogoCategoriasWopen($"{WopenUrl}/api/v1/categories", responseC)
             End If
@@ -94,12 +94,12 @@ Partial Public Class clsMain : Implements IDisposable
                                 ' ++++ VALIDAR SI LA CATEGORIA EXISTE EN WOPEN DECLARAR EL ALTID DE LA CRATEGORIA COMO EL ID DE LA CATEGORIA WOPEN +++++++++++++++++++++++
                                 Dim catWopen As MarketplaceSchemas.Category.CategoryModel = Nothing
                                 If wopenCategoriesCatalog IsNot Nothing Then catWopen = wopenCategoriesCatalog.Find(Function(c) c.Sku = categoria.CategoryKey)
-                                ' The key match is used only while no id has been chosen yet. For
-                                ' later categories of the same product, the name lookup and,
-                                ' failing that, the creation branch below run instead.
-                                If catWopen IsNot Nothing And categoryWopenID = 0 Then
+                                ' A key match takes the id only while no id has been chosen yet.
+                                ' Without a key match, the name lookup and, failing that, the
+                                ' creation branch below run instead.
+                                If catWopen IsNot Nothing Then
                                     '++ SI LA CATEGORIA EXISTE EN WOPEN CON EL KEY IGUAL CAPTURAR SU ID WOPEN PARA ASIGNAR EL ALTID EN ESTA BASE +++++++++++++++++++++++++++++++++++++++++++++++++
-                                    categoryWopenID = catWopen.Id
+                                    If categoryWopenID = 0 Then categoryWopenID = catWopen.Id
                                 Else
                                     If wopenCategoriesCatalog IsNot Nothing Then catWopen = wopenCategoriesCatalog.Find(Function(c) c.Name = categoria.CategoryName)
                                     If catWopen IsNot Nothing Then
@@ -109,7 +109,7 @@ Partial Public Class clsMain : Implements IDisposable
                                         ' category is linked to the existing store category with
                                         ' the same name.
                                         Xengine.DataLayer.ExecuteNonQuery($"UPDATE orgCategory SET AltID = {catWopen.Id} WHERE CategoryID = {categoria.CategoryID} AND DeletedOn IS NULL")
-                                        categoria.AltID = categoryWopenID
+                                        categoria.AltID = catWopen.Id
                                         '++ SI LA CATEGORIA NO EXISTE EN WOPEN PUBLICARLA  ++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++   
                                     Else
                                         'Lista de categorias a publicar
@@ -135,6 +135,7 @@ Partial Public Class clsMain : Implements IDisposable
                                                 If categoryWopenID = 0 Then
                                                     categoryWopenID = c.CategoryId
                                                 End If
+                                                If wopenCategoriesCatalog IsNot Nothing Then wopenCategoriesCatalog.Add(New MarketplaceSchemas.Category.CategoryModel With {.Id = c.CategoryId, .Name = categoria.CategoryName})
                                             Next
 
                                         Else
@@ -202,11 +203,11 @@ Partial Public Class clsMain : Implements IDisposable
             ' raised.
             If newProducts.Count > 0 Then
                 If Not PublicaProductosEnCatalogoWopen($"{WopenUrl}/api/v1/products", newProducts, resProdResponseList) Then
-                    RaiseEvent eError(New Exception($"Error en la creación de productos: {resProdResponseList.ToString}") With {.Source = "SDKPro.PublicaProductosEnCatalogoWopen"})
+                    RaiseEvent eError(New Exception($"Error en la creación de productos: {String.Join(" - ", resProdResponseList)}") With {.Source = "SDKPro.PublicaProductosEnCatalogoWopen"})
                 Else
                     Dim msg As String = String.Empty
                     For Each resp As String In resProdResponseList
-                        msg = String.Join(" - ", {resp})
+                        msg = If(msg = String.Empty, resp, msg & " - " & resp)
                     Next
 
                     RaiseEvent eMessage($"Proceso de carga de productos: {msg}")
@@ -595,6 +596,7 @@ Partial Public Class clsMain : Implements IDisposable
             ProductList = K.GetCatalogList(Of Product)(Filtros)
         Catch ex As Exception
             ProductList = Nothing
+            RaiseEvent eError(ex)
         End Try
 
         Return ProductList
