@@ -40,7 +40,7 @@ Partial Public Class clsMain
                 lngID = CLng(dtRes.Rows(0)(0))
             End If
         Catch ex As Exception
-            lngID = 0
+            Throw
         End Try
         Return (lngID)
     End Function
@@ -83,7 +83,7 @@ Partial Public Class clsMain
                 lngID = CLng(dtRes.Rows(0)("BusinessEntityID"))
             End If
         Catch ex As Exception
-            lngID = 0
+            Throw
         End Try
         Return (lngID)
     End Function
@@ -629,8 +629,10 @@ Partial Public Class clsMain
             Dim responseCode As String = String.Empty
             Dim request As WebRequest = WebRequest.Create(URL)
             request.Method = "GET"
+            If Headers IsNot Nothing Then
+                request.Headers = Headers
+            End If
             request.ContentType = ContentType
-            request.Headers = Headers
             Using response = DirectCast(request.GetResponse(), HttpWebResponse)
                 Using dataStream = response.GetResponseStream()
                     Using reader As New IO.StreamReader(dataStream)
