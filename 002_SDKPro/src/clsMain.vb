@@ -268,8 +268,8 @@ Partial Public Class clsMain
                 .BusinessEntityID = objDireccion.BusinessEntityID
                 .AddressDetailID = objDetalleDireccion.ID
                 .AddressTypeID = objDireccion.AddressTypeID
-                ' Any type ID of 1 or more is named as fiscal, and lower values are named Entrega.
-                .AddressName = IIf(objDireccion.AddressTypeID >= 1, "Dirección Fiscal", "Entrega")
+                ' Only type ID 1 is named as fiscal, and other values are named Entrega.
+                .AddressName = IIf(objDireccion.AddressTypeID = 1, "Dirección Fiscal", "Entrega")
                 .IsMainAddress = objDireccion.IsMainAddress
                 ' Every current main address of the entity is cleared before this one is saved, so
                 ' at most one stays marked as main.
@@ -396,11 +396,12 @@ Partial Public Class clsMain
             'Actualización de la empresa
             Dim objBusinessEntityMain As orgBusinessEntityMainInfo = CrearBusinessEntityMainInfo()
             With objBusinessEntityMain
+                .BusinessEntityID = objDireccion.BusinessEntityID
                 ' Identification type 1 is the one CrearEmpresa writes with the official number.
                 .OfficialNumber = LookUp("IdentificationValue", "orgIdentificationKey", "BusinessEntityID = " & objDireccion.BusinessEntityID & " And IdentificationTypeID=1")
                 .AddressFiscalDetailID = objDetalleDireccion.ID
                 .AddressFiscalName = IIf(objDireccion.AddressTypeID = 1, "Dirección Fiscal", "Entrega")
-                .AddressFiscalCountryName = LookUp("Pais", "engRefCountryAddress", "ZipCode='" & objDetalleDireccion.CountryCode & "'")
+                .AddressFiscalCountryName = LookUp("Pais", "engRefCountryAddress", "CountryCode='" & objDetalleDireccion.CountryCode & "'")
                 .AddressFiscalStateProvince = objDetalleDireccion.StateProvince
                 .AddressFiscalCity = objDetalleDireccion.City
                 .AddressFiscalZipCode = objDetalleDireccion.ZipCode
@@ -643,6 +644,7 @@ Partial Public Class clsMain
 
         Catch ex As Exception
             ObtenerListaCategorias = Nothing
+            RaiseEvent eError(ex)
         End Try
     End Function
 
