@@ -6,8 +6,8 @@ Module modMain
         = New Dictionary(Of String, System.Reflection.PropertyInfo)(StringComparer.OrdinalIgnoreCase)
 
     Public Sub SetRawHeader(request As HttpWebRequest, ByVal name As String, ByVal value As String)
-        ' HttpWebRequest rejects these restricted headers in its Headers collection. Each goes
-        ' through the request property of the same name without hyphens, e.g. Content-Length
+        ' HttpWebRequest rejects these restricted headers in its Headers collection. Each that has
+        ' a request property of the same name without hyphens goes through it, e.g. Content-Length
         ' becomes ContentLength.
         Dim headers() As String = {"Accept", "Connection", "Content-Length", "Content-Type", _
            "Date", "Expect", "Host", "If-Modified-Since", "Keep-Alive", "Proxy-Connection", _
@@ -16,7 +16,7 @@ Module modMain
         For Each header As String In headers
             Dim propertyName As String = header.Replace("-", "")
             Dim hInfo As System.Reflection.PropertyInfo = tpRequest.GetProperty(propertyName)
-            HeaderProperties(header) = hInfo
+            If hInfo IsNot Nothing Then HeaderProperties(header) = hInfo
         Next
         ' The lookup ignores case, so content-type matches Content-Type.
         If HeaderProperties.ContainsKey(name) Then
