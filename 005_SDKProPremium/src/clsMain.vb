@@ -383,6 +383,9 @@ Public Class clsMain
                 .OfficialNumber = CteProv.cRFC
             End With
             Dim Res As Boolean = SDKPro.CrearProveedor(BusinessEntity, BusinessEntityID)
+            If Not Res Then
+                Resp = -1
+            End If
 
         Catch ex As Exception
             Resp = -1
@@ -409,6 +412,9 @@ Public Class clsMain
                 .OfficialNumber = CteProv.cRFC
             End With
             Dim Res As Boolean = SDKPro.CrearClienteYProveedor(BusinessEntity, BusinessEntityID)
+            If Not Res Then
+                Resp = -1
+            End If
 
         Catch ex As Exception
             Resp = -1
@@ -525,14 +531,14 @@ Public Class clsMain
     ''' <param name="aIdDireccion">(ByRef) id de la Dirección creada</param>
     ''' <param name="astDireccion">Estructura sclDireccion donde se encuentran definidos todos los campos de la Direccion</param>
     ''' <returns>
-    ''' Valor positivo si hubo exito, de lo contario devuelve false y se levanta el evento eError 
+    ''' False (0) si hubo exito, de lo contario devuelve True (-1) y se levanta el evento eError 
     ''' </returns>
     ''' <remarks>EVALIDAR El codigo del cliente no existe</remarks>
     Public Function fAltaDireccion(ByRef aIdDireccion As Long, ByRef astDireccion As Models.ProPremium.Direccion) As Boolean
         ' The cCodCteProv text is first looked up as an entity code. If no entity has that code
         ' and the text is a whole number, it is taken as the entity ID. Finding the entity also
         ' loads it as the current customer/supplier record.
-        Dim Res As Short = 0
+        Dim Res As Short = -1
         Dim aCodCteProv As Long = 0
 
         Try
@@ -611,7 +617,7 @@ Public Class clsMain
                             .Update()
                         End If
                     End With
-                    DireccionD = SDKPro.ObtenerDetalleDireccionPorIDDireccion(aDireccion.ID)
+                    DireccionD = SDKPro.ObtenerDetalleDireccionPorIDDireccion(aDireccion.AddressDetailID)
                     If Not DireccionD Is Nothing Then
                         ' The ZIP code goes inside single quotes in four filter strings, so its
                         ' quotes are doubled: 0'1 becomes 0''1. The stored ZipCode keeps the text
@@ -623,7 +629,6 @@ Public Class clsMain
                             .City = astDireccion.cColonia
                             .ZipCode = astDireccion.cCodigoPostal
                             .Street = astDireccion.cNombreCalle
-                            .CreatedOn = Now
                             ' The country code is looked up by the country ID set just above. The
                             ' state, city and municipality codes and the municipality name all
                             ' come from the row matching the ZIP code.
