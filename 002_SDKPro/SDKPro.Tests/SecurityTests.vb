@@ -10,4 +10,9 @@ Public Class SecurityTests
         Assert.NotEqual(first, SDKProSecurity.EncryptAES("ventas@tienda.mX"))
     End Sub
 
+    <Fact>
+    Public Sub EncryptAESKeepsAccentedLettersApartFromAQuestionMark()
+        Assert.NotEqual(SDKProSecurity.EncryptAES("contrase?a"), SDKProSecurity.EncryptAES("contraseña"))
+    End Sub
+
 End Class
