@@ -23,4 +23,16 @@ Public Class QRTests
         Assert.Equal("No se ha configurado el parametro QREndpoint", outError)
     End Sub
 
+    <Fact>
+    Public Sub ARefusedQRLoginFailsWithTheServersAnswer()
+        Using db As New CompanyDatabase(), server As New Loopback(401, "{""descError"":""credenciales""}")
+            db.Db.ExecuteNonQuery("INSERT INTO engParameter VALUES ('QREndpoint', @p0), ('QREnviroment', '1')", server.Url & "/qr{0}")
+            Dim outToken As String = Nothing
+            Dim outError As String = Nothing
+
+            Assert.False(New SDKProQR(db.ConnectionString, 1).QRLogin("ID1", "usuario", "clave", outToken, outError))
+            Assert.Contains("{""descError"":""credenciales""}", outError)
+        End Using
+    End Sub
+
 End Class
