@@ -29,4 +29,27 @@ Public Class CustomerTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub AnAddressOfACompanyWithoutMainInfoWritesItsMainInfoWithTheFiscalCountry()
+        Using db As New CompanyDatabase(), sdk As New clsMain(db.ConnectionString)
+            db.Db.ExecuteNonQuery("INSERT INTO orgBusinessEntity (BusinessEntityID, OfficialName) VALUES (7, 'Cliente Siete');
+                INSERT INTO engRefCountryAddress VALUES (412, 'MEX', 'México', '06600', 'Ciudad de México', 'CMX', '01', '015', 'Cuauhtémoc')")
+
+            Assert.True(sdk.CrearDireccion(New Models.Pro.Address With {.BusinessEntityID = 7, .AddressTypeID = 1, .Street = "Reforma", .ExtNumber = 10, .ZipCode = "06600"}))
+            Assert.Equal("México", db.Scalar("SELECT AddressFiscalCountryName FROM orgBusinessEntityMainInfo WHERE BusinessEntityID = 7"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ADeliveryAddressOfACustomerIsNamedEntrega()
+        Using db As New CompanyDatabase(), sdk As New clsMain(db.ConnectionString)
+            db.Db.ExecuteNonQuery("INSERT INTO engRefCountryAddress VALUES (412, 'MEX', 'México', '06600', 'Ciudad de México', 'CMX', '01', '015', 'Cuauhtémoc')")
+            Dim id As Long
+            sdk.CrearCliente(New Models.Pro.BusinessEntity With {.BusinessEntityKey = "C001", .OfficialName = "Cliente Uno", .OfficialNumber = "CUN010101AA1"}, id)
+
+            Assert.True(sdk.CrearDireccion(New Models.Pro.Address With {.BusinessEntityID = id, .AddressTypeID = 2, .Street = "Reforma", .ExtNumber = 10, .ZipCode = "06600"}))
+            Assert.Equal("Entrega", db.Scalar("SELECT AddressName FROM OrgAddress WHERE BusinessEntityID = " & id))
+        End Using
+    End Sub
+
 End Class
