@@ -33,6 +33,17 @@ Public Class WebRequestTests
     End Sub
 
     <Fact>
+    Public Sub GetRequestWithoutHeadersSendsTheContentTypeAndReturnsTheAnswer()
+        Using server As New Loopback(200, "[]")
+            Dim response As String = Nothing
+
+            Assert.True(clsMain.GetRequest(server.Url & "/api/v1/categories", Nothing, response, "application/json"))
+            Assert.Equal("application/json", server.Last.ContentType)
+            Assert.Equal("[]", response)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub DeleteRequestSendsTheFormData()
         Using server As New Loopback(200, "{}")
             Dim response As String = Nothing
