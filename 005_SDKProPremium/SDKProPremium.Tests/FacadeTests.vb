@@ -1,7 +1,8 @@
 ''' <summary>
-''' No database runs here, so no SDK session can be opened. Each facade job is run on a facade whose
-''' session is absent (built without its constructor, the state New leaves when the SDK fails), through
-''' the checks the facade makes before it reaches the SDK.
+''' No database server runs here. Most facade jobs are run on a facade whose session is absent (built
+''' without its constructor, the state New leaves when the SDK fails), through the checks the facade
+''' makes before it reaches the SDK; a job whose result hangs on the SDK's answer runs on the 002 tests'
+''' company file.
 ''' </summary>
 Public Class FacadeTests
     Private ReadOnly Errors As New List(Of Exception)
@@ -35,6 +36,22 @@ Public Class FacadeTests
         Assert.Equal(-1, FacadeWithoutSession().fAltaCteProv(id, cte))
         Assert.Equal("El tipo cliente no es valido", Assert.Single(Errors).Message)
         Assert.Equal(0, id)
+    End Sub
+
+    <Fact>
+    Public Sub fAltaCteProv_SupplierWithATakenCode_Fails()
+        Using db As New CompanyDatabase()
+            db.WriteConfig()
+            Dim facade As New clsMain()
+            AddHandler facade.eError, Sub(ex) Errors.Add(ex)
+            Using facade.SDKComercialPro
+                Dim id As Long = 0
+                Assert.Equal(0, facade.fAltaCteProv(id, New Global.SDKPro.Models.ProPremium.ClienteProveedor With {.cCodigoCliente = "C001", .cRazonSocial = "Cliente Uno", .cRFC = "CUN010101AA1", .cTipoCliente = 1}))
+
+                Assert.Equal(-1, facade.fAltaCteProv(id, New Global.SDKPro.Models.ProPremium.ClienteProveedor With {.cCodigoCliente = "C001", .cRazonSocial = "Proveedor Uno", .cRFC = "PUN010101AA1", .cTipoCliente = 3}))
+                Assert.StartsWith("La empresa con el código: C001 ya existe en el sistema!", Assert.Single(Errors).Message)
+            End Using
+        End Using
     End Sub
 
     <Fact>
