@@ -198,14 +198,14 @@ Partial Public Class clsMain
     ''' <summary>
     ''' Obtiene la dirección detalle de acuerdo a su ID
     ''' </summary>
-    ''' <param name="AddressID">Un numerico que representa el ID de la Dirección detalle</param>
+    ''' <param name="AddressDetailID">Un numerico que representa el ID de la Dirección detalle</param>
     ''' <returns>Devuelve un objeto del tipo orgAddressDetail</returns>
     ''' <remarks></remarks>
-    Public Function ObtenerDetalleDireccionPorIDDireccion(ByVal AddressID As Long) As orgAddressDetail
+    Public Function ObtenerDetalleDireccionPorIDDireccion(ByVal AddressDetailID As Long) As orgAddressDetail
         ObtenerDetalleDireccionPorIDDireccion = Nothing
 
         ' The argument is compared with the AddressDetailID column.
-        ObtenerDetalleDireccionPorIDDireccion = K.GetCatalogItem(Of orgAddressDetail)($"AddressDetailID={AddressID}")
+        ObtenerDetalleDireccionPorIDDireccion = K.GetCatalogItem(Of orgAddressDetail)($"AddressDetailID={AddressDetailID}")
 
     End Function
 
