@@ -35,6 +35,19 @@ Public Class DocumentTests
     End Sub
 
     <Fact>
+    Public Sub ALeaseReceiptIsStoredAsALeaseReceipt()
+        Using db As New CompanyDatabase(), sdk As New clsMain(db.ConnectionString)
+            db.Db.ExecuteNonQuery("INSERT INTO engModule VALUES (213); INSERT INTO engRefCurrency (CurrencyID) VALUES (1);
+                INSERT INTO engRefCombo (CboGroupName, ItemData) VALUES ('DocumentType', 13), ('DocRecipient', 1);
+                INSERT INTO vwLBSDocumentMainParameters VALUES (213, 13, 1, 0); INSERT INTO engParameter VALUES ('CFDIAnexo20', '4.0')")
+            Dim id As Long
+
+            Assert.True(sdk.CrearDocumento(New Models.Pro.Document With {.ModuleID = 213, .BusinessEntityID = 1}, id))
+            Assert.Equal(13L, CLng(db.Scalar("SELECT DocumentTypeID FROM docDocument WHERE DocumentID = " & id)))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ADocumentSubclassKeepsItsTypeAndRecipient()
         Dim orden As New OrdenCompra With {.DocumentTypeID = 1, .DocRecipientID = 1}
 

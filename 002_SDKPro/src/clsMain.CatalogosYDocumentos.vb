@@ -364,7 +364,7 @@ Partial Public Class clsMain
                 objReturn = K.Create(Of ReciboDonativo)
 
             Case Enumeraciones.TipoDocumento.RecibodeArrendamiento
-                objReturn = K.Create(Of ReciboDonativo)
+                objReturn = K.Create(Of ReciboArrendamiento)
 
             Case Enumeraciones.TipoDocumento.VentaActivo
 
