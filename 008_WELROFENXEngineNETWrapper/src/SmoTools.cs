@@ -1266,7 +1266,7 @@ namespace WELROFEN.XEngineNETWrapper
         }
 
         /// <summary>
-        /// Método que otorga permisos sobre directorios sobre usuario Everyone
+        /// Método que otorga permisos sobre directorios a las cuentas que corren como servicio (NT AUTHORITY\SERVICE), como la de SQL Server
         /// </summary>
         /// <param name="fullPath">Ruta completa del directorio a verificar</param>
         /// <param name="messageError">Mensaje de error generado por la operación</param>
@@ -1282,8 +1282,8 @@ namespace WELROFEN.XEngineNETWrapper
                 DirectoryInfo directoryInfo = new DirectoryInfo(fullPath);
                 DirectorySecurity directorySecurity = directoryInfo.GetAccessControl();
                                 
-                // Realiza asignación de permisos a Everyone
-                directorySecurity.AddAccessRule(new FileSystemAccessRule(new SecurityIdentifier(WellKnownSidType.WorldSid, null), FileSystemRights.FullControl, InheritanceFlags.ContainerInherit | InheritanceFlags.ObjectInherit, PropagationFlags.NoPropagateInherit, AccessControlType.Allow));
+                // Realiza asignación de permisos a las cuentas de servicio
+                directorySecurity.AddAccessRule(new FileSystemAccessRule(new SecurityIdentifier(WellKnownSidType.ServiceSid, null), FileSystemRights.FullControl, InheritanceFlags.ContainerInherit | InheritanceFlags.ObjectInherit, PropagationFlags.NoPropagateInherit, AccessControlType.Allow));
                 
                 // Actualiza permisos en directorio
                 directoryInfo.SetAccessControl(directorySecurity);
