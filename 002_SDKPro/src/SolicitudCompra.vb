@@ -3,11 +3,11 @@ Public Class SolicitudCompra
 
 
     ''' <summary>
-    ''' Type 48 with recipient 2; writes to either property are discarded.
+    ''' Type 49 with recipient 2; writes to either property are discarded.
     ''' </summary>
     Public Overloads Property DocumentTypeID As Long
         Get
-            Return 48
+            Return 49
         End Get
         Set(value As Long)
         End Set
