@@ -140,6 +140,19 @@ public class VistasTests
         Assert.Contains("name=\"__RequestVerificationToken\"", html[inicio..]);
     }
 
+    [Fact]
+    public async Task SdkBridge_EscapaLosNombresDelPuenteAntesDeDibujarlos()
+    {
+        using var scope = PortalHost.Instancia.Fabrica.Services.CreateScope();
+        var sp = scope.ServiceProvider;
+        var vista = sp.GetRequiredService<IRazorViewEngine>().GetView(null, "/Views/EnlaceComercialPro/SdkBridge.cshtml", isMainPage: true);
+
+        var html = await Dibujar(sp, vista.View, null);
+
+        Assert.Contains("esc(m.documentTypeName)", html);
+        Assert.Contains("esc(m.moduleName)", html);
+    }
+
     [Theory]
     [InlineData("SeguridadPanel", "Monitoreo", "/Views/SeguridadPanel/Monitoreo.cshtml")]
     [InlineData("Plantillas", "Index", "/Views/Plantillas/Index.cshtml")]
