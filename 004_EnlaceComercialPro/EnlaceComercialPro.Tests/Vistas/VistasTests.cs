@@ -153,6 +153,21 @@ public class VistasTests
         Assert.Contains("esc(m.moduleName)", html);
     }
 
+    [Fact]
+    public async Task AdminAvisos_ElDialogoTieneSuBotonDeGuardar()
+    {
+        using var scope = PortalHost.Instancia.Fabrica.Services.CreateScope();
+        var sp = scope.ServiceProvider;
+        var vista = sp.GetRequiredService<IRazorViewEngine>().GetView(null, "/Modulos/Plataforma/Views/AdminAvisos.cshtml", isMainPage: true);
+
+        var html = await Dibujar(sp, vista.View, new List<EnlaceComercialPro.Models.Aviso>());
+
+        var pie = html.IndexOf("<div class=\"modal-footer\">", StringComparison.Ordinal);
+        Assert.True(pie >= 0);
+        Assert.Contains("id=\"guardarAddAv\"", html[pie..html.IndexOf("</div>", pie, StringComparison.Ordinal)]);
+        Assert.Contains("'guardarAddAv'", File.ReadAllText(Path.Combine(AppContext.BaseDirectory, "wwwroot/js/admin-avisos.js")));
+    }
+
     [Theory]
     [InlineData("SeguridadPanel", "Monitoreo", "/Views/SeguridadPanel/Monitoreo.cshtml")]
     [InlineData("Plantillas", "Index", "/Views/Plantillas/Index.cshtml")]

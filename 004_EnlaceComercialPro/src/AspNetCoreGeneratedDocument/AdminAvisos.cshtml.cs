@@ -592,8 +592,8 @@ WriteAttributeValue(" ", 8033, a.Titulo, 8034, 13, false);
             // Underline, ordered and bullet list and link buttons, then the editor container with
             // a 180px minimum height.
             WriteLiteral("                      <button type=\"button\" class=\"ql-underline\" title=\"Subrayado\"></button>\r\n                    </span>\r\n                    <span class=\"ql-formats\">\r\n                        <button type=\"button\" class=\"ql-list\" value=\"ordered\" title=\"Lista numerada\"></button>\r\n                        <button type=\"button\" class=\"ql-list\" value=\"bullet\" title=\"Lista con viñetas\"></button>\r\n                    </span>\r\n                    <span class=\"ql-formats\">\r\n                        <button type=\"button\" class=\"ql-link\" title=\"Enlace web\"></button>\r\n                    </span>\r\n                </div>\r\n                <div id=\"avEditor\" style=\"background:var(--surface);border:1px solid var(--border-s);border-radius:0 0 var(--radius-sm) var(--radius-sm);font-size:13px;min-height:180px;\"></div>\r\n            </div>\r\n        </div>\r\n        <div class=\"modal-footer\">\r\n            <button type=\"button\"");
-            // Cancel button, found by its id cancelarAddAv.
-            WriteLiteral(" class=\"btn btn-secondary\" id=\"cancelarAddAv\">Cancelar</button>\r\n");
+            // Cancel and save buttons, found by their ids cancelarAddAv and guardarAddAv.
+            WriteLiteral(" class=\"btn btn-secondary\" id=\"cancelarAddAv\">Cancelar</button>\r\n            <button type=\"button\" class=\"btn btn-primary\" id=\"guardarAddAv\">Guardar</button>\r\n");
             WriteLiteral("        </div>\r\n    </div>\r\n</div>\r\n\r\n");
             // Registers the Scripts section; the layout decides where it is emitted, and the
             // script element gets a version suffix and a nonce attribute.

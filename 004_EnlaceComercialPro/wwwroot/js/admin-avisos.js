@@ -1,5 +1,5 @@
 // Portal notices admin: the edit button opens #addModalAv filled from its data-av JSON, the delete button
-// removes the notice (DELETE /api/SynoBex/avisos-eliminar/{id}). The modal's markup carries no save button.
+// removes the notice (DELETE /api/SynoBex/avisos-eliminar/{id}), the modal's save button stores it (POST /api/SynoBex/avisos-guardar).
 (function () {
     'use strict';
     const modal = document.getElementById('addModalAv');
@@ -9,7 +9,9 @@
     editor.contentEditable = 'true';
     function token() { return document.querySelector('input[name="__RequestVerificationToken"]')?.value || ''; }
     function cerrar() { modal.classList.remove('open'); }
+    let avId = 0;
     function abrir(av) {
+        avId = av.Id || 0;
         $('txtTituloAv').value = av.Titulo || '';
         $('ddlPrioridadAv').value = String(av.Prioridad ?? 0);
         $('chkActivoAv').checked = !!av.Activo;
@@ -19,6 +21,17 @@
     }
     $('cerrarAddAv').addEventListener('click', cerrar);
     $('cancelarAddAv').addEventListener('click', cerrar);
+    $('guardarAddAv').addEventListener('click', async () => {
+        const r = await fetch('/api/SynoBex/avisos-guardar', {
+            method: 'POST', credentials: 'same-origin',
+            headers: { 'Content-Type': 'application/json', 'RequestVerificationToken': token() },
+            body: JSON.stringify({ Id: avId, Titulo: $('txtTituloAv').value, Contenido: editor.innerHTML,
+                Prioridad: Number($('ddlPrioridadAv').value), Activo: $('chkActivoAv').checked })
+        });
+        const d = await r.json().catch(() => ({}));
+        if (r.ok && d.success) location.reload();
+        else alert(d.error || 'No se pudo guardar el aviso.');
+    });
     modal.addEventListener('click', e => { if (e.target === modal) cerrar(); });
     document.getElementById('avEditorToolbar')?.addEventListener('click', e => {
         const b = e.target.closest('button');
