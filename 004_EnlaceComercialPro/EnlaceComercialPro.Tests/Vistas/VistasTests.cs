@@ -168,6 +168,19 @@ public class VistasTests
         Assert.Contains("'guardarAddAv'", File.ReadAllText(Path.Combine(AppContext.BaseDirectory, "wwwroot/js/admin-avisos.js")));
     }
 
+    [Fact]
+    public async Task TableroDelCliente_LlevaSusEstilosYScripts()
+    {
+        using var scope = PortalHost.Instancia.Fabrica.Services.CreateScope();
+        var sp = scope.ServiceProvider;
+        var vista = sp.GetRequiredService<IRazorViewEngine>().GetView(null, "/Modulos/Ventas/Views/IndexCliente.cshtml", isMainPage: true);
+
+        var html = await Dibujar(sp, vista.View, null);
+
+        Assert.Contains("--border-card:", html);
+        Assert.Contains("EnlaceComercialPro.Modulos.Ventas.Tableroclienteanalisis.js", html);
+    }
+
     [Theory]
     [InlineData("SeguridadPanel", "Monitoreo", "/Views/SeguridadPanel/Monitoreo.cshtml")]
     [InlineData("Plantillas", "Index", "/Views/Plantillas/Index.cshtml")]

@@ -90,9 +90,8 @@ namespace AspNetCoreGeneratedDocument
         /// </summary>
         public override async global::System.Threading.Tasks.Task ExecuteAsync()
         {
-            // Setting Layout to null here overrides any layout chosen before the page runs, so the
-            // page is rendered without a layout.
-            Layout = null;
+            // The shared layout renders the Styles and Scripts sections this page defines below.
+            Layout = "~/Views/Shared/_Layout.cshtml";
             ViewData["Title"] = "Mi Tablero";
             // The "client" theme value is put in ViewData for anything that reads it. The
             // dark/light switch in the styles below depends only on a data-theme="light"
