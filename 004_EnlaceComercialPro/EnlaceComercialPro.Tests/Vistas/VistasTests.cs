@@ -181,6 +181,19 @@ public class VistasTests
         Assert.Contains("EnlaceComercialPro.Modulos.Ventas.Tableroclienteanalisis.js", html);
     }
 
+    [Fact]
+    public async Task DescargaSat_DefineElCambioDeModoQueLlamanSusPestanas()
+    {
+        using var scope = PortalHost.Instancia.Fabrica.Services.CreateScope();
+        var sp = scope.ServiceProvider;
+        var vista = sp.GetRequiredService<IRazorViewEngine>().GetView(null, "/Views/EnlaceComercialPro/descarga-sat.cshtml", isMainPage: true);
+
+        var html = await Dibujar(sp, vista.View, null);
+
+        Assert.Contains("onclick=\"setAuthMode('FIEL')\"", html);
+        Assert.Contains("function setAuthMode(", html);
+    }
+
     [Theory]
     [InlineData("SeguridadPanel", "Monitoreo", "/Views/SeguridadPanel/Monitoreo.cshtml")]
     [InlineData("Plantillas", "Index", "/Views/Plantillas/Index.cshtml")]

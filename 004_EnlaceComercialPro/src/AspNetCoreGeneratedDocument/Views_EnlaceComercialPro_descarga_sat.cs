@@ -300,6 +300,10 @@ WriteAttributeValue("", 6338, c == DateTime.Now.Month, 6338, 26, false);
         let timerInterval;
         let startTime;
 
+        function setAuthMode(mode) {
+            document.getElementById('authMode').value = mode;
+        }
+
         function startTimer() {
             startTime = Date.now();
             timerInterval = setInterval(() => {
