@@ -3,8 +3,11 @@ using System.Security.Claims;
 using System.Text.Json;
 using EnlaceComercialPro.Controllers.Crm;
 using EnlaceComercialPro.Modulos.Plataforma.Servicios;
+using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Http;
 using Microsoft.AspNetCore.Mvc;
+using Microsoft.AspNetCore.Mvc.Controllers;
+using Microsoft.AspNetCore.Mvc.Infrastructure;
 using Microsoft.AspNetCore.Mvc.ViewFeatures;
 using Microsoft.Extensions.DependencyInjection;
 
@@ -55,5 +58,21 @@ public class EnrolamientoForzadoTests
         // Without the users' database the account state reads as inactive, so the code is never checked.
         var confirmar = await Controlador(scope.ServiceProvider).EnrollForzadoConfirm("123456");
         Assert.Equal("/Account/Login", Assert.IsType<RedirectResult>(confirmar).Url);
+    }
+
+    [Theory]
+    [InlineData(nameof(AccountTotpController.Totp), true)]
+    [InlineData(nameof(AccountTotpController.Security), false)]
+    [InlineData(nameof(AccountTotpController.SetupGet), false)]
+    [InlineData(nameof(AccountTotpController.SetupConfirm), false)]
+    [InlineData(nameof(AccountTotpController.Disable), false)]
+    public void Solo_el_paso_del_codigo_se_abre_sin_sesion(string metodo, bool sinSesion)
+    {
+        var acciones = Programa.GetRequiredService<IActionDescriptorCollectionProvider>().ActionDescriptors.Items
+            .OfType<ControllerActionDescriptor>()
+            .Where(a => a.ControllerTypeInfo.AsType() == typeof(AccountTotpController) && a.MethodInfo.Name == metodo).ToList();
+
+        Assert.NotEmpty(acciones);
+        Assert.All(acciones, a => Assert.Equal(sinSesion, a.EndpointMetadata.OfType<IAllowAnonymous>().Any()));
     }
 }

@@ -26,7 +26,6 @@ namespace EnlaceComercialPro.Controllers.Crm;
 ///   POST /Account/Totp/Disable      - desactiva (requiere codigo actual).
 /// </summary>
 [Route("Account")]
-[AllowAnonymous] // los endpoints aqui se acceden antes de signin (PreAuth en TempData)
 public partial class AccountTotpController : Controller
 {
     private const string TempKeyUser = "preAuthUserName";
@@ -42,6 +41,7 @@ public partial class AccountTotpController : Controller
     // ═════════════════════════════════════════════════════════════════════
 
     [HttpGet("Totp")]
+    [AllowAnonymous] // se accede antes de signin (PreAuth en TempData)
     public IActionResult Totp()
     {
         if (!TienePreAuth()) return Redirect("/Account/Login");
@@ -54,6 +54,7 @@ public partial class AccountTotpController : Controller
     }
 
     [HttpPost("Totp")]
+    [AllowAnonymous]
     public async Task<IActionResult> Totp(string codigo, bool esBackup = false)
     {
         if (!TienePreAuth()) return Redirect("/Account/Login");
