@@ -297,6 +297,19 @@ public class AdministracionTests
     }
 
     [Fact]
+    public async Task Las_facturas_de_un_pago_se_limitan_al_cliente_que_las_pide()
+    {
+        using var scope = Programa.CreateScope();
+        var repo = System.Reflection.DispatchProxy.Create<EnlaceComercialPro.Repositories.IDashboardRepository, LlamadasRegistradas>();
+
+        var cliente = Controlador<DashboardController>(scope.ServiceProvider, "Cliente",
+            h => ((ClaimsIdentity)h.User.Identity!).AddClaim(new Claim("ClienteId", "42")), repo);
+        await cliente.GetFacturasPorPago(9);
+
+        Assert.Equal(new object?[] { 9, 42 }, ((LlamadasRegistradas)(object)repo).Llamadas.Single().Args);
+    }
+
+    [Fact]
     public void La_vista_previa_de_la_suite_encuentra_su_pagina()
     {
         using var scope = Programa.CreateScope();

@@ -251,7 +251,13 @@ namespace EnlaceComercialPro.Controllers
         [HttpGet("/api/EnlaceComercialPro/inicio/facturas-pagadas")]
         public async Task<IActionResult> GetFacturasPorPago(int id)
         {
-            var data = await _dashboardRepository.ObtenerFacturasPorPagoAsync(id);
+            int? idCliente = null;
+            if (User.IsInRole("Cliente") || User.IsInRole("Compras"))
+            {
+                var clienteIdClaim = User.Claims.FirstOrDefault(c => c.Type == "ClienteId")?.Value;
+                idCliente = int.Parse(clienteIdClaim ?? "0");
+            }
+            var data = await _dashboardRepository.ObtenerFacturasPorPagoAsync(id, idCliente);
             return Json(data);
         }
         [HttpGet("/api/EnlaceComercialPro/inicio/vencido-cr-detalle")]
