@@ -1,7 +1,12 @@
+using System.Security.Claims;
 using EnlaceComercialPro.Controllers;
 using EnlaceComercialPro.Modulos.Finanzas.Modelos;
+using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
+using Microsoft.AspNetCore.Mvc.Controllers;
+using Microsoft.AspNetCore.Mvc.Infrastructure;
 using Microsoft.Extensions.Configuration;
+using Microsoft.Extensions.DependencyInjection;
 using Microsoft.Extensions.Logging.Abstractions;
 
 namespace EnlaceComercialPro.Tests.Finanzas;
@@ -40,5 +45,22 @@ public class FinanzasControllerTests : IDisposable
         var r = await Controlador().AplicarConciliacionMasiva(new List<ConciliacionRequest>());
 
         Assert.IsType<BadRequestObjectResult>(r);
+    }
+
+    [Theory]
+    [InlineData("Vendedor", false)]
+    [InlineData("Finanzas", true)]
+    public async Task El_pdf_de_una_factura_solo_lo_bajan_admin_y_finanzas(string rol, bool puede)
+    {
+        var sp = PortalHost.Instancia.Fabrica.Services;
+        var accion = sp.GetRequiredService<IActionDescriptorCollectionProvider>().ActionDescriptors.Items
+            .OfType<ControllerActionDescriptor>()
+            .Single(a => a.ControllerTypeInfo.AsType() == typeof(FinanzasController) && a.MethodInfo.Name == nameof(FinanzasController.GetFacturaPdf));
+        var politica = await AuthorizationPolicy.CombineAsync(
+            sp.GetRequiredService<IAuthorizationPolicyProvider>(), accion.EndpointMetadata.OfType<IAuthorizeData>());
+        var usuario = new ClaimsPrincipal(new ClaimsIdentity(new[] { new Claim(ClaimTypes.Name, "u1"), new Claim(ClaimTypes.Role, rol) }, "prueba"));
+
+        Assert.Equal(puede, accion.EndpointMetadata.OfType<IAllowAnonymous>().Any()
+            || (await sp.GetRequiredService<IAuthorizationService>().AuthorizeAsync(usuario, politica!)).Succeeded);
     }
 }

@@ -806,7 +806,6 @@ namespace EnlaceComercialPro.Controllers
             catch (Exception ex) { return StatusCode(500, new { error = ex.Message }); }
         }
 
-        [AllowAnonymous] 
         [HttpGet("/api/EnlaceComercialPro/factura-pdf/{folio}")]
         public async Task<IActionResult> GetFacturaPdf(string folio)
         {
