@@ -1,3 +1,5 @@
+using System.Security.Claims;
+using ClaimTypes = System.Security.Claims.ClaimTypes;
 using EnlaceComercialPro.Services;
 using EnlaceComercialPro.Services.Contabilidad;
 using static EnlaceComercialPro.Services.PolizaDefinitionEngine;
@@ -68,5 +70,15 @@ public class PolizaDefinitionEngineTests
         Assert.Contains("50.00", ex.Message);
         Assert.Contains("Fuente 99", ex.Message);
         Assert.Equal(2, lineas.Count);
+    }
+
+    [Theory]
+    [InlineData(false, "NoAdministrador")]
+    [InlineData(true, "Ventas", "Administrador")]
+    public void UsuarioTienePermiso_AdmiteSoloLosRolesDeAdministracionExactos(bool puede, params string[] roles)
+    {
+        var usuario = new ClaimsPrincipal(new ClaimsIdentity(roles.Select(r => new Claim(ClaimTypes.Role, r)), "prueba"));
+
+        Assert.Equal(puede, ContabilidadPolizaHelpers.UsuarioTienePermiso(usuario, "Contabilidad.Polizas"));
     }
 }

@@ -316,12 +316,10 @@ public static partial class ContabilidadPolizaHelpers
     {
         if (user?.Identity?.IsAuthenticated != true) return false;
 
-        // Only the first role claim is inspected, using case-sensitive substring matching. Any
-        // user whose role text contains one of these three names passes every permission check.
-        var rol = user.FindFirst(ClaimTypes.Role)?.Value ?? string.Empty;
-        if (rol.Contains("Administrador")
-            || rol.Contains("SoporteSistema")
-            || rol.Contains("DesarrolladorPrincipal"))
+        // A user holding any of these three roles passes every permission check.
+        if (user.IsInRole("Administrador")
+            || user.IsInRole("SoporteSistema")
+            || user.IsInRole("DesarrolladorPrincipal"))
             return true;
 
         // Otherwise the permission name itself must be one of the user's roles.
