@@ -3,6 +3,7 @@ using EnlaceComercialPro.Modulos.Plataforma.Servicios;
 using EnlaceComercialPro.Modulos.Soporte.Controllers;
 using EnlaceComercialPro.Modulos.Soporte.Modelos;
 using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk;
+using EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Notificaciones;
 using Microsoft.AspNetCore.Http;
 using EnlaceComercialPro.Modulos.Crm.Servicios.Configuracion;
 using Microsoft.AspNetCore.Mvc;
@@ -56,6 +57,15 @@ public class HelpDeskTests
         var (c, repo, _) = Controlador();
         repo.Respuestas["DuenoDeAsync"] = ((string PermisoTipo, string PermisoOrigen)?)("ana", "eva");
         Assert.IsType<ForbidResult>(await c.SugerirRespuestaIa(7));
+    }
+
+    [Fact]
+    public async Task El_detalle_de_un_ticket_ajeno_se_rechaza()
+    {
+        var (c, repo, _) = Controlador();
+        repo.Respuestas["GetDetalleAsync"] = new TicketDetalle();
+        repo.Respuestas["DuenoDeAsync"] = ((string PermisoTipo, string PermisoOrigen)?)("ana", "eva");
+        Assert.IsType<ForbidResult>(await c.DetalleTicket(7, Grabadora.Crear<IPlantillaCorreoService>().Falso));
     }
 
     [Fact]

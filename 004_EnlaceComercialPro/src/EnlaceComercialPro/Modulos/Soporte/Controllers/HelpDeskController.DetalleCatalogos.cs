@@ -44,6 +44,7 @@ namespace EnlaceComercialPro.Modulos.Soporte.Controllers
             // EsCierreManualAsync only runs for tickets that exist.
             var d = await _repo.GetDetalleAsync(id);
             if (d == null) return NotFound();
+            if (!await PuedeVerTicketAsync(id)) return Forbid();
             ViewBag.CierreEspeculativo = await plantillas.EsCierreManualAsync();
             return View(d);                          
         }
