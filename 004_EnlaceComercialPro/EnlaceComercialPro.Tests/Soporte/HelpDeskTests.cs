@@ -17,7 +17,7 @@ public class HelpDeskTests
     {
         var (repo, rRepo) = Grabadora.Crear<IHelpDeskRepository>();
         var (extras, rExtras) = Grabadora.Crear<IHelpDeskExtrasService>();
-        var c = new HelpDeskController(SinBaseCrm.Crear(), repo, null!, null!, null!, null!, null!, null!, extras, null!, null!, null!, null!);
+        var c = new HelpDeskController(SinBaseCrm.Crear(), repo, null!, Grabadora.Crear<EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Csat.ICsatService>().Falso, null!, null!, null!, null!, extras, null!, null!, null!, null!);
         var id = new ClaimsIdentity(new[] { new Claim(ClaimTypes.Name, "luis") }.Concat(roles.Select(r => new Claim(ClaimTypes.Role, r))), "prueba");
         c.ControllerContext = new ControllerContext { HttpContext = new DefaultHttpContext { User = new ClaimsPrincipal(id) } };
         return (c, rRepo, rExtras);
@@ -66,6 +66,15 @@ public class HelpDeskTests
         repo.Respuestas["GetDetalleAsync"] = new TicketDetalle();
         repo.Respuestas["DuenoDeAsync"] = ((string PermisoTipo, string PermisoOrigen)?)("ana", "eva");
         Assert.IsType<ForbidResult>(await c.DetalleTicket(7, Grabadora.Crear<IPlantillaCorreoService>().Falso));
+    }
+
+    [Fact]
+    public async Task La_invitacion_csat_de_un_ticket_ajeno_se_rechaza()
+    {
+        var (c, repo, _) = Controlador();
+        repo.Respuestas["DuenoDeAsync"] = ((string PermisoTipo, string PermisoOrigen)?)("ana", "eva");
+        var m = typeof(HelpDeskController).GetMethod("ObtenerCsatTicket", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic)!;
+        Assert.IsType<ForbidResult>(await (Task<IActionResult>)m.Invoke(c, new object[] { 7 })!);
     }
 
     [Fact]

@@ -254,6 +254,7 @@ namespace EnlaceComercialPro.Modulos.Soporte.Controllers
         {
             try
             {
+                if (!await PuedeVerTicketAsync(id)) return Forbid();
                 // This action has no 404 branch: whatever the service returns is passed through
                 // unchanged under invitacion, with ok true.
                 var invitacion = await _csat.ObtenerPorTicketAsync(id);
