@@ -294,7 +294,7 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
                     var rolesConPermiso = new List<string>();
                     using var rdrPlan = await cmdPlan.ExecuteReaderAsync();
                     while (await rdrPlan.ReadAsync()) rolesConPermiso.Add(rdrPlan["IdRol"].ToString()!);
-                    if (rolesConPermiso.Any(r => User.IsInRole(r))) return true;
+                    if (rolesConPermiso.Any(r => User.IsInRole(r))) return await PerteneceContraReciboAsync(idContraRecibo);
                 }
             }
             catch { /* si falla la consulta, niega acceso */ }
