@@ -463,7 +463,11 @@ namespace EnlaceComercialPro.Modulos.Tms.Controllers
         [HttpGet("gasto/{id:int}/adjunto")]
         public async Task<IActionResult> VerAdjunto(int id)
         {
-            var adj = await _tms.GetAdjuntoAsync(id);
+            // el operador solo ve los adjuntos de sus gastos; el administrador, todos.
+            var esAdmin = User.IsInRole(ApiKeyClaimsTransformation.RolFinanzas)
+                          || User.IsInRole(ApiKeyClaimsTransformation.RolLegacyAdmin)
+                          || User.IsInRole(ApiKeyClaimsTransformation.RolLegacyHost);
+            var adj = await _tms.GetAdjuntoAsync(id, esAdmin ? null : await _tms.OperadorDeUsuarioAsync(Usuario));
             if (adj == null) return NotFound();
             // nombre seguro para el header: saltos → espacio; comillas fuera;
             // caracteres > 0xFF → '?'; se muestra inline (no descarga).
