@@ -95,3 +95,18 @@ public class ImportFitAccionesTests
         Assert.Equal($"{rol.Nombre} no se configura: el XML no usa ese concepto.", NominaRolesConcepto.Validar(rol, 5, new()));
     }
 }
+
+public class ListaRayaTests
+{
+    [Fact]
+    public void LaConexionConservaElCertificadoQueDiceLaCadenaDeLaEmpresa()
+    {
+        var empresa = new EnlaceComercialPro.Modulos.Plataforma.Servicios.NominaFija("NOM_PRUEBA",
+            "Server=127.0.0.1,1;Database=NOM_PRUEBA;User Id=u;Password=p;TrustServerCertificate=False");
+        var cpq = typeof(ListaRayaController).GetMethod("Cpq", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic)!;
+
+        using var cn = (Microsoft.Data.SqlClient.SqlConnection)cpq.Invoke(new ListaRayaController(empresa), null)!;
+
+        Assert.False(new Microsoft.Data.SqlClient.SqlConnectionStringBuilder(cn.ConnectionString).TrustServerCertificate);
+    }
+}

@@ -35,11 +35,10 @@ namespace EnlaceComercialPro.Modulos.Nomina.Controllers
 
         /// <summary>
         /// This creates a new, unopened connection on each call. It copies the tenant's connection
-        /// string with TrustServerCertificate switched on. The calling action owns it and disposes
-        /// it through await using.
+        /// string as configured. The calling action owns it and disposes it through await using.
         /// </summary>
         private SqlConnection Cpq() =>
-            new SqlConnection(new SqlConnectionStringBuilder(_tenant.ConnectionString) { TrustServerCertificate = true }.ConnectionString);
+            new SqlConnection(new SqlConnectionStringBuilder(_tenant.ConnectionString).ConnectionString);
 
         [HttpGet("")]
         public IActionResult Index()

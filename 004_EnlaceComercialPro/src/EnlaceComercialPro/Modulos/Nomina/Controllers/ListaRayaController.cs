@@ -41,13 +41,12 @@ public class ListaRayaController : Controller
     public ListaRayaController(INominaCompanyContext tenant) => _tenant = tenant;
 
     /// <summary>
-    /// Builds a new, unopened connection from the tenant's connection string with
-    /// TrustServerCertificate forced on; callers own it and dispose it with using.
+    /// Builds a new, unopened connection from the tenant's connection string as configured;
+    /// callers own it and dispose it with using.
     /// </summary>
     private SqlConnection Cpq()
     {
-        return new SqlConnection(new SqlConnectionStringBuilder(_tenant.ConnectionString)
-            { TrustServerCertificate = true }.ConnectionString);
+        return new SqlConnection(new SqlConnectionStringBuilder(_tenant.ConnectionString).ConnectionString);
     }
 
     [HttpGet("")]

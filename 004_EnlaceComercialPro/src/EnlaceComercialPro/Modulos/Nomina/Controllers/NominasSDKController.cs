@@ -212,9 +212,9 @@ public class NominasSDKController : Controller
 
     /// <summary>
     /// Conexión SQL Server directa a la base de la empresa de nómina en sesión,
-    /// aceptando el certificado del servidor.
+    /// con la cadena de conexión de la empresa tal como está configurada.
     /// </summary>
-    private SqlConnection Cpq() => new(new SqlConnectionStringBuilder(_tenant.ConnectionString) { TrustServerCertificate = true }.ConnectionString);
+    private SqlConnection Cpq() => new(new SqlConnectionStringBuilder(_tenant.ConnectionString).ConnectionString);
 
     /// <summary>
     /// Construye el CFDI 4.0 de Nómina del recibo y lo devuelve como XML con un

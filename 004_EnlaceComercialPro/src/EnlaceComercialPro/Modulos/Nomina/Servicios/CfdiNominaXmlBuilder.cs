@@ -144,7 +144,6 @@ public class CfdiNominaXmlBuilder
     private SqlConnection CrearConexion()
     {
         SqlConnectionStringBuilder sqlConnectionStringBuilder = new SqlConnectionStringBuilder(_company.ConnectionString);
-        sqlConnectionStringBuilder.TrustServerCertificate = true;
         return new SqlConnection(sqlConnectionStringBuilder.ConnectionString);
     }
 
