@@ -51,4 +51,13 @@ public class ReportesContablesTests
         Assert.True(Privados.Llamar<bool>(typeof(ContabilidadReportesController), "EsDeudora", "f"));
         Assert.False(Privados.Llamar<bool>(typeof(ContabilidadReportesController), "EsDeudora", "B"));
     }
+
+    [Fact]
+    public void ConexionInstancia_ConservaElCertificadoQueDiceLaCadenaDeLaEmpresa()
+    {
+        var cs = EnlaceComercialPro.Modulos.Contabilidad.Datos.ReportesContablesDatos.ConexionInstancia(
+            "Server=srv;Database=CT_EMPRESA;User Id=u;Password=p;TrustServerCertificate=False");
+
+        Assert.False(new Microsoft.Data.SqlClient.SqlConnectionStringBuilder(cs).TrustServerCertificate);
+    }
 }

@@ -44,8 +44,8 @@ public sealed class ContabilidadEmpresaService(IHttpContextAccessor http, IConne
 
     /// <summary>
     /// Conexión a la INSTANCIA SQL (server+user desde la conexión de la app; la BD se elige adentro). Se QUITAN los
-    /// atributos de cifrado del gate (Key/IV), que no son keywords de Microsoft.Data.SqlClient, y se fuerza
-    /// <c>TrustServerCertificate=true</c> (<c>Encrypt</c> queda como lo trae la conexión).</summary>
+    /// atributos de cifrado del gate (Key/IV), que no son keywords de Microsoft.Data.SqlClient;
+    /// <c>Encrypt</c> y <c>TrustServerCertificate</c> quedan como los trae la conexión.</summary>
     public string InstanceConn
     {
         // Rebuilt on every read. CatalogoAsync uses the result as its cache key, so app
@@ -54,7 +54,6 @@ public sealed class ContabilidadEmpresaService(IHttpContextAccessor http, IConne
         {
             var b = new SqlConnectionStringBuilder(cs.GetConexionIBC());
             b.Remove("Key"); b.Remove("IV");     // atributos del GATE (no keywords de sqlclient)
-            b.TrustServerCertificate = true;
             return b.ConnectionString;
         }
     }

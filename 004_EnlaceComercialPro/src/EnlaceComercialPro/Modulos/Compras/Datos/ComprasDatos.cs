@@ -18,19 +18,17 @@ public static class ComprasDatos
     }
 
     /// <summary>
-    /// Cadena de conexión a la instancia con <c>TrustServerCertificate=true</c> y sin tiempo de conexión,
+    /// Cadena de conexión a la instancia sin tiempo de conexión,
     /// junto con el catálogo por defecto de la cadena original.
     /// </summary>
     public static (string ConnectionString, string CatalogoPorDefecto) CadenaInstancia(string cs)
     {
         // The catalogue is captured before any edits so the caller gets the original default
-        // database. Removing either timeout spelling resets it to the builder's default, and
-        // certificate trust is always forced on.
+        // database. Removing either timeout spelling resets it to the builder's default.
         var b = new Microsoft.Data.SqlClient.SqlConnectionStringBuilder(cs);
         var al = b.InitialCatalog;
         b.Remove("Connect Timeout");
         b.Remove("ConnectTimeout");
-        b.TrustServerCertificate = true;
         return (b.ConnectionString, al);
     }
 }

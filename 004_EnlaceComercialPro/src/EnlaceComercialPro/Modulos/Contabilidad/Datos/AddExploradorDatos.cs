@@ -26,7 +26,6 @@ public static class AddExploradorDatos
         var sb = new SqlConnectionStringBuilder(csComercial);
         sb.Remove("Initial Catalog");
         sb.Remove("Database");
-        sb.TrustServerCertificate = true;
         return sb.ConnectionString;
     }
 

@@ -29,8 +29,6 @@ public static class ReportesContablesDatos
         var builder = new SqlConnectionStringBuilder(conexionEmpresa);
         builder.Remove("Database");
         builder.Remove("Initial Catalog");
-        // TrustServerCertificate is set on the result whatever the input string says.
-        builder.TrustServerCertificate = true;
         return builder.ConnectionString;
     }
 
