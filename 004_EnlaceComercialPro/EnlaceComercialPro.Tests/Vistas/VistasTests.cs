@@ -140,17 +140,21 @@ public class VistasTests
         Assert.Contains("name=\"__RequestVerificationToken\"", html[inicio..]);
     }
 
-    [Fact]
-    public async Task SdkBridge_EscapaLosNombresDelPuenteAntesDeDibujarlos()
+    [Theory]
+    [InlineData("/Views/EnlaceComercialPro/SdkBridge.cshtml", "esc(m.documentTypeName)", "esc(m.moduleName)")]
+    [InlineData("/Modulos/Ventas/Views/IndexCliente.cshtml", "--border-card:", "EnlaceComercialPro.Modulos.Ventas.Tableroclienteanalisis.js")]
+    [InlineData("/Views/EnlaceComercialPro/descarga-sat.cshtml", "onclick=\"setAuthMode('FIEL')\"", "function setAuthMode(")]
+    public async Task LaPaginaLlevaLoQueSuScriptUsa(string ruta, string uno, string otro)
     {
+        // The bridge's names escaped, the customer dashboard's styles and script through the layout, the SAT tabs' mode switch.
         using var scope = PortalHost.Instancia.Fabrica.Services.CreateScope();
         var sp = scope.ServiceProvider;
-        var vista = sp.GetRequiredService<IRazorViewEngine>().GetView(null, "/Views/EnlaceComercialPro/SdkBridge.cshtml", isMainPage: true);
+        var vista = sp.GetRequiredService<IRazorViewEngine>().GetView(null, ruta, isMainPage: true);
 
         var html = await Dibujar(sp, vista.View, null);
 
-        Assert.Contains("esc(m.documentTypeName)", html);
-        Assert.Contains("esc(m.moduleName)", html);
+        Assert.Contains(uno, html);
+        Assert.Contains(otro, html);
     }
 
     [Fact]
@@ -166,32 +170,6 @@ public class VistasTests
         Assert.True(pie >= 0);
         Assert.Contains("id=\"guardarAddAv\"", html[pie..html.IndexOf("</div>", pie, StringComparison.Ordinal)]);
         Assert.Contains("'guardarAddAv'", File.ReadAllText(Path.Combine(AppContext.BaseDirectory, "wwwroot/js/admin-avisos.js")));
-    }
-
-    [Fact]
-    public async Task TableroDelCliente_LlevaSusEstilosYScripts()
-    {
-        using var scope = PortalHost.Instancia.Fabrica.Services.CreateScope();
-        var sp = scope.ServiceProvider;
-        var vista = sp.GetRequiredService<IRazorViewEngine>().GetView(null, "/Modulos/Ventas/Views/IndexCliente.cshtml", isMainPage: true);
-
-        var html = await Dibujar(sp, vista.View, null);
-
-        Assert.Contains("--border-card:", html);
-        Assert.Contains("EnlaceComercialPro.Modulos.Ventas.Tableroclienteanalisis.js", html);
-    }
-
-    [Fact]
-    public async Task DescargaSat_DefineElCambioDeModoQueLlamanSusPestanas()
-    {
-        using var scope = PortalHost.Instancia.Fabrica.Services.CreateScope();
-        var sp = scope.ServiceProvider;
-        var vista = sp.GetRequiredService<IRazorViewEngine>().GetView(null, "/Views/EnlaceComercialPro/descarga-sat.cshtml", isMainPage: true);
-
-        var html = await Dibujar(sp, vista.View, null);
-
-        Assert.Contains("onclick=\"setAuthMode('FIEL')\"", html);
-        Assert.Contains("function setAuthMode(", html);
     }
 
     [Theory]
