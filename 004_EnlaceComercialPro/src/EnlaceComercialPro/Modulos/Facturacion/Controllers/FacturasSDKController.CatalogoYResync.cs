@@ -91,7 +91,7 @@ namespace EnlaceComercialPro.Modulos.Facturacion.Controllers
                           SELECT her_id AS id, her_nombre AS descripcion, her_tipoareadescripcion AS tipo FROM dbo.TGHERRAMIENTA WHERE her_editable <> 'N' ORDER BY her_nombre;
                           SELECT reg_id AS id, reg_nif AS nif, reg_nombre AS nombre FROM dbo.REGIONFISCAL ORDER BY reg_nombre;
                           SELECT tip_id AS id, tip_nombre AS nombre, ISNULL(tip_retencion,0) AS retencion, ISNULL(tip_iva,0) AS iva FROM dbo.TIPOSIVA ORDER BY tip_iva, tip_nombre;
-                          SELECT 3::integer AS id, 'Relativa' AS descripcion UNION ALL SELECT 0::integer AS id, 'NIF' AS descripcion UNION ALL SELECT 28::integer AS id, 'Solo socios que pagan mas de 1000€/anuales' AS descripcion;
+                          SELECT CAST(3 AS INT) AS id, 'Relativa' AS descripcion UNION ALL SELECT CAST(0 AS INT) AS id, 'NIF' AS descripcion UNION ALL SELECT CAST(28 AS INT) AS id, 'Solo socios que pagan mas de 1000€/anuales' AS descripcion;
                           SELECT * FROM (VALUES
                             ('1.15-2.06'),
                             ('2.06-2.10'),
