@@ -4,6 +4,7 @@
  * checks that the document exists, then that it has no prior verification, and only then registers
  * it. All lookups share one SqlConnection for each request.
  */
+using EnlaceComercialPro.Modulos.Finanzas.Datos;
 using EnlaceComercialPro.Modulos.Finanzas.Modelos;
 using global::EnlaceComercialPro.Models;
 using Microsoft.AspNetCore.Mvc;
@@ -33,10 +34,10 @@ namespace EnlaceComercialPro.Modulos.Finanzas.Controllers
             if (documentId > 0)
                 return await BuscarTripletaCoDocAsync(db, folio, documentId);
 
-            // Tried only when no positive document id was given, and it uses the same lookup
-            // helper.
+            // Tried only when no positive document id was given, and it looks the id up among
+            // the financial operations.
             if (operacionId > 0)
-                return await BuscarTripletaCoDocAsync(db, folio, operacionId);
+                return await CfdiDatos.PorOperacionAsync(db, folio, operacionId);
 
             return await BuscarTriplOperacionFolioAsync(db, folio);
         }
