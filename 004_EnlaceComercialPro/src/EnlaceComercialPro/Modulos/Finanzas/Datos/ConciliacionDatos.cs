@@ -46,7 +46,7 @@ public static class ConciliacionDatos
     /// released when the transaction ends.
     /// </summary>
     public static Task<int> CandadoAsync(IDbConnection db,IDbTransaction trx,string recurso)=>
-        db.ExecuteScalarAsync<int>("SELECT CAST(sp_getapplock(@res,'Exclusive','Transaction',10000) AS INT)",new{res=recurso},trx);
+        db.ExecuteScalarAsync<int>("DECLARE @r INT;EXEC @r=sp_getapplock @Resource=@res,@LockMode='Exclusive',@LockOwner='Transaction',@LockTimeout=10000;SELECT @r;",new{res=recurso},trx);
     /// <summary>
     /// Locks the movement row for the rest of the transaction. Returns null when the movement does
     /// not exist or its Abono is null.
