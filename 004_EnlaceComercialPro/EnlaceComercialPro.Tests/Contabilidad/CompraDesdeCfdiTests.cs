@@ -49,13 +49,13 @@ public class CompraDesdeCfdiTests
                 ? new XElement(tfd + "TimbreFiscalDigital", new XAttribute("UUID", "6f1c1d2e-3b4a-4c5d-8e9f-0a1b2c3d4e5f"))
                 : null)));
 
-        var (ok, leido) = CfdiCarpetaLector.Leer(Doc("XYZ010101XY1", true), "BBB010101BB1");
+        var (ok, leido) = CfdiCarpetaLector.Leer(Doc("BBB010101BB1", true), "BBB010101BB1");
         Assert.Equal(LecturaCfdiCarpeta.Valido, ok);
         Assert.Equal("AAA010101AAA", leido!.RfcEmisor);
         Assert.Equal(116m, leido.Total);
         Assert.Equal("6F1C1D2E-3B4A-4C5D-8E9F-0A1B2C3D4E5F", leido.Uuid);
 
-        Assert.Equal(LecturaCfdiCarpeta.DeOtraEmpresa, CfdiCarpetaLector.Leer(Doc("BBB010101BB1", true), "BBB010101BB1").Resultado);
+        Assert.Equal(LecturaCfdiCarpeta.DeOtraEmpresa, CfdiCarpetaLector.Leer(Doc("XYZ010101XY1", true), "BBB010101BB1").Resultado);
         Assert.Equal(LecturaCfdiCarpeta.ErrorXml, CfdiCarpetaLector.Leer(Doc("XYZ010101XY1", false), "BBB010101BB1").Resultado);
     }
 
@@ -67,7 +67,7 @@ public class CompraDesdeCfdiTests
         var doc = new XDocument(new XElement(cfdi + "Comprobante",
             new XAttribute("Version", "4.0"), new XAttribute("Total", "58.00"), new XAttribute("TipoDeComprobante", "E"),
             new XElement(cfdi + "Emisor", new XAttribute("Rfc", "AAA010101AAA")),
-            new XElement(cfdi + "Receptor", new XAttribute("Rfc", "XYZ010101XY1")),
+            new XElement(cfdi + "Receptor", new XAttribute("Rfc", "BBB010101BB1")),
             new XElement(cfdi + "Complemento",
                 new XElement(tfd + "TimbreFiscalDigital", new XAttribute("UUID", "7a2b3c4d-5e6f-4a1b-9c2d-3e4f5a6b7c8d")))));
 

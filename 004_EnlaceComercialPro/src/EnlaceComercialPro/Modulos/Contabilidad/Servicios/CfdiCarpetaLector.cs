@@ -29,7 +29,7 @@ public static class CfdiCarpetaLector
 
     /// <summary>
     /// Intenta leer el CFDI. Devuelve ErrorXml si el XML no es un CFDI timbrado
-    /// válido y DeOtraEmpresa si el receptor es la empresa del RFC indicado. Sin
+    /// válido y DeOtraEmpresa si el receptor no es la empresa del RFC indicado. Sin
     /// acoplarse al dominio: la capa llamante construye su registro a partir de
     /// estos datos.
     /// </summary>
@@ -67,7 +67,7 @@ public static class CfdiCarpetaLector
         // A missing Rfc becomes an empty string; the receptor value is normalized, while
         // rfcEmpresa is compared ordinally exactly as passed.
         var rfcReceptorXml = (receptorEl.Attribute("Rfc")?.Value ?? "").Trim().ToUpperInvariant();
-        if (string.Equals(rfcReceptorXml, rfcEmpresa, StringComparison.Ordinal))
+        if (!string.Equals(rfcReceptorXml, rfcEmpresa, StringComparison.Ordinal))
             return (LecturaCfdiCarpeta.DeOtraEmpresa, null);
 
         var rfcEmisorXml = (emisorEl.Attribute("Rfc")?.Value ?? "").Trim().ToUpperInvariant();
