@@ -128,7 +128,7 @@ namespace EnlaceComercialPro.Modulos.Inventarios.Controllers
                 // The sample size passes through ClampLimite with the bounds 1 and 25 before it
                 // reaches the repository.
                 var (prev, total, muestra) = await SdkProductosRepository.PreviewMasivoAsync(
-                    _connectionString, whereFiltro, whereValido, BuildExprEscrita(req),
+                    _connectionString, whereFiltro, whereValido, campo, BuildExprEscrita(req),
                     ordParams, req.Valor, ClampLimite(req.LimitePreview, 1, 25));
 
                 // Emitir token con el MISMO canon (campo/operación/valor/filtro) que el execute consume.

@@ -57,11 +57,11 @@ public static partial class ProductosMasivosDatos
 
     /// <summary>Conteos y muestra de filas que cambiarían (modo precios):
     /// total del filtro, total del filtro validado y hasta
-    /// <paramref name="limit"/> filas con el valor nuevo.
+    /// <paramref name="limit"/> filas con el valor actual de <paramref name="campo"/> y el nuevo.
     /// <paramref name="exprEscrita"/> es la expresión ya escrita por el
     /// caller con el placeholder @v.</summary>
     public static async Task<(int Afectados, int Validos, IEnumerable<dynamic> Filas)> PreviewPreciosAsync(
-        string cs, string where, string whereValido, string exprEscrita,
+        string cs, string where, string whereValido, string campo, string exprEscrita,
         object args, decimal valor, int limit)
     {
         // The connection is left closed, so Dapper opens and closes it around each query and the
@@ -79,10 +79,10 @@ public static partial class ProductosMasivosDatos
         var q = new DynamicParameters(args);
         q.Add("@v", valor);
         q.Add("@limit", limit);
-        // Sample rows pair the current Precio1 with the computed value aliased Precio2, ordered by
-        // ClaveProducto and capped by @limit.
+        // Sample rows pair the current value of the target column, aliased Precio1, with the
+        // computed value aliased Precio2, ordered by ClaveProducto and capped by @limit.
         IEnumerable<dynamic> filas = await db.QueryAsync<dynamic>(
-            $"SELECT TOP (@limit) ClaveProducto, Precio1, {exprEscrita} AS Precio2 FROM Ecp_Productos WHERE {whereValido} ORDER BY ClaveProducto",
+            $"SELECT TOP (@limit) ClaveProducto, {campo} AS Precio1, {exprEscrita} AS Precio2 FROM Ecp_Productos WHERE {whereValido} ORDER BY ClaveProducto",
             q);
         return (afectados, validos, filas);
     }

@@ -19,9 +19,9 @@ public static class SdkProductosRepository
         => ProductosMasivosDatos.EjecutarPreciosAsync(cs, campo, whereValido, exprEscrita, parametros, valor, usuario, operacion, criterioJson, consumirToken);
 
     public static async Task<(int Previos, int Total, IEnumerable<dynamic> Muestra)> PreviewMasivoAsync(string cs, string whereFiltro,
-        string whereValido, string exprEscrita, object parametros, decimal valor, int limite)
+        string whereValido, string campo, string exprEscrita, object parametros, decimal valor, int limite)
     {
-        var (afectados, validos, filas) = await ProductosMasivosDatos.PreviewPreciosAsync(cs, whereFiltro, whereValido, exprEscrita, parametros, valor, limite);
+        var (afectados, validos, filas) = await ProductosMasivosDatos.PreviewPreciosAsync(cs, whereFiltro, whereValido, campo, exprEscrita, parametros, valor, limite);
         return (afectados, validos, filas);
     }
 
