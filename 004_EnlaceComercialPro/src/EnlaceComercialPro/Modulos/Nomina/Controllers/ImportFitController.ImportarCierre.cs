@@ -186,7 +186,7 @@ public partial class ImportFitController : Controller
                 {
                     var filas = await EnvioCpqRegistroDatos.LeerFilasAsync(cn, tx, cnRegistro!, idPeriodo, conRegistro.ToList());
                     foreach (var fila in filas.Where(x => x.Tabla == 'M'))
-                        await EnvioCpqRegistroDatos.AplicarFilaAsync(cn, tx, idPeriodo, fila);
+                        await EnvioCpqRegistroDatos.AplicarFilaAsync(cn, tx, cnRegistro!, idPeriodo, fila);
                 }
 
                 // Fixed concepts go only to employees without registry, only when there are

@@ -20,8 +20,8 @@ namespace EnlaceComercialPro.Modulos.Nomina.Datos
         public static Task<List<Fila>> LeerFilasAsync(SqlConnection cpq, System.Data.IDbTransaction? tx, string p, int idPeriodo, List<int> ids) =>
             FilasAsync(cpq, tx, p, idPeriodo, ids);
 
-        public static Task AplicarFilaAsync(SqlConnection cpq, System.Data.IDbTransaction? tx, int idPeriodo, Fila f) =>
-            QuitarAsync(cpq, tx, idPeriodo, f);
+        public static Task AplicarFilaAsync(SqlConnection cpq, System.Data.IDbTransaction? tx, string p, int idPeriodo, Fila f) =>
+            QuitarAsync(cpq, tx, p, idPeriodo, f);
 
         public static Task RegistrarEnvioAsync(SqlConnection cpq, System.Data.IDbTransaction? tx, string p, int idPeriodo, List<int> ids, List<Fila> nuevas, string usuario) =>
             ReemplazarAsync(cpq, tx, p, idPeriodo, ids, nuevas, usuario);

@@ -139,7 +139,7 @@ namespace EnlaceComercialPro.Modulos.Nomina.Datos
         /// la tabla 'V': periodo, empleado, concepto (IdClave) e importe.
         /// </summary>
         public static async Task QuitarAsync(
-            SqlConnection cpq, System.Data.IDbTransaction? tx, int idPeriodo, Fila f)
+            SqlConnection cpq, System.Data.IDbTransaction? tx, string p, int idPeriodo, Fila f)
         {
             // Only rows of table 'V' remove anything; for any other Tabla, CPQ is left unchanged.
             if (f.Tabla == 'V')
@@ -151,13 +151,14 @@ namespace EnlaceComercialPro.Modulos.Nomina.Datos
                     c = f.IdClave,
                     imp = (double)f.Importe
                 };
-                // Both tables are cleared with the same keys, with IdSesion fixed at 1.
+                // Both tables of the prefix database p are cleared with the same keys, with IdSesion
+                // fixed at 1.
                 await cpq.ExecuteAsync($@"
-                    DELETE FROM EmpleadosVariables
+                    DELETE FROM {p}.dbo.EmpleadosVariables
                     WHERE IdSesion = 1 AND idEmpleado = @e AND IdPeriodo = @per AND IdClave = @c AND Variable = @imp
                 ", a, tx);
                 await cpq.ExecuteAsync($@"
-                    DELETE FROM VariablesPeriodo
+                    DELETE FROM {p}.dbo.VariablesPeriodo
                     WHERE IdSesion = 1 AND IdEmpleado = @e AND IdPeriodo = @per AND IdClave = @c AND [Xm0] = @imp
                 ", a, tx);
             }
