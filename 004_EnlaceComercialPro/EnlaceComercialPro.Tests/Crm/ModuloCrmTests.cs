@@ -38,6 +38,17 @@ public class ModuloCrmTests
     }
 
     [Fact]
+    public void ServidorInalcanzable_LasMigracionesDevuelvenElError_SinLanzar()
+    {
+        var avisos = new List<string>();
+
+        var r = CrmMigrationService.Aplicar("Server=127.0.0.1,1;Database=CrmPrueba;User ID=sa;Password=x;Connect Timeout=1", "CrmPrueba", avisos.Add);
+
+        Assert.False(r.Successful);
+        Assert.NotNull(r.Error);
+    }
+
+    [Fact]
     public void ConCadena_ElCatalogoEsLaBaseCrm()
     {
         var db = Contexto("Server=srv;Database=Otra;User Id=u;Password=p;TrustServerCertificate=true");

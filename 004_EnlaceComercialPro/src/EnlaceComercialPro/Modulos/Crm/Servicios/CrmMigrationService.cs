@@ -44,10 +44,10 @@ internal static class CrmMigrationService
             return (false, 0, "ConnectionString vacía");
         }
 
-        // Ensure database exists
-        EnsureDatabase.For.SqlDatabase(connectionString);
         try
         {
+            // Ensure database exists
+            EnsureDatabase.For.SqlDatabase(connectionString);
             using SqlConnection cn = new SqlConnection(connectionString);
             cn.Open();
             using SqlCommand cmd = cn.CreateCommand();
