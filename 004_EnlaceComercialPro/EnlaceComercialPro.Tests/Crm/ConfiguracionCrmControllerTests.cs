@@ -44,6 +44,24 @@ public class ConfiguracionCrmControllerTests
     }
 
     [Fact]
+    public async Task Motivos_ConTipo_LaCondicionSeUneAlFiltroDeActivos()
+    {
+        async Task<string> Sql(bool soloActivos)
+        {
+            var (cmd, gCmd) = Grabadora.Crear<System.Data.IDbCommand>();
+            var (cn, gCn) = Grabadora.Crear<System.Data.IDbConnection>();
+            var (db, gDb) = Grabadora.Crear<ICrmDbContext>();
+            gCn.Respuestas["CreateCommand"] = cmd;
+            gDb.Respuestas["OpenConnection"] = cn;
+            await Assert.ThrowsAnyAsync<Exception>(() => new ConfiguracionCrmService(db).ListarMotivosAsync("PERDIDA", soloActivos));
+            return (string)gCmd.Llamadas.First(l => l.Metodo == "set_CommandText").Args[0]!;
+        }
+
+        Assert.EndsWith(" WHERE Activo = 1 AND Tipo = @tipo;", await Sql(true));
+        Assert.EndsWith(" WHERE Tipo = @tipo;", await Sql(false));
+    }
+
+    [Fact]
     public async Task ResetCrm_SoloAdministradorYConConfirmacionExacta()
     {
         var db = Grabadora.Crear<ICrmDbContext>();

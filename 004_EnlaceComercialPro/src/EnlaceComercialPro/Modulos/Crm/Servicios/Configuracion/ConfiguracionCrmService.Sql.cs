@@ -20,7 +20,7 @@ public partial class ConfiguracionCrmService
 
     private const string TABLA_MOTIVO = "ECRMP_MotivosCierre";
     private const string COLS_MOTIVO = "IdMotivo, Nombre, Tipo, Descripcion, Activo";
-    private const string condicionTipo = "";
+    private const string condicionTipo = "Tipo = @tipo";
     private const string INSERTAR_MOTIVO = "INSERT INTO ECRMP_MotivosCierre (Nombre, Tipo, Descripcion, Activo) OUTPUT INSERTED.IdMotivo VALUES (@Nombre, @Tipo, @Descripcion, @Activo)";
     private const string UPDATE_MOTIVO = "UPDATE ECRMP_MotivosCierre SET Nombre = @Nombre, Tipo = @Tipo, Descripcion = @Descripcion, Activo = @Activo WHERE IdMotivo = @IdMotivo";
     private const string DELETE_MOTIVO = "UPDATE ECRMP_MotivosCierre SET Activo = 0 WHERE IdMotivo = @id";

@@ -110,9 +110,10 @@ public partial class ConfiguracionCrmService : IConfiguracionCrmService
     public async Task<IEnumerable<MotivoCierreDto>> ListarMotivosAsync(string? tipo = null, bool soloActivos = true)
     {
         using var c = _db.OpenConnection();
-        // The type condition is added only when tipo is non-empty. The tipo parameter is still
-        // always passed to the query.
-        string sql = $@"SELECT {COLS_MOTIVO} FROM {TABLA_MOTIVO}{(soloActivos ? " WHERE Activo = 1" : "")}{(string.IsNullOrEmpty(tipo) ? "" : condicionTipo)};";
+        // The type condition is added only when tipo is non-empty, joined with AND after the
+        // active filter or with WHERE without it. The tipo parameter is still always passed to
+        // the query.
+        string sql = $@"SELECT {COLS_MOTIVO} FROM {TABLA_MOTIVO}{(soloActivos ? " WHERE Activo = 1" : "")}{(string.IsNullOrEmpty(tipo) ? "" : (soloActivos ? " AND " : " WHERE ") + condicionTipo)};";
         return await c.QueryAsync<MotivoCierreDto>(sql, new { tipo });
     }
 
