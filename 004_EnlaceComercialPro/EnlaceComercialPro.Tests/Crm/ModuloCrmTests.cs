@@ -89,6 +89,16 @@ public class ModuloCrmTests
     }
 
     [Fact]
+    public void PostVenta_ElGerenteComercialVeTodo_ElRestoSoloLoSuyo()
+    {
+        var gerenteComercial = new ClaimsPrincipal(new ClaimsIdentity(new[] { new Claim(ClaimTypes.Surname, "Ruiz"), new Claim(ClaimTypes.Role, CrmRoles.GerenteComercial) }, "prueba"));
+        var agente = new ClaimsPrincipal(new ClaimsIdentity(new[] { new Claim(ClaimTypes.Surname, "Lopez") }, "prueba"));
+
+        Assert.Null(gerenteComercial.FiltroDuenoPostVenta());
+        Assert.Equal("Lopez", agente.FiltroDuenoPostVenta());
+    }
+
+    [Fact]
     public async Task EditarTodos_SoloPorRol()
     {
         Assert.False(await Autoriza(CrmPolicies.EditarTodos, new Claim("Permisos", CrmPermisos.ModuloCrm)));

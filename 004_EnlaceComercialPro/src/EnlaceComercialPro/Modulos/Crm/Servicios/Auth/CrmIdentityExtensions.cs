@@ -37,10 +37,10 @@ public static class CrmIdentityExtensions
 
     /// <summary>
     /// Filtro de dueño (→ crm.Prospectos.AsignadoA) para el listado de Post
-    /// Venta: roles de gerencia → null (ven todo); resto → su apellido.
+    /// Venta: roles de gerencia y gerente comercial → null (ven todo); resto → su apellido.
     /// </summary>
     public static string? FiltroDuenoPostVenta(this ClaimsPrincipal u)
-        => u.EsGerenteCrm() ? null : u.ApellidoCrm();
+        => u.VeTodoPostVenta() ? null : u.ApellidoCrm();
 
     /// <summary>Apellido del usuario (claim Surname): el filtro de dueño de quien no es gerente.</summary>
     public static string? ApellidoCrm(this ClaimsPrincipal u) => u?.FindFirst(ClaimTypes.Surname)?.Value;
