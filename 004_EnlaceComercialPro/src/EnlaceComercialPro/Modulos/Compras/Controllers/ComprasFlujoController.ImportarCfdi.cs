@@ -182,11 +182,10 @@ public partial class ComprasFlujoController : ControllerBase
             }
 
             int? folioDoc = null;
-            serie = "";
             if (openDocId > 0)
             {
                 // A found document supplies the folio and serie; a missing one zeroes openDocId,
-                // so the link below depends on the body folio alone.
+                // so the link below depends on the body folio and serie alone.
                 dynamic? docRow = await QRequests.DocumentoLorlerel(cn, openDocId);
                 if (docRow != null)
                 {
