@@ -548,11 +548,11 @@ public partial class ComprasFlujoController : ControllerBase
 
                 // TryGetProperty matches names exactly, and a property that is missing leaves the
                 // variable null.
-                string? status = satStatus.TryGetProperty("status", out var sStatus) ? sStatus.GetString() : null;
-                string? cancellationStatus = satStatus.TryGetProperty("cancellationStatus", out var sCan) ? sCan.GetString() : null;
+                string? status = satStatus.TryGetProperty("CfdiStatus", out var sStatus) ? sStatus.GetString() : null;
+                string? cancellationStatus = satStatus.TryGetProperty("CancellationStatus", out var sCan) ? sCan.GetString() : null;
                 string? transactionType = satStatus.TryGetProperty("transactionType", out var sTrans) ? sTrans.GetString() : null;
-                string? receiverId = satStatus.TryGetProperty("receiverId", out var sRec) ? sRec.GetString() : null;
-                string? issuerId = satStatus.TryGetProperty("issuerId", out var sIss) ? sIss.GetString() : null;
+                string? receiverId = satStatus.TryGetProperty("ReceiverRfc", out var sRec) ? sRec.GetString() : null;
+                string? issuerId = satStatus.TryGetProperty("IssuerRfc", out var sIss) ? sIss.GetString() : null;
 
                 // SAT reporta cuando:
                 // - El CFDI no fue encontrado (campo "No Encontrado" en status o cancellationStatus).
@@ -700,10 +700,10 @@ public partial class ComprasFlujoController : ControllerBase
             && !jsonDoc.RootElement.TryGetProperty("SatStatus", out satStatus))
             return "El SAT no pudo confirmar el estatus del CFDI.";
 
-        string? status = satStatus.TryGetProperty("status", out var sStatus) ? sStatus.GetString() : null;
-        string? cancellationStatus = satStatus.TryGetProperty("cancellationStatus", out var sCan) ? sCan.GetString() : null;
-        string? receiverId = satStatus.TryGetProperty("receiverId", out var sRec) ? sRec.GetString() : null;
-        string? issuerId = satStatus.TryGetProperty("issuerId", out var sIss) ? sIss.GetString() : null;
+        string? status = satStatus.TryGetProperty("CfdiStatus", out var sStatus) ? sStatus.GetString() : null;
+        string? cancellationStatus = satStatus.TryGetProperty("CancellationStatus", out var sCan) ? sCan.GetString() : null;
+        string? receiverId = satStatus.TryGetProperty("ReceiverRfc", out var sRec) ? sRec.GetString() : null;
+        string? issuerId = satStatus.TryGetProperty("IssuerRfc", out var sIss) ? sIss.GetString() : null;
 
         // Checks run in this order: not found, cancelled, not vigente, then party. The first one
         // that fails gives the only message returned.
