@@ -1,3 +1,4 @@
+using System.Reflection;
 using System.Security.Claims;
 using EnlaceComercialPro.Modulos.Crm.Controllers;
 using EnlaceComercialPro.Modulos.Crm.Modelos;
@@ -9,6 +10,8 @@ using EnlaceComercialPro.Services.Crm;
 using EnlaceComercialPro.Tests.Soporte;
 using Microsoft.AspNetCore.Http;
 using Microsoft.AspNetCore.Mvc;
+using Microsoft.Extensions.DependencyInjection;
+using Microsoft.Extensions.Logging.Abstractions;
 
 namespace EnlaceComercialPro.Tests.Crm;
 
@@ -83,5 +86,18 @@ public class PipelineControllerTests
 
         Assert.False(cola.Encolar("ACME"));
         Assert.False(cola.EnCurso("ACME"));
+    }
+
+    [Fact]
+    public async Task RecalculoBajoDemanda_DeUnaEmpresa_PasaLaEmpresaAlServicioDeScoring()
+    {
+        var (scoring, g) = Grabadora.Crear<ILeadScoringService>();
+        var scopes = new ServiceCollection().AddScoped(_ => scoring).BuildServiceProvider().GetRequiredService<IServiceScopeFactory>();
+        var svc = new LeadScoringNightlyService(NullLogger<LeadScoringNightlyService>.Instance, scopes, new LeadScoringRecalculoCola());
+        var lote = typeof(LeadScoringNightlyService).GetMethod("RecalcularLoteAsync", BindingFlags.Instance | BindingFlags.NonPublic)!;
+
+        await (Task<int>)lote.Invoke(svc, new object?[] { "ACME", CancellationToken.None })!;
+
+        Assert.Contains("ACME", Assert.Single(g.Llamadas, l => l.Metodo == "RecalcularAbiertosAsync").Args);
     }
 }

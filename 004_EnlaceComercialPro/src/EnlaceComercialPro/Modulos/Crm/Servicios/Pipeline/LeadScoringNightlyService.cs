@@ -174,7 +174,7 @@ public class LeadScoringNightlyService : BackgroundService
             // when the batch ends.
             using var scope = _scopes.CreateScope();
             var svc = scope.ServiceProvider.GetRequiredService<ILeadScoringService>();
-            return await svc.RecalcularAbiertosAsync(ct);
+            return await svc.RecalcularAbiertosAsync(empresaId, ct);
         }
         catch (OperationCanceledException) { throw; }
         catch (Exception ex)

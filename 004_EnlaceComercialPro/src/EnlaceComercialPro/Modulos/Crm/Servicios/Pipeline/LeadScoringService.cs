@@ -146,8 +146,8 @@ public partial class LeadScoringService : ILeadScoringService
         return n;
     }
 
-    /// <summary>Recalcula los prospectos abiertos por lotes, paginando por IdProspecto.</summary>
-    public async Task<int> RecalcularAbiertosAsync(CancellationToken ct = default)
+    /// <summary>Recalcula los prospectos abiertos por lotes, paginando por IdProspecto (de la empresa indicada, o null = todas).</summary>
+    public async Task<int> RecalcularAbiertosAsync(string? empresaId = null, CancellationToken ct = default)
     {
         // Keyset paging: each batch fetches ids greater than the last id of the previous batch, so
         // rows saved meanwhile do not shift later pages.
@@ -161,8 +161,8 @@ public partial class LeadScoringService : ILeadScoringService
             using (var c = _db.OpenConnection())
             {
                 ids = (await c.QueryAsync<int>(
-                    "SELECT TOP (@lote) IdProspecto FROM ProspectoCRM WHERE IdProspecto>@ultimoId AND ISNULL(Etapa,'') NOT IN ('GANADO','PERDIDO') ORDER BY IdProspecto",
-                    new { lote = 500, ultimoId })).ToList();
+                    "SELECT TOP (@lote) IdProspecto FROM ProspectoCRM WHERE IdProspecto>@ultimoId AND ISNULL(Etapa,'') NOT IN ('GANADO','PERDIDO') AND (@empresaId IS NULL OR BaseDatosEmpresa = @empresaId) ORDER BY IdProspecto",
+                    new { lote = 500, ultimoId, empresaId })).ToList();
             }
             if (ids.Count == 0) break;
 

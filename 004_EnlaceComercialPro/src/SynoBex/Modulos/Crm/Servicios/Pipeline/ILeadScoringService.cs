@@ -11,6 +11,6 @@ public interface ILeadScoringService
 {
     Task<LeadScoreDto> CalcularYGuardarAsync(int idProspecto);
     Task<int> RecalcularTodosAsync();
-    Task<int> RecalcularAbiertosAsync(CancellationToken ct = default);
+    Task<int> RecalcularAbiertosAsync(string? empresaId = null, CancellationToken ct = default);
     void InvalidarCacheReglas();
 }
