@@ -103,15 +103,16 @@ ORDER BY r.Fecha ASC;";
     /// </summary>
     public async Task<IEnumerable<FunnelEtapaDto>> FunnelConversionAsync(DateTime? desde, DateTime? hasta, string? soloDe = null)
     {
-        // Active stages are grouped by their trimmed code. A null code becomes 'SIN ETAPA', and a
-        // null order becomes 999.
+        // Active stages are grouped by their trimmed code and returned by their order. A null code
+        // becomes 'SIN ETAPA', and a null order becomes 999.
         using var conn = _db.OpenConnection();
         const string sqlEtapas = @"
 SELECT ISNULL(LTRIM(RTRIM(etapa)), 'SIN ETAPA') AS Etapa,
        ISNULL(MIN(nombre), 'SIN ETAPA')        AS Nombre,
        MIN(ISNULL(orden, 999)) AS Orden
 FROM CrmEtapa WHERE activo = 1
-GROUP BY ISNULL(LTRIM(RTRIM(etapa)), 'SIN ETAPA');";
+GROUP BY ISNULL(LTRIM(RTRIM(etapa)), 'SIN ETAPA')
+ORDER BY MIN(ISNULL(orden, 999));";
 
         var etapas = await conn.QueryAsync<(string Etapa, string Nombre, int Orden)>(sqlEtapas);
         var etapasList = etapas.ToList();
@@ -140,8 +141,8 @@ GROUP BY e.Orden;";
                 new { desde, hasta, soloDe });
             var conteo = conteoBruto.ToList();
 
-            // The order of the first row returned is the reference point. Any stage at or before
-            // it always gets the full total.
+            // The order of the first row returned, the lowest, is the reference point. Any stage at
+            // or before it always gets the full total.
             var primerOrden = etapasList[0].Orden;
             int totalDos = conteo.Sum(c => c.Item2);
             var resFull = new List<FunnelEtapaDto>();
