@@ -94,7 +94,7 @@ public class WhatsAppPlantillasService : IWhatsAppPlantillasService
         // Requests up to 100 templates per page, so with the 20-page cap a single run reads at
         // most 2000.
         var url = $"https://graph.facebook.com/{VersionGraph}/{waba}/message_templates"
-            + "?fields=name,language,status,category,rejected_reason,components&limit=100";
+            + "?fields=name,language,status,category,rejected_reason,components,cs_reason&limit=100";
 
         try
         {
