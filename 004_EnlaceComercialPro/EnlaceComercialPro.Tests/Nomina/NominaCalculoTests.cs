@@ -65,6 +65,14 @@ public class CierresCombinadosTests
         Assert.DoesNotContain(r.Pagos, p => p.Numero == 10);
     }
 
+    [Fact]
+    public void BonoDeUnCierreSinHermanos_SePaga()
+    {
+        var a = Parte(1, [], new[] { new CierresCombinados.Pago("E1", 'P', 10, 50m) });
+        var r = CierresCombinados.Combinar(a, [], Reglas);
+        Assert.Equal(50m, r.Pagos.Single(p => p.Numero == 10).Importe);
+    }
+
     [Theory]
     [InlineData(2, 2, false)]
     [InlineData(2, 3, true)]

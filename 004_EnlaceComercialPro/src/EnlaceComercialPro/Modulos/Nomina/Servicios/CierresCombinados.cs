@@ -40,9 +40,9 @@ public static class CierresCombinados
                 // Type 'P' bonus concepts are never summed.
                 if (tipo == 'P' && bono.Contains(num))
                 {
-                    // If every closing in the set carries this bonus, no payment is added, and a
-                    // warning is written only when siblings took part.
-                    var todoBono = todos.All(p => p.Pagos.Any(x => MismoCodigo(x.Codigo, cod) && x.Tipo == tipo && x.Numero == num));
+                    // If siblings took part and every closing in the set carries this bonus, no
+                    // payment is added and a warning is written.
+                    var todoBono = usados.Count > 0 && todos.All(p => p.Pagos.Any(x => MismoCodigo(x.Codigo, cod) && x.Tipo == tipo && x.Numero == num));
                     if (todoBono)
                     {
                         if (usados.Count > 0) r.Avisos.Add(cod + "" + num + "");
