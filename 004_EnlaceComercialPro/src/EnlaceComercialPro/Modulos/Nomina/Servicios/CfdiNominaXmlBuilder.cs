@@ -537,10 +537,10 @@ public class CfdiNominaXmlBuilder
                     ELSE NULL
                 END AS ImporteExglobado,
                 COALESCE(NULLIF(LTRIM(RTRIM(D.GuardadoSat)), ''), LTRIM(RTRIM(S.CLAVE_SAT))) AS ClaveSat,
-                COALESCE(
-                    NULLIF(LTRIM(RTRIM(D.GuardadoSat)), ''),
-                    NULLIF(LTRIM(RTRIM(S.CLAVE_SAT)), '')
-                ) AS TipoClaveSat,
+                CASE
+                    WHEN D.TipoInterno = 'O' THEN 'E'
+                    ELSE D.TipoInterno
+                END AS TipoClaveSat,
                 CASE
                     WHEN D.TipoInterno = 'P' THEN ISNULL(S.GRAVADO, 0)
                     ELSE 0
@@ -559,10 +559,11 @@ public class CfdiNominaXmlBuilder
                AND S.NUMERO = D.Numero
             ORDER BY D.TipoInterno, D.Numero;";
 
-            // In the final select, ClaveSat and TipoClaveSat take the stored SAT key when it is
-            // not blank, else the SAT_NOMINA key. The taxed and exempt amounts come from
-            // SAT_NOMINA for P rows only. Rows numbered 1 and 3 to 8 carry the sum of O row 1292
-            // amounts as ParticipacionExenta. Output is ordered by type, then number.
+            // In the final select, ClaveSat takes the stored SAT key when it is not blank, else
+            // the SAT_NOMINA key, and TipoClaveSat is the row's type with O given as E. The taxed
+            // and exempt amounts come from SAT_NOMINA for P rows only. Rows numbered 1 and 3 to 8
+            // carry the sum of O row 1292 amounts as ParticipacionExenta. Output is ordered by
+            // type, then number.
             var filas = await cn.QueryAsync<CfdiMovimientoFila>(sql, new
             {
                 IdEmpleado = idEmpleado,
