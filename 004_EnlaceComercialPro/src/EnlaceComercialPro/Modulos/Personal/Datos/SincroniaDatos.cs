@@ -1,6 +1,6 @@
 /*
  * Reports whether the personnel, disability and calendar tables are present, returning true only
- * when exactly one of the three names is found.
+ * when all three names are found.
  */
 using System.Data;
 using Dapper;
@@ -14,6 +14,6 @@ public static class SincroniaDatos
         return await db.ExecuteScalarAsync<int>(@"
             SELECT COUNT(*) 
             FROM INFORMATION_SCHEMA.TABLES 
-            WHERE TABLE_NAME IN ('Personal','Incapacidades','Calendario')") == 1;
+            WHERE TABLE_NAME IN ('Personal','Incapacidades','Calendario')") == 3;
     }
 }
