@@ -83,7 +83,7 @@ public static class NominaConsultaDatos
             CROSS APPLY (
                 SELECT TRY_CAST(LEFT(c.EJERPER, 4) AS TINYINT) AS ejercicio,
                        TRY_CAST(SUBSTRING(c.EJERPER, 5, 2) AS TINYINT) AS numeroPeriodo,
-                       TN.idTipoPeriodo
+                       @idPeriodo / 1000000 AS idTipoPeriodo
             ) BN
             CROSS APPLY (
                 SELECT TRY_CAST(@idPeriodo / 10000 AS SMALLINT) AS ejercicio,
