@@ -64,12 +64,13 @@ public static class NominaLigaRevision
     {
         // The join to Empleados trims, uppercases and strips inner spaces from both codes, so " ab
         // 12" matches "AB12". The LEFT JOINs keep every link row, and Existe is 1 only when an
-        // Empleados row matched.
+        // Empleados row matched. Payroll keeps only the first 4 (CURP) and last 8 (CURP1) characters
+        // of the CURP, so the employee's CURP is cut to the same 12 before comparing.
         const string sql =
             """
-            SELECT l.CodigoEmpleado AS Codigo, ne.EmployeeName AS Nombre, ne.CURP AS Curp, ne.RFC AS Rfc, ne.SocialSecurityNumber AS Nss,
+            SELECT l.CodigoEmpleado AS Codigo, ne.EmployeeName AS Nombre, ne.CURP + ne.CURP1 AS Curp, ne.RFC AS Rfc, ne.SocialSecurityNumber AS Nss,
                    CASE WHEN e.CodigoEmpleado IS NULL THEN 0 ELSE 1 END AS Existe,
-                   e.CURP AS CurpCpq, e.RFC AS RfcCpq, e.Social_Sec_No AS NssCpq, e.Nombre AS NombreCpq
+                   LEFT(LTRIM(e.CURP), 4) + RIGHT(RTRIM(e.CURP), 8) AS CurpCpq, e.RFC AS RfcCpq, e.Social_Sec_No AS NssCpq, e.Nombre AS NombreCpq
             FROM dbo.NominaExpedienteLiga l
             LEFT JOIN dbo.NominasEmpleados ne ON ne.CodigoEmpleado = l.EmpleadoId
             LEFT JOIN dbo.Empleados e ON REPLACE(UPPER(LTRIM(RTRIM(e.CODIGOEMPLEADO))), ' ', '') = REPLACE(UPPER(LTRIM(RTRIM(l.CodigoEmpleado))), ' ', '');
