@@ -77,4 +77,8 @@ public class ReglasPlataformaTests
     [Fact]
     public void ArranqueConHttpsSeFuerzaALaUrlHttpDelPortal()
         => Assert.Equal(ReglasArranquePrevio.UrlHttpForzada, ReglasArranquePrevio.UrlsForzadas("https://0.0.0.0:7443"));
+
+    [Fact]
+    public void LoopbackIPv4MapeadoEsLocalComoElLoopbackIPv4()
+        => Assert.True(ReglasCanalizacion.EsRedPrivadaOLoopback(System.Net.IPAddress.Parse("::ffff:127.0.0.2")));
 }

@@ -40,8 +40,8 @@ public static class ReglasCanalizacion
     /// </summary>
     public static bool EsRedPrivadaOLoopback(IPAddress ip)
     {
-        if (IPAddress.IsLoopback(ip)) return true;
         if (ip.IsIPv4MappedToIPv6) ip = ip.MapToIPv4();
+        if (IPAddress.IsLoopback(ip)) return true;
 
         if (ip.AddressFamily == AddressFamily.InterNetwork)
         {
