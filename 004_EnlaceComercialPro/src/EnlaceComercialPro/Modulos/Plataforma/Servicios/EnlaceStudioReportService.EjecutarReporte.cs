@@ -45,7 +45,7 @@ public partial class EnlaceStudioReportService
         // Parameters come sorted by name and columns by ColumnOrder, so callers get a stable
         // order.
         var pars = (await con.QueryAsync<Parametro>(
-            "SELECT ParameterName, DataType, DefaultValue, PromptText " +
+            "SELECT ParameterName AS Nombre, DataType, DefaultValue, PromptText " +
             "FROM dbo.EnlAC_ReportesPar WHERE ReportId = @id ORDER BY ParameterName",
             new { id = rep.ReportId })).ToList();
 
