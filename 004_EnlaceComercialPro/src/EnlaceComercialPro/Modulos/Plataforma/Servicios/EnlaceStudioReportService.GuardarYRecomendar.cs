@@ -43,10 +43,6 @@ qué detecta esta pantalla y cómo la usaría un gerente para decidir. Sin tecni
 Devuelve SOLO el texto, sin comillas ni explicación.
 """;
                 string r = await ai.GetCompletionAsync(prompt, nsj.dltz(16845));
-                // evaluados counts only calls that returned. An exception from
-                // ColumnasDeFuenteAsync or from the AI call leaves it unchanged, and the loop
-                // moves on to the next source.
-                evaluados++;
 
                 // Si la IA está colgada (sin Foundry u Ollama) lo detectamos en la 1ª y abortamos.
                 if (Despacho.ReglaTexto(r, 1) || r.StartsWith(nsj.dltz(5220), StringComparison.OrdinalIgnoreCase))
@@ -55,6 +51,10 @@ Devuelve SOLO el texto, sin comillas ni explicación.
                     ultimoError = nsj.dltz(16847);
                     break;
                 }
+                // evaluados counts only calls that returned a usable reply. An empty or error reply
+                // aborts the loop before this, and an exception from ColumnasDeFuenteAsync or from
+                // the AI call leaves it unchanged while the loop moves on to the next source.
+                evaluados++;
 
                 string texto = r.Trim().Trim('"', '\'', '`');
                 // Whitespace is trimmed first, then quote, apostrophe and backtick characters, and
