@@ -58,7 +58,7 @@ namespace EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Ia
             var aplicado = new List<string>();
             // A rejected suggestion leaves its value null, and the UPDATE's COALESCE then keeps
             // the current column value.
-            int? catId = null;
+            string? categoria = null;
 
             // 1) Categoria: por NOMBRE, sin diacríticos.
             if (!string.IsNullOrWhiteSpace(clasif.Categoria))
@@ -73,7 +73,7 @@ namespace EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Ia
                 var match = rows.FirstOrDefault(x => Normalizar(x.nombre).Contains(objetivo));
                 if (match.id > 0)
                 {
-                    catId = match.id;
+                    categoria = match.nombre;
                     aplicado.Add($"Categoria={match.nombre}");
                 }
                 else
@@ -113,12 +113,12 @@ namespace EnlaceComercialPro.Modulos.Soporte.Servicios.HelpDesk.Ia
             // ÚNICO UPDATE Dapper con parámetros: Categoria, Prioridad, escalabilidad_nivel.
             await bdd.ExecuteAsync(@"
 UPDATE dbo.Tickets WITH (ROWLOCK)
-   SET Categoria          = COALESCE(@idCategoria, Categoria),
+   SET Categoria          = COALESCE(@categoria, Categoria),
        Prioridad          = COALESCE(@prioridad, Prioridad),
        escalabilidad_nivel= COALESCE(@nivel, escalabilidad_nivel),
        FechaActualizacion = GETDATE()
  WHERE Id = @id;",
-                new { id = idTicket, idCategoria = catId, prioridad = prioridad, nivel = nivel, skills = skills });
+                new { id = idTicket, categoria = categoria, prioridad = prioridad, nivel = nivel, skills = skills });
 
             // Bitácora: traza aplicada y razonamiento de la IA.
             var traza = aplicado.Count > 0 ? string.Join(" | ", aplicado) : "sin cambios en BD";
