@@ -102,7 +102,7 @@ public class PipelineAvanzadoService : IPipelineAvanzadoService
         if (req?.Ids == null || req.Ids.Count == 0) return 0;
 
         using var c = _db.OpenConnection();
-        c.Open();
+        if (c.State != System.Data.ConnectionState.Open) c.Open();
         // Status, assignment and notes commit together or not at all.
         using var tx = c.BeginTransaction();
 
