@@ -65,7 +65,7 @@ public sealed class MovilTokenAuthHandler : AuthenticationHandler<Authentication
 
             // Conseguir la fila del token por su hash
             var row = await cn.QueryFirstOrDefaultAsync(
-                "EXEC dbo.SP_MOVIL_BUSCA_TOKEN @p0 -- el hash se calcula dentro del SP (HMAC-SEK)",
+                "EXEC dbo.SP_MOVIL_BUSCA_TOKEN @h -- el hash se calcula dentro del SP (HMAC-SEK)",
                 new { h = tokenHash, dias = 365 });
 
             if (row == null) return AuthenticateResult.Fail("Token inválido");
@@ -92,14 +92,14 @@ public sealed class MovilTokenAuthHandler : AuthenticationHandler<Authentication
             {
                 // Marks the token disabled so that later database lookups fail at the disabled
                 // check above.
-                await cn.ExecuteAsync("UPDATE dbo.eb__movil_api_tokens SET disabled = 1 WHERE id = @p0", new { id = tokenId });
+                await cn.ExecuteAsync("UPDATE dbo.eb__movil_api_tokens SET disabled = 1 WHERE id = @id", new { id = tokenId });
                 Context.Items["MovilAuthFailReason"] = MovilAuthDefaults.MensajeSesion("version_token_revocado", false);
                 return AuthenticateResult.Fail("Token revocado");
             }
 
             // Registra uso del token
             if (MovilAuthCache.ShouldUpdateLastUse(tokenId))
-                await cn.ExecuteAsync("UPDATE dbo.eb__movil_api_tokens SET last_used = GETDATE() WHERE id = @p0", new { id = tokenId, ip = ClientIp.Resolve(Context) });
+                await cn.ExecuteAsync("UPDATE dbo.eb__movil_api_tokens SET last_used = GETDATE() WHERE id = @id", new { id = tokenId, ip = ClientIp.Resolve(Context) });
 
             // Caching these claims under the hash lets the next request with the same token return
             // at the cache check without touching the database.
