@@ -373,11 +373,11 @@ public static class PolizaDefinitionEngine
         if (!string.IsNullOrEmpty(cuentaDeFacturacion))
             return cuentaDeFacturacion;
 
-        // 2. Fallback: buscar en el catálogo una 1113-* donde el AccountName contenga el código del cliente
+        // 2. Fallback: buscar en el catálogo una 1113-* donde el AccountName contenga el código del cliente como número completo
         var cuentaDefault = await db.QueryFirstOrDefaultAsync<string>(@"
                 SELECT TOP 1 AliasAccountNumber FROM engrefAccountingCatalog WITH(NOLOCK)
                 WHERE AliasAccountNumber LIKE '1113%' AND DeletedOn IS NULL
-                AND AccountName LIKE '%' + @code + '%'",
+                AND ' ' + AccountName + ' ' LIKE '%[^0-9]' + @code + '[^0-9]%'",
             new { code = clientCode }, trx);
 
         // The last resort builds the alias from the id, padded to at least 3 digits. For example,
