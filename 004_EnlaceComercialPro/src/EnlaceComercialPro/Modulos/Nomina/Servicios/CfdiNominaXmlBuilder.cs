@@ -426,10 +426,11 @@ public class CfdiNominaXmlBuilder
         {
             // The batch finds the employee's payroll record and fills a table variable from
             // Nomina_Detalle: type 1 becomes P, 2 becomes D, and 4 and 5 become O, keeping amounts
-            // of at least 0.00005 in magnitude. It then adds MOV_AFECTAN rows for the period, once
-            // as P and once as D, each skipped when that type and number already exist. The key on
-            // (TipoInterno, Numero) rejects two source rows with the same number in one insert;
-            // the batch then fails and an empty list is returned.
+            // of at least 0.00005 in magnitude. It then adds MOV_AFECTAN rows for the period, as P
+            // when their TIPONOM type is P or M and as D when it is D or M, each skipped when that
+            // type and number already exist. The key on (TipoInterno, Numero) rejects two source
+            // rows with the same number in one insert; the batch then fails and an empty list is
+            // returned.
             const string sql = @"DECLARE @IdNominaEmpleado INT = (
                 SELECT TOP (1)
                     Id_Nomina_Empleado
@@ -483,7 +484,7 @@ public class CfdiNominaXmlBuilder
             WHERE MAS.NUMERO_EMPLEADO = @IdEmpleado
               AND ISNULL(MAS.TIPO, 'AF') = 'AF'
               AND MAS.PERIODO = CONVERT(char(10), @NumeroPeriodo)
-              AND ISNULL(TPN.TIPO, '') IN ('P', 'D', 'M')
+              AND ISNULL(TPN.TIPO, '') IN ('P', 'M')
               AND ISNULL(MAS.IMPORTE, 0) <> 0
               AND NOT EXISTS (
                   SELECT 1
@@ -509,7 +510,7 @@ public class CfdiNominaXmlBuilder
             WHERE MAS.NUMERO_EMPLEADO = @IdEmpleado
               AND ISNULL(MAS.TIPO, 'AF') = 'AF'
               AND MAS.PERIODO = CONVERT(char(10), @NumeroPeriodo)
-              AND ISNULL(TPN.TIPO, '') IN ('P', 'D', 'M')
+              AND ISNULL(TPN.TIPO, '') IN ('D', 'M')
               AND ISNULL(MAS.IMPORTE, 0) <> 0
               AND NOT EXISTS (
                   SELECT 1
