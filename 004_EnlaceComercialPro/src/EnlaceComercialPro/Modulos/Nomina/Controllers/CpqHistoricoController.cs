@@ -34,11 +34,11 @@ namespace EnlaceComercialPro.Modulos.Nomina.Controllers
         }
 
         /// <summary>
-        /// This creates a new, unopened connection on each call. It copies the tenant's connection
+        /// This creates a new, unopened connection on each call from the tenant's connection
         /// string as configured. The calling action owns it and disposes it through await using.
         /// </summary>
         private SqlConnection Cpq() =>
-            new SqlConnection(new SqlConnectionStringBuilder(_tenant.ConnectionString).ConnectionString);
+            new SqlConnection(_tenant.ConnectionString);
 
         [HttpGet("")]
         public IActionResult Index()

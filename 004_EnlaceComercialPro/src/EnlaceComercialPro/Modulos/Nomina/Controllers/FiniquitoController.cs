@@ -41,7 +41,7 @@ public class FiniquitoController : Controller
     public FiniquitoController(INominaCompanyContext tenant, NominaSchemaProvisioner prov) { _tenant = tenant; _prov = prov; }
     // Builds a new, unopened connection on every call; callers open it and dispose it with a using
     // declaration.
-    private SqlConnection Cpq() => new(new SqlConnectionStringBuilder(_tenant.ConnectionString).ConnectionString);
+    private SqlConnection Cpq() => new(_tenant.ConnectionString);
 
     /// <summary>UI del cálculo de finiquito.</summary>
     [HttpGet("")]
@@ -183,7 +183,7 @@ FROM dbo.NomFiniquito ORDER BY Creado DESC"));
 
         // The loader gets the same connection string as Cpq. Its tables and parameters are looked
         // up as of the departure date.
-        var loader = new EcpFiscalLoader(new SqlConnectionStringBuilder(_tenant.ConnectionString).ConnectionString);
+        var loader = new EcpFiscalLoader(_tenant.ConnectionString);
         TablaIsr tablaIsr = loader.CargarIsrMensual(fechaFin);
         decimal uma = loader.CargarParametro("UMA", fechaFin, "GENERAL");
         decimal smGeneral = loader.CargarParametro("SALARIO_MINIMO", fechaFin, "GENERAL");

@@ -30,13 +30,13 @@ public partial class ImportFitController : Controller
     private bool AfectarPortalPermitido => T.CorrespondeAEmpresa != false;
 
     private SqlConnection Cpq() =>
-        new(new SqlConnectionStringBuilder(T.ConnectionString).ConnectionString);
+        new(T.ConnectionString);
 
     private SqlConnection CrearConexion() => Cpq();
 
     /// <summary>Conexión a la BD de personal de la empresa (cierres de asistencia).</summary>
     private SqlConnection Ecp() =>
-        new(new SqlConnectionStringBuilder(HttpContext.RequestServices.GetRequiredService<IPersonalContext>().ConnectionString).ConnectionString);
+        new(HttpContext.RequestServices.GetRequiredService<IPersonalContext>().ConnectionString);
 
     private ILogger Log() => HttpContext.RequestServices.GetRequiredService<ILogger<ImportFitController>>();
 

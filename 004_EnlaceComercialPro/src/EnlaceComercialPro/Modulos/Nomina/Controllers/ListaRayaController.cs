@@ -46,7 +46,7 @@ public class ListaRayaController : Controller
     /// </summary>
     private SqlConnection Cpq()
     {
-        return new SqlConnection(new SqlConnectionStringBuilder(_tenant.ConnectionString).ConnectionString);
+        return new SqlConnection(_tenant.ConnectionString);
     }
 
     [HttpGet("")]

@@ -214,7 +214,7 @@ public class NominasSDKController : Controller
     /// Conexión SQL Server directa a la base de la empresa de nómina en sesión,
     /// con la cadena de conexión de la empresa tal como está configurada.
     /// </summary>
-    private SqlConnection Cpq() => new(new SqlConnectionStringBuilder(_tenant.ConnectionString).ConnectionString);
+    private SqlConnection Cpq() => new(_tenant.ConnectionString);
 
     /// <summary>
     /// Construye el CFDI 4.0 de Nómina del recibo y lo devuelve como XML con un

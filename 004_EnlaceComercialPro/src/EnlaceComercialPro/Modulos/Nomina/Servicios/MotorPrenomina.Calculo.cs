@@ -123,7 +123,7 @@ public sealed partial class MotorPrenomina
             _idConceptoImss = _conceptos.GetValueOrDefault(("D", (int)ConceptoCfdi.CuotasIMSS));
             _idConceptoInfonavit = _conceptos.GetValueOrDefault(("D", (int)ConceptoCfdi.InfonavitFactor));
 
-            var loader = new EcpFiscalLoader(new SqlConnectionStringBuilder(_db.ConnectionString).ConnectionString);
+            var loader = new EcpFiscalLoader(_db.ConnectionString);
             _isr = loader.CrearIsrCalculator(_fechaFin);
             _uma = loader.CargarParametro("UMA", _fechaFin, "GENERAL");
             _smgDefault = loader.CargarParametro("SALARIO_MINIMO", _fechaFin, "GENERAL");

@@ -27,7 +27,7 @@ namespace EnlaceComercialPro.Modulos.Nomina.Servicios
             /// </summary>
             public async Task CargarDatosPrenominaAsync()
             {
-                EcpFiscalLoader loader = new EcpFiscalLoader(new Microsoft.Data.SqlClient.SqlConnectionStringBuilder(Motor.Connection.ConnectionString).ConnectionString);
+                EcpFiscalLoader loader = new EcpFiscalLoader(Motor.Connection.ConnectionString);
                 // Every dated parameter and the subsidy table are looked up as of the first day of
                 // the run's Year and Mes.
                 DateTime hecho = new DateTime(Year, Mes, 1);

@@ -11,7 +11,7 @@ namespace EnlaceComercialPro.Modulos.Nomina.Servicios;
 public sealed partial class MotorPrenomina
 {
     private SqlConnection ConexionNomina() =>
-        new(new SqlConnectionStringBuilder(_tenant.ConnectionString).ConnectionString);
+        new(_tenant.ConnectionString);
 
     private async Task<IEnumerable<dynamic>> ConsultarAsync(string sql, object? parametros = null)
     {
