@@ -131,7 +131,9 @@ public partial class InventoryRepository : IInventoryRepository
 
         using var conn = new SqlConnection(_connIBC);
 
-        var total = await conn.ExecuteScalarAsync<int>(Sql.InventarioGlobalPaginadoCount, new { like = pattern });
+        var total = await conn.ExecuteScalarAsync<int>(
+            Sql.InventarioGlobalPaginadoCount,
+            new { like = pattern, filtrar = depots is not null ? 1 : 0, deps = ids });
 
         var rows = await conn.QueryAsync<InventarioGlobalItem>(
             Sql.InventarioGlobalPaginadoRows,
