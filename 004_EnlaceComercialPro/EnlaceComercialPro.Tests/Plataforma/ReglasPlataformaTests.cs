@@ -65,6 +65,15 @@ public class ReglasPlataformaTests
         => Assert.IsType<BadRequestObjectResult>(await Logos("").Quitar());
 
     [Fact]
+    public void LogoWebpOAvifConSuCabeceraSeAcepta()
+    {
+        var f = Path.Combine(Path.GetTempPath(), Guid.NewGuid() + ".webp");
+        File.WriteAllBytes(f, "RIFF\0\0\0\0WEBPVP8 "u8.ToArray());
+        try { Assert.True(LogoEmpresaBritevex.EsImagenSegura(f)); } finally { File.Delete(f); }
+        Assert.True(ReglasEmpresaActiva.EsImagenPermitida(".avif", 100, "\0\0\0 ftypavif"u8));
+    }
+
+    [Fact]
     public void CredencialesDeMercadoPagoSeValidanSoloSiSeCapturan()
     {
         var r = ReglasConfiguracion.ValidarCredenciales(new EnlaceComercialPro.Modulos.Plataforma.Modelos.CredencialesRequest { MercadoPagoAccessToken = "abc" });

@@ -2,7 +2,7 @@
  * Copies the logo path stored on the empresas row with IDEMPRESA 2 into the shared image folder as
  * britevex.png, and does so only once, because an existing copy is never overwritten.
  * SincronizarAsync reads the source path from the database and copies the file only if
- * EsImagenSegura accepts its extension, size and first four bytes. Any failure is logged as a
+ * EsImagenSegura accepts its extension, size and first twelve bytes. Any failure is logged as a
  * warning and never thrown.
  */
 using Dapper;
@@ -37,9 +37,9 @@ public static class LogoEmpresaBritevex
         try
         {
             var tam = new System.IO.FileInfo(ruta).Length;
-            // At most four bytes are read, and b[..n] passes only the bytes actually read, so a
+            // At most twelve bytes are read, and b[..n] passes only the bytes actually read, so a
             // shorter file gives a shorter span.
-            Span<byte> b = stackalloc byte[4];
+            Span<byte> b = stackalloc byte[12];
             // FileShare.ReadWrite lets the read succeed while another process holds the file open
             // for writing.
             using var fs = new System.IO.FileStream(ruta, System.IO.FileMode.Open, System.IO.FileAccess.Read,

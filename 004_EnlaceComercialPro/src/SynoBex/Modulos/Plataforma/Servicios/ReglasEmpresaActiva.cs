@@ -73,7 +73,7 @@ public static class ReglasEmpresaActiva
     // ---- Logo -------------------------------------------------------------
 
     /// <summary>Solo se acepta un archivo que cumpla tres cosas: una extensión permitida, un tamaño dentro
-    /// del límite y una cabecera de imagen reconocida (PNG, JPEG, GIF o BMP).</summary>
+    /// del límite y una cabecera de imagen reconocida (PNG, JPEG, GIF, BMP, WEBP o AVIF).</summary>
     public static bool EsImagenPermitida(string? extension, long bytes, ReadOnlySpan<byte> cabecera)
     {
         // A null extension is treated as empty and the extension is lowercased first, so ".PNG"
@@ -93,9 +93,13 @@ public static class ReglasEmpresaActiva
         var gif  = cabecera[0] == 0x47 && cabecera[1] == 0x49 && cabecera[2] == 0x46;
         // BM
         var bmp  = cabecera[0] == 0x42 && cabecera[1] == 0x4D;
+        // RIFF....WEBP, and an ftyp box of brand avif or avis; both need twelve header bytes.
+        var webp = cabecera.Length >= 12 && cabecera[..4].SequenceEqual("RIFF"u8) && cabecera[8..12].SequenceEqual("WEBP"u8);
+        var avif = cabecera.Length >= 12 && cabecera[4..8].SequenceEqual("ftyp"u8)
+                   && (cabecera[8..12].SequenceEqual("avif"u8) || cabecera[8..12].SequenceEqual("avis"u8));
 
-        // The non-short-circuit | on bools gives the same result as ||, since all four flags are
+        // The non-short-circuit | on bools gives the same result as ||, since all the flags are
         // already computed.
-        return png | jpg | gif | bmp;
+        return png | jpg | gif | bmp | webp | avif;
     }
 }
