@@ -55,4 +55,12 @@ Public Class DocumentTests
         Assert.Equal(2, orden.DocRecipientID)
     End Sub
 
+    <Fact>
+    Public Sub AQuoteReadThroughADocumentGivesItsTypeAndRecipient()
+        Dim cotizacion As Document = New Cotizacion()
+
+        Assert.Equal(1L, cotizacion.DocumentTypeID)
+        Assert.Equal(1L, cotizacion.DocRecipientID)
+    End Sub
+
 End Class

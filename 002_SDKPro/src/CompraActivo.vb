@@ -5,7 +5,7 @@ Public Class CompraActivo
     ''' <summary>
     ''' Type 10 with recipient 2; the setters ignore assigned values.
     ''' </summary>
-    Public Overloads Property DocumentTypeID As Long
+    Public Overrides Property DocumentTypeID As Long
         Get
             Return 10
         End Get
@@ -13,11 +13,11 @@ Public Class CompraActivo
         End Set
     End Property
 
-    Public Overloads Property DocRecipientID As Integer
+    Public Overrides Property DocRecipientID As Long
         Get
             Return 2
         End Get
-        Set(value As Integer)
+        Set(value As Long)
         End Set
     End Property
 End Class

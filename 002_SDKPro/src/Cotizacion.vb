@@ -2,7 +2,7 @@ Public Class Cotizacion
     Inherits Document
 
 
-    Public Overloads Property DocumentTypeID As Long
+    Public Overrides Property DocumentTypeID As Long
         Get
             Return 1
         End Get
@@ -11,11 +11,11 @@ Public Class Cotizacion
     End Property
 
 
-    Public Overloads Property DocRecipientID As Integer
+    Public Overrides Property DocRecipientID As Long
         Get
             Return 1
         End Get
-        Set(value As Integer)
+        Set(value As Long)
         End Set
     End Property
 

@@ -5,7 +5,7 @@ Public Class DevolucionConsignacion
     ''' <summary>
     ''' Type 23 with recipient 1; both values are constant and assignments are ignored.
     ''' </summary>
-    Public Overloads Property DocumentTypeID As Long
+    Public Overrides Property DocumentTypeID As Long
         Get
             Return 23
         End Get
@@ -13,11 +13,11 @@ Public Class DevolucionConsignacion
         End Set
     End Property
 
-    Public Overloads Property DocRecipientID As Integer
+    Public Overrides Property DocRecipientID As Long
         Get
             Return 1
         End Get
-        Set(value As Integer)
+        Set(value As Long)
         End Set
     End Property
 

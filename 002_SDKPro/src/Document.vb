@@ -176,7 +176,7 @@ Public Class Document
             _ModuleID = value
         End Set
     End Property
-    Public Property DocumentTypeID As Long
+    Public Overridable Property DocumentTypeID As Long
         Get
             Return _DocumentTypeID
         End Get
@@ -184,7 +184,7 @@ Public Class Document
             _DocumentTypeID = value
         End Set
     End Property
-    Public Property DocRecipientID As Long
+    Public Overridable Property DocRecipientID As Long
         Get
             Return _DocRecipientID
         End Get

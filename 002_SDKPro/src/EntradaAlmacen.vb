@@ -5,7 +5,7 @@ Public Class EntradaAlmacen
     ''' <summary>
     ''' Type 16 with recipient 3; the only document class here that overrides XmlValidations.
     ''' </summary>
-    Public Overloads Property DocumentTypeID As Long
+    Public Overrides Property DocumentTypeID As Long
         Get
             Return 16
         End Get
@@ -13,11 +13,11 @@ Public Class EntradaAlmacen
         End Set
     End Property
 
-    Public Overloads Property DocRecipientID As Integer
+    Public Overrides Property DocRecipientID As Long
         Get
             Return 3
         End Get
-        Set(value As Integer)
+        Set(value As Long)
         End Set
     End Property
 

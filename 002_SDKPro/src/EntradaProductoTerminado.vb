@@ -6,7 +6,7 @@ Public Class EntradaProductoTerminado
     ''' Type 25 with recipient 3; the setter ignores the value, so the code cannot be changed per
     ''' instance.
     ''' </summary>
-    Public Overloads Property DocumentTypeID As Long
+    Public Overrides Property DocumentTypeID As Long
         Get
             Return 25
         End Get
@@ -14,11 +14,11 @@ Public Class EntradaProductoTerminado
         End Set
     End Property
 
-    Public Overloads Property DocRecipientID As Integer
+    Public Overrides Property DocRecipientID As Long
         Get
             Return 3
         End Get
-        Set(value As Integer)
+        Set(value As Long)
         End Set
     End Property
 

@@ -5,7 +5,7 @@ Public Class Entrega
     ''' <summary>
     ''' Shares type 3 with RecepcionCompra; recipient 1 here versus 2 there is the only difference.
     ''' </summary>
-    Public Overloads Property DocumentTypeID As Long
+    Public Overrides Property DocumentTypeID As Long
         Get
             Return 3
         End Get
@@ -14,11 +14,11 @@ Public Class Entrega
     End Property
 
 
-    Public Overloads Property DocRecipientID As Integer
+    Public Overrides Property DocRecipientID As Long
         Get
             Return 1
         End Get
-        Set(value As Integer)
+        Set(value As Long)
         End Set
     End Property
 

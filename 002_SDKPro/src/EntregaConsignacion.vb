@@ -5,7 +5,7 @@ Public Class EntregaConsignacion
     ''' <summary>
     ''' Type 22 with recipient 1; both are constant, so setting them has no effect.
     ''' </summary>
-    Public Overloads Property DocumentTypeID As Long
+    Public Overrides Property DocumentTypeID As Long
         Get
             Return 22
         End Get
@@ -13,11 +13,11 @@ Public Class EntregaConsignacion
         End Set
     End Property
 
-    Public Overloads Property DocRecipientID As Integer
+    Public Overrides Property DocRecipientID As Long
         Get
             Return 1
         End Get
-        Set(value As Integer)
+        Set(value As Long)
         End Set
     End Property
 End Class

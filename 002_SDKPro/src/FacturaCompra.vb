@@ -5,7 +5,7 @@ Public Class FacturaCompra
     ''' <summary>
     ''' Shares type 5 with FacturaCliente; recipient 2 here versus 1 there.
     ''' </summary>
-    Public Overloads Property DocumentTypeID As Long
+    Public Overrides Property DocumentTypeID As Long
         Get
             Return 5
         End Get
@@ -13,11 +13,11 @@ Public Class FacturaCompra
         End Set
     End Property
 
-    Public Overloads Property DocRecipientID As Integer
+    Public Overrides Property DocRecipientID As Long
         Get
             Return 2
         End Get
-        Set(value As Integer)
+        Set(value As Long)
         End Set
     End Property
 End Class

@@ -5,7 +5,7 @@ Public Class OrdenServicio
     ''' <summary>
     ''' Type 15 with recipient 1; the empty setters discard writes.
     ''' </summary>
-    Public Overloads Property DocumentTypeID As Long
+    Public Overrides Property DocumentTypeID As Long
         Get
             Return 15
         End Get
@@ -13,11 +13,11 @@ Public Class OrdenServicio
         End Set
     End Property
 
-    Public Overloads Property DocRecipientID As Integer
+    Public Overrides Property DocRecipientID As Long
         Get
             Return 1
         End Get
-        Set(value As Integer)
+        Set(value As Long)
         End Set
     End Property
 

@@ -4,7 +4,7 @@
 Public Class PagoEmpleado
     Inherits Document
 
-    Public Overloads Property DocumentTypeID As Long
+    Public Overrides Property DocumentTypeID As Long
         Get
             Return 42
         End Get
@@ -13,11 +13,11 @@ Public Class PagoEmpleado
         End Set
     End Property
 
-    Public Overloads Property DocRecipientID As Integer
+    Public Overrides Property DocRecipientID As Long
         Get
             Return 7
         End Get
-        Set(value As Integer)
+        Set(value As Long)
             'Deliberately do nothing.
         End Set
     End Property

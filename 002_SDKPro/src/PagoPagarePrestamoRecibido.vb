@@ -5,7 +5,7 @@ Public Class PagoPagarePrestamoRecibido
     ''' <summary>
     ''' Fixed type 71 with recipient 9; the setters discard any assigned value.
     ''' </summary>
-    Public Overloads Property DocumentTypeID As Long
+    Public Overrides Property DocumentTypeID As Long
         Get
             Return 71
         End Get
@@ -13,11 +13,11 @@ Public Class PagoPagarePrestamoRecibido
         End Set
     End Property
 
-    Public Overloads Property DocRecipientID As Integer
+    Public Overrides Property DocRecipientID As Long
         Get
             Return 9
         End Get
-        Set(value As Integer)
+        Set(value As Long)
         End Set
     End Property
 

@@ -5,7 +5,7 @@ Public Class PedidoConsignacion
     ''' <summary>
     ''' Type 21 with recipient 1; the setters drop assigned values.
     ''' </summary>
-    Public Overloads Property DocumentTypeID As Long
+    Public Overrides Property DocumentTypeID As Long
         Get
             Return 21
         End Get
@@ -13,11 +13,11 @@ Public Class PedidoConsignacion
         End Set
     End Property
 
-    Public Overloads Property DocRecipientID As Integer
+    Public Overrides Property DocRecipientID As Long
         Get
             Return 1
         End Get
-        Set(value As Integer)
+        Set(value As Long)
         End Set
     End Property
 End Class

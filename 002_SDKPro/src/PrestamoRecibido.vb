@@ -3,10 +3,9 @@ Public Class PrestamoRecibido
 
 
     ''' <summary>
-    ''' Overloads shadows Document's property, so reads through a Document reference get the base
-    ''' value, not 26.
+    ''' Overrides Document's property, so reads through a Document reference also get 26.
     ''' </summary>
-    Public Overloads Property DocumentTypeID As Long
+    Public Overrides Property DocumentTypeID As Long
         Get
             Return 26
         End Get
@@ -14,11 +13,11 @@ Public Class PrestamoRecibido
         End Set
     End Property
 
-    Public Overloads Property DocRecipientID As Integer
+    Public Overrides Property DocRecipientID As Long
         Get
             Return 9
         End Get
-        Set(value As Integer)
+        Set(value As Long)
         End Set
     End Property
 

@@ -5,7 +5,7 @@ Public Class ReciboNomina
     ''' <summary>
     ''' Type 63 with recipient 7, the only class here that uses recipient 7.
     ''' </summary>
-    Public Overloads Property DocumentTypeID As Long
+    Public Overrides Property DocumentTypeID As Long
         Get
             Return 63
         End Get
@@ -13,11 +13,11 @@ Public Class ReciboNomina
         End Set
     End Property
 
-    Public Overloads Property DocRecipientID As Integer
+    Public Overrides Property DocRecipientID As Long
         Get
             Return 7
         End Get
-        Set(value As Integer)
+        Set(value As Long)
         End Set
     End Property
 End Class

@@ -5,7 +5,7 @@ Public Class Reintegro
     ''' <summary>
     ''' Fixed type 67 with recipient 9; assigning either property has no effect.
     ''' </summary>
-    Public Overloads Property DocumentTypeID As Long
+    Public Overrides Property DocumentTypeID As Long
         Get
             Return 67
         End Get
@@ -13,11 +13,11 @@ Public Class Reintegro
         End Set
     End Property
 
-    Public Overloads Property DocRecipientID As Integer
+    Public Overrides Property DocRecipientID As Long
         Get
             Return 9
         End Get
-        Set(value As Integer)
+        Set(value As Long)
         End Set
     End Property
 

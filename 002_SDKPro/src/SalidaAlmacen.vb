@@ -5,7 +5,7 @@ Public Class SalidaAlmacen
     ''' <summary>
     ''' Type 17 with recipient 3; Document-typed references see the base property, not this one.
     ''' </summary>
-    Public Overloads Property DocumentTypeID As Long
+    Public Overrides Property DocumentTypeID As Long
         Get
             Return 17
         End Get
@@ -13,11 +13,11 @@ Public Class SalidaAlmacen
         End Set
     End Property
 
-    Public Overloads Property DocRecipientID As Integer
+    Public Overrides Property DocRecipientID As Long
         Get
             Return 3
         End Get
-        Set(value As Integer)
+        Set(value As Long)
         End Set
     End Property
 

@@ -5,7 +5,7 @@ Public Class SalidaInsumo
     ''' <summary>
     ''' Fixed type 24 with recipient 3; setting either property leaves the returned code unchanged.
     ''' </summary>
-    Public Overloads Property DocumentTypeID As Long
+    Public Overrides Property DocumentTypeID As Long
         Get
             Return 24
         End Get
@@ -13,11 +13,11 @@ Public Class SalidaInsumo
         End Set
     End Property
 
-    Public Overloads Property DocRecipientID As Integer
+    Public Overrides Property DocRecipientID As Long
         Get
             Return 3
         End Get
-        Set(value As Integer)
+        Set(value As Long)
         End Set
     End Property
 

@@ -5,7 +5,7 @@ Public Class SolicitudCompra
     ''' <summary>
     ''' Type 49 with recipient 2; writes to either property are discarded.
     ''' </summary>
-    Public Overloads Property DocumentTypeID As Long
+    Public Overrides Property DocumentTypeID As Long
         Get
             Return 49
         End Get
@@ -13,11 +13,11 @@ Public Class SolicitudCompra
         End Set
     End Property
 
-    Public Overloads Property DocRecipientID As Integer
+    Public Overrides Property DocRecipientID As Long
         Get
             Return 2
         End Get
-        Set(value As Integer)
+        Set(value As Long)
         End Set
     End Property
 End Class

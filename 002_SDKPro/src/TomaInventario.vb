@@ -5,7 +5,7 @@ Public Class TomaInventario
     ''' <summary>
     ''' Type 20 with recipient 3; the empty setters make assignments no-ops.
     ''' </summary>
-    Public Overloads Property DocumentTypeID As Long
+    Public Overrides Property DocumentTypeID As Long
         Get
             Return 20
         End Get
@@ -13,11 +13,11 @@ Public Class TomaInventario
         End Set
     End Property
 
-    Public Overloads Property DocRecipientID As Integer
+    Public Overrides Property DocRecipientID As Long
         Get
             Return 3
         End Get
-        Set(value As Integer)
+        Set(value As Long)
         End Set
     End Property
 

@@ -2,7 +2,7 @@ Public Class TraspasoAlmacen
     Inherits Document
 
 
-    Public Overloads Property DocumentTypeID As Long
+    Public Overrides Property DocumentTypeID As Long
         Get
             Return 18
         End Get
@@ -13,11 +13,11 @@ Public Class TraspasoAlmacen
     ''' <summary>
     ''' Type 18; recipient 4 is used by no other document class here.
     ''' </summary>
-    Public Overloads Property DocRecipientID As Integer
+    Public Overrides Property DocRecipientID As Long
         Get
             Return 4
         End Get
-        Set(value As Integer)
+        Set(value As Long)
         End Set
     End Property
 

@@ -5,7 +5,7 @@ Public Class Venta
     ''' <summary>
     ''' Type 2 with recipient 1, constant regardless of any assignment.
     ''' </summary>
-    Public Overloads Property DocumentTypeID As Long
+    Public Overrides Property DocumentTypeID As Long
         Get
             Return 2
         End Get
@@ -13,11 +13,11 @@ Public Class Venta
         End Set
     End Property
 
-    Public Overloads Property DocRecipientID As Integer
+    Public Overrides Property DocRecipientID As Long
         Get
             Return 1
         End Get
-        Set(value As Integer)
+        Set(value As Long)
         End Set
     End Property
 End Class
