@@ -63,4 +63,12 @@ Public Class DocumentTests
         Assert.Equal(1L, cotizacion.DocRecipientID)
     End Sub
 
+    <Fact>
+    Public Sub ASalesReturnReadThroughADocumentGivesItsTypeAndRecipient()
+        Dim devolucion As Document = New DevolucionVenta()
+
+        Assert.Equal(4L, devolucion.DocumentTypeID)
+        Assert.Equal(1L, devolucion.DocRecipientID)
+    End Sub
+
 End Class

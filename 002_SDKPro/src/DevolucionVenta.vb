@@ -5,7 +5,7 @@ Public Class DevolucionVenta
     Inherits Document
 
 
-    Public Overloads Property DocumentTypeID As Long
+    Public Overrides Property DocumentTypeID As Long
         Get
             Return 4
         End Get
@@ -13,11 +13,11 @@ Public Class DevolucionVenta
         End Set
     End Property
 
-    Public Overloads Property DocRecipientID As Integer
+    Public Overrides Property DocRecipientID As Long
         Get
             Return 1
         End Get
-        Set(value As Integer)
+        Set(value As Long)
         End Set
     End Property
 
