@@ -30,6 +30,19 @@ Public Class CustomerTests
     End Sub
 
     <Fact>
+    Public Sub ACustomerWithAKnownCodeAndANewRfcIsRefused()
+        Using db As New CompanyDatabase(), sdk As New clsMain(db.ConnectionString)
+            Dim id As Long
+            Dim message As String = Nothing
+            sdk.CrearCliente(New Models.Pro.BusinessEntity With {.BusinessEntityKey = "C001", .OfficialName = "Cliente Uno", .OfficialNumber = "CUN010101AA1"}, id)
+
+            Assert.False(sdk.CrearCliente(New Models.Pro.BusinessEntity With {.BusinessEntityKey = "C001", .OfficialName = "Cliente Dos", .OfficialNumber = "CDO020202BB2"}, id, message))
+            Assert.StartsWith("La empresa con el código: C001 ya existe en el sistema!", message)
+            Assert.Equal(1L, db.Scalar("SELECT COUNT(*) FROM orgBusinessEntity WHERE BusinessEntityKey = 'C001'"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub AnAddressOfACompanyWithoutMainInfoWritesItsMainInfoWithTheFiscalCountry()
         Using db As New CompanyDatabase(), sdk As New clsMain(db.ConnectionString)
             db.Db.ExecuteNonQuery("INSERT INTO orgBusinessEntity (BusinessEntityID, OfficialName) VALUES (7, 'Cliente Siete');

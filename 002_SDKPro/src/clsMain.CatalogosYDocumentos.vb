@@ -157,9 +157,9 @@ Partial Public Class clsMain
             IDEmpresa = ObtenerIDEmpresaPorCodigo(objEmpresa.BusinessEntityKey)
             IDCliente = ObtenerIDEmpresaPorRFC(objEmpresa.OfficialNumber)
 
-            ' A duplicate is reported only when the key is found, the key is not empty, and the
-            ' RFC also matches an entity. A key match alone passes.
-            If IDEmpresa > 0 And objEmpresa.BusinessEntityKey <> "" And IDCliente > 0 Then
+            ' A duplicate is reported when the key is found and the key is not empty, whether or
+            ' not the RFC also matches an entity.
+            If IDEmpresa > 0 And objEmpresa.BusinessEntityKey <> "" Then
 
                 Throw New Exception("La empresa con el código: " & objEmpresa.BusinessEntityKey & " ya existe en el sistema!") With {.Source = "SDKPro.CrearCliente"}
             End If

@@ -37,8 +37,9 @@ Partial Public Class clsMain
                 'Crear el cliente si requerido si este no existe
                 CustomerId = ObtenerIDEmpresaPorCodigo(orden.CustomerInfo.ClientCode)
                 InvoiceCustomerId = ObtenerIDEmpresaPorRFC(orden.CustomerInfo.Rfc)
-                ' A new customer is created when either lookup finds nothing, even if the other
-                ' one matched.
+                ' A new customer is asked for when either lookup finds nothing, even if the other
+                ' one matched. CrearCliente refuses a client code that already exists, and the
+                ' order is then skipped.
                 If CustomerId = 0 Or InvoiceCustomerId = 0 Then
                     Dim Customer As New Models.Pro.BusinessEntity With {
                          .BusinessEntityKey = orden.CustomerInfo.ClientCode,
