@@ -39,4 +39,15 @@ public class CfdiCadenaOriginalTests
                      "|01010101|1|H87|Pieza|100.00|100.00|02|100.00|002|Tasa|0.160000|16.00" +
                      "|100.00|002|Tasa|0.160000|16.00|16.00||", cadena);
     }
+
+    [Fact]
+    public void Sin_serie_ni_folio_no_deja_campos_vacios()
+    {
+        var comp = new XElement(C + "Comprobante", new XAttribute("Version", "4.0"),
+            new XElement(C + "Emisor"), new XElement(C + "Receptor"), new XElement(C + "Conceptos"));
+
+        var cadena = CfdiCadenaOriginal.Construir(comp, C, "2025-01-02T10:00:00");
+
+        Assert.StartsWith("||4.0|2025-01-02T10:00:00|", cadena);
+    }
 }

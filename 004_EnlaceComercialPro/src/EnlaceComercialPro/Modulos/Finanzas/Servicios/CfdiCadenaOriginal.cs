@@ -61,8 +61,8 @@ public static class CfdiCadenaOriginal
         XElement? impuestos = comp.Element(c + "Impuestos");
 
         t.sb.Append('|').Append(Norm(Valor(comp, "Version")));
-        t.sb.Append('|').Append(Norm(Valor(comp, "Serie")));
-        t.sb.Append('|').Append(Norm(Valor(comp, "Folio")));
+        AddReq(comp, "Serie", ref t);
+        AddReq(comp, "Folio", ref t);
         // The override is appended as given, without Norm, so the caller fully controls its text.
         t.sb.Append('|').Append(fechaOverride);
         AddReq(comp, "FormaPago", ref t);
