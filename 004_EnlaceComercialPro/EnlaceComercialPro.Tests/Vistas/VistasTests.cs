@@ -140,6 +140,18 @@ public class VistasTests
         Assert.Contains("name=\"__RequestVerificationToken\"", html[inicio..]);
     }
 
+    [Fact]
+    public async Task DetalleDeLicencia_VuelveAlListado()
+    {
+        using var scope = PortalHost.Instancia.Fabrica.Services.CreateScope();
+        var sp = scope.ServiceProvider;
+        var vista = sp.GetRequiredService<IRazorViewEngine>().GetView(null, "/Views/Crm/Licencias/Detalle.cshtml", isMainPage: true);
+
+        var html = await Dibujar(sp, vista.View, new EnlaceComercialPro.Modulos.Soporte.Modelos.Licencia { IdLicencia = 7 });
+
+        Assert.Contains("<a href=\"/Crm/Licencias\" class=", html);
+    }
+
     [Theory]
     [InlineData("/Views/EnlaceComercialPro/SdkBridge.cshtml", "esc(m.documentTypeName)", "esc(m.moduleName)")]
     [InlineData("/Modulos/Ventas/Views/IndexCliente.cshtml", "--border-card:", "EnlaceComercialPro.Modulos.Ventas.Tableroclienteanalisis.js")]

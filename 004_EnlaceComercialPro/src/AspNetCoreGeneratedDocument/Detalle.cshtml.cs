@@ -17,6 +17,9 @@ namespace AspNetCoreGeneratedDocument
         {
             Layout = "~/Views/Shared/_Layout.cshtml";
 
+            // Only the presence of the key matters, not its value. It is carried into the back
+            // link so the listing reopens in tab mode.
+            var qsTab = Context.Request.Query.ContainsKey("istab") ? "?istab=1" : "";
             EnlaceComercialPro.Modulos.Soporte.Modelos.Licencia lic = Model;
             // With no expiry date this is int.MaxValue, so the licence shows green and "VIGENTE".
             // Only the dates are subtracted, so the time of day never shifts the count. For
@@ -50,7 +53,9 @@ namespace AspNetCoreGeneratedDocument
 </style>
 
 <div class=""container-fluid py-3"">
-    <a href=""/Crm/Licencias@qsTab"" class=""btn btn-sm btn-outline-secondary mb-2""><i class=""bi bi-arrow-left me-1""></i>Volver al listado</a>
+    <a href=""/Crm/Licencias");
+            Write(qsTab);
+            WriteLiteral(@""" class=""btn btn-sm btn-outline-secondary mb-2""><i class=""bi bi-arrow-left me-1""></i>Volver al listado</a>
 
     <div class=""lic-hero"">
         <div class=""d-flex justify-content-between align-items-start"">
