@@ -310,11 +310,13 @@ namespace EnlaceComercialPro.Modulos.Facturacion.Controllers
                     var tipoFacturaEmisorOpts = (await multi.ReadAsync()).ToList();
                     var envioFactura = (await multi.ReadAsync()).ToList();
                     var tipoFactura = (await multi.ReadAsync()).ToList();
-                    var cnmIban165 = (await multi.ReadAsync()).ToList();
-                    var isoMoneda167 = (await multi.ReadAsync()).ToList();
-                    var intercomunitaria = (await multi.ReadAsync()).ToList();
-                    var opsEuropeas = (await multi.ReadAsync()).ToList();
-                    var campoCta = (await multi.ReadAsync()).ToList();
+                    // The batch has no SELECT for the five cnm option lists, so they go out empty
+                    // rather than being read past the batch's last set.
+                    var cnmIban165 = new List<dynamic>();
+                    var isoMoneda167 = new List<dynamic>();
+                    var intercomunitaria = new List<dynamic>();
+                    var opsEuropeas = new List<dynamic>();
+                    var campoCta = new List<dynamic>();
                     // This is the last read. Every set is materialized with ToList before the
                     // object is built, so serialization does not need the reader or the
                     // connection.
