@@ -148,12 +148,12 @@ public sealed class AsistenciaWaRelayService : BackgroundService
                 // 2+ = COMPARTIDO, nunca se intenta vincular porque jamás se sabría a quién.
                 foreach (var g in filas
                     .Select(t => string.Concat((t ?? "").Where(char.IsDigit)))
-                    .Where(t => t.Length >= 18)
-                    .Select(t => t[(t.Length - 18)..])
+                    .Where(t => t.Length >= 10)
+                    .Select(t => t[(t.Length - 10)..])
                     .ToList()
                     .GroupBy(x => x))
                 {
-                    // Example: after keeping only digits, a 20-digit phone becomes its last 18
+                    // Example: after keeping only digits, a 13-digit phone becomes its last 10
                     // digits. Shorter phones are dropped. If two active employees in one base
                     // reduce to the same key, the group count is 2 and neither is added.
                     if (g.Count() == 1) personal.Add(g.Key);
