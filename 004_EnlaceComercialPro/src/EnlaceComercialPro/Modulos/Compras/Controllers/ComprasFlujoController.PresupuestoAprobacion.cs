@@ -169,7 +169,7 @@ namespace EnlaceComercialPro.Modulos.Compras.Controllers
 
                 // An empty source period returns 200 with ok=false rather than 400, so callers
                 // must read the ok flag.
-                bool origenTieneData = await SqlHelper.PresupuestoOrigenTieneData(cn);
+                bool origenTieneData = await SqlHelper.PresupuestoOrigenTieneData(cn, eje, req.AnioOrigen, req.MesOrigen);
                 if (!origenTieneData)
                 {
                     return Ok(new {

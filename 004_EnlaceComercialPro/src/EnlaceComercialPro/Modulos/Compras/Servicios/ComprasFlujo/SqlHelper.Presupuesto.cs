@@ -29,9 +29,10 @@ internal static partial class SqlHelper
     /// <summary>Año de 4 dígitos y mes 1-12.</summary>
     internal static bool EsMesValido(int anio, int mes) => anio is >= 1000 and <= 9999 && mes is >= 1 and <= 12;
 
-    internal static async Task<bool> PresupuestoOrigenTieneData(SqlConnection cn) =>
+    internal static async Task<bool> PresupuestoOrigenTieneData(SqlConnection cn, string eje, int anio, int mes) =>
         await ComprasPresupuestoDatos.ListoAsync(cn)
-        && await cn.ExecuteScalarAsync<int>("SELECT CASE WHEN EXISTS (SELECT 1 FROM PresupuestosCompras) THEN 1 ELSE 0 END;") == 1;
+        && await cn.ExecuteScalarAsync<int>("SELECT CASE WHEN EXISTS (SELECT 1 FROM PresupuestosCompras WHERE Alcance=@e AND Anio=@a AND Mes=@m) THEN 1 ELSE 0 END;",
+            new { e = eje, a = anio, m = mes }) == 1;
 
     internal static Task<int> PresupuestoActualizarDestino(SqlConnection cn, SqlTransaction tx, string eje, int anioOrigen, int mesOrigen,
         int anioDestino, int mesDestino, string usuario) =>
