@@ -119,11 +119,11 @@ public static class ConciliacionDatos
     {
         // The client filter is added only when clienteLike is not null. Any wildcards must already
         // be in the value, which is bound as a parameter rather than spliced into the text.
-        var filtroCliente=clienteLike is null?"":"AND COALESCE(c.cRazonSocial,c.cName,c.cRFC,d.BusinessEntityID) LIKE @cliente ";
+        var filtroCliente=clienteLike is null?"":"AND COALESCE(c.cRazonSocial,c.cName,c.cRFC,CAST(d.BusinessEntityID AS VARCHAR(30))) LIKE @cliente ";
         // Lists live, non-void invoices in module 21 whose DocumentTypeID is 21 or null and whose
         // fiscal row has a non-blank UUID. The INNER JOIN requires a fiscal row. The fiscal-date
         // range includes both ends, and the newest invoices come first.
-        var sql=$"SELECT TOP (@maxFilas) d.DocumentID,CONVERT(DATE,d.FiscalDate) AS FechaFiscal,LTRIM(RTRIM(CAST(fd.Titulo AS VARCHAR(50)))) AS Serie,LTRIM(RTRIM(CAST(d.Folio AS VARCHAR(50)))) AS Folio,LTRIM(RTRIM(fd.UUID)) AS Uuid,d.Total AS Monto,d.BalanceSigned AS Saldo,COALESCE(c.cRazonSocial,c.cName,c.cRFC,d.BusinessEntityID) AS Cliente FROM dbo.docDocument d WITH (NOLOCK) INNER JOIN dbo.docDocumentFiscal fd WITH (NOLOCK) ON fd.DocumentID=d.DocumentID LEFT JOIN dbo.comBusinessEntity c WITH (NOLOCK) ON c.BusinessEntityID=d.BusinessEntityID WHERE d.ModuleID=21 AND ISNULL(d.DocumentTypeID,21)=21 AND d.DeletedOn IS NULL AND d.VoidedOn IS NULL AND ISNULL(d.IsVoid,0)=0 AND CONVERT(DATE,d.FiscalDate)>=@ini AND CONVERT(DATE,d.FiscalDate)<=@fin AND NULLIF(LTRIM(RTRIM(ISNULL(fd.UUID,''))),'') IS NOT NULL {filtroCliente}ORDER BY d.FiscalDate DESC,d.Folio DESC";
+        var sql=$"SELECT TOP (@maxFilas) d.DocumentID,CONVERT(DATE,d.FiscalDate) AS FechaFiscal,LTRIM(RTRIM(CAST(fd.Titulo AS VARCHAR(50)))) AS Serie,LTRIM(RTRIM(CAST(d.Folio AS VARCHAR(50)))) AS Folio,LTRIM(RTRIM(fd.UUID)) AS Uuid,d.Total AS Monto,d.BalanceSigned AS Saldo,COALESCE(c.cRazonSocial,c.cName,c.cRFC,CAST(d.BusinessEntityID AS VARCHAR(30))) AS Cliente FROM dbo.docDocument d WITH (NOLOCK) INNER JOIN dbo.docDocumentFiscal fd WITH (NOLOCK) ON fd.DocumentID=d.DocumentID LEFT JOIN dbo.comBusinessEntity c WITH (NOLOCK) ON c.BusinessEntityID=d.BusinessEntityID WHERE d.ModuleID=21 AND ISNULL(d.DocumentTypeID,21)=21 AND d.DeletedOn IS NULL AND d.VoidedOn IS NULL AND ISNULL(d.IsVoid,0)=0 AND CONVERT(DATE,d.FiscalDate)>=@ini AND CONVERT(DATE,d.FiscalDate)<=@fin AND NULLIF(LTRIM(RTRIM(ISNULL(fd.UUID,''))),'') IS NOT NULL {filtroCliente}ORDER BY d.FiscalDate DESC,d.Folio DESC";
         // @cliente is always bound, and it is null when the filter is off.
         return db.QueryAsync<dynamic>(sql,new{ini,fin,cliente=clienteLike,maxFilas});
     }
