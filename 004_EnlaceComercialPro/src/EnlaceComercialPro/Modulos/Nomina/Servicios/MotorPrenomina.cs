@@ -53,10 +53,9 @@ VALUES (@P, @E, @C, @I, @G);", tx);
         cmd.Parameters.Add("@P", SqlDbType.Int).Value = per;
         cmd.Parameters.Add("@E", SqlDbType.Int).Value = emp;
         cmd.Parameters.Add("@C", SqlDbType.Int).Value = idc;
-        // Importe and Gravado are sent as smallmoney, so each amount must fit that SQL Server
-        // type's range of about ±214,748.36 or the insert fails.
-        cmd.Parameters.Add("@I", SqlDbType.SmallMoney).Value = imp;
-        cmd.Parameters.Add("@G", SqlDbType.SmallMoney).Value = grav;
+        // Importe and Gravado are sent as money, so amounts past smallmoney's ±214,748.36 still fit.
+        cmd.Parameters.Add("@I", SqlDbType.Money).Value = imp;
+        cmd.Parameters.Add("@G", SqlDbType.Money).Value = grav;
         await cmd.ExecuteNonQueryAsync();
     }
 

@@ -19,8 +19,8 @@ IF @@ROWCOUNT = 0
         cmd.Parameters.Add("@P", SqlDbType.Int).Value = per;
         cmd.Parameters.Add("@E", SqlDbType.Int).Value = emp;
         cmd.Parameters.Add("@C", SqlDbType.Int).Value = idc;
-        cmd.Parameters.Add("@I", SqlDbType.SmallMoney).Value = imp;
-        cmd.Parameters.Add("@G", SqlDbType.SmallMoney).Value = grav;
+        cmd.Parameters.Add("@I", SqlDbType.Money).Value = imp;
+        cmd.Parameters.Add("@G", SqlDbType.Money).Value = grav;
         await cmd.ExecuteNonQueryAsync();
     }
 }
