@@ -1471,8 +1471,8 @@ WHERE FechaRegistro >= @Inicio
             public static TimeSpan PedirTediCentro()
             {
                 // With the header both file times are the current UTC instant (ToFileTimeUtc
-                // converts DateTime.Now to UTC first), so the difference reduces to minus the
-                // Central Mexico base offset: -6 h gives +21,600,000 ms, returned as 6 hours
+                // converts DateTime.Now to UTC first), so the difference reduces to the Central
+                // Mexico base offset: -6 h gives -21,600,000 ms, returned as minus 6 hours
                 // whatever the header's minute value. Without the header it returns the server's
                 // current local offset rounded to whole minutes.
                 var context = HttpRequestServicio.PedirHttpRequest();
@@ -1495,7 +1495,7 @@ WHERE FechaRegistro >= @Inicio
 
                     var utc = tiempoUtcMilisegundos - tiempoUtcOffsetMilisegundos;
 
-                    var tce = tiempoCentroMilisegundos - tiempoCentroOffsetMilisegundos;
+                    var tce = tiempoCentroMilisegundos + tiempoCentroOffsetMilisegundos;
 
                     var difutce =  tce-utc;
 
