@@ -56,19 +56,11 @@ Public Class DocumentTests
     End Sub
 
     <Fact>
-    Public Sub AQuoteReadThroughADocumentGivesItsTypeAndRecipient()
+    Public Sub AQuoteAndASalesReturnReadThroughADocumentGiveTheirTypeAndRecipient()
         Dim cotizacion As Document = New Cotizacion()
-
-        Assert.Equal(1L, cotizacion.DocumentTypeID)
-        Assert.Equal(1L, cotizacion.DocRecipientID)
-    End Sub
-
-    <Fact>
-    Public Sub ASalesReturnReadThroughADocumentGivesItsTypeAndRecipient()
         Dim devolucion As Document = New DevolucionVenta()
 
-        Assert.Equal(4L, devolucion.DocumentTypeID)
-        Assert.Equal(1L, devolucion.DocRecipientID)
+        Assert.Equal({1L, 1L, 4L, 1L}, {cotizacion.DocumentTypeID, cotizacion.DocRecipientID, devolucion.DocumentTypeID, devolucion.DocRecipientID})
     End Sub
 
 End Class
