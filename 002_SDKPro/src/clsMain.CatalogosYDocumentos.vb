@@ -148,17 +148,14 @@ Partial Public Class clsMain
     ''' </summary>
     Public Function CrearCliente(ByVal objEmpresa As Models.Pro.BusinessEntity, ByRef IDEmpresa As Long, Optional ByRef sError As String = "") As Boolean
         Dim Resultado As Boolean = True
-        Dim IDCliente As Long = 0
 
         Try
 
             K.BeginTransaction()
 
             IDEmpresa = ObtenerIDEmpresaPorCodigo(objEmpresa.BusinessEntityKey)
-            IDCliente = ObtenerIDEmpresaPorRFC(objEmpresa.OfficialNumber)
 
-            ' A duplicate is reported when the key is found and the key is not empty, whether or
-            ' not the RFC also matches an entity.
+            ' A duplicate is reported when the key is found and the key is not empty.
             If IDEmpresa > 0 And objEmpresa.BusinessEntityKey <> "" Then
 
                 Throw New Exception("La empresa con el código: " & objEmpresa.BusinessEntityKey & " ya existe en el sistema!") With {.Source = "SDKPro.CrearCliente"}
