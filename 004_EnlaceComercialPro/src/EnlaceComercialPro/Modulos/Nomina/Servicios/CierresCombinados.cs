@@ -45,7 +45,7 @@ public static class CierresCombinados
                     var todoBono = usados.Count > 0 && todos.All(p => p.Pagos.Any(x => MismoCodigo(x.Codigo, cod) && x.Tipo == tipo && x.Numero == num));
                     if (todoBono)
                     {
-                        if (usados.Count > 0) r.Avisos.Add(cod + "" + num + "");
+                        r.Avisos.Add(cod + "" + num + "");
                     }
                     else if (num == reglas.ConceptoPuntualidad && usados.Count > 0)
                     {
